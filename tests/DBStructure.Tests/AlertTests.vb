@@ -17,7 +17,7 @@ Public Class AlertTests
     Public Sub AConsignmentBookedOnTheVehicleQueuesItsReceiverTheConsignmentCreatedSms()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         ' SMS installed, read in as the calling program does when it starts; the process-wide list is cleared after.
-        TestDatabase.AddParam(typConnection, "ICS_SYSTEM_MODULE", "SMS", ICS_Enums.enumICSModules.SMS, 1)
+        CodeListsFinanceOrdersServicesTests.InstallModule(typConnection, ICS_Enums.enumICSModules.SMS)
         Try
             Assert.True(clsModulesInstalled.IsModuleInst(ICS_Enums.enumICSModules.SMS, typConnection, True))
             ' The consignment-created alert: its recipients' statement (the type's Value) and its template.
@@ -25,7 +25,6 @@ Public Class AlertTests
                                            "SELECT [ReceiverTelephoneNo] AS [TelephoneNo] FROM [TMS_Consignment] WHERE [ID] = %DocumentID%")
             Add(typConnection, "UPDATE [Param] SET [Value] = @p1 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0", EnumEmailAndExportType.Consignment_Created_Alert, lStatementID.ToString)
             Dim lTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Consignment_Created_Alert, ManageParameters.ReturnTypes.NumField1)
-            TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
             Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '04', '614')")
             Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Created", .TemplateForID = lTypeID, .Message = "Your consignment is booked"}, typConnection))
             ' A consignment booked on the vehicle (Confirmed) with a delivery leg that is not automatic.

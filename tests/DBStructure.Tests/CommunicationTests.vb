@@ -154,10 +154,10 @@ Public Class CommunicationTests
     Public Sub InvoiceMailIsQueuedAsANumberedHeaderWithOneLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
-        Dim lRunTypeID = AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", "INVOICE", EnumEmailLogRunType.Invoice)
-        Dim lPendingID = AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        Dim lCreatedID = AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
-        Dim lDetailTypeID = AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "INVOICE", EnumEmailLogDetailRunType.Invoice)
+        Dim lRunTypeID = clsParamVar.GetID(typConnection, "EMAILLOG_RUN_TYPE", EnumEmailLogRunType.Invoice, ManageParameters.ReturnTypes.NumField1)
+        Dim lPendingID = clsParamVar.GetID(typConnection, "EMAILLOG_STATUS", EnumEmailLogStatus.Pending, ManageParameters.ReturnTypes.NumField1)
+        Dim lCreatedID = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_STATUS", EnumEmailLogDetailStatus.Created, ManageParameters.ReturnTypes.NumField1)
+        Dim lDetailTypeID = clsParamVar.GetID(typConnection, "EMAILLOGDETAIL_RUN_TYPE", EnumEmailLogDetailRunType.Invoice, ManageParameters.ReturnTypes.NumField1)
 
         Assert.True(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 42, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-42", 3))
         Assert.True(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 43, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-43", 3))
@@ -181,7 +181,8 @@ Public Class CommunicationTests
     Public Sub MailOfARunTypeWithoutItsParameterIsNotQueued()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
 
-        Assert.False(clsEmailLog.CreateEmailLog(EnumEmailLogRunType.Invoice, 42, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-42"))
+        ' The schema ships a row for every member, so the run type is one no member has.
+        Assert.False(clsEmailLog.CreateEmailLog(CType(99, EnumEmailLogRunType), 42, typConnection, EnumEmailLogDetailRunType.Invoice, "INV-42"))
 
         Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [EmailLogHeader]").Tables(0).Rows.Count)
     End Sub

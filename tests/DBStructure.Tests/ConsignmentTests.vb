@@ -241,11 +241,6 @@ Public Class ConsignmentTests
         ' New lines start Unknown (result 0); once e-mailed they read DetailsSentByEmail (10).
         Dim lEmailedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", CInt(clsPreDeliveryConfirmation.enumResult.DetailsSentByEmail), ManageParameters.ReturnTypes.NumField1)
         ' The e-mail queue's statuses and run types, and a template for pre-delivery confirmations.
-        TestDatabase.AddParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        Dim lCreatedID As Long = TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_STATUS", "CREATED", EnumEmailLogDetailStatus.Created)
-        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [Value] = [ID] WHERE [ID] = @ID", New Hashtable From {{"@ID", lCreatedID}}))
-        TestDatabase.AddParam(typConnection, "EMAILLOG_RUN_TYPE", "PREDELIVERY", EnumEmailLogRunType.PreDeliveryConfirmation)
-        TestDatabase.AddParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", "PREDELIVERY", EnumEmailLogDetailRunType.PreDeliveryConfirmation)
         Assert.True(clsEmailDocumentTemplate.InsertEmailTemplate(New cls_EmailDocumentTemplate With {.TemplateName = "Pre-delivery", .TemplateForID = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.PreDeliveryConfirmation, ManageParameters.ReturnTypes.NumField1), .Sender = "dispatch@example.test", .Subject = "Please confirm", .Active = 1, .Filename = "", .DefaultPath = ""}, typConnection))
         ' A receiver with a default e-mail address, and a manifest carrying one of its customer orders back to it.
         Assert.True(dbc.ExecSQL("INSERT INTO [SenderReceiver] ([Code], [Name], [PreDeliveryConfirmation]) VALUES ('R1', 'Bolt Traders', 1)"))

@@ -6,15 +6,12 @@ Public Class DistributionTests
     ''' folio number a distribution journal takes.
     ''' </summary>
     Friend Shared Function AddDistributionSetUp(ByVal typConnection As clsConnectionVars) As Long
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
         Dim dteStart As New Date(Today.Year, Today.Month, 1)
         Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(New cls_FMS_GL_Calendar With {.YearID = 1, .GLPeriod = dteStart.ToString("yyyyMM"), .PeriodStartDate = dteStart,
             .PeriodEndDate = dteStart.AddMonths(1).AddSeconds(-1), .PeriodName = "This month", .PeriodShortName = "Now", .PeriodStatusID = lOpenID,
             .DebtorsInvoicingStatusID = lOpenID, .CreditorsInvoicesStatusID = lOpenID, .CreditorStatusID = lOpenID, .DebtorStatusID = lOpenID}, typConnection))
         Dim lPeriodID As Long = typConnection.dbcConnector.Identity()
-        AddParam(typConnection, "JOURNAL_TYPE", "DIST", 8)
-        AddParam(typConnection, "JOURNAL_TYPE", "CJNL", 13)
-        AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "ENTERED", eJournalReviewProcessStatus.Entered)
         Return lPeriodID
     End Function
 
@@ -64,8 +61,6 @@ Public Class DistributionTests
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.chlHandler.UserID)
         Try
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "GEN", 1)
-            AddParam(typConnection, "JOURNAL_TYPE", "REVAL", 12)
             Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
             Dim lManualID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
             ' Sales 100.00 and GST 10.00 against trade debtors (GL account 12, the client's) 110.00.
@@ -101,7 +96,6 @@ Public Class DistributionTests
     Public Sub DebtorJournalsAreDistributedIntoOneJournalWithTheirOwnLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-        AddParam(typConnection, "JOURNAL_TYPE", "DJNL", 6)
         Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Journal, ManageParameters.ReturnTypes.NumField1)
         Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
         Dim lDebtorsID As Long = LedgerTests.AddGLAccount(typConnection, "1200")
@@ -128,7 +122,6 @@ Public Class DistributionTests
     Public Sub CreditorJournalsAreDistributedIntoOneJournalWithTheirOwnLines()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-        AddParam(typConnection, "JOURNAL_TYPE", "CJNLD", 9)
         Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Journal, ManageParameters.ReturnTypes.NumField1)
         Dim lStockID As Long = LedgerTests.AddGLAccount(typConnection, "6100")
         Dim lCreditorsID As Long = LedgerTests.AddGLAccount(typConnection, "2100")
@@ -158,10 +151,7 @@ Public Class DistributionTests
         Try
             Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
             Dim lPaymentDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Payment, ManageParameters.ReturnTypes.NumField1)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "MASS", eJournalType.Mass_Transactions_Journal)
-            AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
             Dim lCreditorID As Long
             Dim typInvoice As cls_FMS_CreditorInvoice = PayablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
             Dim typPayment As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = Today, .CreditorID = lCreditorID, .TotalAmount = 110, .PaymentReference = "EFT 7", .ExchangeRate = 1}
@@ -198,9 +188,7 @@ Public Class DistributionTests
             ' The parameters in the order the receivables tests add them: clsCashReceipt keeps their IDs for the process.
             Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
             Dim lReceiptDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Receipt, ManageParameters.ReturnTypes.NumField1)
-            AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "CRCPT", 5)
             Dim lDebtorID As Long
             Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
             Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.ReceiptDate = Today, .CustomerID = lDebtorID, .TotalAmount = 110, .PaymentReference = "EFT 42", .ExchangeRate = 1, .BatchReferenceNo = ""}
@@ -238,7 +226,6 @@ Public Class DistributionTests
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "DEPR", 18)
             Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 17, ManageParameters.ReturnTypes.NumField1)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (5, @Date, @PeriodID, 31, 31)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
             Dim lDeprID As Long = typConnection.dbcConnector.Identity()
@@ -268,7 +255,6 @@ Public Class DistributionTests
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
-            AddParam(typConnection, "JOURNAL_TYPE", "DEPR", 18)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (5, @Date, @PeriodID, 31, 31)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
             ' A row without an expense account: the client's ledger gives it no lines.
             Dim dtvDepreciation As New DataView(typConnection.dbcConnector.GetDataTable("SELECT [ID], [AssetID], [BookDepr], 2 AS [CategoryID], 0 AS [GLAccountID], 0 AS [GLLocationID], [DeprDate] FROM [AMS_Depreciation]"))

@@ -20,12 +20,6 @@ Public Class EmailJobsTests
 
     ''' <summary>The statuses of the queue, the run types of one document, and the EMAIL_TEMPLATE folder.</summary>
     Friend Shared Function PrepareQueue(typConnection As clsConnectionVars, eRunType As EnumEmailLogRunType, eDetailRunType As EnumEmailLogDetailRunType) As String
-        AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
-        For Each eStatus In {EnumEmailLogDetailStatus.Created, EnumEmailLogDetailStatus.Pending, EnumEmailLogDetailStatus.CreateEmailFailed}
-            AddEnumParam(typConnection, "EMAILLOGDETAIL_STATUS", eStatus.ToString.ToUpper, eStatus)
-        Next
-        AddEnumParam(typConnection, "EMAILLOG_RUN_TYPE", eRunType.ToString.ToUpper, eRunType)
-        AddEnumParam(typConnection, "EMAILLOGDETAIL_RUN_TYPE", eDetailRunType.ToString.ToUpper, eDetailRunType)
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "EmailJobsTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)
         Dim lTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
@@ -184,7 +178,6 @@ Public Class EmailJobsTests
         Dim db = typConnection.dbcConnector
         Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
         AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
-        AddEnumParam(typConnection, "SUPPORT_STATUS", "OPEN", 0)
         clsSupport_StatusVariables.LoadData(typConnection)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test')"))
         Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
@@ -210,7 +203,6 @@ Public Class EmailJobsTests
         Dim db = typConnection.dbcConnector
         Dim sFolder As String = PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
         AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
-        AddEnumParam(typConnection, "SUPPORT_STATUS", "Open", 0)
         clsSupport_StatusVariables.LoadData(typConnection)
         Dim lCodeID As Long = AddEnumParam(typConnection, "SUPPORT_TASK_CODE", "ONSITE", 0)
         Assert.True(db.ExecSQL("INSERT INTO [User] ([Username], [Name], [Email]) VALUES ('ANNA', 'Anna Lee', 'anna@example.test'), ('BOB', 'Bob Stone', 'bob@example.test')"))
@@ -280,7 +272,6 @@ Public Class EmailJobsTests
         Dim sDatabase As String = TestDatabase.CreateDatabase()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect(sDatabase)
         Dim db = typConnection.dbcConnector
-        AddEnumParam(typConnection, "EMAILLOG_STATUS", "PENDING", EnumEmailLogStatus.Pending)
         ' The mailing type's Value names the statement that lists the document's mobile numbers.
         Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_MOBILES', 'SELECT [DestinationTelephoneNo] AS [TelephoneNo] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order mobiles')"))
         Assert.True(db.ExecSQL("UPDATE [Param] SET [Value] = @Statement, [TextField1] = 'MAILMERGE_CUSTOMER_ORDER' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum",

@@ -9,8 +9,7 @@ Public Class EmailSetupTests
     ''' (TextField2) and port (NumField2), keyed by the EMAILING_TYPE row's ID in its Code.
     ''' </summary>
     Friend Shared Sub AddSetup(typConnection As clsConnectionVars, eType As eEmailingType, sServer As String, sSender As String, Optional sReceiver As String = "", Optional iPort As Integer = 0)
-        Dim tblType As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [Param] WHERE [Param] = 'EMAILING_TYPE' AND [NumField1] = " & CInt(eType))
-        Dim lTypeID As Long = If(tblType.Rows.Count > 0, CLng(tblType.Rows(0)(0)), EmailJobsTests.AddEnumParam(typConnection, "EMAILING_TYPE", eType.ToString, eType))
+        Dim lTypeID As Long = clsParamVar.GetID(typConnection, "EMAILING_TYPE", eType, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [NumField2]) VALUES ('EMAIL_SETUP', @Code, @Sender, @Server, @Receiver, @Port)",
                                                        New Hashtable From {{"@Code", CStr(lTypeID)}, {"@Sender", sSender}, {"@Server", sServer}, {"@Receiver", sReceiver}, {"@Port", iPort}}))
     End Sub

@@ -127,9 +127,9 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub PreviewedJournalIsCreatedUnderTheNextNumberThenPostedWithItsReverseAndAnEmptyOneRemoved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lApprovedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "APPROVED", eJournalReviewProcessStatus.Approved)
-        Dim lPostedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "POSTED", eJournalReviewProcessStatus.Posted)
-        Dim lImportedID As Long = AddParam(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", "IMPORTED", eJournalReviewProcessStatus.Imported)
+        Dim lApprovedID As Long = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Approved, ManageParameters.ReturnTypes.NumField1)
+        Dim lPostedID As Long = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Posted, ManageParameters.ReturnTypes.NumField1)
+        Dim lImportedID As Long = clsParamVar.GetID(typConnection, "JOURNAL_REVIEW_PROCESS_STATUS", eJournalReviewProcessStatus.Imported, ManageParameters.ReturnTypes.NumField1)
         Assert.True(clsJournalHeader.InsertFMS_JournalHeader(New cls_FMS_JournalHeader With {.JournalDescription = "Accrual", .Amount = 250, .JournalDate = #3/15/2026#}, typConnection))
         Dim lJournalID As Long = typConnection.dbcConnector.Identity()
         Assert.True(clsJournalHeader.InsertFMS_JournalHeader(New cls_FMS_JournalHeader With {.JournalDescription = "Accrual reversed", .Amount = -250, .JournalDate = #4/1/2026#}, typConnection))
@@ -224,7 +224,7 @@ Partial Public Class FinanceJobsTests
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         Dim lInvoicesID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lStatementsID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.DebtorStatement, ManageParameters.ReturnTypes.NumField1)
-        Dim lEmailID As Long = AddParam(typConnection, "INVOICE_METHOD", "EMAIL", 2)
+        Dim lEmailID As Long = clsParamVar.GetID(typConnection, "INVOICE_METHOD", eInvoiceMethod.Email, ManageParameters.ReturnTypes.NumField1)
         Dim lAccountsID As Long = AddParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 1)
         Dim lOrdersID As Long = AddParam(typConnection, "EMAIL_TYPE", "ORDERS", 2)
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D010", .DebtorName = "Harbour Cafe"}

@@ -29,7 +29,6 @@ Public Class LookupByIDJobsTests
         ForgetCreditorLoadIDs()
         Try
             LedgerTests.AddOpenMarch(typConnection)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "LOAD", eCreditorTransactionRecordType.InitialLoading)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('C001', 'Bolt Supplies', 1)"))
             Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
             Dim typLoads() As cls_FMS_CreditorInitialLoad = {New cls_FMS_CreditorInitialLoad With {.CreditorID = lCreditorID, .Reference = "INV-1", .Description = "Old invoice", .TranDate = #3/2/2026#, .DueDate = #4/1/2026#, .Amount = 300}}

@@ -61,7 +61,6 @@ Public Class OfficeProgramTests
     <Fact>
     Public Sub BoardTaskDraftGoesToTheBoardWithTheEstimatedHoursAndStatusAndMarksTheNoteSent()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddParam(typConnection, "SUPPORT_STATUS", "OPEN", 3)
         Dim lNoteID As Long = AddNote(typConnection, lStatusID:=3)
         ' The estimated hours are those of the lines of type 0.
         TransportLastJobsTests.Add(typConnection, "INSERT INTO [SupportLine] ([SupportNoteID], [LineType], [Hours]) VALUES (@p0, 0, 1), (@p0, 0, 2), (@p0, 1, 5)", lNoteID)
@@ -69,7 +68,7 @@ Public Class OfficeProgramTests
         Dim sDraft As String = DraftOf(Sub() clsSupport_Notes.GenerateTrelloTask(lNoteID, typConnection))
 
         Assert.Equal("To: TRELLO_BOARD_EMAIL@boards.trello.com" & vbCrLf & "CC: " & vbCrLf & "Subject: 42 - D01 - Fix report" & vbCrLf & vbCrLf &
-                     "Fix report, , 3hrs. , OPEN @ABC", sDraft)
+                     "Fix report, , 3hrs. , Specification @ABC", sDraft)
         Assert.Equal(1, Flag(typConnection, lNoteID, "EmailedToTRL"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

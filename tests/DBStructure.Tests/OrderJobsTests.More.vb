@@ -7,7 +7,7 @@ Partial Public Class OrderJobsTests
         Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
         Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
-        Dim lAcceptedID As Long = TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", "Accepted", 7)
+        Dim lAcceptedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Accepted, ManageParameters.ReturnTypes.NumField1)
         Dim typQuote As cls_SalesOrder = SalesQuoteTests.NewOrder(lCartonID)
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
 

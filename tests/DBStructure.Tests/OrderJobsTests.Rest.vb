@@ -42,7 +42,6 @@ Partial Public Class OrderJobsTests
     Public Sub CommittedReceiptPaidWithAVoucherSpendsItsValue()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
-        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)

@@ -297,9 +297,6 @@ Public Class OrderTests
         Dim lStockID As Long = AddStockRow(typConnection)
         Dim typOrder As cls_SalesOrder = NewSalesOrder(clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Entered, ManageParameters.ReturnTypes.NumField1), AddCartonUOM(typConnection))
         Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
-        For Each eStatus In {eSalesOrdFinancialStatus.NonInvoiced, eSalesOrdFinancialStatus.Cancelled}
-            TestDatabase.AddParam(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eStatus.ToString(), CInt(eStatus))
-        Next
         Dim typStatuses As New clsSalesOrderPhysicalStatusVariables(typConnection)
         Dim typFinancialStatuses As New clsSalesOrderFinancialStatusVariables(typConnection)
         typOrder.FinancialStatusID = clsSalesOrderFinancialStatusVariables.GetStatusID(eSalesOrdFinancialStatus.NonInvoiced, typConnection)

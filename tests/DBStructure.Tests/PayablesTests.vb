@@ -51,9 +51,10 @@ Public Class PayablesTests
     <Fact>
     Public Sub CommittedPaymentIsNumberedAndSettlesTheInvoiceInTheCreditorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        FinanceRoundSixTests.ClearPaymentTypes()
         Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lPaymentDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Payment, ManageParameters.ReturnTypes.NumField1)
-        Dim lPaymentTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "PAYMENT", eCreditorTransactionRecordType.Payment)
+        Dim lPaymentTxnTypeID As Long = clsParamVar.GetID(typConnection, "CREDITOR_TXN_RECORD_TYPE", eCreditorTransactionRecordType.Payment, ManageParameters.ReturnTypes.NumField1)
         Const lPeriodID As Long = 3
         Dim lCreditorID As Long
         Dim typInvoice As cls_FMS_CreditorInvoice = PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lCreditorID)
@@ -85,7 +86,7 @@ Public Class PayablesTests
 
     ''' <summary>Opens GL year 2026 and its period 202603 for every ledger; returns the period's ID and the year's.</summary>
     Friend Shared Function OpenMarch2026(ByVal typConnection As clsConnectionVars, ByRef lYearID As Long) As Long
-        Dim lOpenID As Long = AddParam(typConnection, "GL_PERIOD_STATUS", "OPEN", eGL_Period_Status.OPEN)
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_Year] ([Name], [StartDate], [EndDate], [NoOfPeriods], [LastUpdated]) VALUES ('2026', '2026-01-01', '2026-12-31', 12, '2026-01-01')"))
         lYearID = typConnection.dbcConnector.Identity()
         Dim typPeriod As New cls_FMS_GL_Calendar With {.YearID = lYearID, .GLPeriod = "202603", .PeriodStartDate = #3/1/2026#, .PeriodEndDate = #3/31/2026#,
@@ -112,7 +113,7 @@ Public Class PayablesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lYearID As Long
         Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
-        Dim lJournalTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
+        Dim lJournalTxnTypeID As Long = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", 6, ManageParameters.ReturnTypes.NumField1)
         Dim lJournalDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 12, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 0)"))
         Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
@@ -324,7 +325,7 @@ Public Class PayablesTests
         Try
             Dim lYearID As Long
             Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
-            Dim lInvoiceTxnTypeID As Long = AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
+            Dim lInvoiceTxnTypeID As Long = clsParamVar.GetID(typConnection, "CREDITOR_TXN_RECORD_TYPE", eCreditorTransactionRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
             Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
             Dim lCreditorID As Long
             Dim typInvoice As cls_FMS_CreditorInvoice = MerchantInvoice(typConnection, -110, lCreditorID)
@@ -357,7 +358,6 @@ Public Class PayablesTests
         Try
             Dim lYearID As Long
             OpenMarch2026(typConnection, lYearID)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
             ' The reversal's update variables read the default tax.
             AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
             Dim lCreditorID As Long
@@ -457,7 +457,6 @@ Public Class PayablesTests
         Try
             Dim lYearID As Long
             Dim lPeriodID As Long = OpenMarch2026(typConnection, lYearID)
-            AddParam(typConnection, "CREDITOR_TXN_RECORD_TYPE", "INVOICE", eCreditorTransactionRecordType.Invoice)
             AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name], [IsMerchant], [CurrentBalance]) VALUES ('C001', 'Bolt Supplies', 1, 0)"))
             Dim lCreditorID As Long = typConnection.dbcConnector.Identity()

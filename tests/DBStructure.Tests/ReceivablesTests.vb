@@ -74,9 +74,10 @@ Public Class ReceivablesTests
     <Fact>
     Public Sub CommittedReceiptIsNumberedAndSettlesTheInvoiceInTheDebtorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        FinanceRoundSixTests.ClearReceiptTypes()
         Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lReceiptDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Receipt, ManageParameters.ReturnTypes.NumField1)
-        Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Dim lReceiptTxnTypeID As Long = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", eDebtorTransactionRecordType.Receipt, ManageParameters.ReturnTypes.NumField1)
         Const lPeriodID As Long = 3
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
@@ -140,14 +141,8 @@ Public Class ReceivablesTests
                                                      eDocumentReferenceType.Creditor_AdjustmentNote, eDocumentReferenceType.PromptPayment, eDocumentReferenceType.BankDeposit}
             dicTypes(eType) = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eType, ManageParameters.ReturnTypes.NumField1)
         Next
-        AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "ENTERED", eBankReconciliationStatus.Entered)
-        AddParam(typConnection, "BANK_RECONCILIATION_STATUS", "CANCELLED", eBankReconciliationStatus.Cancelled)
-        AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "ENTERED", eReconciliationExtraStatus.Entered)
-        AddParam(typConnection, "RECONCILIATION_EXTRA_TYPE", "INCOME", eReconciliationExtraType.Income)
-        AddParam(typConnection, "RECONCILIATION_EXTRA_STATUS", "DISTRIBUTED", eReconciliationExtraStatus.Distributed)
         AddParam(typConnection, "GL_MATRIX_NAME", "BANK_REC_TAX_INCOME", 0)
         AddParam(typConnection, "GL_MATRIX_NAME", "BANK_REC_TAX_EXPENSE", 0)
-        AddParam(typConnection, "RECONCILIATION_EXTRA_TYPE", "EXPENSE", eReconciliationExtraType.Expense)
         Return dicTypes
     End Function
 
@@ -247,7 +242,7 @@ Public Class ReceivablesTests
         typBASYear = TaxTests.AddBASQuarter(typConnection)
         lPeriodID = LedgerTests.AddOpenMarch(typConnection)
         lInvoiceDocTypeID = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
-        lInvoiceTxnTypeID = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "INVOICE", eDebtorTransactionRecordType.Invoice)
+        lInvoiceTxnTypeID = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", eDebtorTransactionRecordType.Invoice, ManageParameters.ReturnTypes.NumField1)
         AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [ABN]) VALUES ('D001', 'Acme Stores', '51 824 753 556')"))
         lDebtorID = typConnection.dbcConnector.Identity()

@@ -89,7 +89,7 @@ Partial Public Class ServicesRoundSixTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.CustomerOrder, EnumEmailLogDetailRunType.CustomerOrder)
         Dim lDebtorTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "DEBTOR", ReferenceType.DEBTOR)
         Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_RECEIVER', 'SELECT [CustomerID] AS [ReceiverID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order receiver')")
-        Dim lDocketItemID As Long = EmailJobsTests.AddEnumParam(typConnection, "ICS_FORMS_REPORT_ITEM", "DESPATCH_DOCKET", enumICSFormsReportItem.WMS_DespatchDocket)
+        Dim lDocketItemID As Long = clsParamVar.GetID(typConnection, "ICS_FORMS_REPORT_ITEM", enumICSFormsReportItem.WMS_DespatchDocket, ManageParameters.ReturnTypes.NumField1)
         Add(typConnection, "UPDATE [Param] SET [NumField3] = @p1, [NumField4] = @p2, [FlagField1] = 1, [TextField1] = 'MAILMERGE_CUSTOMER_ORDER', [TextField2] = 'CustomerOrderID', [TextField5] = '1', [TextField6] = @p3 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0",
             CInt(EnumEmailAndExportType.CustomerOrder), lDebtorTypeID, lStatementID, lDocketItemID.ToString)
         Dim lMailTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CustomerOrder, ManageParameters.ReturnTypes.NumField1)
@@ -112,7 +112,7 @@ Partial Public Class ServicesRoundSixTests
         Dim sStore As String = Path.Combine(Path.GetTempPath(), "ServicesRoundSixTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sStore)
         Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "DOCUMENT_STORAGE").ID, .DirectoryPath = sStore}, typConnection))
-        Dim lProductRefID As Long = TestDatabase.AddParam(typConnection, "DOC_STORAGE_REF_TYPE", "PRODUCT", e_DocumentStorage_RefType.Product)
+        Dim lProductRefID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", e_DocumentStorage_RefType.Product, ManageParameters.ReturnTypes.NumField1)
         Dim sName As String = "label-" & Guid.NewGuid().ToString("N") & ".png"
         Dim lDocID As Long = Add(typConnection, "INSERT INTO [DocumentStorage] ([ReferenceTypeID], [ReferenceID], [Filename], [Active]) VALUES (@p0, 12, @p1, 1)", lProductRefID, sName)
         File.WriteAllBytes(Path.Combine(sStore, CStr(lDocID)), {137, 80, 78, 71})

@@ -38,7 +38,7 @@ Public Class ServicesSyncRoundSixTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' The parameters in the order the receivables tests add them: clsCashReceipt keeps their IDs for the process.
         Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
-        Dim lReceiptTxnTypeID As Long = AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "RECEIPT", eDebtorTransactionRecordType.Receipt)
+        Dim lReceiptTxnTypeID As Long = clsParamVar.GetID(typConnection, "DEBTOR_TXN_RECORD_TYPE", eDebtorTransactionRecordType.Receipt, ManageParameters.ReturnTypes.NumField1)
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
         Dim lDebtorID As Long
         Dim typInvoice As cls_FMS_InvoiceHeader = ReceivablesTests.PostedInvoice(typConnection, lInvoiceDocTypeID, lPeriodID, lDebtorID)
@@ -64,7 +64,6 @@ Public Class ServicesSyncRoundSixTests
         ' The parameters in the order PayablesTests adds them: clsDebtorJournalUpdate keeps their IDs for the process.
         Dim lYearID As Long
         Dim lPeriodID As Long = PayablesTests.OpenMarch2026(typConnection, lYearID)
-        AddParam(typConnection, "DEBTOR_TXN_RECORD_TYPE", "JOURNAL", 6)
         Dim lJournalDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 12, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D001', 'Acme Stores', 0)"))
         Dim lDebtorID As Long = typConnection.dbcConnector.Identity()
