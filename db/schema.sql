@@ -14861,6 +14861,53 @@ VALUES ('prnManifestDGPrintQuery',
 GO
 
 -- ---- Print layouts: transport, services and shared printouts ----
+-- Each Param print format is a list of sections (Code), each a fragment of the page markup lib/Print_Preview
+-- reads (TextField4: the first opens the REPORT, the last closes it, each holds one section element with its
+-- LABEL/DATA/LINE items placed in mm from the page's top left), NumField1 the height the section takes,
+-- NumField2 the page height where the code reads it; the code replaces the %...% names with the document's values.
+-- The purchase order (clsPrintPurchaseOrder): its number, date, supplier and receiver, a row a product,
+-- its charges and notes, and the totals.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES
+('PURCHASE_ORDER_PRINT_FORMAT', 'DOCUMENT_HEADER', 'Order header', '<REPORT><HEADER><LABEL X="10" Y="10">Purchase order</LABEL><LABEL X="150" Y="10">%OrderNo%</LABEL><LABEL X="150" Y="16">%OrderDate%</LABEL><LABEL X="10" Y="22">%CustDetails%</LABEL><LABEL X="110" Y="22">%DestinationDetails%</LABEL></HEADER>', 50, 297, NULL, GETDATE()),
+('PURCHASE_ORDER_PRINT_FORMAT', 'LINE_DETAILS', 'Order line', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode%</LABEL><LABEL X="45" Y="%LineY1%" WIDTH="90">%ProductDescription%</LABEL><LABEL X="140" Y="%LineY1%">%Quantity%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, NULL, 90, GETDATE()),
+('PURCHASE_ORDER_PRINT_FORMAT', 'EXTRA_CHG_DETAILS', 'Order charge', '<BODY><LABEL X="45" Y="%LineY1%">%ChargeDescription%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, NULL, NULL, GETDATE()),
+('PURCHASE_ORDER_PRINT_FORMAT', 'NOTES', 'Order notes', '<BODY><LABEL X="10" Y="%LineY1%">%Notes%</LABEL></BODY>', 5, NULL, NULL, GETDATE()),
+('PURCHASE_ORDER_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Order footer', '<FOOTER><LABEL X="120" Y="265">Tax %TaxAmount%</LABEL><LABEL X="120" Y="272">Total %TotalOrder%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 35, NULL, NULL, GETDATE())
+GO
+-- The cash receipt (clsPrintCashReceipt): its number, date, debtor and payment method, a row a document paid, the total.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('CASH_RECEIPT_PRINT_FORMAT', 'DocumentHeader', 'Receipt header', '<REPORT><HEADER><LABEL X="10" Y="10">Receipt</LABEL><LABEL X="150" Y="10">%CashReceiptNo%</LABEL><LABEL X="150" Y="16">%ReceiptDate%</LABEL><LABEL X="10" Y="22">%DebtorName%</LABEL><LABEL X="150" Y="22">%PaymentMethod%</LABEL></HEADER>', 50, 297, GETDATE()),
+('CASH_RECEIPT_PRINT_FORMAT', 'LineDetail', 'Receipt line', '<BODY><LABEL X="10" Y="%LineY1%">%DocumentNo%</LABEL><LABEL X="60" Y="%LineY1%">%DocumentDate%</LABEL><LABEL X="170" Y="%LineY1%">%Amount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('CASH_RECEIPT_PRINT_FORMAT', 'PageFooter', 'Receipt page footer', '<FOOTER><LABEL X="150" Y="272">continued</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 35, NULL, GETDATE()),
+('CASH_RECEIPT_PRINT_FORMAT', 'DocumentFooter', 'Receipt footer', '<FOOTER><LABEL X="120" Y="265">Total %TotalAmount%</LABEL><LABEL X="10" Y="272">%TotalAmountWords%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 35, NULL, GETDATE())
+GO
+-- The prompt payment (clsPrintPromptPayment): its number, date, payee and method, a row an invoice paid, the total.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('PROMPT_PAYMENT_PRINT_FORMAT', 'DocumentHeader', 'Payment header', '<REPORT><HEADER><LABEL X="10" Y="10">Payment</LABEL><LABEL X="150" Y="10">%PromptPaymentNo%</LABEL><LABEL X="150" Y="16">%PaymentDate%</LABEL><LABEL X="10" Y="22">%PayeeName%</LABEL><LABEL X="150" Y="22">%PaymentMethod%</LABEL></HEADER>', 50, 297, GETDATE()),
+('PROMPT_PAYMENT_PRINT_FORMAT', 'InvoiceLineDetail', 'Payment line', '<BODY><LABEL X="10" Y="%LineY1%">%Reference%</LABEL><LABEL X="50" Y="%LineY1%">%Description%</LABEL><LABEL X="170" Y="%LineY1%">%Amount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('PROMPT_PAYMENT_PRINT_FORMAT', 'PageFooter', 'Payment page footer', '<FOOTER><LABEL X="150" Y="272">continued</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 35, NULL, GETDATE()),
+('PROMPT_PAYMENT_PRINT_FORMAT', 'DocumentFooter', 'Payment footer', '<FOOTER><LABEL X="120" Y="265">Total %TotalAmount%</LABEL><LABEL X="10" Y="272">%TotalAmountWords%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 35, NULL, GETDATE())
+GO
+-- The purchase request (clsPrintPurchaseRequest): its number, date, reference and ship-to, a row a product, its notes.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('PURCHASE_REQUEST_PRINT_FORMAT', 'DOCUMENT_HEADER', 'Request header', '<REPORT><HEADER><LABEL X="10" Y="10">Purchase request</LABEL><LABEL X="150" Y="10">%RequestNo%</LABEL><LABEL X="150" Y="16">%RequestDate%</LABEL><LABEL X="10" Y="16">%Reference%</LABEL><LABEL X="10" Y="22">%ShipToDetails%</LABEL></HEADER>', 50, 297, GETDATE()),
+('PURCHASE_REQUEST_PRINT_FORMAT', 'LINE_DETAILS', 'Request line', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode%</LABEL><LABEL X="45" Y="%LineY1%" WIDTH="90">%ProductDescription%</LABEL><LABEL X="140" Y="%LineY1%">%Quantity%</LABEL><LABEL X="160" Y="%LineY1%">%RequiredDate%</LABEL></BODY>', 6, NULL, GETDATE()),
+('PURCHASE_REQUEST_PRINT_FORMAT', 'NOTES', 'Request notes', '<BODY><LABEL X="10" Y="%LineY1%">%Notes%</LABEL></BODY>', 5, NULL, GETDATE()),
+('PURCHASE_REQUEST_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Request footer', '<FOOTER><LABEL X="10" Y="272">%EnteredByName%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 35, NULL, GETDATE())
+GO
+-- The sales quote (clsSalesQuotePrint): its number, date, customer and delivery, a row a product, its charges, the totals.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('SALES_QUOTE_PRINT_FORMAT', 'DocumentHeader', 'Quote header', '<REPORT><HEADER><LABEL X="10" Y="10">Quotation</LABEL><LABEL X="150" Y="10">%QuoteNo%</LABEL><LABEL X="150" Y="16">%OrderDate%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="110" Y="22">%DelDetails%</LABEL></HEADER>', 50, 297, GETDATE()),
+('SALES_QUOTE_PRINT_FORMAT', 'LineDetail', 'Quote line', '<BODY><LABEL X="10" Y="%LineY1%">%Product%</LABEL><LABEL X="45" Y="%LineY1%" WIDTH="85">%Description%</LABEL><LABEL X="135" Y="%LineY1%">%QtyOrd%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, NULL, GETDATE()),
+('SALES_QUOTE_PRINT_FORMAT', 'ExtraChargesDetail', 'Quote charge', '<BODY><LABEL X="45" Y="%LineY1%">%ChargeDesc%</LABEL><LABEL X="170" Y="%LineY1%">%ChargeTotal%</LABEL></BODY>', 6, NULL, GETDATE()),
+('SALES_QUOTE_PRINT_FORMAT', 'DocumentFooter', 'Quote footer', '<FOOTER><LABEL X="120" Y="265">Tax %TotalTax%</LABEL><LABEL X="120" Y="272">Total %TotalAmount%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 35, NULL, GETDATE())
+GO
+-- The pallet load (clsPalletLoadPrint): its number, customer and pallet count, a row a pallet.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('PALLET_LOAD_PRINT_FORMAT', 'DocumentHeader', 'Load header', '<REPORT><HEADER><LABEL X="10" Y="10">Pallet load</LABEL><LABEL X="150" Y="10">%LoadNo%</LABEL><LABEL X="150" Y="16">%WhenEntered%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL><LABEL X="150" Y="22">%NumPallets%</LABEL></HEADER>', 50, 297, GETDATE()),
+('PALLET_LOAD_PRINT_FORMAT', 'PalletLine', 'Load pallet', '<BODY><LABEL Y="%LineYPlus%" X="10">%PalletNo%</LABEL><LABEL Y="%LineYPlus%" X="45">%ProductCode%</LABEL><LABEL Y="%LineYPlus%" X="80" WIDTH="70">%ProductDesc%</LABEL><LABEL Y="%LineYPlus%" X="160">%Quantity%</LABEL></BODY>', 6, NULL, GETDATE()),
+('PALLET_LOAD_PRINT_FORMAT', 'DocumentFooter', 'Load footer', '<FOOTER><LABEL X="10" Y="285">%PageNo%</LABEL></FOOTER></REPORT>', 20, NULL, GETDATE())
+GO
 
 -- ---- Print layouts: warehouse and manufacturing printouts ----
 

@@ -17,12 +17,6 @@ Public Class PrintJobsTests
         Return sFolder
     End Function
 
-    ''' <summary>Adds one section of a print format parameter.</summary>
-    Private Shared Sub AddSection(typConnection As clsConnectionVars, sFormat As String, sSection As String, sLayout As String, iHeight As Integer, Optional iPageHeight As Integer = 0)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@Format, @Section, @Section, @Layout, @Height, @PageHeight, @Now)",
-                                                       New Hashtable From {{"@Format", sFormat}, {"@Section", sSection}, {"@Layout", sLayout}, {"@Height", iHeight}, {"@PageHeight", iPageHeight}, {"@Now", Now}}))
-    End Sub
-
     ''' <summary>The company's details, saved as the suite saves them.</summary>
     Private Shared Function ConnectWithCompany() As clsConnectionVars
         Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
@@ -59,15 +53,12 @@ Public Class PrintJobsTests
         Return lReceiptID
     End Function
 
-    ''' <summary>Prompt payment PP0001 to Quick Plumbing with one invoice line, its print layout and the number words; returns its ID.</summary>
+    ''' <summary>Prompt payment PP0001 to Quick Plumbing with one invoice line and the number words; returns its ID.</summary>
     Friend Shared Function SeedPromptPayment(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PayeeName], [Amount], [PaymentRef], [PaymentDate], [DateEntered], [Notes], [DDEFT_BankAccountName], [DDEFTBSB], [DDEFTAccountNo], [DDEFTLodgementReference], [TaxID], [CompBranch]) VALUES ('PP0001', 'Quick Plumbing', 1, '000100', '2026-03-12', '2026-03-12', '', '', '', '', '', '', '')"))
         Dim lPaymentID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPaymentLine] ([PromptPaymentID], [Reference], [Description], [Amount], [GSTAmount], [InvoiceDate]) VALUES (@ID, 'INV 55', 'Washer', 1, 0, '2026-03-10')", New Hashtable From {{"@ID", lPaymentID}}))
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Payment %PromptPaymentNo% %PayeeName%</LABEL>", 20, 100)
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "InvoiceLineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Reference% %Description%</LABEL>", 8)
-        AddSection(typConnection, "PROMPT_PAYMENT_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
         AddNumberWords(typConnection)
         Return lPaymentID
     End Function
@@ -96,18 +87,19 @@ Public Class PrintJobsTests
     Public Sub ACashReceiptPrintsToPdfWithItsDebtorAndLines()
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
         Dim lReceiptID As Long = SeedCashReceipt(typConnection)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Receipt %CashReceiptNo% %DebtorName% %PaymentMethod% %TotalAmount%</LABEL>", 20, 100)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%DocumentNo% %Amount%</LABEL>", 8)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%TotalAmountWords%</LABEL></REPORT>", 10)
         AddNumberWords(typConnection)
         Dim sFolder As String = NewFolder()
 
         Assert.True(clsPrintCashReceipt.PrintCashReceiptToPDF(lReceiptID, sFolder, "RC0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "RC0001.pdf"))
+        ' The shipped layout puts the receipt's number alone at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "RC0001.pdf")(0), 150, 10, 55, 6))
         Dim sPages() As String = New clsPrintCashReceipt(clsCashReceipt.GetCashReceiptDetail(lReceiptID, typConnection), typConnection).PrintDocument(False)
-        Assert.Contains(">Receipt RC0001 Acme Stores EFT ", sPages(0))
-        Assert.Contains(">INV0001 ", sPages(0))
+        Assert.Contains(">RC0001<", sPages(0))
+        Assert.Contains(">Acme Stores<", sPages(0))
+        Assert.Contains(">EFT<", sPages(0))
+        Assert.Contains(">INV0001<", sPages(0))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -142,14 +134,12 @@ Public Class PrintJobsTests
         typQuote.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = lProductID, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 5, .ProductUOMID = lCartonID, .UnitPrice = 2.5, .LineExtension = 12.5}}
         typQuote.SalesOrderExtraCharges = {}
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
-        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %OrderNo% %CustomerName%</LABEL>", 20, 100)
-        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %QtyOrdered%</LABEL>", 8)
-        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
         Dim sFolder As String = NewFolder()
 
         Assert.True(clsSalesQuotePrint.PrintQuoteToPDF(typQuote.ID, sFolder, "SQ0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "SQ0001.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "SQ0001.pdf")(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -162,9 +152,6 @@ Public Class PrintJobsTests
                                                         .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}
         Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Request %RequestNo%</LABEL>", 20, 100)
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductDesc% %Quantity%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
         Dim sFolder As String = NewFolder()
 
         Dim bPrinted As Boolean
@@ -174,6 +161,7 @@ Public Class PrintJobsTests
 
         Assert.True(bPrinted)
         Assert.Equal(1, PdfPageCount(sFolder & "PR0001.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PR0001.pdf")(0), 150, 10, 55, 6))
         ' Marked printed, so a later print carries the reprint marker.
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [PrintedFlag] FROM [PurchaseRequest]").Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -189,9 +177,12 @@ Public Class PrintJobsTests
         Assert.True(clsPrintPromptPayment.PrintPromptPaymentToPDF(lPaymentID, sFolder, "PP0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "PP0001.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PP0001.pdf")(0), 150, 10, 55, 6))
         Dim sPages() As String = New clsPrintPromptPayment(clsPromptPayment.GetFMS_PromptPayment(lPaymentID, typConnection, True), typConnection).PrintDocument(False)
-        Assert.Contains(">Payment PP0001 Quick Plumbing<", sPages(0))
-        Assert.Contains(">INV 55 Washer<", sPages(0))
+        Assert.Contains(">PP0001<", sPages(0))
+        Assert.Contains(">Quick Plumbing<", sPages(0))
+        Assert.Contains(">INV 55<", sPages(0))
+        Assert.Contains(">Washer<", sPages(0))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -224,9 +215,6 @@ Public Class PrintJobsTests
                                                     .EnteredByID = CLng(dbc.GetDataSet("SELECT [ID] FROM [User] WHERE [Username] = 'ANNA'").Tables(0).Rows(0)(0))}
         typLoad.PalletLines.Add(New cls_WMS_PalletLoadLine With {.PackageID = dbc.Identity})
         Assert.True(clsPalletLoad.InsertWMS_PalletLoad(typLoad, typConnection))
-        AddSection(typConnection, "PALLET_LOAD_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Load %LoadNo% %CustName% by %EnteredByUserName%</LABEL>", 20, 100)
-        AddSection(typConnection, "PALLET_LOAD_PRINT_FORMAT", "PalletLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%PalletNo% %ProductCode%</LABEL>", 8)
-        AddSection(typConnection, "PALLET_LOAD_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
         Dim sFolder As String = NewFolder()
 
         Dim bPrinted As Boolean
@@ -236,6 +224,10 @@ Public Class PrintJobsTests
 
         Assert.True(bPrinted)
         Assert.Equal(1, PdfPageCount(sFolder & "PL0001.pdf"))
+        Dim bmpPage As Drawing.Bitmap = PrintedPage.PdfPages(sFolder & "PL0001.pdf")(0)
+        Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 55, 6))
+        ' The pallet's row, below the header.
+        Assert.True(PrintedPage.HasInk(bmpPage, 10, 50, 30, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -344,28 +336,26 @@ Public Class PrintJobsTests
         Dim lDebtorID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsHeader] ([ReceiptNo], [FolioNo], [BatchReferenceNo], [ReceiptDate], [CustomerID], [TotalAmount]) VALUES ('RC0001', '', '', '2026-03-15', @DebtorID, 1)", New Hashtable From {{"@DebtorID", lDebtorID}}))
         Dim lReceiptID As Long = dbc.Identity
-        For Each sInvoiceNo As String In {"INV0001", "INV0002", "INV0003"}
-            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [DateField1], [CustID], [TotalAmount]) VALUES (@No, '2026-03-10', @DebtorID, 1)", New Hashtable From {{"@No", sInvoiceNo}, {"@DebtorID", lDebtorID}}))
+        ' The shipped A4 layout leaves room for 35 rows under its header, above its footer: the 36th runs on.
+        For iInvoice As Integer = 1 To 36
+            Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [DateField1], [CustID], [TotalAmount]) VALUES (@No, '2026-03-10', @DebtorID, 1)", New Hashtable From {{"@No", "INV" & iInvoice.ToString("0000")}, {"@DebtorID", lDebtorID}}))
             Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsLines] ([CashReceiptsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@ReceiptID, @DocTypeID, @InvoiceID, 1)",
                                     New Hashtable From {{"@ReceiptID", lReceiptID}, {"@DocTypeID", lInvoiceDocTypeID}, {"@InvoiceID", dbc.Identity}}))
         Next
-        ' A page of 50: the header takes 20 and a footer 10, which leaves room for two lines of 8.
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""50""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Receipt %CashReceiptNo% page %PageNo% of %NumPages%</LABEL>", 20, 50)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%DocumentNo%</LABEL>", 8)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "PageFooter", "<LABEL X=""10"" Y=""40"" WIDTH=""150"" HEIGHT=""6"">continued</LABEL></REPORT>", 10)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""40"" WIDTH=""150"" HEIGHT=""6"">%TotalAmountWords%</LABEL></REPORT>", 10)
         AddNumberWords(typConnection)
 
         Dim sPages() As String = New clsPrintCashReceipt(clsCashReceipt.GetCashReceiptDetail(lReceiptID, typConnection), typConnection).PrintDocument(False)
 
         Assert.Equal(2, sPages.Length)
-        Assert.Contains(">Receipt RC0001 page 1 of 2<", sPages(0))
-        Assert.Contains(">INV0002<", sPages(0))
-        Assert.DoesNotContain(">INV0003<", sPages(0))
+        Assert.Contains(">RC0001<", sPages(0))
+        Assert.Contains(">INV0035<", sPages(0))
+        Assert.DoesNotContain(">INV0036<", sPages(0))
         Assert.Contains(">continued<", sPages(0))
-        Assert.Contains(">Receipt RC0001 page 2 of 2<", sPages(1))
-        Assert.Contains(">INV0003<", sPages(1))
+        Assert.Contains(">1/2<", sPages(0))
+        Assert.Contains(">RC0001<", sPages(1))
+        Assert.Contains(">INV0036<", sPages(1))
         Assert.DoesNotContain(">continued<", sPages(1))
+        Assert.Contains(">2/2<", sPages(1))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

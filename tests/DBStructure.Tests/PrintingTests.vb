@@ -10,12 +10,6 @@ Public Class PrintingTests
         Return Regex.Matches(File.ReadAllText(sFile, System.Text.Encoding.GetEncoding(28591)), "/Type\s*/Page(?![s\w])").Count
     End Function
 
-    ''' <summary>Adds one section of a print format.</summary>
-    Private Shared Sub AddFormatSection(typConnection As clsConnectionVars, sFormat As String, sSection As String, sLayout As String, iHeight As Integer, Optional iPageHeight As Integer = 0)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES (@Format, @Section, @Section, @Layout, @Height, @PageHeight, 100, @Now)",
-                                                       New Hashtable From {{"@Format", sFormat}, {"@Section", sSection}, {"@Layout", sLayout}, {"@Height", iHeight}, {"@PageHeight", iPageHeight}, {"@Now", Now}}))
-    End Sub
-
     <Fact>
     Public Sub PurchaseOrderIsPrintedToAPdfFile()
         Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
@@ -36,10 +30,6 @@ Public Class PrintingTests
                                                     .StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Entered, typConnection))}
         typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
         Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
-        ' A page opened by its header and closed by its footer, and one row a line.
-        AddFormatSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%OrderNo%</LABEL><LABEL X=""10"" Y=""12"" WIDTH=""150"" HEIGHT=""6"">by %EnteredByName%</LABEL></HEADER>", 20, 100)
-        AddFormatSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "LINE_DETAILS", "<BODY><LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %Quantity%</LABEL></BODY>", 8)
-        AddFormatSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintingTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
 
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typOrder.EnteredByID)
@@ -51,7 +41,8 @@ Public Class PrintingTests
 
         Assert.True(bPrinted)
         Assert.Equal(1, PdfPageCount(sFolder & "PO.pdf"))
-        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PO.pdf")(0), 10, 5, 150, 6))
+        ' The shipped layout puts the order's number alone at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PO.pdf")(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub

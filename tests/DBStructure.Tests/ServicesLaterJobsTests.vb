@@ -183,7 +183,7 @@ Public Class ServicesLaterJobsTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PurchaseOrder, EnumEmailLogDetailRunType.PurchaseOrder)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.PurchaseOrder, "MAILMERGE_PURCHASE_ORDER", "Order <<ORDERNO>>", "PO_<<ORDERNO>>")
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "sales@supplies.test")
-        ' The order, saved as the program saves it, and its print format: a page with its header, one row a line, and its footer.
+        ' The order, saved as the program saves it (db/schema.sql ships its print format).
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"},
                                                                           .OperationAddress = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}}, typConnection))
         TestDatabase.AddAutoNumber(typConnection, "PURCHASE_ORDER", "PurchaseOrder", "OrderNo", "PO")
@@ -196,10 +196,6 @@ Public Class ServicesLaterJobsTests
                                                     .StatusID = CLng(clsPurchaseOrderStatusVar.GetValue(ePurchaseOrderStatus.Entered, typConnection))}
         typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
         Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
-        Dim sAddSection As String = "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES ('PURCHASE_ORDER_PRINT_FORMAT', @p0, @p0, @p1, @p2, @p3, 100, @p4)"
-        Add(typConnection, sAddSection, "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Order %OrderNo%</LABEL>", 20, 100, Now)
-        Add(typConnection, sAddSection, "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %Quantity%</LABEL>", 8, 0, Now)
-        Add(typConnection, sAddSection, "DOCUMENT_FOOTER", "</REPORT>", 10, 0, Now)
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, lUserID)
         Dim sOrderNo As String = db.GetDataTable("SELECT [OrderNo] FROM [PurchaseOrder]").Rows(0)(0).ToString
         Assert.True(New clsEmailLog.PurchaseOrder(typConnection).EmailPurchaseOrder(typOrder.ID, sOrderNo))

@@ -10,9 +10,6 @@ Partial Public Class ServicesPrintTests
     Public Sub ACashReceiptIsPreviewedWithItsDebtorAndLines()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim lReceiptID As Long = PrintJobsTests.SeedCashReceipt(typConnection)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Receipt %CashReceiptNo% %DebtorName% %PaymentMethod%</LABEL>", 20, 100)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%DocumentNo%</LABEL>", 8)
-        AddSection(typConnection, "CASH_RECEIPT_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
         PrintJobsTests.AddNumberWords(typConnection)
 
         Dim iPreviews As Integer
@@ -20,7 +17,9 @@ Partial Public Class ServicesPrintTests
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Receipt RC0001 Acme Stores EFT<", sPage)
+        Assert.Contains(">RC0001<", sPage)
+        Assert.Contains(">Acme Stores<", sPage)
+        Assert.Contains(">EFT<", sPage)
         Assert.Contains(">INV0001<", sPage)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -35,8 +34,10 @@ Partial Public Class ServicesPrintTests
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Payment PP0001 Quick Plumbing<", sPage)
-        Assert.Contains(">INV 55 Washer<", sPage)
+        Assert.Contains(">PP0001<", sPage)
+        Assert.Contains(">Quick Plumbing<", sPage)
+        Assert.Contains(">INV 55<", sPage)
+        Assert.Contains(">Washer<", sPage)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -56,17 +57,16 @@ Partial Public Class ServicesPrintTests
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}, .SalesOrderExtraCharges = {}}
         typQuote.SalesOrderLines = {New cls_SalesOrderLine With {.LineNumber = "1", .ProductID = lProductID, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 5, .ProductUOMID = lCartonID, .UnitPrice = 2.5, .LineExtension = 12.5}}
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
-        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %QuoteNo% %CustName%</LABEL>", 20, 100)
-        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Product% %QtyOrd%</LABEL>", 8)
-        AddSection(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsSalesQuotePrint.PrintQuote(typQuote.ID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Quote SQ0001 Harbour Traders<", sPage)
-        Assert.Contains(">WIDGET " & typConnection.mlpProcessor.FormatNumber(5.0, "Currency") & "<", sPage)
+        Assert.Contains(">SQ0001<", sPage)
+        Assert.Contains(">Harbour Traders<", sPage)
+        Assert.Contains(">WIDGET<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(5.0, "Currency") & "<", sPage)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -78,16 +78,13 @@ Partial Public Class ServicesPrintTests
                                                         .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}
         Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Request %RequestNo%</LABEL>", 20, 100)
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductDescription%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseRequest.PrintPurchaseRequest(typRequest.ID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Request PR0001<", sPage)
+        Assert.Contains(">PR0001<", sPage)
         Assert.Contains(">Gloves, size L<", sPage)
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [PrintedFlag] FROM [PurchaseRequest]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())

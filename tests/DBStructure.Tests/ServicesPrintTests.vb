@@ -302,17 +302,15 @@ Partial Public Class ServicesPrintTests
         typOrder.PurchaseOrderLines = {New cls_PurchaseOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID, .QtyOrdered = 3, .UnitCost = 2.5, .LineExtendedCost = 7.5, .LocalExtendedCost = 7.5}}
         Dim sOrderNo As String = clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection)
         Assert.StartsWith("PO0001", sOrderNo)
-        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Order %OrderNo% by %EnteredByName%</LABEL>", 20, 100)
-        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %Quantity%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_ORDER_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseOrder.PrintPurchaseOrder(typOrder.ID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Order " & sOrderNo & " by Anna Lee<", sPage)
-        Assert.Contains(">WIDGET " & typConnection.mlpProcessor.FormatNumber(3.0, "Decimal") & "<", sPage)
+        Assert.Contains(">" & sOrderNo & "<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(3.0, "Decimal") & "<", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal(1, CInt(dbc.GetDataTable("SELECT [PrintedFlag] FROM [PurchaseOrder]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

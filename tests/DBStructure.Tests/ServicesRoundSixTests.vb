@@ -81,7 +81,7 @@ Public Class ServicesRoundSixTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SalesOrderQuote, "MAILMERGE_SALES_QUOTE", "Quote <<QUOTENO>>", "Quote_<<QUOTENO>>")
         Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "buyer@acme.test")
         TestDatabase.AddAutoNumber(typConnection, "SALES_ORDER_QUOTE", "SalesOrder_Quote", "OrderNo", "SQ")
-        AddPrintFormat(typConnection, "SALES_QUOTE_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Quote %OrderNo% %CustomerName%</LABEL>", "DocumentFooter", "</REPORT>")
+        SignInUnderCompany(typConnection)
         Dim typQuote As New cls_SalesOrder With {.OrderDate = #7/1/2026#, .CustomerID = lDebtorID, .CustomerReference = "RFQ-12", .WarehouseID = 4, .SalesOrderLines = {}, .SalesOrderExtraCharges = {},
                                                  .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
         Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
@@ -193,7 +193,7 @@ Public Class ServicesRoundSixTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PalletLoad, EnumEmailLogDetailRunType.PalletLoad)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.PalletLoad, "MAILMERGE_PALLET_LOAD", "Pallet load <<LOADNO>>", "Load_<<LOADNO>>")
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active]) VALUES ('PALLET_LOAD_EMAIL', 'DESPATCH', 'despatch@example.test', 1)")
-        AddPrintFormat(typConnection, "PALLET_LOAD_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Load %LoadNo%</LABEL>", "DocumentFooter", "</REPORT>")
+        SignInUnderCompany(typConnection)
         Dim lLoadID As Long = Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate]) VALUES ('PL-3', '2026-03-12')")
         Assert.True(New clsEmailLog.PalletLoad(typConnection).EmailPalletLoad(New List(Of Long) From {lLoadID}))
 

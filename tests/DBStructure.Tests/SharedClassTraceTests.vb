@@ -45,14 +45,11 @@ Public Class SharedClassTraceTests
         Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves", .QtyRequested = 12, .RequiredDate = New Date(2026, 5, 18)}}
         Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
-        ServicesPrintTests.AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297"">", 20, 100)
-        ServicesPrintTests.AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductDescription% by %RequiredDate%</LABEL>", 8)
-        ServicesPrintTests.AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
 
         Dim iPreviews As Integer
         Dim sPage As String = Assert.Single(ServicesPrintTests.PreviewMarkups(Sub() clsPrintPurchaseRequest.PrintPurchaseRequest(typRequest.ID, typConnection), iPreviews))
 
-        Assert.Contains(">Gloves by " & typConnection.mlpProcessor.FormatDate(New Date(2026, 5, 18), "DATE_Short") & "<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatDate(New Date(2026, 5, 18), "DATE_Short") & "<", sPage)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
