@@ -14908,6 +14908,46 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], 
 ('PALLET_LOAD_PRINT_FORMAT', 'PalletLine', 'Load pallet', '<BODY><LABEL Y="%LineYPlus%" X="10">%PalletNo%</LABEL><LABEL Y="%LineYPlus%" X="45">%ProductCode%</LABEL><LABEL Y="%LineYPlus%" X="80" WIDTH="70">%ProductDesc%</LABEL><LABEL Y="%LineYPlus%" X="160">%Quantity%</LABEL></BODY>', 6, NULL, GETDATE()),
 ('PALLET_LOAD_PRINT_FORMAT', 'DocumentFooter', 'Load footer', '<FOOTER><LABEL X="10" Y="285">%PageNo%</LABEL></FOOTER></REPORT>', 20, NULL, GETDATE())
 GO
+-- The transport invoice (clsTMSInvoicePrint, and clsTMSInvoicePrint_Detail.PrintInvoice): its number, date and
+-- customer, under each consignment a row a line and charge with the consignment's total, the summary and
+-- remittance slip, and the invoice total; a credit note (first line's NumField7 2) its credited consignments.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('INVOICE_PRINTING_FORMAT', 'DocumentHeader', 'Invoice header', '<REPORT><HEADER><LABEL X="10" Y="10">Tax invoice</LABEL><LABEL X="150" Y="10">%InvoiceNo%</LABEL><LABEL X="150" Y="16">%InvoiceDate% %AccountNo%</LABEL><LABEL X="150" Y="22">%CreditInvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL></HEADER>', 50, 297, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'CreditDocumentHeader', 'Credit note header', '<REPORT><HEADER><LABEL X="10" Y="10">Credit note</LABEL><LABEL X="150" Y="10">%InvoiceNo%</LABEL><LABEL X="150" Y="16">%InvoiceDate% %AccountNo%</LABEL><LABEL X="150" Y="22">%CreditInvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL></HEADER>', 50, 297, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'DebtorHeader', 'Debtor of the lines below', '<BODY><LABEL Y="%LineYPlus%" X="10">%DebtorCode% %DebtorDesc%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'ConsignmentHeader', 'Consignment', '<BODY><LABEL X="10" Y="%LineY2%">%ConNumber%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'LineDetail', 'Consignment line', '<BODY><LABEL X="50" Y="%LineY3%">%ItemDesc%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'ExtraConsLine', 'Further consignment line', '<BODY><LABEL X="50" Y="%LineY3%">%ItemDesc%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'ExtraChargeLineDetail', 'Consignment charge', '<BODY><LABEL X="50" Y="%LineY3%">%ChargeDetails%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'ConsignmentFooter', 'Consignment total', '<BODY><LABEL X="130" Y="%LineY3%">Total</LABEL><LABEL X="170" Y="%LineY3%">%TotalAmount%</LABEL></BODY>', 8, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'CreditNoteHeader', 'Credited consignment', '<BODY><LABEL X="10" Y="%LineY2%">%ConNumber%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'CreditLineDetail', 'Credit line', '<BODY><LABEL X="50" Y="%LineY3%">%ChargeDetails%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'CreditNoteFooter', 'Credit total', '<BODY><LABEL X="130" Y="%LineY3%">Total</LABEL><LABEL X="170" Y="%LineY3%">%TotalAmount%</LABEL></BODY>', 8, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'SummaryDetails', 'Invoice summary', '<BODY><LABEL X="120" Y="%LineY2%">GST %TotalGST%</LABEL><LABEL X="120" Y="%LineY5%">Total %WeekTrading%</LABEL></BODY>', 15, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'RemittanceDetails', 'Remittance', '<BODY><LABEL X="10" Y="%LineY12%">Remittance %InvoiceNo% %AccountNo%</LABEL><LABEL X="120" Y="%LineY13%">Due %TotalDue%</LABEL></BODY>', 20, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="150" Y="272">continued</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'DocumentFooter', 'Invoice footer', '<FOOTER><LABEL X="120" Y="272">Total %TotalAmt%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE())
+GO
+-- The detailed transport invoice (clsTMSInvoicePrint_Detail.PrintInvoice_Detail): the same with the price worked
+-- out under each line and the consignment's notes in the summary.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('INVOICE_PRINTING_FORMAT_DETAIL', 'DocumentHeader', 'Invoice header', '<REPORT><HEADER><LABEL X="10" Y="10">Invoice detail</LABEL><LABEL X="150" Y="10">%InvoiceNo%</LABEL><LABEL X="150" Y="16">%InvoiceDate% %AccountNo%</LABEL><LABEL X="150" Y="22">%CreditInvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL></HEADER>', 50, 297, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'CreditDocumentHeader', 'Credit note header', '<REPORT><HEADER><LABEL X="10" Y="10">Credit note</LABEL><LABEL X="150" Y="10">%InvoiceNo%</LABEL><LABEL X="150" Y="16">%InvoiceDate% %AccountNo%</LABEL><LABEL X="150" Y="22">%CreditInvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL></HEADER>', 50, 297, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'DebtorHeader', 'Debtor of the lines below', '<BODY><LABEL Y="%LineYPlus%" X="10">%DebtorCode% %DebtorDesc%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'ConsignmentHeader', 'Consignment', '<BODY><LABEL X="10" Y="%LineY2%">%ConNumber%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'LineDetail', 'Consignment line', '<BODY><LABEL X="50" Y="%LineY3%">%ItemDesc%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'ExtraConsLine', 'Further consignment line', '<BODY><LABEL X="50" Y="%LineY3%">%ItemDesc%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'ExtraChargeLineDetail', 'Consignment charge', '<BODY><LABEL X="50" Y="%LineY3%">%ChargeDetails%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'ConsignmentFooter', 'Consignment total', '<BODY><LABEL X="130" Y="%LineY3%">Total</LABEL><LABEL X="170" Y="%LineY3%">%TotalAmount%</LABEL></BODY>', 8, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'PriceCalculation', 'Price worked out', '<BODY><LABEL X="50" Y="%PriceCalculation_LineY%">%DETAIL%</LABEL></BODY>', 5, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'CreditNoteHeader', 'Credited consignment', '<BODY><LABEL X="10" Y="%LineY2%">%ConNumber%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'CreditLineDetail', 'Credit line', '<BODY><LABEL X="50" Y="%LineY3%">%ChargeDetails%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'CreditNoteFooter', 'Credit total', '<BODY><LABEL X="130" Y="%LineY3%">Total</LABEL><LABEL X="170" Y="%LineY3%">%TotalAmount%</LABEL></BODY>', 8, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'SummaryDetails', 'Invoice summary', '<BODY><LABEL X="10" Y="%LineY2%" WIDTH="100">%CRMNotes%</LABEL><LABEL X="120" Y="%LineY2%">GST %TotalGST%</LABEL><LABEL X="120" Y="%LineY5%">Total %WeekTrading%</LABEL></BODY>', 15, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'RemittanceDetails', 'Remittance', '<BODY><LABEL X="10" Y="%LineY12%">Remittance %InvoiceNo% %AccountNo%</LABEL><LABEL X="120" Y="%LineY13%">Due %TotalDue%</LABEL></BODY>', 20, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="150" Y="272">continued</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT_DETAIL', 'DocumentFooter', 'Invoice footer', '<FOOTER><LABEL X="120" Y="272">Total %TotalAmt%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE())
+GO
 
 -- ---- Print layouts: warehouse and manufacturing printouts ----
 

@@ -275,17 +275,6 @@ Public Class AreaPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>Adds a transport invoice layout: its title, a summary with the consignment's notes, the remittance part.</summary>
-    Private Shared Sub AddInvoiceLayout(typConnection As clsConnectionVars, sFormat As String, sTitle As String, dteUpdated As Date)
-        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">" & sTitle & " %InvoiceNo%</LABEL>", "20"}),
-                                          ({"SummaryDetails", "<LABEL X=""10"" Y=""100"" WIDTH=""190"" HEIGHT=""6"">Notes %CRMNotes% total %TotalAmount%</LABEL>", "20"}),
-                                          ({"RemittanceDetails", "<LABEL X=""10"" Y=""200"" WIDTH=""190"" HEIGHT=""6"">Remit %InvoiceNo%</LABEL>", "20"}),
-                                          ({"DocumentFooter", "</REPORT>", "10"})}
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES (@Format, @Code, @Code, @Layout, @Height, @Updated)",
-                                    New Hashtable From {{"@Format", sFormat}, {"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}, {"@Updated", dteUpdated}}))
-        Next
-    End Sub
-
     ''' <summary>A saved invoice of one consignment, which has two notes (a line framed in asterisks is not printed). Returns the invoice's ID.</summary>
     Private Shared Function SavedTransportInvoice(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
@@ -306,14 +295,15 @@ Public Class AreaPrintTests
     Public Sub ADetailedTransportInvoicePreviewsItsConsignmentNotesAndRemittance()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lInvoiceID As Long = SavedTransportInvoice(typConnection)
-        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT_DETAIL", "Invoice", Now)
         Dim bShown As Boolean
         Dim sMarkup As String = PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Detail(lInvoiceID, typConnection), bShown)
 
         Assert.True(bShown)
-        Assert.Contains("Invoice INV0001", sMarkup)
-        Assert.Matches("Notes Call before delivery\s+total \S*110\.00", sMarkup)
-        Assert.Contains("Remit INV0001", sMarkup)
+        Assert.Contains(">INV0001<", sMarkup)
+        Assert.Matches(">Call before delivery\s*<", sMarkup)
+        Assert.DoesNotContain("system", sMarkup)
+        Assert.Matches(">Total \S*110\.00<", sMarkup)
+        Assert.Contains(">Remittance INV0001 ", sMarkup)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -321,16 +311,14 @@ Public Class AreaPrintTests
     Public Sub AnInvoicePreviewedAfterADetailedOneTakesItsOwnLayout()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lInvoiceID As Long = SavedTransportInvoice(typConnection)
-        ' The plain layout is older than the detailed one, which is kept (shared) once read.
-        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT", "Tax invoice", #1/1/2026#)
-        AddInvoiceLayout(typConnection, "INVOICE_PRINTING_FORMAT_DETAIL", "Detailed invoice", Now)
+        ' The detailed layout is kept (shared) once read; the plain one, no newer, is read for the plain invoice all the same.
         Dim bShown As Boolean
         Dim sMarkup As String = PreviewMarkup(typConnection, Sub()
                                                                  clsTMSInvoicePrint_Detail.PrintInvoice_Detail(lInvoiceID, typConnection)
                                                                  clsTMSInvoicePrint_Detail.PrintInvoice(lInvoiceID, typConnection)
                                                              End Sub, bShown)
 
-        Assert.Matches("(?s)^[^<]*<REPORT.*Detailed invoice INV0001.*</REPORT>\s*<REPORT.*Tax invoice INV0001", sMarkup)
+        Assert.Matches("(?s)^[^<]*<REPORT.*>Invoice detail</LABEL><LABEL [^>]*>INV0001<.*</REPORT>\s*<REPORT.*>Tax invoice</LABEL><LABEL [^>]*>INV0001<", sMarkup)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -35,29 +35,17 @@ Public Class ConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The invoice layout's sections (INVOICE_PRINTING_FORMAT: TextField4 the section, NumField1 its height) and the number words.</summary>
-    Private Shared Sub SeedInvoiceLayout(ByVal typConnection As clsConnectionVars)
-        Dim colSections As New Dictionary(Of String, String) From {
-            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Tax invoice %InvoiceNo%</LABEL></HEADER>"},
-            {"LineDetail", "<LABEL X=""10"" Y=""%Y%"" WIDTH=""100"" HEIGHT=""6"">%ConsignmentNo%</LABEL>"},
-            {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"},
-            {"DocumentFooter", "<FOOTER HEIGHT=""10""><LABEL X=""10"" Y=""2"" WIDTH=""150"" HEIGHT=""6"">%TotalAmountWords%</LABEL></FOOTER></REPORT>"}}
-        For Each kvp In colSections
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', @Code, @Code, @Section, 10, GETDATE())", New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}}))
-        Next
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
-    End Sub
-
     <Fact>
     Public Sub ConsignmentInvoicePrintsToPdf()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        SeedInvoiceLayout(typConnection)
+        ' The invoice prints its total in words (db/schema.sql ships its layout).
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders"}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
         Dim lConsignmentID As Long = typConsignment.ID
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/10/2026#}
-        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1, .Notes = "Freight", .NumField1 = lConsignmentID}}
+        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1, .Notes = "Freight", .TextField1 = "CN000001", .NumField1 = lConsignmentID}}
         typInvoice.InvoiceDistributions = {}
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
@@ -66,7 +54,10 @@ Public Class ConsignmentTests
         Assert.True(clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoiceToPDF(typInvoice.ID, sFolder, "INV0001.pdf", typConnection))
 
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        Assert.True(File.Exists(sFolder & "INV0001.pdf"))
+        ' The shipped layout puts the invoice's number alone at the top right, and the consignment's number at the left of its lines.
+        Dim bmpPage As Drawing.Bitmap = PrintedPage.PdfPages(sFolder & "INV0001.pdf")(0)
+        Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 55, 6))
+        Assert.True(PrintedPage.HasInk(bmpPage, 10, 50, 35, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -56,15 +56,6 @@ Public Class ContainerTests
     Public Sub DetailedInvoiceOfAContainerConsignmentIsLaidOut()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        ' The detailed layout's sections (TextField4 the section, NumField1 its height). Its consignment heading is filled with what
-        ' carried the consignment (dbo.GetCNContainerOrFleetInfo) and then left off the detailed layout.
-        Dim colSections As New Dictionary(Of String, String) From {
-            {"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Tax invoice %InvoiceNo%</LABEL></HEADER>"},
-            {"ConsignmentHeader", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ContainerOrFleet% %ContainerOrFleetNo% %ContainerLength%</LABEL>"},
-            {"DocumentFooter", "<FOOTER HEIGHT=""10""><LABEL X=""10"" Y=""2"" WIDTH=""150"" HEIGHT=""6"">Total %TotalAmt%</LABEL></FOOTER></REPORT>"}}
-        For Each kvp In colSections
-            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT_DETAIL', @Code, @Code, @Section, 10, GETDATE())", New Hashtable From {{"@Code", kvp.Key}, {"@Section", kvp.Value}}))
-        Next
         ' A 40-foot container (CONTAINER_TYPE NumField1 the length) on the consignment.
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders", .ExtraChargeLines = {}}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
@@ -80,7 +71,9 @@ Public Class ContainerTests
         Dim sPages() As String = clsTMSInvoicePrint_Detail.GetInvoiceDetail_PrintPages(typInvoice.ID, typConnection)
 
         Dim sPage As String = Assert.Single(sPages)
-        Assert.StartsWith("<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Tax invoice INV0001</LABEL>", sPage)
+        ' The shipped detailed layout: the invoice's number, the consignment's lines and its total.
+        Assert.StartsWith("<REPORT><HEADER><LABEL X=""10"" Y=""10"">Invoice detail</LABEL><LABEL X=""150"" Y=""10"">INV0001</LABEL>", sPage)
+        Assert.Matches(">Total \S*100\.00<", sPage)
         Assert.EndsWith("</FOOTER></REPORT>", sPage)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

@@ -19,11 +19,6 @@ Public Class LookupRoundSevenTests
     Public Sub APrintedCreditNoteNamesTheInvoiceItCreditsAndTheDebtorOfItsLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""5"" Y=""1"" WIDTH=""150"" HEIGHT=""6"">%InvoiceNo% credits %CreditInvoiceNo%</LABEL></HEADER>"}),
-                                          ({"DebtorHeader", "<LABEL X=""5"" Y=""%LineYPlus%"" WIDTH=""150"" HEIGHT=""6"">For %DebtorCode% %DebtorDesc%</LABEL>"}),
-                                          ({"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}), ({"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"})}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [Active], [LastUpdated]) VALUES ('INVOICE_PRINTING_FORMAT', @p0, @p0, @p1, 10, 1, GETDATE())", sSection(0), sSection(1))
-        Next
         ' A line raised against a parent names the debtor it was raised for.
         ProductTests.AddPreference(typConnection, "CONSIGNMENT_INVOICING", "CN_INV_RAISE_AGAINST_PARENT", clsYesNoVar.Yes(typConnection))
         Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D009', 'Bolt Traders')")
@@ -38,8 +33,9 @@ Public Class LookupRoundSevenTests
         Dim sMarkup As String = AreaPrintTests.PreviewMarkup(typConnection, Sub() clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoice(typCredit.ID, typConnection), bShown)
 
         Assert.True(bShown)
-        Assert.Contains("INV0002 credits INV0001", sMarkup)
-        Assert.Contains("For D009 Bolt Traders", sMarkup)
+        ' The shipped layout: the credit's number, the number of the invoice it credits below it, and the debtor's heading.
+        Assert.Matches(">INV0002</LABEL><LABEL [^>]*>[^<]*</LABEL><LABEL [^>]*>INV0001<", sMarkup)
+        Assert.Contains(">D009 Bolt Traders<", sMarkup)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         clsParamVar.Reset(typConnection, "CLIENT_PREFERENCES_GROUPNAME")
     End Sub

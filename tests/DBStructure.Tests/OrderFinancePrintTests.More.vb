@@ -4,12 +4,6 @@ Partial Class OrderFinancePrintTests
     Public Sub ConsignmentInvoiceIsPreviewedAndABatchIsSentToThePrinterChosen()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         TestDatabase.AddAutoNumber(typConnection, "INVOICE", "FMS_InvoiceHeader", "InvoiceNo", "INV")
-        For Each kvp In New Dictionary(Of String, String) From {{"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label("Tax invoice %InvoiceNo%") & "</HEADER>"},
-                                                                {"ConsignmentHeader", Label("Consignment %ConNumber%")},
-                                                                {"LineDetail", "<LABEL X=""10"" Y=""%LineY3%"" WIDTH=""100"" HEIGHT=""6"">%Description% %ChargeAmount%</LABEL>"},
-                                                                {"PageFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}, {"DocumentFooter", "<FOOTER HEIGHT=""10""/></REPORT>"}}
-            AddLayout(typConnection, "INVOICE_PRINTING_FORMAT", kvp.Key, kvp.Value)
-        Next
         TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
         TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders"}
@@ -22,9 +16,10 @@ Partial Class OrderFinancePrintTests
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoice(typInvoice.ID, typConnection))
 
-        Assert.Contains("Tax invoice INV0001", sMarkup)
-        Assert.Contains("Consignment CN000001", sMarkup)
-        Assert.Contains("Cartons 100.00", sMarkup)
+        Assert.Contains(">INV0001<", sMarkup)
+        Assert.Contains(">CN000001<", sMarkup)
+        Assert.Contains(">2 Cartons<", sMarkup)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(100.0, "Currency") & "<", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         ' The batch asks for the printer once; with OK the invoice (not of the detailed type, code 1) goes to a printer this machine lacks.
