@@ -58,8 +58,6 @@ Public Class AreaPrintTests
         Dim lRoadID As Long = TestDatabase.AddParam(typConnection, "FREIGHT_TYPE", "ROAD", 0)
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [FreightTypeID]) VALUES ('CN0001', 'PO77', '', '', '', '', @FreightTypeID)", New Hashtable From {{"@FreightTypeID", lRoadID}}))
         Dim lConsignmentID As Long = dbc.Identity
-        AddFormat(typConnection, "tms_consignment", "%Consignment_Number% %Consignment_Reference% %FreightType% by %UserName%",
-                  "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%")
         Dim bShown As Boolean
         Dim bResult As Boolean
         ' The format and its data go to the preview as they are (no page markup to read first).
@@ -77,8 +75,6 @@ Public Class AreaPrintTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNPickupRequest] ([Consignment_Number], [Consignment_Reference]) VALUES ('RR0001', 'RET9')"))
         Dim lRequestID As Long = dbc.Identity
-        AddFormat(typConnection, "TMS_Consignment_ReturnRequest", "Return %Consignment_Number% %Consignment_Reference%",
-                  "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_CNPickupRequest] WHERE [ID] = %consignmentid%")
         Dim bShown As Boolean
         Dim bResult As Boolean
         PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrint.PrintConsignReturnRequest(lRequestID, typConnection), bShown)
@@ -96,13 +92,12 @@ Public Class AreaPrintTests
         ProductTests.AddPreference(typConnection, "WEB", "PRINT_ONLINE_PICKUP_REQUEST", clsYesNoVar.Yes(typConnection))
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN0001')"))
         Dim lConsignmentID As Long = dbc.Identity
-        ' Only the pickup request's format is set up, so a PDF comes only from it.
-        AddFormat(typConnection, "Online_Pickup_Request", "Pickup %Consignment_Number%", "SELECT [Consignment_Number] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%")
         Dim sFolder As String = NewFolder()
 
         Assert.True(clsConsignmentPrint.PrintOnline_Pickup_RequestToPDF(lConsignmentID, sFolder, "CN0001.pdf", typConnection))
 
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "CN0001.pdf"), 0, 4))
+        ' The consignment's number at the top right of the pickup request's own layout.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "CN0001.pdf")(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -113,9 +108,6 @@ Public Class AreaPrintTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference]) VALUES ('CN0001', 'PO77')"))
         Dim lConsignmentID As Long = dbc.Identity
-        For Each sName As String In {"webconsignment", "webconsignmentcopy"}
-            AddFormat(typConnection, sName, sName & " %Consignment_Number%", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%")
-        Next
         Dim bShown As Boolean
         Dim bResult As Boolean
         PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrintWeb.PrintConsignment(lConsignmentID, typConnection), bShown)
@@ -129,33 +121,43 @@ Public Class AreaPrintTests
     Public Sub AWebQuotePreviewsItsLinesChargesAndTotals()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN0001', 'PO77', '2027-01-06')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date], [Total]) VALUES ('CN0001', 'PO77', '2027-01-06', 121)"))
         Dim lConsignmentID As Long = dbc.Identity
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebConsignment_Quote", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Quote %Consignment_Number% for %HeaderChargeTo%: %Reference1% %Items1% | %Reference2% | %ExtraCharges.Description1% %ExtraCharges.Total1% | total %Consignment.Total% page %PageNo%</LABEL></REPORT>",
-            .SQL_Statement = "<|START|=Consignment>SELECT C.[Consignment_Number], C.[Consignment_Date], 'Acme' AS HeaderChargeTo, '' AS Instructions, '' AS HeaderSender, '' AS HeaderReceiver, '' AS SalesmanName, 100 AS Subtotal, 10 AS ExtraCharges, 11 AS Tax, 121 AS Total, C.[Consignment_Reference] AS Reference, 3 AS Items, 1 AS Pallets, '' AS CommodityCode, '' AS Description, 5 AS Weight, 1 AS Height, 1 AS Width, 1 AS Length, 1 AS Cubic FROM [TMS_Consignment] C WHERE C.[ID] = %connoteid%<|END|>" &
-                             "<|START|=CompanyInfo>SELECT 'Acme Logistics' AS CompanyInformation, '12 345' AS Company_ABN<|END|><|START|=LinesTotal>SELECT 5 AS TotalWeight, 1 AS TotalCubic<|END|><|START|=ExtraCharges>SELECT 'Tailgate' AS Description, 10 AS Total<|END|>"}, typConnection))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [LineNumber], [Reference], [Items], [Weight]) VALUES (@ID, 1, 'R1', 3, 5)", New Hashtable From {{"@ID", lConsignmentID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentExtraCharges] ([ConsignmentID], [Description], [Total]) VALUES (@ID, 'Tailgate', 10)", New Hashtable From {{"@ID", lConsignmentID}}))
         Dim bShown As Boolean
         Dim bResult As Boolean
         Dim sMarkup As String = PreviewMarkup(typConnection, Sub() bResult = clsConsignmentPrintWeb.PrintWebQuote(lConsignmentID, typConnection), bShown)
 
         Assert.True(bResult)
         Assert.True(bShown)
-        Assert.Matches("Quote CN0001 for Acme: PO77 3 \|  \| Tailgate \S*10\.00 \| total \S*121\.00 page 1 / 1", sMarkup)
+        ' The shipped layout's slots: the first line's, the unused second line's blanked, the charge's, the total.
+        Assert.Contains(">CN0001<", sMarkup)
+        Assert.Contains(">R1<", sMarkup)
+        Assert.Contains(">3<", sMarkup)
+        Assert.DoesNotContain("%Reference2%", sMarkup)
+        Assert.Contains(">Tailgate<", sMarkup)
+        Assert.Matches(">Total \S*121\.00<", sMarkup)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sMarkup)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
     <Fact>
     Public Sub DriverAndSubcontractorPaymentsPrintToPdfAsRecipientCreatedInvoices()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddFormat(typConnection, "FMS_RecipientCreatedInvoice", "RCTI %Payment%", "SELECT 'D' || '%DriverPaymtID%' || 'S' || '%SubcontractorPaymentID%' AS Payment")
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_DriverPaymtHeader] ([PaymentNo], [TotalAmount]) VALUES ('DP0007', 110)"))
+        Dim lDriverPaymentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [SubcontractorPaymentHeader] ([PaymentNo], [TotalAmount]) VALUES ('SP0008', 220)"))
+        Dim lSubcontractorPaymentID As Long = dbc.Identity
         Dim sFolder As String = NewFolder()
 
-        Assert.True(clsDriverPaymt.PrintPaymentToPDF(7, sFolder & "D7.pdf", typConnection))
-        Assert.True(clsSubcontractorPayment.PrintPaymentToPDF(8, sFolder & "S8.pdf", typConnection))
+        Assert.True(clsDriverPaymt.PrintPaymentToPDF(lDriverPaymentID, sFolder & "D7.pdf", typConnection))
+        Assert.True(clsSubcontractorPayment.PrintPaymentToPDF(lSubcontractorPaymentID, sFolder & "S8.pdf", typConnection))
 
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "D7.pdf"), 0, 4))
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "S8.pdf"), 0, 4))
+        ' The one shipped layout serves both: each page carries its own payment's number at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "D7.pdf")(0), 150, 10, 55, 6))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "S8.pdf")(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -190,8 +192,6 @@ Public Class AreaPrintTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerReference]) VALUES ('CN0001', 'PO77', 'C9')"))
         Dim lConsignmentID As Long = dbc.Identity
-        AddFormat(typConnection, "Consignment_Label", "%Consignment_Number% %CustomerReference%",
-                  "SELECT [Consignment_Number], [Consignment_Reference], [CustomerReference] FROM [TMS_Consignment] WHERE [ID] = %CONNOTEID%")
         Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
 
@@ -243,7 +243,6 @@ Public Class AreaPrintTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
         Dim lInvoiceID As Long = dbc.Identity
-        AddFormat(typConnection, "TMS_ManualInvoice", "Invoice %InvoiceNo%", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%")
         Dim bShown As Boolean
         PreviewMarkup(typConnection, Sub() clsTMSInvoicePrint_Detail.PrintInvoice_Manual(lInvoiceID, typConnection), bShown)
 
@@ -261,7 +260,6 @@ Public Class AreaPrintTests
             Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES (@No, 0)", New Hashtable From {{"@No", sInvoiceNo}}))
             dicInvoices.Add(dbc.Identity, sInvoiceNo)
         Next
-        AddFormat(typConnection, "TMS_ManualInvoice", "Invoice %InvoiceNo%", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%")
         ' The suite's callers keep printing failures from message boxes while messages are suppressed.
         Print_Preview.PrintPreview.SuppressErrors = True
         Dim bShown As Boolean

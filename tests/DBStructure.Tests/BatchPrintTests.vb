@@ -76,9 +76,6 @@ Public Class BatchPrintTests
             ' The caller names each file: the invoice number, and the debtor after the second separator.
             dicInvoices.Add(dbc.Identity, sInvoiceNo & Chr(1) & "" & Chr(1) & "ACME")
         Next
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_ManualInvoice", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Invoice %InvoiceNo%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%<|END|>"}, typConnection))
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "BatchPrintTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(sFolder)
         Dim typBatch As New clsICSForms.BatchVariables With {.OutputDestination = enumICSFormsOutputDestination.SaveToPDF, .PDFOutputFolder = sFolder}
@@ -92,7 +89,7 @@ Public Class BatchPrintTests
         Assert.False(clsICSForms_Batch.Print(typBatch, typConnection, New Windows.Forms.ProgressBar, New Windows.Forms.Label, Nothing))
 
         Assert.Equal({"INV0001 - ACME.PDF", "INV0002 - ACME.PDF"}, Directory.GetFiles(sFolder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray)
-        Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(File.ReadAllBytes(sFolder & "INV0001 - ACME.PDF"), 0, 4))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "INV0001 - ACME.PDF")(0), 150, 10, 55, 6))
         Assert.Equal(2, CInt(dbc.GetDataSet("SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1").Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)

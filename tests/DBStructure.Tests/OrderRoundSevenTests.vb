@@ -20,9 +20,6 @@ Public Class OrderRoundSevenTests
         Dim lConsignmentID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [WarehouseID], [BulkPickSlipID], [OperationalStatusID], [ConsignmentID]) VALUES ('CO1', '00', 4, @SlipID, @StatusID, @ConsignmentID)",
                                 New Hashtable From {{"@SlipID", typSlip.ID}, {"@StatusID", lEnteredID}, {"@ConsignmentID", lConsignmentID}}))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "Consignment_Label", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><HEADER HEIGHT=""20""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%Consignment_Number%</LABEL></HEADER><FOOTER HEIGHT=""5""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [Consignment_Number], [Consignment_Reference], [CustomerReference] FROM [TMS_Consignment] WHERE [ID] = %CONNOTEID%<|END|>"}, typConnection))
         Assert.True(dbc.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, dbc.Identity)
 

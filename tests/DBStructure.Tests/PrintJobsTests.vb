@@ -69,15 +69,13 @@ Public Class PrintJobsTests
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
         Dim lInvoiceID As Long = dbc.Identity
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_ManualInvoice", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Invoice %InvoiceNo%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%<|END|>"}, typConnection))
         Dim sFolder As String = NewFolder()
 
         ' No designed form is set up, so the invoice goes to the manual invoice printout (clsManualInvoicePrint).
         Assert.True(clsEmail_Invoice.PrintSingleInvoice(lInvoiceID, enumICSFormsReportItem.Fin_DebtorManualInvoice, sFolder, "INV0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "INV0001.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "INV0001.pdf")(0), 150, 10, 55, 6))
         Assert.Equal(1, CInt(dbc.GetDataSet("SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1").Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
@@ -190,14 +188,21 @@ Public Class PrintJobsTests
     <Fact>
     Public Sub AWebBatchSummaryPrintsToPdfFromItsLayout()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebBatchSummary", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Web batch %WebBatchID% by %UserName%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [ID] FROM [Param] WHERE [ID] = %WebBatchID%<|END|>"}, typConnection))
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [ReceiverName]) VALUES ('CN0001', 'Bolt Traders')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNWebBatch] ([WebBatchNumber]) VALUES ('WB7')"))
+        Dim lBatchID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNWebBatchLine] ([TMS_CNWebBatchID], [ConsignmentID]) VALUES (@BatchID, @ConsignmentID)", New Hashtable From {{"@BatchID", lBatchID}, {"@ConsignmentID", lConsignmentID}}))
         Dim sFolder As String = NewFolder()
 
-        Assert.True(clsPrintWebBatch.PrintWebBatchSummaryToPDF(7, sFolder, "WB7.pdf", typConnection))
+        Assert.True(clsPrintWebBatch.PrintWebBatchSummaryToPDF(lBatchID, sFolder, "WB7.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "WB7.pdf"))
+        ' The batch's number at the top right, its consignment's below the header.
+        Dim bmpPage As Drawing.Bitmap = PrintedPage.PdfPages(sFolder & "WB7.pdf")(0)
+        Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 55, 6))
+        Assert.True(PrintedPage.HasInk(bmpPage, 10, 50, 35, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub

@@ -94,9 +94,6 @@ Partial Public Class ServicesPrintTests
     <Fact>
     Public Sub AWebBatchSummaryIsPreviewedFromItsLayout()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebBatchSummary", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Web batch %WebBatchID%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [ID] FROM [Param] WHERE [ID] = %WebBatchID%<|END|>"}, typConnection))
 
         Dim iPreviews As Integer
         Dim bPrinted As Boolean

@@ -99,14 +99,10 @@ Partial Public Class ServicesPrintTests
         Assert.EndsWith(" clsBankDepositPrint_2: DEP0001", sMessages(1))
     End Sub
 
-    ''' <summary>The manual invoice layout and one invoice of it; returns the invoice's ID.</summary>
+    ''' <summary>One manual invoice (db/schema.sql ships its layout); returns the invoice's ID.</summary>
     Private Shared Function AddManualInvoice(typConnection As clsConnectionVars) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
-        Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_ManualInvoice", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Invoice %InvoiceNo%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %invoiceid%<|END|>"}, typConnection))
-        Return lInvoiceID
+        Return typConnection.dbcConnector.Identity
     End Function
 
     <Fact>
@@ -157,9 +153,6 @@ Partial Public Class ServicesPrintTests
             lstIDs.Add(dbc.Identity)
         Next
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo]) VALUES ('P-3')"))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "PackageLabel", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">Pallet %PalletNo%</LABEL></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [PalletNo], [Barcode] AS [BarCode] FROM [WMS_Package] WHERE [ID] IN (%PackageIDs%) ORDER BY [ID]<|END|>"}, typConnection))
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPackagePrint.PrintPackages(lstIDs, False, typConnection), iPreviews)
@@ -167,8 +160,10 @@ Partial Public Class ServicesPrintTests
         Assert.Equal(1, iPreviews)
         Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(2, sPages.Length)
-        Assert.Contains(">Pallet P-1<", sPages(0))
-        Assert.Contains(">Pallet P-2<", sPages(1))
+        Assert.Contains(">P-1<", sPages(0))
+        Assert.Contains(">P-2<", sPages(1))
+        ' The shipped 100 x 50 mm label puts the pallet number at its top left.
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPages(1))(0), 5, 4, 40, 5, 100))
         Assert.Equal({1L, 1L, 0L}, dbc.GetDataTable("SELECT [IsPrinted] FROM [WMS_Package] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -262,28 +257,25 @@ Partial Public Class ServicesPrintTests
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN100', 'Q-7', '2026-08-03')"))
         Dim lConsignmentID As Long = dbc.Identity
-        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Reference], [Description], [Items], [Weight], [LineTotal]) VALUES (@ID, 'R1', 'Cartons', 3, 40, 100), (@ID, 'R2', 'Crate', 0, 60, 40)", New Hashtable From {{"@ID", lConsignmentID}}))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "ConsignmentQuote", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%Consignment_Number% %Consignment_Reference% %CompanyInfo.ABN%</LABEL>" &
-                      "<LABEL X=""10"" Y=""15"" WIDTH=""150"" HEIGHT=""6"">%Reference1% %Description1% %Consignment.Price1% %Consignment.LineTotal1%</LABEL>" &
-                      "<LABEL X=""10"" Y=""25"" WIDTH=""150"" HEIGHT=""6"">%Reference2% %Consignment.Price2%</LABEL><LABEL X=""10"" Y=""35"" WIDTH=""150"" HEIGHT=""6"">[%Reference3%%Reference12%]</LABEL>" &
-                      "<LABEL X=""10"" Y=""45"" WIDTH=""150"" HEIGHT=""6"">%ExtraCharges.Description1% %ExtraCharges.Total1%[%ExtraCharges.Description2%] %LinesTotal.TotalWeight% %PageNo%</LABEL></REPORT>",
-            .SQL_Statement = "<|START|=Consignment>SELECT C.[Consignment_Number], C.[Consignment_Date], C.[Consignment_Reference], '' AS [HeaderChargeTo], '' AS [Instructions], '' AS [HeaderSender], '' AS [HeaderReceiver], '' AS [SalesmanName], 0 AS [Subtotal], 0 AS [ExtraCharges], 0 AS [Tax], 0 AS [Total], " &
-                             "L.[Reference], L.[Items], L.[Pallets], '' AS [CommodityCode], L.[Description], L.[Weight], 0 AS [Height], 0 AS [Width], 0 AS [Length], L.[Cubic], L.[LineTotal] FROM [TMS_Consignment] C INNER JOIN [TMS_ConsignmentLine] L ON L.[ConsignmentID] = C.[ID] WHERE C.[ID] = %cnquoteid% ORDER BY L.[ID]<|END|>" &
-                             "<|START|=CompanyInfo>SELECT 'Acme' AS [CompanyInformation], '12 345 678 901' AS [Company_ABN]<|END|>" &
-                             "<|START|=LinesTotal>SELECT SUM([Weight]) AS [TotalWeight], SUM([Cubic]) AS [TotalCubic] FROM [TMS_ConsignmentLine] WHERE [ConsignmentID] = %cnquoteid%<|END|>" &
-                             "<|START|=ExtraCharges>SELECT 'Tailgate' AS [Description], 15 AS [Total]<|END|>"}, typConnection))
-
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [LineNumber], [Reference], [Description], [Items], [Weight], [LineTotal]) VALUES (@ID, 1, 'R1', 'Cartons', 3, 40, 100), (@ID, 2, 'R2', 'Crate', 0, 60, 40)", New Hashtable From {{"@ID", lConsignmentID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentExtraCharges] ([ConsignmentID], [Description], [Total]) VALUES (@ID, 'Tailgate', 15)", New Hashtable From {{"@ID", lConsignmentID}}))
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsCNQuotePrinting.PrintQuote(lConsignmentID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)(0)
-        Assert.Contains(">CN100 Q-7 12 345 678 901<", sPage)
-        Assert.Contains(">R1 Cartons " & typConnection.mlpProcessor.FormatNumber(33.33, "Currency") & " " & typConnection.mlpProcessor.FormatNumber(100.0, "Currency") & "<", sPage)
-        Assert.Contains(">R2 " & typConnection.mlpProcessor.FormatNumber(40.0, "Currency") & "<", sPage)
-        Assert.Contains(">[]<", sPage)
-        Assert.Contains(">Tailgate " & typConnection.mlpProcessor.FormatNumber(15.0, "Currency") & "[] " & typConnection.mlpProcessor.FormatNumber(100.0, "Decimal") & " 1 / 1<", sPage)
+        ' The shipped layout's slots: R1's unit price is its total over its items, R2 (no items) its total; the third slot is cleared.
+        Assert.Contains(">CN100<", sPage)
+        Assert.Contains(">Acme Logistics Pty Ltd 12 345 678 901<", sPage)
+        Assert.Matches(">R1</LABEL><LABEL [^>]*>Cartons</LABEL>(<LABEL [^>]*>[^<]*</LABEL>){2}<LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(33.33, "Currency")) & "</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(100.0, "Currency")) & "<", sPage)
+        Assert.Matches(">R2</LABEL>(<LABEL [^>]*>[^<]*</LABEL>){3}<LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(40.0, "Currency")) & "<", sPage)
+        Assert.DoesNotContain("%Reference3%", sPage)
+        Assert.Contains(">Tailgate<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(15.0, "Currency") & "<", sPage)
+        Assert.DoesNotContain("%ExtraCharges.Description2%", sPage)
+        Assert.Contains(">Weight " & typConnection.mlpProcessor.FormatNumber(100.0, "Decimal") & "<", sPage)
+        Assert.Contains(">1 / 1<", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -401,11 +393,6 @@ Partial Public Class ServicesPrintTests
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [PODID]) VALUES ('CN100', 'REF-100', '', '', '', '', '', @PODID)", New Hashtable From {{"@PODID", lPODID}}))
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [CommodityID], [Items]) VALUES (@ID, @Pallet, 2), (@ID, @Carton, 5), (@ID, @Carton, 3)",
                                 New Hashtable From {{"@ID", dbc.Identity}, {"@Pallet", lPallet}, {"@Carton", lCarton}}))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_POD", .LastUpdated = Now, .SQL_Statement = "",
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%DeliveredBy% %ReceivedBy% %PageNo%/%NumPages%</LABEL></HEADER>" &
-                      "<CONS_HEAD HEIGHT=""8""><LABEL X=""10"" Y=""0"" WIDTH=""150"" HEIGHT=""6"">Consignment %Consignment_Reference%</LABEL></CONS_HEAD>" &
-                      "<CONS_LINE HEIGHT=""8""><LABEL X=""10"" Y=""0"" WIDTH=""150"" HEIGHT=""6"">%Number% %Item%</LABEL></CONS_LINE><SPACE_1LINE HEIGHT=""4""></SPACE_1LINE>" &
-                      "<FOOTER HEIGHT=""20""></FOOTER></REPORT>"}, typConnection))
 
         Dim iPreviews As Integer
         Dim bPrinted As Boolean
@@ -414,10 +401,14 @@ Partial Public Class ServicesPrintTests
         Assert.True(bPrinted)
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Bob Ray J Citizen 1/1<", sPage)
-        Assert.Contains(">Consignment REF-100<", sPage)
+        Assert.Contains(">Bob Ray<", sPage)
+        Assert.Contains(">J Citizen<", sPage)
+        Assert.Contains(">1/1<", sPage)
+        Assert.Contains(">REF-100<", sPage)
         Assert.Contains(">2 PALLET<", sPage)
         Assert.Contains(">8 CARTON<", sPage)
+        ' The receiver at the top right of the shipped layout.
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -47,8 +47,8 @@ Partial Public Class ServicesRoundSixTests
 
     ''' <summary>
     ''' A support note's printouts (specification, quote, notification) each preview their own stored layout over the
-    ''' note's lines: every layout lists the lines of %NotesID%, a page holding as many lines as its body has rows, so the
-    ''' page count tells which layout ran over which note's lines.
+    ''' note's lines: every shipped layout lists the lines of %NotesID%; given bodies of different heights here, a page holds
+    ''' as many lines as its body has rows, so the page count tells which layout ran over which note's lines.
     ''' </summary>
     <Fact>
     Public Sub ASupportNotesPrintoutsPreviewTheirOwnLayoutsOverTheNotesLines()
@@ -59,10 +59,10 @@ Partial Public Class ServicesRoundSixTests
             Add(typConnection, "INSERT INTO [SupportLine] ([SupportNoteID], [LineDetail]) VALUES (@p0, @p1)", lNoteID, "Step " & i)
         Next
         Add(typConnection, "INSERT INTO [SupportLine] ([SupportNoteID], [LineDetail]) VALUES (@p0, 'Other note')", Add(typConnection, "INSERT INTO [Support_Notes] ([TxnNo]) VALUES ('SN-2')"))
+        ' A site's own quote layout, a copy of the shipped one.
+        Add(typConnection, "INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) SELECT 'Support_Quote_Fixed', [Report], [SQL_Statement], [LastUpdated] FROM [PrintingFormat] WHERE [Name] = 'Support_Quote'")
         For Each kvp In New Dictionary(Of String, Integer) From {{"Support_Specification", 1}, {"Support_Quote", 2}, {"Support_Quote_Fixed", 3}, {"Support_Notification_Live", 6}, {"Support_Notification_Test", 2}}
-            Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = kvp.Key, .LastUpdated = Now,
-                .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><BODY HEIGHT=""" & 10 * kvp.Value & """ REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""100"" HEIGHT=""6"">LineDetail</DATA></BODY></REPORT>",
-                .SQL_Statement = "<|START|=Table>SELECT [LineDetail] FROM [SupportLine] WHERE [SupportNoteID] = %NotesID% ORDER BY [ID]<|END|>"}, typConnection))
+            Add(typConnection, "UPDATE [PrintingFormat] SET [Report] = REPLACE([Report], '<BODY HEIGHT=""200""', @p0) WHERE [Name] = @p1", "<BODY HEIGHT=""" & 6 * kvp.Value & """", kvp.Key)
         Next
 
         Dim lstPages As List(Of Integer) = PreviewPageCounts(Sub()

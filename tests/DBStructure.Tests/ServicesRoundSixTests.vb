@@ -26,14 +26,6 @@ Public Class ServicesRoundSixTests
         Return sAttached
     End Function
 
-    ''' <summary>A stored print layout of one line, its data read by the statement given.</summary>
-    Private Shared Sub AddLayout(typConnection As clsConnectionVars, sName As String, sStatement As String, sField As String)
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = sName, .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">" & sName & "</LABEL></HEADER>" &
-                      "<BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">" & sField & "</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>" & sStatement & "<|END|>"}, typConnection))
-    End Sub
-
     ''' <summary>The company whose details head the printouts, and its user signed in, as in the suite's programs.</summary>
     Private Shared Sub SignInUnderCompany(typConnection As clsConnectionVars)
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
@@ -66,7 +58,6 @@ Public Class ServicesRoundSixTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SubcontractorPayment, "MAILMERGE_SUBCONTRACTOR_PAYMENT", "Payment <<PAYMENTNO>>", "<<CREDITORCODE>>_<<PAYMENTNO>>")
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "driver@supplies.test")
         Dim lPaymentID As Long = Add(typConnection, "INSERT INTO [SubcontractorPaymentHeader] ([PaymentNo], [SubcontractorID]) VALUES ('SP-5', @p0)", Add(typConnection, "INSERT INTO [TMS_Subcontractor] ([CreditorID]) VALUES (@p0)", lCreditorID))
-        AddLayout(typConnection, "FMS_RecipientCreatedInvoice", "SELECT [PaymentNo] FROM [SubcontractorPaymentHeader] WHERE [ID] = %SubcontractorPaymentID%", "PaymentNo")
         Assert.True(New clsEmailLog.SubcontractorPayments(typConnection).EmailSubcontractorPayment(lPaymentID, "SP-5"))
 
         Assert.Equal({"SUPP_SP-5.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
@@ -102,7 +93,6 @@ Public Class ServicesRoundSixTests
         Dim lRunTypeID As Long = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "MINV").ID
         Dim lInvoiceTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "INVOICE_RECORD_TYPE", "INVOICE", eInvoiceRecordType.Invoice)
         Dim lInvoiceID As Long = Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [Type_InvCred], [NumField10], [TotalAmount]) VALUES ('INV-9', @p0, @p1, @p2, 110)", lDebtorID, lInvoiceTypeID, lRunTypeID)
-        AddLayout(typConnection, "TMS_ManualInvoice", "SELECT [InvoiceNo] FROM [FMS_InvoiceHeader] WHERE [ID] = %InvoiceID%", "InvoiceNo")
         Assert.True(New clsEmailLog.Invoice(typConnection).EmailInvoice(lInvoiceID, "INV-9"))
 
         Assert.Equal({"INV_INV-9.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
@@ -159,7 +149,6 @@ Public Class ServicesRoundSixTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_ForDebtor, "MAILMERGE_CONSIGNMENT", "Consignment <<CONSIGNMENTNO>>", "CN_<<CONSIGNMENTNO>>")
         Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0)
         SignInUnderCompany(typConnection)
-        AddLayout(typConnection, "TMS_Consignment", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %ConsignmentID%", "Consignment_Number")
         Assert.True(New clsEmailLog.Consignment(typConnection).EmailConsignment(typConsignment.ID, clsEmail_Consignment.EnumConsignmentEmailType.ForDebtor, typConsignment.Consignment_Number))
 
         Assert.Equal({"CN_CN000001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
@@ -287,7 +276,6 @@ Public Class ServicesRoundSixTests
         Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0)
         Add(typConnection, "UPDATE [TMS_Consignment] SET [WebUserID] = @p0", lWebUserID)
         SignInUnderCompany(typConnection)
-        AddLayout(typConnection, "WebConsignment", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %ConsignmentID%", "Consignment_Number")
         Assert.True(New clsEmailLog.Consignment(typConnection).EmailConsignment(typConsignment.ID, clsEmail_Consignment.EnumConsignmentEmailType.ForWebUser, typConsignment.Consignment_Number))
 
         Assert.Equal({"CN_CN000001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))

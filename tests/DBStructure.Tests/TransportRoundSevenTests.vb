@@ -125,14 +125,12 @@ Public Class TransportRoundSevenTests
         ' A signed-in clerk (not a super user, so no page markup is offered first).
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('BEN', 'Ben Ho', 0)"))
         Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN0001', 'PO77', '', '', '', '')")
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "tms_consignment", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">%Consignment_Number% %Consignment_Reference%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %consignmentid%<|END|>"}, typConnection))
         Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "TransportRoundSeven-" & Guid.NewGuid().ToString("N") & ".pdf")
         Try
             Assert.True(clsConsignmentPrint.PrintConsignmentToPdf(lConsignmentID, sFile, typConnection))
 
-            Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFile), 0, 4))
+            ' The shipped layout puts the consignment's number alone at the top right.
+            Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFile)(0), 150, 10, 55, 6))
             Assert.Equal("1|1", TransportLastJobsTests.Rows(typConnection, "SELECT [PrintedFlag], [PrintCount] FROM [TMS_Consignment]"))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
@@ -145,16 +143,12 @@ Public Class TransportRoundSevenTests
     Public Sub WebQuotePrintsToAPdfFileForItsMail()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN0001', 'PO77', '2027-01-06')")
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebConsignment_Quote", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Quote %Consignment_Number% %Reference1% total %Consignment.Total%</LABEL></REPORT>",
-            .SQL_Statement = "<|START|=Consignment>SELECT C.[Consignment_Number], C.[Consignment_Date], 'Acme' AS HeaderChargeTo, '' AS Instructions, '' AS HeaderSender, '' AS HeaderReceiver, '' AS SalesmanName, 100 AS Subtotal, 10 AS ExtraCharges, 11 AS Tax, 121 AS Total, C.[Consignment_Reference] AS Reference, 3 AS Items, 1 AS Pallets, '' AS CommodityCode, '' AS Description, 5 AS Weight, 1 AS Height, 1 AS Width, 1 AS Length, 1 AS Cubic FROM [TMS_Consignment] C WHERE C.[ID] = %connoteid%<|END|>" &
-                             "<|START|=CompanyInfo>SELECT 'Acme Logistics' AS CompanyInformation, '12 345' AS Company_ABN<|END|><|START|=LinesTotal>SELECT 5 AS TotalWeight, 1 AS TotalCubic<|END|><|START|=ExtraCharges>SELECT 'Tailgate' AS Description, 10 AS Total<|END|>"}, typConnection))
         Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "TransportRoundSeven-" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
         IO.Directory.CreateDirectory(sFolder)
         Try
             Assert.True(clsConsignmentPrintWeb.PrintWebQuoteToPDF(lConsignmentID, sFolder, "Q_CN0001.pdf", typConnection))
 
-            Assert.Equal("%PDF", Text.Encoding.ASCII.GetString(IO.File.ReadAllBytes(sFolder & "Q_CN0001.pdf"), 0, 4))
+            Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "Q_CN0001.pdf")(0), 150, 10, 55, 6))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             IO.Directory.Delete(sFolder, True)

@@ -198,16 +198,13 @@ Public Class TransportTraceTests
             For Each sReference As String In {"L1", "L2"}
                 Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Reference], [Items]) VALUES (@p0, @p1, 1)", typConsignment.ID, sReference)
             Next
-            Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "Consignment_Label_Items", .LastUpdated = Now,
-                .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">%ConsignmentNo% %LineReference% %ItemNo%</LABEL></REPORT>",
-                .SQL_Statement = "<|START|=Table>SELECT C.[Consignment_Number], C.[Consignment_Reference], C.[CustomerReference], C.[Consignment_Date], C.[DeliveryDate], C.[Instructions], L.[Reference] AS [LineReference] FROM [TMS_Consignment] C JOIN [TMS_ConsignmentLine] L ON L.[ConsignmentID] = C.[ID] WHERE C.[ID] = %CONNOTEID% ORDER BY L.[ID]<|END|>"}, typConnection))
             Dim bShown As Boolean
 
             Dim sMarkup As String = AreaPrintTests.PreviewMarkup(typConnection, Sub() Assert.True(clsConsignmentLabel.Print(typConsignment.ID, typConnection, 0)), bShown)
 
             Assert.True(bShown)
-            Assert.Contains("CN0001 L1 1 of 2", sMarkup)
-            Assert.Contains("CN0001 L2 2 of 2", sMarkup)
+            ' The shipped item label: the consignment's number, and the line's reference beside its item count.
+            Assert.Matches("(?s)>CN0001<.*>L1</LABEL><LABEL [^>]*>1 of 2<.*>CN0001<.*>L2</LABEL><LABEL [^>]*>2 of 2<", sMarkup)
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             ForgetLabelDefaults(typConnection)
