@@ -14948,6 +14948,143 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], 
 ('INVOICE_PRINTING_FORMAT_DETAIL', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="150" Y="272">continued</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE()),
 ('INVOICE_PRINTING_FORMAT_DETAIL', 'DocumentFooter', 'Invoice footer', '<FOOTER><LABEL X="120" Y="272">Total %TotalAmt%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE())
 GO
+-- The bank deposit slip (clsBankDepositPrint): the account deposited to, a row a cheque, the totals by kind of payment.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('BANK_DEPOSIT_PRINT_FORMAT', 'DOCUMENT_HEADER', 'Deposit header', '<REPORT><HEADER><LABEL X="10" Y="10">Bank deposit</LABEL><LABEL X="150" Y="10">%AccountNo%</LABEL><LABEL X="150" Y="16">%DatePrinted%</LABEL><LABEL X="10" Y="22">%AccountName% %BSBNo%</LABEL><LABEL X="110" Y="22">%CompanyName%</LABEL></HEADER>', 50, 297, GETDATE()),
+('BANK_DEPOSIT_PRINT_FORMAT', 'LINE_DETAIL', 'Deposit cheque', '<BODY><LABEL X="10" Y="%LineY1%">%ChequeNo%</LABEL><LABEL X="40" Y="%LineY1%">%Drawer%</LABEL><LABEL X="100" Y="%LineY1%">%Bank%</LABEL><LABEL X="170" Y="%LineY1%">%Amount%</LABEL></BODY>', 6, NULL, GETDATE()),
+('BANK_DEPOSIT_PRINT_FORMAT', 'LINES_FOOTER', 'Deposit rule', '<BODY><LINE X1="10" Y1="%LineY1%" X2="200" Y2="%LineY1%"/></BODY>', 2, NULL, GETDATE()),
+('BANK_DEPOSIT_PRINT_FORMAT', 'TOTALS', 'Deposit totals', '<BODY><LABEL X="100" Y="%LineY1%">Cheques %TotalCheques% Cash %TotalCash%</LABEL><LABEL X="100" Y="%LineY3%">Cards %TotalCreditCard% Direct %TotalDirectDeposits%</LABEL><LABEL X="100" Y="%LineY5%">Total %TotalReceipts%</LABEL></BODY>', 30, NULL, GETDATE()),
+('BANK_DEPOSIT_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Deposit footer', '<FOOTER><LABEL X="10" Y="285">%PageNo%/%NumPages% %PrintedBy%</LABEL></FOOTER></REPORT>', 20, NULL, GETDATE())
+GO
+-- The package sheet (clsPackageSheetPrint): the pallet's number and barcode, a row a product on it.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('PACKAGE_SHEET_PRINTING_FORMAT', 'DocumentHeader', 'Sheet header', '<REPORT><HEADER><LABEL X="10" Y="10">Package sheet</LABEL><LABEL X="150" Y="10">%PalletNo%</LABEL><PICTURE X="10" Y="18" WIDTH="90" HEIGHT="20">%BarcodeName%</PICTURE><LABEL X="150" Y="16">%IncludeSlipsheet%</LABEL></HEADER>', 50, 297, GETDATE()),
+('PACKAGE_SHEET_PRINTING_FORMAT', 'PackageLine', 'Sheet line', '<BODY><LABEL Y="%LineYStart%" X="10">%ProductCode%</LABEL><LABEL Y="%LineYStart%" X="45" WIDTH="70">%ProductDesc%</LABEL><LABEL Y="%LineYStart%" X="120">%SerialBatch%</LABEL><LABEL Y="%LineYStart%" X="170">%Quantity%</LABEL></BODY>', 6, NULL, GETDATE()),
+('PACKAGE_SHEET_PRINTING_FORMAT', 'DocumentFooter', 'Sheet footer', '<FOOTER><LABEL X="10" Y="285">%PageNo%/%NumPages% %PrintWhen%</LABEL></FOOTER></REPORT>', 20, NULL, GETDATE())
+GO
+-- The purchase credit request (clsPrintPurchaseCreditRequest): the credit's number, date, supplier and reason, a row a product, its charges, the totals.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('PURCHASE_CREDIT_REQUEST_PRINT_FORMAT', 'DOCUMENT_HEADER', 'Credit header', '<REPORT><HEADER><LABEL X="10" Y="10">Credit request %RePrint%</LABEL><LABEL X="150" Y="10">%CreditNo%</LABEL><LABEL X="150" Y="16">%CreditDate%</LABEL><LABEL X="10" Y="22">%ChargedDetails%</LABEL><LABEL X="110" Y="22">%Reason% %Reference%</LABEL></HEADER>', 50, 297, GETDATE()),
+('PURCHASE_CREDIT_REQUEST_PRINT_FORMAT', 'LINE_DETAILS', 'Credit line', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode%</LABEL><LABEL X="45" Y="%LineY1%" WIDTH="90">%ProductDescription%</LABEL><LABEL X="140" Y="%LineY1%">%QtyCredited%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, NULL, GETDATE()),
+('PURCHASE_CREDIT_REQUEST_PRINT_FORMAT', 'EXTRA_CHG_DETAILS', 'Credit charge', '<BODY><LABEL X="45" Y="%LineY1%">%ChargeDescription%</LABEL><LABEL X="170" Y="%LineY1%">%ChargeTotal%</LABEL></BODY>', 6, NULL, GETDATE()),
+('PURCHASE_CREDIT_REQUEST_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Credit footer', '<FOOTER><LABEL X="120" Y="265">Tax %TaxAmount%</LABEL><LABEL X="120" Y="272">Total %TotalAmount%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 35, NULL, GETDATE())
+GO
+-- The purchase credit's picking slip and despatch docket (clsPrintPurchaseCreditPickSlip, both from the generic sections): the credit's
+-- number and dates, a row a product with the quantity sent, the totals.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT', 'DOCUMENT_HEADER', 'Slip header', '<REPORT><HEADER><LABEL X="10" Y="10">%DocumentTitle% %Reprint%</LABEL><LABEL X="150" Y="10">%CreditNo%</LABEL><LABEL X="150" Y="16">%DelDate%</LABEL><LABEL X="10" Y="22">%ChargedDetails%</LABEL><LABEL X="110" Y="22">%DestinationDetails%</LABEL></HEADER>', 50, 297, GETDATE()),
+('PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT', 'LINE_DETAILS', 'Slip line', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode%</LABEL><LABEL X="45" Y="%LineY1%" WIDTH="90">%ProductDescription%</LABEL><LABEL X="140" Y="%LineY1%">%QtyDespatched%</LABEL><LABEL X="170" Y="%LineY1%">%BinCode%</LABEL></BODY>', 6, NULL, GETDATE()),
+('PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Slip footer', '<FOOTER><LABEL X="120" Y="272">Total %TotalAmount%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE())
+GO
+-- The withholding tax certificate (clsPrintWTForm, a page a copy name): its number, the withholder and the payee, a row a tax at
+-- the place its WTAX_TYPE gives, the total tax in figures and words.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('WTAX_PRINTFORMAT', 'DOCUMENT_HEADER', 'Certificate header', '<REPORT><HEADER><LABEL X="10" Y="10">Withholding tax %CopyType%</LABEL><LABEL X="150" Y="10">%FormNo%</LABEL><LABEL X="10" Y="22">%WrName%</LABEL><LABEL X="110" Y="22">%WdName%</LABEL></HEADER>', 50, 297, GETDATE()),
+('WTAX_PRINTFORMAT', 'LINE_DETAILS', 'Certificate tax', '<BODY><LABEL X="10" Y="%LineY1%">%TaxDesc%</LABEL><LABEL X="100" Y="%LineY1%">%DatePaid%</LABEL><LABEL X="140" Y="%LineY1%">%PaymentAmt%</LABEL><LABEL X="175" Y="%LineY1%">%TaxAmt%</LABEL></BODY>', 6, NULL, GETDATE()),
+('WTAX_PRINTFORMAT', 'DOCUMENT_FOOTER', 'Certificate footer', '<FOOTER><LABEL X="120" Y="265">Total tax %TotalTax%</LABEL><LABEL X="10" Y="272">%TotalTaxWords%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE())
+GO
+-- The formula (clsFormulaPrint): the formula and product, the quantity asked, a row a product under its mix, the procedure.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('FORMULA_PRINT_FORMAT', 'DocumentHeader', 'Formula header', '<REPORT><HEADER><LABEL X="10" Y="10">Formula %Version%</LABEL><LABEL X="150" Y="10">%FormulaCode%</LABEL><LABEL X="150" Y="16">%Quantity% %UOMCode%</LABEL><LABEL X="10" Y="22">%ProductCode% %ProductDesc%</LABEL></HEADER>', 50, 297, GETDATE()),
+('FORMULA_PRINT_FORMAT', 'MixLabel', 'Formula mix', '<BODY><LABEL X="10" Y="%LineY1%">%MixName%</LABEL></BODY>', 6, NULL, GETDATE()),
+('FORMULA_PRINT_FORMAT', 'ProductLine', 'Formula line', '<BODY><LABEL X="15" Y="%LineY1%">%Product%</LABEL><LABEL X="50" Y="%LineY1%" WIDTH="80">%Description%</LABEL><LABEL X="135" Y="%LineY1%">%Quantity% %UOM%</LABEL><LABEL X="175" Y="%LineY1%">%FML_Percent%</LABEL></BODY>', 6, NULL, GETDATE()),
+('FORMULA_PRINT_FORMAT', 'ProcedureLine', 'Formula step', '<BODY><LABEL X="15" Y="%LineY1%">%ProcCode%</LABEL><LABEL X="50" Y="%LineY1%" WIDTH="140">%RefDescription%</LABEL></BODY>', 6, NULL, GETDATE()),
+('FORMULA_PRINT_FORMAT', 'DocumentFooter', 'Formula footer', '<FOOTER><LABEL X="10" Y="285">%PageNo%/%NumPages% %PrintedByName% %PrintWhen%</LABEL></FOOTER></REPORT>', 20, NULL, GETDATE())
+GO
+-- The batch pick job's slip (clsBatchPickJobPrint): the pick and its batch card, product and work centre bin, a row a product to pick.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('BATCH_PICK_JOB_PRINTING_FORMAT', 'DocumentHeader', 'Pick header', '<REPORT><HEADER><LABEL X="10" Y="10">Batch pick</LABEL><LABEL X="150" Y="10">%PickNo%</LABEL><LABEL X="150" Y="16">%BatchNumber%</LABEL><LABEL X="10" Y="22">%ProductCode% %ProductDesc%</LABEL><LABEL X="110" Y="22">%WIPLocation% %Notes%</LABEL></HEADER>', 50, 297, GETDATE()),
+('BATCH_PICK_JOB_PRINTING_FORMAT', 'MixLabel', 'Pick mix', '<BODY><LABEL X="10" Y="%LineY1%">%MixName%</LABEL></BODY>', 6, NULL, GETDATE()),
+('BATCH_PICK_JOB_PRINTING_FORMAT', 'LineDetail', 'Pick line', '<BODY><LABEL X="15" Y="%LineY1%">%Product%</LABEL><LABEL X="50" Y="%LineY1%" WIDTH="80">%Description%</LABEL><LABEL X="135" Y="%LineY1%">%Quantity% %UOM%</LABEL></BODY>', 6, NULL, GETDATE()),
+('BATCH_PICK_JOB_PRINTING_FORMAT', 'DocumentFooter', 'Pick footer', '<FOOTER><LABEL X="10" Y="285">%PageNo% %PrintedByName% %PrintWhen%</LABEL></FOOTER></REPORT>', 20, NULL, GETDATE())
+GO
+-- The sales orders' bulk picking slip (clsBulkSalesPickSipPrint): the slip's number and date wanted, a row a bin and product to pick,
+-- under it the orders it goes to, the summary.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('SALES_BULK_PICK_SLIP', 'DocumentHeader', 'Slip header', '<REPORT><HEADER><LABEL X="10" Y="10">Bulk pick %Reprint%</LABEL><LABEL X="150" Y="10">%SlipNumber%</LABEL><LABEL X="150" Y="16">%DateWanted%</LABEL><LABEL X="10" Y="22">%WarehouseDetails%</LABEL><LABEL X="110" Y="22">%DeliveryRunDetails%</LABEL></HEADER>', 50, 297, GETDATE()),
+('SALES_BULK_PICK_SLIP', 'Bin Line', 'Slip bin', '<BODY><LABEL X="10" Y="%LineY1%">%BinLocationCode%</LABEL><LABEL X="40" Y="%LineY1%">%Product%</LABEL><LABEL X="75" Y="%LineY1%" WIDTH="80">%Description%</LABEL><LABEL X="165" Y="%LineY1%">%TotalQty%</LABEL></BODY>', 6, NULL, GETDATE()),
+('SALES_BULK_PICK_SLIP', 'Order Line', 'Slip order', '<BODY><LABEL X="40" Y="%LineY1%">%OrderNo% %LineNo%</LABEL><LABEL X="165" Y="%LineY1%">%QtyShipped%</LABEL></BODY>', 5, NULL, GETDATE()),
+('SALES_BULK_PICK_SLIP', 'SummaryLine', 'Slip summary', '<BODY><LABEL X="10" Y="%LineY1%">Orders %NumOrders% Items %NumItems%</LABEL></BODY>', 8, NULL, GETDATE()),
+('SALES_BULK_PICK_SLIP', 'DocumentFooter', 'Slip footer', '<FOOTER><LABEL X="10" Y="285">%PageNo% %PrintedBy% %PrintWhen%</LABEL></FOOTER></REPORT>', 20, NULL, GETDATE())
+GO
+-- The manifest, its load plan and its dangerous-goods declaration (clsPrintManifest, landscape): the manifest's number, date, depots
+-- and route, a row a consignment line (sender, receiver, goods, items and weight), the driver and vehicle; the DG declaration a row
+-- a dangerous-goods line and the weights by unit.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('MANIFEST_PRINT_FORMAT', 'ManifestLineHaulHeader', 'Line-haul manifest header', '<REPORT WIDTH="297" HEIGHT="210"><HEADER><LABEL X="10" Y="10">Manifest %RouteCode% %FromDepotName% - %ToDepotName%</LABEL><LABEL X="230" Y="10">%ManifestNumber%</LABEL><LABEL X="230" Y="16">%DateEntered% %PageNo%/%NumPages%</LABEL></HEADER>', 30, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'ManifestLocalHeader', 'Local manifest header', '<REPORT WIDTH="297" HEIGHT="210"><HEADER><LABEL X="10" Y="10">Delivery manifest %RouteCode% %FromDepotName% - %ToDepotName%</LABEL><LABEL X="230" Y="10">%ManifestNumber%</LABEL><LABEL X="230" Y="16">%DateEntered% %PageNo%/%NumPages%</LABEL></HEADER>', 30, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'LoadPlanLineHaulHeader', 'Line-haul load plan header', '<REPORT WIDTH="297" HEIGHT="210"><HEADER><LABEL X="10" Y="10">Load plan %RouteCode% %FromDepotName% - %ToDepotName%</LABEL><LABEL X="230" Y="10">%ManifestNumber%</LABEL><LABEL X="230" Y="16">%DateEntered% %PageNo%/%NumPages%</LABEL></HEADER>', 30, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'LoadPlanLocalHeader', 'Local load plan header', '<REPORT WIDTH="297" HEIGHT="210"><HEADER><LABEL X="10" Y="10">Delivery load plan %RouteCode% %FromDepotName% - %ToDepotName%</LABEL><LABEL X="230" Y="10">%ManifestNumber%</LABEL><LABEL X="230" Y="16">%DateEntered% %PageNo%/%NumPages%</LABEL></HEADER>', 30, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'ManifestLine', 'Manifest line', '<BODY><LABEL X="10" Y="%LineY1%">%Consignment_Number%</LABEL><LABEL X="45" Y="%LineY1%">%SenderName%</LABEL><LABEL X="110" Y="%LineY1%">%ReceiverName%</LABEL><LABEL X="175" Y="%LineY1%">%FreightDesc% %Items_Integer% %Weight_Integer%</LABEL></BODY>', 6, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'ManifestFooter', 'Manifest footer', '<FOOTER><LABEL X="10" Y="%LineYF1%">%DriverName% %TruckNo% %Rego%</LABEL><LABEL X="200" Y="%LineYF1%">Weight %TotalWeight%</LABEL></FOOTER></REPORT>', 20, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'DangerousGoodsDecLineHaulHeader', 'DG declaration header', '<REPORT WIDTH="297" HEIGHT="210"><HEADER><LABEL X="10" Y="10">DG declaration %FromDepotName% - %ToDepotName%</LABEL><LABEL X="230" Y="10">%ManifestNumber%</LABEL><LABEL X="230" Y="16">%DateEntered% %PageNo%/%NumPages%</LABEL></HEADER>', 30, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'DangerousGoodsDecLocalHeader', 'Local DG declaration header', '<REPORT WIDTH="297" HEIGHT="210"><HEADER><LABEL X="10" Y="10">DG declaration %FromDepotName% - %ToDepotName%</LABEL><LABEL X="230" Y="10">%ManifestNumber%</LABEL><LABEL X="230" Y="16">%DateEntered% %PageNo%/%NumPages%</LABEL></HEADER>', 30, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'DangerousGoodsLine', 'DG line', '<BODY><LABEL X="10" Y="%LineY1%">%UNIDNumber% %ProperShippingDesc% %Class% %PackagingGroup%</LABEL><LABEL X="150" Y="%LineY1%">%PackageType% %NumPackages% %TotalQuantity%</LABEL><LABEL X="240" Y="%LineY1%">%ConNoteNumber%</LABEL></BODY>', 6, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'DangerousGoodsDecTotalQty', 'DG weights', '<BODY><LABEL X="150" Y="%LineYF1%">%TotalWeightKG% %TotalWeightLT%</LABEL></BODY>', 10, NULL, GETDATE()),
+('MANIFEST_PRINT_FORMAT', 'DangerousGoodsDecFooter', 'DG footer', '<FOOTER><LABEL X="10" Y="200">%PrintedBy% %PrintWhen%</LABEL></FOOTER></REPORT>', 10, NULL, GETDATE())
+GO
+-- The driver's tally sheet of a local manifest (clsPrintManifestTallySheet): the manifest's number, date, driver and runs, a row an
+-- account customer's and a COD customer's consignment.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('DRIVER_TALLY_PRINTING_FORMAT', 'DocumentHeader', 'Tally header', '<REPORT><HEADER><LABEL X="10" Y="10">Tally sheet</LABEL><LABEL X="150" Y="10">%ManifestNumber%</LABEL><LABEL X="150" Y="16">%ManifestDate%</LABEL><LABEL X="10" Y="22">%DriverName% %Fleets%</LABEL><LABEL X="110" Y="22">%DeliveryRunCodes%</LABEL></HEADER>', 40, 297, GETDATE()),
+('DRIVER_TALLY_PRINTING_FORMAT', 'AccountCustomerLine', 'Account consignment', '<BODY><LABEL Y="%LineYPlus%" X="10">%ConsignmentNumber%</LABEL><LABEL Y="%LineYPlus%" X="45">%CustomerName%</LABEL><LABEL Y="%LineYPlus%" X="120">%ReceiverSuburb%</LABEL><LABEL Y="%LineYPlus%" X="170">%NumItems%</LABEL></BODY>', 6, NULL, GETDATE()),
+('DRIVER_TALLY_PRINTING_FORMAT', 'CODCustomerLine', 'COD consignment', '<BODY><LABEL Y="%LineYPlus%" X="10">%ConsignmentNumber%</LABEL><LABEL Y="%LineYPlus%" X="45">%CustomerName%</LABEL><LABEL Y="%LineYPlus%" X="120">%InvoiceNo%</LABEL><LABEL Y="%LineYPlus%" X="170">%SalesInvTotal%</LABEL></BODY>', 6, NULL, GETDATE()),
+('DRIVER_TALLY_PRINTING_FORMAT', 'DocumentFooter', 'Tally footer', '<FOOTER><LABEL X="10" Y="285">%PageNo%/%NumPages% %PrintedByName% %PrintWhen%</LABEL></FOOTER></REPORT>', 20, NULL, GETDATE())
+GO
+
+-- The laboratory test order (clsPrintPurchaseOrder, an order type with NumField1 3 and no format of its own): as the purchase order,
+-- with a row a test.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES
+('PURCH_ORD_LAB_TEST_PRINT_FORMAT', 'DOCUMENT_HEADER', 'Order header', '<REPORT><HEADER><LABEL X="10" Y="10">Laboratory test order</LABEL><LABEL X="150" Y="10">%OrderNo%</LABEL><LABEL X="150" Y="16">%OrderDate%</LABEL><LABEL X="10" Y="22">%CustDetails%</LABEL><LABEL X="110" Y="22">%DestinationDetails%</LABEL></HEADER>', 50, 297, NULL, GETDATE()),
+('PURCH_ORD_LAB_TEST_PRINT_FORMAT', 'LINE_DETAILS', 'Order line', '<BODY><LABEL X="10" Y="%LineY1%">%ProductCode%</LABEL><LABEL X="45" Y="%LineY1%" WIDTH="90">%ProductDescription%</LABEL><LABEL X="140" Y="%LineY1%">%Quantity%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, NULL, 90, GETDATE()),
+('PURCH_ORD_LAB_TEST_PRINT_FORMAT', 'LAB_TEST_LINE_DETAILS', 'Order test', '<BODY><LABEL X="10" Y="%LineY1%">%TestCode%</LABEL><LABEL X="45" Y="%LineY1%" WIDTH="90">%TestDesc%</LABEL><LABEL X="140" Y="%LineY1%">%Quantity%</LABEL><LABEL X="170" Y="%LineY1%">%LineTotal%</LABEL></BODY>', 6, NULL, NULL, GETDATE()),
+('PURCH_ORD_LAB_TEST_PRINT_FORMAT', 'DOCUMENT_FOOTER', 'Order footer', '<FOOTER><LABEL X="120" Y="265">Tax %TaxAmount%</LABEL><LABEL X="120" Y="272">Total %TotalOrder%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 35, NULL, NULL, GETDATE())
+GO
+-- Text printed to PDF (clsCommonFunctions.PrintTextFileToPDF, the row whose Value names it, "Default" unless asked): a page a
+-- wrapped part of the text (%Contents%), NumField1 and NumField2 the height and width the text is wrapped to.
+INSERT INTO [Param] ([Param], [Code], [Description], [Value], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
+('TEXT_TO_PDF_PRINT_FORMAT', 'DEFAULT', 'Text on A4', 'Default', '<REPORT><BODY><LABEL X="5" Y="5" WIDTH="200" HEIGHT="287" WRAP-TEXT="TRUE">%Contents%</LABEL></BODY></REPORT>', 287, 200, GETDATE())
+GO
+-- Stored statements of the driver's tally sheet (clsPrintManifestTallySheet, %ManifestID%): the manifest's header fields (its driver,
+-- depot, delivery run, fleet, drops, consignments and weight) and a row a consignment on it, a COD customer's (trading terms
+-- coded COD) apart from an account customer's, with the invoice it was charged on.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('prnTallySheetManifestPrintQuery',
+    'SELECT M.[ID] AS [ManifestID], M.[ManifestNumber], M.[DateEntered] AS [ManifestDate], M.[Note], DRV.[Name] AS [DriverName],
+        FD.[Name] AS [FromDepotName], FA.[Address] AS [FromDepotAddress], ISNULL(FA.[Suburb], '''') + '' '' + ISNULL(FA.[Postcode], '''') AS [FromDepotSubStatePost],
+        DR.[Code] AS [DeliveryRunCodes], DR.[Description] AS [DeliveryRunDescs], F.[FleetNo] AS [FleetCodes], F.[RegistrationNo] AS [FleetRego],
+        F.[WeightCapacity] AS [MaxWeight], SCR.[Name] AS [SubcontractorName],
+        (SELECT COUNT(*) FROM [TMS_ManifestLine] ML WHERE ML.[ManifestID] = M.[ID]) AS [NumCons],
+        (SELECT COUNT(DISTINCT C.[ReceiverName]) FROM [TMS_ManifestLine] ML INNER JOIN [TMS_Consignment] C ON C.[ID] = ML.[ConsignmentID] WHERE ML.[ManifestID] = M.[ID]) AS [NumDrops],
+        (SELECT SUM(CL.[Weight]) FROM [TMS_ManifestLine] ML INNER JOIN [TMS_ConsignmentLine] CL ON CL.[ConsignmentID] = ML.[ConsignmentID] WHERE ML.[ManifestID] = M.[ID]) AS [TotalWeight]
+    FROM [TMS_Manifest] M
+    LEFT JOIN [TMS_Driver] DRV ON DRV.[ID] = M.[DriverID]
+    LEFT JOIN [TMS_Depot] FD ON FD.[ID] = M.[FromDepotID]
+    LEFT JOIN [Address] FA ON FA.[ID] = FD.[AddressID]
+    LEFT JOIN [DeliveryRun] DR ON DR.[ID] = M.[DeliveryRunID]
+    LEFT JOIN [Fleet] F ON F.[ID] = M.[FleetID]
+    LEFT JOIN [TMS_Subcontractor] SC ON SC.[ID] = M.[SubcontractorID]
+    LEFT JOIN [Creditor] SCR ON SCR.[ID] = SC.[CreditorID]
+    WHERE M.[ID] = %ManifestID%',
+    '', 0, GETDATE(), 0, 0, 0, 0, 'A manifest''s header fields for its driver''s tally sheet: %ManifestID% the manifest.', 'Tally sheet manifest')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [ManualList], [LastUpdated], [UserID], [IncludeSummary], [IsModified], [PreventInstantSearch], [Notes], [Title])
+VALUES ('prnTallySheetConsignmentPrintQuery',
+    'SELECT C.[Consignment_Number], C.[Consignment_Reference], C.[Instructions] AS [Consignment_Instructions], C.[PickupDate], C.[DeliveryDate],
+        D.[DebtorNo], D.[DebtorName], RA.[Suburb] AS [ReceiverSuburb], T.[Description] AS [CODTerms],
+        CASE WHEN T.[Code] = ''COD'' THEN 1 ELSE 0 END AS [IsCODCust], ISNULL(I.[InvoiceNo], '''') AS [SalesInvNo], ISNULL(I.[TotalAmount], 0) AS [SalesInvTotal],
+        ISNULL((SELECT SUM(CL.[Items]) FROM [TMS_ConsignmentLine] CL WHERE CL.[ConsignmentID] = C.[ID]), 0) AS [NumItems]
+    FROM [TMS_ManifestLine] ML
+    INNER JOIN [TMS_Consignment] C ON C.[ID] = ML.[ConsignmentID]
+    LEFT JOIN [Debtor] D ON D.[ID] = C.[DebtorID]
+    LEFT JOIN [Param] T ON T.[ID] = D.[TermsID]
+    LEFT JOIN [Address] RA ON RA.[ID] = C.[ReceiverAddressID]
+    LEFT JOIN [FMS_InvoiceHeader] I ON I.[ID] = C.[InvoiceID]
+    WHERE ML.[ManifestID] = %ManifestID%
+    ORDER BY ML.[ID]',
+    '', 0, GETDATE(), 0, 0, 0, 0, 'A manifest''s consignments for its driver''s tally sheet: %ManifestID% the manifest.', 'Tally sheet consignments')
+GO
+
 -- The print layouts loaded by name ([PrintingFormat]: Report the page markup lib/Print_Preview reads, sections stacked by their HEIGHT,
 -- DATA the named column of the first statement's rows, a REPEAT section a row each; SQL_Statement the statements, each
 -- <|START|=table>...<|END|>, whose %...% names the caller fills; %UserName% and %PrintedOn% are filled by clsPrinting).

@@ -78,7 +78,7 @@ Partial Public Class clsCommonFunctions
             Dim oPrintPreview As Print_Preview.PrintPreview = New Print_Preview.PrintPreview(False)
             ' Arial 10 point is the default when no font is given.
             If fntFont Is Nothing Then fntFont = New Font("Arial", 10, FontStyle.Regular, GraphicsUnit.Point)
-            Dim sPrintFormat As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", eSearchField:=ManageParameters.ReturnTypes.VALUE, objSearchValue:=sTextToPDFParamFormat, eReturnField:=ManageParameters.ReturnTypes.Value)
+            Dim sPrintFormat As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", eSearchField:=ManageParameters.ReturnTypes.VALUE, objSearchValue:=sTextToPDFParamFormat, eReturnField:=ManageParameters.ReturnTypes.TextField4)
             Dim sHeight As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", eSearchField:=ManageParameters.ReturnTypes.VALUE, objSearchValue:=sTextToPDFParamFormat, eReturnField:=ManageParameters.ReturnTypes.NumField1)
             Dim sWidth As String = clsParamVar.GetValue(typConnection, "TEXT_TO_PDF_PRINT_FORMAT", eSearchField:=ManageParameters.ReturnTypes.VALUE, objSearchValue:=sTextToPDFParamFormat, eReturnField:=ManageParameters.ReturnTypes.NumField2)
             If sHeight = "" Then sHeight = "297" ' Standard a4 height

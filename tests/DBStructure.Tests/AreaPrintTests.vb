@@ -409,12 +409,6 @@ Public Class AreaPrintTests
         typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lResin, .StdQuantity = 120, .MixName = "Mix", ._SOHConvQty = 1}}
         typCard.BatchProcLines = {}
         Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True))
-        For Each sSection As String() In {({"DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">Pick %PickNo% %ProductCode%</LABEL>", "20"}),
-                                          ({"LineDetail", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""190"" HEIGHT=""6"">%Product% %Quantity%</LABEL>", "6"}),
-                                          ({"DocumentFooter", "</REPORT>", "10"})}
-            Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('BATCH_PICK_JOB_PRINTING_FORMAT', @Code, @Code, @Layout, @Height, GETDATE())",
-                                    New Hashtable From {{"@Code", sSection(0)}, {"@Layout", sSection(1)}, {"@Height", CInt(sSection(2))}}))
-        Next
         ' The suite's callers keep printing failures from message boxes while messages are suppressed.
         Print_Preview.PrintPreview.SuppressErrors = True
         Print_Preview.PrintPreview.ErrorException = Nothing

@@ -35,19 +35,20 @@ Public Class ManifestPrintTests
         Dim lManifestID As Long = AddManifest(typConnection, lConsignmentID)
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Description], [Items], [Weight]) VALUES (@ID, 'Cartons', 3, 40), (@ID, 'Crate', 1, 60)", New Hashtable From {{"@ID", lConsignmentID}}))
-        ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "ManifestLineHaulHeader", "<REPORT WIDTH=""297"" HEIGHT=""210""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%ManifestNumber% %RouteCode% %FromDepotName% %ToDepotName% %PageNo%/%NumPages%</LABEL>", 20)
-        ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "ManifestLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Consignment_Number% %SenderName% %ReceiverName% %FreightDesc% %Items_Integer% %Weight_Integer%</LABEL>", 8)
-        ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "ManifestFooter", "<LABEL X=""10"" Y=""%LineYF1%"" WIDTH=""150"" HEIGHT=""6"">%DriverName% %TruckNo% %Rego%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = ServicesPrintTests.PreviewMarkups(Sub() clsPrintManifest.PrintManifest(lManifestID, typConnection, "M100", e_ManifestJobType.Line_Haul), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">M100 HUME Sydney Melbourne 1/1<", sPage)
-        Assert.Contains(">CN100 Acme Foods Corner Store Cartons 3 40<", sPage)
-        Assert.Contains(">CN100 Acme Foods Corner Store Crate 1 60<", sPage)
+        Assert.Contains(">Manifest HUME Sydney - Melbourne<", sPage)
+        Assert.Contains(">M100<", sPage)
+        Assert.Contains(" 1/1<", sPage)
+        Assert.Matches(">CN100</LABEL><LABEL [^>]*>Acme Foods</LABEL><LABEL [^>]*>Corner Store</LABEL><LABEL [^>]*>Cartons 3 40<", sPage)
+        Assert.Matches(">CN100</LABEL><LABEL [^>]*>Acme Foods</LABEL><LABEL [^>]*>Corner Store</LABEL><LABEL [^>]*>Crate 1 60<", sPage)
         Assert.Contains(">Bob Ray T12 XYZ123<", sPage)
+        ' The manifest's number at the top right of the shipped landscape layout.
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 230, 10, 55, 6, 297))
         Assert.Equal(1L, CLng(dbc.GetDataTable("SELECT [PrintedFlag] FROM [TMS_Manifest]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -63,10 +64,6 @@ Public Class ManifestPrintTests
         Dim colLine As New Hashtable From {{"@ID", lConsignmentID}, {"@Class", TestDatabase.AddParam(typConnection, "DG_CLASS", "3", 0)}, {"@Group", TestDatabase.AddParam(typConnection, "DG_PACKGROUP", "II", 0)}}
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Reference], [Description], [Items], [Pallets], [DGFreightFlag], [DGUNIDNumber], [DGShippingDesc], [DGClassID], [DGPackGroupID], [DGWeightValue], [DGWeightType]) VALUES " &
                                                        "(@ID, 'R1', 'Drums', 4, 1, 1, '1993', 'Flammable liquid', @Class, @Group, 200, 'L'), (@ID, 'R2', 'Cartons', 9, 0, 0, '', '', 0, 0, 0, ''), (@ID, 'R3', 'Tins', 2, 3, 1, '1263', 'Paint', @Class, @Group, 50, 'K')", colLine))
-        ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "DangerousGoodsDecLineHaulHeader", "<REPORT WIDTH=""297"" HEIGHT=""210""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%ManifestNumber% %FromDepotName% %ToDepotName% %PageNo%/%NumPages%</LABEL>", 20)
-        ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "DangerousGoodsLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%UNIDNumber% %ProperShippingDesc% %Class% %PackagingGroup% %PackageType% %NumPackages% %TotalQuantity% %ConNoteNumber%</LABEL>", 8)
-        ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "DangerousGoodsDecTotalQty", "<LABEL X=""10"" Y=""%LineYF1%"" WIDTH=""150"" HEIGHT=""6"">%TotalWeightKG% %TotalWeightLT%</LABEL>", 10)
-        ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "DangerousGoodsDecFooter", "</REPORT>", 10)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = ServicesPrintTests.PreviewMarkups(Sub() Call New clsPrintManifest(lManifestID, typConnection).PrintDangerousGoodsDeclaration(e_ManifestJobType.Line_Haul, typConnection), iPreviews)
@@ -74,8 +71,10 @@ Public Class ManifestPrintTests
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
         Dim Num As Func(Of Double, String) = Function(d) typConnection.mlpProcessor.FormatNumber(d, "Decimal")
-        Assert.Contains(">M100 Sydney Melbourne 1/1<", sPage)
-        Dim iTins As Integer = sPage.IndexOf(">UN 1263 Paint 3 II Tins " & Num(3) & " " & Num(50) & " Kg CN100<"), iDrums As Integer = sPage.IndexOf(">UN 1993 Flammable liquid 3 II Drums " & Num(4) & " " & Num(200) & " Lt CN100<")
+        Assert.Contains(">DG declaration Sydney - Melbourne<", sPage)
+        Assert.Contains(">M100<", sPage)
+        Dim iTins As Integer = Text.RegularExpressions.Regex.Match(sPage, ">UN 1263 Paint 3 II</LABEL><LABEL [^>]*>Tins " & Num(3) & " " & Num(50) & " Kg</LABEL><LABEL [^>]*>CN100<").Index
+        Dim iDrums As Integer = Text.RegularExpressions.Regex.Match(sPage, ">UN 1993 Flammable liquid 3 II</LABEL><LABEL [^>]*>Drums " & Num(4) & " " & Num(200) & " Lt</LABEL><LABEL [^>]*>CN100<").Index
         Assert.True(iTins > 0 AndAlso iDrums > iTins, sPage)
         Assert.DoesNotContain("Cartons", sPage)
         Assert.Contains(">" & Num(50) & " Kg " & Num(200) & " Lt<", sPage)

@@ -239,10 +239,6 @@ Public Class OrderFinancePrintTests
         Dim lPaymentID As Long = typConnection.dbcConnector.Identity
         Assert.True(clsWithholdingTaxForm.InsertFMS_WithholdingTaxForm(New cls_FMS_WithholdingTaxForm With {.WTFormNumber = "WT0001", .RefType = eWTReferenceType.Prompt_Payment, .RefID = lPaymentID, .TaxID = "0105551234567"}, typConnection))
         Dim lFormID As Long = clsWithholdingTaxForm.GetFMS_WithholdingTaxForm(eWTReferenceType.Prompt_Payment, lPaymentID, typConnection).ID
-        For Each kvp In New Dictionary(Of String, String) From {{"DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30"">" & Label("%FormNo% %WrName% %WrTaxID1%%WrTaxID13% to %WdName% %WdTaxID1%%WdTaxID13%") & "</HEADER>"},
-                                                                {"LINE_DETAILS", ""}, {"DOCUMENT_FOOTER", "<FOOTER HEIGHT=""10"">" & Label("%TotalTaxWords%") & "</FOOTER></REPORT>"}}
-            AddLayout(typConnection, "WTAX_PRINTFORMAT", kvp.Key, kvp.Value)
-        Next
         ' The total tax is written in words, from this database's words (a process-wide cache).
         TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
         TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
@@ -250,8 +246,10 @@ Public Class OrderFinancePrintTests
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsWithholdingTaxForm.PrintWithholdingTaxForm(lFormID, typConnection))
 
-        Assert.Contains("WT0001 Acme Logistics 07 to Somchai Transport 07", sMarkup)
-        Assert.Contains("Zero Dollars and Zero Cents", sMarkup)
+        Assert.Contains(">WT0001<", sMarkup)
+        Assert.Contains(">Acme Logistics<", sMarkup)
+        Assert.Contains(">Somchai Transport<", sMarkup)
+        Assert.Contains(">Zero Dollars and Zero Cents<", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

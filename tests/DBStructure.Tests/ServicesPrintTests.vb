@@ -49,12 +49,6 @@ Partial Public Class ServicesPrintTests
         Return lstMarkup
     End Function
 
-    ''' <summary>Adds one section of a print format parameter (layout in TextField4, height in NumField1, page height in NumField2).</summary>
-    Friend Shared Sub AddSection(typConnection As clsConnectionVars, sFormat As String, sSection As String, sLayout As String, iHeight As Integer, Optional iPageHeight As Integer = 0)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@Format, @Section, @Section, @Layout, @Height, @PageHeight, @Now)",
-                                                       New Hashtable From {{"@Format", sFormat}, {"@Section", sSection}, {"@Layout", sLayout}, {"@Height", iHeight}, {"@PageHeight", iPageHeight}, {"@Now", Now}}))
-    End Sub
-
     <Fact>
     Public Sub ABankDepositSlipListsItsChequesAndTotalsAndTheDepositIsRecordedOnTheReceipts()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
@@ -72,21 +66,21 @@ Partial Public Class ServicesPrintTests
                                     New Hashtable From {{"@No", oReceipt.No}, {"@DebtorID", lDebtorID}, {"@Method", oReceipt.Method}, {"@Amount", oReceipt.Amount}, {"@Cheque", oReceipt.Cheque}}))
             lReceipts.Add(dbc.Identity)
         Next
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%CompanyName% %BSBNo% %AccountNo% %AccountName%</LABEL>", 40)
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "LINE_DETAIL", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ChequeNo% %Drawer% %Bank% %Amount%</LABEL>", 8)
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "LINES_FOOTER", "<LINE X1=""10"" Y1=""%LineY1%"" X2=""200"" Y2=""%LineY1%""/>", 2)
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "TOTALS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">Cheques %TotalCheques% Cash %TotalCash% All %TotalReceipts%</LABEL>", 25)
-        AddSection(typConnection, "BANK_DEPOSIT_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsBankDepositPrint.PrintBankDeposit(lReceipts.ToArray(), lAccountID, True, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Acme Logistics Pty Ltd 062-000 1234 5678 Acme Operating<", sPage)
-        Assert.Contains(">000451 J Smith Westpac " & typConnection.mlpProcessor.FormatNumber(120.0, "Currency") & "<", sPage)
-        Assert.Contains(">Cheques " & typConnection.mlpProcessor.FormatNumber(120.0, "Currency") & " Cash " & typConnection.mlpProcessor.FormatNumber(30.0, "Currency") & " All " & typConnection.mlpProcessor.FormatNumber(150.0, "Currency") & "<", sPage)
-        Assert.Contains(">1/1<", sPage)
+        Assert.Contains(">1234 5678<", sPage)
+        Assert.Contains(">Acme Operating 062-000<", sPage)
+        Assert.Contains(">Acme Logistics Pty Ltd<", sPage)
+        Assert.Matches(">000451</LABEL><LABEL [^>]*>J Smith</LABEL><LABEL [^>]*>Westpac</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(120.0, "Currency")) & "<", sPage)
+        Assert.Contains(">Cheques " & typConnection.mlpProcessor.FormatNumber(120.0, "Currency") & " Cash " & typConnection.mlpProcessor.FormatNumber(30.0, "Currency") & "<", sPage)
+        Assert.Contains(">Total " & typConnection.mlpProcessor.FormatNumber(150.0, "Currency") & "<", sPage)
+        Assert.Contains(">1/1 ", sPage)
+        ' The account deposited to at the top right of the shipped layout.
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         ' The user confirmed the deposit: it is numbered and both receipts point at it.
         Dim dtbDeposit As DataTable = dbc.GetDataTable("SELECT [ID], [DepositNo], [BankAccountID] FROM [FMS_BankDeposit]")
         Assert.Equal("DEP0001", CStr(Assert.Single(dtbDeposit.Rows)("DepositNo")))
@@ -177,18 +171,19 @@ Partial Public Class ServicesPrintTests
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [Barcode]) VALUES ('P-7', '0093000000000000071')"))
         Dim lPackageID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PackageLine] ([PackageID], [ProductID], [SerialBatch], [Quantity]) VALUES (@PackageID, @ProductID, 'LOT9', 24)", New Hashtable From {{"@PackageID", lPackageID}, {"@ProductID", lProductID}}))
-        AddSection(typConnection, "PACKAGE_SHEET_PRINTING_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Sheet %PalletNo%</LABEL>", 30)
-        AddSection(typConnection, "PACKAGE_SHEET_PRINTING_FORMAT", "PackageLine", "<LABEL X=""10"" Y=""%LineYStart2%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %SerialBatch% %Quantity%</LABEL>", 8)
-        AddSection(typConnection, "PACKAGE_SHEET_PRINTING_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() Assert.True(clsPackageSheetPrint.PrintPackage(lPackageID, False, typConnection)), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Sheet P-7<", sPage)
-        Assert.Contains("Y=""32"" WIDTH=""150"" HEIGHT=""6"">WIDGET LOT9 " & typConnection.mlpProcessor.FormatNumber(24.0, "Decimal") & "<", sPage)
-        Assert.Contains(">1/1<", sPage)
+        Assert.Contains(">P-7<", sPage)
+        ' The product's row starts under the shipped header (50 mm).
+        Assert.Contains("<LABEL Y=""50"" X=""10"">WIDGET<", sPage)
+        Assert.Contains(">LOT9<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(24.0, "Decimal") & "<", sPage)
+        Assert.Contains(">1/1 ", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -209,18 +204,18 @@ Partial Public Class ServicesPrintTests
     Public Sub APurchaseCreditRequestListsItsLinesAndTheEnteredCreditBecomesRequested()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim lCreditID As Long = AddPurchaseCredit(typConnection)
-        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Credit %CreditNo% %Reference%%RePrint%</LABEL>", 30, 297)
-        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%LineNo% %ProductCode% %QtyCredited% %LineTotal%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">Total %TotalAmount% %PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseCreditRequest.PrintPurchaseCredit(lCreditID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Credit PC0001 Damaged<", sPage)
-        Assert.Contains(">1 PALLET " & typConnection.mlpProcessor.FormatNumber(2.0, "Decimal") & " " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & "<", sPage)
-        Assert.Contains(">Total " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & " 1/1<", sPage)
+        Assert.Contains(">PC0001<", sPage)
+        Assert.Contains(" Damaged<", sPage)
+        Assert.Matches(">PALLET</LABEL><LABEL [^>]*>Wooden pallet</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(2.0, "Decimal")) & "</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(22.0, "Currency")) & "<", sPage)
+        Assert.Contains(">Total " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & "<", sPage)
+        Assert.Contains(">1/1<", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Dim rowCredit As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [RequestPrinted], [StatusID] FROM [PurchaseCredit]").Rows(0)
         Assert.Equal(1, CInt(rowCredit("RequestPrinted")))
         Assert.Equal(clsPurchaseCreditStatusVar.GetStatusID(ePurchaseCreditStatus.Requested, typConnection), CLng(rowCredit("StatusID")))
@@ -231,17 +226,15 @@ Partial Public Class ServicesPrintTests
     Public Sub APurchaseCreditPickingSlipListsItsLinesAndIsMarkedPrinted()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim lCreditID As Long = AddPurchaseCredit(typConnection)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Slip %CreditNo% %Reference%%Reprint%</LABEL>", 30, 297)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "LINE_DETAILS_PS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""%LineHeight%"">%LineNo% %ProductCode% %QtyDespatched%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseCreditPickSlip.PrintPurchaseCreditPickSlip(lCreditID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Slip PC0001 Damaged<", sPage)
-        Assert.Contains(">1 PALLET " & typConnection.mlpProcessor.FormatNumber(2.0, "Decimal") & "<", sPage)
+        Assert.Contains(">PC0001<", sPage)
+        Assert.Matches(">PALLET</LABEL><LABEL [^>]*>Wooden pallet</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(2.0, "Decimal")) & "<", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [PickingSlipPrinted] FROM [PurchaseCredit]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -322,9 +315,6 @@ Partial Public Class ServicesPrintTests
         Dim lRent As Long = AddParamRow(typConnection, "WTAX", "RENT", 0, 0)
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('WTAX_COPYNAMES', 'O', 'Original'), ('WTAX_COPYNAMES', 'C', 'Copy')"))
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
-        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">%FormNo% %WrName% %WrTaxID1%%WrTaxID13% %WdName% [%WdPerID1%] %WdTaxID1%%WdTaxID13% %CopyType%</LABEL>", 40, 297)
-        AddSection(typConnection, "WTAX_PRINTFORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">[%TaxDesc%] %PaymentAmt% %TaxAmt%</LABEL>", 8)
-        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%TotalTax%</LABEL></REPORT>", 20)
         Dim typForm As New cls_WTFormPrintDetail With {.FormNo = "WT-9", .WithholderName = "Acme", .WithholderTaxID = "1-2345-67890-12-3", .WithholderAddress = New cls_Address,
             .WithheldName = "Lessor Co", .WithheldType = eWTWithheldType.Other_than_Individual, .WithheldTaxID = "0-1055-12345-67-8", .WithheldAddress = New cls_Address,
             .DatePaid = #3/31/2026#, .TotalTaxAmt = 1, .WTLines = New List(Of cls_FMS_WithholdingTax) From {
@@ -338,11 +328,17 @@ Partial Public Class ServicesPrintTests
         Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(2, sPages.Length)
         ' The copy names in their parameter order (by description).
-        Assert.Contains(">WT-9 Acme 13 Lessor Co [ ] 08 Copy<", sPages(0))
-        Assert.Contains(" Original<", sPages(1))
+        Assert.Contains(">Withholding tax Copy<", sPages(0))
+        Assert.Contains(">Withholding tax Original<", sPages(1))
+        Assert.Contains(">WT-9<", sPages(0))
+        Assert.Contains(">Acme<", sPages(0))
+        Assert.Contains(">Lessor Co<", sPages(0))
         Dim Money As Func(Of Double, String) = Function(d) typConnection.mlpProcessor.FormatNumber(d, "Currency")
-        Assert.Contains("Y=""80"" WIDTH=""150"" HEIGHT=""6"">[] " & Money(150) & " " & Money(7.5) & "<", sPages(0))
-        Assert.Contains("Y=""120"" WIDTH=""150"" HEIGHT=""6"">[RENT] " & Money(20) & " " & Money(1) & "<", sPages(0))
+        Assert.Contains("<LABEL X=""10"" Y=""80""></LABEL>", sPages(0))
+        Assert.Contains("<LABEL X=""140"" Y=""80"">" & Money(150) & "</LABEL><LABEL X=""175"" Y=""80"">" & Money(7.5) & "<", sPages(0))
+        Assert.Contains("<LABEL X=""10"" Y=""120"">RENT<", sPages(0))
+        Assert.Contains("<LABEL X=""140"" Y=""120"">" & Money(20) & "</LABEL><LABEL X=""175"" Y=""120"">" & Money(1) & "<", sPages(0))
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPages(0))(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -360,20 +356,18 @@ Partial Public Class ServicesPrintTests
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
         Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 0)
         Dim lPaintKG As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [ProdAltUOM] WHERE [ProductID] = " & lPaint).Rows(0)(0))
-        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%FormulaCode% %ProductCode% %Quantity%</LABEL>", 30)
-        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "MixLabel", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">Mix %MixName%</LABEL>", 8)
-        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "ProductLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Product% %Quantity%</LABEL>", 8)
-        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsFormulaPrint.PrintFormula(New cls_FormulaPrintCriteria With {.ProductID = lPaint, .FormulaID = typFormula.ID, .Quantity = 200, .UOMID = lPaintKG}, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">PAINT PAINT " & typConnection.mlpProcessor.FormatNumber(200.0, "Decimal") & "<", sPage)
-        Assert.Contains(">Mix Mix<", sPage)
-        Assert.Contains(">RESIN " & typConnection.mlpProcessor.FormatNumber(120.0, "Round_3") & "<", sPage)
-        Assert.Contains(">SOLVENT " & typConnection.mlpProcessor.FormatNumber(80.0, "Round_3") & "<", sPage)
+        Assert.Contains(">PAINT<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(200.0, "Decimal") & " ", sPage)
+        Assert.Contains(">Mix<", sPage)
+        Assert.Matches(">RESIN</LABEL><LABEL [^>]*>[^<]*</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(120.0, "Round_3")) & " ", sPage)
+        Assert.Matches(">SOLVENT</LABEL><LABEL [^>]*>[^<]*</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(80.0, "Round_3")) & " ", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -429,14 +423,18 @@ Partial Public Class ServicesPrintTests
         Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True), typConnection.chlHandler.GetMessageHistory())
         Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchPickJob] ([PickNumber], [BatchCardID], [WarehouseID], [Notes]) VALUES ('P0001', @CardID, @WarehouseID, 'Dock 2')", New Hashtable From {{"@CardID", typCard.ID}, {"@WarehouseID", lWarehouseID}}))
         Dim lPickJobID As Long = dbc.Identity
-        AddSection(typConnection, "BATCH_PICK_JOB_PRINTING_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%PickNo% %BatchNumber% %ProductCode% %Notes% %WIPLocation% %PageNo%</LABEL>", 30)
-        AddSection(typConnection, "BATCH_PICK_JOB_PRINTING_FORMAT", "DocumentFooter", "</REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsBatchPickJobPrint.PrintPickSlip(lPickJobID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
-        Assert.Contains(">P0001 B0001 PAINT Dock 2 WIP1 1 / 1<", Assert.Single(lstMarkup))
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">P0001<", sPage)
+        Assert.Contains(">B0001<", sPage)
+        Assert.Contains(">PAINT ", sPage)
+        Assert.Contains(">WIP1 Dock 2<", sPage)
+        Assert.Contains(">1 / 1 ", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

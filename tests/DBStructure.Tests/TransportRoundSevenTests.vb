@@ -65,16 +65,14 @@ Public Class TransportRoundSevenTests
             Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [SenderName], [ReceiverName], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN100', '', 'Acme Foods', 'Corner Store', '', '', '', '', '')")
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (@p0, @p1)", lManifestID, lConsignmentID)
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Description], [Items], [Weight]) VALUES (@p0, 'Cartons', 3, 40)", lConsignmentID)
-            ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "LoadPlanLineHaulHeader", "<REPORT WIDTH=""297"" HEIGHT=""210""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Load plan %ManifestNumber% %FromDepotName% %ToDepotName%</LABEL>", 20)
-            ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "ManifestLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Consignment_Number% %FreightDesc% %Items_Integer%</LABEL>", 8)
-            ServicesPrintTests.AddSection(typConnection, "MANIFEST_PRINT_FORMAT", "ManifestFooter", "</REPORT>", 20)
 
             Dim iPreviews As Integer
             Dim sPage As String = Assert.Single(ServicesPrintTests.PreviewMarkups(Sub() clsPrintManifest.PrintManifest(lManifestID, typConnection, "M100", e_ManifestJobType.Line_Haul), iPreviews))
 
             Assert.Equal(1, iPreviews)
-            Assert.Contains(">Load plan M100 Sydney Melbourne<", sPage)
-            Assert.Contains(">CN100 Cartons 3<", sPage)
+            Assert.Contains(">Load plan  Sydney - Melbourne<", sPage)
+            Assert.Contains(">M100<", sPage)
+            Assert.Contains(">Cartons 3 40<", sPage)
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             Print_Preview.PrintPreview.SuppressErrors = False
