@@ -275,9 +275,10 @@ Partial Public Class ManufacturingRoundSixTests
         typMaster.BatchLines = {New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = decPaintQty, .FormulaQty = decPaintQty, .UOMID = lKG, .WarehouseID = 3, .FormulaID = typPaint.ID,
                                                               .Formula = clsFormula.GetFML_Formula(typPaint.ID, typConnection)}}
         Dim lstForced As List(Of clsBatchCard.clsForceBatchQty) = Nothing
-        ' Procedures and wastage are cached a formula ID at a time for the process.
+        ' Procedures and wastage are cached a formula ID at a time for the process, and stock units a product ID at a time.
         clsProcedure.ClearProcedureCache(typConnection)
         clsFML_Wastage.ClearWastageCache(typConnection)
+        clsProdAltUOM.ClearProdAltUOMCache(typConnection)
         Try
             Assert.True(clsMasterBatch.CapacityCheckForNewMaster(typMaster, lstCentres, typConnection, 0D, 1, lstForced))
         Finally
