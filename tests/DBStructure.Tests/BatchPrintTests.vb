@@ -87,8 +87,7 @@ Public Class BatchPrintTests
         Assert.False(clsICSForms_Batch.Print(typBatch, typConnection, New Windows.Forms.ProgressBar, New Windows.Forms.Label, Nothing))
 
         Assert.Equal({"INV0001 - ACME.PDF", "INV0002 - ACME.PDF"}, Directory.GetFiles(sFolder).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f).ToArray)
-        ' Each on the shipped layout, its invoice number alone at the top right.
-        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "INV0001 - ACME.PDF")(0), 150, 10, 50, 7))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "INV0001 - ACME.PDF")(0), 150, 10, 55, 6))
         Assert.Equal(2, CInt(dbc.GetDataSet("SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1").Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)

@@ -48,7 +48,7 @@ Public Class ConsignmentTests
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
         Dim lConsignmentID As Long = typConsignment.ID
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/10/2026#}
-        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1, .Notes = "Freight", .NumField1 = lConsignmentID}}
+        typInvoice.InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1, .Notes = "Freight", .TextField1 = "CN000001", .NumField1 = lConsignmentID}}
         typInvoice.InvoiceDistributions = {}
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
@@ -57,8 +57,10 @@ Public Class ConsignmentTests
         Assert.True(clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoiceToPDF(typInvoice.ID, sFolder, "INV0001.pdf", typConnection))
 
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        ' The shipped layout puts the invoice number alone at the top right.
-        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "INV0001.pdf")(0), 150, 10, 50, 7))
+        ' The shipped layout puts the invoice's number alone at the top right, and the consignment's number at the left of its lines.
+        Dim bmpPage As Drawing.Bitmap = PrintedPage.PdfPages(sFolder & "INV0001.pdf")(0)
+        Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 55, 6))
+        Assert.True(PrintedPage.HasInk(bmpPage, 10, 50, 35, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

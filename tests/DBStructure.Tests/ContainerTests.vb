@@ -72,8 +72,9 @@ Public Class ContainerTests
         Dim sPages() As String = clsTMSInvoicePrint_Detail.GetInvoiceDetail_PrintPages(typInvoice.ID, typConnection)
 
         Dim sPage As String = Assert.Single(sPages)
-        Assert.StartsWith("<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER>", sPage)
-        Assert.Contains(">INV0001<", sPage)
+        ' The shipped detailed layout: the invoice's number, the consignment's lines and its total.
+        Assert.StartsWith("<REPORT><HEADER><LABEL X=""10"" Y=""10"">Invoice detail</LABEL><LABEL X=""150"" Y=""10"">INV0001</LABEL>", sPage)
+        Assert.Matches(">Total \S*100\.00<", sPage)
         Assert.EndsWith("</FOOTER></REPORT>", sPage)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

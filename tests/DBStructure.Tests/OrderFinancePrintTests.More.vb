@@ -17,7 +17,8 @@ Partial Class OrderFinancePrintTests
 
         Assert.Contains(">INV0001<", sMarkup)
         Assert.Contains(">CN000001<", sMarkup)
-        Assert.Contains(">Cartons<", sMarkup)
+        Assert.Contains(">2 Cartons<", sMarkup)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(100.0, "Currency") & "<", sMarkup)
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         ' The batch asks for the printer once; with OK the invoice (not of the detailed type, code 1) goes to a printer this machine lacks.

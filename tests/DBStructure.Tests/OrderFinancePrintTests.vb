@@ -251,7 +251,7 @@ Public Class OrderFinancePrintTests
         ' The print keeps this database's reconciliation lookups for the process; they are dropped after it.
         Try
             For Each lRecID As Long In lRecIDs
-                lstPages.AddRange(PrintLayoutsOrdersFinanceTests.PreviewedPages(Sub() clsBankReconciliation.PrintBankReconciliation(lRecID, typConnection)))
+                lstPages.AddRange(PrintLayoutsWarehouseManufacturingTests.PreviewPages(typConnection, Sub() clsBankReconciliation.PrintBankReconciliation(lRecID, typConnection), Nothing))
             Next
         Finally
             FinanceRoundSixTests.ForgetBankRecLookups()
@@ -261,8 +261,8 @@ Public Class OrderFinancePrintTests
         ' account's the GL account, which each reconciliation has only of its own kind.
         Assert.Equal(2, lstPages.Count)
         For Each bmpPage In lstPages
-            Assert.True(PrintLayoutsOrdersFinanceTests.PreviewHasInk(bmpPage, 150, 10, 50, 7))
-            Assert.True(PrintLayoutsOrdersFinanceTests.PreviewHasInk(bmpPage, 10, 22, 60, 5))
+            Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 50, 7))
+            Assert.True(PrintedPage.HasInk(bmpPage, 10, 22, 60, 5))
         Next
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -312,12 +312,11 @@ Public Class OrderFinancePrintTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [Type_InvCred]) VALUES ('INV0001', 0)"))
         Dim lInvoiceID As Long = typConnection.dbcConnector.Identity
-        PrintLayoutsOrdersFinanceTests.SignIn(typConnection)
 
-        Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsOrdersFinanceTests.PreviewedPages(Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection))
+        Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsWarehouseManufacturingTests.PreviewPages(typConnection, Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection), Nothing)
 
         ' The preview shows the invoice number where the shipped layout puts it, and the invoice is marked printed.
-        Assert.True(PrintLayoutsOrdersFinanceTests.PreviewHasInk(Assert.Single(lstPages), 150, 10, 50, 7))
+        Assert.True(PrintedPage.HasInk(Assert.Single(lstPages), 150, 10, 50, 7))
         Assert.Equal(CInt(YesNoType.Yes), CInt(typConnection.dbcConnector.GetDataSet("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Tables(0).Rows(0)(0)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         ' The batch asks for the printer once; with OK the invoice goes to a printer this machine lacks.

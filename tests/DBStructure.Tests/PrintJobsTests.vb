@@ -17,12 +17,6 @@ Public Class PrintJobsTests
         Return sFolder
     End Function
 
-    ''' <summary>Adds one section of a print format parameter.</summary>
-    Private Shared Sub AddSection(typConnection As clsConnectionVars, sFormat As String, sSection As String, sLayout As String, iHeight As Integer, Optional iPageHeight As Integer = 0)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@Format, @Section, @Section, @Layout, @Height, @PageHeight, @Now)",
-                                                       New Hashtable From {{"@Format", sFormat}, {"@Section", sSection}, {"@Layout", sLayout}, {"@Height", iHeight}, {"@PageHeight", iPageHeight}, {"@Now", Now}}))
-    End Sub
-
     ''' <summary>The company's details, saved as the suite saves them.</summary>
     Private Shared Function ConnectWithCompany() As clsConnectionVars
         Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
@@ -59,7 +53,7 @@ Public Class PrintJobsTests
         Return lReceiptID
     End Function
 
-    ''' <summary>Prompt payment PP0001 to Quick Plumbing with one invoice line, its print layout and the number words; returns its ID.</summary>
+    ''' <summary>Prompt payment PP0001 to Quick Plumbing with one invoice line and the number words; returns its ID.</summary>
     Friend Shared Function SeedPromptPayment(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PayeeName], [Amount], [PaymentRef], [PaymentDate], [DateEntered], [Notes], [DDEFT_BankAccountName], [DDEFTBSB], [DDEFTAccountNo], [DDEFTLodgementReference], [TaxID], [CompBranch]) VALUES ('PP0001', 'Quick Plumbing', 1, '000100', '2026-03-12', '2026-03-12', '', '', '', '', '', '', '')"))
@@ -81,8 +75,7 @@ Public Class PrintJobsTests
         Assert.True(clsEmail_Invoice.PrintSingleInvoice(lInvoiceID, enumICSFormsReportItem.Fin_DebtorManualInvoice, sFolder, "INV0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "INV0001.pdf"))
-        ' The shipped layout puts the invoice number alone at the top right.
-        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "INV0001.pdf")(0), 150, 10, 50, 7))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "INV0001.pdf")(0), 150, 10, 55, 6))
         Assert.Equal(1, CInt(dbc.GetDataSet("SELECT COUNT(*) FROM [FMS_InvoiceHeader] WHERE [InvoicePrintedFlag] = 1").Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
@@ -141,7 +134,7 @@ Public Class PrintJobsTests
         Assert.True(clsSalesQuotePrint.PrintQuoteToPDF(typQuote.ID, sFolder, "SQ0001.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "SQ0001.pdf"))
-        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "SQ0001.pdf")(0), 150, 10, 50, 7))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "SQ0001.pdf")(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -153,9 +146,6 @@ Public Class PrintJobsTests
                                                         .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}
         Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Request %RequestNo%</LABEL>", 20, 100)
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductDesc% %Quantity%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
         Dim sFolder As String = NewFolder()
 
         Dim bPrinted As Boolean
@@ -165,6 +155,7 @@ Public Class PrintJobsTests
 
         Assert.True(bPrinted)
         Assert.Equal(1, PdfPageCount(sFolder & "PR0001.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PR0001.pdf")(0), 150, 10, 55, 6))
         ' Marked printed, so a later print carries the reprint marker.
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataSet("SELECT [PrintedFlag] FROM [PurchaseRequest]").Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -185,6 +176,7 @@ Public Class PrintJobsTests
         Assert.Contains(">PP0001<", sPages(0))
         Assert.Contains(">Quick Plumbing<", sPages(0))
         Assert.Contains(">INV 55<", sPages(0))
+        Assert.Contains(">Washer<", sPages(0))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -192,14 +184,21 @@ Public Class PrintJobsTests
     <Fact>
     Public Sub AWebBatchSummaryPrintsToPdfFromItsLayout()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebBatchSummary", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Web batch %WebBatchID% by %UserName%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [ID] FROM [Param] WHERE [ID] = %WebBatchID%<|END|>"}, typConnection))
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [ReceiverName]) VALUES ('CN0001', 'Bolt Traders')"))
+        Dim lConsignmentID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNWebBatch] ([WebBatchNumber]) VALUES ('WB7')"))
+        Dim lBatchID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNWebBatchLine] ([TMS_CNWebBatchID], [ConsignmentID]) VALUES (@BatchID, @ConsignmentID)", New Hashtable From {{"@BatchID", lBatchID}, {"@ConsignmentID", lConsignmentID}}))
         Dim sFolder As String = NewFolder()
 
-        Assert.True(clsPrintWebBatch.PrintWebBatchSummaryToPDF(7, sFolder, "WB7.pdf", typConnection))
+        Assert.True(clsPrintWebBatch.PrintWebBatchSummaryToPDF(lBatchID, sFolder, "WB7.pdf", typConnection))
 
         Assert.Equal(1, PdfPageCount(sFolder & "WB7.pdf"))
+        ' The batch's number at the top right, its consignment's below the header.
+        Dim bmpPage As Drawing.Bitmap = PrintedPage.PdfPages(sFolder & "WB7.pdf")(0)
+        Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 55, 6))
+        Assert.True(PrintedPage.HasInk(bmpPage, 10, 50, 35, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
@@ -216,9 +215,6 @@ Public Class PrintJobsTests
                                                     .EnteredByID = CLng(dbc.GetDataSet("SELECT [ID] FROM [User] WHERE [Username] = 'ANNA'").Tables(0).Rows(0)(0))}
         typLoad.PalletLines.Add(New cls_WMS_PalletLoadLine With {.PackageID = dbc.Identity})
         Assert.True(clsPalletLoad.InsertWMS_PalletLoad(typLoad, typConnection))
-        AddSection(typConnection, "PALLET_LOAD_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Load %LoadNo% %CustName% by %EnteredByUserName%</LABEL>", 20, 100)
-        AddSection(typConnection, "PALLET_LOAD_PRINT_FORMAT", "PalletLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%PalletNo% %ProductCode%</LABEL>", 8)
-        AddSection(typConnection, "PALLET_LOAD_PRINT_FORMAT", "DocumentFooter", "</REPORT>", 10)
         Dim sFolder As String = NewFolder()
 
         Dim bPrinted As Boolean
@@ -228,6 +224,10 @@ Public Class PrintJobsTests
 
         Assert.True(bPrinted)
         Assert.Equal(1, PdfPageCount(sFolder & "PL0001.pdf"))
+        Dim bmpPage As Drawing.Bitmap = PrintedPage.PdfPages(sFolder & "PL0001.pdf")(0)
+        Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 55, 6))
+        ' The pallet's row, below the header.
+        Assert.True(PrintedPage.HasInk(bmpPage, 10, 50, 30, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub

@@ -12,45 +12,6 @@ Public Class PrintLayoutsOrdersFinanceTests
         Print_Preview.PrintPreview.ErrorException = Nothing
     End Sub
 
-    ''' <summary>
-    ''' Runs actPrint, closing each print preview it shows; returns the pages of each preview as the preview prints them
-    ''' (asked of its document page by page, since this machine has no printer to print a preview through), a pixel
-    ''' 0.01 inch, so that PreviewHasInk reads a box in mm off them.
-    ''' </summary>
-    Friend Shared Function PreviewedPages(actPrint As Action) As List(Of Bitmap)
-        Dim lstPages As New List(Of Bitmap)
-        Dim mthPrintPage = GetType(Drawing.Printing.PrintDocument).GetMethod("OnPrintPage", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
-        Dim hdlIdle As EventHandler = Sub()
-                                          For Each dlgPreview In Windows.Forms.Application.OpenForms.OfType(Of Windows.Forms.PrintPreviewDialog)().ToList()
-                                              Dim bMore As Boolean = True
-                                              Do While bMore
-                                                  Dim bmpPage As New Bitmap(850, 1170)
-                                                  Using g = Graphics.FromImage(bmpPage)
-                                                      g.Clear(Color.White)
-                                                      Dim e As New Drawing.Printing.PrintPageEventArgs(g, New Rectangle(0, 0, 850, 1170), New Rectangle(0, 0, 850, 1170), Nothing)
-                                                      mthPrintPage.Invoke(dlgPreview.Document, {e})
-                                                      bMore = e.HasMorePages
-                                                  End Using
-                                                  lstPages.Add(bmpPage)
-                                              Loop
-                                              dlgPreview.Close()
-                                          Next
-                                      End Sub
-        Print_Preview.PrintPreview.ErrorException = Nothing
-        AddHandler Windows.Forms.Application.Idle, hdlIdle
-        Try
-            actPrint()
-        Finally
-            RemoveHandler Windows.Forms.Application.Idle, hdlIdle
-        End Try
-        Return lstPages
-    End Function
-
-    ''' <summary>True when a previewed page carries ink in the box (mm from its top left).</summary>
-    Friend Shared Function PreviewHasInk(bmpPage As Bitmap, sngX As Single, sngY As Single, sngWidth As Single, sngHeight As Single) As Boolean
-        Return PrintedPage.HasInk(bmpPage, sngX, sngY, sngWidth, sngHeight, bmpPage.Width * 0.254F)
-    End Function
-
     ''' <summary>Signs a user in on the connection, as the suite's programs print; returns the connection.</summary>
     Friend Shared Function SignIn(typConnection As clsConnectionVars) As clsConnectionVars
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
@@ -177,7 +138,7 @@ Public Class PrintLayoutsOrdersFinanceTests
     <Fact>
     Public Sub ReceiptLabelsOfAnOrderNotYetReceiptedArePreviewedALabelAUnit()
         Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
-        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_STATUS", "ENTERED", 0)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", ePurchaseOrderStatus.Entered, ManageParameters.ReturnTypes.NumField1)
         Dim dtsLabels As DataSet
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('NUT', 'Hex nut')"))
@@ -189,7 +150,7 @@ Public Class PrintLayoutsOrdersFinanceTests
             Assert.True(.ExecSQL("INSERT INTO [PurchaseOrderLine] ([LineNumber], [PurchaseOrderID], [ProductID], [ProductUOMID], [QtyOrdered], [SOHQtyOrdered], [ProductDesc]) VALUES ('1', @OrderID, @ProductID, @UOMID, 2, 24, 'Hex nut')", colIDs))
             colIDs.Add("@LineID", .Identity())
             Assert.True(.ExecSQL("INSERT INTO [PurchaseOrderBatchDetail] ([PurchaseOrderID], [PurchaseOrderLineID], [SerialBatch], [QtyReceived], [SOHQtyReceived]) VALUES (@OrderID, @LineID, 'L9', 24, 24)", colIDs))
-            dtsLabels = clsPOReceiptLabels.GetReceiptLabelCountData(CLng(colIDs("@OrderID")), 0, TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_STATUS", "RECEIPTED", 2), 1, 0, typConnection)
+            dtsLabels = clsPOReceiptLabels.GetReceiptLabelCountData(CLng(colIDs("@OrderID")), 0, clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", ePurchaseOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1), 1, 0, typConnection)
         End With
         Dim iPreviews As Integer
 

@@ -40,8 +40,8 @@ Public Class PrintingTests
 
         Assert.True(bPrinted)
         Assert.Equal(1, PdfPageCount(sFolder & "PO.pdf"))
-        ' The shipped layout puts the order number alone at the top right of the page.
-        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PO.pdf")(0), 150, 10, 50, 7))
+        ' The shipped layout puts the order's number alone at the top right.
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFolder & "PO.pdf")(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub

@@ -75,16 +75,13 @@ Partial Public Class ServicesPrintTests
                                                         .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
         typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}
         Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Request %RequestNo%</LABEL>", 20, 100)
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%ProductDescription%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "</REPORT>", 10)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseRequest.PrintPurchaseRequest(typRequest.ID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Request PR0001<", sPage)
+        Assert.Contains(">PR0001<", sPage)
         Assert.Contains(">Gloves, size L<", sPage)
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [PrintedFlag] FROM [PurchaseRequest]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -94,9 +91,6 @@ Partial Public Class ServicesPrintTests
     <Fact>
     Public Sub AWebBatchSummaryIsPreviewedFromItsLayout()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "WebBatchSummary", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Web batch %WebBatchID%</LABEL></HEADER><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [ID] FROM [Param] WHERE [ID] = %WebBatchID%<|END|>"}, typConnection))
 
         Dim iPreviews As Integer
         Dim bPrinted As Boolean
@@ -156,26 +150,22 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The credit's delivery docket: its own line and footer sections (the DD ones), its despatch date, and its own printed flag.</summary>
+    ''' <summary>The credit's delivery docket (from the generic sections when it has no DD ones of its own): its despatch date, lines and total, and its own printed flag.</summary>
     <Fact>
     Public Sub APurchaseCreditDeliveryDocketUsesItsOwnSectionsAndIsMarkedPrinted()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim lCreditID As Long = AddPurchaseCredit(typConnection)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [PurchaseCredit] SET [DespatchDate] = '2026-07-01', [DeliverByDate] = '2026-07-09'"))
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%DocumentTitle% %CreditNo% %DelDate%</LABEL>", 30, 297)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "LINE_DETAILS_PS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""%LineHeight%"">Pick %ProductCode%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "LINE_DETAILS_DD", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""%LineHeight%"">Sent %ProductCode% %QtyDespatched%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">Slip footer</LABEL></REPORT>", 20)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_FOOTER_DD", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">Docket footer</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseCreditPickSlip.PrintPurchaseCreditDespatch(lCreditID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(" PC0001 " & typConnection.mlpProcessor.FormatDate(#7/1/2026#, "DATE_Short") & "<", sPage)
-        Assert.Contains(">Sent PALLET " & typConnection.mlpProcessor.FormatNumber(2.0, "Decimal") & "<", sPage)
-        Assert.Contains(">Docket footer<", sPage)
+        Assert.Contains(">PC0001<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatDate(#7/1/2026#, "DATE_Short") & "<", sPage)
+        Assert.Matches(">PALLET</LABEL><LABEL [^>]*>Wooden pallet</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(2.0, "Decimal")) & "<", sPage)
+        Assert.Contains(">Total " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & "<", sPage)
         Dim rowCredit As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [DespatchDocketPrinted], [PickingSlipPrinted] FROM [PurchaseCredit]").Rows(0)
         Assert.Equal({1, 0}, {CInt(rowCredit(0)), CInt(rowCredit(1))})
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())

@@ -49,12 +49,6 @@ Partial Public Class ServicesPrintTests
         Return lstMarkup
     End Function
 
-    ''' <summary>Adds one section of a print format parameter (layout in TextField4, height in NumField1, page height in NumField2).</summary>
-    Friend Shared Sub AddSection(typConnection As clsConnectionVars, sFormat As String, sSection As String, sLayout As String, iHeight As Integer, Optional iPageHeight As Integer = 0)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@Format, @Section, @Section, @Layout, @Height, @PageHeight, @Now)",
-                                                       New Hashtable From {{"@Format", sFormat}, {"@Section", sSection}, {"@Layout", sLayout}, {"@Height", iHeight}, {"@PageHeight", iPageHeight}, {"@Now", Now}}))
-    End Sub
-
     <Fact>
     Public Sub ABankDepositSlipListsItsChequesAndTotalsAndTheDepositIsRecordedOnTheReceipts()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
@@ -110,10 +104,10 @@ Partial Public Class ServicesPrintTests
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim lInvoiceID As Long = AddManualInvoice(typConnection)
 
-        Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsOrdersFinanceTests.PreviewedPages(Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection))
+        Dim lstPages As List(Of Drawing.Bitmap) = PrintLayoutsWarehouseManufacturingTests.PreviewPages(typConnection, Sub() clsDebtorInvoicePrinting.ManualInvoice.PrintInvoice(lInvoiceID, typConnection), Nothing)
 
         ' One preview, the invoice number where the shipped layout puts it.
-        Assert.True(PrintLayoutsOrdersFinanceTests.PreviewHasInk(Assert.Single(lstPages), 150, 10, 50, 7))
+        Assert.True(PrintedPage.HasInk(Assert.Single(lstPages), 150, 10, 50, 7))
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [InvoicePrintedFlag] FROM [FMS_InvoiceHeader]").Rows(0)(0)))
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -153,9 +147,6 @@ Partial Public Class ServicesPrintTests
             lstIDs.Add(dbc.Identity)
         Next
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo]) VALUES ('P-3')"))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "PackageLabel", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""100"" HEIGHT=""50""><LABEL X=""5"" Y=""5"" WIDTH=""90"" HEIGHT=""6"">Pallet %PalletNo%</LABEL></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [PalletNo], [Barcode] AS [BarCode] FROM [WMS_Package] WHERE [ID] IN (%PackageIDs%) ORDER BY [ID]<|END|>"}, typConnection))
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPackagePrint.PrintPackages(lstIDs, False, typConnection), iPreviews)
@@ -163,8 +154,10 @@ Partial Public Class ServicesPrintTests
         Assert.Equal(1, iPreviews)
         Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(2, sPages.Length)
-        Assert.Contains(">Pallet P-1<", sPages(0))
-        Assert.Contains(">Pallet P-2<", sPages(1))
+        Assert.Contains(">P-1<", sPages(0))
+        Assert.Contains(">P-2<", sPages(1))
+        ' The shipped 100 x 50 mm label puts the pallet number at its top left.
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPages(1))(0), 5, 4, 40, 5, 100))
         Assert.Equal({1L, 1L, 0L}, dbc.GetDataTable("SELECT [IsPrinted] FROM [WMS_Package] ORDER BY [ID]").Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0))).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -178,18 +171,19 @@ Partial Public Class ServicesPrintTests
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo], [Barcode]) VALUES ('P-7', '0093000000000000071')"))
         Dim lPackageID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PackageLine] ([PackageID], [ProductID], [SerialBatch], [Quantity]) VALUES (@PackageID, @ProductID, 'LOT9', 24)", New Hashtable From {{"@PackageID", lPackageID}, {"@ProductID", lProductID}}))
-        AddSection(typConnection, "PACKAGE_SHEET_PRINTING_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Sheet %PalletNo%</LABEL>", 30)
-        AddSection(typConnection, "PACKAGE_SHEET_PRINTING_FORMAT", "PackageLine", "<LABEL X=""10"" Y=""%LineYStart2%"" WIDTH=""150"" HEIGHT=""6"">%ProductCode% %SerialBatch% %Quantity%</LABEL>", 8)
-        AddSection(typConnection, "PACKAGE_SHEET_PRINTING_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() Assert.True(clsPackageSheetPrint.PrintPackage(lPackageID, False, typConnection)), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Sheet P-7<", sPage)
-        Assert.Contains("Y=""32"" WIDTH=""150"" HEIGHT=""6"">WIDGET LOT9 " & typConnection.mlpProcessor.FormatNumber(24.0, "Decimal") & "<", sPage)
-        Assert.Contains(">1/1<", sPage)
+        Assert.Contains(">P-7<", sPage)
+        ' The product's row starts under the shipped header (50 mm).
+        Assert.Contains("<LABEL Y=""50"" X=""10"">WIDGET<", sPage)
+        Assert.Contains(">LOT9<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(24.0, "Decimal") & "<", sPage)
+        Assert.Contains(">1/1 ", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -210,18 +204,18 @@ Partial Public Class ServicesPrintTests
     Public Sub APurchaseCreditRequestListsItsLinesAndTheEnteredCreditBecomesRequested()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim lCreditID As Long = AddPurchaseCredit(typConnection)
-        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Credit %CreditNo% %Reference%%RePrint%</LABEL>", 30, 297)
-        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "LINE_DETAILS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%LineNo% %ProductCode% %QtyCredited% %LineTotal%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_CREDIT_REQUEST_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">Total %TotalAmount% %PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseCreditRequest.PrintPurchaseCredit(lCreditID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Credit PC0001 Damaged<", sPage)
-        Assert.Contains(">1 PALLET " & typConnection.mlpProcessor.FormatNumber(2.0, "Decimal") & " " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & "<", sPage)
-        Assert.Contains(">Total " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & " 1/1<", sPage)
+        Assert.Contains(">PC0001<", sPage)
+        Assert.Contains(" Damaged<", sPage)
+        Assert.Matches(">PALLET</LABEL><LABEL [^>]*>Wooden pallet</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(2.0, "Decimal")) & "</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(22.0, "Currency")) & "<", sPage)
+        Assert.Contains(">Total " & typConnection.mlpProcessor.FormatNumber(22.0, "Currency") & "<", sPage)
+        Assert.Contains(">1/1<", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Dim rowCredit As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [RequestPrinted], [StatusID] FROM [PurchaseCredit]").Rows(0)
         Assert.Equal(1, CInt(rowCredit("RequestPrinted")))
         Assert.Equal(clsPurchaseCreditStatusVar.GetStatusID(ePurchaseCreditStatus.Requested, typConnection), CLng(rowCredit("StatusID")))
@@ -232,17 +226,15 @@ Partial Public Class ServicesPrintTests
     Public Sub APurchaseCreditPickingSlipListsItsLinesAndIsMarkedPrinted()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim lCreditID As Long = AddPurchaseCredit(typConnection)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Slip %CreditNo% %Reference%%Reprint%</LABEL>", 30, 297)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "LINE_DETAILS_PS", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""%LineHeight%"">%LineNo% %ProductCode% %QtyDespatched%</LABEL>", 8)
-        AddSection(typConnection, "PURCHASE_CREDIT_PICKSLIP_PRINT_FORMAT", "DOCUMENT_FOOTER", "<LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintPurchaseCreditPickSlip.PrintPurchaseCreditPickSlip(lCreditID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Slip PC0001 Damaged<", sPage)
-        Assert.Contains(">1 PALLET " & typConnection.mlpProcessor.FormatNumber(2.0, "Decimal") & "<", sPage)
+        Assert.Contains(">PC0001<", sPage)
+        Assert.Matches(">PALLET</LABEL><LABEL [^>]*>Wooden pallet</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(2.0, "Decimal")) & "<", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT [PickingSlipPrinted] FROM [PurchaseCredit]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -258,28 +250,25 @@ Partial Public Class ServicesPrintTests
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN100', 'Q-7', '2026-08-03')"))
         Dim lConsignmentID As Long = dbc.Identity
-        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Reference], [Description], [Items], [Weight], [LineTotal]) VALUES (@ID, 'R1', 'Cartons', 3, 40, 100), (@ID, 'R2', 'Crate', 0, 60, 40)", New Hashtable From {{"@ID", lConsignmentID}}))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "ConsignmentQuote", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%Consignment_Number% %Consignment_Reference% %CompanyInfo.ABN%</LABEL>" &
-                      "<LABEL X=""10"" Y=""15"" WIDTH=""150"" HEIGHT=""6"">%Reference1% %Description1% %Consignment.Price1% %Consignment.LineTotal1%</LABEL>" &
-                      "<LABEL X=""10"" Y=""25"" WIDTH=""150"" HEIGHT=""6"">%Reference2% %Consignment.Price2%</LABEL><LABEL X=""10"" Y=""35"" WIDTH=""150"" HEIGHT=""6"">[%Reference3%%Reference12%]</LABEL>" &
-                      "<LABEL X=""10"" Y=""45"" WIDTH=""150"" HEIGHT=""6"">%ExtraCharges.Description1% %ExtraCharges.Total1%[%ExtraCharges.Description2%] %LinesTotal.TotalWeight% %PageNo%</LABEL></REPORT>",
-            .SQL_Statement = "<|START|=Consignment>SELECT C.[Consignment_Number], C.[Consignment_Date], C.[Consignment_Reference], '' AS [HeaderChargeTo], '' AS [Instructions], '' AS [HeaderSender], '' AS [HeaderReceiver], '' AS [SalesmanName], 0 AS [Subtotal], 0 AS [ExtraCharges], 0 AS [Tax], 0 AS [Total], " &
-                             "L.[Reference], L.[Items], L.[Pallets], '' AS [CommodityCode], L.[Description], L.[Weight], 0 AS [Height], 0 AS [Width], 0 AS [Length], L.[Cubic], L.[LineTotal] FROM [TMS_Consignment] C INNER JOIN [TMS_ConsignmentLine] L ON L.[ConsignmentID] = C.[ID] WHERE C.[ID] = %cnquoteid% ORDER BY L.[ID]<|END|>" &
-                             "<|START|=CompanyInfo>SELECT 'Acme' AS [CompanyInformation], '12 345 678 901' AS [Company_ABN]<|END|>" &
-                             "<|START|=LinesTotal>SELECT SUM([Weight]) AS [TotalWeight], SUM([Cubic]) AS [TotalCubic] FROM [TMS_ConsignmentLine] WHERE [ConsignmentID] = %cnquoteid%<|END|>" &
-                             "<|START|=ExtraCharges>SELECT 'Tailgate' AS [Description], 15 AS [Total]<|END|>"}, typConnection))
-
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [LineNumber], [Reference], [Description], [Items], [Weight], [LineTotal]) VALUES (@ID, 1, 'R1', 'Cartons', 3, 40, 100), (@ID, 2, 'R2', 'Crate', 0, 60, 40)", New Hashtable From {{"@ID", lConsignmentID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentExtraCharges] ([ConsignmentID], [Description], [Total]) VALUES (@ID, 'Tailgate', 15)", New Hashtable From {{"@ID", lConsignmentID}}))
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsCNQuotePrinting.PrintQuote(lConsignmentID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)(0)
-        Assert.Contains(">CN100 Q-7 12 345 678 901<", sPage)
-        Assert.Contains(">R1 Cartons " & typConnection.mlpProcessor.FormatNumber(33.33, "Currency") & " " & typConnection.mlpProcessor.FormatNumber(100.0, "Currency") & "<", sPage)
-        Assert.Contains(">R2 " & typConnection.mlpProcessor.FormatNumber(40.0, "Currency") & "<", sPage)
-        Assert.Contains(">[]<", sPage)
-        Assert.Contains(">Tailgate " & typConnection.mlpProcessor.FormatNumber(15.0, "Currency") & "[] " & typConnection.mlpProcessor.FormatNumber(100.0, "Decimal") & " 1 / 1<", sPage)
+        ' The shipped layout's slots: R1's unit price is its total over its items, R2 (no items) its total; the third slot is cleared.
+        Assert.Contains(">CN100<", sPage)
+        Assert.Contains(">Acme Logistics Pty Ltd 12 345 678 901<", sPage)
+        Assert.Matches(">R1</LABEL><LABEL [^>]*>Cartons</LABEL>(<LABEL [^>]*>[^<]*</LABEL>){2}<LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(33.33, "Currency")) & "</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(100.0, "Currency")) & "<", sPage)
+        Assert.Matches(">R2</LABEL>(<LABEL [^>]*>[^<]*</LABEL>){3}<LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(40.0, "Currency")) & "<", sPage)
+        Assert.DoesNotContain("%Reference3%", sPage)
+        Assert.Contains(">Tailgate<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(15.0, "Currency") & "<", sPage)
+        Assert.DoesNotContain("%ExtraCharges.Description2%", sPage)
+        Assert.Contains(">Weight " & typConnection.mlpProcessor.FormatNumber(100.0, "Decimal") & "<", sPage)
+        Assert.Contains(">1 / 1<", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -306,6 +295,7 @@ Partial Public Class ServicesPrintTests
         Assert.Contains(">" & sOrderNo & "<", sPage)
         Assert.Contains(">WIDGET<", sPage)
         Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(3.0, "Decimal") & "<", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal(1, CInt(dbc.GetDataTable("SELECT [PrintedFlag] FROM [PurchaseOrder]").Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -326,10 +316,9 @@ Partial Public Class ServicesPrintTests
         Dim lRent As Long = AddParamRow(typConnection, "WTAX", "RENT", 0, 0)
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('WTAX_COPYNAMES', 'O', 'Original'), ('WTAX_COPYNAMES', 'C', 'Copy')"))
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
-        ' A layout of its own that shows the tax ID boxes, which the shipped plain layout leaves out.
-        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_HEADER", "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER><LABEL X=""10"" Y=""5"" WIDTH=""190"" HEIGHT=""6"">%FormNo% %WrName% %WrTaxID1%%WrTaxID13% %WdName% [%WdPerID1%] %WdTaxID1%%WdTaxID13% %CopyType%</LABEL></HEADER>", 40, 297)
-        AddSection(typConnection, "WTAX_PRINTFORMAT", "LINE_DETAILS", "<BODY><LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">[%TaxDesc%] %PaymentAmt% %TaxAmt%</LABEL></BODY>", 8)
-        AddSection(typConnection, "WTAX_PRINTFORMAT", "DOCUMENT_FOOTER", "<FOOTER><LABEL X=""10"" Y=""280"" WIDTH=""150"" HEIGHT=""6"">%TotalTax%</LABEL></FOOTER></REPORT>", 20)
+        ' The site shows the tax ID boxes too, which the shipped plain layout leaves out: its header takes one more label.
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [TextField4] = REPLACE([TextField4], '</HEADER>', @Boxes) WHERE [Param] = 'WTAX_PRINTFORMAT' AND [Code] = 'DOCUMENT_HEADER'",
+                                New Hashtable From {{"@Boxes", "<LABEL X=""10"" Y=""28"">%WrTaxID1%%WrTaxID13% [%WdPerID1%] %WdTaxID1%%WdTaxID13%</LABEL></HEADER>"}}))
         Dim typForm As New cls_WTFormPrintDetail With {.FormNo = "WT-9", .WithholderName = "Acme", .WithholderTaxID = "1-2345-67890-12-3", .WithholderAddress = New cls_Address,
             .WithheldName = "Lessor Co", .WithheldType = eWTWithheldType.Other_than_Individual, .WithheldTaxID = "0-1055-12345-67-8", .WithheldAddress = New cls_Address,
             .DatePaid = #3/31/2026#, .TotalTaxAmt = 1, .WTLines = New List(Of cls_FMS_WithholdingTax) From {
@@ -338,6 +327,8 @@ Partial Public Class ServicesPrintTests
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String)
+        ' A layout kept from an earlier print would hide the site's own.
+        PrintLayoutsOrdersFinanceTests.ForgetLayouts(GetType(clsPrintWTForm), "_hstPrintFormats")
         Try
             lstMarkup = PreviewMarkups(Sub() clsPrintWTForm.PrintWTForm(typForm, typConnection), iPreviews)
         Finally
@@ -349,11 +340,19 @@ Partial Public Class ServicesPrintTests
         Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(2, sPages.Length)
         ' The copy names in their parameter order (by description).
-        Assert.Contains(">WT-9 Acme 13 Lessor Co [ ] 08 Copy<", sPages(0))
-        Assert.Contains(" Original<", sPages(1))
+        Assert.Contains(">Withholding tax Copy<", sPages(0))
+        Assert.Contains(">Withholding tax Original<", sPages(1))
+        Assert.Contains(">WT-9<", sPages(0))
+        Assert.Contains(">Acme<", sPages(0))
+        Assert.Contains(">Lessor Co<", sPages(0))
+        ' A company payee: its tax ID fills the company boxes and leaves the personal ones blank.
+        Assert.Contains(">13 [ ] 08<", sPages(0))
         Dim Money As Func(Of Double, String) = Function(d) typConnection.mlpProcessor.FormatNumber(d, "Currency")
-        Assert.Contains("Y=""80"" WIDTH=""150"" HEIGHT=""6"">[] " & Money(150) & " " & Money(7.5) & "<", sPages(0))
-        Assert.Contains("Y=""120"" WIDTH=""150"" HEIGHT=""6"">[RENT] " & Money(20) & " " & Money(1) & "<", sPages(0))
+        Assert.Contains("<LABEL X=""10"" Y=""80""></LABEL>", sPages(0))
+        Assert.Contains("<LABEL X=""140"" Y=""80"">" & Money(150) & "</LABEL><LABEL X=""175"" Y=""80"">" & Money(7.5) & "<", sPages(0))
+        Assert.Contains("<LABEL X=""10"" Y=""120"">RENT<", sPages(0))
+        Assert.Contains("<LABEL X=""140"" Y=""120"">" & Money(20) & "</LABEL><LABEL X=""175"" Y=""120"">" & Money(1) & "<", sPages(0))
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPages(0))(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -371,20 +370,18 @@ Partial Public Class ServicesPrintTests
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
         Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 0)
         Dim lPaintKG As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [ProdAltUOM] WHERE [ProductID] = " & lPaint).Rows(0)(0))
-        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%FormulaCode% %ProductCode% %Quantity%</LABEL>", 30)
-        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "MixLabel", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">Mix %MixName%</LABEL>", 8)
-        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "ProductLine", "<LABEL X=""10"" Y=""%LineY1%"" WIDTH=""150"" HEIGHT=""6"">%Product% %Quantity%</LABEL>", 8)
-        AddSection(typConnection, "FORMULA_PRINT_FORMAT", "DocumentFooter", "<LABEL X=""10"" Y=""280"" WIDTH=""50"" HEIGHT=""6"">%PageNo%/%NumPages%</LABEL></REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsFormulaPrint.PrintFormula(New cls_FormulaPrintCriteria With {.ProductID = lPaint, .FormulaID = typFormula.ID, .Quantity = 200, .UOMID = lPaintKG}, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">PAINT PAINT " & typConnection.mlpProcessor.FormatNumber(200.0, "Decimal") & "<", sPage)
-        Assert.Contains(">Mix Mix<", sPage)
-        Assert.Contains(">RESIN " & typConnection.mlpProcessor.FormatNumber(120.0, "Round_3") & "<", sPage)
-        Assert.Contains(">SOLVENT " & typConnection.mlpProcessor.FormatNumber(80.0, "Round_3") & "<", sPage)
+        Assert.Contains(">PAINT<", sPage)
+        Assert.Contains(">" & typConnection.mlpProcessor.FormatNumber(200.0, "Decimal") & " ", sPage)
+        Assert.Contains(">Mix<", sPage)
+        Assert.Matches(">RESIN</LABEL><LABEL [^>]*>[^<]*</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(120.0, "Round_3")) & " ", sPage)
+        Assert.Matches(">SOLVENT</LABEL><LABEL [^>]*>[^<]*</LABEL><LABEL [^>]*>" & Text.RegularExpressions.Regex.Escape(typConnection.mlpProcessor.FormatNumber(80.0, "Round_3")) & " ", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -404,11 +401,6 @@ Partial Public Class ServicesPrintTests
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [PODID]) VALUES ('CN100', 'REF-100', '', '', '', '', '', @PODID)", New Hashtable From {{"@PODID", lPODID}}))
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [CommodityID], [Items]) VALUES (@ID, @Pallet, 2), (@ID, @Carton, 5), (@ID, @Carton, 3)",
                                 New Hashtable From {{"@ID", dbc.Identity}, {"@Pallet", lPallet}, {"@Carton", lCarton}}))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_POD", .LastUpdated = Now, .SQL_Statement = "",
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""30""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%DeliveredBy% %ReceivedBy% %PageNo%/%NumPages%</LABEL></HEADER>" &
-                      "<CONS_HEAD HEIGHT=""8""><LABEL X=""10"" Y=""0"" WIDTH=""150"" HEIGHT=""6"">Consignment %Consignment_Reference%</LABEL></CONS_HEAD>" &
-                      "<CONS_LINE HEIGHT=""8""><LABEL X=""10"" Y=""0"" WIDTH=""150"" HEIGHT=""6"">%Number% %Item%</LABEL></CONS_LINE><SPACE_1LINE HEIGHT=""4""></SPACE_1LINE>" &
-                      "<FOOTER HEIGHT=""20""></FOOTER></REPORT>"}, typConnection))
 
         Dim iPreviews As Integer
         Dim bPrinted As Boolean
@@ -417,10 +409,14 @@ Partial Public Class ServicesPrintTests
         Assert.True(bPrinted)
         Assert.Equal(1, iPreviews)
         Dim sPage As String = Assert.Single(lstMarkup)
-        Assert.Contains(">Bob Ray J Citizen 1/1<", sPage)
-        Assert.Contains(">Consignment REF-100<", sPage)
+        Assert.Contains(">Bob Ray<", sPage)
+        Assert.Contains(">J Citizen<", sPage)
+        Assert.Contains(">1/1<", sPage)
+        Assert.Contains(">REF-100<", sPage)
         Assert.Contains(">2 PALLET<", sPage)
         Assert.Contains(">8 CARTON<", sPage)
+        ' The receiver at the top right of the shipped layout.
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -440,14 +436,18 @@ Partial Public Class ServicesPrintTests
         Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True), typConnection.chlHandler.GetMessageHistory())
         Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchPickJob] ([PickNumber], [BatchCardID], [WarehouseID], [Notes]) VALUES ('P0001', @CardID, @WarehouseID, 'Dock 2')", New Hashtable From {{"@CardID", typCard.ID}, {"@WarehouseID", lWarehouseID}}))
         Dim lPickJobID As Long = dbc.Identity
-        AddSection(typConnection, "BATCH_PICK_JOB_PRINTING_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">%PickNo% %BatchNumber% %ProductCode% %Notes% %WIPLocation% %PageNo%</LABEL>", 30)
-        AddSection(typConnection, "BATCH_PICK_JOB_PRINTING_FORMAT", "DocumentFooter", "</REPORT>", 20)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsBatchPickJobPrint.PrintPickSlip(lPickJobID, typConnection), iPreviews)
 
         Assert.Equal(1, iPreviews)
-        Assert.Contains(">P0001 B0001 PAINT Dock 2 WIP1 1 / 1<", Assert.Single(lstMarkup))
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">P0001<", sPage)
+        Assert.Contains(">B0001<", sPage)
+        Assert.Contains(">PAINT ", sPage)
+        Assert.Contains(">WIP1 Dock 2<", sPage)
+        Assert.Contains(">1 / 1 ", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

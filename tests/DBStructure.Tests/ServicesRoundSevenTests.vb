@@ -10,9 +10,6 @@ Public Class ServicesRoundSevenTests
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders",
             .ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 4, .Weight = 120.5D}}}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = "TMS_Consignment", .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""/><BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">Consignment_Number</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %ConsignmentID%<|END|>"}, typConnection))
         Dim typLine As New cls_EmailLogLines With {.RefID = typConsignment.ID, .TextField3 = "CN_" & typConsignment.Consignment_Number}
         Dim lstAttachments As List(Of System.Net.Mail.Attachment) = Nothing
         Dim bPreviewShown As Boolean

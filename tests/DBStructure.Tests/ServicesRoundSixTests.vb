@@ -26,14 +26,6 @@ Public Class ServicesRoundSixTests
         Return sAttached
     End Function
 
-    ''' <summary>A stored print layout of one line, its data read by the statement given.</summary>
-    Private Shared Sub AddLayout(typConnection As clsConnectionVars, sName As String, sStatement As String, sField As String)
-        Assert.True(clsPrintingFormat.InsertPrintingFormat(New cls_PrintingFormat With {.Name = sName, .LastUpdated = Now,
-            .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">" & sName & "</LABEL></HEADER>" &
-                      "<BODY HEIGHT=""50"" REPEAT=""TRUE"" REPEAT-ROW-HEIGHT=""10""><DATA X=""10"" WIDTH=""50"" HEIGHT=""6"">" & sField & "</DATA></BODY><FOOTER HEIGHT=""10""/></REPORT>",
-            .SQL_Statement = "<|START|=Table>" & sStatement & "<|END|>"}, typConnection))
-    End Sub
-
     ''' <summary>The company whose details head the printouts, and its user signed in, as in the suite's programs.</summary>
     Private Shared Sub SignInUnderCompany(typConnection As clsConnectionVars)
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
@@ -161,7 +153,6 @@ Public Class ServicesRoundSixTests
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.Consignment_ForDebtor, "MAILMERGE_CONSIGNMENT", "Consignment <<CONSIGNMENTNO>>", "CN_<<CONSIGNMENTNO>>")
         Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0)
         SignInUnderCompany(typConnection)
-        AddLayout(typConnection, "TMS_Consignment", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %ConsignmentID%", "Consignment_Number")
         Assert.True(New clsEmailLog.Consignment(typConnection).EmailConsignment(typConsignment.ID, clsEmail_Consignment.EnumConsignmentEmailType.ForDebtor, typConsignment.Consignment_Number))
 
         Assert.Equal({"CN_CN000001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
@@ -195,7 +186,7 @@ Public Class ServicesRoundSixTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.PalletLoad, EnumEmailLogDetailRunType.PalletLoad)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.PalletLoad, "MAILMERGE_PALLET_LOAD", "Pallet load <<LOADNO>>", "Load_<<LOADNO>>")
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Active]) VALUES ('PALLET_LOAD_EMAIL', 'DESPATCH', 'despatch@example.test', 1)")
-        AddPrintFormat(typConnection, "PALLET_LOAD_PRINT_FORMAT", "DocumentHeader", "<REPORT WIDTH=""210"" HEIGHT=""297""><LABEL X=""10"" Y=""5"" WIDTH=""150"" HEIGHT=""6"">Load %LoadNo%</LABEL>", "DocumentFooter", "</REPORT>")
+        SignInUnderCompany(typConnection)
         Dim lLoadID As Long = Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate]) VALUES ('PL-3', '2026-03-12')")
         Assert.True(New clsEmailLog.PalletLoad(typConnection).EmailPalletLoad(New List(Of Long) From {lLoadID}))
 
@@ -290,7 +281,6 @@ Public Class ServicesRoundSixTests
         Dim typConsignment As cls_TMS_Consignment = AddConsignment(typConnection, EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "freight@acme.test"), 0)
         Add(typConnection, "UPDATE [TMS_Consignment] SET [WebUserID] = @p0", lWebUserID)
         SignInUnderCompany(typConnection)
-        AddLayout(typConnection, "WebConsignment", "SELECT [Consignment_Number], [Consignment_Reference] FROM [TMS_Consignment] WHERE [ID] = %ConsignmentID%", "Consignment_Number")
         Assert.True(New clsEmailLog.Consignment(typConnection).EmailConsignment(typConsignment.ID, clsEmail_Consignment.EnumConsignmentEmailType.ForWebUser, typConsignment.Consignment_Number))
 
         Assert.Equal({"CN_CN000001.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
