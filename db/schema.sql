@@ -14984,6 +14984,114 @@ INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) 
     ('prod_receiptlabels_alt', '<REPORT WIDTH="100" HEIGHT="50"><HEADER><LABEL X="5" Y="4">P/Ord:</LABEL><LABEL X="22" Y="4">%PurchaseOrderNo%</LABEL><LABEL X="60" Y="4">%LineNo% %ReceiptDate%</LABEL><LABEL X="5" Y="10">%ProductCode%</LABEL><LABEL X="35" Y="10">%ProductDesc%</LABEL><LABEL X="5" Y="16">%Batch%</LABEL><LABEL X="5" Y="22" FONT-SIZE="7">%UseByDate% %MfgDate%</LABEL><LABEL X="5" Y="27" FONT-SIZE="7">%SupplierName% %Allergens%</LABEL><PICTURE X="5" Y="32" WIDTH="44" HEIGHT="14">BARCODE%LineNo%_%ProductCode%</PICTURE><PICTURE X="52" Y="32" WIDTH="44" HEIGHT="14">BATCH_BARCODE_%BatchID%</PICTURE></HEADER></REPORT>', '', GETDATE())
 GO
 
+-- ---- Production report: stored statements and layout (prodreport) ----
+-- The production report (clsProductionPrint): a batch card's completions in one shift of one work centre, a row each
+-- (as clsTimeCard groups them), dated by dbo.GetCompletionShiftDetails and valued from what the suite stores:
+-- quantity in the card product's stock unit (dbo.ConvertToProductUOM); selling and freight value at the net price
+-- (LineExtension) and allocated freight (OnCostFreight) per stock unit of the sales order line its master batch was
+-- made for, whose customer's group is CustomGroupID; material and packaging value at the product's cost on the
+-- reporting date (its latest ProductCost row); standard labour hours at the procedure's NumberOfPersons per
+-- UnitsPerHour (clsProduct.UpdateProcedureLabourRates) valued at the work centre's DirectHour; actual labour hours and
+-- pay from the card's time cards of that shift and work centre, at the employee type's rate (NumField1), time and a
+-- half 1.5, double 2 (clsTimeCard.SetTotalLabourCost).
+CREATE VIEW [ProductionReportLines] AS
+SELECT G.[BatchCardID], G.[WorkCentreID], G.[ShiftID], S.[Code] AS [ShiftCode], G.[ShiftStart], G.[ReportingDate],
+       P.[Code] AS [ProductCode], P.[LongDescription] AS [ProductDesc], U.[Code] AS [UOMCode], G.[Quantity], ISNULL(D.[CustomGroupID], 0) AS [CustomGroupID],
+       ISNULL(G.[Quantity] * SOL.[LineExtension] / NULLIF(SOL.[SOHQtyOrdered], 0), 0) AS [TotalSalesOrderValue],
+       G.[Quantity] * ISNULL((SELECT TOP 1 PC.[MaterialCost] FROM [ProductCost] PC WHERE PC.[ProductID] = BC.[ProductID] AND PC.[EffectiveDate] <= G.[ReportingDate] ORDER BY PC.[EffectiveDate] DESC, PC.[ID] DESC), 0) AS [TotalMaterialValue],
+       G.[Quantity] * ISNULL((SELECT TOP 1 PC.[PackagingCost] FROM [ProductCost] PC WHERE PC.[ProductID] = BC.[ProductID] AND PC.[EffectiveDate] <= G.[ReportingDate] ORDER BY PC.[EffectiveDate] DESC, PC.[ID] DESC), 0) AS [TotalPackagingValue],
+       ISNULL(G.[Quantity] * SOL.[OnCostFreight] / NULLIF(SOL.[SOHQtyOrdered], 0), 0) AS [TotalFreightValue],
+       G.[Quantity] * ISNULL(H.[HoursPerUnit], 0) AS [TotalStdLabourHours],
+       G.[Quantity] * ISNULL(H.[HoursPerUnit], 0) * ISNULL(WC.[DirectHour], 0) AS [TotalStdLabourValue],
+       ISNULL(T.[PayHours], 0) AS [TotalActualLabourHours], ISNULL(T.[PayValue], 0) AS [TotalActualLabourValue]
+FROM (SELECT BCC.[BatchCardID], BCC.[WorkCentreID], BCC.[ShiftID], R.[ShiftStartDateTime] AS [ShiftStart], R.[ShiftReportingDate] AS [ReportingDate],
+             SUM(dbo.ConvertToProductUOM(BCC.[ProductID], BCC.[UOMID], BCC.[ActualQty])) AS [Quantity]
+      FROM [FML_BatchCardCompletion] BCC
+      CROSS APPLY dbo.GetCompletionShiftDetails(BCC.[CompletionDate], BCC.[ShiftID]) R
+      GROUP BY BCC.[BatchCardID], BCC.[WorkCentreID], BCC.[ShiftID], R.[ShiftStartDateTime], R.[ShiftReportingDate]) G
+INNER JOIN [FML_BatchCard] BC ON BC.[ID] = G.[BatchCardID]
+LEFT JOIN [Product] P ON P.[ID] = BC.[ProductID]
+LEFT JOIN [Param] U ON U.[ID] = P.[SOH_UOMID]
+LEFT JOIN [Shift] S ON S.[ID] = G.[ShiftID]
+LEFT JOIN [MFG_WorkCentre] WC ON WC.[ID] = G.[WorkCentreID]
+LEFT JOIN [FML_MasterBatch] MB ON MB.[ID] = BC.[MasterBatchID]
+LEFT JOIN [SalesOrderLine] SOL ON SOL.[ID] = MB.[SalesOrderLineID]
+LEFT JOIN [SalesOrder] SO ON SO.[ID] = SOL.[SalesOrderID]
+LEFT JOIN [Debtor] D ON D.[ID] = SO.[CustomerID]
+LEFT JOIN (SELECT [ProcedureID], [ProductID], MIN([NumberOfPersons] / [UnitsPerHour]) AS [HoursPerUnit]
+           FROM [FML_ProcedureFinProduct] WHERE [UnitsPerHour] > 0 GROUP BY [ProcedureID], [ProductID]) H
+       ON H.[ProcedureID] = BC.[ProcedureID] AND H.[ProductID] = BC.[ProductID]
+LEFT JOIN (SELECT TC.[BatchCardID], TC.[WorkCentreID], TC.[ShiftID], TC.[TimeCardDate],
+                  SUM(TC.[NormalHours] + TC.[TimeHalfHours] + TC.[DoubleHours]) AS [PayHours],
+                  SUM((TC.[NormalHours] + TC.[TimeHalfHours] * 1.5 + TC.[DoubleHours] * 2) * ISNULL(ET.[NumField1], 0)) AS [PayValue]
+           FROM [MFG_TimeCard] TC
+           LEFT JOIN [Employee] E ON E.[ID] = TC.[EmployeeID]
+           LEFT JOIN [Param] ET ON ET.[ID] = E.[EmployeeTypeID]
+           GROUP BY TC.[BatchCardID], TC.[WorkCentreID], TC.[ShiftID], TC.[TimeCardDate]) T
+       ON T.[BatchCardID] = G.[BatchCardID] AND T.[WorkCentreID] = G.[WorkCentreID] AND T.[ShiftID] = G.[ShiftID] AND DATEDIFF(day, T.[TimeCardDate], G.[ShiftStart]) = 0
+GO
+-- The report's two statements, their rows reported on from %StartDate% to %EndDate%. The detail: a row a card and shift,
+-- each value split into the chosen customer group's (%CustGroupID%, -1 for none) and the other customers'. The daily:
+-- a row a shift and reporting date, with the pay hours and pay of the shift's non-specific labour (the time cards of no
+-- batch card that clsTimeCard writes for a work centre whose type is flagged NonSpecificLabour). Nothing in the suite
+-- computes a contribution or a labour efficiency: TotalContribution, CustGroupContribution, OtherGroupContribution and
+-- LabourEfficiency are 0. Each names its dates in its outer SELECT, as DATETIME, as the class reads them.
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('prnProductionDailyDetailReport',
+'SELECT CAST([ReportingDate] AS DATETIME) AS [ShiftReportingDate], *, [TotalSalesOrderValue] * [InGroup] AS [CustGroupSellingValue], [TotalSalesOrderValue] * (1 - [InGroup]) AS [OtherGroupSellingValue],
+       [TotalMaterialValue] * [InGroup] AS [CustGroupMaterialValue], [TotalMaterialValue] * (1 - [InGroup]) AS [OtherGroupMaterialValue],
+       [TotalPackagingValue] * [InGroup] AS [CustGroupPackagingValue], [TotalPackagingValue] * (1 - [InGroup]) AS [OtherGroupPackagingValue],
+       [TotalFreightValue] * [InGroup] AS [CustGroupFreightValue], [TotalFreightValue] * (1 - [InGroup]) AS [OtherGroupFreightValue],
+       [TotalStdLabourHours] * [InGroup] AS [CustGroupStdLabourHours], [TotalStdLabourHours] * (1 - [InGroup]) AS [OtherGroupStdLabourHours],
+       [TotalActualLabourHours] * [InGroup] AS [CustGroupActualLabourHours], [TotalActualLabourHours] * (1 - [InGroup]) AS [OtherGroupActualLabourHours],
+       [TotalStdLabourValue] * [InGroup] AS [CustGroupStdLabourValue], [TotalStdLabourValue] * (1 - [InGroup]) AS [OtherGroupStdLabourValue],
+       [TotalActualLabourValue] * [InGroup] AS [CustGroupActualLabourValue], [TotalActualLabourValue] * (1 - [InGroup]) AS [OtherGroupActualLabourValue]
+FROM (SELECT L.*, CASE WHEN L.[CustomGroupID] = %CustGroupID% THEN 1 ELSE 0 END AS [InGroup],
+             0 AS [TotalContribution], 0 AS [CustGroupContribution], 0 AS [OtherGroupContribution], 0 AS [LabourEfficiency]
+      FROM [ProductionReportLines] L
+      WHERE L.[ReportingDate] BETWEEN %StartDate% AND %EndDate%) AS [R] %ExtraWhere%',
+'[ShiftReportingDate], [ShiftCode], [ProductCode]', 'Production report: a row a batch card and shift')
+GO
+INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title]) VALUES ('prnProductionDailyReport',
+'SELECT CAST([ReportingDate] AS DATETIME) AS [ShiftReportingDate], CAST([ShiftStart] AS DATETIME) AS [ShiftStartDateTime], * FROM (
+SELECT L.[ReportingDate], L.[ShiftStart], L.[ShiftID], L.[ShiftCode],
+       SUM(L.[TotalSalesOrderValue]) AS [TotalSalesOrderValue], SUM(L.[TotalMaterialValue]) AS [TotalMaterialValue],
+       SUM(L.[TotalPackagingValue]) AS [TotalPackagingValue], SUM(L.[TotalFreightValue]) AS [TotalFreightValue],
+       SUM(L.[TotalStdLabourHours]) AS [TotalStdLabourHours], SUM(L.[TotalActualLabourHours]) AS [TotalActualLabourHours],
+       SUM(L.[TotalStdLabourValue]) AS [TotalStdLabourValue], SUM(L.[TotalActualLabourValue]) AS [TotalActualLabourValue],
+       0 AS [TotalContribution], 0 AS [CustGroupContribution], 0 AS [OtherGroupContribution],
+       ISNULL(MAX(N.[PayHours]), 0) AS [NSLTotalPayHours], ISNULL(MAX(N.[PayValue]), 0) AS [NSLActualLabourCost]
+FROM [ProductionReportLines] L
+LEFT JOIN (SELECT TC.[ShiftID], TC.[TimeCardDate],
+                  SUM(TC.[NormalHours] + TC.[TimeHalfHours] + TC.[DoubleHours]) AS [PayHours],
+                  SUM((TC.[NormalHours] + TC.[TimeHalfHours] * 1.5 + TC.[DoubleHours] * 2) * ISNULL(ET.[NumField1], 0)) AS [PayValue]
+           FROM [MFG_TimeCard] TC
+           INNER JOIN [MFG_WorkCentre] WC ON WC.[ID] = TC.[WorkCentreID]
+           INNER JOIN [Param] WT ON WT.[ID] = WC.[TypeID] AND WT.[Param] = ''WORK_CENTRE_TYPE''
+           INNER JOIN [Param] NSL ON NSL.[ID] = WT.[NumField1] AND NSL.[Param] = ''YESNO'' AND NSL.[NumField1] = 1
+           LEFT JOIN [Employee] E ON E.[ID] = TC.[EmployeeID]
+           LEFT JOIN [Param] ET ON ET.[ID] = E.[EmployeeTypeID]
+           WHERE TC.[BatchCardID] = 0
+           GROUP BY TC.[ShiftID], TC.[TimeCardDate]) N
+       ON N.[ShiftID] = L.[ShiftID] AND DATEDIFF(day, N.[TimeCardDate], L.[ShiftStart]) = 0
+WHERE L.[ReportingDate] BETWEEN %StartDate% AND %EndDate%
+GROUP BY L.[ReportingDate], L.[ShiftStart], L.[ShiftID], L.[ShiftCode]) AS [R] %ExtraWhere%',
+'[ShiftStartDateTime]', 'Production report: a row a shift')
+GO
+-- Its layout (PRODUCTION_PRINT_FORMAT, as the lists above; pages 210 mm high, as the code measures them): the detail
+-- pages, then the daily pages, each with the period reported on at the top right.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [NumField3], [LastUpdated]) VALUES
+    ('PRODUCTION_PRINT_FORMAT', 'DailyDetailHeader', 'DailyDetailHeader', '<REPORT WIDTH="297" HEIGHT="210"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Production</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%DateRangeDesc%</LABEL><LABEL X="10" Y="18">%CompanyName% %PrintWhen% %PrintedBy%</LABEL><LABEL X="10" Y="25" FONT-SIZE="8">Date Shift Product</LABEL><LABEL X="95" Y="25" FONT-SIZE="8">Quantity</LABEL><LABEL X="125" Y="25" FONT-SIZE="8">Selling Material Packaging Freight</LABEL><LABEL X="195" Y="25" FONT-SIZE="8">Labour hours and value: standard, actual</LABEL><LABEL X="260" Y="25" FONT-SIZE="8">Contribution</LABEL></HEADER>', 30, 0, 0, GETDATE()),
+    ('PRODUCTION_PRINT_FORMAT', 'DailyDetailLine', 'DailyDetailLine', '<BODY><LABEL X="10" Y="%LineY1%" FONT-SIZE="8">%Date% %Shift% %ProductCode% %ProductDesc%</LABEL><LABEL X="95" Y="%LineY1%" FONT-SIZE="8">%Qty% %UOM%</LABEL><LABEL X="125" Y="%LineY1%" FONT-SIZE="8">%SellingValue% %RawMaterialValue% %PackingValue% %Freight%</LABEL><LABEL X="195" Y="%LineY1%" FONT-SIZE="8">%StdLabourHours% %ActualLabourHours% %StdLabourValue% %ActualLabourValue%</LABEL><LABEL X="260" Y="%LineY1%" FONT-SIZE="8">%ProductContribution% %LabourEfficiency%</LABEL></BODY>', 5, 0, 0, GETDATE()),
+    ('PRODUCTION_PRINT_FORMAT', 'DailyDetailReportTotal', 'DailyDetailReportTotal', '<BODY><LABEL X="10" Y="%LineY2%" FONT-SIZE="8">Total</LABEL><LABEL X="125" Y="%LineY2%" FONT-SIZE="8">%SellingValue% %RawMaterialValue% %PackingValue% %Freight%</LABEL><LABEL X="195" Y="%LineY2%" FONT-SIZE="8">%StdLabourHours% %ActualLabourHours% %StdLabourValue% %ActualLabourValue%</LABEL><LABEL X="260" Y="%LineY2%" FONT-SIZE="8">%ProductContribution%</LABEL></BODY>', 10, 0, 0, GETDATE()),
+    ('PRODUCTION_PRINT_FORMAT', 'DailyDetailReportTotalWithFocus', 'DailyDetailReportTotalWithFocus', '<BODY><LABEL X="10" Y="%LineY2%" FONT-SIZE="8">Total</LABEL><LABEL X="125" Y="%LineY2%" FONT-SIZE="8">%SellingValue% %RawMaterialValue% %PackingValue% %Freight%</LABEL><LABEL X="195" Y="%LineY2%" FONT-SIZE="8">%StdLabourHours% %ActualLabourHours% %StdLabourValue% %ActualLabourValue%</LABEL><LABEL X="260" Y="%LineY2%" FONT-SIZE="8">%ProductContribution%</LABEL><LABEL X="10" Y="%LineY7%" FONT-SIZE="8">Customer group</LABEL><LABEL X="125" Y="%LineY7%" FONT-SIZE="8">%CustGroupSellingValue% %CustGroupRawMaterialValue% %CustGroupPackingValue% %CustGroupFreight%</LABEL><LABEL X="195" Y="%LineY7%" FONT-SIZE="8">%CustGroupStdLabourHours% %CustGroupActualLabourHours% %CustGroupStdLabourValue% %CustGroupActualLabourValue%</LABEL><LABEL X="260" Y="%LineY7%" FONT-SIZE="8">%CustGroupProductContribution%</LABEL><LABEL X="10" Y="%LineY12%" FONT-SIZE="8">Other customers</LABEL><LABEL X="125" Y="%LineY12%" FONT-SIZE="8">%OtherGroupSellingValue% %OtherGroupRawMaterialValue% %OtherGroupPackingValue% %OtherGroupFreight%</LABEL><LABEL X="195" Y="%LineY12%" FONT-SIZE="8">%OtherGroupStdLabourHours% %OtherGroupActualLabourHours% %OtherGroupStdLabourValue% %OtherGroupActualLabourValue%</LABEL><LABEL X="260" Y="%LineY12%" FONT-SIZE="8">%OtherGroupProductContribution%</LABEL></BODY>', 20, 0, 0, GETDATE()),
+    ('PRODUCTION_PRINT_FORMAT', 'DailyDetailFinalFooter', 'DailyDetailFinalFooter', '<FOOTER><LABEL X="10" Y="200" FONT-SIZE="8">%CustomerGroup%</LABEL><LABEL X="260" Y="200" FONT-SIZE="8">%PageNo% / %NumPages%</LABEL></FOOTER></REPORT>', 10, 0, 0, GETDATE()),
+    ('PRODUCTION_PRINT_FORMAT', 'DailyDetailFooter', 'DailyDetailFooter', '<FOOTER><LABEL X="260" Y="200" FONT-SIZE="8">%PageNo% / %NumPages%</LABEL></FOOTER></REPORT>', 10, 0, 0, GETDATE()),
+    ('PRODUCTION_PRINT_FORMAT', 'DailyHeader', 'DailyHeader', '<REPORT WIDTH="297" HEIGHT="210"><HEADER><LABEL X="10" Y="10" FONT-SIZE="14">Daily production</LABEL><LABEL X="150" Y="10" FONT-SIZE="14">%DateRangeDesc%</LABEL><LABEL X="10" Y="18">%CompanyName% %PrintWhen% %PrintedBy%</LABEL><LABEL X="10" Y="25" FONT-SIZE="8">Date Shift</LABEL><LABEL X="50" Y="25" FONT-SIZE="8">Selling Material Packaging Freight</LABEL><LABEL X="125" Y="25" FONT-SIZE="8">Labour hours and value: standard, actual</LABEL><LABEL X="185" Y="25" FONT-SIZE="8">Contribution: group, other, total</LABEL><LABEL X="245" Y="25" FONT-SIZE="8">Overhead Profit</LABEL></HEADER>', 30, 0, 0, GETDATE()),
+    ('PRODUCTION_PRINT_FORMAT', 'DailyLine', 'DailyLine', '<BODY><LABEL X="10" Y="%LineY1%" FONT-SIZE="8">%Date% %Shift%</LABEL><LABEL X="50" Y="%LineY1%" FONT-SIZE="8">%SellingValue% %RawMaterialValue% %PackingValue% %Freight%</LABEL><LABEL X="125" Y="%LineY1%" FONT-SIZE="8">%StdLabourHours% %ActualLabourHours% %StdLabourValue% %ActualLabourValue%</LABEL><LABEL X="185" Y="%LineY1%" FONT-SIZE="8">%CustomerGroupContribution% %OtherContribution% %TotalContribution%</LABEL><LABEL X="245" Y="%LineY1%" FONT-SIZE="8">%Overhead% %Profit%</LABEL></BODY>', 5, 0, 0, GETDATE()),
+    ('PRODUCTION_PRINT_FORMAT', 'DailyReportTotal', 'DailyReportTotal', '<BODY><LABEL X="10" Y="%LineY2%" FONT-SIZE="8">Total</LABEL><LABEL X="50" Y="%LineY2%" FONT-SIZE="8">%SellingValue% %RawMaterialValue% %PackingValue% %Freight%</LABEL><LABEL X="125" Y="%LineY2%" FONT-SIZE="8">%StdLabourHours% %ActualLabourHours% %StdLabourValue% %ActualLabourValue%</LABEL><LABEL X="185" Y="%LineY2%" FONT-SIZE="8">%CustomerGroupContribution% %OtherContribution% %TotalContribution%</LABEL><LABEL X="245" Y="%LineY2%" FONT-SIZE="8">%Overhead% %Profit%</LABEL><LABEL X="10" Y="%LineY7%" FONT-SIZE="8">Non-specific labour %NSLLabourHours% %NSLLabourValue%, all labour %TotalLabourHours% %TotalLabourValue%</LABEL></BODY>', 15, 0, 0, GETDATE()),
+    ('PRODUCTION_PRINT_FORMAT', 'DailyFooter', 'DailyFooter', '<FOOTER><LABEL X="10" Y="200" FONT-SIZE="8">%CustomerGroup%</LABEL><LABEL X="260" Y="200" FONT-SIZE="8">%PageNo% / %NumPages%</LABEL></FOOTER></REPORT>', 10, 0, 0, GETDATE())
+GO
+
 -- ---- Print layouts: orders, POS and finance printouts ----
 -- A printout's plain layout in a Param list is a row a section (Code the section the code asks for, TextField4 its
 -- markup, NumField1 its height in mm, NumField2 the page height where the code reads one, NumField3 a text wrap width):
