@@ -188,13 +188,13 @@ Public Class CommunicationTests
     End Sub
 
     ''' <summary>
-    ''' An IMS product import template: its destination type row, two column types (product code and
-    ''' short description) and the two template fields that map the file columns Code and Name to them.
+    ''' An IMS product import template: on the shipped destination type row and product code column type, with the
+    ''' short description's column type (which the schema doesn't ship) and the two template fields that map the file
+    ''' columns Code and Name to them.
     ''' </summary>
     Friend Shared Function AddProductImportTemplate(typConnection As clsConnectionVars) As Long
-        Dim lDestinationID = AddEnumParam(typConnection, "IMPORT_GENERAL_DESTINATION_TYPE", "IMS_PRODUCT", 0)
-        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField9] = @Enum WHERE [ID] = @ID", New Hashtable From {{"@Enum", CInt(clsImport.enumImportGenDestinationType.IMS_Product)}, {"@ID", lDestinationID}}))
-        Dim lCodeTypeID = AddEnumParam(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", "PRODUCT_CODE", clsImport.enumImportTemplateColumnType.ProductCode)
+        Dim lDestinationID = clsParamVar.GetID(typConnection, "IMPORT_GENERAL_DESTINATION_TYPE", clsImport.enumImportGenDestinationType.IMS_Product, ManageParameters.ReturnTypes.NumField9)
+        Dim lCodeTypeID = clsParamVar.GetID(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", clsImport.enumImportTemplateColumnType.ProductCode, ManageParameters.ReturnTypes.NumField1)
         Dim lDescTypeID = AddEnumParam(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", "PRODUCT_SHORT_DESC", clsImport.enumImportTemplateColumnType.ProductShortDesc)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('IMPORT_TEMPLATE_NAMES', 'PRODUCTS', 'Products', @Destination)", New Hashtable From {{"@Destination", lDestinationID}}))
         Dim lTemplateID As Long = typConnection.dbcConnector.Identity

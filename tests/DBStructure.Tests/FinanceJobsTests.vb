@@ -255,7 +255,7 @@ Partial Public Class FinanceJobsTests
     <Fact>
     Public Sub ReceivedPurchaseOrderLineGetsALabelPerStorageUnitOfEachBatch()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lReceiptedID As Long = AddParam(typConnection, "PURCHASE_ORDER_STATUS", "RECEIPTED", 5)
+        Dim lReceiptedID As Long = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", ePurchaseOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1)
         ' Product NUT comes in cartons of 12; 30 of it were received in lot L9 against order PO0001.
         With typConnection.dbcConnector
             Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('NUT', 'Hex nut')"))

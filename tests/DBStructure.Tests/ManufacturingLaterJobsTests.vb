@@ -288,7 +288,6 @@ Partial Public Class ManufacturingLaterJobsTests
     <Fact>
     Public Sub BatchCardAnswersAreCorrectedAndAnAnswerTakenOff()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        QATests.SeedUserUpdateLogTypes(typConnection)
         Dim typLids As cls_QA_Question = QATests.SaveQuestion(typConnection, "LIDS"), typLabels As cls_QA_Question = QATests.SaveQuestion(typConnection, "LABELS")
         Dim typAnswer As New cls_FML_QAAnswer With {.ReferenceType = eQA_ReferenceType.BatchCardStart, .BatchCardID = 5, .ProductID = 6, .WorkCentreID = 7, .ShiftID = 8, .QuestionSetID = 3, .AnswerDate = #3/2/2027 7:00:00 AM#}
         Assert.True(clsFMLQAAnswer.InsertFML_QAAnswer(typAnswer, typConnection))

@@ -83,18 +83,9 @@ Public Class QATests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The parameters the user update log looks its reference and update types up in.</summary>
-    Friend Shared Sub SeedUserUpdateLogTypes(typConnection As clsConnectionVars)
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QA_ANSWERS", eUserUpdateReferenceType.FML_QA_AnswersHeader)
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QA_ANSWERS_LINE", eUserUpdateReferenceType.FML_QA_AnswersLine)
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_TYPE", "CREATED", eUserUpdateType.Created)
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_TYPE", "SUPERVISOR", eUserUpdateType.SupervisorSaved)
-    End Sub
-
     <Fact>
     Public Sub BatchCardAnswersAreSavedWithTheirLinesAndLogged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedUserUpdateLogTypes(typConnection)
         Dim typLids As cls_QA_Question = SaveQuestion(typConnection, "LIDS")
         Dim typAnswer As New cls_FML_QAAnswer With {.ReferenceType = eQA_ReferenceType.BatchCardStart, .BatchCardID = 5, .ProductID = 6, .WorkCentreID = 7, .ShiftID = 8,
                                                    .QuestionSetID = 3, .AnswerDate = #3/2/2027 7:00:00 AM#, .SupervisorSignID = 12}
@@ -191,9 +182,6 @@ Public Class QATests
     Public Sub PositiveReleaseIsSavedAndReleased()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_POSITIVE_RELEASE", eUserUpdateReferenceType.FML_QA_PositiveReleaseHeader)
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_TYPE", "CREATED", eUserUpdateType.Created)
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_TYPE", "SAVED", eUserUpdateType.UpdateSaved)
         Dim typRelease As New cls_FML_PositiveReleaseHeader With {.ProductID = lPaint, .SerialBatch = "B0001", .MfgDate = #3/1/2027#, .UseByDate = #3/1/2029#, .CustomerOrderNo = "PO-77"}
 
         Assert.True(clsFMLPositiveReleaseHeader.InsertFML_PositiveReleaseHeader(typRelease, typConnection))
@@ -254,9 +242,6 @@ Public Class QATests
     <Fact>
     Public Sub IntervalRecordKeepsEachLinesReadingsAndIsLogged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QC_INTERVAL", eUserUpdateReferenceType.FML_QC_IntervalHeader)
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QC_INTERVAL_LINE", eUserUpdateReferenceType.FML_QC_IntervalLine)
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_TYPE", "CREATED", eUserUpdateType.Created)
         Dim typTemperature As cls_QA_Question = SaveQuestion(typConnection, "TEMP")
         Dim typRecord As New cls_FML_QCIntervalRecord With {.WorkCentreID = 4, .ShiftID = 2, .BatchCardID = 9, .QuestionSetID = 3, .AnswerDate = #3/2/2027#,
                                                            .IntervalStartTime = #3/2/2027 6:00:00 AM#, .IntervalMinutes = 30, .NumberOfIntervals = 16}

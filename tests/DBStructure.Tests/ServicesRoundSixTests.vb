@@ -33,14 +33,6 @@ Public Class ServicesRoundSixTests
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
     End Sub
 
-    ''' <summary>Signs in under the company, and adds a print format parameter, a section a (Code, layout) pair.</summary>
-    Private Shared Sub AddPrintFormat(typConnection As clsConnectionVars, sFormat As String, ParamArray sSections() As String)
-        SignInUnderCompany(typConnection)
-        For i As Integer = 0 To sSections.Length - 1 Step 2
-            Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES (@p0, @p1, @p1, @p2, 20, 100, GETDATE())", sFormat, sSections(i), sSections(i + 1))
-        Next
-    End Sub
-
     ''' <summary>A consignment for the debtor from the sender, saved and numbered through the class's own call; returns it.</summary>
     Private Shared Function AddConsignment(typConnection As clsConnectionVars, lDebtorID As Long, lSenderID As Long) As cls_TMS_Consignment
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .DebtorID = lDebtorID, .SenderID = lSenderID, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders",

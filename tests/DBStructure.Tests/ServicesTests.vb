@@ -67,7 +67,6 @@ Public Class ServicesTests
     Public Sub ReservationIsLoggedAndOverlappingBookingsOfTheRecordClash()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         Dim dbc = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('RMS_RESSTATUS', 'ACTIVE', 'Active', 1, 1), ('RMS_RESSTATUS', 'OUT', 'Signed out', 2, 1)"))
         Dim lActiveID As Long = CLng(clsRMS_ReservationStatusVar.GetValue(eRMS_ReservationStatus.Active, typConnection))
         Dim lSignedOutID As Long = CLng(clsRMS_ReservationStatusVar.GetValue(eRMS_ReservationStatus.SignedOut, typConnection))
         Dim typReservation As New cls_RMS_Reservations With {.RecordID = 42, .FromDate = #2026-05-10#, .ToDate = #2026-05-12#,

@@ -73,9 +73,9 @@ Public Class SharedClassJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "DELIVERY", 0)
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'EXCLUDE_WEEKENDS', 'Exclude weekends', @p0, 1)", lGroupID)
-        Dim lYesID As Long = TestDatabase.AddParam(typConnection, "YESNO", "YES", 1)
-        Dim lNoID As Long = TestDatabase.AddParam(typConnection, "YESNO", "NO", 0)
-        Dim typPreference As New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "EXCLUDE_WEEKENDS", .DefaultID = lYesID, .DefaultCode = "YES"}
+        Dim lYesID As Long = clsYesNoVar.Yes(typConnection)
+        Dim lNoID As Long = clsYesNoVar.No(typConnection)
+        Dim typPreference As New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "EXCLUDE_WEEKENDS", .DefaultID = lYesID, .DefaultCode = "Y"}
 
         Assert.True(clsClientPreferences.InsertClientPreferences(typPreference, typConnection))
         Dim typRead As cls_ClientPreferences = clsClientPreferences.GetClientPreferences(" WHERE [FieldName] = 'EXCLUDE_WEEKENDS'", typConnection)

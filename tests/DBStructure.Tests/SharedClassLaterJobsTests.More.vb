@@ -123,8 +123,8 @@ Partial Public Class SharedClassLaterJobsTests
     Public Sub TheInstalledModulesAreListedAsActiveOrNot()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "MODULES_INSTALLED", 0)
-        Dim lYesID As Long = TestDatabase.AddParam(typConnection, "YESNO", "YES", DBConnector.YesNoType.Yes)
-        Dim lNoID As Long = TestDatabase.AddParam(typConnection, "YESNO", "NO", DBConnector.YesNoType.No)
+        Dim lYesID As Long = clsYesNoVar.Yes(typConnection)
+        Dim lNoID As Long = clsYesNoVar.No(typConnection)
         Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "icsTransport", .DefaultID = lYesID}, typConnection))
         Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = "icsCRM", .DefaultID = lNoID}, typConnection))
 
@@ -156,8 +156,6 @@ Partial Public Class SharedClassLaterJobsTests
     <Fact>
     Public Sub AnIntervalReadingIsCorrectedAndTheRecordSignedOffAndBothAreLogged()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QC_INTERVAL", eUserUpdateReferenceType.FML_QC_IntervalHeader)
-        TestDatabase.AddParam(typConnection, "USER_UPDATE_LOG_REF_TYPE", "FML_QC_INTERVAL_LINE", eUserUpdateReferenceType.FML_QC_IntervalLine)
         Dim typRecord As New cls_FML_QCIntervalRecord With {.WorkCentreID = 4, .ShiftID = 2, .BatchCardID = 9, .QuestionSetID = 3, .AnswerDate = #3/2/2027#,
                                                            .IntervalStartTime = #3/2/2027 6:00:00 AM#, .IntervalMinutes = 30, .NumberOfIntervals = 16}
         Assert.True(clsQCIntervalRecord.InsertFML_QCIntervalRecord(typRecord, typConnection))

@@ -305,7 +305,7 @@ Public Class StockTests
         Dim lIDs() As Long = SeedTenUngraded(typConnection)
         With typConnection.dbcConnector
             Dim colOrder As New Hashtable From {{"@ProductID", lIDs(2)}, {"@WarehouseID", lIDs(0)}, {"@Day2", Today.AddDays(2)}, {"@Day3", Today.AddDays(3)},
-                {"@StatusID", TestDatabase.AddParam(typConnection, "PURCHASE_ORDER_STATUS", "ENTERED", ePurchaseOrderStatus.Entered)}}
+                {"@StatusID", clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", ePurchaseOrderStatus.Entered, ManageParameters.ReturnTypes.NumField1)}}
             Assert.True(.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [WarehouseID], [DeliveryDate]) VALUES ('S1', @WarehouseID, @Day3)", colOrder))
             colOrder("@OrderID") = .Identity
             Assert.True(.ExecSQL("INSERT INTO [SalesOrderLine] ([SalesOrderID], [ProductID], [WarehouseID], [SOHQtyOrdered], [SOHQtyShipped]) VALUES (@OrderID, @ProductID, @WarehouseID, 9, 1)", colOrder))
