@@ -14950,7 +14950,7 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], 
 GO
 -- The transport invoice (clsTMSInvoicePrint, and clsTMSInvoicePrint_Detail.PrintInvoice): its number, date and
 -- customer, under each consignment a row a line and charge with the consignment's total, the summary and
--- remittance slip, and the invoice total; a credit note (first line's NumField7 2) its credited consignments.
+-- remittance slip, and the invoice total; a credit note (first line's NumField7 2) its credited consignments and summary.
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [NumField2], [LastUpdated]) VALUES
 ('INVOICE_PRINTING_FORMAT', 'DocumentHeader', 'Invoice header', '<REPORT><HEADER><LABEL X="10" Y="10">Tax invoice</LABEL><LABEL X="150" Y="10">%InvoiceNo%</LABEL><LABEL X="150" Y="16">%InvoiceDate% %AccountNo%</LABEL><LABEL X="150" Y="22">%CreditInvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL></HEADER>', 50, 297, GETDATE()),
 ('INVOICE_PRINTING_FORMAT', 'CreditDocumentHeader', 'Credit note header', '<REPORT><HEADER><LABEL X="10" Y="10">Credit note</LABEL><LABEL X="150" Y="10">%InvoiceNo%</LABEL><LABEL X="150" Y="16">%InvoiceDate% %AccountNo%</LABEL><LABEL X="150" Y="22">%CreditInvoiceNo%</LABEL><LABEL X="10" Y="22">%CustName%</LABEL></HEADER>', 50, 297, GETDATE()),
@@ -14964,6 +14964,7 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], 
 ('INVOICE_PRINTING_FORMAT', 'CreditLineDetail', 'Credit line', '<BODY><LABEL X="50" Y="%LineY3%">%ChargeDetails%</LABEL><LABEL X="170" Y="%LineY3%">%ChargeAmount%</LABEL></BODY>', 6, NULL, GETDATE()),
 ('INVOICE_PRINTING_FORMAT', 'CreditNoteFooter', 'Credit total', '<BODY><LABEL X="130" Y="%LineY3%">Total</LABEL><LABEL X="170" Y="%LineY3%">%TotalAmount%</LABEL></BODY>', 8, NULL, GETDATE()),
 ('INVOICE_PRINTING_FORMAT', 'SummaryDetails', 'Invoice summary', '<BODY><LABEL X="120" Y="%LineY2%">GST %TotalGST%</LABEL><LABEL X="120" Y="%LineY5%">Total %WeekTrading%</LABEL></BODY>', 15, NULL, GETDATE()),
+('INVOICE_PRINTING_FORMAT', 'CreditSummaryDetails', 'Credit note summary', '<BODY><LABEL X="120" Y="%LineY2%">GST %TotalGST%</LABEL><LABEL X="120" Y="%LineY5%">Credit %WeekTrading%</LABEL></BODY>', 15, NULL, GETDATE()),
 ('INVOICE_PRINTING_FORMAT', 'RemittanceDetails', 'Remittance', '<BODY><LABEL X="10" Y="%LineY12%">Remittance %InvoiceNo% %AccountNo%</LABEL><LABEL X="120" Y="%LineY13%">Due %TotalDue%</LABEL></BODY>', 20, NULL, GETDATE()),
 ('INVOICE_PRINTING_FORMAT', 'PageFooter', 'Page footer', '<FOOTER><LABEL X="150" Y="272">continued</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE()),
 ('INVOICE_PRINTING_FORMAT', 'DocumentFooter', 'Invoice footer', '<FOOTER><LABEL X="120" Y="272">Total %TotalAmt%</LABEL><LABEL X="10" Y="285">%PageNo%/%NumPages%</LABEL></FOOTER></REPORT>', 30, NULL, GETDATE())

@@ -97,7 +97,7 @@ Public Class PrintLayoutsOrdersFinanceTests
         Directory.Delete(sFolder, True)
     End Sub
 
-    ''' <summary>A freight credit note (its line of kind 2) prints from the credit sections of the shipped invoice layout.</summary>
+    ''' <summary>A freight credit note (its line of kind 2) prints from the credit sections of the shipped invoice layout, its summary too.</summary>
     <Fact>
     Public Sub AFreightCreditNotePrintsFromItsCreditSections()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -115,7 +115,10 @@ Public Class PrintLayoutsOrdersFinanceTests
         Assert.True(clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoiceToPDF(typCredit.ID, sFolder, "CR.pdf", typConnection))
 
         Assert.Null(Print_Preview.PrintPreview.ErrorException)
-        Assert.True(PrintedPage.HasInk(Assert.Single(PrintedPage.PdfPages(sFolder & "CR.pdf")), 150, 10, 50, 7))
+        Dim bmpPage As Bitmap = Assert.Single(PrintedPage.PdfPages(sFolder & "CR.pdf"))
+        Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 50, 7))
+        ' The credit note's summary (CreditSummaryDetails) gives the amount credited under the credited consignment's total.
+        Assert.True(PrintedPage.HasInk(bmpPage, 128, 79, 8, 5))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
