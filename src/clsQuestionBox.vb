@@ -24,7 +24,7 @@ Public Class clsQuestionBox
             ' form is centred instead.
             If frmBox.lblMessage.Right > frmBox.MinFormWidth - 25 Then
                 If frmBox.lblMessage.Width > frmBox.MaxFormWidth - 25 Then
-                    Dim iHeight As Integer = ((Int(frmBox.lblMessage.Width / frmBox.MaxFormWidth - 25) + 1) * 20)
+                    Dim iHeight As Integer = ((Int(frmBox.lblMessage.Width / (frmBox.MaxFormWidth - 25)) + 1) * 20)
                     frmBox.lblMessage.AutoSize = False
                     frmBox.lblMessage.Width = frmBox.MaxFormWidth - 25
                     frmBox.lblMessage.Height = iHeight

@@ -67,6 +67,7 @@ Public Class CodeListsTransportWarehouseManufacturingTests
     <InlineData("FATIGUE_SCHEME", GetType(eFatigueScheme), False, False, "")>
     <InlineData("ICS_FIELD", GetType(eICSField), True, False, "")>
     <InlineData("ICS_FORMS_TYPE", GetType(enumICSFormsType), True, False, "Unknown")>
+    <InlineData("IMPORT_TEMPLATE_COLUMN_TYPE", GetType(clsImport.enumImportTemplateColumnType), False, False, "")>
     <InlineData("INTERVAL", GetType(EnumIntervalType), False, False, "")>
     <InlineData("INVOICE_RECORD_TYPE", GetType(eInvoiceRecordType), False, False, "All")>
     <InlineData("MANIFEST_STATUS", GetType(e_ManifestStatus), True, True, "")>
@@ -82,6 +83,7 @@ Public Class CodeListsTransportWarehouseManufacturingTests
     <InlineData("SERVICE_CHARGE_STATUS", GetType(e_ServiceChargeStatus), False, False, "")>
     <InlineData("SERVICE_CREDIT_STATUS", GetType(e_ServiceCreditStatus), False, False, "")>
     <InlineData("STOCKTAKE_STATUS", GetType(eStocktakeStatus), True, False, "")>
+    <InlineData("STOCK_ORDER_STATUS", GetType(StockOrderStatus), True, False, "")>
     <InlineData("STORAGE_CALC_TYPE", GetType(eStorageCalcType), False, False, "")>
     <InlineData("SUBCONTRACTOR_PAYMENT_STATUS", GetType(eSubcontractorPaymentStatus), False, False, "")>
     <InlineData("SUBCONTRACTOR_WORKING_TYPE", GetType(eSubcontractorWorkingType), False, False, "")>

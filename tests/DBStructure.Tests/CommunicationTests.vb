@@ -143,13 +143,6 @@ Public Class CommunicationTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>Adds one row of a parameter list whose NumField1 holds the enum value, and returns its ID.</summary>
-    Private Shared Function AddEnumParam(typConnection As clsConnectionVars, sParam As String, sCode As String, iEnum As Integer) As Long
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES (@Param, @Code, @Code, @Enum)",
-                                                       New Hashtable From {{"@Param", sParam}, {"@Code", sCode}, {"@Enum", iEnum}}))
-        Return typConnection.dbcConnector.Identity
-    End Function
-
     <Fact>
     Public Sub InvoiceMailIsQueuedAsANumberedHeaderWithOneLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
@@ -188,14 +181,13 @@ Public Class CommunicationTests
     End Sub
 
     ''' <summary>
-    ''' An IMS product import template: on the shipped destination type row and product code column type, with the
-    ''' short description's column type (which the schema doesn't ship) and the two template fields that map the file
-    ''' columns Code and Name to them.
+    ''' An IMS product import template: on the shipped destination type row and the shipped product code and short
+    ''' description column types, with the two template fields that map the file columns Code and Name to them.
     ''' </summary>
     Friend Shared Function AddProductImportTemplate(typConnection As clsConnectionVars) As Long
         Dim lDestinationID = clsParamVar.GetID(typConnection, "IMPORT_GENERAL_DESTINATION_TYPE", clsImport.enumImportGenDestinationType.IMS_Product, ManageParameters.ReturnTypes.NumField9)
         Dim lCodeTypeID = clsParamVar.GetID(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", clsImport.enumImportTemplateColumnType.ProductCode, ManageParameters.ReturnTypes.NumField1)
-        Dim lDescTypeID = AddEnumParam(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", "PRODUCT_SHORT_DESC", clsImport.enumImportTemplateColumnType.ProductShortDesc)
+        Dim lDescTypeID = clsParamVar.GetID(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", clsImport.enumImportTemplateColumnType.ProductShortDesc, ManageParameters.ReturnTypes.NumField1)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('IMPORT_TEMPLATE_NAMES', 'PRODUCTS', 'Products', @Destination)", New Hashtable From {{"@Destination", lDestinationID}}))
         Dim lTemplateID As Long = typConnection.dbcConnector.Identity
         For Each kvp In {New KeyValuePair(Of String, Long)("Code", lCodeTypeID), New KeyValuePair(Of String, Long)("Name", lDescTypeID)}

@@ -102,7 +102,7 @@ Public Class OfficeProgramTests
                 Dim fncRows = Function(sSheet As String) Enumerable.Range(0, iwbSaved.GetSheet(sSheet).LastRowNum + 1).Select(Function(r) String.Join("|", iwbSaved.GetSheet(sSheet).GetRow(r).Cells.Select(Function(c) c.StringCellValue))).ToArray()
                 Assert.Equal({"Sample template", "Column definitions"}, Enumerable.Range(0, iwbSaved.NumberOfSheets).Select(Function(i) iwbSaved.GetSheetName(i)).ToArray())
                 Assert.Equal({"Code|Name"}, fncRows("Sample template"))
-                Assert.Equal({"Column name|Column Type Description|Column ICS Description", "Code|ProductCode|CODE", "Name|PRODUCT_SHORT_DESC|NAME"}, fncRows("Column definitions"))
+                Assert.Equal({"Column name|Column Type Description|Column ICS Description", "Code|ProductCode|CODE", "Name|ProductShortDesc|NAME"}, fncRows("Column definitions"))
                 ' The headers are bold.
                 Assert.True(iwbSaved.GetSheet("Sample template").GetRow(0).GetCell(1).CellStyle.GetFont(iwbSaved).IsBold)
             End Using

@@ -254,7 +254,6 @@ Public Class ServerQueueTests
     ''' (placeholder ID -5, a line the order did not have). Returns the order's ID (-5 for a new one).
     ''' </summary>
     Private Shared Function QueueStockReceipt(ByVal typConnection As clsConnectionVars, ByVal lCartonID As Long, ByVal iAction As Integer, ByVal bNew As Boolean) As Long
-        TestDatabase.AddParam(typConnection, "STOCK_ORDER_STATUS", "RCI", StockOrderStatus.ReceiptedInternally)
         Dim lOrderID As Long = -5
         Dim lLineID As Long = 0
         If Not bNew Then
