@@ -20,15 +20,17 @@ Public Class DialogTests
             frmProducts.ConnectionObject = typConnection
             frmProducts.UpdateProducts = dtvProducts
             frmProducts.Show()
-            ' As the user does: untick the first product shown, then Save.
-            Dim dtvShown As DataView = CType(CType(frmProducts.Controls("grdProducts"), DevExpress.XtraGrid.GridControl).DataSource, DataView)
-            dtvShown(0)("Selected") = 0
+            ' The products are shown, each with its tick; as the user does: clear the first tick, then Save.
+            Dim dgvShown As DataGridView = frmProducts.Controls("grdProducts").Controls.OfType(Of DataGridView)().Single()
+            Assert.Equal({"True BOLT ACME", "True WIDGET ACME"}, dgvShown.Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join(" ", r.Cells.Cast(Of DataGridViewCell).Select(Function(c) c.FormattedValue))).ToArray())
+            dgvShown.CurrentCell = dgvShown.Rows(0).Cells("Selected")
+            dgvShown.Rows(0).Cells("Selected").Value = CType(dgvShown.Columns("Selected"), DataGridViewCheckBoxColumn).FalseValue
             CType(frmProducts.Controls("btnSave"), Button).PerformClick()
 
             ' The caller's rows stay as they were; the dialog hands back its sorted copy.
             Assert.Equal(Windows.Forms.DialogResult.OK, frmProducts.DialogResult)
             Assert.Equal({"BOLT", "WIDGET"}, frmProducts.UpdateProducts.Cast(Of DataRowView).Select(Function(r) r("ProductCode").ToString).ToArray())
-            Assert.Equal(0, CInt(frmProducts.UpdateProducts(0)("Selected")))
+            Assert.Equal({"BOLT 0", "WIDGET 1"}, frmProducts.UpdateProducts.Cast(Of DataRowView).Select(Function(r) r("ProductCode").ToString & " " & r("Selected").ToString).ToArray())
             Assert.Equal(1, CInt(dtbProducts.Rows(1)("Selected")))
         End Using
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())

@@ -11,7 +11,7 @@ Public Class PrintJobsTests
         Return Regex.Matches(File.ReadAllText(sFile, System.Text.Encoding.GetEncoding(28591)), "/Type\s*/Page(?![s\w])").Count
     End Function
 
-    Private Shared Function NewFolder() As String
+    Friend Shared Function NewFolder() As String
         Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintJobsTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(sFolder)
         Return sFolder

@@ -41,8 +41,7 @@ Public Class PrintLayoutsOrdersFinanceTests
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5)
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [LongDescription] = 'White widget, boxed'"))
         Assert.True(typConnection.dbcConnector.ExecSQL("DELETE FROM [Param] WHERE [Param] = 'SALES_ORD_PRO_FORMA_PRINT_FORMAT' AND [Code] IN ('LineDetail', 'LineNotes')"))
-        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintLayoutsOrdersFinanceTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
-        Directory.CreateDirectory(sFolder)
+        Dim sFolder As String = PrintJobsTests.NewFolder()
         Dim bPrinted As Boolean
         ' The layout is read from this database, and kept for the process only as long as this test needs it.
         ForgetLayouts(GetType(clsSalesOrderProFormaInvoice), "_hstCustOrderFormats")
@@ -109,8 +108,7 @@ Public Class PrintLayoutsOrdersFinanceTests
                                                          .InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = -100, .LineID = 1, .Notes = "Damaged", .TextField8 = "CN000001", .NumField1 = typConsignment.ID, .NumField7 = 2}}}
         Assert.True(clsInvoice.SaveInvoice(typCredit, typConnection))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceSublines] ([InvoiceLineID], [LineID], [TextField5], [NumField1]) SELECT [ID], 1, 'Freight', -100 FROM [FMS_InvoiceLines]"))
-        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintLayoutsOrdersFinanceTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
-        Directory.CreateDirectory(sFolder)
+        Dim sFolder As String = PrintJobsTests.NewFolder()
 
         Assert.True(clsDebtorInvoicePrinting.ConsignmentInvoice.PrintInvoiceToPDF(typCredit.ID, sFolder, "CR.pdf", typConnection))
 
@@ -205,8 +203,7 @@ Public Class PrintLayoutsOrdersFinanceTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES ('D007', 'Acme Stores', 60)"))
         Dim lDebtorID As Long = typConnection.dbcConnector.Identity
         ProductTests.AddPreference(typConnection, "DEBTOR", "STATEMENT_INVOICEONLY", clsYesNoVar.Yes(typConnection))
-        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintLayoutsOrdersFinanceTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
-        Directory.CreateDirectory(sFolder)
+        Dim sFolder As String = PrintJobsTests.NewFolder()
 
         Dim bPrinted As Boolean
         ' The statement keeps the layout it read for the process, whichever kind: it reads this kind's from this database

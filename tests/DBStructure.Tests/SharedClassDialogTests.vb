@@ -124,6 +124,12 @@ Public Class SharedClassDialogTests
             ' The current time is put in with today's date.
             txtWhen.SetCurrentTimeToText()
             Assert.Equal(Today, txtWhen.GetDateOnly())
+            ' A time typed with am/pm is followed by its date.
+            txtWhen.Focus()
+            txtWhen.Text = "230pm120526"
+            txtNext.Focus()
+            Application.DoEvents()
+            Assert.Equal(#2026-05-12 02:30#, txtWhen.GetValue())
         End Using
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

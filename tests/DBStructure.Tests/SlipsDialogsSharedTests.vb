@@ -146,46 +146,6 @@ Public Class SlipsDialogsSharedTests
     End Sub
 
     <Fact>
-    Public Sub TheCostUpdatesProductsAreShownWithATickTheUserCanClear()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim dtbProducts As New DataTable
-        dtbProducts.Columns.Add("Selected", GetType(Integer))
-        dtbProducts.Columns.Add("ProductCode", GetType(String))
-        dtbProducts.Columns.Add("CustomerCode", GetType(String))
-        dtbProducts.Rows.Add(1, "WIDGET", "ACME")
-        dtbProducts.Rows.Add(1, "BOLT", "ACME")
-
-        Using frmProducts As New frmCostUpdatePromptProd With {.ConnectionObject = typConnection, .UpdateProducts = New DataView(dtbProducts)}
-            frmProducts.Show()
-            Dim dgvShown As DataGridView = frmProducts.Controls("grdProducts").Controls.OfType(Of DataGridView)().Single()
-            Assert.Equal({"True BOLT ACME", "True WIDGET ACME"}, dgvShown.Rows.Cast(Of DataGridViewRow).Select(Function(r) String.Join(" ", r.Cells.Cast(Of DataGridViewCell).Select(Function(c) c.FormattedValue))).ToArray())
-            ' As the user does: clear the first tick, then Save.
-            dgvShown.CurrentCell = dgvShown.Rows(0).Cells("Selected")
-            dgvShown.Rows(0).Cells("Selected").Value = CType(dgvShown.Columns("Selected"), DataGridViewCheckBoxColumn).FalseValue
-            CType(frmProducts.Controls("btnSave"), Button).PerformClick()
-            Assert.Equal({"BOLT 0", "WIDGET 1"}, frmProducts.UpdateProducts.Cast(Of DataRowView).Select(Function(r) r("ProductCode").ToString & " " & r("Selected").ToString).ToArray())
-        End Using
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
-    <Fact>
-    Public Sub ATimeTypedWithPmAndADateIsReadBackOnThatDate()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Using frmEntry As New Form
-            Dim txtWhen As New DateTimeTextBox With {.ConnectionObject = typConnection}
-            Dim txtNext As New TextBox With {.Top = 40}
-            frmEntry.Controls.AddRange({txtWhen, txtNext})
-            frmEntry.Show()
-            txtWhen.Focus()
-            txtWhen.Text = "230pm120526"
-            txtNext.Focus()
-            Application.DoEvents()
-            Assert.Equal(#2026-05-12 02:30#, txtWhen.GetValue())
-        End Using
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
-    <Fact>
     Public Sub ACostChangeOfAnUnusedRawMaterialOffersItToNoCustomer()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs As New Dictionary(Of String, Long)
