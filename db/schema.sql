@@ -15121,7 +15121,7 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], 
 ('MANIFEST_PRINT_FORMAT', 'DangerousGoodsDecLocalHeader', 'Local DG declaration header', '<REPORT WIDTH="297" HEIGHT="210"><HEADER><LABEL X="10" Y="10">DG declaration %FromDepotName% - %ToDepotName%</LABEL><LABEL X="230" Y="10">%ManifestNumber%</LABEL><LABEL X="230" Y="16">%DateEntered% %PageNo%/%NumPages%</LABEL></HEADER>', 30, NULL, GETDATE()),
 ('MANIFEST_PRINT_FORMAT', 'DangerousGoodsLine', 'DG line', '<BODY><LABEL X="10" Y="%LineY1%">%UNIDNumber% %ProperShippingDesc% %Class% %PackagingGroup%</LABEL><LABEL X="150" Y="%LineY1%">%PackageType% %NumPackages% %TotalQuantity%</LABEL><LABEL X="240" Y="%LineY1%">%ConNoteNumber%</LABEL></BODY>', 6, NULL, GETDATE()),
 ('MANIFEST_PRINT_FORMAT', 'DangerousGoodsDecTotalQty', 'DG weights', '<BODY><LABEL X="150" Y="%LineYF1%">%TotalWeightKG% %TotalWeightLT%</LABEL></BODY>', 10, NULL, GETDATE()),
-('MANIFEST_PRINT_FORMAT', 'DangerousGoodsDecFooter', 'DG footer', '<FOOTER><LABEL X="10" Y="200">%PrintedBy% %PrintWhen%</LABEL></FOOTER></REPORT>', 10, NULL, GETDATE())
+('MANIFEST_PRINT_FORMAT', 'DangerousGoodsDecFooter', 'DG footer', '<FOOTER></FOOTER></REPORT>', 10, NULL, GETDATE())
 GO
 -- The driver's tally sheet of a local manifest (clsPrintManifestTallySheet): the manifest's number, date, driver and runs, a row an
 -- account customer's and a COD customer's consignment.
@@ -16102,11 +16102,11 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUE
     ('UOM_TYPE', 'LINE', 'Line', 12, '12'), ('UOM_TYPE', 'COUNT', 'Count', 13, '13'), ('UOM_TYPE', 'KILOLITRES', 'Kilolitres', 14, '14'),
     ('UOM_TYPE', 'TONNE', 'Tonne', 15, '15'), ('UOM_TYPE', 'BASE', 'Base', 16, '16'), ('UOM_TYPE', 'SHIPMENT', 'Shipment', 17, '17')
 GO
--- VEHICLE_STATUS (eFleetStatus): clsVehicleStatusVar and clsFleet by NumField1, clsTMS_Manifest by Value.
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value]) VALUES ('VEHICLE_STATUS', 'PURCHASE', 'Purchase', 0, '0'),
-    ('VEHICLE_STATUS', 'AVAILABLE', 'Available', 1, '1'), ('VEHICLE_STATUS', 'RESERVED', 'Reserved', 2, '2'),
-    ('VEHICLE_STATUS', 'UNAVAILABLE', 'Unavailable', 3, '3'), ('VEHICLE_STATUS', 'REPAIR', 'Repair', 4, '4'),
-    ('VEHICLE_STATUS', 'STOLEN', 'Stolen', 6, '6'), ('VEHICLE_STATUS', 'RETIRED', 'Retired', 8, '8'), ('VEHICLE_STATUS', 'SOLD', 'Sold', 9, '9')
+-- VEHICLE_STATUS (eFleetStatus): clsVehicleStatusVar and clsFleet by NumField1, clsTMS_Manifest by Value; clsImport's fuel import matches vehicles of NumField1 1 to 4 with FlagField1 0.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES ('VEHICLE_STATUS', 'PURCHASE', 'Purchase', 0, '0', 0),
+    ('VEHICLE_STATUS', 'AVAILABLE', 'Available', 1, '1', 0), ('VEHICLE_STATUS', 'RESERVED', 'Reserved', 2, '2', 0),
+    ('VEHICLE_STATUS', 'UNAVAILABLE', 'Unavailable', 3, '3', 0), ('VEHICLE_STATUS', 'REPAIR', 'Repair', 4, '4', 0),
+    ('VEHICLE_STATUS', 'STOLEN', 'Stolen', 6, '6', 0), ('VEHICLE_STATUS', 'RETIRED', 'Retired', 8, '8', 0), ('VEHICLE_STATUS', 'SOLD', 'Sold', 9, '9', 0)
 GO
 -- WELNEVIK_REGISTER_STATUS (eWELNEVIKRegisterStatus): clsWELNEVIKRegisterStatusVar by NumField1.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('WELNEVIK_REGISTER_STATUS', 'CREATED', 'Created', 0),
@@ -16829,6 +16829,10 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [Flag
     ('SUPPORT_FIN_STATUS', 'READY_TO_INVOICE', 'Ready to invoice', 3, '3', 0),
     ('SUPPORT_FIN_STATUS', 'INVOICED_COMPLETED', 'Invoiced completed', 4, '4', 0),
     ('SUPPORT_FIN_STATUS', 'CANCELLED', 'Cancelled', 5, '5', 0)
+GO
+-- FUEL_TRANSACTION_STATUS (eFuelTransactionStatus): clsImport's fuel import by NumField1 (-1 cancelled, 2 for the imported transactions), clsFuelTransaction.PopulateStatus by ID.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('FUEL_TRANSACTION_STATUS', 'CANCELLED', 'Cancelled', -1),
+    ('FUEL_TRANSACTION_STATUS', 'ENTERED', 'Entered', 1), ('FUEL_TRANSACTION_STATUS', 'RECONCILED', 'Reconciled', 2)
 GO
 
 -- ==== End of the schema ====

@@ -65,6 +65,7 @@ Public Class CodeListsTransportWarehouseManufacturingTests
     <InlineData("EXPORT_MAILING_TYPE", GetType(EnumEmailAndExportType), False, False, "Unknown")>
     <InlineData("FATIGUE_REASON", GetType(eFatigueReason), False, False, "Unknown")>
     <InlineData("FATIGUE_SCHEME", GetType(eFatigueScheme), False, False, "")>
+    <InlineData("FUEL_TRANSACTION_STATUS", GetType(eFuelTransactionStatus), False, False, "")>
     <InlineData("ICS_FIELD", GetType(eICSField), True, False, "")>
     <InlineData("ICS_FORMS_TYPE", GetType(enumICSFormsType), True, False, "Unknown")>
     <InlineData("IMPORT_TEMPLATE_COLUMN_TYPE", GetType(clsImport.enumImportTemplateColumnType), False, False, "")>

@@ -103,8 +103,8 @@ Public Class FleetMoreJobsTests
         Dim lManualID As Long = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", eOdomReadingType.OdometerInstall, ManageParameters.ReturnTypes.NumField1)
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
         Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
-        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "FUEL_TRANSACTION_STATUS", "ENTERED", 1)
-        Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "FUEL_TRANSACTION_STATUS", "CANCELLED", 2)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "FUEL_TRANSACTION_STATUS", eFuelTransactionStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "FUEL_TRANSACTION_STATUS", eFuelTransactionStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
         Dim typFirst As New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(1), .IndicatedOdomKms = 1500, .ActualOdomKms = 1500, .Litres = 50, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}
         Assert.True(clsFuelTransaction.InsertTMS_FuelTransaction(typFirst, typConnection))
         Dim typSecond As New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(2), .IndicatedOdomKms = 2000, .ActualOdomKms = 2000, .Litres = 40, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}

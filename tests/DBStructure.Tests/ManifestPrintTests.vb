@@ -78,6 +78,8 @@ Public Class ManifestPrintTests
         Assert.True(iTins > 0 AndAlso iDrums > iTins, sPage)
         Assert.DoesNotContain("Cartons", sPage)
         Assert.Contains(">" & Num(50) & " Kg " & Num(200) & " Lt<", sPage)
+        ' The footer holds no field its code leaves unfilled (%PrintedBy%, %PrintWhen%).
+        Assert.DoesNotContain("%Print", sPage)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

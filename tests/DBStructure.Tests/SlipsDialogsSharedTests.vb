@@ -222,4 +222,33 @@ Public Class SlipsDialogsSharedTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A fuel card file imported (clsImport's fuel transactions) is saved as transactions of the shipped imported status (FUEL_TRANSACTION_STATUS NumField1 2), checked against the shipped cancelled one (-1).</summary>
+    <Fact>
+    Public Sub AFuelCardFileIsImportedAsTransactionsOfTheShippedStatus()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The client's ledger has no creditor tax account, so the import raises no creditor invoice: the transactions alone are saved.
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
+        TestDatabase.AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", TestDatabase.AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
+        Dim lManualID As Long = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", eOdomReadingType.OdometerInstall, ManageParameters.ReturnTypes.NumField1)
+        Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID,
+                                            .FleetStatusID = CLng(clsVehicleStatusVar.GetValue(eFleetStatus.Available, typConnection)), .GL_AccountID = 1, .GL_CostCentreID = 1, .GL_Location = 1}
+        Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
+        Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "FuelCard-" & Guid.NewGuid().ToString("N") & ".csv")
+        IO.File.WriteAllText(sFile, "Vehicle Registration,Transaction Date,Transaction Time,Product Code,Odometer,CPL Price,Litres,Amount $ Incl. GST,Product GST,Site Name,Transaction Fee Incl. GST" & vbCrLf &
+                                    "ABC123,260301,930,DSL,1500,150,40,60,5.45,Depot,0" & vbCrLf)
+
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.TMS_FuelTransactions, typConnection)
+            Assert.True(objImport.LoadInputFile(sFile))
+            Dim grdImported As New ICSGrid.XtraDBGrid
+            objImport.DisplayInGrid(grdImported)
+            Assert.True(objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView)))
+            Assert.True(objImport.SaveImportedTable(True))
+        End Using
+        IO.File.Delete(sFile)
+
+        Dim typRead As cls_TMS_FuelTransaction = clsFuelTransaction.GetTMS_FuelTransaction(" WHERE [FleetID] = " & typFleet.ID, typConnection)
+        Assert.Equal("RECONCILED 40", typRead._StatusCode & " " & typRead.Litres)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class

@@ -257,8 +257,8 @@ Public Class TransportTests
         Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
         Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
         ' The caller gives each transaction its status and the cancelled status that earlier fills are checked against.
-        Dim lEnteredID As Long = TestDatabase.AddParam(typConnection, "FUEL_TRANSACTION_STATUS", "ENTERED", 1)
-        Dim lCancelledID As Long = TestDatabase.AddParam(typConnection, "FUEL_TRANSACTION_STATUS", "CANCELLED", 2)
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "FUEL_TRANSACTION_STATUS", eFuelTransactionStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "FUEL_TRANSACTION_STATUS", eFuelTransactionStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
 
         Assert.True(clsFuelTransaction.InsertTMS_FuelTransaction(New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(1), .IndicatedOdomKms = 1500, .ActualOdomKms = 1500, .Litres = 50, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}, typConnection))
         Dim typSecond As New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(2), .IndicatedOdomKms = 2000, .ActualOdomKms = 2000, .Litres = 40, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}
