@@ -16830,5 +16830,27 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [Flag
     ('SUPPORT_FIN_STATUS', 'INVOICED_COMPLETED', 'Invoiced completed', 4, '4', 0),
     ('SUPPORT_FIN_STATUS', 'CANCELLED', 'Cancelled', 5, '5', 0)
 GO
+-- STOCK_DISTRIBUTION_DOC_TYPE (eStockDistributionType): clsDistributions_Inventory, which keys a row by NumField1, tags a
+-- journal's details with NumField3 (the DocumentTypeID CancelJournal joins back on) and gives the journal NumField4's
+-- JOURNAL_TYPE row (the general journal); NumField2, the GL matrix of the type's account, is the site's.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [NumField3], [Value], [FlagField1]) VALUES
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'SALESORDERTRANSFER', 'Sales order transfer', 2, 0, 2, '2', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'PURCHASEORDERRECEIVED', 'Purchase order received', 3, 0, 3, '3', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'PURCHASEORDERTRANSFER', 'Purchase order transfer', 4, 0, 4, '4', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'STOCKREVALUATION', 'Stock revaluation', 5, 0, 5, '5', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'SALESINVOICE', 'Sales invoice', 6, 0, 6, '6', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'PURCHASECREDIT', 'Purchase credit', 8, 0, 8, '8', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'PURCHASEREVAL', 'Purchase reval', 9, 0, 9, '9', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'PURCHASEORDERINVOICED', 'Purchase order invoiced', 10, 0, 10, '10', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'OTHERISSUE', 'Other issue', 11, 0, 11, '11', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'OTHERRECEIPT', 'Other receipt', 12, 0, 12, '12', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'SALESRETURN', 'Sales return', 13, 0, 13, '13', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'STOCKTAKING', 'Stock taking', 14, 0, 14, '14', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'STOCKMOVEMENT', 'Stock movement', 15, 0, 15, '15', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'REVERSAL', 'Reversal', 23, 0, 23, '23', 0),
+    ('STOCK_DISTRIBUTION_DOC_TYPE', 'STOCKROLLBACK', 'Stock rollback', 24, 0, 24, '24', 0)
+GO
+UPDATE [Param] SET [NumField4] = (SELECT [J].[ID] FROM [Param] AS [J] WHERE [J].[Param] = 'JOURNAL_TYPE' AND [J].[NumField1] = 1) WHERE [Param] = 'STOCK_DISTRIBUTION_DOC_TYPE'
+GO
 
 -- ==== End of the schema ====

@@ -223,7 +223,7 @@ Public Class clsDistributions_Inventory
                 .GL_AccountID = lDistributionGLAccountID
                 .Amount += decDistribAmount
                 .DocumentRefID = rowDistribution("DocumentID")
-                .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                 .DocumentDate = rowDistribution("DocumentDate")
                 .GL_PeriodID = lGLPeriodID
                 .JournalHeaderID = lJournalHeaderID
@@ -287,7 +287,7 @@ Public Class clsDistributions_Inventory
                     .GL_LocationID = lGLLocationID
                     .GL_AccountID = lGLMatrixAccountID
                     .DocumentRefID = rowDistribution("DocumentID")
-                    .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                    .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                     .DocumentDate = rowDistribution("DocumentDate")
                     .GL_PeriodID = lGLPeriodID
                     .JournalHeaderID = lJournalHeaderID
@@ -388,7 +388,7 @@ Public Class clsDistributions_Inventory
                         .GL_AccountID = lDistributionGLAccountID
                         .Amount += decDistribAmount
                         .DocumentRefID = rowDistribution("DocumentID")
-                        .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                        .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                         .DocumentDate = rowDistribution("DocumentDate")
                         .GL_PeriodID = lGLPeriodID
                         .JournalHeaderID = lJournalHeaderID
@@ -433,7 +433,7 @@ Public Class clsDistributions_Inventory
                         .GL_AccountID = lGLMatrixAccountID
                         .Amount += decDistribAmount
                         .DocumentRefID = rowDistribution("DocumentID")
-                        .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                        .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                         .DocumentDate = rowDistribution("DocumentDate")
                         .GL_PeriodID = lGLPeriodID
                         .JournalHeaderID = lJournalHeaderID
@@ -476,7 +476,7 @@ Public Class clsDistributions_Inventory
                             .GL_AccountID = lGLMatrixAccountID
                             .Amount += decDistribAmount
                             .DocumentRefID = rowDistribution("DocumentID")
-                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                             .DocumentDate = rowDistribution("DocumentDate")
                             .GL_PeriodID = lGLPeriodID
                             .JournalHeaderID = lJournalHeaderID
@@ -540,7 +540,7 @@ Public Class clsDistributions_Inventory
                             .DocumentRefID = rowDistribution("DocumentID")
                             ' Tagged with the same document type as the repointed stock
                             ' record, which is the type CancelJournal joins on.
-                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, 10, ManageParameters.ReturnTypes.NumField1, False, False)
+                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, 10, ManageParameters.ReturnTypes.NumField3, False, False)
                             .DocumentDate = rowDistribution("DocumentDate")
                             .GL_PeriodID = lGLPeriodID
                             .JournalHeaderID = lJournalHeaderID
@@ -589,7 +589,7 @@ Public Class clsDistributions_Inventory
                             .GL_AccountID = lGLMatrixAccountID
                             .Amount += decDistribAmount
                             .DocumentRefID = rowDistribution("DocumentID")
-                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                             .DocumentDate = rowDistribution("DocumentDate")
                             .GL_PeriodID = lGLPeriodID
                             .JournalHeaderID = lJournalHeaderID
@@ -640,7 +640,7 @@ Public Class clsDistributions_Inventory
                             .GL_AccountID = lGLMatrixAccountID
                             .Amount += decDistribAmount
                             .DocumentRefID = rowDistribution("DocumentID")
-                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, 10, ManageParameters.ReturnTypes.NumField1, False, False)
+                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, 10, ManageParameters.ReturnTypes.NumField3, False, False)
                             .DocumentDate = rowDistribution("DocumentDate")
                             .GL_PeriodID = lGLPeriodID
                             .JournalHeaderID = lJournalHeaderID
@@ -681,7 +681,7 @@ Public Class clsDistributions_Inventory
                                 .GL_AccountID = lDistributionGLAccountID
                                 .Amount += decDistribAmount
                                 .DocumentRefID = rowDistribution("DocumentID")
-                                .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                                .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                                 .DocumentDate = rowDistribution("DocumentDate")
                                 .GL_PeriodID = lGLPeriodID
                                 .JournalHeaderID = lJournalHeaderID
@@ -725,7 +725,7 @@ Public Class clsDistributions_Inventory
                             .GL_AccountID = lDistributionGLAccountID
                             .Amount += decDistribAmount
                             .DocumentRefID = rowDistribution("DocumentID")
-                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                            .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                             .DocumentDate = rowDistribution("DocumentDate")
                             .GL_PeriodID = lGLPeriodID
                             .JournalHeaderID = lJournalHeaderID
@@ -847,7 +847,7 @@ Public Class clsDistributions_Inventory
                     .GL_LocationID = lGLLocationID
                     .GL_AccountID = lGLMatrixAccountID
                     .DocumentRefID = rowDistribution("DocumentID")
-                    .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                    .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                     .DocumentDate = rowDistribution("DocumentDate")
                     .GL_PeriodID = lGLPeriodID
                     .JournalHeaderID = lJournalHeaderID
@@ -922,7 +922,7 @@ Public Class clsDistributions_Inventory
                 .GL_AccountID = lDistributionGLAccountID
                 .Amount += decDistribAmount
                 .DocumentRefID = rowDistribution("DocumentID")
-                .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField1, False, False)
+                .DocumentTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, rowDistribution("DocumentType"), ManageParameters.ReturnTypes.NumField3, False, False)
                 .DocumentDate = rowDistribution("DocumentDate")
                 .GL_PeriodID = lGLPeriodID
                 .JournalHeaderID = lJournalHeaderID
@@ -1087,7 +1087,7 @@ Public Class clsDistributions_Inventory
         Try
             typJournal = New cls_FMS_JournalHeader
             With typJournal
-                .JournalTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, iDocumentType, ManageParameters.ReturnTypes.NumField1, False, False)
+                .JournalTypeID = clsParamVar.GetNumericValue(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", ManageParameters.ReturnTypes.NumField1, iDocumentType, ManageParameters.ReturnTypes.NumField4, False, False)
                 .Active = DBConnector.YesNoType.Yes
                 .CreatedByID = typConnection.chlHandler.UserID
                 .CreatedDate = Now

@@ -348,7 +348,7 @@ Public Class clsPackageSheetPrint
             Dim iCurrentHeight As Integer = _iCurrPageHeight
 
             Dim iHeight As Integer
-            stbPackageLines.Append(GetReportXML("PackageLine", iHeight, typConnection))
+            sLineSeparator = GetReportXML("PackageLine", iHeight, typConnection)
 
             For lLoop As Integer = 0 To _lstPackages(_iPackageCounter).PackageLines.Count - 1
 

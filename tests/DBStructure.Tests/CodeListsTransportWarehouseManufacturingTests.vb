@@ -83,6 +83,7 @@ Public Class CodeListsTransportWarehouseManufacturingTests
     <InlineData("SERVICE_CHARGE_STATUS", GetType(e_ServiceChargeStatus), False, False, "")>
     <InlineData("SERVICE_CREDIT_STATUS", GetType(e_ServiceCreditStatus), False, False, "")>
     <InlineData("STOCKTAKE_STATUS", GetType(eStocktakeStatus), True, False, "")>
+    <InlineData("STOCK_DISTRIBUTION_DOC_TYPE", GetType(eStockDistributionType), False, False, "")>
     <InlineData("STOCK_ORDER_STATUS", GetType(StockOrderStatus), True, False, "")>
     <InlineData("STORAGE_CALC_TYPE", GetType(eStorageCalcType), False, False, "")>
     <InlineData("SUBCONTRACTOR_PAYMENT_STATUS", GetType(eSubcontractorPaymentStatus), False, False, "")>

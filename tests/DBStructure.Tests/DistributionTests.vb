@@ -275,9 +275,8 @@ Public Class DistributionTests
         Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
         Dim lInventoryMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "INVENTORY_VALUE", 0)
         Dim lIssueMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "OTHER_ISSUE", 0)
-        ' The stock document type, keyed (NumField1) by the number the rows' DocumentType holds, and the GL matrix of its account.
-        Dim lDocTypeID As Long = AddParam(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", "OTHER_ISSUE", eStockDistributionType.OtherIssue)
-        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @MatrixID WHERE [ID] = @ID", New Hashtable From {{"@MatrixID", lIssueMatrixID}, {"@ID", lDocTypeID}}))
+        ' The shipped stock document type, keyed (NumField1) by the number the rows' DocumentType holds, takes the site's GL matrix of its account.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @MatrixID WHERE [Param] = 'STOCK_DISTRIBUTION_DOC_TYPE' AND [NumField1] = @Type", New Hashtable From {{"@MatrixID", lIssueMatrixID}, {"@Type", CInt(eStockDistributionType.OtherIssue)}}))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'STORE_STOCK_VALUE_IN_GL', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger With {.WarehouseLocationID = 3,
             .MatrixAccounts = New Dictionary(Of Long, Long) From {{lInventoryMatrixID, 14}, {lIssueMatrixID, 71}}}}, typConnection)
@@ -294,7 +293,7 @@ Public Class DistributionTests
             Assert.True(New clsDistributions_Inventory().GenerateDistributions(dtlRows, lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
 
             Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection)
-            Assert.Equal("OTHER_ISSUE", typJournal.JournalDescription)
+            Assert.Equal("Other issue", typJournal.JournalDescription)
             Assert.Equal(lPeriodID, typJournal.GL_PeriodID)
             Assert.Equal(25.0, typJournal.Amount)
             Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [GL_LocationID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [Amount]")

@@ -311,14 +311,13 @@ Public Class SlipsOrdersManufacturingFinanceTests
 #Region "Finance"
 
     <Fact>
-    Public Sub PurchaseOrderReceiptIsDistributedFromItsDocumentTypesAccountToInventory()
+    Public Sub PurchaseOrderReceiptIsDistributedFromItsDocumentTypesAccountToInventoryAndItsCancelledJournalUndistributesIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         DistributionTests.AddDistributionSetUp(typConnection)
         Dim lInventoryMatrixID As Long = TestDatabase.AddParam(typConnection, "GL_MATRIX_NAME", "INVENTORY_VALUE", 0)
         Dim lReceiptMatrixID As Long = TestDatabase.AddParam(typConnection, "GL_MATRIX_NAME", "GOODS_RECEIVED", 0)
-        ' The code list's row of purchase order receipts, keyed (NumField1) by the number the stock rows' DocumentType holds; NumField2 its GL matrix.
-        Dim lDocTypeID As Long = TestDatabase.AddParam(typConnection, "STOCK_DISTRIBUTION_DOC_TYPE", "PO_RECEIPT", eStockDistributionType.PurchaseOrderReceived)
-        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @MatrixID WHERE [ID] = @ID", New Hashtable From {{"@MatrixID", lReceiptMatrixID}, {"@ID", lDocTypeID}}))
+        ' The shipped row of purchase order receipts, keyed (NumField1) by the number the stock rows' DocumentType holds, takes the site's GL matrix (NumField2).
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @MatrixID WHERE [Param] = 'STOCK_DISTRIBUTION_DOC_TYPE' AND [NumField1] = @Type", New Hashtable From {{"@MatrixID", lReceiptMatrixID}, {"@Type", CInt(eStockDistributionType.PurchaseOrderReceived)}}))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'STORE_STOCK_VALUE_IN_GL', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger With {.WarehouseLocationID = 3,
             .MatrixAccounts = New Dictionary(Of Long, Long) From {{lInventoryMatrixID, 14}, {lReceiptMatrixID, 61}}}}, typConnection)
@@ -335,11 +334,17 @@ Public Class SlipsOrdersManufacturingFinanceTests
 
             Assert.True(New clsDistributions_Inventory().GenerateDistributions(dtlRows, lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
 
-            Dim lJournalID As Long = Assert.Single(lstJournalIDs)
-            Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [GL_LocationID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [Amount]")
+            Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection)
+            Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [GL_LocationID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [Amount]")
             Assert.Equal({"61:3:-25", "14:3:25"}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0)) & ":" & CLng(r(1)) & ":" & CDec(r(2)).ToString("0.##")).ToArray())
-            Assert.Equal("PO_RECEIPT", clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection).JournalDescription)
+            Assert.Equal("Purchase order received", typJournal.JournalDescription)
+            ' Its journal type is a JOURNAL_TYPE row: the general journal the shipped list gives.
+            Assert.Equal(clsParamVar.GetID(typConnection, "JOURNAL_TYPE", eJournalType.GeneralJournal, ManageParameters.ReturnTypes.NumField1), typJournal.JournalTypeID)
             Assert.Equal(25D, CDec(ServerQueueTests.Value(typConnection, "SELECT [DistributedAmount] FROM [WMS_StockDistribution]")))
+
+            ' Cancelling the journal takes the 25 back off the receipt's stock record and marks it to be distributed again.
+            Assert.True(clsDistributions_Inventory.CancelJournal(typJournal, typConnection))
+            Assert.Equal("0:1", CStr(ServerQueueTests.Value(typConnection, "SELECT CAST(CAST([DistributedAmount] AS INT) AS NVARCHAR(10)) + ':' + CAST([NeedsRedistributionFlag] AS NVARCHAR(10)) FROM [WMS_StockDistribution]")))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             Mod_GlobalVariables.Initialise(Nothing, typConnection)
@@ -347,5 +352,26 @@ Public Class SlipsOrdersManufacturingFinanceTests
     End Sub
 
 #End Region
+
+    <Fact>
+    Public Sub APackageSheetOfTwoLinesPrintsBothLines()
+        Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Package] ([PalletNo]) VALUES ('P-8')"))
+        Dim lPackageID As Long = dbc.Identity
+        For Each sCode As String In {"BOLT", "NUT"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription], [LongDescription]) VALUES (@Code, @Code, @Code)", New Hashtable From {{"@Code", sCode}}))
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_PackageLine] ([PackageID], [ProductID], [Quantity]) VALUES (@PackageID, @ProductID, 5)", New Hashtable From {{"@PackageID", lPackageID}, {"@ProductID", dbc.Identity}}))
+        Next
+
+        Dim iPreviews As Integer
+        Dim sPage As String = Assert.Single(ServicesPrintTests.PreviewMarkups(Sub() Assert.True(clsPackageSheetPrint.PrintPackage(lPackageID, False, typConnection)), iPreviews))
+
+        ' Each line has its own row under the shipped header (50 mm), one line height (6 mm) apart.
+        Assert.Contains("<LABEL Y=""50"" X=""10"">BOLT<", sPage)
+        Assert.Contains("<LABEL Y=""56"" X=""10"">NUT<", sPage)
+        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 10, 56, 20, 5))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
 
 End Class
