@@ -14633,11 +14633,19 @@ CREATE TABLE [WMS_PackageDetailImport] (
 )
 GO
 -- The batch card preferences that the package label import reads (clsDefaultValueVar "BATCH_CARD"): the work
--- centre whose batch cards take their labels from the import (AUTO_IMPORT_WORKCENTRE, its DefaultID the work centre).
+-- centre whose batch cards take their labels from the import (AUTO_IMPORT_WORKCENTRE, its DefaultID the work centre,
+-- picked from the work centres' reference table that its NumField2 names).
 INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('CLIENT_PREFERENCES_GROUPNAME', 'BATCH_CARD', 'Batch cards')
 GO
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [LastUpdated])
-    SELECT 'CLIENT_PREFERENCES_FIELDS', 'AUTO_IMPORT_WORKCENTRE', 'The work centre whose package labels are imported', [ID], GETDATE() FROM [Param] WHERE [Param] = 'CLIENT_PREFERENCES_GROUPNAME' AND [Code] = 'BATCH_CARD'
+-- REFERENCE_TABLE (a table that is no parameter list: Description the table, TextField3 and TextField4 its code and
+-- description columns, TextField5 the calling program's list menu): clsReferenceTable, frmClientPreferences,
+-- clsManageParameters.GetNonParamDetails.
+INSERT INTO [Param] ([Param], [Code], [Description], [TextField3], [TextField4], [TextField5]) VALUES
+    ('REFERENCE_TABLE', 'WORKCENTRE', 'MFG_WorkCentre', 'Code', 'Description', 'mnuWorkCentre_Listbox')
+GO
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [LastUpdated])
+    SELECT 'CLIENT_PREFERENCES_FIELDS', 'AUTO_IMPORT_WORKCENTRE', 'The work centre whose package labels are imported', [ID],
+        (SELECT [T].[ID] FROM [Param] [T] WHERE [T].[Param] = 'REFERENCE_TABLE' AND [T].[Code] = 'WORKCENTRE'), GETDATE() FROM [Param] WHERE [Param] = 'CLIENT_PREFERENCES_GROUPNAME' AND [Code] = 'BATCH_CARD'
 GO
 CREATE TABLE [SenderReceiverDefault] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,

@@ -92,9 +92,9 @@ Public Class DateTimeTextBox
             While sText.Contains("  ")
                 sText = sText.Replace("  ", " ")
             End While
-            ' Without a space, the date is read from the fifth character on. For example,
-            ' "0930010224" gives "010224".
-            If sText.Contains(" ") Then sDatePart = sText.Split(" ")(1) Else sDatePart = If(TimeEntryContainsAMPM(sText), Mid(sText, 6), Mid(sText, 5))
+            ' Without a space, the date is read from the fifth character on, or after an am/pm
+            ' suffix. For example, "0930010224" and "1130pm010224" give "010224".
+            If sText.Contains(" ") Then sDatePart = sText.Split(" ")(1) Else sDatePart = If(TimeEntryContainsAMPM(sText), Mid(sText, sText.ToUpper.IndexOf("M") + 2), Mid(sText, 5))
 
             sDatePart = sDatePart.Trim
 
@@ -176,8 +176,8 @@ y:
             ' The time is the first word, or the first five characters when there is no space.
             If sText.Contains(" ") Then sTimePart = sText.Split(" ")(0) Else sTimePart = Strings.Left(sText, 5)
 
-            ' Cuts the text at an A or P found after the first character. The suffix does not
-            ' shift the hour, so "2pm" gives 02:00.
+            ' Cuts the text at an A or P found after the first character; the hour is shifted
+            ' for am/pm below, so "2pm" gives 14:00.
             If sTimePart.ToUpper.IndexOf("A") > 0 OrElse sTimePart.ToUpper.IndexOf("P") > 0 Then
                 If sTimePart.ToUpper.Contains("A") AndAlso sTimePart.ToUpper.IndexOf("A") > 2 AndAlso sTimePart.ToUpper.Contains("P") AndAlso sTimePart.ToUpper.IndexOf("P") > 2 Then
                     If sTimePart.ToUpper.IndexOf("A") < sTimePart.ToUpper.IndexOf("P") Then sTimePart = Strings.Left(sTimePart, sTimePart.ToUpper.IndexOf("A")) Else sTimePart = Strings.Left(sTimePart, sTimePart.ToUpper.IndexOf("P"))
@@ -215,6 +215,9 @@ y:
 
             lHours = Val(sHours)
             lMinutes = Val(sMinutes)
+            ' A pm time is 12 hours later; 12pm is noon and 12am hour 0.
+            If TimeEntryContainsAMPM(sText) AndAlso lHours = 12 Then lHours = 0
+            If sText.ToUpper.Contains("PM") AndAlso lHours < 12 Then lHours += 12
 
             ' Out-of-range parts become 0 instead of being rejected, so "2575" gives 00:00.
             If lHours < 0 OrElse lHours > 23 Then lHours = 0

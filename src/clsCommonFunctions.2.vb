@@ -110,7 +110,7 @@ Partial Public Class clsCommonFunctions
                 Dim oleDbError As OleDb.OleDbException = DirectCast(dbcConnector.GetErrorException, OleDb.OleDbException)
 
                 'Get the number of transaction retries allowed before failing during Deadlock.
-                Dim iMaxRetries As Integer = Val(typConnection.prmParameters.GetParamID("SYS_PREFERENCES", ManageParameters.SearchParam_Types.Code, "NUM_RETRIES", ManageParameters.SearchParam_SortByTypes.ID))
+                Dim iMaxRetries As Integer = Val(typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", ManageParameters.SearchParam_SortByTypes.Code, "NUM_RETRIES").Value)
                 ' Val gives 0 for a missing or non-numeric parameter, so this allows at least one
                 ' attempt.
                 If iMaxRetries = 0 Then iMaxRetries = 1

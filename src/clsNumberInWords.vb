@@ -76,7 +76,7 @@ Public Class clsNumberInWords
          _sOne = _hstWords.Item("1")
 
          ' Check whether we use the alternative translations... OR use the standard ones
-         _bAltTranslation = clsCommonFunctions.YesNoToBoolean(Val(typConnection.prmParameters.GetParamID("SYS_PREFERENCES", SearchParam_Types.Code, "ALTNUMBERTRANSLATION", SearchParam_SortByTypes.ID)), typConnection)
+         _bAltTranslation = clsCommonFunctions.YesNoToBoolean(Val(typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", SearchParam_SortByTypes.Code, "ALTNUMBERTRANSLATION").Value), typConnection)
 
          If _bAltTranslation Then
             ' We are using the alternative translations

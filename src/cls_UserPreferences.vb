@@ -15,7 +15,7 @@ Public Class cls_UserPreferences
       If _MenuHoverDelay = 0 And UseMenuHoverDelay = DBConnector.YesNoType.Yes Then
         ' This user preference is currently set to 0 whereas there is a preference for it,
         'so we must pull it from there.
-        Return Val(typConnection.prmParameters.GetParamID("SYS_PREFERENCES", ManageParameters.SearchParam_Types.Code, "MENU_HOVER_DELAY", ManageParameters.SearchParam_SortByTypes.ID))
+        Return Val(typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", ManageParameters.SearchParam_SortByTypes.Code, "MENU_HOVER_DELAY").Value)
 
       Else
         Return _MenuHoverDelay

@@ -52,8 +52,9 @@ Public Class frmGetValue
             lblStandard.Text = Value
             lblStandard.Visible = True
             txtStandard.Visible = True
-            ' With no message shown, the row moves up into the message's place.
-            If lblMessage.Visible = False Then
+            ' With no message shown (Message puts the row below it), the row moves up into the
+            ' message's place.
+            If lblStandard.Top < lblMessage.Bottom Then
                 lblStandard.Top = lblMessage.Top
                 txtStandard.Top = lblStandard.Top
             End If

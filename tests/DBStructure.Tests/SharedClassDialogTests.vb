@@ -124,12 +124,17 @@ Public Class SharedClassDialogTests
             ' The current time is put in with today's date.
             txtWhen.SetCurrentTimeToText()
             Assert.Equal(Today, txtWhen.GetDateOnly())
-            ' A time typed with am/pm is followed by its date.
-            txtWhen.Focus()
-            txtWhen.Text = "230pm120526"
-            txtNext.Focus()
-            Application.DoEvents()
-            Assert.Equal(#2026-05-12 02:30#, txtWhen.GetValue())
+            ' A time typed with am/pm is followed by its date, whatever the time's length; a pm time is 12 hours later,
+            ' 12pm is noon and 12am hour 0.
+            Dim dtmRead As New List(Of Date)
+            For Each sTyped As String In {"230pm120526", "1130pm120526", "12pm120526", "12am120526"}
+                txtWhen.Focus()
+                txtWhen.Text = sTyped
+                txtNext.Focus()
+                Application.DoEvents()
+                dtmRead.Add(txtWhen.GetValue())
+            Next
+            Assert.Equal({#2026-05-12 14:30#, #2026-05-12 23:30#, #2026-05-12 12:00#, #2026-05-12#}, dtmRead)
         End Using
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

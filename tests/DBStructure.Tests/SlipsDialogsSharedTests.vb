@@ -222,4 +222,60 @@ Public Class SlipsDialogsSharedTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ASystemPreferenceIsReadFromItsValue()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        sysInfo.SystemCurrentVersion = "1.65"
+        For Each sSetting In {({"MENU_HOVER_DELAY", "", "600"}), ({"ALTNUMBERTRANSLATION", "YY", "1"})}
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('SYS_PREFERENCES', @p0, @p1, @p2)", sSetting(0), sSetting(1), sSetting(2))
+        Next
+        For Each kv In {New KeyValuePair(Of String, Integer)("One", 1), New KeyValuePair(Of String, Integer)("Two", 2), New KeyValuePair(Of String, Integer)("Hundred", 100), New KeyValuePair(Of String, Integer)("Thousand", 1000)}
+            TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", kv.Key, kv.Value)
+        Next
+        ' A user whose own delay is 0 takes the system's.
+        Assert.True(clsUserPreferences.InsertUserPreferences(New cls_UserPreferences With {.UserID = 7, .UseMenuHoverDelay = DBConnector.YesNoType.Yes}, typConnection))
+
+        Assert.Equal(600, clsUserPreferences.GetMenuHoverDelay(7, typConnection))
+        ' The alternative translation "YY": "and" and spaces, no comma.
+        Assert.Equal("One Thousand Two Hundred", clsNumberInWords.Words_Integer(1200, typConnection, True))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AValueAskedForUnderAMessageIsEnteredBelowIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Using frmValue As New frmGetValue With {.ConnectionObject = typConnection}
+            ' As a caller does: the message, then the value's label, then Show.
+            frmValue.Message = "How many pallets came back?"
+            frmValue.StandardLabel = "Pallets"
+            frmValue.Show()
+            Assert.True(Find(Of Control)(frmValue, "txtStandard").Top >= Find(Of Label)(frmValue, "lblMessage").Bottom)
+        End Using
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub TheShippedImportWorkCentrePreferenceIsPickedFromTheWorkCentres()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLineID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [MFG_WorkCentre] ([Code], [Description]) VALUES ('LINE2', 'Packing line 2')")
+        Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "BATCH_CARD").ID
+        Dim objProgram As New ListHandsBack With {.PickedID = lLineID}
+        typConnection.chlHandler.ApplicationObject = objProgram
+
+        Using frmPreferences As frmClientPreferences = OpenPreferences(typConnection, lGroupID)
+            ' As the user does: "...", the work centres' list hands back line 2, then Save.
+            BrowseButton(frmPreferences, "AUTO_IMPORT_WORKCENTRE").PerformClick()
+            Assert.Equal("mnuWorkCentre_Listbox", objProgram.MenuAsked)
+            Assert.Equal("LINE2", Find(Of AdvancedTextBox.AdvancedTextBox)(frmPreferences, "txtDefault_AUTO_IMPORT_WORKCENTRE").Text)
+            Find(Of Button)(frmPreferences, "btnSave").PerformClick()
+        End Using
+        ' The values listing shows the saved work centre with its code, so not as invalid.
+        Using frmValues As New frmClientPrefValuesListing(typConnection) With {.Mode = ICS_Enums.enumFormOpeningMode.Listbox}
+            frmValues.Show()
+            Dim rowSaved As DataRowView = CType(frmValues.dgListing.DataSource, DataView).Cast(Of DataRowView).Single()
+            Assert.Equal(lLineID & " LINE2", rowSaved("DefaultID").ToString & " " & rowSaved("DefaultCode").ToString)
+        End Using
+        Assert.Matches("^\S+ \S+ stdSaved$", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
