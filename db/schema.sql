@@ -15624,7 +15624,8 @@ GO
 -- ---- The AUTO_NUMBER rows (numbering) ----
 -- One row for each number src/ draws through clsCommonFunctions.GenerateNumber: TextField1 and TextField2 the table
 -- and column of the INSERT that stores the number, TextField3 the prefix (some callers pass their own: a depot,
--- warehouse, VIN prefix or parent number), TextField4 the suffix, NumField1 the digits and NumField2 the first number.
+-- warehouse, VIN prefix or parent number), TextField4 the suffix, NumField1 the digits and NumField2 the first number;
+-- MFG_RUN_NUMBER, drawn through GenerateNumber_InAdvance from NumField2 + 1, ships 0.
 INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2], [TextField3], [TextField4], [NumField1], [NumField2]) VALUES
     ('AUTO_NUMBER', 'ASSET', 'Asset', 'AMS_Asset', 'AssetNo', 'AS', '', 4, 1),
     ('AUTO_NUMBER', 'BANK_DEPOSIT', 'Bank deposit', 'FMS_BankDeposit', 'DepositNo', 'DEP', '', 4, 1),
@@ -15690,7 +15691,7 @@ INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [TextField2],
     ('AUTO_NUMBER', 'PRE_MFGCOST_UPDATE', 'Cost update folio', 'MFG_CostUpdate', 'FolioNo', 'F', '', 4, 1),
     ('AUTO_NUMBER', 'MFG_JOB_SUB', 'Sub job', 'MFG_Job', 'JobNumber', 'JS', '', 4, 1),
     ('AUTO_NUMBER', 'MFG_PICK_JOB', 'Manufacturing pick job', 'MFG_PickJob', 'PickNumber', 'P', '', 4, 1),
-    ('AUTO_NUMBER', 'MFG_RUN_NUMBER', 'Production run', 'MFG_ProductionSchedule', 'RunNumber', 'R', '', 4, 1),
+    ('AUTO_NUMBER', 'MFG_RUN_NUMBER', 'Production run', 'MFG_ProductionSchedule', 'RunNumber', 'R', '', 4, 0),
     ('AUTO_NUMBER', 'VIN_NUMBER', 'VIN', 'MFG_ProductionSchedule', 'VIN', 'VIN', '', 4, 1),
     ('AUTO_NUMBER', 'PALLET_LOAD', 'Pallet load', 'WMS_PalletLoad', 'LoadNo', 'PL', '', 5, 1),
     ('AUTO_NUMBER', 'PRODUCT', 'Product', 'Product', 'Code', 'P', '', 4, 1),
@@ -16304,23 +16305,24 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [Flag
     ('WTAX_PAYERTYPE', 'PAYONETIME', 'Pay one time', 3, '3', 0),
     ('WTAX_PAYERTYPE', 'OTHER', 'Other', 4, '4', 0)
 GO
--- WTAX_TYPE (eWTTaxType): clsPrintWTForm.
-INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
-    ('WTAX_TYPE', 'LINE1', 'Line1', 1, '1', 0),
-    ('WTAX_TYPE', 'LINE2', 'Line2', 2, '2', 0),
-    ('WTAX_TYPE', 'LINE3', 'Line3', 3, '3', 0),
-    ('WTAX_TYPE', 'LINE4A', 'Line4a', 4, '4', 0),
-    ('WTAX_TYPE', 'LINE4B11', 'Line4b11', 5, '5', 0),
-    ('WTAX_TYPE', 'LINE4B12', 'Line4b12', 6, '6', 0),
-    ('WTAX_TYPE', 'LINE4B13', 'Line4b13', 7, '7', 0),
-    ('WTAX_TYPE', 'LINE4B14', 'Line4b14', 8, '8', 0),
-    ('WTAX_TYPE', 'LINE4B21', 'Line4b21', 9, '9', 0),
-    ('WTAX_TYPE', 'LINE4B22', 'Line4b22', 10, '10', 0),
-    ('WTAX_TYPE', 'LINE4B23', 'Line4b23', 11, '11', 0),
-    ('WTAX_TYPE', 'LINE4B24', 'Line4b24', 12, '12', 0),
-    ('WTAX_TYPE', 'LINE4B25', 'Line4b25', 13, '13', 0),
-    ('WTAX_TYPE', 'LINE5', 'Line5', 14, '14', 0),
-    ('WTAX_TYPE', 'LINE6', 'Line6', 15, '15', 0)
+-- WTAX_TYPE (eWTTaxType): clsPrintWTForm. NumField2 (no WTAX_FORMAT) to NumField6 (a WTAX_FORMAT's kind) the Y (mm) of the
+-- type's line on the shipped WTAX_PRINTFORMAT layout: a row every 6 mm below its 50 mm header; Line6 and untyped taxes stack from 134.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1], [NumField2], [NumField3], [NumField4], [NumField5], [NumField6]) VALUES
+    ('WTAX_TYPE', 'LINE1', 'Line1', 1, '1', 0, 50, 50, 50, 50, 50),
+    ('WTAX_TYPE', 'LINE2', 'Line2', 2, '2', 0, 56, 56, 56, 56, 56),
+    ('WTAX_TYPE', 'LINE3', 'Line3', 3, '3', 0, 62, 62, 62, 62, 62),
+    ('WTAX_TYPE', 'LINE4A', 'Line4a', 4, '4', 0, 68, 68, 68, 68, 68),
+    ('WTAX_TYPE', 'LINE4B11', 'Line4b11', 5, '5', 0, 74, 74, 74, 74, 74),
+    ('WTAX_TYPE', 'LINE4B12', 'Line4b12', 6, '6', 0, 80, 80, 80, 80, 80),
+    ('WTAX_TYPE', 'LINE4B13', 'Line4b13', 7, '7', 0, 86, 86, 86, 86, 86),
+    ('WTAX_TYPE', 'LINE4B14', 'Line4b14', 8, '8', 0, 92, 92, 92, 92, 92),
+    ('WTAX_TYPE', 'LINE4B21', 'Line4b21', 9, '9', 0, 98, 98, 98, 98, 98),
+    ('WTAX_TYPE', 'LINE4B22', 'Line4b22', 10, '10', 0, 104, 104, 104, 104, 104),
+    ('WTAX_TYPE', 'LINE4B23', 'Line4b23', 11, '11', 0, 110, 110, 110, 110, 110),
+    ('WTAX_TYPE', 'LINE4B24', 'Line4b24', 12, '12', 0, 116, 116, 116, 116, 116),
+    ('WTAX_TYPE', 'LINE4B25', 'Line4b25', 13, '13', 0, 122, 122, 122, 122, 122),
+    ('WTAX_TYPE', 'LINE5', 'Line5', 14, '14', 0, 128, 128, 128, 128, 128),
+    ('WTAX_TYPE', 'LINE6', 'Line6', 15, '15', 0, 134, 134, 134, 134, 134)
 GO
 -- DEBTOR_ACCOUNT_STATUS (EnumDebtorAccountStatus): clsDebtorAccountStatusVar.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
@@ -16829,6 +16831,42 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [Flag
     ('SUPPORT_FIN_STATUS', 'READY_TO_INVOICE', 'Ready to invoice', 3, '3', 0),
     ('SUPPORT_FIN_STATUS', 'INVOICED_COMPLETED', 'Invoiced completed', 4, '4', 0),
     ('SUPPORT_FIN_STATUS', 'CANCELLED', 'Cancelled', 5, '5', 0)
+GO
+-- NUMBER_TRANSLATION (the English number words: Code the word, NumField1 its number): clsNumberInWords, which spells
+-- the amounts of the prompt payment, the cash receipt and the withholding tax certificate.
+INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES
+    ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0),
+    ('NUMBER_TRANSLATION', 'One', 'One', 1),
+    ('NUMBER_TRANSLATION', 'Two', 'Two', 2),
+    ('NUMBER_TRANSLATION', 'Three', 'Three', 3),
+    ('NUMBER_TRANSLATION', 'Four', 'Four', 4),
+    ('NUMBER_TRANSLATION', 'Five', 'Five', 5),
+    ('NUMBER_TRANSLATION', 'Six', 'Six', 6),
+    ('NUMBER_TRANSLATION', 'Seven', 'Seven', 7),
+    ('NUMBER_TRANSLATION', 'Eight', 'Eight', 8),
+    ('NUMBER_TRANSLATION', 'Nine', 'Nine', 9),
+    ('NUMBER_TRANSLATION', 'Ten', 'Ten', 10),
+    ('NUMBER_TRANSLATION', 'Eleven', 'Eleven', 11),
+    ('NUMBER_TRANSLATION', 'Twelve', 'Twelve', 12),
+    ('NUMBER_TRANSLATION', 'Thirteen', 'Thirteen', 13),
+    ('NUMBER_TRANSLATION', 'Fourteen', 'Fourteen', 14),
+    ('NUMBER_TRANSLATION', 'Fifteen', 'Fifteen', 15),
+    ('NUMBER_TRANSLATION', 'Sixteen', 'Sixteen', 16),
+    ('NUMBER_TRANSLATION', 'Seventeen', 'Seventeen', 17),
+    ('NUMBER_TRANSLATION', 'Eighteen', 'Eighteen', 18),
+    ('NUMBER_TRANSLATION', 'Nineteen', 'Nineteen', 19),
+    ('NUMBER_TRANSLATION', 'Twenty', 'Twenty', 20),
+    ('NUMBER_TRANSLATION', 'Thirty', 'Thirty', 30),
+    ('NUMBER_TRANSLATION', 'Forty', 'Forty', 40),
+    ('NUMBER_TRANSLATION', 'Fifty', 'Fifty', 50),
+    ('NUMBER_TRANSLATION', 'Sixty', 'Sixty', 60),
+    ('NUMBER_TRANSLATION', 'Seventy', 'Seventy', 70),
+    ('NUMBER_TRANSLATION', 'Eighty', 'Eighty', 80),
+    ('NUMBER_TRANSLATION', 'Ninety', 'Ninety', 90),
+    ('NUMBER_TRANSLATION', 'Hundred', 'Hundred', 100),
+    ('NUMBER_TRANSLATION', 'Thousand', 'Thousand', 1000),
+    ('NUMBER_TRANSLATION', 'Million', 'Million', 1000000),
+    ('NUMBER_TRANSLATION', 'Billion', 'Billion', 1000000000)
 GO
 
 -- ==== End of the schema ====

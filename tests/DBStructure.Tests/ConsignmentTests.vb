@@ -35,15 +35,9 @@ Public Class ConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
-    ''' <summary>The number words the invoice's total is spelt from (it prints on the shipped INVOICE_PRINTING_FORMAT layout).</summary>
-    Private Shared Sub SeedNumberWords(ByVal typConnection As clsConnectionVars)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
-    End Sub
-
     <Fact>
     Public Sub ConsignmentInvoicePrintsToPdf()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        SeedNumberWords(typConnection)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders"}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
         Dim lConsignmentID As Long = typConsignment.ID

@@ -21,8 +21,6 @@ Public Class LookupRoundSevenTests
         ' A line raised against a parent names the debtor it was raised for.
         ProductTests.AddPreference(typConnection, "CONSIGNMENT_INVOICING", "CN_INV_RAISE_AGAINST_PARENT", clsYesNoVar.Yes(typConnection))
         Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D009', 'Bolt Traders')")
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .DateField1 = #3/10/2026#, .InvoiceDistributions = {}, .InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1}}}
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
         Dim typCredit As New cls_FMS_InvoiceHeader With {.CustID = 7, .DateField1 = #3/11/2026#, .CreditNotesInvoiceID = typInvoice.ID, .InvoiceDistributions = {}, .InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = -100, .LineID = 1, .NumField8 = lDebtorID}}}

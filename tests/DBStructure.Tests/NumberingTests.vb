@@ -3,6 +3,8 @@ Public Class NumberingTests
 
     ''' <summary>The number GenerateNumber gives for a code, drawn as its callers draw it, in one SELECT.</summary>
     Private Shared Function Draw(ByVal typConnection As clsConnectionVars, ByVal sCode As String) As String
+        ' A production run's number is drawn in advance (clsMFG_ProductionSchedule.GetSchedule_RunNumber), from NumField2 + 1.
+        If sCode = "MFG_RUN_NUMBER" Then Return clsCommonFunctions.GenerateNumber_InAdvance(sCode, typConnection)
         Return typConnection.dbcConnector.GetDataSet("SELECT (" & clsCommonFunctions.GenerateNumber(sCode, typConnection) & ") AS [AutoNum]").Tables(0).Rows(0)(0).ToString()
     End Function
 

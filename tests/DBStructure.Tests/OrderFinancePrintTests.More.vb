@@ -3,8 +3,6 @@ Partial Class OrderFinancePrintTests
     <Fact>
     Public Sub ConsignmentInvoiceIsPreviewedAndABatchIsSentToThePrinterChosen()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders"}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/10/2026#, .InvoiceDistributions = {},

@@ -217,10 +217,6 @@ Public Class OrderFinancePrintTests
         Dim lPaymentID As Long = typConnection.dbcConnector.Identity
         Assert.True(clsWithholdingTaxForm.InsertFMS_WithholdingTaxForm(New cls_FMS_WithholdingTaxForm With {.WTFormNumber = "WT0001", .RefType = eWTReferenceType.Prompt_Payment, .RefID = lPaymentID, .TaxID = "0105551234567"}, typConnection))
         Dim lFormID As Long = clsWithholdingTaxForm.GetFMS_WithholdingTaxForm(eWTReferenceType.Prompt_Payment, lPaymentID, typConnection).ID
-        ' The total tax is written in words, from this database's words (a process-wide cache).
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
-        clsNumberInWords.Words_Money(0, typConnection, True)
 
         Dim sMarkup As String = RunPrint(typConnection, Sub() clsWithholdingTaxForm.PrintWithholdingTaxForm(lFormID, typConnection))
 

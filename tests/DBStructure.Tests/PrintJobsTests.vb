@@ -31,11 +31,6 @@ Public Class PrintJobsTests
         Return typConnection
     End Function
 
-    ''' <summary>The number words that an amount of one dollar is spelt from (the words are kept for the process once read).</summary>
-    Friend Shared Sub AddNumberWords(typConnection As clsConnectionVars)
-        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
-    End Sub
-
     ''' <summary>Cash receipt RC0001 of debtor D007 (Acme Stores), paid by EFT, with one line against invoice INV0001; returns the receipt's ID.</summary>
     Friend Shared Function SeedCashReceipt(typConnection As clsConnectionVars) As Long
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
@@ -59,7 +54,6 @@ Public Class PrintJobsTests
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPayment] ([PaymentNo], [PayeeName], [Amount], [PaymentRef], [PaymentDate], [DateEntered], [Notes], [DDEFT_BankAccountName], [DDEFTBSB], [DDEFTAccountNo], [DDEFTLodgementReference], [TaxID], [CompBranch]) VALUES ('PP0001', 'Quick Plumbing', 1, '000100', '2026-03-12', '2026-03-12', '', '', '', '', '', '', '')"))
         Dim lPaymentID As Long = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [FMS_PromptPaymentLine] ([PromptPaymentID], [Reference], [Description], [Amount], [GSTAmount], [InvoiceDate]) VALUES (@ID, 'INV 55', 'Washer', 1, 0, '2026-03-10')", New Hashtable From {{"@ID", lPaymentID}}))
-        AddNumberWords(typConnection)
         Return lPaymentID
     End Function
 
@@ -85,7 +79,6 @@ Public Class PrintJobsTests
     Public Sub ACashReceiptPrintsToPdfWithItsDebtorAndLines()
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
         Dim lReceiptID As Long = SeedCashReceipt(typConnection)
-        AddNumberWords(typConnection)
         Dim sFolder As String = NewFolder()
 
         Assert.True(clsPrintCashReceipt.PrintCashReceiptToPDF(lReceiptID, sFolder, "RC0001.pdf", typConnection))
@@ -341,7 +334,6 @@ Public Class PrintJobsTests
             Assert.True(dbc.ExecSQL("INSERT INTO [FMS_CashReceiptsLines] ([CashReceiptsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@ReceiptID, @DocTypeID, @InvoiceID, 1)",
                                     New Hashtable From {{"@ReceiptID", lReceiptID}, {"@DocTypeID", lInvoiceDocTypeID}, {"@InvoiceID", dbc.Identity}}))
         Next
-        AddNumberWords(typConnection)
 
         Dim sPages() As String = New clsPrintCashReceipt(clsCashReceipt.GetCashReceiptDetail(lReceiptID, typConnection), typConnection).PrintDocument(False)
 

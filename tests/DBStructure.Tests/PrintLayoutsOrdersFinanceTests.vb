@@ -100,8 +100,6 @@ Public Class PrintLayoutsOrdersFinanceTests
     <Fact>
     Public Sub AFreightCreditNotePrintsFromItsCreditSections()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "Zero", 0)
-        TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", "One", 1)
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ReceiverName = "Bolt Traders"}
         Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
         Dim typCredit As New cls_FMS_InvoiceHeader With {.CustID = 7, .CustCode = "D001", .CustName = "Acme Stores", .DateField1 = #3/11/2026#, .InvoiceDistributions = {},

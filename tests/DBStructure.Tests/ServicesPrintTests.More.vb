@@ -10,7 +10,6 @@ Partial Public Class ServicesPrintTests
     Public Sub ACashReceiptIsPreviewedWithItsDebtorAndLines()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim lReceiptID As Long = PrintJobsTests.SeedCashReceipt(typConnection)
-        PrintJobsTests.AddNumberWords(typConnection)
 
         Dim iPreviews As Integer
         Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsPrintCashReceipt.PrintCashReceipt(lReceiptID, typConnection), iPreviews)

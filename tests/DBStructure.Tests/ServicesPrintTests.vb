@@ -303,25 +303,23 @@ Partial Public Class ServicesPrintTests
     ''' <summary>
     ''' The withholding tax certificate: a page a copy name; lines of a tax of a numbered type are summed into one row at that
     ''' type's place, a tax of no type gets its own row (with its description) at the "other" line's place; a company payee's
-    ''' tax ID fills the company boxes and leaves the personal ones blank.
+    ''' tax ID fills the company boxes and leaves the personal ones blank; the rows sit at the shipped places under the header, the total
+    ''' tax is spelt in the shipped number words.
     ''' </summary>
     <Fact>
     Public Sub AWithholdingTaxCertificatePrintsACopyAPageWithItsTaxesSummedByLineType()
         Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        ' The certificate's place of each tax type's line (NumField2).
-        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [NumField2] = CASE [NumField1] WHEN 1 THEN 80 ELSE 120 END WHERE [Param] = 'WTAX_TYPE' AND [NumField1] IN (1, 15)"))
         Dim lLine1 As Long = clsParamVar.GetID(typConnection, "WTAX_TYPE", eWTTaxType.Line1, ManageParameters.ReturnTypes.NumField1)
         Dim lSalary As Long = AddParamRow(typConnection, "WTAX", "SAL", 0, lLine1)
         Dim lRent As Long = AddParamRow(typConnection, "WTAX", "RENT", 0, 0)
         Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('WTAX_COPYNAMES', 'O', 'Original'), ('WTAX_COPYNAMES', 'C', 'Copy')"))
-        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('NUMBER_TRANSLATION', 'Zero', 'Zero', 0), ('NUMBER_TRANSLATION', 'One', 'One', 1)"))
         ' The site shows the tax ID boxes too, which the shipped plain layout leaves out: its header takes one more label.
         Assert.True(dbc.ExecSQL("UPDATE [Param] SET [TextField4] = REPLACE([TextField4], '</HEADER>', @Boxes) WHERE [Param] = 'WTAX_PRINTFORMAT' AND [Code] = 'DOCUMENT_HEADER'",
                                 New Hashtable From {{"@Boxes", "<LABEL X=""10"" Y=""28"">%WrTaxID1%%WrTaxID13% [%WdPerID1%] %WdTaxID1%%WdTaxID13%</LABEL></HEADER>"}}))
         Dim typForm As New cls_WTFormPrintDetail With {.FormNo = "WT-9", .WithholderName = "Acme", .WithholderTaxID = "1-2345-67890-12-3", .WithholderAddress = New cls_Address,
             .WithheldName = "Lessor Co", .WithheldType = eWTWithheldType.Other_than_Individual, .WithheldTaxID = "0-1055-12345-67-8", .WithheldAddress = New cls_Address,
-            .DatePaid = #3/31/2026#, .TotalTaxAmt = 1, .WTLines = New List(Of cls_FMS_WithholdingTax) From {
+            .DatePaid = #3/31/2026#, .TotalTaxAmt = 8.5, .WTLines = New List(Of cls_FMS_WithholdingTax) From {
                 New cls_FMS_WithholdingTax With {.TaxID = lSalary, .PaymentAmount = 100, .WTAmount = 5}, New cls_FMS_WithholdingTax With {.TaxID = lSalary, .PaymentAmount = 50, .WTAmount = 2.5},
                 New cls_FMS_WithholdingTax With {.TaxID = lRent, .PaymentAmount = 20, .WTAmount = 1}}}
 
@@ -348,11 +346,16 @@ Partial Public Class ServicesPrintTests
         ' A company payee: its tax ID fills the company boxes and leaves the personal ones blank.
         Assert.Contains(">13 [ ] 08<", sPages(0))
         Dim Money As Func(Of Double, String) = Function(d) typConnection.mlpProcessor.FormatNumber(d, "Currency")
-        Assert.Contains("<LABEL X=""10"" Y=""80""></LABEL>", sPages(0))
-        Assert.Contains("<LABEL X=""140"" Y=""80"">" & Money(150) & "</LABEL><LABEL X=""175"" Y=""80"">" & Money(7.5) & "<", sPages(0))
-        Assert.Contains("<LABEL X=""10"" Y=""120"">RENT<", sPages(0))
-        Assert.Contains("<LABEL X=""140"" Y=""120"">" & Money(20) & "</LABEL><LABEL X=""175"" Y=""120"">" & Money(1) & "<", sPages(0))
-        Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPages(0))(0), 150, 10, 55, 6))
+        ' The shipped places: line 1's row under the 50 mm header, the untyped tax's at the "other" line's place (134).
+        Assert.Contains("<LABEL X=""10"" Y=""50""></LABEL>", sPages(0))
+        Assert.Contains("<LABEL X=""140"" Y=""50"">" & Money(150) & "</LABEL><LABEL X=""175"" Y=""50"">" & Money(7.5) & "<", sPages(0))
+        Assert.Contains("<LABEL X=""10"" Y=""134"">RENT<", sPages(0))
+        Assert.Contains("<LABEL X=""140"" Y=""134"">" & Money(20) & "</LABEL><LABEL X=""175"" Y=""134"">" & Money(1) & "<", sPages(0))
+        ' The total tax in the shipped number words.
+        Assert.Contains(">Eight Dollars and Fifty Cents<", sPages(0))
+        Dim bmpPage As Drawing.Bitmap = PrintLayoutsTransportServicesTests.PreviewPages(sPages(0))(0)
+        Assert.True(PrintedPage.HasInk(bmpPage, 150, 10, 55, 6))
+        Assert.True(PrintedPage.HasInk(bmpPage, 140, 50, 55, 6))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

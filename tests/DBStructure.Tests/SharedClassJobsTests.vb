@@ -132,14 +132,6 @@ Public Class SharedClassJobsTests
     <Fact>
     Public Sub AnAmountIsWrittenInWords()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim sWords() As String = {"Zero", "One", "Two", "Three", "Four", "Five", "Six", "Seven", "Eight", "Nine", "Ten", "Eleven", "Twelve", "Thirteen", "Fourteen", "Fifteen", "Sixteen", "Seventeen", "Eighteen", "Nineteen"}
-        For i As Integer = 0 To sWords.Length - 1
-            TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", sWords(i), i)
-        Next
-        For Each kv In {New KeyValuePair(Of String, Integer)("Twenty", 20), New KeyValuePair(Of String, Integer)("Thirty", 30), New KeyValuePair(Of String, Integer)("Hundred", 100), New KeyValuePair(Of String, Integer)("Thousand", 1000), New KeyValuePair(Of String, Integer)("Million", 1000000)}
-            TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", kv.Key, kv.Value)
-        Next
-
         Assert.Equal("One Thousand, Two Hundred and Thirty Four Dollars and Five Cents", clsNumberInWords.Words_Money(1234.05D, typConnection, True))
         Assert.Equal("Two Million and Thirteen", clsNumberInWords.Words_Integer(2000013, typConnection))
         Assert.Equal("One Dollar and Zero Cents", clsNumberInWords.Words_Money(1D, typConnection))
