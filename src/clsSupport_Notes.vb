@@ -1147,7 +1147,7 @@ Public Class clsSupport_Notes
             Dim sEmailToConfig As String = ""
             ' A configured address under SUPPORT_TASK_LINKS with key LIQPLN replaces the built-in
             ' one. An empty setting keeps the built-in address.
-            sEmailToConfig = typConnection.prmParameters.GetParamClass("SUPPORT_TASK_LINKS", SearchParam_SortByTypes.TextField1, "LIQPLN").TextField1
+            sEmailToConfig = typConnection.prmParameters.GetParamClass("SUPPORT_TASK_LINKS", SearchParam_SortByTypes.Code, "LIQPLN").TextField1
             If sEmailToConfig <> "" Then
                 sEmailTo = sEmailToConfig
             End If
@@ -1171,9 +1171,9 @@ Public Class clsSupport_Notes
                     Exit Try
             End Select
             Dim slpCode As String
-            ' The category code is found by matching the note's CategoryID against NumField1 of
+            ' The category code is found by matching the note's CategoryID against the ID of
             ' SUPPORT_CATEGORY.
-            slpCode = typConnection.prmParameters.GetParamClass("SUPPORT_CATEGORY", SearchParam_SortByTypes.NumField1, sCategory).Code
+            slpCode = typConnection.prmParameters.GetParamClass("SUPPORT_CATEGORY", SearchParam_SortByTypes.ID, sCategory).Code
             If slpCode.Contains("–") Then
                 ' The category code is split on the en dash character, not a hyphen, and only the
                 ' text after the first dash is kept. For "Support – ABC Extra" the split gives "
@@ -1238,7 +1238,7 @@ Public Class clsSupport_Notes
             Dim sFullStatus As String = ""
             ' A configured address under the TRELLO key replaces the built-in one. An empty
             ' setting keeps the built-in address.
-            sEmailToConfig = typConnection.prmParameters.GetParamClass("SUPPORT_TASK_LINKS", SearchParam_SortByTypes.TextField1, "TRELLO").TextField1
+            sEmailToConfig = typConnection.prmParameters.GetParamClass("SUPPORT_TASK_LINKS", SearchParam_SortByTypes.Code, "TRELLO").TextField1
             If sEmailToConfig <> "" Then
                 sEmailTo = sEmailToConfig
             End If
@@ -1273,10 +1273,10 @@ Public Class clsSupport_Notes
             End Select
             Dim slpCode As String
             Dim sStatusCode As String
-            slpCode = typConnection.prmParameters.GetParamClass("SUPPORT_CATEGORY", SearchParam_SortByTypes.NumField1, sCategory).Code
-            ' The status code is found by matching the note's StatusID against NumField1 of
+            slpCode = typConnection.prmParameters.GetParamClass("SUPPORT_CATEGORY", SearchParam_SortByTypes.ID, sCategory).Code
+            ' The status code is found by matching the note's StatusID against the ID of
             ' SUPPORT_STATUS.
-            sStatusCode = typConnection.prmParameters.GetParamClass("SUPPORT_STATUS", SearchParam_SortByTypes.NumField1, sFullStatus).Code
+            sStatusCode = typConnection.prmParameters.GetParamClass("SUPPORT_STATUS", SearchParam_SortByTypes.ID, sFullStatus).Code
             If slpCode.Contains("–") Then
                 ' This is the same parsing as in GenerateLiquidPlannerTask. "Support – ABC Extra"
                 ' becomes "ABC", and a code with no en dash becomes empty, which the body step
@@ -1346,7 +1346,7 @@ Public Class clsSupport_Notes
             Dim sDescription As String = ""
             ' A configured address under the JIRA key replaces the built-in one. An empty setting
             ' keeps the built-in address.
-            sEmailToConfig = typConnection.prmParameters.GetParamClass("SUPPORT_TASK_LINKS", SearchParam_SortByTypes.TextField1, "JIRA").TextField1
+            sEmailToConfig = typConnection.prmParameters.GetParamClass("SUPPORT_TASK_LINKS", SearchParam_SortByTypes.Code, "JIRA").TextField1
             If sEmailToConfig <> "" Then
                 sEmailTo = sEmailToConfig
             End If
@@ -1382,8 +1382,8 @@ Public Class clsSupport_Notes
             End Select
             Dim slpCode As String
             Dim sStatusCode As String
-            slpCode = typConnection.prmParameters.GetParamClass("SUPPORT_CATEGORY", SearchParam_SortByTypes.NumField1, sCategory).Code
-            sStatusCode = typConnection.prmParameters.GetParamClass("SUPPORT_STATUS", SearchParam_SortByTypes.NumField1, sFullStatus).Code
+            slpCode = typConnection.prmParameters.GetParamClass("SUPPORT_CATEGORY", SearchParam_SortByTypes.ID, sCategory).Code
+            sStatusCode = typConnection.prmParameters.GetParamClass("SUPPORT_STATUS", SearchParam_SortByTypes.ID, sFullStatus).Code
             If slpCode.Contains("–") Then
                 slpCode = slpCode.Split("–")(1).Trim
                 If slpCode.IndexOf(" ") > 0 Then

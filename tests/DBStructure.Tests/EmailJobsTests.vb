@@ -11,10 +11,10 @@ Public Class EmailJobsTests
         Return typConnection.dbcConnector.Identity
     End Function
 
-    ''' <summary>The shipped EXPORT_MAILING_TYPE row of a mailing type, given the site's mail-merge statement (TextField1); returns its ID.</summary>
+    ''' <summary>The shipped EXPORT_MAILING_TYPE row of a mailing type, which names the shipped mail-merge statement sTextField1 (TextField1); returns its ID.</summary>
     Friend Shared Function MailingType(typConnection As clsConnectionVars, eType As EnumEmailAndExportType, sTextField1 As String) As Long
-        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [TextField1] = @Text WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum", New Hashtable From {{"@Enum", CInt(eType)}, {"@Text", sTextField1}}))
         clsParamVar.Reset(typConnection, "EXPORT_MAILING_TYPE")
+        Assert.Equal(sTextField1, clsParamVar.GetValue(typConnection, "EXPORT_MAILING_TYPE", ManageParameters.ReturnTypes.NumField1, CInt(eType), ManageParameters.ReturnTypes.TextField1, False, False))
         Return clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", eType, ManageParameters.ReturnTypes.NumField1)
     End Function
 
@@ -78,7 +78,7 @@ Public Class EmailJobsTests
         ' The mailing type's statement names the document's receiver (NumField4), and its flag sends it through the generic builder.
         Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_RECEIVER', 'SELECT [CustomerID] AS [ReceiverID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order receiver')"))
         Dim lStatementID As Long = db.Identity
-        Assert.True(db.ExecSQL("UPDATE [Param] SET [NumField3] = @Receiver, [NumField4] = @Statement, [FlagField1] = 1, [TextField1] = 'MAILMERGE_CUSTOMER_ORDER' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum",
+        Assert.True(db.ExecSQL("UPDATE [Param] SET [NumField3] = @Receiver, [NumField4] = @Statement, [FlagField1] = 1 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum",
                                New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CustomerOrder)}, {"@Receiver", lDebtorTypeID}, {"@Statement", lStatementID}}))
         AddTemplate(typConnection, sFolder, clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CustomerOrder, ManageParameters.ReturnTypes.NumField1), "Order <<ORDERNO>> despatched", "Docket_<<ORDERNO>>")
         Dim lDebtorID As Long = AddAccount(typConnection, ReferenceType.DEBTOR, "orders@acme.test")
@@ -274,7 +274,7 @@ Public Class EmailJobsTests
         Dim db = typConnection.dbcConnector
         ' The mailing type's Value names the statement that lists the document's mobile numbers.
         Assert.True(db.ExecSQL("INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_MOBILES', 'SELECT [DestinationTelephoneNo] AS [TelephoneNo] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order mobiles')"))
-        Assert.True(db.ExecSQL("UPDATE [Param] SET [Value] = @Statement, [TextField1] = 'MAILMERGE_CUSTOMER_ORDER' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum",
+        Assert.True(db.ExecSQL("UPDATE [Param] SET [Value] = @Statement WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @Enum",
                                New Hashtable From {{"@Enum", CInt(EnumEmailAndExportType.CustomerOrder)}, {"@Statement", CStr(db.Identity)}}))
         Assert.True(clsSMSTemplate.InsertSMSTemplate(New cls_SMSTemplate With {.TemplateName = "Shipped", .TemplateForID = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CustomerOrder, ManageParameters.ReturnTypes.NumField1), .Message = "Order <<OrderNo>> has shipped"}, typConnection))
         Assert.True(db.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('MOBILE_FORMATS', 'AU', '0', '61')"))

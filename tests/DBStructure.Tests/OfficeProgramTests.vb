@@ -7,7 +7,7 @@ Imports NPOI.SS.UserModel
 Public Class OfficeProgramTests
 
     ''' <summary>Runs the job and gives the text of the one Outlook draft it left in the draft folder (the temp folder).</summary>
-    Private Shared Function DraftOf(ByVal subJob As Action) As String
+    Friend Shared Function DraftOf(ByVal subJob As Action) As String
         Dim lstBefore = Directory.GetFiles(Path.GetTempPath(), "Outlook draft *.txt")
         subJob()
         Dim sDraft As String = Assert.Single(Directory.GetFiles(Path.GetTempPath(), "Outlook draft *.txt").Except(lstBefore))
@@ -17,14 +17,14 @@ Public Class OfficeProgramTests
     End Function
 
     ''' <summary>
-    ''' A support note of debtor D01: number 000042, "Fix report", reported by Jo, 2.5 hours to charge, in a category whose
-    ''' code names the board's code ABC, with the priority and status given.
+    ''' A support note of debtor D01: number 000042, "Fix report", reported by Jo, 2.5 hours to charge, in a category (the
+    ''' row's ID) whose code names the board's code ABC, with the priority and status given.
     ''' </summary>
-    Private Shared Function AddNote(ByVal typConnection As clsConnectionVars, Optional ByVal lPriorityID As Long = 0, Optional ByVal lStatusID As Long = 0) As Long
+    Friend Shared Function AddNote(ByVal typConnection As clsConnectionVars, Optional ByVal lPriorityID As Long = 0, Optional ByVal lStatusID As Long = 0) As Long
         Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D01', 'Acme')")
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('SUPPORT_CATEGORY', @p0, 'Extras', 7)", "Support " & ChrW(&H2013) & " ABC Extra")
-        Return TransportLastJobsTests.Add(typConnection, "INSERT INTO [Support_Notes] ([TxnNo], [DebtorID], [NoteDescription], [ReportedBy], [CategoryID], [PriorityID], [StatusID], [ChargeHrs]) VALUES ('000042', @p0, 'Fix report', 'Jo', 7, @p1, @p2, 2.5)",
-                                          lDebtorID, lPriorityID, lStatusID)
+        Dim lCategoryID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('SUPPORT_CATEGORY', @p0, 'Extras')", "Support " & ChrW(&H2013) & " ABC Extra")
+        Return TransportLastJobsTests.Add(typConnection, "INSERT INTO [Support_Notes] ([TxnNo], [DebtorID], [NoteDescription], [ReportedBy], [CategoryID], [PriorityID], [StatusID], [ChargeHrs]) VALUES ('000042', @p0, 'Fix report', 'Jo', @p3, @p1, @p2, 2.5)",
+                                          lDebtorID, lPriorityID, lStatusID, lCategoryID)
     End Function
 
     Private Shared Function Flag(ByVal typConnection As clsConnectionVars, ByVal lNoteID As Long, ByVal sColumn As String) As Integer
@@ -61,7 +61,8 @@ Public Class OfficeProgramTests
     <Fact>
     Public Sub BoardTaskDraftGoesToTheBoardWithTheEstimatedHoursAndStatusAndMarksTheNoteSent()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lNoteID As Long = AddNote(typConnection, lStatusID:=3)
+        ' The note holds its status as the row's ID.
+        Dim lNoteID As Long = AddNote(typConnection, lStatusID:=clsParamVar.GetID(typConnection, "SUPPORT_STATUS", ICS_Enums.eSupportStatus.Specification, ManageParameters.ReturnTypes.NumField1))
         ' The estimated hours are those of the lines of type 0.
         TransportLastJobsTests.Add(typConnection, "INSERT INTO [SupportLine] ([SupportNoteID], [LineType], [Hours]) VALUES (@p0, 0, 1), (@p0, 0, 2), (@p0, 1, 5)", lNoteID)
 

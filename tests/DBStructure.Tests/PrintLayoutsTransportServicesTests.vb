@@ -66,13 +66,14 @@ Public Class PrintLayoutsTransportServicesTests
     Public Sub AnAuditLogEntryIsPreviewedWithItsUserActionAndDescription()
         Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        Assert.True(dbc.ExecSQL("INSERT INTO [AuditLog] ([SourceEnum], [ActionEnum], [ReferenceCode], [Description], [UserID], [AuditTime]) VALUES (0, @Edit, 'WIDGET', 'Price changed from 2.50 to 2.75', (SELECT [ID] FROM [User] WHERE [Username] = 'ANNA'), '2026-08-03T10:15:00')",
-                                New Hashtable From {{"@Edit", CInt(EnumAuditLog_Action.Edit)}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [AuditLog] ([SourceEnum], [ActionEnum], [ReferenceCode], [Description], [UserID], [AuditTime]) VALUES (@Source, @Edit, 'WIDGET', 'Price changed from 2.50 to 2.75', (SELECT [ID] FROM [User] WHERE [Username] = 'ANNA'), '2026-08-03T10:15:00')",
+                                New Hashtable From {{"@Source", CInt(EnumAuditLog_SourceName.Debtor_Journal)}, {"@Edit", CInt(EnumAuditLog_Action.Edit)}}))
         Dim lLogID As Long = dbc.Identity
 
         Dim sMarkup As String = SharedPreviewMarkup(Sub() clsAuditLog.Print(lLogID, typConnection))
 
         Assert.Contains(">ANNA<", sMarkup)
+        Assert.Contains(">Debtor journal<", sMarkup)
         Assert.Contains(">Edit<", sMarkup)
         Assert.Contains(">Price changed from 2.50 to 2.75<", sMarkup)
         Assert.Contains(">Acme Logistics Pty Ltd<", sMarkup)

@@ -121,7 +121,7 @@ Public Class ServicesLastJobsTests
         Dim lWarehouseTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "WAREHOUSE", ReferenceType.WAREHOUSE)
         ' One statement names the order's receiver and its sender, the warehouse it leaves from.
         Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('CUSTOMER_ORDER_PARTIES', 'SELECT [CustomerID] AS [ReceiverID], [WarehouseID] AS [SenderID] FROM [CustomerOrder] WHERE [ID] = %DocumentID%', 'Customer order parties')")
-        Add(typConnection, "UPDATE [Param] SET [NumField2] = @p1, [NumField3] = @p2, [NumField4] = @p3, [FlagField1] = 1, [TextField1] = 'MAILMERGE_CUSTOMER_ORDER' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0",
+        Add(typConnection, "UPDATE [Param] SET [NumField2] = @p1, [NumField3] = @p2, [NumField4] = @p3, [FlagField1] = 1 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0",
             CInt(EnumEmailAndExportType.CustomerOrder), lWarehouseTypeID, lDebtorTypeID, lStatementID)
         Dim lMailTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.CustomerOrder, ManageParameters.ReturnTypes.NumField1)
         Dim lDespatchTypeID As Long = TestDatabase.AddParam(typConnection, "EMAIL_TYPE", "DESPATCH", 0)

@@ -220,7 +220,7 @@ Public Class ServicesLaterJobsTests
         Dim lCreditorTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "CRM_REFERENCE_TYPE", "CREDITOR", ReferenceType.CREDITOR)
         ' The mailing type's statement names the credit's receiver (NumField4), and its flag sends it through the generic builder.
         Dim lStatementID As Long = Add(typConnection, "INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Title]) VALUES ('PURCHASE_CREDIT_RECEIVER', 'SELECT [SupplierID] AS [ReceiverID] FROM [PurchaseCredit] WHERE [ID] = %DocumentID%', 'Purchase credit receiver')")
-        Add(typConnection, "UPDATE [Param] SET [NumField3] = @p1, [NumField4] = @p2, [FlagField1] = 1, [TextField1] = 'MAILMERGE_PURCHASE_CREDIT' WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0",
+        Add(typConnection, "UPDATE [Param] SET [NumField3] = @p1, [NumField4] = @p2, [FlagField1] = 1 WHERE [Param] = 'EXPORT_MAILING_TYPE' AND [NumField1] = @p0",
             CInt(EnumEmailAndExportType.PurchaseCredit), lCreditorTypeID, lStatementID)
         Dim lMailTypeID As Long = clsParamVar.GetID(typConnection, "EXPORT_MAILING_TYPE", EnumEmailAndExportType.PurchaseCredit, ManageParameters.ReturnTypes.NumField1)
         EmailJobsTests.AddTemplate(typConnection, sFolder, lMailTypeID, "Credit <<CREDITNO>> from <<SUPPLIERCODE>>", "Credit_<<CREDITNO>>")
