@@ -121,7 +121,7 @@ Public Module Mod_GlobalVariables
 
             ' Val turns "", "abc" or "0" into 0, which keeps testing mode on. Any nonzero number,
             ' e.g. "1", turns it off.
-            clsTestingMode.TestingMode = Val(typConnection.prmParameters.GetParamID("SYS_PREFERENCES", ManageParameters.SearchParam_Types.Code, "LIVE_MODE", ManageParameters.SearchParam_SortByTypes.Value)) = 0
+            clsTestingMode.TestingMode = Val(typConnection.prmParameters.GetParamClass("SYS_PREFERENCES", ManageParameters.SearchParam_SortByTypes.Code, "LIVE_MODE").Value) = 0
 
             ' Email info
             Dim strTestEmailSender As String = ""

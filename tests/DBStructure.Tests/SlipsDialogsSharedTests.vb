@@ -255,11 +255,8 @@ Public Class SlipsDialogsSharedTests
     Public Sub ASystemPreferenceIsReadFromItsValue()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         sysInfo.SystemCurrentVersion = "1.65"
-        For Each sSetting In {({"MENU_HOVER_DELAY", "", "600"}), ({"ALTNUMBERTRANSLATION", "YY", "1"})}
+        For Each sSetting In {({"MENU_HOVER_DELAY", "", "600"}), ({"ALTNUMBERTRANSLATION", "YY", "1"}), ({"LIVE_MODE", "", "0"})}
             TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('SYS_PREFERENCES', @p0, @p1, @p2)", sSetting(0), sSetting(1), sSetting(2))
-        Next
-        For Each kv In {New KeyValuePair(Of String, Integer)("One", 1), New KeyValuePair(Of String, Integer)("Two", 2), New KeyValuePair(Of String, Integer)("Hundred", 100), New KeyValuePair(Of String, Integer)("Thousand", 1000)}
-            TestDatabase.AddParam(typConnection, "NUMBER_TRANSLATION", kv.Key, kv.Value)
         Next
         ' A user whose own delay is 0 takes the system's.
         Assert.True(clsUserPreferences.InsertUserPreferences(New cls_UserPreferences With {.UserID = 7, .UseMenuHoverDelay = DBConnector.YesNoType.Yes}, typConnection))
@@ -267,6 +264,12 @@ Public Class SlipsDialogsSharedTests
         Assert.Equal(600, clsUserPreferences.GetMenuHoverDelay(7, typConnection))
         ' The alternative translation "YY": "and" and spaces, no comma.
         Assert.Equal("One Thousand Two Hundred", clsNumberInWords.Words_Integer(1200, typConnection, True))
+        ' A LIVE_MODE of 0 keeps testing mode on.
+        Dim bTestingMode As Boolean = clsTestingMode.TestingMode
+        clsTestingMode.TestingMode = True
+        Mod_GlobalVariables.SetTestingModeInfo(typConnection)
+        Assert.True(clsTestingMode.TestingMode)
+        clsTestingMode.TestingMode = bTestingMode
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
