@@ -128,8 +128,7 @@ Public Class PrintLayoutsTransportServicesTests
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [SenderName], [ReceiverName]) VALUES ('CN0001', 'PO77', 'Acme Foods', 'Corner Store')"))
         Dim lConsignmentID As Long = dbc.Identity
-        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "PrintLayouts-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
-        Directory.CreateDirectory(sFolder)
+        Dim sFolder As String = PrintJobsTests.NewFolder()
 
         Assert.True(clsConsignmentPrintWeb.PrintConsignmentToPDF(lConsignmentID, sFolder, "CN0001.pdf", typConnection))
 
@@ -178,13 +177,12 @@ Public Class PrintLayoutsTransportServicesTests
     Public Sub ATallySheetListsTheManifestsConsignmentsByCustomer()
         Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        Dim Ids As Func(Of String, Long) = Function(sSQL) If(dbc.ExecSQL(sSQL), dbc.Identity, -1)
-        Dim lDriver As Long = Ids("INSERT INTO [TMS_Driver] ([Name]) VALUES ('Bob Ray')")
+        Dim lDriver As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [TMS_Driver] ([Name]) VALUES ('Bob Ray')", Nothing)
         Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered], [DriverID]) VALUES ('M200', '2026-08-03', @Driver)", New Hashtable From {{"@Driver", lDriver}}))
         Dim lManifestID As Long = dbc.Identity
         Dim lCOD As Long = TestDatabase.AddParam(typConnection, "TRADING_TERMS", "COD", 0)
-        Dim lAccount As Long = Ids("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D001', 'Acme Stores')")
-        Dim lCash As Long = Ids("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [TermsID]) VALUES ('D002', 'Cash Mart', " & lCOD & ")")
+        Dim lAccount As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D001', 'Acme Stores')", Nothing)
+        Dim lCash As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [TermsID]) VALUES ('D002', 'Cash Mart', " & lCOD & ")", Nothing)
         For Each kvp In New Dictionary(Of String, Long) From {{"CN201", lAccount}, {"CN202", lCash}}
             Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [DebtorID]) VALUES (@No, @Debtor)", New Hashtable From {{"@No", kvp.Key}, {"@Debtor", kvp.Value}}))
             Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (@M, @C)", New Hashtable From {{"@M", lManifestID}, {"@C", dbc.Identity}}))
@@ -225,14 +223,13 @@ Public Class PrintLayoutsTransportServicesTests
     Public Sub ASalesBulkPickingSlipListsItsBinsAndTheirOrders()
         Dim typConnection As clsConnectionVars = ServicesPrintTests.ConnectAsSuperUser()
         Dim dbc As iDatabaseInterface = typConnection.dbcConnector
-        Dim Ids As Func(Of String, Long) = Function(sSQL) If(dbc.ExecSQL(sSQL), dbc.Identity, -1)
-        Dim lManifestID As Long = Ids("INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered]) VALUES ('M300', '2026-08-03')")
-        Dim lSlipID As Long = Ids("INSERT INTO [SalesOrderBulkSlip] ([SlipNumber], [DateWanted], [WarehouseID], [ManifestID]) VALUES ('BS0001', '2026-08-03', 1, " & lManifestID & ")")
-        Dim lOrderID As Long = Ids("INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [BulkPickSlipID]) VALUES ('SO0001', '00', " & lSlipID & ")")
-        Dim lProductID As Long = Ids("INSERT INTO [Product] ([Code], [ShortDescription], [LongDescription]) VALUES ('WIDGET', 'Widget', 'Widget')")
-        Dim lLineID As Long = Ids("INSERT INTO [SalesOrderLine] ([SalesOrderID], [LineNumber], [ProductID]) VALUES (" & lOrderID & ", '1', " & lProductID & ")")
-        Dim lBinID As Long = Ids("INSERT INTO [WMS_BinLocation] ([Code]) VALUES ('A-01')")
-        Dim lBatchBinID As Long = Ids("INSERT INTO [WMS_ProdWHBatchBin] ([BinLocationID]) VALUES (" & lBinID & ")")
+        Dim lManifestID As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered]) VALUES ('M300', '2026-08-03')", Nothing)
+        Dim lSlipID As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [SalesOrderBulkSlip] ([SlipNumber], [DateWanted], [WarehouseID], [ManifestID]) VALUES ('BS0001', '2026-08-03', 1, " & lManifestID & ")", Nothing)
+        Dim lOrderID As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [BulkPickSlipID]) VALUES ('SO0001', '00', " & lSlipID & ")", Nothing)
+        Dim lProductID As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [Product] ([Code], [ShortDescription], [LongDescription]) VALUES ('WIDGET', 'Widget', 'Widget')", Nothing)
+        Dim lLineID As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [SalesOrderLine] ([SalesOrderID], [LineNumber], [ProductID]) VALUES (" & lOrderID & ", '1', " & lProductID & ")", Nothing)
+        Dim lBinID As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [WMS_BinLocation] ([Code]) VALUES ('A-01')", Nothing)
+        Dim lBatchBinID As Long = ServerQueueTests.Insert(typConnection, "INSERT INTO [WMS_ProdWHBatchBin] ([BinLocationID]) VALUES (" & lBinID & ")", Nothing)
         Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrderBatchDetail] ([SalesOrderID], [SalesOrderLineID], [ProdWHBatchBinID], [QtyOrdered], [QtyShipped]) VALUES (@Order, @Line, @BatchBin, 5, 5)",
                                 New Hashtable From {{"@Order", lOrderID}, {"@Line", lLineID}, {"@BatchBin", lBatchBinID}}))
 
