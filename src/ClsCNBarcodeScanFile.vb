@@ -101,6 +101,8 @@ Public Class clsCNBarcodeScanFile
                 Return False
             End If
         Catch ex As Exception
+            bSuccess = False
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
         Return bSuccess
