@@ -181,7 +181,11 @@ Public Class clsUnitOfMeasure
 
             ' Inverse of GetStockOnHandUOMQty. Example: 36 stock on hand units with ConversionQty
             ' 12 give 3.
-            GetFromStockOnHandUOMQty = decQty / typProdAltUom.ConversionQty
+            If typProdAltUom.ConversionQty = 0 Then
+                GetFromStockOnHandUOMQty = decQty
+            Else
+                GetFromStockOnHandUOMQty = decQty / typProdAltUom.ConversionQty
+            End If
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, vbCritical)
