@@ -79,7 +79,7 @@ Public Class DateTimeTextBox
 
     Private Function GetDate(ByVal sText As String) As String
         ' Returned for invalid or unusable input: today's date.
-        Dim sReturn As String = Now.ToString("dd/MM/yyyy ddddd")
+        Dim sReturn As String = Now.ToString("dd/MM/yyyy ddddd", CultureInfo.InvariantCulture)
         Try
             Dim lDay As Integer
             Dim lMonth As Integer
@@ -108,10 +108,10 @@ Public Class DateTimeTextBox
                     GoTo y
                 End If
             End If
-            ' Digit rules: a leading "0" means ddmmyy; more than 7 digits means ddmmyyyy; 5 to
-            ' 7 means ddmmyy; 4 means ddmm in the current year; 2 or 3 means dd in the current
+            ' Digit rules: more than 7 digits means ddmmyyyy; otherwise a leading "0" or 5 to 7
+            ' digits mean ddmmyy; 4 means ddmm in the current year; 2 or 3 means dd in the current
             ' month. So "0103" has no year and gives today's date.
-            If sDatePart.StartsWith("0") Then
+            If sDatePart.StartsWith("0") AndAlso sDatePart.Length <= 7 Then
                 sDay = Strings.Left(sDatePart, 2)
                 sMonth = Mid(sDatePart, 3, 2)
                 sYear = Mid(sDatePart, 5, 2)
@@ -149,7 +149,7 @@ y:
             If lYear < 1 Then Return sReturn
             ' A day past the end of its month, such as 31/04, gives today's date.
             If lDay > DateTime.DaysInMonth(lYear, lMonth) Then Return sReturn
-            Return New DateTime(lYear, lMonth, lDay).ToString("dd/MM/yyyy dddd")
+            Return New DateTime(lYear, lMonth, lDay).ToString("dd/MM/yyyy dddd", CultureInfo.InvariantCulture)
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -161,7 +161,7 @@ y:
     ''' "14" gives 14:00 and "9:5" gives 09:05.
     ''' </summary>
     Private Function GetTime(ByVal sText As String) As String
-        Dim sReturn As String = Now.ToString("HH:mm")
+        Dim sReturn As String = Now.ToString("HH:mm", CultureInfo.InvariantCulture)
         Try
             Dim lHours As Integer
             Dim lMinutes As Integer

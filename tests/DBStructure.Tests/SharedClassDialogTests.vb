@@ -135,6 +135,12 @@ Public Class SharedClassDialogTests
                 dtmRead.Add(txtWhen.GetValue())
             Next
             Assert.Equal({#2026-05-12 14:30#, #2026-05-12 23:30#, #2026-05-12 12:00#, #2026-05-12#}, dtmRead)
+            ' Eight digits are day, month and a four-digit year, for a day before the 10th too.
+            txtWhen.Focus()
+            txtWhen.Text = "1430 02032026"
+            txtNext.Focus()
+            Application.DoEvents()
+            Assert.Equal(#2026-03-02 14:30#, txtWhen.GetValue())
         End Using
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
