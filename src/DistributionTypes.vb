@@ -173,6 +173,7 @@ Public Class clsDistributions_CreditorInvoice
             End If
 
         Catch ex As Exception
+            GenerateDistributions = False
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -517,6 +518,7 @@ Public Class clsDistributions_CreditorJournal
             End If
 
         Catch ex As Exception
+            GenerateDistributions = False
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
