@@ -20,7 +20,7 @@ Public Class cls_CodeList
     End Sub
 
     Function Get_Item(ByVal SearchCriteria As String) As cls_Code
-        Return lstCode(SearchCriteria)
+        Return Get_CodeForCode(SearchCriteria)
     End Function
 
     Property lstCode() As List(Of cls_Code)

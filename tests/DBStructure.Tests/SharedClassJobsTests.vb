@@ -59,6 +59,7 @@ Public Class SharedClassJobsTests
         Assert.Equal({"DRIVER", "SALES"}, lstCodes.lstCode.Select(Function(c) c.Code).ToArray)
         Dim typDriver As cls_Code = lstCodes.Get_CodeForCode("DRIVER")
         Assert.Same(typDriver, lstCodes.Get_CodeForID(typDriver.ID))
+        Assert.Same(typDriver, lstCodes.Get_Item("DRIVER"))
         ' A code clashes with another entry, never with itself.
         Assert.True(lstCodes.SearchDuplicate("DRIVER", 0))
         Assert.False(lstCodes.SearchDuplicate("DRIVER", typDriver.ID))
