@@ -1,3 +1,5 @@
+Imports System.Globalization
+
 Public Class InvoiceSubline
 
     Public Shared Function Populate_FMS_InvoiceSublines(ByVal dtsDataset As DataSet, ByVal typConnection As clsConnectionVars, Optional ByVal lRow As Long = 0) As cls_FMS_InvoiceSublines
@@ -140,14 +142,14 @@ Public Class InvoiceSubline
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.TextField3)
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.TextField4)
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.TextField5)
-                sSQL += ", " & .NumField1
-                sSQL += ", " & .NumField2
-                sSQL += ", " & .NumField3
-                sSQL += ", " & .NumField4
-                sSQL += ", " & .NumField5
-                sSQL += ", " & .NumField6
-                sSQL += ", " & .NumField7
-                sSQL += ", " & .DocumentLineID
+                sSQL += ", " & Convert.ToString(.NumField1, CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.NumField2, CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.NumField3, CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.NumField4, CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.NumField5, CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.NumField6, CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.NumField7, CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.DocumentLineID, CultureInfo.InvariantCulture)
                 sSQL += " ) "
 
             End With
@@ -176,16 +178,16 @@ Public Class InvoiceSubline
                 sSQL += " [TextField3] = " & typConnection.dbcConnector.Str2SQL(.TextField3) & ", "
                 sSQL += " [TextField4] = " & typConnection.dbcConnector.Str2SQL(.TextField4) & ", "
                 sSQL += " [TextField5] = " & typConnection.dbcConnector.Str2SQL(.TextField5) & ", "
-                sSQL += " [NumField1] = " & .NumField1 & ", "
-                sSQL += " [NumField2] = " & .NumField2 & ", "
-                sSQL += " [NumField3] = " & .NumField3 & ", "
-                sSQL += " [NumField4] = " & .NumField4 & ", "
-                sSQL += " [NumField5] = " & .NumField5 & ", "
-                sSQL += " [NumField6] = " & .NumField6 & ", "
-                sSQL += " [NumField7] = " & .NumField7 & ", "
+                sSQL += " [NumField1] = " & Convert.ToString(.NumField1, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField2] = " & Convert.ToString(.NumField2, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField3] = " & Convert.ToString(.NumField3, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField4] = " & Convert.ToString(.NumField4, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField5] = " & Convert.ToString(.NumField5, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField6] = " & Convert.ToString(.NumField6, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField7] = " & Convert.ToString(.NumField7, CultureInfo.InvariantCulture) & ", "
                 ' The last SET item has no trailing comma. Any column added after it needs the
                 ' comma moved.
-                sSQL += " [DocumentLineID] = " & .DocumentLineID & " "
+                sSQL += " [DocumentLineID] = " & Convert.ToString(.DocumentLineID, CultureInfo.InvariantCulture) & " "
                 sSQL += " WHERE "
                 sSQL += " [ID] "
                 sSQL += " = "
@@ -217,13 +219,13 @@ Public Class InvoiceSubline
                 sSQL += " SET "
                 sSQL += " [InvoiceLineID] = " & .InvoiceLineID & ", "
                 sSQL += " [LineID] = " & .LineID & ", "
-                sSQL += " [NumField1] = " & .NumField1 & ", "
-                sSQL += " [NumField2] = " & .NumField2 & ", "
-                sSQL += " [NumField3] = " & .NumField3 & ", "
-                sSQL += " [NumField4] = " & .NumField4 & ", "
-                sSQL += " [NumField5] = " & .NumField5 & ", "
-                sSQL += " [NumField6] = " & .NumField6 & ", "
-                sSQL += " [NumField7] = " & .NumField7 & " "
+                sSQL += " [NumField1] = " & Convert.ToString(.NumField1, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField2] = " & Convert.ToString(.NumField2, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField3] = " & Convert.ToString(.NumField3, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField4] = " & Convert.ToString(.NumField4, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField5] = " & Convert.ToString(.NumField5, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField6] = " & Convert.ToString(.NumField6, CultureInfo.InvariantCulture) & ", "
+                sSQL += " [NumField7] = " & Convert.ToString(.NumField7, CultureInfo.InvariantCulture) & " "
                 sSQL += " WHERE "
                 sSQL += " [ID] "
                 sSQL += " = "
