@@ -315,9 +315,9 @@ Public Class clsLoyaltyCustomerCard
                 Case DBConnector.TrueFalseErrorType.Error
                     ' an error from the dbconnector
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, vbCritical)
-                    ' A connector error is reported and then returned as False, the same answer as
-                    ' "no such barcode".
-                    Return False
+                    ' A connector error is reported and then returned as True, so the barcode is
+                    ' not treated as unique when the check could not be made.
+                    Return True
                 Case DBConnector.TrueFalseErrorType.False
                     Return True ' there is at least one entry, so it is not unique
                 Case DBConnector.TrueFalseErrorType.True
@@ -497,7 +497,7 @@ Public Class cls_POSLoyaltyCustomer
         End Get
         Set(ByVal value As String)
             _typAddress.Postcode = value
-            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("Postcode"))
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("PostCode"))
         End Set
     End Property
 
@@ -552,7 +552,7 @@ Public Class cls_POSLoyaltyCustomer
         End Get
         Set(ByVal value As String)
             _typEmail.EmailAddress = value
-            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("EmailAddress"))
+            RaiseEvent PropertyChanged(Me, New ComponentModel.PropertyChangedEventArgs("EMailAddress"))
         End Set
     End Property
 
@@ -627,7 +627,7 @@ Public Class cls_POSLoyaltyCustomer
             Else
                 _typEmail = value
             End If
-            ' Goes through the property so bound controls receive the EmailAddress change.
+            ' Goes through the property so bound controls receive the EMailAddress change.
             EMailAddress = _typEmail.EmailAddress
         End Set
     End Property
