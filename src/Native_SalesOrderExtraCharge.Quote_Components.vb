@@ -110,11 +110,11 @@ Public Class clsSalesOrderExtraCharge_Quote
                 sSQL &= "  " & .SalesOrderID
                 sSQL &= ", " & .ChargeID
                 sSQL &= ", " & .ChargeTaxID
-                sSQL &= ", " & .Tax
-                sSQL &= ", " & .ChargeTotal
-                sSQL &= ", " & .LocalChargeTotal
-                sSQL &= ", " & .DiscPercent
-                sSQL &= ", " & .DiscAmount
+                sSQL &= ", " & Convert.ToString(.Tax, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.ChargeTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.LocalChargeTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.DiscPercent, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.DiscAmount, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " ) "
             End With
         Catch oException As Exception
@@ -135,11 +135,11 @@ Public Class clsSalesOrderExtraCharge_Quote
                 sSQL &= "  [SalesOrderID] = " & .SalesOrderID
                 sSQL &= ", [ChargeID] = " & .ChargeID
                 sSQL &= ", [ChargeTaxID] = " & .ChargeTaxID
-                sSQL &= ", [Tax] = " & .Tax
-                sSQL &= ", [ChargeTotal] = " & .ChargeTotal
-                sSQL &= ", [LocalChargeTotal] = " & .LocalChargeTotal
-                sSQL &= ", [DiscPercent] = " & .DiscPercent
-                sSQL &= ", [DiscAmount] = " & .DiscAmount
+                sSQL &= ", [Tax] = " & Convert.ToString(.Tax, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [ChargeTotal] = " & Convert.ToString(.ChargeTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [LocalChargeTotal] = " & Convert.ToString(.LocalChargeTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [DiscPercent] = " & Convert.ToString(.DiscPercent, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [DiscAmount] = " & Convert.ToString(.DiscAmount, System.Globalization.CultureInfo.InvariantCulture)
                 ' Every column, SalesOrderID included, is overwritten; only the row with the
                 ' matching ID changes.
                 sSQL &= " WHERE [ID] = " & .ID
