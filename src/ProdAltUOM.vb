@@ -14,8 +14,8 @@ Public Class clsProdAltUOM_Conversion
 
     ''' <summary>
     ''' Reads row lRow into a new object. An empty dataset returns the defaults (IDs 0, AltUOMFound
-    ''' No). A NULL in any column makes the Double or Long assignment throw, so every field after
-    ''' that one stays 0.
+    ''' No). A NULL in any column makes the Double or Long assignment throw, and the defaults are
+    ''' then returned.
     ''' </summary>
     Public Shared Function Populate_ProdAltUOM_Conversion(ByVal lRow As Long, ByVal dtsDataset As DataSet, ByVal typConnection As clsConnectionVars) As cls_ProdAltUOM_Conversion
         Dim typProdAltUOM As New cls_ProdAltUOM_Conversion
@@ -55,6 +55,7 @@ Public Class clsProdAltUOM_Conversion
             End With
 
         Catch ex As Exception
+            typProdAltUOM = New cls_ProdAltUOM_Conversion
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
