@@ -111,6 +111,7 @@ Public Class clsTaskColumnMappingHeader
             End If
 
         Catch ex As Exception
+            bSuccess = False
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -160,6 +161,7 @@ Public Class clsTaskColumnMappingHeader
             End If
 
         Catch ex As Exception
+            bSuccess = False
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
