@@ -58,6 +58,8 @@ Public Class clsWidget
             ' never leaves its lines deleted.
             If bCompleted Then bCompleted = clsWidgetLine.SaveWidgetLines(typWidget, typConnection)
 
+            If bCompleted Then bCompleted = typConnection.dbcConnector.CommitTransaction()
+
             If bCompleted = False Then
                 typConnection.dbcConnector.RollbackTransaction()
                 ' The error is cleared after it is reported, so a later call does not report

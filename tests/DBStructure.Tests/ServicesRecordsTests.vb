@@ -27,6 +27,8 @@ Public Class ServicesRecordsTests
         typRead.Description = "Sales this week"
         typRead.Lines.RemoveAt(0)
         Assert.True(clsWidget.UpdateWidget(typRead, typConnection))
+        ' The update is committed, not left in an open transaction.
+        Assert.False(typConnection.dbcConnector.IsInTransaction())
         Assert.Equal("Sales this week", clsWidget.GetWidget(typWidget.ID, typConnection).Description)
         Assert.Equal({12L}, ReadLines(typWidget.ID, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
