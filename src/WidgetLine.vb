@@ -43,6 +43,7 @@ Public Class clsWidgetLine
             ' hold the inserted identity.
             sWorkSQl = "DELETE FROM WidgetLine WHERE WidgetID = " & typWidget.ID
             bCompleted = typConnection.dbcConnector.ExecTransaction(sWorkSQl)
+            If bCompleted = False Then Return False
             For Each Line As cls_WidgetLine In typWidget.Lines
                 ' Each line's WidgetID is overwritten in the caller's list, so the lines
                 ' always point to this header.
@@ -54,6 +55,7 @@ Public Class clsWidgetLine
             Next
 
         Catch Ex As Exception
+            bCompleted = False
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, Ex, MsgBoxStyle.Critical)
         End Try
         ' With an empty Lines list the result is that of the DELETE alone.
