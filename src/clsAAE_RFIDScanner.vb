@@ -878,7 +878,7 @@ Public Class clsAAE_RFIDScanner
             End If
 
             'Build Message
-            sData = SetMessage(GETPARAM)
+            sData = SetMessage(GETPARAM, sSetting)
 
             'Write Message
             WriteMessage(sData)
@@ -1149,9 +1149,9 @@ Public Class clsAAE_RFIDScanner
             If iLength = 0 Then
                 bResult = bResult & ZERO
             Else
-                ' The length field is the decimal count of characters in sMessage, padded or cut
-                ' to two digits. "0010" gives "04", and a 100-character message gives "00".
-                sMessageLength = Right("0" & iLength.ToString, 2)
+                ' The length field is the byte count of sMessage, two characters per byte, as hex
+                ' padded or cut to two digits. "0010" gives "02".
+                sMessageLength = Right("0" & Hex(iLength \ 2), 2)
                 bResult = bResult & sMessageLength
 
                 'Write start of message
@@ -1339,7 +1339,7 @@ Public Class clsAAE_RFIDScanner
                 End If
 
                 'Check if we have a proper length message now
-                If .MessageLength < .DataLength + 22 Then
+                If .MessageLength < .DataLength + 20 Then
                     .ProcessedMessage = "Invalid Message Length"
                     Return oPacket
                 End If
@@ -1551,7 +1551,7 @@ Decode:
                             .ProcessedMessage = "Invalid Set Sensitivity"
                         Else
                             .Status &= .IncomingData.Substring(0, 2)
-                            .ResponseData &= .IncomingData.Substring(2, 4)
+                            .ResponseData &= .IncomingData.Substring(2)
 
                             .ProcessedMessage = "Sensitivity: Status " & .Status
                             .ProcessedMessage &= " Actual " & .ResponseData
