@@ -484,7 +484,7 @@ Public Class clsAMS_Product
                                                         MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.False
                     ' Only the first row is read. The WHERE on the product ID selects one product.
-                    strPrefix = dtsDataset.Tables(0).Rows(0)("Prefix")
+                    strPrefix = dtsDataset.Tables(0).Rows(0)("Prefix").ToString
             End Select
         Catch objException As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
