@@ -102,7 +102,7 @@ Public Class clsAccount
                                 'calendar is multilingual, so go save all the non-default language fields
                                 blnSuccess = clsAccount_ML.Update_FMS_Account_ML(typCurAccount, typConnection)
                             End If
-                            blnSuccess = typConnection.dbcConnector.ExecTransaction(strSQL)
+                            blnSuccess = blnSuccess AndAlso typConnection.dbcConnector.ExecTransaction(strSQL)
                         End If
                     End If
                 End If
@@ -129,6 +129,7 @@ Public Class clsAccount
             End If
 
         Catch ex As Exception
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             Return False
         End Try
@@ -149,7 +150,7 @@ Public Class clsAccount
         Dim typNewMapping As New cls_ChildAccountMapping
         Dim clsParent As New SQLServer
         Dim strPassword As String = ""
-        Dim blnSuccess As Boolean
+        Dim blnSuccess As Boolean = True
         Dim lParentChildID As Long
         Dim strPopulatedMessage As String = ""
         Dim strPopulatedSubject As String = ""
@@ -197,6 +198,7 @@ Public Class clsAccount
             ' A failed begin also returns False without writing anything to the parent
             ' database.
             If Not clsParent.BeginTransaction Then
+                clsParent.CloseDatabase()
                 Return False
             End If
 
@@ -267,9 +269,11 @@ Public Class clsAccount
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, clsParent.GetErrorException, MsgBoxStyle.Critical)
                 End If
             End If
+            clsParent.CloseDatabase()
 
         Catch ex As Exception
             clsParent.RollbackTransaction()
+            clsParent.CloseDatabase()
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             Return False
         End Try
