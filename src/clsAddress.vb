@@ -26,8 +26,8 @@ Public Class clsAddress
         sSQL_Update_Statement += " [StateID] = " & .StateID & ", "
         sSQL_Update_Statement += " [CountryID] = " & .CountryID & ", "
         sSQL_Update_Statement += " [AddressHash] = " & typConnection.dbcConnector.Str2SQL(.AddressHash) & ","
-        sSQL_Update_Statement += " [Latitude] = " & .Latitude & ", "
-        sSQL_Update_Statement += " [Longitude] = " & .Longitude
+        sSQL_Update_Statement += " [Latitude] = " & .Latitude.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+        sSQL_Update_Statement += " [Longitude] = " & .Longitude.ToString(System.Globalization.CultureInfo.InvariantCulture)
         sSQL_Update_Statement += " WHERE "
         sSQL_Update_Statement += " [ID] "
         sSQL_Update_Statement += " = "
@@ -70,8 +70,8 @@ Public Class clsAddress
         sSQL_Insert_Statement += ", " & .StateID
         sSQL_Insert_Statement += ", " & .CountryID
         sSQL_Insert_Statement += ", " & typConnection.dbcConnector.Str2SQL(.AddressHash)
-        sSQL_Insert_Statement += ", " & .Latitude
-        sSQL_Insert_Statement += ", " & .Longitude
+        sSQL_Insert_Statement += ", " & .Latitude.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL_Insert_Statement += ", " & .Longitude.ToString(System.Globalization.CultureInfo.InvariantCulture)
         sSQL_Insert_Statement += " ) "
 
       End With
@@ -246,10 +246,12 @@ Public Class clsAddress
       End If
 
       If DoesAddressExist(sHash, lAddressID, typConnection) Then
+        Dim typExisting As New cls_Address
+        GetAddress(typConnection, lAddressID, typExisting)
 
-        If typAddress.Latitude = 0 And typAddress.Longitude = 0 AndAlso Not bDisableGeocode Then
+        If typExisting.Latitude = 0 And typExisting.Longitude = 0 AndAlso Not bDisableGeocode Then
           'just finding and saving the geocode
-          GetAddressGeoCode(typAddress, typConnection, True)
+          GetAddressGeoCode(typExisting, typConnection, True)
         End If
 
         Return lAddressID
@@ -299,7 +301,7 @@ Public Class clsAddress
 
     Try
       ' Example: "1 Main St" & vbCrLf & "Level 2", Suburb "Town", StateCode "NSW" becomes
-      ' "1%20Main%20St%20Level%202,Town,NSW".
+      ' "1%20Main%20St%20Level%202%2CTown%2CNSW".
       sAddress = typAddress.Address & "," & typAddress.Suburb
       If typAddress._StateCode <> "" Then
         sAddress = sAddress & "," & typAddress._StateCode
@@ -315,7 +317,7 @@ Public Class clsAddress
 
       sAddress = sAddress.Replace(" ", "+")
 
-      sURLAddress = sAddress.Replace("+", "%20")
+      sURLAddress = Uri.EscapeDataString(sAddress).Replace("%2B", "%20")
 
       sURL = sURL & "address=" & sURLAddress
       sURL = sURL & "&sensor=false"
@@ -327,10 +329,10 @@ Public Class clsAddress
         oWebReq.Timeout = 1000
       End If
 
-      Dim oResp As System.Net.HttpWebResponse = CType(oWebReq.GetResponse(), System.Net.HttpWebResponse)
+      Using oResp As System.Net.HttpWebResponse = CType(oWebReq.GetResponse(), System.Net.HttpWebResponse)
       If oResp.StatusCode = System.Net.HttpStatusCode.OK Then
         Dim oMS As New System.IO.MemoryStream()
-        Dim oSR As System.IO.Stream = oResp.GetResponseStream()
+        Using oSR As System.IO.Stream = oResp.GetResponseStream()
         Dim buf(2048) As Byte
         Dim nRead As Integer = oSR.Read(buf, 0, buf.Length)
 
@@ -340,6 +342,7 @@ Public Class clsAddress
         End While
 
         oSR.Close()
+        End Using
         oMS.Close()
 
         Dim barrData As Byte() = oMS.ToArray
@@ -369,8 +372,8 @@ Public Class clsAddress
           ' The first pair with a non-zero longitude wins.
           For i = 1 To ilenXML
             xml = xml & sTemp(i, 1) & "," & sTemp(i, 2)
-            decLatitude = CDec(sTemp(i, 1))
-            decLongitude = CDec(sTemp(i, 2))
+            decLatitude = Convert.ToDecimal(sTemp(i, 1), System.Globalization.CultureInfo.InvariantCulture)
+            decLongitude = Convert.ToDecimal(sTemp(i, 2), System.Globalization.CultureInfo.InvariantCulture)
             If decLongitude <> 0 Then
               Exit For
             End If
@@ -379,6 +382,7 @@ Public Class clsAddress
       Else
         Return False
       End If
+      End Using
       ' A zero longitude is treated as no result, leaving the address without coordinates.
       If decLongitude = 0 Then
         Return False
@@ -393,7 +397,7 @@ Public Class clsAddress
         ' SaveAddress passes False before an insert, because the coordinates then go out in the
         ' INSERT itself.
         If bAndUpdate Then
-          sSQL = "UPDATE Address SET Latitude = " & decLatitude & " , Longitude = " & decLongitude
+          sSQL = "UPDATE Address SET Latitude = " & decLatitude.ToString(System.Globalization.CultureInfo.InvariantCulture) & " , Longitude = " & decLongitude.ToString(System.Globalization.CultureInfo.InvariantCulture)
           sSQL = sSQL & " WHERE ID = " & typAddress.ID
 
           If Not typConnection.dbcConnector.ExecSQL(sSQL) Then
