@@ -36,17 +36,18 @@ Public Class clsAreaToArea
                         .NumberKMs = wrkDataRow("NumberKMs")
                         .NumberHours = wrkDataRow("NumberHours")
                         .Active = wrkDataRow("Active")
-                        ' Only the two date columns are checked for NULL before they are assigned.
+                        ' The date columns and the joined code and description columns are checked
+                        ' for NULL before they are assigned.
                         If Not IsDBNull(wrkDataRow("DateCreated")) Then .DateCreated = CDate(wrkDataRow("DateCreated"))
                         .CreatedByID = wrkDataRow("CreatedByID")
                         If Not IsDBNull(wrkDataRow("DateUpdated")) Then .DateUpdated = CDate(wrkDataRow("DateUpdated"))
                         .UpdatedByID = wrkDataRow("UpdatedByID")
-                        ._SenderAreaCode = wrkDataRow("SenderAreaCode")
-                        ._SenderAreaDesc = wrkDataRow("SenderAreaDesc")
-                        ._ReceiverAreaCode = wrkDataRow("ReceiverAreaCode")
-                        ._ReceiverAreaDesc = wrkDataRow("ReceiverAreaDesc")
-                        ._ChargeZoneCode = wrkDataRow("ChargeZoneCode")
-                        ._ChargeZoneDesc = wrkDataRow("ChargeZoneDesc")
+                        If Not IsDBNull(wrkDataRow("SenderAreaCode")) Then ._SenderAreaCode = wrkDataRow("SenderAreaCode")
+                        If Not IsDBNull(wrkDataRow("SenderAreaDesc")) Then ._SenderAreaDesc = wrkDataRow("SenderAreaDesc")
+                        If Not IsDBNull(wrkDataRow("ReceiverAreaCode")) Then ._ReceiverAreaCode = wrkDataRow("ReceiverAreaCode")
+                        If Not IsDBNull(wrkDataRow("ReceiverAreaDesc")) Then ._ReceiverAreaDesc = wrkDataRow("ReceiverAreaDesc")
+                        If Not IsDBNull(wrkDataRow("ChargeZoneCode")) Then ._ChargeZoneCode = wrkDataRow("ChargeZoneCode")
+                        If Not IsDBNull(wrkDataRow("ChargeZoneDesc")) Then ._ChargeZoneDesc = wrkDataRow("ChargeZoneDesc")
                     End With
                 ' An empty result or an error returns a new, unfilled object rather than Nothing.
                 Case TrueFalseErrorType.True 'empty
@@ -75,14 +76,14 @@ Public Class clsAreaToArea
             ' Every customer row for the route is deleted, then the current list is reinserted, so
             ' the stored list ends up matching Customers exactly. An empty list leaves the route
             ' with no customers. The delete statement makes the string non-empty, so this batch
-            ' always runs.
+            ' runs whenever the route update succeeds.
             sSQLString = clsAreaToAreaCustomer.GetSQL_Delete_AreaToAreaCustomer(typAreaToArea.ID, typConnection) & vbNewLine
             For Each a2aCustomer In typAreaToArea.Customers
                 a2aCustomer.AreaToAreaID = typAreaToArea.ID
                 sSQLString &= clsAreaToAreaCustomer.GetSQL_Insert_AreaToAreaCustomer(a2aCustomer, typConnection) & vbNewLine
             Next
 
-            If sSQLString <> "" Then
+            If bReturn AndAlso sSQLString <> "" Then
                 ' When this batch runs, its result replaces the result of the route update above.
                 bReturn = typConnection.dbcConnector.ExecSQL(sSQLString)
             End If
@@ -109,7 +110,7 @@ Public Class clsAreaToArea
             sSQLString = GetSQL_Insert_AreaToArea(typAreaToArea, typConnection)
             bReturn = typConnection.dbcConnector.ExecSQL(sSQLString)
             'set the ID of the insert object to be the new ID
-            typAreaToArea.ID = typConnection.dbcConnector.Identity
+            If bReturn Then typAreaToArea.ID = typConnection.dbcConnector.Identity
 
             ' The buffer is reset so that an empty Customers list skips the second batch, and the
             ' result of the route insert is kept.
@@ -119,7 +120,7 @@ Public Class clsAreaToArea
                 sSQLString &= clsAreaToAreaCustomer.GetSQL_Insert_AreaToAreaCustomer(a2aCustomer, typConnection) & vbNewLine
             Next
 
-            If sSQLString <> "" Then
+            If bReturn AndAlso sSQLString <> "" Then
                 bReturn = typConnection.dbcConnector.ExecSQL(sSQLString)
             End If
 

@@ -242,6 +242,10 @@ Public Class TransportRecordsTests
         typOwn.Customers.Clear()
         Assert.True(clsAreaToArea.UpdateAreaToArea(typOwn, typConnection))
         Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [AreaToAreaCustomer]").Rows.Count)
+        ' A route with no charge zone is read back whole.
+        Dim typNoZone As New cls_AreaToArea With {.SenderAreaID = lAreaB, .ReceiverAreaID = lAreaA, .NumberKMs = 90, .NumberHours = 1, .Customers = New List(Of cls_AreaToAreaCustomer)}
+        Assert.True(clsAreaToArea.InsertAreaToArea(typNoZone, typConnection))
+        Assert.Equal("NTH", clsAreaToArea.GetAreaToArea(typNoZone.ID, typConnection)._ReceiverAreaCode)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
