@@ -131,6 +131,8 @@ Public Class clsAssetDepreciation
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If
         Catch myException As Exception
+            InsertAMS_Depreciation = False
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, myException, MsgBoxStyle.Critical)
         End Try
     End Function
