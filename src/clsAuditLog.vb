@@ -30,6 +30,9 @@ Public Class clsAuditLog
                     typAuditLog.ReferenceCode = CStr(MyDR("ReferenceCode").ToString)
                     typAuditLog.Description = CStr(MyDR("Description").ToString)
                     typAuditLog.LangID = CLng(MyDR("LangID"))
+                    If Not IsDBNull(MyDR("AuditLogStandardMessageID")) Then
+                        typAuditLog.AuditLogStandardMessageID = CLng(MyDR("AuditLogStandardMessageID"))
+                    End If
                     typAuditLog.VersionNumber = CStr(MyDR("VersionNumber").ToString)
                     MyDR = Nothing
                 Case DBConnector.TrueFalseErrorType.Error
@@ -655,8 +658,8 @@ Public Class clsAuditLog
                                         ElseIf TypeOf fldInfo_Original.GetValue(typOriginalObject) Is Hashtable OrElse TypeOf fldInfo_New.GetValue(typNewObject) Is Hashtable Then
                                             ' Do Nothing
                                         ElseIf TypeOf fldInfo_Original.GetValue(typOriginalObject) Is StringBuilder OrElse TypeOf fldInfo_New.GetValue(typNewObject) Is StringBuilder Then
-                                            Dim sbdText_Original As StringBuilder = CType(fldInfo_Original.GetValue(typOriginalObject), StringBuilder)
-                                            Dim sbdText_New As StringBuilder = CType(fldInfo_New.GetValue(typNewObject), StringBuilder)
+                                            Dim sbdText_Original As StringBuilder = If(CType(fldInfo_Original.GetValue(typOriginalObject), StringBuilder), New StringBuilder)
+                                            Dim sbdText_New As StringBuilder = If(CType(fldInfo_New.GetValue(typNewObject), StringBuilder), New StringBuilder)
 
                                             If sbdText_Original.ToString <> sbdText_New.ToString Then
                                                 If sbdText_Original.Length > 0 Or sbdText_New.Length > 0 Then
@@ -776,7 +779,7 @@ Public Class clsAuditLog
             ' Get Printing Template
             If clsPrinting.GetPrintingData("AuditLog_Detail", dsData, sTemplate, htNewImages, typConnection, htParameters) Then
 
-                Do While nCharStart > 0 And nCharStart < typAuditLog.Description.Length
+                Do While nCharStart > 0 And nCharStart <= typAuditLog.Description.Length
                     ReDim Preserve sPages(sPages.Length)
 
                     sWrappedText = Print_Preview.PrintPreview_CommonFunction.GetWrapText(pageSize, _
@@ -816,6 +819,7 @@ Public Class clsAuditLog
                 Next
 
                 clsPrinting.PrintPreviewObject.PrintPreview(sPages, typConnection.chlHandler.ApplicationObject, htNewImages, Nothing)
+                bSuccess = True
             End If
 
 

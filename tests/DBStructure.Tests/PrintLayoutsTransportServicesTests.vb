@@ -70,8 +70,10 @@ Public Class PrintLayoutsTransportServicesTests
                                 New Hashtable From {{"@Source", CInt(EnumAuditLog_SourceName.Debtor_Journal)}, {"@Edit", CInt(EnumAuditLog_Action.Edit)}}))
         Dim lLogID As Long = dbc.Identity
 
-        Dim sMarkup As String = SharedPreviewMarkup(Sub() clsAuditLog.Print(lLogID, typConnection))
+        Dim bPrinted As Boolean = False
+        Dim sMarkup As String = SharedPreviewMarkup(Sub() bPrinted = clsAuditLog.Print(lLogID, typConnection))
 
+        Assert.True(bPrinted)
         Assert.Contains(">ANNA<", sMarkup)
         Assert.Contains(">Debtor journal<", sMarkup)
         Assert.Contains(">Edit<", sMarkup)

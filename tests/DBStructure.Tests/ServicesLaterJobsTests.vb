@@ -342,7 +342,7 @@ Public Class ServicesLaterJobsTests
     Public Sub AnAuditEntryBroughtInKeepsItsUserAndTimeAndIsCorrected()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typEntry As New cls_AuditLog With {.UserID = 7, .AuditTime = #3/2/2027 9:30:00 AM#, .SourceEnum = EnumAuditLog_SourceName.Debtor, .ActionEnum = EnumAuditLog_Action.Edit,
-                                               .ReferenceCode = "ACME", .Description = "Credit limit 5000"}
+                                               .ReferenceCode = "ACME", .Description = "Credit limit 5000", .AuditLogStandardMessageID = 3}
         Assert.True(clsAuditLog.InsertAuditLog(typEntry, typConnection, False, True))
         Dim typRead As cls_AuditLog = clsAuditLog.GetAuditLog(" WHERE [ReferenceCode] = 'ACME'", typConnection)
         Assert.Equal({7L, #3/2/2027 9:30:00 AM#.Ticks}, {typRead.UserID, typRead.AuditTime.Ticks})
@@ -351,7 +351,7 @@ Public Class ServicesLaterJobsTests
         Assert.True(clsAuditLog.UpdateAuditLog(typRead, typConnection))
         Dim typAfter As cls_AuditLog = clsAuditLog.GetAuditLog(typRead.ID, typConnection)
         Assert.Equal("Credit limit 5000 (was 2000)", typAfter.Description)
-        Assert.Equal({7L, #3/2/2027 9:30:00 AM#.Ticks}, {typAfter.UserID, typAfter.AuditTime.Ticks})
+        Assert.Equal({7L, #3/2/2027 9:30:00 AM#.Ticks, 3L}, {typAfter.UserID, typAfter.AuditTime.Ticks, typAfter.AuditLogStandardMessageID})
         ' An entry of this session is the session's user's, whatever user it holds.
         Assert.True(clsAuditLog.InsertAuditLog(New cls_AuditLog With {.UserID = 7, .SourceEnum = EnumAuditLog_SourceName.Debtor, .ActionEnum = EnumAuditLog_Action.Edit, .ReferenceCode = "ACME2"}, typConnection))
         Assert.Equal(typConnection.chlHandler.UserID, clsAuditLog.GetAuditLog(" WHERE [ReferenceCode] = 'ACME2'", typConnection).UserID)
