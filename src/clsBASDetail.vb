@@ -143,9 +143,9 @@ Public Class clsBASDetail
                 sSQL &= " ( " & vbNewLine
                 sSQL &= "  " & .BASPeriodID & vbNewLine
                 sSQL &= ", " & .BASCategoryID & vbNewLine
-                sSQL &= ", " & .GrossAmount & vbNewLine
-                sSQL &= ", " & .NetAmount & vbNewLine
-                sSQL &= ", " & .GSTAmount & vbNewLine
+                sSQL &= ", " & Convert.ToString(.GrossAmount, System.Globalization.CultureInfo.InvariantCulture) & vbNewLine
+                sSQL &= ", " & Convert.ToString(.NetAmount, System.Globalization.CultureInfo.InvariantCulture) & vbNewLine
+                sSQL &= ", " & Convert.ToString(.GSTAmount, System.Globalization.CultureInfo.InvariantCulture) & vbNewLine
                 sSQL &= ", " & .DocTypeID & vbNewLine
                 If sDocID_AutoID <> "" Then
                     sSQL &= ", " & sDocID_AutoID & vbNewLine
@@ -199,9 +199,9 @@ Public Class clsBASDetail
                 sSQL &= " SET "
                 sSQL &= " [BASPeriodID] = " & .BASPeriodID & ", "
                 sSQL &= " [BASCategoryID] = " & .BASCategoryID & ", "
-                sSQL &= " [GrossAmount] = " & .GrossAmount & ", "
-                sSQL &= " [NetAmount] = " & .NetAmount & ", "
-                sSQL &= " [GSTAmount] = " & .GSTAmount & ", "
+                sSQL &= " [GrossAmount] = " & Convert.ToString(.GrossAmount, System.Globalization.CultureInfo.InvariantCulture) & ", "
+                sSQL &= " [NetAmount] = " & Convert.ToString(.NetAmount, System.Globalization.CultureInfo.InvariantCulture) & ", "
+                sSQL &= " [GSTAmount] = " & Convert.ToString(.GSTAmount, System.Globalization.CultureInfo.InvariantCulture) & ", "
                 sSQL &= " [DocTypeID] = " & .DocTypeID & ", "
                 sSQL &= " [DocID] = " & .DocID & ", "
                 sSQL &= " [DocDate] = " & typConnection.dbcConnector.Date2SQL(.DocDate) & ", "
@@ -249,9 +249,9 @@ Public Class clsBASDetail
                 sSQL &= " SET "
                 sSQL &= " [BASPeriodID] = " & .BASPeriodID & ", "
                 sSQL &= " [BASCategoryID] = " & .BASCategoryID & ", "
-                sSQL &= " [GrossAmount] = " & .GrossAmount & ", "
-                sSQL &= " [NetAmount] = " & .NetAmount & ", "
-                sSQL &= " [GSTAmount] = " & .GSTAmount & ", "
+                sSQL &= " [GrossAmount] = " & Convert.ToString(.GrossAmount, System.Globalization.CultureInfo.InvariantCulture) & ", "
+                sSQL &= " [NetAmount] = " & Convert.ToString(.NetAmount, System.Globalization.CultureInfo.InvariantCulture) & ", "
+                sSQL &= " [GSTAmount] = " & Convert.ToString(.GSTAmount, System.Globalization.CultureInfo.InvariantCulture) & ", "
                 sSQL &= " [DocTypeID] = " & .DocTypeID & ", "
                 sSQL &= " [DocID] = " & .DocID & ", "
                 sSQL &= " [DocDate] = " & typConnection.dbcConnector.Date2SQL(.DocDate) & ", "
