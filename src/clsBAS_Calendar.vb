@@ -204,8 +204,8 @@ Public Class clsBAS_Calendar
 
 #Region "CRUD Procedures"
     ''' <summary>
-    ''' No ORDER BY is added, so periods come back in the database's row order, and SavePeriods
-    ''' treats the last element as the final period. No rows give a zero-length array rather than
+    ''' Periods come back ordered by start date, so the last element, which SavePeriods
+    ''' treats as the final period, is the latest one. No rows give a zero-length array rather than
     ''' Nothing.
     ''' </summary>
     Public Shared Function GetFMS_BAS_CalendarByYearID(lYearID As Long, typConnection As clsConnectionVars) As cls_FMS_BAS_Calendar()
@@ -214,7 +214,7 @@ Public Class clsBAS_Calendar
         Try
             Dim sSQL As String = ""
 
-            sSQL = clsBAS_Calendar.GetSQL_FMS_BAS_Calendar(typConnection, " WHERE [YearID] = " & lYearID)
+            sSQL = clsBAS_Calendar.GetSQL_FMS_BAS_Calendar(typConnection, " WHERE [YearID] = " & lYearID & " ORDER BY [PeriodStartDate] ASC")
 
             Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             ReDim typReturn(-1)
