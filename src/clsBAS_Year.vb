@@ -89,8 +89,13 @@ Public Class clsBAS_Year
         Try
             ' run the update query
             Dim sSQL As String = ""
-            ' This uses the full update, which also writes Name into the base table.
-            sSQL = GetSQL_Update_FMS_BAS_Year(typFMS_BAS_Year, typConnection)
+            ' Under a non-default language Name holds the translation, so the non-ML update
+            ' leaves the base table's Name untouched, as UpdateCalendar does.
+            If sysInfo.MultiLingualDisplayOnly Or typConnection.chlHandler.Language.DefaultLanguageID = typConnection.chlHandler.Language.CurrentLanguageID Then
+                sSQL = GetSQL_Update_FMS_BAS_Year(typFMS_BAS_Year, typConnection)
+            Else
+                sSQL = GetSQL_Update_FMS_BAS_Year_NonML(typFMS_BAS_Year, typConnection)
+            End If
 
             If typConnection.dbcConnector.ExecSQL(sSQL) Then
                 UpdateFMS_BAS_Year = True
