@@ -1911,7 +1911,7 @@ Public Class clsBOM
             Dim sSql As String = ""
 
             sSql &= " UPDATE MFG_BOMProcess "
-            sSql &= " SET Quantity = " & decNewQty
+            sSql &= " SET Quantity = " & decNewQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sSql &= " WHERE BOMID = " & lBOMID
             sSql &= " AND ProductID = " & lProductID
             If lBOMVersionID > 0 Then
