@@ -142,6 +142,8 @@ Public Class clsBankDeposit
             End If
 
         Catch ex As Exception
+            bolSuccessful = False
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 

@@ -131,6 +131,10 @@ Public Class ReceivablesTests
         Assert.Equal(400D, CDec(dtaDeposited.Rows(0)("Total")))
         Assert.Equal(2L, CLng(dtaDeposited.Rows(0)("Receipts")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' A deposit whose receipts were never set fails and leaves no transaction open.
+        Assert.False(clsBankDeposit.InsertFMS_BankDeposit(New cls_FMS_BankDeposit With {.BankAccountID = 5, .UserID = 1}, typConnection))
+        Assert.False(typConnection.dbcConnector.IsInTransaction())
+        Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BankDeposit]").Rows)
     End Sub
 
     ''' <summary>The parameters clsBankRecVariables loads: every reference type a reconciliation line may name, the statuses, and the names of the extra items' tax matrices.</summary>
