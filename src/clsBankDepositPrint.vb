@@ -325,7 +325,7 @@ Public Class clsBankDepositPrint
 			stbLine.Replace("%BSBNo%", System.Web.HttpUtility.HtmlEncode(_typBankAccount.BSBNo))
 			stbLine.Replace("%AccountNo%", System.Web.HttpUtility.HtmlEncode(_typBankAccount.AccountNo))
 			stbLine.Replace("%AccountName%", System.Web.HttpUtility.HtmlEncode(_typBankAccount.AccountName))
-			stbLine.Replace("%PrintedBy%", _typConnection.chlHandler.UserName)
+			stbLine.Replace("%PrintedBy%", System.Web.HttpUtility.HtmlEncode(_typConnection.chlHandler.UserName))
 			stbLine.Replace("%DatePrinted%", _typConnection.mlpProcessor.FormatDate(Now, "DATE_Short"))
 			stbLine.Replace("%TimePrinted%", _typConnection.mlpProcessor.FormatDate(Now, "DATE_Time"))
 
