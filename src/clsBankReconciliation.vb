@@ -1013,9 +1013,11 @@ Public Class clsBankReconciliation
             '-----------------------------------------------------------------------------------
             sSQL = "DECLARE @CREDITOR_INV BIGINT "
             sSQL &= "DECLARE @CREDITOR_ADJ BIGINT "
+            sSQL &= "DECLARE @PRE_BANKREC_ID BIGINT "
 
             sSQL &= " SET @CREDITOR_INV =  " & clsBankRecVariables.BankRecReferenceType_CreditorInvoice.ID
             sSQL &= " SET @CREDITOR_ADJ =  " & clsBankRecVariables.BankRecReferenceType_CreditorAdjustmentNote.ID
+            sSQL &= " SET @PRE_BANKREC_ID =  " & lPreBankRecID
             sSQL &= " SELECT " & vbNewLine
             sSQL &= " * " & vbNewLine
             sSQL &= " FROM " & vbNewLine
@@ -1106,7 +1108,7 @@ Public Class clsBankReconciliation
             If bJoinPreBankRecDetail Then
                 ' The detail join uses the same CASE as the ReferenceTypeID column, so invoices
                 ' and adjustment notes match only details of their own type.
-                sSQLParts &= "   LEFT JOIN [FMS_BankReconciliation_Detail] AS [BRD] ON (FMS_CreditorInvoice.ID = BRD.ReferenceID AND BRD.ReferenceTypeID = " & GetCaseStatementForInvoiceOrAdjustment(typConnection) & ") " & vbNewLine
+                sSQLParts &= "   LEFT JOIN [FMS_BankReconciliation_Detail] AS [BRD] ON (FMS_CreditorInvoice.ID = BRD.ReferenceID AND BRD.ReferenceTypeID = " & GetCaseStatementForInvoiceOrAdjustment(typConnection) & " AND BRD.BankReconciliationID = @PRE_BANKREC_ID) " & vbNewLine
             End If
 
             sSQLParts &= " WHERE " & vbNewLine
@@ -1908,7 +1910,7 @@ Public Class clsBankReconciliation
                         '2015.03.20:CONFIRMED - VAT / BAS
 
                         'Check if any of the affected BAS period is locked, if yes then do not delete 
-                        If clsBAS_Calendar.GetFMS_BAS_Calendar(clsBASDetail.GetFMS_BAS_Detail(typDetail.ReferenceTypeID, typDetail.ReferenceID, typConnection).BASPeriodID, typConnection).PeriodStatusID = clsParamVar.GetID(typConnection, "BAS_PERIOD_STATUS", 2) Then
+                        If clsBAS_Calendar.GetFMS_BAS_Calendar(clsBASDetail.GetFMS_BAS_Detail(clsBankRecVariables.ExtraItemBASDocumentTypeID, typDetail.ReferenceID, typConnection).BASPeriodID, typConnection).PeriodStatusID = clsParamVar.GetID(typConnection, "BAS_PERIOD_STATUS", 2) Then
                             typConnection.chlHandler.MLMsg_Handler("clsBankReconciliation_3", MsgBoxStyle.Exclamation)
                             Exit Function
                         Else
@@ -2079,7 +2081,11 @@ Public Class clsBankReconciliation
         Try
             Dim sSQL As String = "EXEC dbo.CreatePOSBankDeposits "
 
-            typConnection.dbcConnector.ExecSQL(sSQL)
+            If typConnection.dbcConnector.ExecSQL(sSQL) = False Then
+                typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                typConnection.dbcConnector.ClearErrorException()
+                Return False
+            End If
 
             Return True
         Catch ex As Exception
@@ -2116,9 +2122,9 @@ Public Class clsBankReconciliation
 
             sSQL &= "  [FMS_BankReconciliation].[ID] "
             If _bUseReconciliationNo Then
-                sSQL &= ", [FMS_BankReconciliation].[StatementNo] AS Code "
+                sSQL &= ", [FMS_BankReconciliation].[ReconciliationNo] AS Code "
             Else
-                sSQL &= ", [FMS_BankReconciliation].[ReconciliationNo] AS Code"
+                sSQL &= ", [FMS_BankReconciliation].[StatementNo] AS Code"
             End If
             sSQL &= " FROM [FMS_BankReconciliation] "
 

@@ -83,6 +83,33 @@ Public Class BankingTests
     End Sub
 
     <Fact>
+    Public Sub StatementWhoseExtraIsInAClosedBASPeriodIsNotCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' First, as the other BAS tests add it: clsBAS_Calendar keeps the open status for the process.
+        Dim typYear As cls_FMS_BAS_Year = TaxTests.AddBASQuarter(typConnection)
+        Dim dicTypes As Dictionary(Of eDocumentReferenceType, Long) = ReceivablesTests.AddBankRecParams(typConnection)
+        Dim lIncomeID As Long = clsParamVar.GetClass(typConnection, "RECONCILIATION_EXTRA_TYPE", ManageParameters.ReturnTypes.Code, "INCOME").ID
+        Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS")
+        clsBankRecVariables.Initialise(typConnection)
+        Dim typExtra As New cls_FMS_ReconciliationExtra With {.BankAccountID = typAccount.ID, .TypeID = lIncomeID, .TranDate = #3/30/2026#, .GLAccountID = 45, .Amount = 11, .TaxAmount = 1,
+            .BAS_CategoryID = clsBASCategory.GetBASCategoryID(eBASCategories.G11, typConnection), .Description = "Interest"}
+        Dim typStatement As New cls_FMS_BankReconciliation With {.StatementNo = "ST-9", .OpeningDate = #3/1/2026#, .StatementDate = #3/31/2026#, .OpeningBalance = 1000, .ClosingBalance = 1011, .BankAccountID = typAccount.ID}
+        typStatement.Details = {New cls_FMS_BankReconciliation_Detail With {.ReferenceTypeID = dicTypes(eDocumentReferenceType.ReconciliationExtra), .StatementDate = #3/30/2026#, ._ReconciliationExtra = typExtra}}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsBankReconciliation.GetSQL_InsertBankReconciliation(typStatement, typConnection)), typConnection.chlHandler.GetMessageHistory())
+        typStatement.ID = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BankReconciliation]").Rows(0)("ID"))
+        Dim lClosedID As Long = clsParamVar.GetClass(typConnection, "BAS_PERIOD_STATUS", ManageParameters.ReturnTypes.Code, "CLOSED").ID
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsBAS_Calendar.GetSQL_UpdateStatus(typYear.BAS_Calendar(2).ID, lClosedID, typConnection)))
+
+        ' March's BAS is closed, so the extra's BAS row stays and the statement with it.
+        Assert.False(clsBankReconciliation.CancelBankReconciliation(typStatement, typConnection))
+        Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_Detail]").Rows)
+        Assert.NotEqual(clsBankRecVariables.BankRecStatusID_Cancelled, clsBankReconciliation.GetBankReconciliation(typStatement.ID, False, typConnection).StatusID)
+        Dim sHistory As String = typConnection.chlHandler.GetMessageHistory().Trim()
+        Assert.Single(sHistory.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.EndsWith("clsBankReconciliation_3", sHistory)
+    End Sub
+
+    <Fact>
     Public Sub POSTakingsAreGatheredIntoNumberedDepositsByAccountDayPaymentTypeAndStore()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lCashID As Long = clsParamVar.GetID(typConnection, "PAYMENT_TYPE", ePaymentType.Cash, ManageParameters.ReturnTypes.NumField1)

@@ -189,6 +189,9 @@ Public Class FinanceLaterJobsTests
         Dim lStatementID As Long = AddRow(typConnection, "FMS_BankReconciliation", "[StatementNo], [BankAccountID]", "ST-1", typAccount.ID)
         AddRow(typConnection, "FMS_BankReconciliation_Detail", "[BankReconciliationID], [ReferenceTypeID], [ReferenceID]", lStatementID, dicTypes(eDocumentReferenceType.Creditor_Invoice), lInvoiceID)
         AddRow(typConnection, "FMS_BankReconciliation_Detail", "[BankReconciliationID], [ReferenceTypeID], [ReferenceID]", lStatementID, dicTypes(eDocumentReferenceType.Creditor_Payment), lPaymentID)
+        ' CI1 also has a line on another, cancelled, statement: it is still listed once.
+        Dim lOtherID As Long = AddRow(typConnection, "FMS_BankReconciliation", "[StatementNo], [BankAccountID]", "ST-0", typAccount.ID)
+        AddRow(typConnection, "FMS_BankReconciliation_Detail", "[BankReconciliationID], [ReferenceTypeID], [ReferenceID]", lOtherID, dicTypes(eDocumentReferenceType.Creditor_Invoice), lInvoiceID)
         Dim grdGrid As New ICSGrid.StdGrid
         Assert.True(clsBankReconciliation.LoadCreditReconciliationToGrid(grdGrid, lStatementID, lCardID, #3/15/2026#, typConnection))
         Assert.Equal({1, 0, 1}, CType(grdGrid.DataSource, DataView).Cast(Of DataRowView).Select(Function(r) CInt(r("Select"))).ToArray())
