@@ -24,7 +24,7 @@ Public Class clsBarCode
     Public Shared Function GetBarCodeImage(sBarInfo As String, iBarHeight As Decimal, iBarWidth As Decimal, iType As eBarcodeType, bShowText As Boolean, bAutoModule As Boolean, typConnection As clsConnectionVars) As Image
         Dim returnImage As Image = Nothing
         Try
-            Dim xR As New XtraReport
+            Using xR As New XtraReport
             Dim d As New DetailBand
             Dim bc As New XRBarCode
             xR.Margins.Left = 5
@@ -68,8 +68,11 @@ Public Class clsBarCode
 
             Using stream As New MemoryStream
                 ' Save the barcode image to a MemoryStream in PNG format.
-                bc.ToImage().Save(stream, System.Drawing.Imaging.ImageFormat.Png)
+                Using barImage As Image = bc.ToImage()
+                    barImage.Save(stream, System.Drawing.Imaging.ImageFormat.Png)
+                End Using
                 returnImage = clsImages.BytesToImage(stream.ToArray(), typConnection)
+            End Using
             End Using
 
 
@@ -90,13 +93,14 @@ Public Class clsBarCode
                 LoadElements(typConnection)
             End If
             ' The 5 is the module width in pixels, passed as dModulus.
-            Dim bitMapImage As Bitmap = GetAusPostBarcodeBitmap(sBarcodeData, 5, typConnection)
+            Using bitMapImage As Bitmap = GetAusPostBarcodeBitmap(sBarcodeData, 5, typConnection)
             ' We now need to rotate this bitmap to the correct angle for display (270 degrees)
             bitMapImage.RotateFlip(RotateFlipType.Rotate270FlipNone)
             Using stream As New MemoryStream
                 ' Save the bitmap to a MemoryStream in PNG format.
                 bitMapImage.Save(stream, System.Drawing.Imaging.ImageFormat.Png)
                 returnimage = clsImages.BytesToImage(stream.ToArray(), typConnection)
+            End Using
             End Using
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -114,7 +118,7 @@ Public Class clsBarCode
 
             Dim iHeight As Integer = 100
             ' Add a value for the height of the barcode. then iterate through text adding appropriate characters
-            sBarcode = Replace(sBarcode, "(F1)", Chr(29), , , vbBinaryCompare)
+            sBarcode = Replace(sBarcode, "(F1)", "F1", , , vbBinaryCompare)
             Dim sBarcodeString As String = BuildBarcode(sBarcode, typConnection)
             Dim iWidth As Integer = 1
             ' Width is one pixel plus dModulus per module. For example, an 11-module pattern at 5
@@ -126,19 +130,25 @@ Public Class clsBarCode
 
             Dim b As Bitmap = New Bitmap(1, 1)
             Dim g As Graphics = Graphics.FromImage(b)
-            b = New Bitmap(b, iWidth, iHeight)
+            g.Dispose()
+            Dim bSeed As Bitmap = b
+            b = New Bitmap(bSeed, iWidth, iHeight)
+            bSeed.Dispose()
             ' This changes only the DPI metadata. The pixel size stays iWidth by iHeight.
             b.SetResolution(300, 300)
             g = Graphics.FromImage(b)
             iWidth = 1
+            Dim barPen As New Pen(Brushes.Black, dModulus)
             For y As Integer = 1 To Len(sBarcodeString)
                 ' Each "1" module becomes a vertical black line dModulus wide. Each "0" module
                 ' only advances the x position.
                 If Mid(sBarcodeString, y, 1) = "1" Then
-                    g.DrawLine(New Pen(Brushes.Black, dModulus), iWidth, 0, iWidth, iHeight)
+                    g.DrawLine(barPen, iWidth + dModulus / 2, 0, iWidth + dModulus / 2, iHeight)
                 End If
                 iWidth += dModulus
             Next
+            barPen.Dispose()
+            g.Dispose()
             Return b
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -164,7 +174,7 @@ Public Class clsBarCode
             Dim iIncrement As Integer = 1
             Dim sCodeSet As String = ""
 
-            If IsNumeric(Left(sBarcode, 2)) Then
+            If Left(sBarcode, 2) Like "[0-9][0-9]" Then
                 sStart = RetBarSeg(105, typConnection)
                 iIncrement = 2
                 sCodeSet = "C"
@@ -173,7 +183,7 @@ Public Class clsBarCode
 
             'WORKAROUND: The original code does not handle combination of digit and F1 properly,
             'since IsNumeric("4F") is treated as a mathematically valid number in programming language functions.
-            If IsNumeric(Left(sBarcode, 4)) Or Left(sBarcode, 2) = "F1" Then
+            If Left(sBarcode, 4) Like "[0-9][0-9][0-9][0-9]" Or Left(sBarcode, 2) = "F1" Then
                 sStart = RetBarSeg(105, typConnection)
                 iIncrement = 2
                 sCodeSet = "C"
@@ -235,7 +245,7 @@ Public Class clsBarCode
 
             ' Set C encodes digit pairs, so a single trailing digit cannot be encoded in C and
             ' forces a switch to B.
-            If sCodeSet = "C" And Len(sRemaining) = 1 And IsNumeric(sRemaining) Then
+            If sCodeSet = "C" And (Len(sRemaining) = 1 Or (Len(sRemaining) > 1 And Left(sRemaining, 1) Like "[0-9]" And Not Mid(sRemaining, 2, 1) Like "[0-9]")) Then
                 ' The switch value is looked up in the column of the set being left, so GetVal
                 ' must run before sCodeSet changes. In set C, "CODEB" matches the C column of
                 ' value 100.
@@ -273,7 +283,7 @@ Public Class clsBarCode
 
             ' The switch to C needs at least four leading digits and an even remaining length.
             ' With "1234" left it switches; with "12345" it stays in the current set.
-            If (sCodeSet = "A" Or sCodeSet = "B") And Len(sRemaining) >= 4 And IsNumeric(Left(sRemaining, 4)) AndAlso Len(sRemaining) Mod 2 = 0 Then
+            If (sCodeSet = "A" Or sCodeSet = "B") And Len(sRemaining) >= 4 And Left(sRemaining, 4) Like "[0-9][0-9][0-9][0-9]" AndAlso Len(sRemaining) Mod 2 = 0 Then
                 iProduct += (Val(GetVal("CODEC", sCodeSet, typConnection)) * iWeight)
                 sCodeSet = "C"
                 iWeight += 1
@@ -430,7 +440,7 @@ Public Class clsBarCode
             _lstCode128Elements.Add(New cls_Code128Element(61, "]", 93, "]", 93, "61", "221411"))
             _lstCode128Elements.Add(New cls_Code128Element(62, "^", 94, "^", 94, "62", "431111"))
             _lstCode128Elements.Add(New cls_Code128Element(63, "_", 95, "_", 95, "63", "111224"))
-            _lstCode128Elements.Add(New cls_Code128Element(64, "NUL", 0, "grave accent", 96, "64", "111422"))
+            _lstCode128Elements.Add(New cls_Code128Element(64, "NUL", 0, "`", 96, "64", "111422"))
             _lstCode128Elements.Add(New cls_Code128Element(65, "SOH", 1, "a", 97, "65", "121124"))
             _lstCode128Elements.Add(New cls_Code128Element(66, "STX", 2, "b", 98, "66", "121421"))
             _lstCode128Elements.Add(New cls_Code128Element(67, "ETX", 3, "c", 99, "67", "141122"))

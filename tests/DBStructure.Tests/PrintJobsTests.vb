@@ -284,6 +284,12 @@ Public Class PrintJobsTests
         ' the start, four digit pairs in set C and the check symbol of 11 modules each, and the stop of 13.
         Assert.Equal(100, imgBarcode.Width)
         Assert.Equal(1 + 5 * (11 + 4 * 11 + 11 + 13), imgBarcode.Height)
+        ' Turned upright, each reads back as its text: the leading (F1) is the GS1 mark, not a character.
+        For Each sData As String In {"(F1)0193", "12345A", "1.5", "AB1.25"}
+            imgBarcode = clsBarCode.GetAusPostBarcodeImage(sData, typConnection)
+            imgBarcode.RotateFlip(Drawing.RotateFlipType.Rotate90FlipNone)
+            Assert.Equal(sData.Replace("(F1)", ""), WarehouseRoundSevenTests.ReadBarcode(imgBarcode))
+        Next
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

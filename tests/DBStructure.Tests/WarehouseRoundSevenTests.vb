@@ -2,7 +2,7 @@
 Public Class WarehouseRoundSevenTests
 
     ''' <summary>The text a barcode image carries, read back by ZXing.Net (the library the DevExpress stand-in draws with).</summary>
-    Private Shared Function ReadBarcode(imgBarcode As Drawing.Image) As String
+    Friend Shared Function ReadBarcode(imgBarcode As Drawing.Image) As String
         Dim typResult = New ZXing.BarcodeReader().Decode(New Drawing.Bitmap(imgBarcode))
         Return If(typResult Is Nothing, Nothing, typResult.Text)
     End Function
