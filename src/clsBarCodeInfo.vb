@@ -386,7 +386,7 @@ Public Class clsBarCodeInfo
         Dim imgValue As System.Drawing.Image = Nothing
         Try
 
-            Dim rptReport As New DevExpress.XtraReports.UI.XtraReport
+            Using rptReport As New DevExpress.XtraReports.UI.XtraReport
             Dim bndBand As New DevExpress.XtraReports.UI.DetailBand
             Dim lblLabel As New XRBarCode
 
@@ -412,8 +412,8 @@ Public Class clsBarCodeInfo
                 lblLabel.Text = sBarCode
                 '   -   Size
                 '       It is in mm, So we need to convert to TenthsOfAMillimeter
-                lblLabel.Width = .Width * 10
-                lblLabel.Height = .Height * 10
+                lblLabel.Width = .Width * 10 - rptReport.Margins.Left - rptReport.Margins.Right
+                lblLabel.Height = .Height * 10 - rptReport.Margins.Top - rptReport.Margins.Bottom
                 '   -   ShowText and font
                 lblLabel.ShowText = IIf(.ShowText = DBConnector.YesNoType.Yes, True, False)
                 ' Font and text alignment are applied only when text is shown; otherwise the
@@ -492,6 +492,7 @@ Public Class clsBarCodeInfo
                 ' ToArray copies the bytes, so the image does not depend on the stream that is
                 ' disposed after this block.
                 imgValue = clsImages.BytesToImage(ms.ToArray(), typConnection)
+            End Using
             End Using
 
 
