@@ -1,8 +1,8 @@
 Public Class clsBarCodeNumber
 
     ''' <summary>
-    ''' Returns the new barcode, or "" when the transaction cannot start or the number query gives
-    ''' no row.
+    ''' Returns the new barcode, or "" when the transaction cannot start, the number query gives
+    ''' no row, or the row is not stored.
     ''' </summary>
     Public Shared Function GenerateBarcodeNumber(ByVal typConnection As clsConnectionVars) As String
         Dim ssql, snextid As String
@@ -50,6 +50,7 @@ Public Class clsBarCodeNumber
             If result Then result = typConnection.dbcConnector.CommitTransaction()
 
             If Not result Then
+                snextid = ""
                 typConnection.dbcConnector.RollbackTransaction()
                 If typConnection.dbcConnector.GetErrorException() IsNot Nothing Then typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If
