@@ -532,6 +532,8 @@ Public Class clsBarCodeRead
 								._sBatchDate = ._sBatchDate & sChar
 							Case .CharForSerialNo
 								._SerialNo = ._SerialNo & sChar
+							Case .CharForGrade
+								._Grade = ._Grade & sChar
  						End Select
 					End If
 				Next
