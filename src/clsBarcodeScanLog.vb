@@ -124,7 +124,7 @@ Public Class clsBarcodeScanLog
                     ' Numbers are joined using VB string conversion, which follows the current
                     ' culture. A fractional ScanQuantity such as 2.5 has to come out as 2.5, not
                     ' 2,5, or the VALUES list gains an extra item.
-                    GetSQL_Insert_BarcodeScanLog &= ", " & .ScanQuantity
+                    GetSQL_Insert_BarcodeScanLog &= ", " & .ScanQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     GetSQL_Insert_BarcodeScanLog &= ", " & .CNItemLineID
                     GetSQL_Insert_BarcodeScanLog &= " ) "
                 End If
@@ -158,7 +158,7 @@ Public Class clsBarcodeScanLog
                     GetSQL_Update_BarcodeScanLog &= ", [ScanActionID] = " & .ScanActionID
                     GetSQL_Update_BarcodeScanLog &= ", [ManifestQueueID] = " & .ManifestQueueID
                     GetSQL_Update_BarcodeScanLog &= ", [DepotDockLocationID] = " & .DepotDockLocationID
-                    GetSQL_Update_BarcodeScanLog &= ", [ScanQuantity] = " & .ScanQuantity
+                    GetSQL_Update_BarcodeScanLog &= ", [ScanQuantity] = " & .ScanQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     GetSQL_Update_BarcodeScanLog &= ", [CNItemLineID] = " & .CNItemLineID
                     GetSQL_Update_BarcodeScanLog &= " WHERE "
                     ' Rows are matched by ID alone, and ID is not in the SET list, so the key
