@@ -238,8 +238,8 @@ Partial Public Class clsBatchCard
                     Dim typPkgNumber As cls_WMS_Package = typPackages(lPtr)
 
                     For lPtr2 As Integer = 0 To typBatchCard.CompletionLines.Count - 1
-                        If (typCompl.PackageNumberID = typBatchCard.CompletionLines(lPtr2).PackageNumberID) And (typBatchCard.CompletionLines(lPtr2)._OrigPackageNumberID <> typBatchCard.CompletionLines(lPtr2).PackageNumberID) Then
-                            typCompl._PackageID = typPkgNumber.ID
+                        If (typPkgNumber.PackageNumberID = typBatchCard.CompletionLines(lPtr2).PackageNumberID) And (typBatchCard.CompletionLines(lPtr2)._OrigPackageNumberID <> typBatchCard.CompletionLines(lPtr2).PackageNumberID) Then
+                            typBatchCard.CompletionLines(lPtr2)._PackageID = typPkgNumber.ID
                         End If
                     Next
                 Next lPtr
@@ -574,6 +574,8 @@ Partial Public Class clsBatchCard
                         'Schedules not removed
                         bSuccess = False
                     End If
+                Else
+                    bSuccess = True
                 End If
             Else
                 bSuccess = True

@@ -141,6 +141,8 @@ Public Class PlanningTests
         ' The shift start is the shift's start time on that day.
         Assert.Equal(#1/4/2027 8:00:00 AM#, lstPlans(0).ShiftStartDate)
         Assert.True(clsBatchCardPlan.ExistFML_BatchCardPlan(typPlan, typConnection))
+        ' The card cut from 1000 to the 300 planned needs no change to its plans.
+        Assert.True(clsBatchCard.CheckScheduledQuantities(New cls_FML_BatchCard With {.ID = lCardID, .Quantity = 300, ._OldQuantity = 1000}, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
