@@ -280,7 +280,7 @@ Partial Public Class clsBatchCard
 								dteUseByDate = clsProduct.GetUseByDate(.ProductID, .CompletionDate.Date, typConnection, Nothing)
 								' A use-by result equal to the completion date stops the
 								' completion when the rule requires a use-by date.
-								If dteUseByDate = .CompletionDate AndAlso typProductTraceRule.UseByDateRequired = True Then
+								If dteUseByDate = .CompletionDate.Date AndAlso typProductTraceRule.UseByDateRequired = True Then
 									typConnection.chlHandler.MLMsg_Handler("clsBatchCard_10", MsgBoxStyle.Exclamation)
 									Return False
 								End If
