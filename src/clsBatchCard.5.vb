@@ -384,9 +384,9 @@ Private Shared _lLockTypeID As Long
                             bResult = typConnection.dbcConnector.ExecTransaction(strUpdateSQL)
                         End If
                     Case DBConnector.TrueFalseErrorType.False
-                        ' The only status left among the master's other cards is InProgress, so
+                        ' The only status left among the master's other cards is Complete, so
                         ' the master is marked Completed.
-                        If dstUpateStatus.Tables(0).Rows.Count = 1 AndAlso dstUpateStatus.Tables(0).Rows(0).Item("StatusID") = clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", eBatchCardStatus.InProgress) Then
+                        If dstUpateStatus.Tables(0).Rows.Count = 1 AndAlso dstUpateStatus.Tables(0).Rows(0).Item("StatusID") = clsParamVar.GetID(typConnection, "BATCH_CARD_STATUS", eBatchCardStatus.Completed) Then
                             strUpdateSQL = clsMasterBatch.GetSQL_UpdateMasterBatchStatus(lMasterBatchID, eMasterBatchStatus.Completed, typConnection)
                             bResult = typConnection.dbcConnector.ExecTransaction(strUpdateSQL)
                         End If
@@ -516,7 +516,8 @@ Private Shared _lLockTypeID As Long
                                 ' the master delete below uses it. If no child was cancelled,
                                 ' bResult stays False and no master is deleted.
                                 lMasterBatchID = dstBatchCards.Tables(0).Rows(t).Item("MasterBatchID")
-                                bResult = clsBatchCard.CancelBatchCard(dstBatchCards.Tables(0).Rows(t).Item("ID"), True, typConnection, bDeleteEntry, 0, prgProgressBar, lblProgress)
+                                bResult = clsBatchCard.CancelBatchCard(dstBatchCards.Tables(0).Rows(t).Item("ID"), True, typConnection, bDeleteEntry, 0, prgProgressBar, lblProgress, _
+                                    clsParamVar.GetEnum(typConnection, "BATCH_CARD_STATUS", dstBatchCards.Tables(0).Rows(t).Item("StatusID")) = eBatchCardStatus.Cancelled)
                                 If bResult = False Then Return False
                             Case eBatchCardStatus.Completed
                                 If Val(dstBatchCards.Tables(0).Rows(t).Item("QtyCompleted").ToString) = 0 Then

@@ -106,6 +106,23 @@ Public Class MasterBatchTests
     End Sub
 
     <Fact>
+    Public Sub CardCancelledBesideOneInProgressLeavesItsMasterBatchOpen()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = NewMasterBatch(typConnection, lResin)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        ' The 200 card is started; the 100 card is cancelled.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FML_BatchCard] SET [StatusID] = @InProgress WHERE [MasterBatchID] = @MasterID AND [Quantity] = 200",
+                                                       New Hashtable From {{"@InProgress", CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.InProgress, typConnection))}, {"@MasterID", typMaster.ID}}))
+        Dim lCardID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [FML_BatchCard] WHERE [Quantity] = 100").Tables(0).Rows(0)(0))
+
+        Assert.True(clsBatchCard.CancelBatchCard(lCardID, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(typMaster.StatusID, clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection).StatusID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ConfirmedForecastMasterBatchIsScheduledAndCommitsItsMaterials()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lResin As Long
