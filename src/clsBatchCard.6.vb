@@ -307,6 +307,7 @@ Partial Public Class clsBatchCard
             End If
 
             typThisNewBatchCard = PopulateBatchHeader(typFormulaLine, typParentBatch, typThisFMWC, decThisQty, typProdAltUOM, typProcedure, typProduct, dtvWastage, typConnection)
+            If typThisNewBatchCard Is Nothing Then Return False
 
             CheckCapacityFMWorkCentre(typThisNewBatchCard, typFormulaLine.ProductID, typFormulaLine.UOMID, typThisFMWC, decThisQty, dtvWastage, lstCapacityBreach, typConnection)
 
@@ -321,6 +322,7 @@ Partial Public Class clsBatchCard
             ' quantity. Only this second header is checked for further sub-batches.
             dtvWastage = clsFML_Wastage.GetFML_WastageLinesForFormula_Cached(typFormulaLine.OtherFormulaID, typConnection)
             typThisNewBatchCard = PopulateBatchHeader(typFormulaLine, typParentBatch, typThisFMWC, decThisQty, typProdAltUOM, typProcedure, typProduct, dtvWastage, typConnection)
+            If typThisNewBatchCard Is Nothing Then Return False
 
             If typThisNewBatchCard._CreateSubBatches Then
                 bPass = CheckCapacitySubBatchCards(typThisNewBatchCard, typThisNewBatchCard._CreateAllLevels, lstCapacityBreach, lstMBFormWorkCentres, typConnection)

@@ -216,6 +216,7 @@ Partial Public Class clsBatchCard
             For iCount As Integer = 1 To lNumFormulas
                 'Populate the Batch Header information
                 typChildBatchCard = PopulateBatchHeader(typFormulaLine, typParentBatch, fmwcFMWorkCentre, decQuantity, typProdAltUOM, typProcedure, typProduct, dtvWastage, typConnection)
+                If typChildBatchCard Is Nothing Then Return False
                 'Set the MasterBatchID
                 typChildBatchCard.MasterBatchID = typMasterBatch.ID
                 ' Every batch at the same level shares one number, made of the top-level original
@@ -227,6 +228,7 @@ Partial Public Class clsBatchCard
                 If bCreateSubLevels Then
                     'Create sub batchcard lines
                     bSuccess = CreateSubBatchCards(typChildBatchCard, True, lstUseFormWorkCentres, lTopMostMasterBatchID, typChildBatchCard.TopMostBatchCardID, typConnection, lstExtraMasterBatchIDs, prgProgress, lblProgress)
+                    If Not bSuccess Then Return bSuccess
                 End If
 
                 'Update the progress bar (Fault 16992)
@@ -275,8 +277,7 @@ Partial Public Class clsBatchCard
         'Give the Batch Header record default values
         Dim typBatchCard As New cls_FML_BatchCard
 
-        ' On error the partly filled card is still returned, and the caller cannot tell it apart
-        ' from a complete one.
+        ' On error Nothing is returned instead of a partly filled card.
         Try
             typBatchCard.FormulaID = typFormulaLine.OtherFormulaID
             typBatchCard.ProcedureID = typProcedure.ID
@@ -357,6 +358,7 @@ Partial Public Class clsBatchCard
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex)
+            Return Nothing
         End Try
 
         Return typBatchCard
@@ -679,7 +681,7 @@ Partial Public Class clsBatchCard
                 dtvParts = clsBatchCardLine.InitialisePartsDataview(typConnection)
 
                 'Populate the dataview with the parts details
-                GetPartsList(typBatchCard, typProdAltUOM, dtvParts, decPickQty, dtvWastage, typConnection, bExcludeConsumables, , dicFinishedProds)
+                GetPartsList(typBatchCard, typProdAltUOM, dtvParts, decPickQty, dtvWastage, typConnection, True, bExcludeConsumables, dicFinishedProds)
                 dtvParts.RowFilter = ""
                 dtvParts.Table.AcceptChanges()
 
@@ -691,13 +693,13 @@ Partial Public Class clsBatchCard
                     dtvOutstanding.RowFilter = "ProductID = " & dtvParts.Item(iCount).Item("ProductID")
                     If dtvOutstanding.Count > 0 Then
                         'Work out the quantities. i.e. if the outstanding pick qty is 10 and they want to scan 20. Then scan in the outstanding.
-                        If dtvOutstanding.Item(0).Item("Quantity") = 0 Then
+                        If dtvOutstanding.Item(0).Item("OutstandingQty") = 0 Then
                             'The outstanding quantity has been satisfied so remove from the view
                             dtvParts.Item(iCount).Item("Delete") = YesNoType.Yes
 
                         Else
                             'Check if we can use all the parts for this product
-                            If bOutstanding Then
+                            If Not bOutstanding Then
                                 If dtvParts.Item(iCount).Item("Quantity") > dtvOutstanding.Item(0).Item("OutstandingQty") Then
                                     'We cannot use all the parts for this product.
                                     dtvParts.Item(iCount).Item("Quantity") = dtvOutstanding.Item(0).Item("OutstandingQty")

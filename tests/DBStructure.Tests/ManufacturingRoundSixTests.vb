@@ -33,6 +33,12 @@ Public Class ManufacturingRoundSixTests
         Dim dtvParts As DataView = clsBatchCard.GetPickJobPartsList(typCard, True, 99, clsFML_Wastage.GetFML_WastageLinesForFormula(typFormula.ID, typConnection), True, typConnection)
 
         Assert.Equal({"RESIN", "SOLVENT", "TIN"}, dtvParts.Cast(Of DataRowView).Select(Function(r) clsProduct.GetProduct(typConnection, CLng(r("ProductID"))).Code).OrderBy(Function(s) s).ToArray)
+        ' With all 60 resin and 30 of the solvent picked, a pick of 100 leaves out the resin and the labels, and takes the 10 solvent still needed.
+        Assert.True(dbc.ExecSQL("INSERT INTO [FML_BatchCardPartsUsed] ([BatchCardID], [ProductID], [MixName], [PickedQty]) VALUES (0, @Resin, 'Mix', 60), (0, @Solvent, 'Mix', 30)", New Hashtable From {{"@Resin", lResin}, {"@Solvent", lSolvent}}))
+        dtvParts = clsBatchCard.GetPickJobPartsList(typCard, False, 100, clsFML_Wastage.GetFML_WastageLinesForFormula(typFormula.ID, typConnection), True, typConnection)
+        Dim dicToPick As Dictionary(Of String, Decimal) = dtvParts.Cast(Of DataRowView).Where(Function(r) CInt(r("Delete")) <> YesNoType.Yes).ToDictionary(Function(r) clsProduct.GetProduct(typConnection, CLng(r("ProductID"))).Code, Function(r) CDec(r("Quantity")))
+        Assert.Equal({"SOLVENT", "TIN"}, dicToPick.Keys.OrderBy(Function(s) s).ToArray)
+        Assert.Equal(10D, dicToPick("SOLVENT"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
