@@ -71,7 +71,7 @@ Partial Public Class clsBatchCard
                 strSQL &= ", DATEADD(dd,DATEDIFF(dd,0,FML_BatchCardCompletion.CompletionDate),0) "
             End If
             If bUseDateInJoins = True Then
-                strSQL &= " , CompletionDate " & vbNewLine
+                strSQL &= " " & vbNewLine
             End If
             strSQL &= " ) AS CompleteLines " & vbNewLine
             strSQL &= " LEFT JOIN ( " & vbNewLine
@@ -229,7 +229,7 @@ Partial Public Class clsBatchCard
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
-        Return 0
+        Return -1
     End Function
     Public Sub Abort(ByVal typConnection As clsConnectionVars)
         Try
