@@ -167,10 +167,10 @@ Partial Public Class clsBatchCard
             End If
 
             If bReturn Then
-                ' Only the month is compared, so moving the scheduled date to the same month
-                ' of another year keeps the batch number. A new number is generated in SQL
+                ' The month and year are compared, so moving the scheduled date to another
+                ' period regenerates the batch number. A new number is generated in SQL
                 ' into @BatchNumber and that variable name is passed to the update SQL.
-                If typFML_BatchCard._OldScheduledDate.Month <> typFML_BatchCard.ScheduledDate.Month Then
+                If typFML_BatchCard._OldScheduledDate.Month <> typFML_BatchCard.ScheduledDate.Month OrElse typFML_BatchCard._OldScheduledDate.Year <> typFML_BatchCard.ScheduledDate.Year Then
                     'REVIEW ISSUE #3835 MULTIPLE UOM
                     sTopSQL = "DECLARE @BatchNumber AS NVarchar(20) " & vbNewLine
                     sTopSQL &= " SET @BatchNumber = (" & GenerateBatchNumber(typFML_BatchCard, False, typConnection) & ") "
@@ -290,7 +290,7 @@ Partial Public Class clsBatchCard
             End If
 
         Catch Ex As Exception
-            typConnection.dbcConnector.RollbackTransaction()
+            If bWithinTxn = False Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, Ex, vbCritical)
             bReturn = False
         End Try
