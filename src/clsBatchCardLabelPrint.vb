@@ -105,6 +105,7 @@ Public Class clsBatchCardLabelPrint
             For i = 0 To dtsData.Tables(0).Rows.Count - 1
                 'Replace all the tags with real data
                 arrPages(i) = GetPageXML(sPageXML, dtsData, i, hstImages, typConnection)
+                If arrPages(i) Is Nothing Then Exit Sub
             Next
 
             ' SuppressErrors and ErrorException are shared by all PrintPreview users. Errors
@@ -162,7 +163,7 @@ Public Class clsBatchCardLabelPrint
             ' When no completions are given, every completion of the card qualifies. Each
             ' condition starts with AND, so it is added to the conditions already in the template
             ' query at %WhereCondition%.
-            If lstCompletions IsNot Nothing Then
+            If lstCompletions IsNot Nothing AndAlso lstCompletions.Count > 0 Then
                 sWhereCondition = " AND FML_BatchCardCompletion.ID IN( "
                 For iCount = 0 To lstCompletions.Count - 1
                     If iCount > 0 Then sWhereCondition &= ", "
@@ -193,6 +194,7 @@ Public Class clsBatchCardLabelPrint
                     If iNumLabels > 0 Then
                         'populate product information
                         PopulateData(lBatchCardID, dtsData, iNumLabels, typConnection)
+                        If dtsData.Tables(0).Rows.Count <> iNumLabels Then Return Nothing
                     Else
                         Return Nothing
                     End If
