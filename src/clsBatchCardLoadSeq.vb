@@ -444,10 +444,10 @@ Public Class clsBatchCardLoadSeq
                             ' that point is not written to any later load.
                             If typLoadSeq.DoNotLoad = DBConnector.YesNoType.Yes Then Exit For
                             If fSeqUsedQty <= 0 Then Exit For
-                            ' With only one load row for the part, the whole usage goes onto it,
-                            ' even past its Quantity, so SeqUsedQty can exceed SeqPickedQty and
+                            ' The last load row for the part takes all remaining usage, even
+                            ' past its Quantity, so SeqUsedQty can exceed SeqPickedQty and
                             ' Quantity goes negative.
-                            If dtsLoadSeq.Tables(0).DefaultView.Count = 1 Then ' This is the last load batch that is ALWAYS allowed to go negative
+                            If lRowCount = dtsLoadSeq.Tables(0).DefaultView.Count - 1 Then ' This is the last load batch that is ALWAYS allowed to go negative
                                 typLoadSeq.SeqUsedQty += fSeqUsedQty
                                 fSeqUsedQty = 0
                             ElseIf fSeqUsedQty > typLoadSeq.Quantity Then
@@ -470,6 +470,7 @@ Public Class clsBatchCardLoadSeq
                             typLoadSeq.ThisLoadComplete = DBConnector.YesNoType.No
                         End If
                         bReturnValue = UpdateFML_BatchCardLoadSeq(typLoadSeq, typConnection)
+                        If Not bReturnValue Then Exit Try
 
                     Next
 
@@ -530,7 +531,7 @@ Public Class clsBatchCardLoadSeq
                         If dtsLoadSeq.Tables(0).Rows.Count = 1 Or fPickedQty > 0 Then
                             typLoadSeq.SeqPickedQty += fPickedQty
                             fPickedQty = 0
-                        ElseIf Math.Abs(fPickedQty) > typLoadSeq.SeqPickedQty Then
+                        ElseIf Math.Abs(fPickedQty) > typLoadSeq.Quantity Then
                             fPickedQty += typLoadSeq.Quantity
                             typLoadSeq.SeqPickedQty = typLoadSeq.SeqUsedQty
                         Else

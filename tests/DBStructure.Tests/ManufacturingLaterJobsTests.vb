@@ -359,6 +359,14 @@ Partial Public Class ManufacturingLaterJobsTests
         ' 15 more picked go onto the latest load.
         Assert.True(clsBatchCardLoadSeq.SavePickedQtyAlterIntoSequence(New cls_FML_BatchCardPartsUsed With {.ID = 7, .PickedQty = 15}, typConnection))
         Assert.Equal(15D, clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(typSecond.ID, typConnection).Quantity)
+        ' Part 8's latest load has 40 of its 50 used: of 30 put back, 10 come off it and 20 off the first.
+        Assert.True(clsBatchCardLoadSeq.InsertFML_BatchCardLoadSeq(New cls_FML_BatchCardLoadSeq With {.BatchCardPartsUsedID = 8, .Sequence = 1, .SeqPickedQty = 50, .Quantity = 50}, typConnection))
+        Assert.True(clsBatchCardLoadSeq.InsertFML_BatchCardLoadSeq(New cls_FML_BatchCardLoadSeq With {.BatchCardPartsUsedID = 8, .Sequence = 2, .SeqPickedQty = 50, .SeqUsedQty = 40, .Quantity = 10}, typConnection))
+        Assert.True(clsBatchCardLoadSeq.SavePickedQtyAlterIntoSequence(New cls_FML_BatchCardPartsUsed With {.ID = 8, .PickedQty = -30}, typConnection))
+        typFirst = clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(" WHERE [BatchCardPartsUsedID] = 8 AND [Sequence] = 1", typConnection)
+        typSecond = clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(" WHERE [BatchCardPartsUsedID] = 8 AND [Sequence] = 2", typConnection)
+        Assert.Equal({40D, 0D}, {typSecond.SeqPickedQty, typSecond.Quantity})
+        Assert.Equal({30D, 30D}, {typFirst.SeqPickedQty, typFirst.Quantity})
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

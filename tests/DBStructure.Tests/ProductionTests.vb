@@ -107,6 +107,10 @@ Public Class ProductionTests
         Assert.Equal(YesNoType.Yes, typFirst.ThisLoadComplete)
         Assert.Equal({20D, 30D}, {typSecond.SeqUsedQty, typSecond.Quantity})
         Assert.Equal(YesNoType.No, typSecond.ThisLoadComplete)
+        ' 50 more than the 30 still open: the last load takes it all and goes below nothing.
+        Assert.True(clsBatchCardLoadSeq.SavePartsUsedIntoSequence(New cls_FML_BatchCardPartsUsed With {.ID = 7, .UsedQty = 50}, typConnection))
+        typSecond = clsBatchCardLoadSeq.GetFML_BatchCardLoadSeq(typSecond.ID, typConnection)
+        Assert.Equal({70D, -20D}, {typSecond.SeqUsedQty, typSecond.Quantity})
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
