@@ -246,6 +246,9 @@ Public Class clsBatchCardMaterial
             ' therefore not kept between saves.
             strSQL = GetSQL_Delete_FML_BatchCardMaterial(typBatchCard.ID, typConnection)
             blnOK = typConnection.dbcConnector.ExecTransaction(strSQL)
+            If blnOK = False Then
+                Return False
+            End If
 
             'When there are no materials, clear out all the child data
             If typBatchCard.BatchCardMaterials Is Nothing Then
