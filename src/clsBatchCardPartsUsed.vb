@@ -448,6 +448,7 @@ Public Class clsBatchCardPartsUsed
                   typBatchCardPartUsed = Populate_FML_BatchCardPartsUsed(dtvBatchCardPartsUsed, typConnection, int)
                   ' Extra trace rows are saved with PickedQty 0. The update SQL adds quantities,
                   ' so this adds only the used amount and leaves the picked total unchanged.
+                  typBatchCardPartUsed.UsedQty = typBatchCardPartUsed.PickedQty
                   typBatchCardPartUsed.PickedQty = 0
                   lstBCPusedAdditional.Add(typBatchCardPartUsed)
                 Next
@@ -493,6 +494,7 @@ Public Class clsBatchCardPartsUsed
 
                 'IF has more the one trace line this is an addtional line which needs to be inserted
                 If dtvBatchCardPartsUsed.Count > 1 Then
+                  Dim lstZeroRows As New List(Of DataRow)
                   For iIssueNo As Integer = 1 To dtvBatchCardPartsUsed.Count - 1
                     typTraceCompleteLine = New cls_FML_BatchCardCompletePart
                     typTraceCompleteLine.BatchCompletionID = typBatchCard.CompletionLines(iBatchCompletion).ID
@@ -509,7 +511,7 @@ Public Class clsBatchCardPartsUsed
                     If decAllocQty > dtvBatchCardPartsUsed.Item(iIssueNo).Item("PickedQty") Then
                       typTraceCompleteLine.Quantity = dtvBatchCardPartsUsed.Item(iIssueNo).Item("PickedQty")
                       decAllocQty -= dtvBatchCardPartsUsed.Item(iIssueNo).Item("PickedQty")
-                      dtvBatchCardPartsUsed.Item(iIssueNo).Item("PickedQty") = 0
+                      lstZeroRows.Add(dtvBatchCardPartsUsed.Item(iIssueNo).Row)
                     Else
                       typTraceCompleteLine.Quantity = decAllocQty
                       dtvBatchCardPartsUsed.Item(iIssueNo).Item("PickedQty") -= decAllocQty
@@ -520,6 +522,9 @@ Public Class clsBatchCardPartsUsed
 
                     If decAllocQty <= 0 Then Exit For
 
+                  Next
+                  For Each drZeroRow As DataRow In lstZeroRows
+                    drZeroRow.Item("PickedQty") = 0
                   Next
 
 

@@ -81,4 +81,34 @@ Public Class ManufacturingLastJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ConsumableAutoIssuedFromTwoLotsIsUsedFromEach()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lLabel As Long = FormulaTests.SeedProduct(typConnection, "LABEL")
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lLabel}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('WIP', 3)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Warehouse] ([ID], [Code], [WIPBinLocationID]) VALUES (3, 'MAIN', @WIP)", New Hashtable From {{"@WIP", dbc.Identity}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A01', 3)"))
+        ' 200 labels are needed and bin A01 holds lots L1 and L2 of 100 and 400.
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, 3, 'L1', @BinID, 100), (-1, @ProductID, 3, 'L2', @BinID, 400)",
+                                New Hashtable From {{"@ProductID", lLabel}, {"@BinID", dbc.Identity}}))
+        Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)), .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}
+        typCard.BatchLines = {New cls_FML_BatchCardLine With {.ProductID = lLabel, .StdQuantity = 200, .MixName = "Mix", ._SOHConvQty = 1}}
+        typCard.BatchProcLines = {}
+        typCard.Formula.FormulaLines.Add(New cls_FML_FormulaLine With {.ProductID = lLabel, .ParentProductID = lPaint, .MixName = "Mix", .Quantity = 1})
+        typCard.CompletionLines = {New cls_FML_BatchCardCompletion With {.ProductID = lPaint, .WarehouseID = 3, .EstimatedQty = 200, .ActualQty = 200, .CompletionDate = #1/6/2027 10:00:00 AM#, .SerialBatch = "B0001"}}
+        typCard.CompletionLines(0).CompletionParts.Add(New cls_FML_BatchCardCompletePart With {.ProductID = lLabel, .MixName = "Mix", .Quantity = 200, ._AutoIssue = True})
+        typCard.CompletionPartsUsed.Add(New cls_FML_BatchCardPartsUsed With {.ProductID = lLabel, .MixName = "Mix", .UOMID = CLng(dbc.GetDataSet("SELECT [SOH_UOMID] FROM [Product] WHERE [ID] = " & lLabel).Tables(0).Rows(0)(0)), .UsedQty = 200, ._AutoIssue = True})
+
+        Assert.True(clsBatchCard.InsertFML_BatchCard(typCard, Nothing, typConnection, bIsTopMostBC:=True), typConnection.chlHandler.GetMessageHistory())
+
+        ' Each lot picked is used as picked, 200 in all.
+        Dim dtUsed As DataTable = dbc.GetDataSet("SELECT [PickedQty], [UsedQty] FROM [FML_BatchCardPartsUsed] WHERE [BatchCardID] = " & typCard.ID).Tables(0)
+        Assert.Equal(2, dtUsed.Rows.Count)
+        Assert.All(dtUsed.Rows.Cast(Of DataRow), Sub(r) Assert.Equal(CDec(r("PickedQty")), CDec(r("UsedQty"))))
+        Assert.Equal(200D, dtUsed.Rows.Cast(Of DataRow).Sum(Function(r) CDec(r("UsedQty"))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
