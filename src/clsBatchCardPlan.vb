@@ -44,8 +44,8 @@ Public Class clsBatchCardPlan
     End Function
     ''' <summary>
     ''' Fills a plan from row lRow of the first table. On no rows or a read error the new, unfilled
-    ''' object is returned. BatchDateTime and ShiftStartDate keep their defaults when null, but the
-    ''' batch card fields are assigned without a DBNull check. Any exception part way leaves the
+    ''' object is returned. BatchDateTime and ShiftStartDate keep their defaults when null, and the
+    ''' batch card fields go through Val of ToString, so null gives 0. Any exception part way leaves the
     ''' remaining fields at their defaults and is reported, not thrown.
     ''' </summary>
     Public Shared Function Populate_FML_BatchCardPlan(dtsDataset As System.Data.DataSet, _
@@ -75,11 +75,11 @@ Public Class clsBatchCardPlan
                         typFML_BatchCardPlan.DurationHours = .Item("DurationHours")
                         typFML_BatchCardPlan.Quantity = .Item("Quantity")
                         typFML_BatchCardPlan.UOMID = .Item("UOMID")
-                        typFML_BatchCardPlan._StatusID = .Item("StatusID") '<BatchCardDetails>
-                        typFML_BatchCardPlan._CompletedQty = .Item("QtyCompleted") '<BatchCardDetails>
-                        typFML_BatchCardPlan._FMWorkCentreID = .Item("FMWorkCentreID") '<BatchCardDetails>
-                        typFML_BatchCardPlan._FormulaID = .Item("FormulaID") '<BatchCardDetails>
-                        typFML_BatchCardPlan._ProductID = .Item("ProductID") '<BatchCardDetails>
+                        typFML_BatchCardPlan._StatusID = Val(.Item("StatusID").ToString) '<BatchCardDetails>
+                        typFML_BatchCardPlan._CompletedQty = Val(.Item("QtyCompleted").ToString) '<BatchCardDetails>
+                        typFML_BatchCardPlan._FMWorkCentreID = Val(.Item("FMWorkCentreID").ToString) '<BatchCardDetails>
+                        typFML_BatchCardPlan._FormulaID = Val(.Item("FormulaID").ToString) '<BatchCardDetails>
+                        typFML_BatchCardPlan._ProductID = Val(.Item("ProductID").ToString) '<BatchCardDetails>
                     End With
                 Case TrueFalseErrorType.True
 
