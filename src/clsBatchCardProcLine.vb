@@ -142,7 +142,7 @@ Public Class clsBatchCardProcLine
                 sReturnString &= ", " & .ProductID
                 sReturnString &= ", " & .CommentID
                 sReturnString &= ", " & typConnection.dbcConnector.Str2SQL(.Description)
-                sReturnString &= ", " & .Quantity
+                sReturnString &= ", " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sReturnString &= ", " & .BatchCardID
                 sReturnString &= ", " & typConnection.dbcConnector.Str2SQL(.BlockText)
 
@@ -185,7 +185,7 @@ Public Class clsBatchCardProcLine
                 sReturnString &= ", [ProductID] = " & .ProductID
                 sReturnString &= ", [CommentID] = " & .CommentID
                 sReturnString &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(.Description)
-                sReturnString &= ", [Quantity] = " & .Quantity
+                sReturnString &= ", [Quantity] = " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sReturnString &= ", [BatchCardID] = " & .BatchCardID
                 sReturnString &= ", [BlockText] = " & typConnection.dbcConnector.Str2SQL(.BlockText)
 
@@ -583,11 +583,10 @@ Public Class clsBatchCardProcLine
             Dim typProcLines As cls_FML_BatchCardProcLine
 
             'Populate all the operations lines
-            For lCount As Integer = 0 To dtvProcGridContents.Table.Rows.Count - 1
+            For lCount As Integer = 0 To dtvProcGridContents.Count - 1
 
-                ' Rows are read by view index while the count comes from the table. The view must
-                ' show every table row, with no filter and no deleted rows. An index beyond the
-                ' view yields a blank line through Populate's own error handling.
+                ' Rows are read by view index and the count comes from the view, so rows hidden
+                ' from the view, such as deleted rows, are not read.
                 typProcLines = Populate_FML_BatchCardProcLine(dtvProcGridContents, typConnection, lCount)
                 atypProcLines.Add(typProcLines)
 

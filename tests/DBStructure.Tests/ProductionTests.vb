@@ -139,6 +139,11 @@ Public Class ProductionTests
         Assert.Equal("Stir for ten minutes", dtvLines(1)("DisplayBlockText").ToString)
         Assert.Equal(1, dtCompletions.Rows.Count)
         Assert.Equal("B0001", dtCompletions.Rows(0)("SerialBatch").ToString)
+        ' A line deleted in the grid is left out of the card's lines.
+        dtvLines(0).Delete()
+        Dim arrLines() As cls_FML_BatchCardProcLine = Nothing
+        clsBatchCardProcLine.PopulateProcLinesClass(dtvLines, arrLines, typConnection)
+        Assert.Equal(2, CInt(Assert.Single(arrLines).LineNumber))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
