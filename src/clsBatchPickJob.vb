@@ -86,7 +86,7 @@ Public Class clsBatchPickJob
                 UpdateFML_BatchPickJob = IssueStock(typFML_BatchPickJob, bAllowNegative, typConnection)
             End If
             If UpdateFML_BatchPickJob Then
-                UpdateBatchCard(typFML_BatchPickJob, bIsIssue, False, typConnection)
+                UpdateFML_BatchPickJob = UpdateBatchCard(typFML_BatchPickJob, bIsIssue, False, typConnection)
             End If
             ' A pending job is only split off when stock is actually issued. The lines' PendingQty
             ' values are only meaningful at that point.
@@ -185,15 +185,15 @@ Public Class clsBatchPickJob
             ' Reversals, and jobs saved without an outstanding-items view, have their batch card
             ' commitments rolled back here. The same condition reapplies them after
             ' UpdateBatchCard, so the batch card update runs between the two steps.
-            If InsertFML_BatchPickJob And typFML_BatchPickJob.IsReversalFlag = YesNoType.Yes _
-                Or typFML_BatchPickJob._dtvOutstanding Is Nothing Then
+            If InsertFML_BatchPickJob And (typFML_BatchPickJob.IsReversalFlag = YesNoType.Yes _
+                Or typFML_BatchPickJob._dtvOutstanding Is Nothing) Then
                 InsertFML_BatchPickJob = clsBatchCard.RollbackCommitments(typFML_BatchPickJob.BatchCardID, typFML_BatchPickJob.WarehouseID, False, typConnection)
             End If
             If InsertFML_BatchPickJob Then
                 InsertFML_BatchPickJob = UpdateBatchCard(typFML_BatchPickJob, bIsIssue, False, typConnection)
             End If
-            If InsertFML_BatchPickJob And typFML_BatchPickJob.IsReversalFlag = YesNoType.Yes _
-                Or typFML_BatchPickJob._dtvOutstanding Is Nothing Then
+            If InsertFML_BatchPickJob And (typFML_BatchPickJob.IsReversalFlag = YesNoType.Yes _
+                Or typFML_BatchPickJob._dtvOutstanding Is Nothing) Then
                 InsertFML_BatchPickJob = clsBatchCard.ReApplyCommittments(typFML_BatchPickJob.BatchCardID, False, typFML_BatchPickJob.WarehouseID, typConnection)
                 If InsertFML_BatchPickJob Then
                     'And update the quantity on order on batch card completions
@@ -222,7 +222,9 @@ Public Class clsBatchPickJob
             End If
 
         Catch ex As Exception
-            typConnection.dbcConnector.RollbackTransaction()
+            If Not bWithinTxn Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
@@ -1110,7 +1112,7 @@ ErrorHandler:
                 If bResult Then
                     'And also Update the records in the FML_ProductWarehouseBatchBin table
 
-                    clsProductWarehouseBatchBin.UpdateStockLevels(lstStockTransactions, typConnection, False, False)
+                    bResult = clsProductWarehouseBatchBin.UpdateStockLevels(lstStockTransactions, typConnection, False, False)
                 End If
             End If
             If bResult Then

@@ -61,6 +61,9 @@ Public Class ManufacturingLastJobsTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 500)", New Hashtable From {{"@ProductID", lLabel}}))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('A01', 3)"))
         Dim lBinID As Long = typConnection.dbcConnector.Identity
+        ' Issued stock goes to the warehouse's work-in-progress bin.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code], [WarehouseID]) VALUES ('WIP', 3)"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_Warehouse] ([ID], [Code], [WIPBinLocationID]) VALUES (3, 'MAIN', @WIP)", New Hashtable From {{"@WIP", typConnection.dbcConnector.Identity}}))
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [Serial_Batch], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, 3, 'L1', @BinID, 500)",
                                                        New Hashtable From {{"@ProductID", lLabel}, {"@BinID", lBinID}}))
         Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 200, .StatusID = lEnteredID, .WarehouseID = 3, .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#}

@@ -368,7 +368,7 @@ Public Class ProductionTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lResin As Long, lBins() As Long = Nothing, typCard As cls_FML_BatchCard = Nothing
 
-        SeedIssuedResinPick(typConnection, lResin, lBins, typCard)
+        Dim typJob As cls_FML_BatchPickJob = SeedIssuedResinPick(typConnection, lResin, lBins, typCard)
 
         Assert.Equal(380D, StockInBin(typConnection, lResin, lBins(0)))
         Assert.Equal(120D, StockInBin(typConnection, lResin, lBins(1)))
@@ -379,6 +379,12 @@ Public Class ProductionTests
         Assert.Equal(0L, CLng(rowCard("ActivePickJobID")))
         Assert.Equal(200.0, CDbl(rowCard("PickedQty")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' A further issue of 400 from the 380 left, where stock may not go negative, fails and leaves the bin as it was.
+        Dim typMore As New cls_FML_BatchPickJob With {.BatchCardID = typCard.ID, .WarehouseID = typJob.WarehouseID, .PickDate = #1/7/2027#, .PickQty = 200, ._BatchNumber = typCard.BatchNumber, .StatusID = typJob.StatusID}
+        typMore.PickJobLines.Add(New cls_FML_BatchPickJobLine With {.LineNumber = "1", .ProductID = lResin, .ProductUOMID = typJob.PickJobLines(0).ProductUOMID, .MixName = "Mix", .Quantity = 400, .SOHQuantity = 400, .NeededQty = 400, .NeededSOHQty = 400, ._UOMConvQty = 1})
+        typMore.PickJobLines(0).BatchBinLines.Add(New cls_FML_BatchPickJobBatchBin With {.SerialBatch = "R1", .BinLocationID = lBins(0), .ProdWHBatchBinID = typJob.PickJobLines(0).BatchBinLines(0).ProdWHBatchBinID, .Quantity = 400})
+        Assert.False(clsBatchPickJob.InsertFML_BatchPickJob(typMore, True, False, typConnection))
+        Assert.Equal(380D, StockInBin(typConnection, lResin, lBins(0)))
     End Sub
 
     <Fact>
