@@ -444,6 +444,7 @@ Public Class clsBatchPickJobLine
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(If(MethodBase.GetCurrentMethod Is Nothing, "Anonymous Method", MethodBase.GetCurrentMethod.Name), ex, vbCritical)
+            bReturn = False
 
         End Try
 
@@ -497,6 +498,7 @@ Public Class clsBatchPickJobLine
                         Dim onOrderQty As Decimal
                         Dim tempOnOrderQty As Decimal
                         Dim stockTakeQty As Decimal
+                        Dim tempStockTakeQty As Decimal
 
                         ' Rows are read in ProductID order, so each product's rows are contiguous
                         ' and its stock figures are worked out once, when ProductID changes.
@@ -547,7 +549,7 @@ Public Class clsBatchPickJobLine
                                             tempCommittedQty = CDec(committedQty / uomConvQty)
                                             tempSohQty = CDec(sohQty / uomConvQty)
                                             tempOnOrderQty = CDec(onOrderQty / uomConvQty)
-                                            stockTakeQty = CDec(stockTakeQty / uomConvQty)
+                                            tempStockTakeQty = CDec(stockTakeQty / uomConvQty)
                                         End If
                                     End If
                                     ' Only stock columns are written here, never ProductID or
@@ -557,7 +559,7 @@ Public Class clsBatchPickJobLine
                                     dtvFML_BatchPickJobLineUOM(uomLine)("StockCommittedQty") = tempCommittedQty
                                     dtvFML_BatchPickJobLineUOM(uomLine)("StockSOHQty") = tempSohQty
                                     dtvFML_BatchPickJobLineUOM(uomLine)("StockOnOrderQty") = tempOnOrderQty
-                                    dtvFML_BatchPickJobLineUOM(uomLine)("StocktakeQty") = stockTakeQty
+                                    dtvFML_BatchPickJobLineUOM(uomLine)("StocktakeQty") = tempStockTakeQty
                                 Next
 
                             End If
