@@ -1007,7 +1007,7 @@ Public Class clsBatchPickJobPrint
             sSQL &= " FROM Product "
             sSQL &= " LEFT JOIN ProdAltUOM ON ProdAltUOM.ProductID = Product.ID "
             sSQL &= " AND ProdAltUOM.UOMID = Product.Storage_UOMID "
-            sSQL &= " WHERE ProductID = " & row.Item("ProductID")
+            sSQL &= " WHERE Product.ID = " & row.Item("ProductID")
 
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dts)
@@ -1026,6 +1026,8 @@ Public Class clsBatchPickJobPrint
 
     Private Function GetProcedureLines(iAvailable As Integer, ByRef iSectionHeight As Integer, typConnection As clsConnectionVars) As String
         Dim sLines As String = ""
+        Dim psMeasure As DevExpress.XtraPrinting.PrintingSystem = Nothing
+        Dim fstTextFont As Font = Nothing
 
         Try
             Dim stbLines As New System.Text.StringBuilder
@@ -1044,7 +1046,6 @@ Public Class clsBatchPickJobPrint
             Dim siMeasure As New SizeF
             Dim dWordWrapWidth As Double
             Dim brickGraphics As DevExpress.XtraPrinting.BrickGraphics
-            Dim fstTextFont As Font
 
             If _bProcedureHasPrinted Then
                 sLines = ""
@@ -1060,7 +1061,8 @@ Public Class clsBatchPickJobPrint
             End If
 
             'Set up the brick graphics for measuring the string length
-            brickGraphics = New DevExpress.XtraPrinting.PrintingSystem().Graph
+            psMeasure = New DevExpress.XtraPrinting.PrintingSystem()
+            brickGraphics = psMeasure.Graph
             brickGraphics.PageUnit = GraphicsUnit.Millimeter
             fstTextFont = New Font("Arial", 9, FontStyle.Regular)
 
@@ -1210,6 +1212,9 @@ Public Class clsBatchPickJobPrint
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex)
+        Finally
+            If fstTextFont IsNot Nothing Then fstTextFont.Dispose()
+            If psMeasure IsNot Nothing Then psMeasure.Dispose()
         End Try
 
         Return sLines
@@ -1217,6 +1222,8 @@ Public Class clsBatchPickJobPrint
 
     Private Function GetNotes(iAvailable As Integer, ByRef iSectionHeight As Integer, typConnection As clsConnectionVars) As String
         Dim sNotes As String = ""
+        Dim psMeasure As DevExpress.XtraPrinting.PrintingSystem = Nothing
+        Dim fstTextFont As Font = Nothing
 
         Try
             Dim stbNotes As New System.Text.StringBuilder
@@ -1234,10 +1241,10 @@ Public Class clsBatchPickJobPrint
             Dim dWordWrapWith As Double
             Dim lNotesCharNum As Integer
             Dim brickGraphics As DevExpress.XtraPrinting.BrickGraphics
-            Dim fstTextFont As Font
 
             'Set up the brick graphics for measuring the string length
-            brickGraphics = New DevExpress.XtraPrinting.PrintingSystem().Graph
+            psMeasure = New DevExpress.XtraPrinting.PrintingSystem()
+            brickGraphics = psMeasure.Graph
             brickGraphics.PageUnit = GraphicsUnit.Millimeter
             ' Notes are measured in Arial 10 pt, unlike the 9 pt used for procedure lines.
             fstTextFont = New Font("Arial", 10, FontStyle.Regular)
@@ -1329,6 +1336,9 @@ Public Class clsBatchPickJobPrint
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex)
+        Finally
+            If fstTextFont IsNot Nothing Then fstTextFont.Dispose()
+            If psMeasure IsNot Nothing Then psMeasure.Dispose()
         End Try
 
         Return sNotes
@@ -1414,6 +1424,7 @@ Public Class clsBatchPickJobPrint
             sSQL &= " LEFT JOIN WMS_ProdWHBatchBin ON WMS_ProdWHBatchBin.ID = FML_BatchPickJobBatchBin.ProdWHBatchBinID "
             sSQL &= " LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = WMS_ProdWHBatchBin.BinLocationID "
             sSQL &= " LEFT JOIN WMS_BinLocation_ML ON WMS_BinLocation_ML.WMS_BinLocationID = WMS_BinLocation.ID "
+            sSQL &= " AND WMS_BinLocation_ML.LanguageID = " & sysInfo.CurrentLanguageID
             sSQL &= " WHERE FML_BatchPickJobBatchBin.BatchPickJobID = " & _typPickJob.ID
 
             dts = typConnection.dbcConnector.GetDataSet(sSQL)
