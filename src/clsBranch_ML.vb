@@ -132,6 +132,7 @@ Public Class clsBranch_ML
             Else
                 sExceQuery = GetSQL_Insert_Branch_ML(typBranch, typConnection)
             End If
+            If sExceQuery = "" Then Exit Function
             If typConnection.dbcConnector.ExecTransaction(sExceQuery) Then
                 Update_Branch_ML = True
             Else
