@@ -367,9 +367,12 @@ Public Class clsBulkSalesPickSipPrint
                 ' previous row is compared, so the grouping depends on the ORDER BY in
                 ' GetBinDetails keeping those rows together.
                 If (Not _lLastProdWHBatchBinID = Val(drwLine("ProdWHBatchBinID").ToString)) Or _bLineContinued Then
-                    ' A new bin line is only started when it fits together with at least one order
-                    ' line and the 5-unit gap, so a bin line never ends a page on its own.
-                    If iAvailable < iLineHeight + iPriceLineHeight + 5 Then
+                    ' A new bin line is only started when it fits together with its dangerous-goods
+                    ' line, at least one order line and the 5-unit gap, so a bin line never ends a
+                    ' page on its own.
+                    Dim iDGHeight As Integer = 0
+                    If Not _bLineContinued Then iDGHeight = GetDGLineHeight(Connection)
+                    If iAvailable < iLineHeight + iDGHeight + iPriceLineHeight + 5 Then
                         _bMoreToCome = True
 
                         ' If the row starts a new bin, the next page simply begins with it. If it
@@ -496,12 +499,12 @@ Public Class clsBulkSalesPickSipPrint
             ' The filter reads the row at _iBinLineCounter, so this must be called while GetLines
             ' is positioned on that row.
             _dtvDGData.RowFilter = "ProductID=" & _dtvBinDetails(_iBinLineCounter)("ProductID")
+            If _dtvDGData.Count = 0 Then Return ""
             If iAvailable < iReportHeight Then
                 _bMoreToCome = True
                 _bLineContinued = True
                 Return ""
             End If
-            If _dtvDGData.Count = 0 Then Return ""
             ' Only the first matching row is used, even though the query returns one row per
             ' product and line unit of measure.
             Dim drwGroup As DataRowView = _dtvDGData.Item(0)
@@ -529,6 +532,20 @@ Public Class clsBulkSalesPickSipPrint
             Connection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
         Return sDGDetail
+    End Function
+    ''' <summary>
+    ''' Returns the height of the dangerous-goods line for the product of the current bin row, or
+    ''' zero when that product has no dangerous-goods row.
+    ''' </summary>
+    Private Function GetDGLineHeight(Connection As clsConnectionVars) As Integer
+        Dim iReportHeight As Integer = 0
+        Try
+            _dtvDGData.RowFilter = "ProductID=" & _dtvBinDetails(_iBinLineCounter)("ProductID")
+            If _dtvDGData.Count > 0 Then GetReportXML("Line DG Detail", iReportHeight, Connection)
+        Catch ex As Exception
+            Connection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+        End Try
+        Return iReportHeight
     End Function
     ''' <summary>
     ''' Adds the summary once, on the last page. If it does not fit, it sets _bMoreToCome and
@@ -789,11 +806,15 @@ Public Class clsBulkSalesPickSipPrint
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
             If disposing Then
-                _dtvBinDetails.Table.DataSet.Dispose()
-                _dtvBinDetails.Dispose()
+                If _dtvBinDetails IsNot Nothing Then
+                    If _dtvBinDetails.Table IsNot Nothing AndAlso _dtvBinDetails.Table.DataSet IsNot Nothing Then _dtvBinDetails.Table.DataSet.Dispose()
+                    _dtvBinDetails.Dispose()
+                End If
                 _dtvBinDetails = Nothing
-                _dtvDGData.Table.DataSet.Dispose()
-                _dtvDGData.Dispose()
+                If _dtvDGData IsNot Nothing Then
+                    If _dtvDGData.Table IsNot Nothing AndAlso _dtvDGData.Table.DataSet IsNot Nothing Then _dtvDGData.Table.DataSet.Dispose()
+                    _dtvDGData.Dispose()
+                End If
                 _dtvDGData = Nothing
             End If
 
