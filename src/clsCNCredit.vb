@@ -109,6 +109,7 @@ Public Class clsCNCredit
             End If
 
         Catch ex As Exception
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         UpdateTMS_CNCredit = blnFlag
