@@ -116,10 +116,10 @@ Public Class clsCNCreditLine
                 ", " & .ChargeTypeID & "" & _
                 ", " & typConnection.dbcConnector.Str2SQL(.Notes) & "" & _
                 ", " & .DepotID & "" & _
-                ", " & .ChargeQuantity & "" & _
-                ", " & .ChargeRate & "" & _
-                ", " & .LineTotal & "" & _
-                ", " & .Tax & "" & _
+                ", " & Convert.ToString(.ChargeQuantity, Globalization.CultureInfo.InvariantCulture) & "" & _
+                ", " & Convert.ToString(.ChargeRate, Globalization.CultureInfo.InvariantCulture) & "" & _
+                ", " & Convert.ToString(.LineTotal, Globalization.CultureInfo.InvariantCulture) & "" & _
+                ", " & Convert.ToString(.Tax, Globalization.CultureInfo.InvariantCulture) & "" & _
                 " ) "
             End With
         Catch excError As Exception
@@ -143,10 +143,10 @@ Public Class clsCNCreditLine
                 ", [ChargeTypeID] = " & .ChargeTypeID & "" & _
                 ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes) & "" & _
                 ", [DepotID] = " & .DepotID & "" & _
-                ", [ChargeQuantity] = " & .ChargeQuantity & "" & _
-                ", [ChargeRate] = " & .ChargeRate & "" & _
-                ", [LineTotal] = " & .LineTotal & "" & _
-                ", [Tax] = " & .Tax & "" & _
+                ", [ChargeQuantity] = " & Convert.ToString(.ChargeQuantity, Globalization.CultureInfo.InvariantCulture) & "" & _
+                ", [ChargeRate] = " & Convert.ToString(.ChargeRate, Globalization.CultureInfo.InvariantCulture) & "" & _
+                ", [LineTotal] = " & Convert.ToString(.LineTotal, Globalization.CultureInfo.InvariantCulture) & "" & _
+                ", [Tax] = " & Convert.ToString(.Tax, Globalization.CultureInfo.InvariantCulture) & "" & _
                 " WHERE " & _
                 " [ID] " & _
                 " = " & .ID
@@ -281,12 +281,12 @@ Public Class clsCNCreditLine
 
             dtsLines = GetLines(typCNCredit.ID, typConnection)
             If dtsLines Is Nothing Then
-                ' A bound of -1 gives a zero-length array, not Nothing.
-                ReDim typCNCredit.CreditLines(-1)
+                ' Nothing means "no line data", so a later save leaves the stored lines untouched.
+                typCNCredit.CreditLines = Nothing
                 Exit Sub
             End If
 
-            ' Zero rows give a zero-length array as well, e.g. 3 rows give bounds 0 to 2.
+            ' Zero rows give a zero-length array, e.g. 3 rows give bounds 0 to 2.
             ReDim typCNCredit.CreditLines(dtsLines.Tables(0).Rows.Count - 1)
             For lLoop = 0 To dtsLines.Tables(0).Rows.Count - 1
                 typCNCredit.CreditLines(lLoop) = Populate_TMS_CNCreditLine(dtsLines, typConnection, lLoop)
