@@ -155,6 +155,7 @@ Public Class clsCNImportExceptions
          typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, vbCritical)
          ' Forces False so a failure thrown partway through the loop is not reported as success.
          bSuccessful = False
+         If Not bWithinTxn Then typConnection.dbcConnector.RollbackTransaction()
       End Try
 
       Return bSuccessful
