@@ -698,9 +698,9 @@ Public Class clsCNItemLine
             sSQL &= " FROM TMS_CNItemLine "
             sSQL &= " INNER JOIN TMS_ConsignmentLine ON TMS_ConsignmentLine.ID = TMS_CNItemLine.ConsignmentLineID "
             sSQL &= " WHERE PODID = " & lPODID
-            ' With UNION ALL, a consignment linked by both an item POD and its own PODID
-            ' appears twice in the list.
-            sSQL &= " UNION ALL "
+            ' UNION removes duplicates, so a consignment linked by both an item POD and its
+            ' own PODID appears once in the list.
+            sSQL &= " UNION "
             sSQL &= " SELECT ID AS ConsignmentID "
             sSQL &= " FROM TMS_Consignment "
             sSQL &= " WHERE PODID = " & lPODID
