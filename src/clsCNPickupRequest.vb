@@ -349,7 +349,7 @@ Public Class clsCNPickupRequest
 
                 typTMS_CNPickupRequest.ReceiverAddressID = clsAddress.SaveAddress(typTMS_CNPickupRequest.ReceiverAddress, _typConnection)
 
-                If (typTMS_CNPickupRequest.ReceiverAddressID > -1) Then bIsOK = True
+                bIsOK = (typTMS_CNPickupRequest.ReceiverAddressID > -1)
             End If
             'Update the header
             If bIsOK Then
@@ -382,6 +382,7 @@ Public Class clsCNPickupRequest
             End If
             bSuccess = bIsOK
         Catch ex As Exception
+            If Not bInTransaction Then _typConnection.dbcConnector.RollbackTransaction()
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
@@ -414,7 +415,7 @@ Public Class clsCNPickupRequest
 
                 If bIsOk = True Then
                     .ReceiverAddressID = clsAddress.SaveAddress(.ReceiverAddress, _typConnection)
-                    If (.ReceiverAddressID > -1) Then bIsOk = True
+                    bIsOk = (.ReceiverAddressID > -1)
                 End If
 
                 If bIsOk = True Then
