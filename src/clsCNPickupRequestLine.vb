@@ -1,6 +1,7 @@
 Imports DBConnector.DBCommon
 Imports CentralHandlerLibrary.CentralHandler
 Imports ClientSpecificInterface
+Imports System.Globalization
 
 ''' <summary>
 ''' Reads and writes TMS_CNPickupRequestLine rows through cls_TMS_ConsignmentLine, building SQL
@@ -395,22 +396,22 @@ Public Class clsCNPickupRequestLine
                 strSQL = strSQL & ", " & .ProductID
                 strSQL = strSQL & ", " & _dbcConnector.Str2SQL(.Description)
                 strSQL = strSQL & ", " & .CommodityID
-                strSQL = strSQL & ", " & .Items
-                strSQL = strSQL & ", " & .Pallets
+                strSQL = strSQL & ", " & .Items.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .Pallets.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", " & .PalletTypeID
-                strSQL = strSQL & ", " & .Weight
-                strSQL = strSQL & ", " & .Width
-                strSQL = strSQL & ", " & .Length
-                strSQL = strSQL & ", " & .Height
-                strSQL = strSQL & ", " & .Cubic
-                strSQL = strSQL & ", " & .ChargeQuantity
+                strSQL = strSQL & ", " & .Weight.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .Width.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .Length.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .Height.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .Cubic.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .ChargeQuantity.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", " & .ChargingMethodID
-                strSQL = strSQL & ", " & .ChargeRate
-                strSQL = strSQL & ", " & .ChargeFixedAmt
-                strSQL = strSQL & ", " & .MinChargeAmt
+                strSQL = strSQL & ", " & .ChargeRate.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .ChargeFixedAmt.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .MinChargeAmt.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", " & .TaxID
-                strSQL = strSQL & ", " & .LineTax
-                strSQL = strSQL & ", " & .LineTotal
+                strSQL = strSQL & ", " & .LineTax.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .LineTotal.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", " & _dbcConnector.Str2SQL(.Comment)
                 strSQL = strSQL & ", " & .DGClassID
                 strSQL = strSQL & ", " & .DGSubClassID
@@ -419,12 +420,12 @@ Public Class clsCNPickupRequestLine
                 strSQL = strSQL & ", " & .DGPackGroupID
                 strSQL = strSQL & ", " & _dbcConnector.Str2SQL(.DGPackTypeDesc)
                 strSQL = strSQL & ", " & .DGNumberOfPacks
-                strSQL = strSQL & ", " & .DGQty
+                strSQL = strSQL & ", " & .DGQty.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", " & .DG_UOMID
                 strSQL = strSQL & ", " & .FreightTypeID
                 ' The enum is stored as its integer value.
                 strSQL = strSQL & ", " & CInt(.DGFreightFlag)
-                strSQL = strSQL & ", " & .DGWeightValue
+                strSQL = strSQL & ", " & .DGWeightValue.ToString(CultureInfo.InvariantCulture)
                 ' Nothing or empty is stored as 'K' on insert only. The update below writes
                 ' whatever Str2SQL makes of the value.
                 If .DGWeightType Is Nothing OrElse .DGWeightType = "" Then
@@ -466,22 +467,22 @@ Public Class clsCNPickupRequestLine
                 strSQL = strSQL & ", [ProductID] = " & .ProductID
                 strSQL = strSQL & ", [Description] = " & _dbcConnector.Str2SQL(.Description)
                 strSQL = strSQL & ", [CommodityID] = " & .CommodityID
-                strSQL = strSQL & ", [Items] = " & .Items
-                strSQL = strSQL & ", [Pallets] = " & .Pallets
+                strSQL = strSQL & ", [Items] = " & .Items.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [Pallets] = " & .Pallets.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", [PalletTypeID] = " & .PalletTypeID
-                strSQL = strSQL & ", [Weight] = " & .Weight
-                strSQL = strSQL & ", [Width] = " & .Width
-                strSQL = strSQL & ", [Length] = " & .Length
-                strSQL = strSQL & ", [Height] = " & .Height
-                strSQL = strSQL & ", [Cubic] = " & .Cubic
-                strSQL = strSQL & ", [ChargeQuantity] = " & .ChargeQuantity
+                strSQL = strSQL & ", [Weight] = " & .Weight.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [Width] = " & .Width.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [Length] = " & .Length.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [Height] = " & .Height.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [Cubic] = " & .Cubic.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [ChargeQuantity] = " & .ChargeQuantity.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", [ChargingMethodID] = " & .ChargingMethodID
-                strSQL = strSQL & ", [ChargeRate] = " & .ChargeRate
-                strSQL = strSQL & ", [ChargeFixedAmt] = " & .ChargeFixedAmt
-                strSQL = strSQL & ", [MinChargeAmt] = " & .MinChargeAmt
+                strSQL = strSQL & ", [ChargeRate] = " & .ChargeRate.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [ChargeFixedAmt] = " & .ChargeFixedAmt.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [MinChargeAmt] = " & .MinChargeAmt.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", [TaxID] = " & .TaxID
-                strSQL = strSQL & ", [LineTax] = " & .LineTax
-                strSQL = strSQL & ", [LineTotal] = " & .LineTotal
+                strSQL = strSQL & ", [LineTax] = " & .LineTax.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [LineTotal] = " & .LineTotal.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", [Comment] = " & _dbcConnector.Str2SQL(.Comment)
                 strSQL = strSQL & ", [DGClassID] = " & .DGClassID
                 strSQL = strSQL & ", [DGSubClassID] = " & .DGSubClassID
@@ -490,11 +491,11 @@ Public Class clsCNPickupRequestLine
                 strSQL = strSQL & ", [DGPackGroupID] = " & .DGPackGroupID
                 strSQL = strSQL & ", [DGPackTypeDesc] = " & _dbcConnector.Str2SQL(.DGPackTypeDesc)
                 strSQL = strSQL & ", [DGNumberOfPacks] = " & .DGNumberOfPacks
-                strSQL = strSQL & ", [DGQty] = " & .DGQty
+                strSQL = strSQL & ", [DGQty] = " & .DGQty.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", [DG_UOMID] = " & .DG_UOMID
                 strSQL = strSQL & ", [FreightTypeID] = " & .FreightTypeID
                 strSQL = strSQL & ", [DGFreightFlag] = " & CInt(.DGFreightFlag)
-                strSQL = strSQL & ", [DGWeightValue] = " & .DGWeightValue
+                strSQL = strSQL & ", [DGWeightValue] = " & .DGWeightValue.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", [DGWeightType] = " & _dbcConnector.Str2SQL(.DGWeightType)
                 strSQL = strSQL & ", [CommodityDetailDesc] = " & _dbcConnector.Str2SQL(.CommodityDetailDesc.ToString)
                 strSQL = strSQL & " WHERE "
