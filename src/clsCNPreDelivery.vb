@@ -342,6 +342,7 @@ Public Class clsCNPreDelivery
                 If sConsignmentIDs <> "" Then sConsignmentIDs &= ","
                 sConsignmentIDs &= typCNPreDeliveryLine.ConsignmentID
             Next
+            If sConsignmentIDs = "" Then Return bFound_ConsignmentAlreadyConfirmed
 
             sSQL = "SELECT Consignment_Number FROM TMS_Consignment "
             sSQL &= "WHERE PreDeliveryCompleted = 1 AND PreDeliveryBookinDate > CAST(GetDate() AS Date) "
