@@ -23,16 +23,20 @@ Public Class clsCNQuotePrinting
     ''' both as a criterion and as the legacy argument.
     ''' </summary>
     Public Shared Sub PrintQuote(ByVal lConsignmentID As Long, ByVal typConnection As clsConnectionVars)
+        Dim icsforms As clsICSForms = Nothing
         Try
-            Dim icsforms As New clsICSForms(typConnection, DBStructure.enumICSFormsReportItem.Consignment_Quote)
+            icsforms = New clsICSForms(typConnection, DBStructure.enumICSFormsReportItem.Consignment_Quote)
             icsforms.Criteria("ConsignmentID") = lConsignmentID
             icsforms.SetLegacyArguments(lConsignmentID)
             icsforms.Print()
-            icsforms.Dispose()
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler _
             (System.Reflection.MethodBase.GetCurrentMethod.Name, ex _
             )
+        Finally
+            If icsforms IsNot Nothing Then
+                icsforms.Dispose()
+            End If
         End Try
 
     End Sub
@@ -275,6 +279,7 @@ Public Class clsCNQuotePrinting
 
             ' This path is preview only; there is no printer or PDF option.
             prtDoc.PrintPreview(strSections, typConnection.chlHandler.ApplicationObject, hshAssocArrayList)
+            Return True
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler _
