@@ -106,6 +106,7 @@ Public Class clsCNWebBatch
 
                     If bReturn = False Then
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                        typConnection.dbcConnector.ExecSQL(GetSQL_Delete_TMS_CNWebBatch(typTMS_CNWebBatch, typConnection))
 
                     End If
                 End If
@@ -379,7 +380,12 @@ Public Class clsCNWebBatch
 
                 ' Only consignments with no line in any batch are added. Consignments already
                 ' batched are skipped silently.
-                If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.True Then
+                Dim tfeEmpty As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
+                If tfeEmpty = DBConnector.TrueFalseErrorType.Error Then
+                    typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                    Return False
+                End If
+                If tfeEmpty = DBConnector.TrueFalseErrorType.True Then
                     typCNWebBatchLine.ConsignmentID = lID
                     typCNWebBatch.Lines.Add(typCNWebBatchLine)
                 End If
