@@ -71,7 +71,13 @@ Public Class clsCRM_Category
             If Not bTransaction Then Return False
 
             'update the master record
-            sSQL_Update = GetSQL_Update_CRM_Category(typCRM_Category, typConnection) & vbNewLine
+            sSQL_Update = GetSQL_Update_CRM_Category(typCRM_Category, typConnection)
+            'if the master record did not validate then leave
+            If sSQL_Update = "" Then
+                typConnection.dbcConnector.RollbackTransaction()
+                Return False
+            End If
+            sSQL_Update &= vbNewLine
 
             'update the child records
             With typCRM_Category

@@ -30,6 +30,12 @@ Public Class ServicesMoreRecordsTests
         Assert.Equal("Customer complaints", clsCRM_Category.GetCRM_Category(typCategory.ID, typConnection).Description)
         Assert.Equal({5L}, ReadGroups(typCategory.ID, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' A category edited without a description is refused and keeps its function groups.
+        Dim typBlank As cls_CRM_Category = clsCRM_Category.GetCRM_Category(typCategory.ID, typConnection)
+        typBlank.Description = ""
+        Assert.False(clsCRM_Category.UpdateCRM_Category(typBlank, typConnection))
+        Assert.Equal({5L}, ReadGroups(typCategory.ID, typConnection))
     End Sub
 
     <Fact>
