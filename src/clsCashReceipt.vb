@@ -232,7 +232,9 @@ Public Class clsCashReceipt
                     strSQL_Filter &= " OR CurDebtor.ParentID = " & lDebtorID & vbNewLine
                 End If
                 strSQL_Filter &= "       ) " & vbNewLine
-                strSQL_Filter &= "         AND RecordDate <= " & typConnection.dbcConnector.Date2SQL(dteUpToDate) & vbNewLine
+                If gcmlFunction.ValidDate(dteUpToDate) Then
+                    strSQL_Filter &= "         AND RecordDate <= " & typConnection.dbcConnector.Date2SQL(dteUpToDate) & vbNewLine
+                End If
                 strSQL_Filter &= "         AND GLPeriodID_FullyPaid_Allocated < 1" & vbNewLine
                 strSQL_Filter &= "         AND CurTrans.DocumentReferenceID = DBT_TXN.DocumentReferenceID " & vbNewLine
                 strSQL_Filter &= "         AND Curtrans.DocumentTypeID = DBT_TXN.DocumentTypeID " & vbNewLine
@@ -1924,9 +1926,9 @@ Public Class clsCashReceipt
 
             sSQL = "SELECT TOP 1 ReceiptDate FROM FMS_CashReceiptsHeader WHERE ProFormaInvoiceID = " & lProFormaInvoiceID
             sSQL &= " AND StatusID = " & clsParamVar.GetID(typConnection, "CASH_RECEIPT_STATUS", 0, CType(4, ManageParameters.ReturnTypes), False)
-            ' The order is ascending, so TOP 1 returns the earliest matching receipt date. With no
+            ' The order is descending, so TOP 1 returns the latest matching receipt date. With no
             ' match, the default Date value is returned.
-            sSQL &= " ORDER BY ReceiptDate "
+            sSQL &= " ORDER BY ReceiptDate DESC "
 
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
 

@@ -110,6 +110,10 @@ Partial Public Class FinanceJobsTests
         Assert.Equal(100D, clsCashReceipt.GetTotalDepositForProFormaInvoice(9, typConnection))
         Assert.Equal(0D, clsCashReceipt.GetTotalDepositForProFormaInvoice(10, typConnection))
         Assert.Equal(#3/10/2026#, clsCashReceipt.GetLastProFormaDepositDate(9, typConnection))
+        ' Of a pro forma invoice's several deposits, the last one's date is given.
+        AddPaymentHeader(typConnection, "FMS_CashReceiptsHeader", "[ReceiptNo], [ReceiptDate], [TotalAmount], [ProFormaInvoiceID], [StatusID]", "'CR0004', '2026-03-12', 30, 11, " & lEnteredID)
+        AddPaymentHeader(typConnection, "FMS_CashReceiptsHeader", "[ReceiptNo], [ReceiptDate], [TotalAmount], [ProFormaInvoiceID], [StatusID]", "'CR0005', '2026-03-04', 20, 11, " & lEnteredID)
+        Assert.Equal(#3/12/2026#, clsCashReceipt.GetLastProFormaDepositDate(11, typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -125,6 +125,9 @@ Public Class FinanceLaterJobsTests
         Assert.Equal({"IN0001", "IN0002"}, dtvDocuments.Cast(Of DataRowView).Select(Function(r) r("Reference").ToString()).ToArray())
         Assert.Equal(110D, CDec(dtvDocuments(0)("BalanceOutstanding")))
         Assert.Equal(0, CInt(dtvDocuments(1)("Select")))
+        ' With no cut-off date the invoice is offered at its latest balance.
+        Assert.True(clsCashReceipt.LoadDebtorTxnToGrid(grdGrid, lParentID, lReceiptID, Date.MinValue, typDocRefTypes, False, typConnection))
+        Assert.Equal(70D, CDec(Assert.Single(CType(grdGrid.DataSource, DataView).Cast(Of DataRowView))("BalanceOutstanding")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
