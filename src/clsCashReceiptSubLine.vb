@@ -173,8 +173,8 @@ Public Class clsCashReceiptSubLine
                 End If
                 sSQL &= ", " & CStr(.DocumentRefID)
                 sSQL &= ", " & CStr(.DocumentType)
-                sSQL &= ", " & CStr(.Amount)
-                sSQL &= ", " & CStr(.DiscountAmount)
+                sSQL &= ", " & .Amount.ToString(Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .DiscountAmount.ToString(Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & CStr(.InvoiceID)
                 sSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Notes)
                 sSQL &= " ) "
@@ -207,8 +207,8 @@ Public Class clsCashReceiptSubLine
                 sSQL &= "  [CashReceiptsHeaderID] = " & CStr(.CashReceiptsHeaderID)
                 sSQL &= ", [DocumentRefID] = " & CStr(.DocumentRefID)
                 sSQL &= ", [DocumentType] = " & CStr(.DocumentType)
-                sSQL &= ", [Amount] = " & CStr(.Amount)
-                sSQL &= ", [DiscountAmount] = " & CStr(.DiscountAmount)
+                sSQL &= ", [Amount] = " & .Amount.ToString(Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [DiscountAmount] = " & .DiscountAmount.ToString(Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [InvoiceID] = " & CStr(.InvoiceID)
                 sSQL &= ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes)
 
