@@ -64,9 +64,9 @@ Public Class clsCashReceiptsHeader
 						typFMS_CashReceiptsHeader.UnAllocatedCash = CDec(.Item("UnAllocatedCash"))
 						typFMS_CashReceiptsHeader.UnAllocatedDiscount = CDec(.Item("UnAllocatedDiscount"))
 						typFMS_CashReceiptsHeader.UnAllocatedAdjustment = CDec(.Item("UnAllocatedAdjustment"))
-						' CStr is used here instead of ToString, so a null BatchReferenceNo raises
-						' an error. Every field after this one is then left unset.
-						typFMS_CashReceiptsHeader.BatchReferenceNo = CStr(.Item("BatchReferenceNo"))
+						' ToString is used here, so a null BatchReferenceNo is read as an empty
+						' string and the fields after this one are still filled.
+						typFMS_CashReceiptsHeader.BatchReferenceNo = .Item("BatchReferenceNo").ToString
 						typFMS_CashReceiptsHeader.GLPeriodID = CLng(.Item("GLPeriodID"))
 						' Val turns the stored value into a number before it is cast to YesNoType.
 						typFMS_CashReceiptsHeader.ReconciliatedFlag = CType(Val(.Item("ReconciliatedFlag")), YesNoType)
