@@ -113,10 +113,10 @@ Public Class clsCashReceiptsLines
                 End If
                 sSQL &= ", " & .DocRefTypeID
                 sSQL &= ", " & .DocRefID
-                sSQL &= ", " & .AmountPaid
-                sSQL &= ", " & .DiscountAllowed
-                sSQL &= ", " & .WithholdingTaxAmount
-                sSQL &= ", " & .Adjustments
+                sSQL &= ", " & .AmountPaid.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .DiscountAllowed.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .WithholdingTaxAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .Adjustments.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " ) "
             End With
         Catch ex As Exception
@@ -140,10 +140,10 @@ Public Class clsCashReceiptsLines
                 sSQL &= "  [CashReceiptsHeaderID] = " & .CashReceiptsHeaderID
                 sSQL &= ", [DocRefTypeID] = " & .DocRefTypeID
                 sSQL &= ", [DocRefID] = " & .DocRefID
-                sSQL &= ", [AmountPaid] = " & .AmountPaid
-                sSQL &= ", [DiscountAllowed] = " & .DiscountAllowed
-                sSQL &= ", [WithholdingTaxAmount] = " & .WithholdingTaxAmount
-                sSQL &= ", [Adjustments] = " & .Adjustments
+                sSQL &= ", [AmountPaid] = " & .AmountPaid.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [DiscountAllowed] = " & .DiscountAllowed.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [WithholdingTaxAmount] = " & .WithholdingTaxAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [Adjustments] = " & .Adjustments.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' Only the row whose ID matches is changed. An object with the default ID 0
                 ' updates nothing unless such a row exists.
                 sSQL &= " WHERE [ID] = " & .ID
