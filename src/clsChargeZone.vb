@@ -36,7 +36,7 @@ Public Class clsChargeZone
                         ' The area IDs are read only when the row's table has those columns. The
                         ' query from GetSQL_ChargeZone does not project them.
                         If dtrRow.Table.Columns.Contains("FromAreaID") Then typChargeZone._FromAreaID = .Item("FromAreaID")
-                        If dtrRow.Table.Columns.Contains("ToAreaID") Then typChargeZone._FromAreaID = .Item("ToAreaID")
+                        If dtrRow.Table.Columns.Contains("ToAreaID") Then typChargeZone._ToAreaID = .Item("ToAreaID")
                     End With
             End Select
         Catch ex As Exception
