@@ -135,7 +135,9 @@ Public Class clsCheque
             End With
 
         Catch ex As Exception
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            bInsert = False
         End Try
         Return bInsert
     End Function
