@@ -51,9 +51,9 @@ Public Class clsChequeStatus
         ' or Used, or a lookup that throws, reports Available.
         GetChequeStatus = New cls_ChequeStatusInfo(eChequeStatus.Available, typConnection)
         Try
-            ' Only Available is checked, so the cache is loaded once, using the connection of the
-            ' first caller.
-            If Available Is Nothing Then
+            ' The cache is loaded while any of the four statuses is missing, using the connection
+            ' of the current caller.
+            If Available Is Nothing OrElse Reserved Is Nothing OrElse Void Is Nothing OrElse Used Is Nothing Then
                 Initialise(typConnection)
             End If
             ' The cheque number is quoted through Str2SQL. The bank account ID is appended as a
