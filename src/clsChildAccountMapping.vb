@@ -10,8 +10,8 @@ Public Class clsChildAccountMapping
         Dim dtrRowView As DataRowView
         Try
 
-            ' GetChildAccountMapping passes a table-less DataView when no rows came back, so an
-            ' empty result also reaches Err_Handler here.
+            ' A missing or table-less DataView is reported to Err_Handler here. GetChildAccountMapping
+            ' passes one only when its query failed, not when no rows came back.
             If (dtvView Is Nothing OrElse dtvView.Table Is Nothing) Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             Else
@@ -99,10 +99,17 @@ Public Class clsChildAccountMapping
                     Return False
                 End If
 
-                If (Not dbcChild.BeginTransaction()) Then Return False
+                If (Not dbcChild.BeginTransaction()) Then
+                    dbcChild.CloseDatabase()
+                    Return False
+                End If
             End With
 
-            If (Not typConnection.dbcConnector.BeginTransaction()) Then Return False
+            If (Not typConnection.dbcConnector.BeginTransaction()) Then
+                dbcChild.RollbackTransaction()
+                dbcChild.CloseDatabase()
+                Return False
+            End If
 
             ' With an empty list bOK stays False, so both transactions are rolled back and False
             ' is returned.
@@ -146,9 +153,9 @@ Public Class clsChildAccountMapping
             End If
             dbcChild.CloseDatabase()
 
-            ' Runs whatever the outcome of the save. SendChildEmail catches its own errors, so it
+            ' Runs only when the save succeeded. SendChildEmail catches its own errors, so it
             ' cannot change the returned result.
-            SendChildEmail(typCompanyChild, lstAccountMappings, typConnection)
+            If bOK Then SendChildEmail(typCompanyChild, lstAccountMappings, typConnection)
             Return bOK
 
         Catch ex As Exception
