@@ -124,11 +124,11 @@ Public Class clsChildCostCentreMapping
                 Else
                     ' The subsidiary transaction is opened before the parent's, so both are open
                     ' before any mapping is written.
-                    If dbChild.BeginTransaction = False Then Return False : Exit Function
+                    If dbChild.BeginTransaction = False Then dbChild.CloseDatabase() : Return False : Exit Function
                 End If
             End With
 
-            If typConnection.dbcConnector.BeginTransaction = False Then Return False : Exit Function
+            If typConnection.dbcConnector.BeginTransaction = False Then dbChild.RollbackTransaction() : dbChild.CloseDatabase() : Return False : Exit Function
 
             ' Starts False, so an empty list skips both commits, rolls both transactions back and
             ' returns False.
