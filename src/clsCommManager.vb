@@ -288,6 +288,7 @@ Public Class clsCommManager
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            OutgoingMessage(MessageType.Error, ex.Message)
         End Try
     End Sub
     ''' <summary>
@@ -303,7 +304,9 @@ Public Class clsCommManager
                 Case TransmissionType.Text
                     sNewMessage = comPort.ReadExisting & Environment.NewLine
                     sNewMessage = If(sNewMessage Is Nothing, "", sNewMessage)
-                    _IncomingMsg.Enqueue(sNewMessage)
+                    SyncLock _IncomingMsg
+                        _IncomingMsg.Enqueue(sNewMessage)
+                    End SyncLock
                 Case TransmissionType.Hex
                     ' BytesToRead is a snapshot. With 0 bytes waiting the buffer is empty and the
                     ' entry is just a newline.
@@ -312,11 +315,15 @@ Public Class clsCommManager
                     comPort.Read(comBuffer, 0, bytes)
                     sNewMessage = ByteToHex(comBuffer) & Environment.NewLine
                     sNewMessage = If(sNewMessage Is Nothing, "", sNewMessage)
-                    _IncomingMsg.Enqueue(sNewMessage)
+                    SyncLock _IncomingMsg
+                        _IncomingMsg.Enqueue(sNewMessage)
+                    End SyncLock
                 Case Else
                     sNewMessage = comPort.ReadExisting & Environment.NewLine
                     sNewMessage = If(sNewMessage Is Nothing, "", sNewMessage)
-                    _IncomingMsg.Enqueue(sNewMessage)
+                    SyncLock _IncomingMsg
+                        _IncomingMsg.Enqueue(sNewMessage)
+                    End SyncLock
             End Select
 
         Catch ex As Exception
@@ -343,9 +350,11 @@ Public Class clsCommManager
         Dim sMsg As String = ""
         Try
 
-            If _IncomingMsg.Count > 0 Then
-                sMsg = _IncomingMsg.Dequeue()
-            End If
+            SyncLock _IncomingMsg
+                If _IncomingMsg.Count > 0 Then
+                    sMsg = _IncomingMsg.Dequeue()
+                End If
+            End SyncLock
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -359,9 +368,11 @@ Public Class clsCommManager
         Dim sMsg As String = ""
         Try
 
-            If _IncomingMsg.Count > 0 Then
-                sMsg = _IncomingMsg.Peek()
-            End If
+            SyncLock _IncomingMsg
+                If _IncomingMsg.Count > 0 Then
+                    sMsg = _IncomingMsg.Peek()
+                End If
+            End SyncLock
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -371,7 +382,9 @@ Public Class clsCommManager
     Public Sub ClearIncomingMessage()
         Try
 
-            _IncomingMsg.Clear()
+            SyncLock _IncomingMsg
+                _IncomingMsg.Clear()
+            End SyncLock
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
