@@ -207,7 +207,7 @@ Partial Public Class clsCommonFunctions
             End If
 
             ' EnforceNotEmpty fails when the field holds any non-blank text.
-            If iTestType = eValStdText.EnforceNotEmpty Or iTestType = eValStdText.EnforceEmptyAndExact Then
+            If iTestType = eValStdText.EnforceNotEmpty Then
                 If txtValidCtl.Text.Trim <> "" Then
                     typConnection.chlHandler.MLMsg_Handler("stdNotEmptyInvalid", _
                                                            MsgBoxStyle.Exclamation, _
