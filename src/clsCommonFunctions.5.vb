@@ -97,9 +97,8 @@ Partial Public Class clsCommonFunctions
             ' Run algorithm and test for modulus 89 result
             For i = 0 To sABN.Length - 1
                 dABNValue = Val(sABN.Substring(i, 1))
-                ' Only the leading digit is reduced by one before weighting, and only when it
-                ' is not 0.
-                If i = 0 And dABNValue <> 0 Then
+                ' Only the leading digit is reduced by one before weighting.
+                If i = 0 Then
                     dABNValue -= 1
                 End If
                 dWeightedSum = dWeightedSum + dABNArray(i) * dABNValue
