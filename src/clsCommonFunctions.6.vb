@@ -621,13 +621,14 @@ Partial Public Class clsCommonFunctions
 
 
         GetLineHeight = 0
+        Dim fntMyFont As Font = Nothing
+        Dim proc As DevExpress.XtraPrinting.PrintingSystem = Nothing
 
         Try
 
             Dim SizeOut As New SizeF
-            Dim fntMyFont As Font
             Dim grpGraph As DevExpress.XtraPrinting.BrickGraphics
-            Dim proc As New DevExpress.XtraPrinting.PrintingSystem()
+            proc = New DevExpress.XtraPrinting.PrintingSystem()
             grpGraph = proc.Graph
             ' Millimetre units on the brick graphics used for wrapping.
             grpGraph.PageUnit = GraphicsUnit.Millimeter
@@ -672,6 +673,9 @@ Partial Public Class clsCommonFunctions
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+        Finally
+            If fntMyFont IsNot Nothing Then fntMyFont.Dispose()
+            If proc IsNot Nothing Then proc.Dispose()
         End Try
 
     End Function
