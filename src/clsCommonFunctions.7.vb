@@ -164,7 +164,7 @@ Partial Public Class clsCommonFunctions
             ' it. For example, with year 2024, each "2024" in GLPeriod becomes "2023".
             sLastYearPeriod = typGLPeriod.GLPeriod.Replace(sdelme.Year, sdelme.Year - 1)
 
-            typReturnPeriod = clsGL_Calendar.GetFMS_GL_Calendar(" WHERE [GLPeriod] = " & sLastYearPeriod, typConnection)
+            typReturnPeriod = clsGL_Calendar.GetFMS_GL_Calendar(" WHERE [GLPeriod] = '" & sLastYearPeriod.Replace("'", "''") & "'", typConnection)
 
         Catch Excep As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, Excep, MsgBoxStyle.Critical)
@@ -216,7 +216,6 @@ Partial Public Class clsCommonFunctions
                 TabFont.Dispose()
             End If
 
-            g.Dispose()
             TabText.Dispose()
             sf.Dispose()
 
@@ -263,7 +262,7 @@ Partial Public Class clsCommonFunctions
 
             End If
 
-            g.Dispose()
+            sf.Dispose()
 
         Catch excep As Exception
 
@@ -321,7 +320,8 @@ Partial Public Class clsCommonFunctions
 
             End If
 
-            g.Dispose()
+            TabBackColor.Dispose()
+            sf.Dispose()
 
         Catch excep As Exception
 
@@ -337,8 +337,8 @@ Partial Public Class clsCommonFunctions
         Try
             ' Reads every printer Windows knows about through WMI.
             Dim query As String = "Select * from Win32_Printer"
-            With New ManagementObjectSearcher(query)
-                For Each p As ManagementObject In .Get
+            Using oSearcher As New ManagementObjectSearcher(query), oResults As ManagementObjectCollection = oSearcher.Get
+                For Each p As ManagementObject In oResults
                     Dim fullPinterName As String = CStr(p("Name"))
                     ' WorkOffline is a Boolean whose text is "True"/"False", so it is lowered
                     ' before it is compared.
@@ -349,7 +349,7 @@ Partial Public Class clsCommonFunctions
                     End If
                 Next
 
-            End With
+            End Using
 
 
         Catch excep As Exception
@@ -495,7 +495,7 @@ CleanUp:
             Dim lParsedCharacters As Long = 1
             Dim sngWVal As SizeF
             sngWVal = New SizeF(0, 0) ' the width of the string which will not necessarily be needed
-            Dim objPrintingSystem As New PrintingSystem
+            Using objPrintingSystem As New PrintingSystem
 
 
             Dim objGraph As BrickGraphics = objPrintingSystem.Graph
@@ -505,7 +505,7 @@ CleanUp:
             objGraph.PageUnit = GraphicsUnit.Millimeter
             Dim nCnt As Integer = 0
 
-            While lStartPos > 0 AndAlso lStartPos < sTextToWrap.Length - 1 AndAlso (iLimitNumberOfPages = 0 OrElse nCnt < iLimitNumberOfPages)
+            While lStartPos > 0 AndAlso lStartPos <= sTextToWrap.Length AndAlso (iLimitNumberOfPages = 0 OrElse nCnt < iLimitNumberOfPages)
 
                 sOutputText = Print_Preview.PrintPreview_CommonFunction.GetWrapText(sngWVal, Mid(sTextToWrap, lStartPos), dWidth, dHeight - dHeightOffSet, objGraph, fntFont, lParsedCharacters)
                 ' HTML Encode was already being done by the Brick [TextBrik] but it doesn't do it when you get the wrapped text yourself
@@ -520,7 +520,7 @@ CleanUp:
             End While
             ' add iUpTo (where we stopped rendering text) if we've not processed all the text
             'or to -1 if we've processed everything that was passed to us 
-            If iLimitNumberOfPages <> 0 AndAlso lStartPos < sTextToWrap.Length - 1 Then
+            If iLimitNumberOfPages <> 0 AndAlso lStartPos <= sTextToWrap.Length Then
                 iUpTo = lStartPos
             Else
                 iUpTo = -1
@@ -532,6 +532,7 @@ CleanUp:
                 ' Callers can always read item 0, even when no text was placed.
                 oReturnList.Add("")
             End If
+            End Using
 
         Catch excep As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, excep, MsgBoxStyle.Critical)
@@ -590,7 +591,7 @@ CleanUp:
             Dim sHasInvalidChars As String = CheckForUnprintable(sToEncode)
             ' CheckForUnprintable returns Nothing both when nothing needed removing and when the
             ' regex failed, and either way the input is kept.
-            If sHasInvalidChars = Nothing Then
+            If sHasInvalidChars Is Nothing Then
                 'return original
                 sReturn = sToEncode
             Else
@@ -636,7 +637,7 @@ CleanUp:
             ' An existing file is never overwritten; the user gets a message and the function
             ' returns False.
             If System.IO.File.Exists(sFilePath & sFileName) Then
-                typConnection.chlHandler.MLMsg_Handler("stdFileAlreadyExists", CType((sFilePath & sFileName), MsgBoxStyle)) ' ?spare parameter
+                typConnection.chlHandler.MLMsg_Handler("stdFileAlreadyExists", MsgBoxStyle.Exclamation, sFilePath & sFileName)
                 Exit Function
             End If
             ' StreamWriter writes UTF-8 without a byte order mark, and Close flushes the contents
@@ -666,7 +667,7 @@ CleanUp:
             If Not sFilePath.EndsWith("\") Then sFilePath = sFilePath & "\"
 
             If Not System.IO.File.Exists(sFilePath & sFileName) Then
-                typConnection.chlHandler.MLMsg_Handler("stdFileDoesNotExist", CType((sFilePath & sFileName), MsgBoxStyle)) ' ?spare parameter
+                typConnection.chlHandler.MLMsg_Handler("stdFileDoesNotExist", MsgBoxStyle.Exclamation, sFilePath & sFileName)
                 Exit Function
             End If
             System.IO.File.Delete(sFilePath & sFileName)

@@ -336,7 +336,7 @@ Public Class clsGL_CalendarFunction
                 ' does not contain that year, it is left as it was.
                 sGLPeriod = typGLPeriod.GLPeriod.Replace(CStr(dteStoreDate.Year), CStr(dteStoreDate.Year - 1))
             End If
-            sCondition = " WHERE [GLPeriod] = " & sGLPeriod
+            sCondition = " WHERE [GLPeriod] = '" & sGLPeriod.Replace("'", "''") & "'"
             typReturn = clsGL_Calendar.GetFMS_GL_Calendar(sCondition, typConnection)
 
         Catch ex As Exception
