@@ -266,7 +266,7 @@ Partial Public Class clsCommonFunctions
                 Exit Function
             ElseIf objTypeA.IsValueType = True Then
                 If objA.Equals(objB) = False Then
-                    EqualBuildFailMessage(typConnection, lstUnEqualFields, objA.Name)
+                    EqualBuildFailMessage(typConnection, lstUnEqualFields, objTypeA.Name & "(name unknown)")
                     Return False
                 End If
                 Exit Function
@@ -486,6 +486,7 @@ Partial Public Class clsCommonFunctions
             End If
             'Determine number of objects contained in the generic list from the 'Count' property
             Dim propInfo As System.Reflection.PropertyInfo = objTypeA.GetProperty(sCountProp)
+            If propInfo Is Nothing Then Return EqualClassValues(typConnection, objA, objB, glsUnEqualFields)
             Dim numObjA As Integer = CType(propInfo.GetValue(objA, Nothing), Integer)
             Dim numObjB As Integer = CType(propInfo.GetValue(objB, Nothing), Integer)
             'compare the number of objectst

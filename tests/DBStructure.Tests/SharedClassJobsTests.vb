@@ -404,6 +404,8 @@ Public Class SharedClassJobsTests
         Assert.True(clsCommonFunctions.EqualClassValues(typConnection, typLabel, typSame, lstUnequal))
         Assert.False(clsCommonFunctions.EqualClassValues(typConnection, typLabel, typOther, lstUnequal))
         Assert.Contains(lstUnequal, Function(s) s.Contains("Barcode"))
+        ' Amounts in a list are compared by their values.
+        Assert.False(clsCommonFunctions.EqualClassValues(typConnection, {1.5D}, {2.5D}, lstUnequal))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
