@@ -49,13 +49,13 @@ Partial Public Class clsCommonFunctions
                                                          Optional lstReplacements As List(Of cls_DWZ_Replacement) = Nothing) As Boolean
 
         Dim blnRetVal As Boolean = False
+        Dim objICSForms As clsICSForms = Nothing
         Try
 
             ' Supplying printer settings always forces the DirectToPrinter destination, whatever
             ' eDestination the caller passed.
             If pstSettings IsNot Nothing Then eDestination = enumICSFormsOutputDestination.DirectToPrinter
 
-            Dim objICSForms As clsICSForms
             ' Unknown destination with no form ID uses the report item's default form. A form ID
             ' is passed on only with an Unknown or DirectToPrinter destination. For any other
             ' destination a nonzero lPrintFormID is ignored.
@@ -90,11 +90,11 @@ Partial Public Class clsCommonFunctions
 
             blnRetVal = objICSForms.Print()
 
-            objICSForms.Dispose()
-
         Catch ex As Exception
             ' Errors are reported here and the function returns False.
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+        Finally
+            If objICSForms IsNot Nothing Then objICSForms.Dispose()
         End Try
 
         Return blnRetVal
@@ -309,7 +309,6 @@ Partial Public Class clsCommonFunctions
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function GetTranslation(ByVal sSearch As String, ByVal typConnection As clsConnectionVars) As String
-        Dim blnRetVal As Boolean = False
         Try
             Dim oReturnData As Object = typConnection.prmParameters.GetParamID("TRANSLATIONS", SearchParam_Types.TextField2, sSearch, SearchParam_SortByTypes.ID)
             ' An empty lookup result returns the search text unchanged, so untranslated text
@@ -318,7 +317,7 @@ Partial Public Class clsCommonFunctions
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
-        Return blnRetVal
+        Return sSearch
 
     End Function
 
