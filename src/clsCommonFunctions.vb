@@ -176,7 +176,11 @@ Partial Public Class clsCommonFunctions
         Try
             ' Values are compared late-bound as Object. If the comparison throws, the error is
             ' reported and False is returned.
-            FieldsAreIdentical = (dtrRow1.Item(sColumn1) = dtrRow2.Item(sColumn2))
+            If IsDBNull(dtrRow1.Item(sColumn1)) OrElse IsDBNull(dtrRow2.Item(sColumn2)) Then
+                FieldsAreIdentical = (IsDBNull(dtrRow1.Item(sColumn1)) AndAlso IsDBNull(dtrRow2.Item(sColumn2)))
+            Else
+                FieldsAreIdentical = (dtrRow1.Item(sColumn1) = dtrRow2.Item(sColumn2))
+            End If
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex)
         End Try
