@@ -862,7 +862,7 @@ Public Class clsCompanyChild
                 Select Case .DatasetIsEmpty(dsSQL)
                     Case -1
                         'Error handled in main proc
-                        typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                        typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                     Case 0
                         'ID's match
                         Return CLng(dsSQL.Tables(0).Rows(0)("ID"))
