@@ -165,8 +165,9 @@ Public Class clsCompanyInfo
 
             ' The cache is cleared after success or failure alike, and for every database name,
             ' not just this one. It is skipped if an exception is thrown first. The GST payment
-            ' method cache is not touched here.
+            ' method cache is reset here too.
             _dicCompanyInfo.Clear()
+            _ePaymentMethod = Nothing
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)

@@ -25,6 +25,10 @@ Public Class CompanyTests
         Assert.Equal("Parramatta", typRead.PostalAddress.Suburb)
         Assert.Equal("Botany", typRead.OperationAddress.Suburb)
         Assert.Equal(eGSTPaymentMethod.Cash, clsCompanyInfo.GetCompanyGstPaymentMethod(typConnection))
+        ' Saved again on accruals, the company pays GST on accruals from then on.
+        typInfo.GSTTypeID = clsParamVar.GetID(typConnection, "GST_PAYMENT_METHOD", 2, ManageParameters.ReturnTypes.NumField1)
+        Assert.True(clsCompanyInfo.SaveCompanyInfo(typInfo, typConnection))
+        Assert.Equal(eGSTPaymentMethod.Accrual, clsCompanyInfo.GetCompanyGstPaymentMethod(typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
