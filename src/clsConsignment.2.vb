@@ -238,7 +238,7 @@ Partial Public Class clsConsignment
             If typConsignment.SenderAddressID > -1 Then bReturn = True
             If bReturn Then
                 typConsignment.ReceiverAddressID = clsAddress.SaveAddress(typConsignment.ReceiverAddress, typConnection)
-                If typConsignment.ReceiverAddressID > -1 Then bReturn = True
+                bReturn = typConsignment.ReceiverAddressID > -1
             End If
 
             'updating TMS_Consignment table

@@ -367,7 +367,7 @@ Partial Public Class clsConsignment
 
                 If bResult Then
                     .ReceiverAddressID = clsAddress.SaveAddress(.ReceiverAddress, typConnection)
-                    If .ReceiverAddressID > -1 Then bResult = True
+                    bResult = .ReceiverAddressID > -1
                 End If
 
                 If bResult Then
