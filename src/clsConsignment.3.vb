@@ -20,14 +20,15 @@ Partial Public Class clsConsignment
         Try
             Dim strStatements As String = ""
             'Set the statement for updating the table.
-            strStatements = "UPDATE TMS_Consignment SET LoadInterfaced = 0, LoadInterfacedDate = getdate() "
+            strStatements = "UPDATE TMS_Consignment SET LoadInterfaced = " & If(bInterfaced, "1", "0") & ", LoadInterfacedDate = getdate() "
 
             ' Only the row with this ID is updated, and the date is always the database
             ' server's current time.
             strStatements &= " WHERE ID = " & lConsignmentID
             blnReturn = typConnection.dbcConnector.ExecSQL(strStatements)
         Catch ex As Exception
-
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+            blnReturn = False
         End Try
 
         Return blnReturn
@@ -43,6 +44,7 @@ Partial Public Class clsConsignment
         'sets the status of a consignment either when it is despatched or POD 'received'
         Dim lFinID As Long
         Dim eInterface As YesNoType
+        Dim bTxnStarted As Boolean = False
 
         Try
 
@@ -127,6 +129,7 @@ Partial Public Class clsConsignment
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Return False
                 End If
+                bTxnStarted = True
             End If
             blnReturn = typConnection.dbcConnector.ExecTransaction(strSQL)
 
@@ -245,7 +248,7 @@ Partial Public Class clsConsignment
                                 strSQL &= " UPDATE SalesOrder "
                                 strSQL &= " SET ConsignmentReference = dbo.ConcatSalesOrderCons(" & lCustomerOrderID & ")"
                                 strSQL &= " WHERE ID = " & lCustomerOrderID & vbNewLine
-                                blnReturn = typConnection.dbcConnector.ExecTransaction(strSQL)
+                                blnReturn = blnReturn AndAlso typConnection.dbcConnector.ExecTransaction(strSQL)
                             End If
 
                         ElseIf rsTemp.Tables(0).Rows(0).Item("ConsignImported") = YesNoType.Yes Then
@@ -295,11 +298,15 @@ Partial Public Class clsConsignment
                     typConnection.dbcConnector.RollbackTransaction()
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 End If
+                bTxnStarted = False
             End If
 
             Return blnReturn
 
         Catch e As Exception
+            If bTxnStarted Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, e, MsgBoxStyle.Critical)
             Return False
         End Try
