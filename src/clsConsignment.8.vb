@@ -29,7 +29,7 @@ Partial Public Class clsConsignment
                 sSQL &= " WHERE [TMS_Consignment].[ID] = " & lID
             Else
                 'Get Details by Code or Desc or both!
-                If sCode = "" And sSearch1 = "" And sSearch2 = "" Then
+                If sCode = "" And sDescription = "" And sSearch1 = "" And sSearch2 = "" Then
                     'no code, desc or search boxes given... so no data!
                     Return False
                 End If
@@ -431,13 +431,18 @@ Partial Public Class clsConsignment
 
                     If strGPCLP <> "" Then
                         'Check the printer is installed
-                        Dim mosPrinters As New System.Management.ManagementObjectSearcher("Select * from Win32_Printer")
-                        For Each moPrinter As System.Management.ManagementObject In mosPrinters.Get()
-                            If moPrinter("name").ToString.ToLower = strGPCLP.ToLower Then
-                                blnPrinterExists = True
-                                Exit For
-                            End If
-                        Next
+                        Using mosPrinters As New System.Management.ManagementObjectSearcher("Select * from Win32_Printer")
+                            Using mocPrinters As System.Management.ManagementObjectCollection = mosPrinters.Get()
+                                For Each moPrinter As System.Management.ManagementObject In mocPrinters
+                                    Using moPrinter
+                                        If moPrinter("name").ToString.ToLower = strGPCLP.ToLower Then
+                                            blnPrinterExists = True
+                                            Exit For
+                                        End If
+                                    End Using
+                                Next
+                            End Using
+                        End Using
                     End If
 
                     ' If the configured printer is not installed or not named, pstSettings stays
@@ -630,7 +635,9 @@ Partial Public Class clsConsignment
             sSQL &= ", 'CONSIGNMENT_ENTRY_EXE_SYSTEM_USER' "
             sSQL &= " ) AND DefaultID > 0) "
 
-            typConnection.dbcConnector.ExecSQL(sSQL)
+            If typConnection.dbcConnector.ExecSQL(sSQL) = False Then
+                typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+            End If
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
