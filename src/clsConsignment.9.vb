@@ -632,8 +632,9 @@ Partial Public Class clsConsignment
             typNewConsignment.ID = lConsignmentID
             typNewConsignment.DeliveryDepotID = lDeliveryDepotID
             strSQL = clsConsignmentLine.GetSQL_CreateDestinationRecord(typNewConsignment, lstCNItemLineID, typConnection)
-            ' When a status update runs below, its result replaces this one.
+            ' A failure here ends the delivery; otherwise a status update below gives the result.
             bResult = typConnection.dbcConnector.ExecTransaction(strSQL)
+            If Not bResult Then Return False
 
             ' A split consignment is marked Delivered only once all its items are at the
             ' destination depot.
