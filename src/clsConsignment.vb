@@ -78,7 +78,7 @@ Partial Public Class clsConsignment
     ''' </returns>
     ''' <remarks> </remarks>
     Public Shared Function GetConsignmentSubcontractorConsignmentLabelPrintFormID(ByVal lConsignmentID As Long, ByVal typConnection As clsConnectionVars, ByRef lBarcodeFormat As Long, Optional ByRef sLabelPrinterName As String = "", _
-        Optional ByVal bDoNotPrintLabels As Boolean = False) As Long
+        Optional ByRef bDoNotPrintLabels As Boolean = False) As Long
 
         Dim lSubconsignmentLabelPrintFormID As Long = 0
         Dim sb_Details As StringBuilder
@@ -449,7 +449,7 @@ Partial Public Class clsConsignment
                         ' The number is read back from the row because SQL produced it and the
                         ' object does not otherwise hold it.
                         .Consignment_Number = GetConsignmentNo(.ID, typConnection)
-                        If ._DefaultReference Then .Consignment_Reference = .Consignment_Number
+                        If ._DefaultReference And .Consignment_Reference.Trim = "" Then .Consignment_Reference = .Consignment_Number
                     End If
                 End If
 
@@ -599,7 +599,7 @@ Partial Public Class clsConsignment
                         sSQL = "UPDATE TMS_Consignment SET PickupDepotID = " & typBarcodeScanLog.DepotID & " WHERE ID = " & typConsignment.ID
                         typConnection.dbcConnector.ExecSQL(sSQL)
                     End If
-                    If typBarcodeScanLog.DepotID <> typConsignment.PickupDepotID AndAlso clsPickupDeliveryAreaDepot.GetPickupDeliveryAreaDepot("WHERE DepotID = " & typBarcodeScanLog.DepotID & " AND PickupDeliveryAreaID = " & typConsignment.ReceiverAreaID, typConnection).ID <> 0 Then
+                    If typBarcodeScanLog.DepotID <> typConsignment.DeliveryDepotID AndAlso clsPickupDeliveryAreaDepot.GetPickupDeliveryAreaDepot("WHERE DepotID = " & typBarcodeScanLog.DepotID & " AND PickupDeliveryAreaID = " & typConsignment.ReceiverAreaID, typConnection).ID <> 0 Then
                         sSQL = "UPDATE TMS_Consignment SET DeliveryDepotID = " & typBarcodeScanLog.DepotID & " WHERE ID = " & typConsignment.ID
                         typConnection.dbcConnector.ExecSQL(sSQL)
                     End If
@@ -631,11 +631,13 @@ Partial Public Class clsConsignment
     Private Shared Function CreateSMSLog(ByVal typConnection As clsConnectionVars, ByVal lDocumentTypeID As Long, ByVal lConsignmentID As Long, ByVal lDocumentID_2 As Long)
 
         Dim bResult As Boolean = False
+        Dim sqlConnection As SqlConnection = Nothing
+        Dim sqlCommand As SqlClient.SqlCommand = Nothing
 
         Try
 
-            Dim sqlConnection As SqlConnection = typConnection.dbcConnector.GetSqlConnection
-            Dim sqlCommand As New SqlClient.SqlCommand("CreateSMSLog", sqlConnection)
+            sqlConnection = typConnection.dbcConnector.GetSqlConnection
+            sqlCommand = New SqlClient.SqlCommand("CreateSMSLog", sqlConnection)
 
             sqlCommand.CommandType = CommandType.StoredProcedure
             sqlCommand.Parameters.Add("@DocumentTypeID", SqlDbType.BigInt).Value = lDocumentTypeID
@@ -658,6 +660,9 @@ Partial Public Class clsConsignment
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
 
+        Finally
+            If sqlCommand IsNot Nothing Then sqlCommand.Dispose()
+            If sqlConnection IsNot Nothing Then sqlConnection.Close()
         End Try
 
         Return bResult

@@ -291,6 +291,22 @@ Public Class ConsignmentTests
     End Sub
 
     <Fact>
+    Public Sub ConsignmentKeepsTheReferenceEnteredForItAndIsMarkedInterfaced()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ExtraChargeLines = {},
+                                                              .Consignment_Reference = "PO-77", ._DefaultReference = True}
+
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsConsignment.UpdateConsigmmentInterfaced(typConnection, typConsignment.ID, True))
+
+        Assert.Equal("PO-77", typConsignment.Consignment_Reference)
+        Dim typRead As cls_TMS_Consignment = clsConsignment.GetConsignment(typConsignment.ID, typConnection, True)
+        Assert.Equal("PO-77", typRead.Consignment_Reference)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead.LoadInterfaced)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ConsignmentKeepsItsPalletExchanges()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", .Consignment_Date = #3/9/2026#, ._UseSuppliedConsignmentNo = True, .ExtraChargeLines = {}, ._SaveConsignmentPallet = True}
