@@ -174,7 +174,7 @@ Public Class clsConsignmentContainer
 						'update all extra charges associated with this container, if they currently
 						' show the opld conatiner id in the fk
 						For Each lExtraCharges In typConsignment.ExtraChargeLines
-							If lExtraCharges.ConsignmentContainerID = oldContainer Then
+							If bSuccess AndAlso lExtraCharges.ConsignmentContainerID = oldContainer Then
 								lExtraCharges.ConsignmentContainerID = ConsignmentContainer.ID
 								sSQL = clsConsignmentExtraCharge.GetSQL_Update_TMS_ConsignmentExtraCharges(lExtraCharges, typConnection)
 								bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
