@@ -165,11 +165,10 @@ Public Class clsConsignmentCost
 
         Try
 
-            ' This calls the cost overload directly, not the consignment overload. QuoteID and
-            ' ConsignmentID on ConsignmentCosts are not filled from the consignment's ID here, so
-            ' they must already be set. Unlike the other overload, no CalculateTotalCost call is
-            ' made here, but the SQL builder still makes one.
-            sSQL = GetSQL_Save_TMS_ConsignmentCost(typ_Consignment.ConsignmentCosts, bIsQuote, typConnection)
+            ' This calls the consignment overload, which fills QuoteID and ConsignmentID on
+            ' ConsignmentCosts from the consignment's ID. Unlike the other overload, no
+            ' CalculateTotalCost call is made here, but the SQL builder still makes one.
+            sSQL = GetSQL_Save_TMS_ConsignmentCost(typ_Consignment, bIsQuote, typConnection)
             bReturn = typConnection.dbcConnector.ExecSQL(sSQL)
             If bReturn = False Then
 

@@ -157,6 +157,9 @@ Public Class TransportJobsTests
         typCost.LocalCost = 0
         Assert.True(clsConsignmentCost.SaveConsignmentCost(typCost, False, typConnection))
         Assert.Equal("140|50", Rows(typConnection, "SELECT CAST([TotalCost] AS INT) FROM [TMS_ConsignmentCost] ORDER BY [ID]").Replace(";", "|"))
+        ' Saved through consignment 32, the costs are kept under that consignment.
+        Assert.True(clsConsignmentCost.SaveConsignmentCost(New cls_TMS_Consignment With {.ID = 32, .ConsignmentCosts = New cls_TMS_ConsignmentCost With {.LinehaulCost = 60}}, False, typConnection))
+        Assert.Equal(60.0, clsConsignmentCost.GetTMS_ConsignmentCost(32, False, typConnection).TotalCost)
 
         ' A subcontractor's invoice uploaded against it adds to the imported onforward cost and names the onforwarder.
         Dim typUpload As New cls_TMS_ConsignmentCostUpload With {.SubcontractorCode = "FAST", .InvoiceNo = "INV-9", .Charges = 42.5, .ConsignmentNo = "CN000031", .UploadDateTime = #3/2/2026#, ._SubcontractorID = 8, ._ConsignmentID = 31}
