@@ -81,6 +81,9 @@ Public Class clsConsignmentCostUpload
 				' with Reversed forced to 0.
 				If typCostUpload.ID > 0 AndAlso typCostUpload.Reversed = 1 Then
 					'this is a reversing record
+					Dim typStored As cls_TMS_ConsignmentCostUpload = GetTMS_ConsignmentCostUpload(typCostUpload.ID, typConnection)
+					If typStored.Reversed = 1 Then Continue For 'already reversed in the database
+					If typStored.ID = typCostUpload.ID Then typCostUpload.Charges = typStored.Charges 'start from the stored charge
 					typCostUpload.Charges = typCostUpload.Charges * -1 'record as negative
 					typCostUpload.Reversed = 1 'record as reversed
 					sSQL = GetSQL_Update_TMS_ConsignmentCostUpload(typCostUpload, typConnection)

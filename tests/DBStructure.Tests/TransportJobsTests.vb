@@ -175,6 +175,10 @@ Public Class TransportJobsTests
         Assert.True(clsConsignmentCostUpload.SaveTMS_ConsignmentCostUploads(New List(Of cls_TMS_ConsignmentCostUpload) From {typRead}, typConnection))
         Assert.Equal(-42.5, clsConsignmentCostUpload.GetTMS_ConsignmentCostUpload(typRead.ID, typConnection).Charges)
         Assert.Equal("0", Rows(typConnection, "SELECT CAST([ImportOnForwardCost] AS INT) FROM [TMS_ConsignmentCost] WHERE [ConsignmentID] = 31"))
+        ' Saved again, the upload already reversed is left as it is.
+        Assert.True(clsConsignmentCostUpload.SaveTMS_ConsignmentCostUploads(New List(Of cls_TMS_ConsignmentCostUpload) From {typRead}, typConnection))
+        Assert.Equal(-42.5, clsConsignmentCostUpload.GetTMS_ConsignmentCostUpload(typRead.ID, typConnection).Charges)
+        Assert.Equal("0", Rows(typConnection, "SELECT CAST([ImportOnForwardCost] AS INT) FROM [TMS_ConsignmentCost] WHERE [ConsignmentID] = 31"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
