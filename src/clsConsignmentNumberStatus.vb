@@ -52,7 +52,7 @@ Public Class clsConsignmentNumberStatus
     Public Shared Function GetConsignmentNumberStatus(ByVal sConsignmentNumberNo As String, ByVal typConnection As clsConnectionVars) As cls_ConsignmentNumberStatusInfo
         Dim typStatus As cls_ConsignmentNumberStatusInfo
         ' The default is a freshly loaded Available object, not the shared one. It is returned for
-        ' an unmatched status ID or after an error.
+        ' an unmatched status ID. After an error Nothing is returned.
         typStatus = New cls_ConsignmentNumberStatusInfo(eConsignmentNumberStatus.Available, typConnection)
 
         Try
@@ -74,6 +74,7 @@ Public Class clsConsignmentNumberStatus
 
         Catch myEx As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, myEx, MsgBoxStyle.Critical)
+            typStatus = Nothing
         End Try
 
         Return typStatus
