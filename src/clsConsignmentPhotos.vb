@@ -147,6 +147,9 @@ Public Class clsConsignmentPhotos
     Public Sub ProcessPDAConsignmentPhotoQueue(typConnection As clsConnectionVars)
         Dim sSQL As String = ""
         Dim bSuccess As Boolean = False
+        Dim bInTransaction As Boolean = False
+        Dim lUserID As Long = 0
+        Dim bUserIDSaved As Boolean = False
 
         Try
             Dim sPDAID As String = ""
@@ -155,8 +158,9 @@ Public Class clsConsignmentPhotos
             Dim glConsignmentEventTypeIDList As New List(Of Long)
             Dim dsDataSet As DataSet
             ' Each row may switch the handler's UserID to the device user. The original value is
-            ' restored after the loop.
-            Dim lUserID As Long = typConnection.chlHandler.UserID
+            ' restored when the sub exits.
+            lUserID = typConnection.chlHandler.UserID
+            bUserIDSaved = True
             Dim sPDALastUserID As String = 0
 
             Dim oDirectoryPath As Object = Nothing
@@ -193,6 +197,7 @@ Public Class clsConsignmentPhotos
 
                 bSuccess = typConnection.dbcConnector.BeginTransaction
                 If Not bSuccess Then Return
+                bInTransaction = True
                 '--------------------------------------------------------------------------
                 '      create a temp update just to increment the status in the DB
                 '      To warn other users of the DB that we are processing.
@@ -210,6 +215,7 @@ Public Class clsConsignmentPhotos
                 ' are rolled back and left in the queue.
                 If Not IsPathInsideDirectory(CStr(oDirectoryPath), sFileName) Then
                     typConnection.dbcConnector.RollbackTransaction()
+                    bInTransaction = False
                     Continue For
                 End If
                 ' TryCast gives Nothing for DBNull. Such a row writes no file but is still
@@ -229,8 +235,9 @@ Public Class clsConsignmentPhotos
                     Using ms As Stream = New MemoryStream(FileContent)                              ' Copy the file
                         ' The file is written before the commit, so a later rollback leaves the
                         ' image on disk.
-                        Dim bitmap As Image = Image.FromStream(ms)
-                        bitmap.Save(sFileName)
+                        Using bitmap As Image = Image.FromStream(ms)
+                            bitmap.Save(sFileName)
+                        End Using
                     End Using
                 End If
 
@@ -259,6 +266,7 @@ Public Class clsConsignmentPhotos
                 If (bSuccess) Then
                     bSuccess = typConnection.dbcConnector.CommitTransaction
                 End If
+                bInTransaction = False
 
                 If Not bSuccess Then
                     typConnection.dbcConnector.RollbackTransaction
@@ -269,6 +277,7 @@ Public Class clsConsignmentPhotos
             typConnection.chlHandler.UserID = lUserID
 
         Catch ex As Exception
+            If bInTransaction Then typConnection.dbcConnector.RollbackTransaction()
             ' If the handler is unavailable, the error goes to the Windows Application event log
             ' under source "ICS". Creating that source needs administrative rights.
             If typConnection Is Nothing OrElse typConnection.chlHandler Is Nothing Then
@@ -291,6 +300,7 @@ Public Class clsConsignmentPhotos
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             End If
         Finally
+            If bUserIDSaved Then typConnection.chlHandler.UserID = lUserID
             ' The event is raised in Finally, so listeners hear about every exit, including early
             ' returns and exceptions.
             RaiseEvent ProcessingComplete(Me, New EventArgs())

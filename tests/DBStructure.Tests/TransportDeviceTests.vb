@@ -47,4 +47,23 @@ Public Class TransportDeviceTests
         Directory.Delete(sParent, True)
     End Sub
 
+    <Fact>
+    Public Sub UnreadablePhotoIsReportedAndLeftQueuedWithTheHandlersUserRestored()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "TransportDeviceTests-" & Guid.NewGuid().ToString("N"))).FullName
+        Add(typConnection, "INSERT INTO [DirectoryConfig] ([DirectoryTypeID], [DirectoryPath]) SELECT [ID], @p0 FROM [Param] WHERE [Param] = 'DIRECTORY_TYPE' AND [Code] = 'CONSIGNMENT_PHOTO'", sFolder)
+        ' Device user 7 queued a photo whose bytes are no image.
+        Add(typConnection, "INSERT INTO [PDA_ConsignmentPhotoQueue] ([PDAUID], [ConsignmentID], [EventTypeID], [FileName], [Latitude], [Longitude], [LastUpdated], [LastUserID], [FileContent]) VALUES ('P-1', 31, 2, 'CN31-1', -32.9, 151.7, GETDATE(), 7, @p0)", New Byte() {1, 2, 3})
+        Dim lUserID As Long = typConnection.chlHandler.UserID
+
+        Call New clsConsignmentPhotos().ProcessPDAConsignmentPhotoQueue(typConnection)
+
+        Assert.NotEqual("", typConnection.chlHandler.GetMessageHistory())
+        ' Its transaction is rolled back, so nothing later joins it, and the handler's user is its own again.
+        Assert.False(typConnection.dbcConnector.IsInTransaction())
+        Assert.Equal(lUserID, typConnection.chlHandler.UserID)
+        Assert.Equal("P-1", CStr(typConnection.dbcConnector.GetDataTable("SELECT [PDAUID] FROM [PDA_ConsignmentPhotoQueue]").Rows.Cast(Of DataRow).Single()(0)))
+        Directory.Delete(sFolder, True)
+    End Sub
+
 End Class
