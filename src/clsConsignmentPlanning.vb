@@ -553,8 +553,8 @@ Public Class clsConsignmentPlanning
             sSQL &= " WHERE ConsignmentID = " & lConsignmentID
             dtbBarcodeDetails = typConnection.dbcConnector.GetDataTable(sSQL)
 
-            ' With no lines the loop never sets bOK. When this method owns the transaction, it
-            ' then rolls back and returns False.
+            ' With no lines the loop never sets bOK, so False is returned. When this method owns
+            ' the transaction, it is rolled back.
             If arrConsignmentLines.Length = 0 Then
                 typConnection.chlHandler.LogError(MethodBase.GetCurrentMethod.Name, "Consignment number " & typConsignment.Consignment_Number & " could not be split. It does not contain any lines.")
             End If
@@ -606,10 +606,12 @@ Public Class clsConsignmentPlanning
 
                         ' Val returns 0 for a blank or non-numeric entry. A count of 0 is reported
                         ' and replaced by 1, so the whole DG weight lands on the first item.
-                        iDGItemCount = Val(InputBox(sDGQuestion, "DG Summary Details"))
-                        If iDGItemCount = 0 Then
-                            typConnection.chlHandler.MLMsg_Handler("clsTMS_Tracking_2", MsgBoxStyle.Exclamation)
-                            iDGItemCount = 1
+                        If Not typConnection.chlHandler.SuppressMessages And (arrConsignmentLines(iLine).Items + arrConsignmentLines(iLine).Pallets) > 1 Then
+                            iDGItemCount = Val(InputBox(sDGQuestion, "DG Summary Details"))
+                            If iDGItemCount = 0 Then
+                                typConnection.chlHandler.MLMsg_Handler("clsTMS_Tracking_2", MsgBoxStyle.Exclamation)
+                                iDGItemCount = 1
+                            End If
                         End If
                     End If
 
@@ -726,7 +728,7 @@ Public Class clsConsignmentPlanning
                         End If
                     End If
 
-                    If bContainerTracking AndAlso typFreeContainer IsNot Nothing Then
+                    If bOK AndAlso bContainerTracking AndAlso typFreeContainer IsNot Nothing Then
                         'Link the container to the new item line
                         typFreeContainer.CNItemLineID = typNewLine.ID
                         bOK = typConnection.dbcConnector.ExecTransaction(clsConsignmentContainer.GetSQL_Update_TMS_ConsignmentContainer(typFreeContainer, typConnection))
@@ -778,7 +780,7 @@ Public Class clsConsignmentPlanning
                 Return False
             End If
 
-            Return True
+            Return bOK
 
         Catch ex As Exception
             ' A caller-owned transaction is left for the caller to roll back.
@@ -900,7 +902,7 @@ Public Class clsConsignmentPlanning
             Dim rowMatch As DataRowView
             Dim rowNewLine As DataRow
             Dim iRowCount As Integer
-            Dim dvSource As New DataView(dtvLines.Table)
+            Dim dvSource As New DataView(dtvLines.Table, dtvLines.RowFilter, dtvLines.Sort, dtvLines.RowStateFilter)
             Dim lStatus As Long
             Dim sStatus As String = ""
 
@@ -957,11 +959,11 @@ Public Class clsConsignmentPlanning
 
                 'Update relevant fields on the original record to the total incl the container record
                 If rowMatch.Item("ID") <> rowSource.Item("ID") Then
-                    rowSource.Item("Items") = rowSource.Item("Items") + rowNewLine.Item("Items")
-                    rowSource.Item("Pallets") = rowSource.Item("Pallets") + rowNewLine.Item("Pallets")
-                    rowSource.Item("PalletSpaces") = rowSource.Item("PalletSpaces") + rowNewLine.Item("PalletSpaces")
-                    rowSource.Item("Weight") = rowSource.Item("Weight") + rowNewLine.Item("Weight")
-                    rowSource.Item("Cubic") = rowSource.Item("Cubic") + rowNewLine.Item("Cubic")
+                    rowSource.Item("Items") = rowSource.Item("Items") + If(IsDBNull(rowNewLine.Item("Items")), 0, rowNewLine.Item("Items"))
+                    rowSource.Item("Pallets") = rowSource.Item("Pallets") + If(IsDBNull(rowNewLine.Item("Pallets")), 0, rowNewLine.Item("Pallets"))
+                    rowSource.Item("PalletSpaces") = rowSource.Item("PalletSpaces") + If(IsDBNull(rowNewLine.Item("PalletSpaces")), 0, rowNewLine.Item("PalletSpaces"))
+                    rowSource.Item("Weight") = rowSource.Item("Weight") + If(IsDBNull(rowNewLine.Item("Weight")), 0, rowNewLine.Item("Weight"))
+                    rowSource.Item("Cubic") = rowSource.Item("Cubic") + If(IsDBNull(rowNewLine.Item("Cubic")), 0, rowNewLine.Item("Cubic"))
                 End If
 
                 ' The first row's status is kept, together with the header's status text. If any
@@ -1073,6 +1075,8 @@ Public Class clsConsignmentPlanning
                                     Else
                                         Return typConnection.chlHandler.GetMLMessage("TrackAndTrace_Depot", StrConv(dtsManifest.Tables(0).Rows(0)("Depot").ToString, VbStrConv.ProperCase) & " Depot")
                                     End If
+                                Else
+                                    Return ""
                                 End If
                             End If
 

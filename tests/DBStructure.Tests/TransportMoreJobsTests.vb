@@ -150,6 +150,20 @@ Partial Public Class TransportMoreJobsTests
     End Sub
 
     <Fact>
+    Public Sub DGWeightIsSpreadOverAllItemsWhenTheSplitCannotAsk()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typConsignment As New cls_TMS_Consignment With {.Consignment_Date = #2026-03-02#, .SenderName = "Acme Pty Ltd", .ReceiverName = "Bolt Traders"}
+        typConsignment.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Drums", .Items = 3, .Weight = 30, .DGWeightValue = 6}}
+        Assert.True(clsConsignment.InsertConsignment(typConsignment, typConnection))
+
+        ' Messages are suppressed, so no count is asked for: each of the three items carries a third of the DG weight.
+        Assert.True(clsConsignmentPlanning.SplitConsignment(typConsignment.ID, False, typConnection))
+
+        Assert.Equal("1|2;2|2;3|2", Rows(typConnection, "SELECT [ItemNo], CAST([DGWeightValue] AS INT) FROM [TMS_CNItemLine] ORDER BY [ItemNo]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ProofsOfDeliveryAndPickupAreListedForTheirConsignments()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lWholeID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [PODID]) VALUES ('CN000001', 5)")
