@@ -83,7 +83,7 @@ Public Class clsConsignmentProductCombo
                 If obj Is Nothing Then
                     Return 1
                 End If
-                Return Collections.Comparer.Default.Compare(Me, CType(obj, ProductItem))
+                Return String.Compare(_sProductCode, CType(obj, ProductItem).ProductCode)
             Catch Ex As Exception
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, Ex, MsgBoxStyle.Critical)
             End Try
@@ -94,7 +94,7 @@ Public Class clsConsignmentProductCombo
             ' Default to false.
             Dim bReturn As Boolean = False
             If other Is Nothing Then
-                Return True
+                Return False
             End If
             bReturn = Object.Equals(Me, other)
             Return bReturn
