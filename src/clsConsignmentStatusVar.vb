@@ -92,9 +92,9 @@ Public Class clsConsignmentStatusVar
             'Container Return Required
             StatusID_ContainerReturnRequired = CType(Val(GetValue(eConsignOperStatus.ContainerReturnRequired, ReturnTypes.ID, typConnection)), Long)
 
-            ' Set only if no exception reaches this method. A status that was not found still
+            ' Set only if no exception reaches this method and the view was loaded. A status that was not found still
             ' counts as done, with ID 0, and that zero is kept from then on.
-            _bInitialised = True
+            _bInitialised = (dtvDataview IsNot Nothing)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
