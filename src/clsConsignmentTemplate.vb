@@ -870,6 +870,7 @@ Public Class clsConsignmentTemplate
                 End If
                 If bOK = True Then
                     .ReceiverAddressID = clsAddress.SaveAddress(.ReceiverAddress, typConnection)
+                    bOK = False
                     If (.ReceiverAddressID > -1) Then
                         bOK = True
                     End If
@@ -935,7 +936,9 @@ Public Class clsConsignmentTemplate
 
 
         Catch Ex As Exception
-            typConnection.dbcConnector.RollbackTransaction()
+            If bUseTransaction = False Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, Ex, MsgBoxStyle.Critical)
             Return False
 
