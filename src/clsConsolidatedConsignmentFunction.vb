@@ -211,16 +211,16 @@ Public Class clsConsolidatedConsignmentFunction
 			End If
 			sSQL &= " WHERE ConsolidatedParentID = " & lConsolidatedParentID.ToString
 
-			DeconstructParentConsignment = typConnection.dbcConnector.ExecTransaction(sSQL)
+			DeconstructParentConsignment = DeconstructParentConsignment AndAlso typConnection.dbcConnector.ExecTransaction(sSQL)
 
 
 			'3. Set ChildCNItemLineID to Zero for all items on the Parent
 			sSQL = " UPDATE TMS_CNItemLine SET ChildCNItemLineID = 0 WHERE ID in ( SELECT TMS_CNItemLine.ID FROM TMS_CNItemLine JOIN TMS_ConsignmentLine ON TMS_ConsignmentLine.ID = TMS_CNItemLine.ConsignmentLineID  "
 			sSQL &= "WHERE TMS_ConsignmentLine.ConsignmentID = " & lConsolidatedParentID & ")"
-			DeconstructParentConsignment = typConnection.dbcConnector.ExecTransaction(sSQL)
+			DeconstructParentConsignment = DeconstructParentConsignment AndAlso typConnection.dbcConnector.ExecTransaction(sSQL)
 
-			' The commit is attempted only if the last statement succeeded. Any failure, including
-			' a failed commit, falls through to the rollback.
+			' The commit is attempted only if every step succeeded. Any failure, including a
+			' failed commit, falls through to the rollback.
 			If DeconstructParentConsignment Then DeconstructParentConsignment = typConnection.dbcConnector.CommitTransaction
 
 			If DeconstructParentConsignment = False Then
@@ -315,9 +315,11 @@ Public Class clsConsolidatedConsignmentFunction
 						objChildConsign.IsConsolidatedChild = YesNoType.Yes
 						objChildConsign.ConsolidatedParentID = objParentConsign.ID
 						CreateConsolidatedConsignments = clsConsignmentExtraCharge.PopulateExtraChargeLines(sData, objChildConsign, typConnection)
+						If CreateConsolidatedConsignments = False Then Exit Function
 
 						objChildConsign._ConstructingConsolidatedConsignment = True
 						CreateConsolidatedConsignments = clsConsignment.UpdateConsignment(objChildConsign, typConnection)
+						If CreateConsolidatedConsignments = False Then Exit Function
 					Next
 					objParentConsign.IsSpecialRequirements = clsCommonFunctions.BooleanToYesNo(bSpecialReqs, typConnection)
 
@@ -425,9 +427,11 @@ skilets:
 						objChildCon.ConsolidatedParentID = objParentConsign.ID
 
 						CreateConsolidatedConsignments = clsConsignmentExtraCharge.PopulateExtraChargeLines(sData, objChildCon, typConnection)
+						If CreateConsolidatedConsignments = False Then Exit Function
 
 						objChildCon._ConstructingConsolidatedConsignment = True
 						CreateConsolidatedConsignments = clsConsignment.UpdateConsignment(objChildCon, typConnection)
+						If CreateConsolidatedConsignments = False Then Exit Function
 
 						'set receiver to that of the children
 						objParentConsign.ReceiverID = objChildCon.ReceiverID
@@ -549,7 +553,6 @@ skilets:
 							typCNItmLine.PODID = typTmpCNItmTrack.PODID
 							typCNItmLine.ChildCNItemLineID = typTmpCNItmTrack.ChildCNItemLineID
 
-							typCNItmLine.ChildCNItemLineID = typCNItmLine.ID
 							typCNItmLine._TrackingLocationID = typTmpCNItmTrack._TrackingLocationID
 							typCNItmLine._TrackingLocationTypeID = typTmpCNItmTrack._TrackingLocationTypeID
 						Else
@@ -585,7 +588,8 @@ skilets:
 						If typCNItmLine.ID = 0 Then
 							'This is a new item line on the parent.
 							'ItemNo
-							typCNItmLine.ItemNo = Long.Parse(drvItem("ItemNo")) + lstConLines.Count
+							lLastKnownParentItemNumber += 1
+							typCNItmLine.ItemNo = lLastKnownParentItemNumber
 							typCNItmLine.PODID = drvItem("PODID")
 							'barcode
 							typCNItmLine.Barcode = clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(typParentCon, typCNItmLine.ItemNo, typCNItmLine.ConsignmentLineID, typConnection)
@@ -897,7 +901,7 @@ skilets:
 				Next
 
 				If iConLineCount < typChildCon.ConsignmentLines.Length - 1 Then
-					For intCount As Integer = iConLineCount To typChildCon.ConsignmentLines.Length - 1
+					For intCount As Integer = iConLineCount + 1 To typChildCon.ConsignmentLines.Length - 1
 						objLastConLine = typChildCon.ConsignmentLines(intCount).Clone
 
 						objLastConLine.Reference = GetParentLineReferenceText(typChildCon.Consignment_Reference, typConnection) & objLastConLine.LineNumber.ToString
@@ -910,14 +914,14 @@ skilets:
 							item.ChildCNItemLineID = item.ID
 							item.ID = 0
 							item.ConsignmentLineID = 0
-							item.ItemNo = iConItemNo
+							item.ItemNo = iConItemNo + 1
 							item.Barcode = clsConsignmentLabel.GetItemBarcodeUsingMergeFormat(objParentCon, item.ItemNo, item.ConsignmentLineID, typConnection)
 							item._TrackingLocationID = typChildCon.DeliveryDepotID
 							item._TrackingLocationTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot, ManageParameters.ReturnTypes.Code)
 							iConItemNo += 1
 						Next
 
-						objLastConLine.LineNumber = iConLineCount
+						objLastConLine.LineNumber = lstConLines.Count + 1
 						lstConLines.Add(objLastConLine)
 						iConLineCount += 1
 					Next
@@ -925,11 +929,11 @@ skilets:
 
 				'If a con line has been deleted on the child, find it on the parent and remove it
 				'find lines on the parent not on the child, keep in mind the child has just been reset to the parents info above so just need to check the IDs.
-				If iConLineCount < lstChildLines.Count - 1 Then
-					ReDim Preserve objParentCon.DeletedLines(lstChildLines.Count - iConLineCount - 1)
-					For intCount As Integer = iConLineCount To lstChildLines.Count - 1
+				If typChildCon.ConsignmentLines.Length < lstChildLines.Count Then
+					ReDim Preserve objParentCon.DeletedLines(lstChildLines.Count - typChildCon.ConsignmentLines.Length - 1)
+					For intCount As Integer = typChildCon.ConsignmentLines.Length To lstChildLines.Count - 1
 
-						objParentCon.DeletedLines(iConLineCount) = lstChildLines.Item(intCount).ID
+						objParentCon.DeletedLines(intCount - typChildCon.ConsignmentLines.Length) = lstChildLines.Item(intCount).ID
 						lstExtraChildConLines.Add(lstChildLines.Item(intCount))
 					Next
 					For Each conline In lstExtraChildConLines

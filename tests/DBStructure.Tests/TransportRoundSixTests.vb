@@ -188,6 +188,60 @@ Public Class TransportRoundSixTests
     End Sub
 
     <Fact>
+    Public Sub SecondConsignmentAddedOntoAParentNumbersItsItemsAfterTheParentsItems()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        TransportJobsTests.ClearStatusLists()
+        Try
+            Dim typParent As cls_TMS_Consignment = Nothing, typChild As cls_TMS_Consignment = Nothing
+            ConsolidateOntoOpenParent(typConnection, typParent, typChild, Nothing)
+            Dim typSecond As New cls_TMS_Consignment With {.Consignment_Number = "CN000002", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#, .Consignment_Reference = "PO78", .SenderName = "Acme", .ReceiverID = 21}
+            typSecond.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 2, .Weight = 40}}
+            Assert.True(clsConsignment.InsertConsignment(typSecond, typConnection))
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items], [Weight], [Barcode]) VALUES (@p0, 1, 1, 20, 'CN000002-1'), (@p0, 2, 1, 20, 'CN000002-2')", typSecond.ConsignmentLines(0).ID)
+            Dim typReceiver As New clsConsolidatedConsignmentFunction.ReceiverInfo With {.ReceiverID = 21, .ReceiverName = "Bolt", .ConsolidatedParentID = typParent.ID}
+            typReceiver.ChildIDs.Add(typSecond.ID)
+
+            Assert.True(clsConsolidatedConsignmentFunction.CreateConsolidatedConsignments(New Dictionary(Of Long, clsConsolidatedConsignmentFunction.ReceiverInfo) From {{21, typReceiver}}, typConnection, Nothing), typConnection.chlHandler.GetMessageHistory())
+
+            ' The parent's items 1 and 2 are the first child's; the second child's follow as 3 and 4.
+            Assert.Equal("1;2;3;4", TransportLastJobsTests.Rows(typConnection, "SELECT I.[ItemNo] FROM [TMS_CNItemLine] I JOIN [TMS_ConsignmentLine] L ON L.[ID] = I.[ConsignmentLineID] WHERE L.[ConsignmentID] = " & typParent.ID & " ORDER BY I.[ItemNo]"))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            TransportJobsTests.ClearStatusLists()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ChildsAddedAndRemovedLinesAreCarriedOntoItsParentWhenSaved()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        TransportJobsTests.ClearStatusLists()
+        Try
+            Dim typParent As cls_TMS_Consignment = Nothing, typChild As cls_TMS_Consignment = Nothing
+            ConsolidateOntoOpenParent(typConnection, typParent, typChild, Nothing)
+            Dim sParentLines As String = "SELECT L.[LineNumber], L.[Description], (SELECT GROUP_CONCAT(I.[ItemNo], ',') FROM [TMS_CNItemLine] I WHERE I.[ConsignmentLineID] = L.[ID]) FROM [TMS_ConsignmentLine] L WHERE L.[ConsignmentID] = " & typParent.ID & " ORDER BY L.[LineNumber]"
+            ' A line of one item is added to the child: the parent gets it once, as its line 2, with item 3.
+            Dim typEdited As cls_TMS_Consignment = clsConsignment.GetConsignment(typChild.ID, typConnection)
+            typEdited.ConsignmentLines = clsConsignmentLine.GetConsignmentLines(typChild.ID, typConnection)
+            Dim typAdded As New cls_TMS_ConsignmentLine With {.Description = "Drum", .Items = 1, .Weight = 10}
+            typAdded.CNItemLines.Add(New cls_TMS_CNItemLine With {.ItemNo = 3, .Items = 1, .Weight = 10, .Barcode = "CN000001-3"})
+            typEdited.ConsignmentLines = typEdited.ConsignmentLines.Concat({typAdded}).ToArray()
+            Assert.True(clsConsignment.UpdateConsignment(typEdited, typConnection), typConnection.chlHandler.GetMessageHistory())
+            Assert.Equal("1|Cartons-Acme|1,2;2|Drum-Acme|3", TransportLastJobsTests.Rows(typConnection, sParentLines))
+
+            ' The line is taken off the child again: the parent loses it too.
+            typEdited = clsConsignment.GetConsignment(typChild.ID, typConnection)
+            typEdited.ConsignmentLines = clsConsignmentLine.GetConsignmentLines(typChild.ID, typConnection)
+            typEdited.DeletedLines = {typEdited.ConsignmentLines(1).ID}
+            typEdited.ConsignmentLines = {typEdited.ConsignmentLines(0)}
+            Assert.True(clsConsignment.UpdateConsignment(typEdited, typConnection), typConnection.chlHandler.GetMessageHistory())
+            Assert.Equal("1|Cartons-Acme|1,2", TransportLastJobsTests.Rows(typConnection, sParentLines))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            TransportJobsTests.ClearStatusLists()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReportCountsTheRowsItsMainCriteriaLeaves()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         For Each sOrderNo As String In {"SO1", "SO2", "PO3"}
