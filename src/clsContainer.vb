@@ -124,6 +124,7 @@ Public Class clsContainer
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typConnection.dbcConnector.RollbackTransaction()
         End Try
 
         Return bResult
@@ -275,7 +276,7 @@ Public Class clsContainer
             sSQL &= ", " & typConnection.dbcConnector.Str2SQL(typNewFML_Container.Description)
 
             'Capacity
-            sSQL &= ", " & typNewFML_Container.Capacity
+            sSQL &= ", " & typNewFML_Container.Capacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             'Type
             sSQL &= ", " & typConnection.dbcConnector.Str2SQL(typNewFML_Container.Type)
@@ -325,7 +326,7 @@ Public Class clsContainer
             sSQL &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(typNewFML_Container.Description)
 
             'Capacity
-            sSQL &= ", [Capacity] = " & typNewFML_Container.Capacity
+            sSQL &= ", [Capacity] = " & typNewFML_Container.Capacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             'Type
             sSQL &= ", [Type] = " & typConnection.dbcConnector.Str2SQL(typNewFML_Container.Type)
