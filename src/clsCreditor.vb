@@ -123,7 +123,7 @@ Public Class clsCreditor
             If bReturn Then
                 typCreditor.OperationalAddressID = clsAddress.SaveAddress(typCreditor.OperationalAddress, _
                                                              typConnection)
-                If typCreditor.OperationalAddressID > -1 Then bReturn = True
+                bReturn = (typCreditor.OperationalAddressID > -1)
             End If
 
             If bReturn Then
@@ -202,7 +202,7 @@ Public Class clsCreditor
             If bReturn Then
                 typCreditor.OperationalAddressID = clsAddress.SaveAddress(typCreditor.OperationalAddress, _
                                                              typConnection)
-                If typCreditor.OperationalAddressID > -1 Then bReturn = True
+                bReturn = (typCreditor.OperationalAddressID > -1)
             End If
 
             If bReturn Then
@@ -933,7 +933,7 @@ Public Class clsCreditor
             If IsNothing(typCreditor) Then typCreditor = clsCreditor.GetCreditor(lCreditorID, typConnection)
             With typCreditor
                 ' check if direct deposit for this creditor
-                If .PaymentTypeID = lPaymentMethodIDID_DD_EFT AndAlso (.BSB.Trim = "" Or .AccountName.Trim = "" Or .AccountNo.Trim = "") Then
+                If (.PaymentTypeID = lPaymentMethodIDID_DD_EFT Or lPaymentMethodID = lPaymentMethodIDID_DD_EFT) AndAlso (.BSB.Trim = "" Or .AccountName.Trim = "" Or .AccountNo.Trim = "") Then
                     sPayee = .Code & " - " & .Name
                     typConnection.chlHandler.MLMsg_Handler("CreditorBankDetail_1", MsgBoxStyle.Exclamation, sPayee)
                     ' Jumps past bReturn = True, so the function returns False after the message.

@@ -151,7 +151,7 @@ Public Class clsDebtor
 
            If bSuccess Then
                typDebtor.OperationalAddressID = clsAddress.SaveAddress(typDebtor.OperationalAddress, typConnection)
-               If typDebtor.OperationalAddressID > -1 Then bSuccess = True
+               bSuccess = (typDebtor.OperationalAddressID > -1)
            End If
 
            If bSuccess Then
@@ -259,7 +259,7 @@ Public Class clsDebtor
 
            If bSuccess Then
                typDebtor.OperationalAddressID = clsAddress.SaveAddress(typDebtor.OperationalAddress, typConnection)
-               If typDebtor.OperationalAddressID > -1 Then bSuccess = True
+               bSuccess = (typDebtor.OperationalAddressID > -1)
            End If
 
            If bSuccess Then

@@ -391,6 +391,8 @@ Public Class FinanceLaterJobsTests
         Assert.Contains("CreditorBankDetail_1", typConnection.chlHandler.GetMessageHistory())
         Assert.False(clsCreditorPayment.IsValidBSB(New System.Windows.Forms.TextBox With {.Text = "062-000"}, typConnection))
         Assert.Contains("frmPromptPayment_9", typConnection.chlHandler.GetMessageHistory())
+        ' A supplier paid by cheque by default needs bank details too when this payment is electronic.
+        Assert.False(clsCreditor.ValidateBankDetail(0, New cls_Creditor With {.Code = "C003", .Name = "Cog Works", .PaymentTypeID = lChequeTypeID}, lEFTID, typConnection, lEFTID))
     End Sub
 
     <Fact>
