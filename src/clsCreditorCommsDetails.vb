@@ -121,7 +121,7 @@ Public Class clsCreditorCommsDetails
                     ' A row whose six type IDs are all 0 is flagged _IsDeleted. Clearing every
                     ' code in the grid therefore turns a saved row into a DELETE when
                     ' GetSQL_SaveCreditorCommsDetails builds its SQL. And does not
-                    ' short-circuit, so all six cells are read and compared on every row.
+                    ' short-circuit, so all six values are read and compared on every row.
                     Dim dtRow As DataRow = ds.Tables(0).Rows(lScan)
                     ' The array grows by one slot per row, so array index lScan always matches
                     ' table row lScan. The Shared overload reads that same row again by index.
@@ -131,7 +131,7 @@ Public Class clsCreditorCommsDetails
 
                     'check if record has been deleted
                     If dtRow("ExportMailingTypeID") = 0 And dtRow("DeliveryMethodID") = 0 And dtRow("EmailTypeID") = 0 _
-                    And dtRow("AttachFileFormatTypeID") = 0 And dtRow("TelephoneTypeID") = 0 And dtRow("FaxTypeID") = 0 Then
+                    And dtRow("AttachFileFormatTypeID") = 0 And typCreditorCommsDetails(lScan).TelephoneTypeID = 0 And typCreditorCommsDetails(lScan).FaxTypeID = 0 Then
                         'mark fields as deleted
                         typCreditorCommsDetails(lScan)._IsDeleted = True
                     End If
