@@ -317,7 +317,7 @@ Public Class clsCreditorInitialLoad
 
             For iCounter = 0 To typInitialLoads.Length - 1
                 Sql = GetSQL_Insert_FMS_CreditorInitialLoad(typInitialLoads(iCounter), typConnection)
-                bOK = typConnection.dbcConnector.ExecTransaction(Sql)
+                If bOK Then bOK = typConnection.dbcConnector.ExecTransaction(Sql)
             Next
 
             ' Commit
@@ -364,6 +364,7 @@ Public Class clsCreditorInitialLoad
         Dim sLogin As String
 
         Dim dteChange As Date
+        Dim bPeriodOK As Boolean
 
         Try
 
@@ -426,12 +427,15 @@ Public Class clsCreditorInitialLoad
                     ' sorted by date need one lookup per distinct date.
                     dteChange = typLoading.TranDate
                     bOKCommitAllowed = GetOpenPeriodID(dtvPeriods, typLoading.TranDate, lGLPeriodID, lGLYearID, typConnection)
+                    bPeriodOK = bOKCommitAllowed
                     If Not (bOKCommitAllowed) Then
                         sErrorMsg = sErrorMsg & ControlChars.Tab
                         sErrorMsg = sErrorMsg & typConnection.chlHandler.GetMLMessage("frmCreditorInitialLoadUpdate_3")
                         sErrorMsg = sErrorMsg & " " & typConnection.mlpProcessor.FormatDate(dteChange, "DATE_Short")
                         sErrorMsg = sErrorMsg & ControlChars.NewLine
                     End If
+                Else
+                    bOKCommitAllowed = bPeriodOK
                 End If
 
                 ' Check record lock
@@ -487,6 +491,9 @@ Public Class clsCreditorInitialLoad
                         If Not (bOK) Then
                             ' A failure here stops the run, and the rows after this one are not
                             ' processed.
+                            typConnection.dbcConnector.RollbackTransaction()
+                            typConnection.chlHandler.Err_Handler( _
+                                      System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                             Exit For
                         End If
                     End If

@@ -270,7 +270,7 @@ Public Class clsDebtorInitialLoad
             If typInitialLoads Is Nothing Then typInitialLoads = New cls_FMS_DebtorInitialLoad() {}
             For iLoop = 0 To typInitialLoads.Length - 1
                 sSQL = GetSQL_Insert_FMS_DebtorInitialLoad(typInitialLoads(iLoop), typConnection)
-                ynSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
+                If ynSuccess Then ynSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
             Next iLoop
             If ynSuccess = True Then
                 ynSuccess = typConnection.dbcConnector.CommitTransaction
@@ -323,6 +323,7 @@ Public Class clsDebtorInitialLoad
             Dim dtePeriodStartDate As Date
             Dim lGLPeriodID As Long
             Dim lGLYearID As Long
+            Dim bPeriodOK As Boolean
 
             Dim sDebtorNo As String = ""
             Dim sAccountName As String = ""
@@ -389,12 +390,15 @@ Public Class clsDebtorInitialLoad
                                                  lGLPeriodID, _
                                                  lGLYearID, _
                                                  typConnection)
+                    bPeriodOK = sProcessSuccess
                     ' A date with no open period on or after it is reported, and the item is not
                     ' posted.
                     If sProcessSuccess = False Then
                         sFaultedTransactions &= vbTab & typConnection.chlHandler.GetMLMessage("frmDebtorInitialLoadUpdate_3")
                         sFaultedTransactions &= " " & typConnection.mlpProcessor.FormatDate(dtePeriodStartDate, "DATE_Short") & vbCrLf
                     End If
+                Else
+                    sProcessSuccess = bPeriodOK
                 End If
 
                 'check record lock
@@ -457,6 +461,9 @@ Public Class clsDebtorInitialLoad
                         If ynOKToPost = False Then
                             ' A failure here ends the whole run, and the rows after it are left
                             ' unprocessed.
+                            typConnection.dbcConnector.RollbackTransaction()
+                            typConnection.chlHandler.Err_Handler( _
+                                      System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
                             Exit For
                         End If
                     End If

@@ -34,6 +34,26 @@ Public Class OpeningBalanceTests
     End Sub
 
     <Fact>
+    Public Sub CreditorsOpeningDocumentsOfADayWithoutAnOpenPeriodAreNotPosted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        LedgerTests.AddOpenMarch(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('C001', 'Bolt Supplies')"))
+        Dim lCreditorID As Long = typConnection.dbcConnector.Identity()
+        ' Both documents are dated after March, the only open period.
+        Dim typLoads() As cls_FMS_CreditorInitialLoad = {
+            New cls_FMS_CreditorInitialLoad With {.CreditorID = lCreditorID, .Reference = "INV-1", .Description = "Old invoice", .TranDate = #4/2/2026#, .DueDate = #5/1/2026#, .Amount = 300},
+            New cls_FMS_CreditorInitialLoad With {.CreditorID = lCreditorID, .Reference = "INV-2", .Description = "Old invoice", .TranDate = #4/2/2026#, .DueDate = #5/1/2026#, .Amount = 200}}
+        Assert.True(clsCreditorInitialLoad.SaveCreditorInitialLoad(lCreditorID, typLoads, typConnection))
+        Dim dtvPeriods As DataView = Nothing
+
+        clsCreditorInitialLoad.UpdateLoading(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorInitialLoad] ORDER BY [ID]"), New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, dtvPeriods, typConnection)
+
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorTransaction]").Rows.Count)
+        Assert.Equal(0.0, clsCreditor.GetCreditor(lCreditorID, typConnection, False).CurrentBalance)
+        Assert.Contains("frmCreditorInitialLoadUpdate_1", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DebtorsOpeningDocumentsArePostedToItsLedger()
         Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
@@ -51,6 +71,26 @@ Public Class OpeningBalanceTests
         Assert.Equal(lPeriodID, CLng(dtaLedger.Rows(0)("GLPeriodID")))
         Assert.Equal(440.0, clsDebtor.GetDebtor(typDebtor.ID, typConnection, True).CurrentBalance)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorsOpeningDocumentsOfADayWithoutAnOpenPeriodAreNotPosted()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        LedgerTests.AddOpenMarch(typConnection)
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores"}
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
+        ' Both documents are dated after March, the only open period.
+        Dim typLoads() As cls_FMS_DebtorInitialLoad = {
+            New cls_FMS_DebtorInitialLoad With {.DebtorID = typDebtor.ID, .Reference = "S-900", .Description = "Old invoice", .TranDate = #4/2/2026#, .DueDate = #5/1/2026#, .Amount = 440},
+            New cls_FMS_DebtorInitialLoad With {.DebtorID = typDebtor.ID, .Reference = "S-901", .Description = "Old invoice", .TranDate = #4/2/2026#, .DueDate = #5/1/2026#, .Amount = 60}}
+        Assert.True(clsDebtorInitialLoad.SaveDebtorInitialLoad(typDebtor.ID, typLoads, typConnection))
+        Dim dtvPeriods As DataView = Nothing
+
+        clsDebtorInitialLoad.UpdateLoading(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_DebtorInitialLoad] ORDER BY [ID]"), New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, dtvPeriods, typConnection)
+
+        Assert.Equal(0, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_DebtorTransaction]").Rows.Count)
+        Assert.Equal(0.0, clsDebtor.GetDebtor(typDebtor.ID, typConnection, True).CurrentBalance)
+        Assert.Contains("frmDebtorInitialLoadUpdate_1", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
