@@ -234,10 +234,10 @@ Public Class clsCreditorInvoiceDistribution
         GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .GL_AccountID
         GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .GL_LocationID
         GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & typConnection.dbcConnector.Str2SQL(.Description)
-        GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .Amount
-        GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .ForeignAmount
+        GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .ForeignAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
         GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .TaxID
-        GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .TaxInclAmount
+        GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .TaxInclAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
         GetSQL_Insert_FMS_CreditorInvoiceDist &= ", " & .CurrencyID
         GetSQL_Insert_FMS_CreditorInvoiceDist &= " ) "
 
@@ -271,10 +271,10 @@ Public Class clsCreditorInvoiceDistribution
         GetSQL_Update_FMS_CreditorInvoiceDist &= ", [GL_AccountID] = " & .GL_AccountID
         GetSQL_Update_FMS_CreditorInvoiceDist &= ", [GL_LocationID] = " & .GL_LocationID
         GetSQL_Update_FMS_CreditorInvoiceDist &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(.Description)
-        GetSQL_Update_FMS_CreditorInvoiceDist &= ", [Amount] = " & .Amount
+        GetSQL_Update_FMS_CreditorInvoiceDist &= ", [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
         GetSQL_Update_FMS_CreditorInvoiceDist &= ", [TaxID] = " & .TaxID
-        GetSQL_Update_FMS_CreditorInvoiceDist &= ", [TaxInclAmount] = " & .TaxInclAmount
-        GetSQL_Update_FMS_CreditorInvoiceDist &= ", [ForeignAmount] = " & .ForeignAmount
+        GetSQL_Update_FMS_CreditorInvoiceDist &= ", [TaxInclAmount] = " & .TaxInclAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        GetSQL_Update_FMS_CreditorInvoiceDist &= ", [ForeignAmount] = " & .ForeignAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
         GetSQL_Update_FMS_CreditorInvoiceDist &= ", [CurrencyID] = " & .CurrencyID
         GetSQL_Update_FMS_CreditorInvoiceDist &= " WHERE "
         GetSQL_Update_FMS_CreditorInvoiceDist &= " [ID] "
@@ -332,8 +332,8 @@ Public Class clsCreditorInvoiceDistribution
       Dim lAlternativeTradeCreditor_GLAccountID As Long
 
       ' A currency other than the operating one uses the foreign trade-creditor pair. Otherwise
-      ' the pair comes from the creditor group when TRADECREDITOR_BY_CREDGROUP is yes, or from the
-      ' single default.
+      ' the pair comes from the single default, and the creditor group adds an alternative pair
+      ' when TRADECREDITOR_BY_CREDGROUP is yes.
       If bExcludeTradeCreditor Then
         If _typCreditorDefaults Is Nothing Then
           _typCreditorDefaults = New clsDefaultValueVar(typConnection, _
@@ -353,6 +353,11 @@ Public Class clsCreditorInvoiceDistribution
         Else
 
           If _typCreditorDefaults.GetValue_DefaultValue("TRADECREDITOR_BY_CREDGROUP") = clsYesNoVar.Yes(typConnection) Then
+
+            If gcsiClient.GeneralLedger.SetTradeCreditor_GLDetails(lTradeCreditor_GLAccountID, _
+                                                                lTradeCreditor_GLLocationID) = False Then
+              Exit Function
+            End If
 
             Dim lCreditorGroupID As Long = GetCreditorGroup(lCreditorInvoiceID, typConnection)
 
