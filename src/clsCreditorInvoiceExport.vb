@@ -136,9 +136,10 @@ Public Class clsCreditorInvoiceExport
       sSQL += " LEFT JOIN [FMS_GL_ACCOUNT] ON [FMS_GL_ACCOUNT].[ID] = [CI].[GL_AccountID]"
       sSQL += " LEFT JOIN [FMS_GL_Location] ON [FMS_GL_Location].[ID] = [CI].[GL_LocationID]"
 
-      ' A mapping must match both location and account. If none matches, the Extrend columns are
-      ' null, and the row is reported as unmapped.
-      sSQL += " LEFT JOIN [FMS_GL_MAPPINGLINES] ON ([CI].[GL_LocationID] = [FMS_GL_MAPPINGLINES].[GL_LocationID] and [CI].[GL_AccountID] = [FMS_GL_MAPPINGLINES].[GL_AccountID])"
+      ' A mapping must match both location and account, and come from a 'GP' mapping when that
+      ' type exists. If none matches, the Extrend columns are null, and the row is reported as
+      ' unmapped.
+      sSQL += " LEFT JOIN [FMS_GL_MAPPINGLINES] ON ([CI].[GL_LocationID] = [FMS_GL_MAPPINGLINES].[GL_LocationID] and [CI].[GL_AccountID] = [FMS_GL_MAPPINGLINES].[GL_AccountID] and (@TypeID IS NULL OR [FMS_GL_MAPPINGLINES].[GL_MappingHeaderID] IN (SELECT [ID] FROM [FMS_GL_MAPPINGHEADER] WHERE [GLMappingTypeID] = @TypeID)))"
       sSQL += " LEFT JOIN [FMS_GL_MAPPINGHEADER] ON ([FMS_GL_MAPPINGHEADER].[ID] = [FMS_GL_MAPPINGLINES].[GL_MappingHeaderID] and [FMS_GL_MAPPINGHEADER].[GLMappingTypeID] = @TypeID)"
 
       sSQL += "   WHERE"
@@ -208,9 +209,9 @@ Public Class clsCreditorInvoiceExport
             ' The date is quoted and written day first.
             GetSampleFile = GetSampleFile + ",""" + Format(.Item(i).Item("InvoiceDate"), "dd/MM/yyyy").ToString + """"
             ' Description and reference are cut to 30 characters.
-            GetSampleFile = GetSampleFile + "," + Microsoft.VisualBasic.Left(sDescInvoice, 30)
-            GetSampleFile = GetSampleFile + "," & .Item(i).Item("CreditorCode")
-            GetSampleFile = GetSampleFile + "," & .Item(i).Item("InvoiceNo")
+            GetSampleFile = GetSampleFile + "," + CsvField(Microsoft.VisualBasic.Left(sDescInvoice, 30))
+            GetSampleFile = GetSampleFile + "," & CsvField(.Item(i).Item("CreditorCode").ToString)
+            GetSampleFile = GetSampleFile + "," & CsvField(.Item(i).Item("InvoiceNo").ToString)
 
             GetSampleFile = GetSampleFile + "," + gcmlFunction.GetValue(.Item(i).Item("TotalAmount"), -1).ToString
 
@@ -245,8 +246,16 @@ Public Class clsCreditorInvoiceExport
       End If
 
     Catch ex As Exception
+      GetSampleFile = ""
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
     End Try
 
+  End Function
+
+  Private Shared Function CsvField(ByVal sValue As String) As String
+    If sValue.Contains(",") OrElse sValue.Contains("""") OrElse sValue.Contains(vbCr) OrElse sValue.Contains(vbLf) Then
+      Return """" & sValue.Replace("""", """""") & """"
+    End If
+    Return sValue
   End Function
 End Class

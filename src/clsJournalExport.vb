@@ -224,7 +224,7 @@ Public Class clsJournalExport
                 sMsg += " LEFT JOIN [FMS_JournalHeader] ON [FMS_JournalHeader].[ID] = [JD].[JournalHeaderID]" & vbCrLf
                 sMsg += " LEFT JOIN [FMS_GL_ACCOUNT] ON [FMS_GL_ACCOUNT].[ID] = [JD].[GL_AccountID]" & vbCrLf
                 sMsg += " LEFT JOIN [FMS_GL_Location] ON [FMS_GL_Location].[ID] = [JD].[GL_LocationID]" & vbCrLf
-                sMsg += " LEFT JOIN [FMS_GL_MAPPINGLINES] ON (JD.[GL_LocationID] = [FMS_GL_MAPPINGLINES].[GL_LocationID] and JD.[GL_AccountID] = [FMS_GL_MAPPINGLINES].[GL_AccountID])" & vbCrLf
+                sMsg += " LEFT JOIN [FMS_GL_MAPPINGLINES] ON (JD.[GL_LocationID] = [FMS_GL_MAPPINGLINES].[GL_LocationID] and JD.[GL_AccountID] = [FMS_GL_MAPPINGLINES].[GL_AccountID] and (@TypeID IS NULL OR [FMS_GL_MAPPINGLINES].[GL_MappingHeaderID] IN (SELECT [ID] FROM [FMS_GL_MAPPINGHEADER] WHERE [GLMappingTypeID] = @TypeID)))" & vbCrLf
                 sMsg += " LEFT JOIN [FMS_GL_MAPPINGHEADER] ON ([FMS_GL_MAPPINGHEADER].[ID] = [FMS_GL_MAPPINGLINES].[GL_MappingHeaderID] and [FMS_GL_MAPPINGHEADER].[GLMappingTypeID] = @TypeID)" & vbCrLf
                 sMsg += "            WHERE" & vbCrLf
                 ' lJournalID is a Long, so only digits are concatenated into the SQL text.

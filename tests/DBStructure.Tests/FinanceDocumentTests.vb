@@ -143,6 +143,16 @@ Public Class FinanceDocumentTests
             Assert.StartsWith("1,""05/03/2026"",Supplier invoice,C001,CI0001,", sLines(1))
             Assert.EndsWith(",10FRT01,100,Freight in", sLines(1).Replace(".00", ""))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+            ' Once the 'GP' mapping type exists, only its mapping is used, though another mapping holds the same account.
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('GL_MAPPING_TYPE', 'GP', 'GP')"))
+            Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_GL_MappingHeader] SET [GLMappingTypeID] = " & typConnection.dbcConnector.Identity()))
+            Dim typOther As New cls_FMS_GLMappingHeader With {.TypeDescription = "Other ledger"}
+            typOther.GLMappingDetail.Add("6200", New cls_FMS_GLMappingDetail With {.GL_AccountID = lFreightID, .GL_LocationID = lLocationID, .Extrend_GL_Acct = "OTH01", .Extrend_GL_Loc = "20"})
+            Assert.True(clsGLMappingHeader.SaveGLMapping(typOther, 0, ICS_Enums.enumFormOpeningMode.New_Mode, typConnection))
+            sLines = clsCreditorInvoiceExport.GetSampleFile(lExportID, "EX0001.csv", typConnection).Split({vbNewLine}, StringSplitOptions.RemoveEmptyEntries)
+            Assert.Equal(2, sLines.Length)
+            Assert.EndsWith(",10FRT01,100,Freight in", sLines(1).Replace(".00", ""))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             Mod_GlobalVariables.Initialise(Nothing, typConnection)
         End Try

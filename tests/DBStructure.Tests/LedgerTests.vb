@@ -359,11 +359,14 @@ Public Class LedgerTests
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
         Try
             ' The outside ledgers known (GreenTree 1, Great Plains 2); the client keeps its journals in Great Plains, the one it names no other.
-            AddParam(typConnection, "GL_MAPPING_TYPE", "GT", 1)
-            AddParam(typConnection, "GL_MAPPING_TYPE", "GP", 2)
+            Dim lGreenTreeID As Long = AddParam(typConnection, "GL_MAPPING_TYPE", "GT", 1)
+            Dim lGreatPlainsID As Long = AddParam(typConnection, "GL_MAPPING_TYPE", "GP", 2)
             Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
             Directory.CreateDirectory(sFolder)
-            Dim lJournalID As Long = AddMarchSalesJournal(typConnection, sFolder, 0, "4000", "1200")
+            Dim lJournalID As Long = AddMarchSalesJournal(typConnection, sFolder, lGreatPlainsID, "4000", "1200")
+            ' A GreenTree mapping of the same accounts is not used for Great Plains.
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_MappingHeader] ([GLMappingTypeID], [TypeDescription]) VALUES (@TypeID, 'Other ledger')", New Hashtable From {{"@TypeID", lGreenTreeID}}))
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_GL_MappingLines] ([Extrend_GL_Acct], [Extrend_GL_Loc], [GL_LocationID], [GL_AccountID], [GL_MappingHeaderID]) SELECT 'OTHER', '20-', [GL_LocationID], [GL_AccountID], @HeaderID FROM [FMS_GL_MappingLines]", New Hashtable From {{"@HeaderID", typConnection.dbcConnector.Identity()}}))
 
             Assert.True(clsJournalExport.Export(lJournalID, typConnection))
 
