@@ -155,8 +155,8 @@ Public Class clsDebtorJournal
                 End If
             End If
         Catch ex As Exception
-            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             typConnection.dbcConnector.RollbackTransaction()
+            bReturn = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return bReturn
