@@ -189,10 +189,9 @@ Public Class clsCreditorJournalDistribution
                         typConnection.chlHandler.MLMsg_Handler("TradeCreditorAccount_2", MsgBoxStyle.Exclamation)
                         Return strSQL
                     Else
-                        ' The creditor-group account is looked up only for 0 or the operating
-                        ' currency. The default -1 uses the home account but skips this step, so
-                        ' group lines stay in the list.
-                        If lCurrencyID = 0 Or lCurrencyID = clsCompanyInfo.GetCompanyInfo(typConnection).OperCurrencyID Then
+                        ' The creditor-group account is looked up whenever the home trade creditor
+                        ' account is used: the default -1, 0 or the operating currency.
+                        If lCurrencyID <= 0 Or lCurrencyID = clsCompanyInfo.GetCompanyInfo(typConnection).OperCurrencyID Then
                             ' Cached in a shared field and built once, from the first connection
                             ' that gets here. Later calls reuse it whatever connection they pass.
                             If _typCreditorDefaults Is Nothing Then _typCreditorDefaults = New clsDefaultValueVar(typConnection, "CREDITOR")
