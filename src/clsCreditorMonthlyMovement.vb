@@ -1,7 +1,7 @@
 Public Class clsCreditorMonthlyMovement
 
   ''' <summary>
-  ''' Builds an INSERT for a new creditor, period and currency row, using the four MTD totals shown.
+  ''' Builds an INSERT for a new creditor, period and currency row, using the six MTD totals shown.
   ''' On error, it returns an EXEC LogCriticalError batch, so the caller always gets runnable SQL.
   ''' </summary>
   Public Shared Function GetSQL_Insert_MonthlyMovement(ByVal typMonthlyMovement As cls_CreditorMonthlyMovement, ByVal typConnection As clsConnectionVars) As String
@@ -21,16 +21,20 @@ Public Class clsCreditorMonthlyMovement
         sSQL += ", [MTDCredits] "
         sSQL += ", [MTDPayments] "
         sSQL += ", [MTDJournals] "
+        sSQL += ", [MTDWithholdingTax] "
+        sSQL += ", [MTDAdjustments] "
         sSQL += ", [CurrencyID] "
         sSQL += " ) "
         sSQL += " VALUES "
         sSQL += " ( "
         sSQL += "  " & .CreditorID
         sSQL += ", " & .GLPeriodID
-        sSQL += ", " & .MTDInvoices
-        sSQL += ", " & .MTDCredits
-        sSQL += ", " & .MTDPayments
-        sSQL += ", " & .MTDJournals
+        sSQL += ", " & .MTDInvoices.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += ", " & .MTDCredits.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += ", " & .MTDPayments.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += ", " & .MTDJournals.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += ", " & .MTDWithholdingTax.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += ", " & .MTDAdjustments.ToString(System.Globalization.CultureInfo.InvariantCulture)
         sSQL += ", " & .CurrencyID
         sSQL += " ) "
 
@@ -61,12 +65,12 @@ Public Class clsCreditorMonthlyMovement
         ' Each amount is added to the stored total, so the values are deltas. Example: a stored
         ' MTDInvoices of 500 plus 120 gives 620. Running the same statement twice adds the amount
         ' twice.
-        sSQL += "    [MTDCredits] = [MTDCredits] + " & .MTDCredits
-        sSQL += "   ,[MTDInvoices] = [MTDInvoices] + " & .MTDInvoices
-        sSQL += "   ,[MTDJournals] = [MTDJournals] + " & .MTDJournals
-        sSQL += "   ,[MTDPayments] = [MTDPayments] + " & .MTDPayments
-        sSQL += "   ,[MTDWithholdingTax] = [MTDWithholdingTax] + " & .MTDWithholdingTax
-        sSQL += "   ,[MTDAdjustments] = [MTDAdjustments] + " & .MTDAdjustments
+        sSQL += "    [MTDCredits] = [MTDCredits] + " & .MTDCredits.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += "   ,[MTDInvoices] = [MTDInvoices] + " & .MTDInvoices.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += "   ,[MTDJournals] = [MTDJournals] + " & .MTDJournals.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += "   ,[MTDPayments] = [MTDPayments] + " & .MTDPayments.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += "   ,[MTDWithholdingTax] = [MTDWithholdingTax] + " & .MTDWithholdingTax.ToString(System.Globalization.CultureInfo.InvariantCulture)
+        sSQL += "   ,[MTDAdjustments] = [MTDAdjustments] + " & .MTDAdjustments.ToString(System.Globalization.CultureInfo.InvariantCulture)
         ' Rows are keyed by creditor, period and currency, the same key that
         ' GetSQL_GetMonthlyMovementID uses.
         sSQL += " WHERE [CreditorID] = " & .CreditorID

@@ -79,6 +79,10 @@ Public Class AgedBalanceTests
         Assert.Equal(-300.0, typMovement.MTDPayments)
         Assert.Equal(-20.0, typMovement.MTDCredits)
         Assert.Equal(90.0, clsCreditorTransaction.GetMTDMovements(5, "202602", typConnection).MTDInvoices)
+        ' The first withholding tax of a creditor in a period opens its row with that amount.
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsCreditorMonthlyMovement.GetSQL_Save_MonthlyMovement(
+            clsCreditorMonthlyMovement.GetUpdateMonthlyMovementAmount(6, dicPeriods("202603"), -15D, eCreditorUpdateMovementTypes.WithholdingTax, typConnection), typConnection)))
+        Assert.Equal(-15.0, clsCreditorTransaction.GetMTDMovements(6, "202603", typConnection).MTDWithholdingTax)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
