@@ -846,7 +846,14 @@ Public Class clsCreditorPayment
             sSQL = " DECLARE " & sVarName & " AS BIGINT " & vbNewLine & vbNewLine
             sSQL &= " SET " & sVarName & " = " & InsertCreditorPayment & vbNewLine & vbNewLine
 
-            sSQL &= GetSQL_InsertCreditorPaymentDetails(typCreditorPayment, bIsCommit, lGLPeriodID, sVarName, typConnection)
+            Dim sDetailsSQL As String = GetSQL_InsertCreditorPaymentDetails(typCreditorPayment, bIsCommit, lGLPeriodID, sVarName, typConnection)
+
+            If sDetailsSQL = "" Then
+                InsertCreditorPayment = -1
+                Exit Function
+            End If
+
+            sSQL &= sDetailsSQL
 
             ' A failure of the details batch makes the result -1.
             If typConnection.dbcConnector.ExecTransaction(sSQL) = False Then
