@@ -399,9 +399,9 @@ ByVal typConnection As clsConnectionVars) As String
                GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [StatusID] = " & .StatusID
                GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [BulkPaymentID] = " & .BulkPaymentID
                GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [TotalAmount] = " & .TotalAmount
-               ' Every update stamps CreatedDate with the server's current time. The value held
-               ' on the object is ignored.
-               GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [CreatedDate] = getdate() "
+               ' Every update keeps the stored CreatedDate. The value held on the object is
+               ' ignored.
+               GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [CreatedDate] = [CreatedDate] "
                GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [IsDistributed] = " & CInt(.IsDistributed)
                GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [UnAllocatedCash] = " & .UnAllocatedCash
                GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [UnAllocatedAdjustment] = " & .UnAllocatedAdjustment

@@ -426,6 +426,7 @@ Public Class FinanceLaterJobsTests
         Dim typDraft As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/12/2026#, .CreditorID = lCreditorID, .TotalAmount = 40, .BatchReferenceNo = ""}
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPaymentsHeader.GetSQL_Insert_FMS_CreditorPaymentsHeader(typDraft, True, False, typConnection)))
         Dim lPaymentID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_CreditorPaymentsHeader]").Rows(0)(0))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_CreditorPaymentsHeader] SET [CreatedDate] = " & typConnection.dbcConnector.Date2SQL(#3/1/2026#) & " WHERE [ID] = " & lPaymentID))
         Dim typPayment As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
         typPayment.PaymentReference = "EFT 12"
 
@@ -439,6 +440,8 @@ Public Class FinanceLaterJobsTests
         Assert.Equal("CP0001", typCommitted.PaymentNo)
         Assert.Equal("", typCommitted.FolioNo)
         Assert.Equal(40D, CDec(typCommitted.TotalAmount))
+        ' The draft keeps the day it was created.
+        Assert.Equal(#3/1/2026#, typCommitted.CreatedDate.Date)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
