@@ -429,6 +429,7 @@ Public Class clsCreditorTransaction
             End With
             FillRecordTypesToCheckListbox = True
         Catch ex As Exception
+            FillRecordTypesToCheckListbox = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function

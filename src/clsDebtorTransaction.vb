@@ -533,6 +533,7 @@ Public Class clsDebtorTransaction
             bReturnValue = True
 
         Catch ex As Exception
+            bReturnValue = False
             typConnection.chlHandler.Err_Handler(strReflection.GetCurrentMethod.Name, _
                               ex, _
                               MsgBoxStyle.Critical)
