@@ -59,13 +59,13 @@ Public Class clsCreditorYearlyMovement
                 ' left at zero leave their totals unchanged.
                 sSQLCommand = " UPDATE [FMS_CreditorYearlyMovement] "
                 sSQLCommand += " SET "
-                sSQLCommand += "    [YTDCredits] = [YTDCredits] + " & .YTDCredits
-                sSQLCommand += "   ,[YTDInvoices] = [YTDInvoices] + " & .YTDInvoices
-                sSQLCommand += "   ,[YTDJournals] = [YTDJournals] + " & .YTDJournals
-                sSQLCommand += "   ,[YTDReceipts] = [YTDReceipts] + " & .YTDReceipts
-                sSQLCommand += "   ,[YTDWithholdingTax] = [YTDWithholdingTax] + " & .YTDWithholdingTax
-                sSQLCommand += "   ,[YTDAdjustments] = [YTDAdjustments] + " & .YTDAdjustments
-                sSQLCommand += "   ,[CurrentBalance] = [CurrentBalance] + " & .CurrentBalance
+                sSQLCommand += "    [YTDCredits] = [YTDCredits] + " & .YTDCredits.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQLCommand += "   ,[YTDInvoices] = [YTDInvoices] + " & .YTDInvoices.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQLCommand += "   ,[YTDJournals] = [YTDJournals] + " & .YTDJournals.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQLCommand += "   ,[YTDReceipts] = [YTDReceipts] + " & .YTDReceipts.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQLCommand += "   ,[YTDWithholdingTax] = [YTDWithholdingTax] + " & .YTDWithholdingTax.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQLCommand += "   ,[YTDAdjustments] = [YTDAdjustments] + " & .YTDAdjustments.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQLCommand += "   ,[CurrentBalance] = [CurrentBalance] + " & .CurrentBalance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQLCommand += " WHERE [CreditorID] = " & .CreditorID
                 sSQLCommand += " AND [CurrencyID] = " & .CurrencyID
                 sSQLCommand += " AND [GLYearID] = " & typYearlyMovement.GLYearID
@@ -74,7 +74,7 @@ Public Class clsCreditorYearlyMovement
                 '20110803 Fix for creditor motion statement report balance
                 sSQLCommand += " UPDATE [FMS_CreditorYearlyMovement] "
                 sSQLCommand += " SET "
-                sSQLCommand += "   [CurrentBalance] = [CurrentBalance] + " & .CurrentBalance
+                sSQLCommand += "   [CurrentBalance] = [CurrentBalance] + " & .CurrentBalance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQLCommand += " FROM [FMS_CreditorYearlyMovement] "
                 sSQLCommand += " INNER JOIN [FMS_GL_Year] ON [FMS_GL_Year].[ID] = [FMS_CreditorYearlyMovement].[GLYearID] "
                 sSQLCommand += " WHERE [FMS_CreditorYearlyMovement].[CreditorID] = " & .CreditorID
