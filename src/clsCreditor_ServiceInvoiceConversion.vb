@@ -161,6 +161,7 @@ Public Class clsCreditor_ServiceInvoiceConversion
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            typReturnValue = Nothing
         End Try
 
         Return typReturnValue
@@ -372,6 +373,13 @@ Public Class clsCreditor_ServiceInvoiceConversion
             Dim typNewTaxInvoice_CreditNotes As cls_FMS_CreditorInvoice = GetCreditNotes(typServiceInvoice, dteTaxInvoiceDate, typConnection)
             Dim typNewTaxInvoice As cls_FMS_CreditorInvoice = GetTaxInvoice(typServiceInvoice, dteTaxInvoiceDate, typConnection)
 
+            If typNewTaxInvoice_CreditNotes Is Nothing Then
+                Exit Function
+            End If
+            If typNewTaxInvoice.InvoiceDistributions Is Nothing OrElse typNewTaxInvoice.InvoiceDistributions.Length = 0 Then
+                Exit Function
+            End If
+
             ' Inside a global transaction the caller owns begin, commit and rollback; this method
             ' only reports success through its return value.
             If bInGlobalTransaction Then
@@ -397,7 +405,7 @@ Public Class clsCreditor_ServiceInvoiceConversion
             End If
 
             If bBeginTransaction Then
-                clsCreditorInvoice.InsertFMS_CreditorInvoice(typNewTaxInvoice, typConnection, True)
+                bBeginTransaction = clsCreditorInvoice.InsertFMS_CreditorInvoice(typNewTaxInvoice, typConnection, True)
             End If
 
             If bBeginTransaction Then
