@@ -563,6 +563,7 @@ Public Class clsCustOrderBulkPickSlip
         Dim iHStartHeight As Integer
         Dim iStartHeight As Integer
         Dim bFirstBinLine As Boolean = True
+        Dim iLineStart As Integer
 
         Dim sCrossDockBulkPickSlipLine As String = ""
 
@@ -661,6 +662,7 @@ Public Class clsCustOrderBulkPickSlip
                         End If
 
                         'Append the bins section.
+                        iLineStart = stbLine.Length
                         stbLine.Append(sBin)
 
                         ' Replace works on the whole builder, so every placeholder of the template
@@ -704,6 +706,12 @@ Public Class clsCustOrderBulkPickSlip
                             iStartHeight = 0
                             stbLine.Append(GetLineDGDetail(iAvailable, iHeight, iStartHeight, typConnection))
 
+                            If _bMoreToCome = True Then
+                                'No space for the DG line; the bin line starts the next page instead.
+                                stbLine.Length = iLineStart
+                                Exit For
+                            End If
+
                             iSectionHeight += iStartHeight
                             iHeight += iStartHeight
                             iAvailable -= iStartHeight
@@ -721,6 +729,7 @@ Public Class clsCustOrderBulkPickSlip
                         Exit For
                     End If
 
+                    iLineStart = stbLine.Length
                     If .Item("CrossDockFlag") = DBConnector.YesNoType.Yes Then
                         stbLine.Append(sCrossDockBulkPickSlipLine)
                     Else
@@ -782,6 +791,8 @@ Public Class clsCustOrderBulkPickSlip
 
                                     'There is no space for more item numbers. We need to go to the next page.
                                     _bMoreToCome = True
+                                    _bLineContinued = True
+                                    stbLine.Length = iLineStart
 
                                     'No space for this line on the current page. We need to start a new page.
                                     Exit For
@@ -812,6 +823,9 @@ Public Class clsCustOrderBulkPickSlip
                 End With
             Next
 
+            myFont.Dispose()
+            ps.Dispose()
+
             sLines = stbLine.ToString
         Catch excError As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, excError, MsgBoxStyle.Critical)
@@ -834,10 +848,9 @@ Public Class clsCustOrderBulkPickSlip
             sData = GetReportXML("ReceiverLine", iLineHeight, typConnection)
 
             ' Needs the line height plus 5 units; otherwise nothing is returned and the row is
-            ' marked to continue on the next page.
+            ' left for the next page.
             If iAvailable < iLineHeight + 5 Then
                 _bMoreToCome = True
-                _bLineContinued = True
                 Exit Try
             End If
 
@@ -885,15 +898,12 @@ Public Class clsCustOrderBulkPickSlip
             'Get the DG details Data view.
             _dtvDGData.RowFilter = "ProductID=" & _dtvBinDetails.Item(_iBinLineCounter).Item("ProductID")
 
-            ' The space check comes before the DG lookup, so a product without DG data can still
+            ' The space check comes after the DG lookup, so only a product with DG data can
             ' end the page when less than a DG line's height remains.
-            If iAvailable < iSectionHeight1 Then
-                _bMoreToCome = True
-                _bLineContinued = True
-                Return ""
-            End If
-
             If _dtvDGData.Count = 0 Then
+                Return ""
+            ElseIf iAvailable < iSectionHeight1 Then
+                _bMoreToCome = True
                 Return ""
             Else
                 ' Only the first DG row of the product is used; GetDGDetails returns one row per
