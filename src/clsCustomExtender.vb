@@ -437,7 +437,7 @@ Public Class clsFieldValidation
             For Each ctl As Object In ctlControl.Controls
                 If bSuccess = True Then
                     If ctl.GetType().BaseType.Name.ToUpper = "FORM" Then
-                        SetFormControls(CType(ctl, Windows.Forms.Form), typConnection, bIsSave)
+                        bSuccess = SetFormControls(CType(ctl, Windows.Forms.Form), typConnection, bIsSave)
                     Else
                         bSuccess = SetFormControlObject(sFrmName, ctl, typConnection, bIsSave)
                     End If
