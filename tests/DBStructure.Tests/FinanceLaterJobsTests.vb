@@ -125,6 +125,9 @@ Public Class FinanceLaterJobsTests
         Assert.Equal({"IN0001", "IN0002"}, dtvDocuments.Cast(Of DataRowView).Select(Function(r) r("Reference").ToString()).ToArray())
         Assert.Equal(110D, CDec(dtvDocuments(0)("BalanceOutstanding")))
         Assert.Equal(0, CInt(dtvDocuments(1)("Select")))
+        ' With no cut-off date the invoice is offered at its latest balance.
+        Assert.True(clsCashReceipt.LoadDebtorTxnToGrid(grdGrid, lParentID, lReceiptID, Date.MinValue, typDocRefTypes, False, typConnection))
+        Assert.Equal(70D, CDec(Assert.Single(CType(grdGrid.DataSource, DataView).Cast(Of DataRowView))("BalanceOutstanding")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -189,6 +192,9 @@ Public Class FinanceLaterJobsTests
         Dim lStatementID As Long = AddRow(typConnection, "FMS_BankReconciliation", "[StatementNo], [BankAccountID]", "ST-1", typAccount.ID)
         AddRow(typConnection, "FMS_BankReconciliation_Detail", "[BankReconciliationID], [ReferenceTypeID], [ReferenceID]", lStatementID, dicTypes(eDocumentReferenceType.Creditor_Invoice), lInvoiceID)
         AddRow(typConnection, "FMS_BankReconciliation_Detail", "[BankReconciliationID], [ReferenceTypeID], [ReferenceID]", lStatementID, dicTypes(eDocumentReferenceType.Creditor_Payment), lPaymentID)
+        ' CI1 also has a line on another, cancelled, statement: it is still listed once.
+        Dim lOtherID As Long = AddRow(typConnection, "FMS_BankReconciliation", "[StatementNo], [BankAccountID]", "ST-0", typAccount.ID)
+        AddRow(typConnection, "FMS_BankReconciliation_Detail", "[BankReconciliationID], [ReferenceTypeID], [ReferenceID]", lOtherID, dicTypes(eDocumentReferenceType.Creditor_Invoice), lInvoiceID)
         Dim grdGrid As New ICSGrid.StdGrid
         Assert.True(clsBankReconciliation.LoadCreditReconciliationToGrid(grdGrid, lStatementID, lCardID, #3/15/2026#, typConnection))
         Assert.Equal({1, 0, 1}, CType(grdGrid.DataSource, DataView).Cast(Of DataRowView).Select(Function(r) CInt(r("Select"))).ToArray())
@@ -385,6 +391,8 @@ Public Class FinanceLaterJobsTests
         Assert.Contains("CreditorBankDetail_1", typConnection.chlHandler.GetMessageHistory())
         Assert.False(clsCreditorPayment.IsValidBSB(New System.Windows.Forms.TextBox With {.Text = "062-000"}, typConnection))
         Assert.Contains("frmPromptPayment_9", typConnection.chlHandler.GetMessageHistory())
+        ' A supplier paid by cheque by default needs bank details too when this payment is electronic.
+        Assert.False(clsCreditor.ValidateBankDetail(0, New cls_Creditor With {.Code = "C003", .Name = "Cog Works", .PaymentTypeID = lChequeTypeID}, lEFTID, typConnection, lEFTID))
     End Sub
 
     <Fact>
@@ -418,6 +426,7 @@ Public Class FinanceLaterJobsTests
         Dim typDraft As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/12/2026#, .CreditorID = lCreditorID, .TotalAmount = 40, .BatchReferenceNo = ""}
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPaymentsHeader.GetSQL_Insert_FMS_CreditorPaymentsHeader(typDraft, True, False, typConnection)))
         Dim lPaymentID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_CreditorPaymentsHeader]").Rows(0)(0))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_CreditorPaymentsHeader] SET [CreatedDate] = " & typConnection.dbcConnector.Date2SQL(#3/1/2026#) & " WHERE [ID] = " & lPaymentID))
         Dim typPayment As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
         typPayment.PaymentReference = "EFT 12"
 
@@ -431,6 +440,8 @@ Public Class FinanceLaterJobsTests
         Assert.Equal("CP0001", typCommitted.PaymentNo)
         Assert.Equal("", typCommitted.FolioNo)
         Assert.Equal(40D, CDec(typCommitted.TotalAmount))
+        ' The draft keeps the day it was created.
+        Assert.Equal(#3/1/2026#, typCommitted.CreatedDate.Date)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -59,6 +59,7 @@ Public Class SharedClassJobsTests
         Assert.Equal({"DRIVER", "SALES"}, lstCodes.lstCode.Select(Function(c) c.Code).ToArray)
         Dim typDriver As cls_Code = lstCodes.Get_CodeForCode("DRIVER")
         Assert.Same(typDriver, lstCodes.Get_CodeForID(typDriver.ID))
+        Assert.Same(typDriver, lstCodes.Get_Item("DRIVER"))
         ' A code clashes with another entry, never with itself.
         Assert.True(lstCodes.SearchDuplicate("DRIVER", 0))
         Assert.False(lstCodes.SearchDuplicate("DRIVER", typDriver.ID))
@@ -403,6 +404,8 @@ Public Class SharedClassJobsTests
         Assert.True(clsCommonFunctions.EqualClassValues(typConnection, typLabel, typSame, lstUnequal))
         Assert.False(clsCommonFunctions.EqualClassValues(typConnection, typLabel, typOther, lstUnequal))
         Assert.Contains(lstUnequal, Function(s) s.Contains("Barcode"))
+        ' Amounts in a list are compared by their values.
+        Assert.False(clsCommonFunctions.EqualClassValues(typConnection, {1.5D}, {2.5D}, lstUnequal))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
