@@ -131,10 +131,9 @@ Partial Public Class clsCustomerOrder
                             End If
                         End If
 
-                        ' Grading is taken from the outer line's batch details, so every line of
-                        ' this product uses the same formula.
+                        ' Grading is taken from this line's own batch details.
                         bIsGradedOrder = False
-                        For Each typLineBatch In typCustomerOrderLine.BatchDetailLines
+                        For Each typLineBatch In typRestLine.BatchDetailLines
                             If typLineBatch.GradeID > 0 Then
                                 bIsGradedOrder = True
                             End If
@@ -150,10 +149,9 @@ Partial Public Class clsCustomerOrder
                         End If
                         '   Allocate the lined Qty
                         '   clsGRHdr.CheckTS() sets shortstockflag if this area is changed.
-                        If decAvailableStockUOM < decOrderedQty Then
-                            ' The test compares against decOrderedQty, which is the total over
-                            ' every line of the product, so one shortfall flags each of those
-                            ' lines.
+                        If decAvailableStockUOM < typRestLine.QtyOrdered Then
+                            ' The test compares against this line's own QtyOrdered, in the line's
+                            ' UOM.
                             bShortStock = True
                             typRestLine.ShortStockFlag = YesNoType.Yes
                             ' A short line moves the order from physical status value 2 to value
@@ -173,9 +171,11 @@ Partial Public Class clsCustomerOrder
                                 Next
                             Else
                                 '   Allocate the available stock to the line in the lowest UOM
+                                If decAvailableStockUOM < 0 Then decAvailableStockUOM = 0
                                 typRestLine.SOHQtyAllocated = decAvailableStockUOM * decProductWHUomQty
                                 '   Add the newly Allocated Qty to the Total Sales SOH Allocated
                                 decSOHAlreadyAllocatedToCustomerOrders = decSOHAlreadyAllocatedToCustomerOrders + typRestLine.SOHQtyAllocated
+                                decSOHAlreadyAllocatedToCustomerOrdersUOM = decSOHAlreadyAllocatedToCustomerOrdersUOM + decAvailableStockUOM
 
                                 '   Set the allocated qty for the Batched SOH by assigning as much as we can from the batched SOH
                                 For Each typCustomerOrderBatchDetail In typRestLine.BatchDetailLines
@@ -183,7 +183,7 @@ Partial Public Class clsCustomerOrder
                                         '   Only allocate a batch detail line if stock available
                                         If decAvailableStockUOM > 0 Then
                                             ' Each graded batch detail is capped at its own
-                                            ' QtyOrdered. decAvailableStockUOM is not reduced
+                                            ' QtyOrdered. decAvailableStockUOM is reduced
                                             ' between batch details.
                                             decAllocatetoThisLine = decAvailableStockUOM
                                             '   Don't allocate more than is on the order
@@ -192,6 +192,7 @@ Partial Public Class clsCustomerOrder
                                             End If
                                             '   Allocate the stock again in the previous order UOM amount
                                             typCustomerOrderBatchDetail.SOHQtyAllocated = decAllocatetoThisLine * decProductWHUomQty
+                                            decAvailableStockUOM = decAvailableStockUOM - decAllocatetoThisLine
                                             ' The running totals in the lowest UOM reach
                                             ' decAvailableStockUOM only when a later line has a
                                             ' different UOM and the converted totals are
@@ -211,6 +212,7 @@ Partial Public Class clsCustomerOrder
                             typRestLine.SOHQtyAllocated = CDec(typRestLine.QtyOrdered * decProductWHUomQty)
                             '   Add the newly Allocated Qty to the Total Sales SOH Allocated
                             decSOHAlreadyAllocatedToCustomerOrders = decSOHAlreadyAllocatedToCustomerOrders + typRestLine.SOHQtyAllocated
+                            decSOHAlreadyAllocatedToCustomerOrdersUOM = decSOHAlreadyAllocatedToCustomerOrdersUOM + typRestLine.QtyOrdered
 
                         End If
 
@@ -315,8 +317,8 @@ Partial Public Class clsCustomerOrder
 
     ''' <summary>
     ''' Checks lines in order and returns False with typShortLine set to the first short line. It
-    ''' changes no allocation. Unlike the allocation routine, it tests each line's own QtyOrdered
-    ''' and does not take back this order's earlier allocations.
+    ''' changes no allocation. Unlike the allocation routine, it does not take back this order's
+    ''' earlier allocations.
     ''' </summary>
     Public Shared Function DoesOrderHaveSufficientStock(typCustomerOrder As cls_CustomerOrder, ByRef typShortLine As cls_CustomerOrderLine, typConnection As clsConnectionVars) As Boolean
         Try
@@ -370,7 +372,7 @@ Partial Public Class clsCustomerOrder
                         End If
 
                         bIsGradedOrder = False
-                        For Each typLineBatch In typCustomerOrderLine.BatchDetailLines
+                        For Each typLineBatch In typLine.BatchDetailLines
                             If typLineBatch.GradeID > 0 Then
                                 bIsGradedOrder = True
                             End If
