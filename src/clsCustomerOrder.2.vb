@@ -319,7 +319,7 @@ Partial Public Class clsCustomerOrder
 
                     Case Else
                         If typDefaultValueVarConsignment.GetValue_DefaultValue("PICKUP_DATE_OPTIONAL") = clsYesNoVar.Yes(typConnection) Then
-                            If typCustomerOrder.DeliveryDate.Year = 1 Then
+                            If typCustomerOrder.DeliveryDate.Year > 1 Then
                                 .PickupDate = typCustomerOrder.DeliveryDate
                             Else
                                 .PickupDate = Nothing
@@ -350,7 +350,7 @@ Partial Public Class clsCustomerOrder
                 Next
 
                 'A warehouse has a single telephone record so set is as the sender telephone no - TKT19099
-                If .ReceiverTelephoneNo = "" AndAlso typWarehouse.TelephoneNos.Length = 1 Then
+                If .SenderTelephoneNo = "" AndAlso typWarehouse.TelephoneNos.Length = 1 Then
                     If clsParamVar.GetValue(typConnection, "TELEPHONE_TYPE", ManageParameters.ReturnTypes.ID, typWarehouse.TelephoneNos(0).TelephoneTypeID, ManageParameters.ReturnTypes.Code, False, False) = 0 Then
                         .SenderTelephoneNo = typWarehouse.TelephoneNos(0).TelephoneNo
                     End If
