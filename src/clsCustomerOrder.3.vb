@@ -513,6 +513,7 @@ Partial Public Class clsCustomerOrder
                         typConsignment.DeletedItemLines.Add(dvItemLines(intItemCnt)("ID"))
                     Next intItemCnt
                 Next intCnt
+                ReDim Preserve typConsignment.ConsignmentLines(intLineNo - 1)
             End If
             Return True
         Catch ex As Exception
@@ -530,7 +531,9 @@ Partial Public Class clsCustomerOrder
 
         Try
             Dim typNewCustomerOrder As cls_CustomerOrder = PopulateBackOrder(typCustomerOrder, typConnection)
-            strNewBackOrderNo = InsertCustomerOrder(typNewCustomerOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection, True)
+            If typNewCustomerOrder IsNot Nothing Then
+                strNewBackOrderNo = InsertCustomerOrder(typNewCustomerOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection, True)
+            End If
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical)
@@ -541,7 +544,7 @@ Partial Public Class clsCustomerOrder
 
     ''' <summary>
     ''' Copies the order into a new back order that holds only the lines with a back order quantity.
-    ''' On an error the handler runs, and whatever objCustOrder holds at that point is returned.
+    ''' On an error the handler runs, and Nothing is returned.
     ''' </summary>
     Private Shared Function PopulateBackOrder(typCustomerOrder As cls_CustomerOrder, typConnection As clsConnectionVars) As cls_CustomerOrder
         Dim objCustOrder As New cls_CustomerOrder
@@ -641,6 +644,7 @@ Partial Public Class clsCustomerOrder
             objCustOrder.CustomerOrderLines = objNewCustomerOrderLines
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.OkOnly + MsgBoxStyle.Critical)
+            objCustOrder = Nothing
         End Try
 
         Return objCustOrder
