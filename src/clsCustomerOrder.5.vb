@@ -157,10 +157,10 @@ Partial Public Class clsCustomerOrder : Implements AdvancedTextBox.iGetDetails
                 strSQL = strSQL & ", " & .DespatchDockedPrinted
                 strSQL = strSQL & ", " & .AllowPartialBackorders
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(.Operator)
-                strSQL = strSQL & ", " & .SubTotal
-                strSQL = strSQL & ", " & .TotalExtraCharges
-                strSQL = strSQL & ", " & .Tax
-                strSQL = strSQL & ", " & .TotalAmount
+                strSQL = strSQL & ", " & Convert.ToString(.SubTotal, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & Convert.ToString(.TotalExtraCharges, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & Convert.ToString(.Tax, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & Convert.ToString(.TotalAmount, System.Globalization.CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(.Notes)
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(.UserDefined1)
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(.UserDefined2)
@@ -279,10 +279,10 @@ Partial Public Class clsCustomerOrder : Implements AdvancedTextBox.iGetDetails
                 strSQL = strSQL & ", [DespatchDockedPrinted] = " & .DespatchDockedPrinted
                 strSQL = strSQL & ", [AllowPartialBackorders] = " & .AllowPartialBackorders
                 strSQL = strSQL & ", [Operator] = " & typConnection.dbcConnector.Str2SQL(.Operator)
-                strSQL = strSQL & ", [SubTotal] = " & .SubTotal
-                strSQL = strSQL & ", [TotalExtraCharges] = " & .TotalExtraCharges
-                strSQL = strSQL & ", [Tax] = " & .Tax
-                strSQL = strSQL & ", [TotalAmount] = " & .TotalAmount
+                strSQL = strSQL & ", [SubTotal] = " & Convert.ToString(.SubTotal, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [TotalExtraCharges] = " & Convert.ToString(.TotalExtraCharges, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [Tax] = " & Convert.ToString(.Tax, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", [TotalAmount] = " & Convert.ToString(.TotalAmount, System.Globalization.CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes)
                 strSQL = strSQL & ", [UserDefined1] = " & typConnection.dbcConnector.Str2SQL(.UserDefined1)
                 strSQL = strSQL & ", [UserDefined2] = " & typConnection.dbcConnector.Str2SQL(.UserDefined2)
