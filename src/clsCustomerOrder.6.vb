@@ -478,6 +478,7 @@ Partial Public Class clsCustomerOrder
             If typConnection.dbcConnector.DatasetIsEmpty(dsLines) = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name,
                                                      typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
+                If Not bWithinTxn Then typConnection.dbcConnector.RollbackTransaction()
                 Return False
             End If
 
@@ -518,7 +519,7 @@ Partial Public Class clsCustomerOrder
             End If
 
             'Imported File
-            If typCustomerOrder.OrderImported = 1 Then
+            If bSuccess AndAlso typCustomerOrder.OrderImported = 1 Then
 
                 Dim strMessage As String = ""
                 strMessage = typConnection.chlHandler.GetMLMessage("CancelCustomerOrder_3")
@@ -556,6 +557,7 @@ Partial Public Class clsCustomerOrder
                     Case DBConnector.TrueFalseErrorType.Error
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name,
                                                              typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                        bSuccess = False
                     Case DBConnector.TrueFalseErrorType.False
                         Select Case CType(clsParamVar.GetEnum(typConnection, "CONSIGN_FIN_STATUS", CLng(dsData.Tables(0).Rows(0).Item("FinancialStatusID")), ManageParameters.ReturnTypes.NumField1, False), eConsignFinStatus)
                             'cancel the consignment if order is cancelled and the Consignment has not been invoiced (>3)
@@ -605,7 +607,8 @@ Partial Public Class clsCustomerOrder
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
-            typConnection.dbcConnector.RollbackTransaction()
+            bSuccess = False
+            If Not bWithinTxn Then typConnection.dbcConnector.RollbackTransaction()
         End Try
 
         Return bSuccess
