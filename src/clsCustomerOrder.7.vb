@@ -139,6 +139,7 @@ Partial Public Class clsCustomerOrder
             ' QtyOrdered, AvailQty and ID from it.
             If typConnection.dbcConnector.DatasetIsEmpty(dtsCustLines) = TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                If Not bWithinTxn Then typConnection.dbcConnector.RollbackTransaction()
                 Return False
             End If
 
@@ -250,9 +251,8 @@ Partial Public Class clsCustomerOrder
             End If
 
             If blnReturn And bCancelConsignment Then
-                clsConsignment.UpdateConsigmmentStatus(typCustomerOrder.ConsignmentID, eConsignOperStatus.Cancelled,
+                blnReturn = clsConsignment.UpdateConsigmmentStatus(typCustomerOrder.ConsignmentID, eConsignOperStatus.Cancelled,
                                                        typConnection, eConsignFinStatus.Cancelled) 'All Lines are included in Order only.
-                blnReturn = typConnection.dbcConnector.ExecTransaction(strSQL)
 
                 If blnReturn Then
                     ' The link is cleared on both sides so that neither the consignment nor the
@@ -269,7 +269,7 @@ Partial Public Class clsCustomerOrder
             End If
 
             'Reverse Label Verification
-            If bReverseLabelVerification And typCustomerOrder.ConsignmentID > 0 Then
+            If blnReturn And bReverseLabelVerification And typCustomerOrder.ConsignmentID > 0 Then
                 strSQL = " UPDATE TMS_CNItemLine SET LabelVerified = 0 "
                 strSQL = strSQL & " FROM TMS_CNItemLine "
                 strSQL = strSQL & " INNER JOIN TMS_ConsignmentLine ON TMS_CNItemLine.ConsignmentLineID  = TMS_ConsignmentLine.ID "
@@ -300,9 +300,10 @@ Partial Public Class clsCustomerOrder
             End If
 
         Catch ex As Exception
-            ' Any exception rolls back and is reported, and the method returns whatever blnReturn
-            ' held at that point.
-            typConnection.dbcConnector.RollbackTransaction()
+            ' Any exception is reported and the method returns False. A transaction opened by a
+            ' caller is left for that caller to roll back.
+            blnReturn = False
+            If Not bWithinTxn Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
@@ -491,7 +492,7 @@ Partial Public Class clsCustomerOrder
                     If blnReturn = False Then Exit For
                 End If
             Next
-            If blnHavePartAvail = True Then
+            If blnReturn And blnHavePartAvail = True Then
                 strSQL = "UPDATE CustomerOrder SET OperationalStatusID = " & CStr(clsCustomerOrderPhysicalStatusVariables.GetStatusID(eCustOrdPhysicalStatus.Entered, typConnection))
                 strSQL = strSQL & " WHERE ID = " & CStr(typCustomerOrder.ID)
                 blnReturn = typConnection.dbcConnector.ExecTransaction(strSQL)
