@@ -612,7 +612,7 @@ Partial Public Class clsCustomerOrder
                 Call clsAuditLog.AuditLog(EnumAuditLog_SourceName.Customer_Order, EnumAuditLog_Action.Despatched, typCustomerOrder.ID.ToString, "Order No: " & typCustomerOrder.OrderNo & "-" & typCustomerOrder.BackOrderNo, typConnection, True)
             End If
 
-            If bFromBackOrder = True And typCustomerOrder.ConsignmentID > 0 Then
+            If bReturn = True And bFromBackOrder = True And typCustomerOrder.ConsignmentID > 0 Then
                 If typCustomerOrder._OrigConsignmentIsSplit = True Then
                     ''the following function will make sure that all batches in the back order are also present
                     ''in the original consignment. Otherwise stock transaction from ConsignmentlineID to originating 
@@ -676,6 +676,8 @@ Partial Public Class clsCustomerOrder
                 sReturn = ""
             End If
         Catch ex As Exception
+            ' A transaction opened by a caller is left for that caller to roll back.
+            If bFromBackOrder = False And bWithinTxn = False Then typConnection.dbcConnector.RollbackTransaction()
             ' OrderNo is blank here if the failure came before a number was assigned.
             ex.Data.Item("ExtraInfo") = "OrderNo:" & typCustomerOrder.OrderNo
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
