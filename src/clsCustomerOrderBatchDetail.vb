@@ -1072,7 +1072,7 @@ Public Class clsCustomerOrderBatchDetail
             For lIndex = 0 To typCustomerOrderLine.BatchDetailLines.Count - 1
 
                 ' The order line's UOM is the same for every batch line, so the alternate UOM is
-                ' fetched on the first pass only.
+                ' fetched on the first pass and again after a line for another product.
                 If lCurrentUOM <> typCustomerOrderLine.ProductUOMID Then
                     lCurrentUOM = typCustomerOrderLine.ProductUOMID
                     typProdAltUOM = clsProdAltUOM.GetProdAltUOM(lCurrentUOM, typConnection)
@@ -1084,12 +1084,13 @@ Public Class clsCustomerOrderBatchDetail
                     ' as the order line's UOM does not apply to it.
                     If .ProductID <> typCustomerOrderLine.ProductID And .ProductID > 0 Then
                         typProdAltUOM.ConversionQty = 1
+                        lCurrentUOM = 0
                     End If
 
                     lBinID = .ProdWHBatchBinID
                     dQuantity = .QtyOrdered
                     dCommitQty = dQuantity * typProdAltUOM.ConversionQty
-                    .SOHQtyOrdered = dQuantity
+                    .SOHQtyOrdered = dCommitQty
 
                     ' The shipped quantity is converted to stock units, and that converted value
                     ' is what the reservation is raised by. Example: 3 with ConversionQty 12 gives
