@@ -678,14 +678,16 @@ Public Class clsCustomerOrderBulkSlip : Implements AdvancedTextBox.iGetDetails
                     ' The report is sent straight to the printer with the caller's printer
                     ' settings.
                     typICSForms = New clsICSForms(typConnection, enumICSFormsReportItem.Consignment_Label, enumICSFormsOutputDestination.DirectToPrinter)
-
-                    typICSForms.Criteria.Item("ConsignmentID") = lstConsignments
-                    typICSForms.Criteria.Item("IsPickedStock") = 1 'send 1 for Picked Stock to skip Pick Ref0 check
-                    typICSForms.Criteria.Item("CustomerOrderID") = lstCustomerOrders  'not used in SP just for load
-                    typICSForms.SetLegacyArguments(lstConsignments, pstSettings) 'used for printing
-                    typICSForms.PrinterSettings = pstSettings
-                    typICSForms.Print()
-                    typICSForms.Dispose()
+                    Try
+                        typICSForms.Criteria.Item("ConsignmentID") = lstConsignments
+                        typICSForms.Criteria.Item("IsPickedStock") = 1 'send 1 for Picked Stock to skip Pick Ref0 check
+                        typICSForms.Criteria.Item("CustomerOrderID") = lstCustomerOrders  'not used in SP just for load
+                        typICSForms.SetLegacyArguments(lstConsignments, pstSettings) 'used for printing
+                        typICSForms.PrinterSettings = pstSettings
+                        typICSForms.Print()
+                    Finally
+                        typICSForms.Dispose()
+                    End Try
 
                 Case Else
                     'Error
