@@ -217,9 +217,9 @@ Public Class clsCustomerOrderChangeLog
             GetSQL_CustomerOrderChangeLog &= " LEFT JOIN CustomerOrder as ORD On ORD.ID = CLG.CustomerOrderID "
             GetSQL_CustomerOrderChangeLog &= " LEFT JOIN Param as PFN On PFN.ID = CLG.ChangedFieldID "
             GetSQL_CustomerOrderChangeLog &= " LEFT JOIN Param as PRS On PRS.ID = CLG.ReasonID "
-            ' If more than one Param row matches these three numbers, the log row comes back once
-            ' per match.
-            GetSQL_CustomerOrderChangeLog &= " LEFT JOIN Param as PRSF On PRSF.Numfield1 = CLG.ReasonID AND PRSF.Numfield2 =  CLG.ChangedFieldID AND PRSF.Numfield3 = isnull(ORD.PrincipalID, 0) "
+            ' If more than one reason-field Param row matches these three numbers, the log row
+            ' comes back once per match.
+            GetSQL_CustomerOrderChangeLog &= " LEFT JOIN Param as PRSF On PRSF.Param = 'CUSTOMER_ORDER_CHANGE_LOG_REASON_FIELD' AND PRSF.Numfield1 = CLG.ReasonID AND PRSF.Numfield2 =  CLG.ChangedFieldID AND PRSF.Numfield3 = isnull(ORD.PrincipalID, 0) "
             GetSQL_CustomerOrderChangeLog &= sCondition
 
         Catch exError As Exception
