@@ -311,9 +311,8 @@ Public Class clsCustomerOrderLine
 					For Each typBatches As cls_CustomerOrderBatchDetail In typCustomerOrder.CustomerOrderLines(k).BatchDetailLines
 						sSQL = clsCustomerOrderBatchDetail.GetSQL_Update_CustomerOrderBatchDetail(typBatches, typConnection)
 						bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
-						' This Exit For leaves only the batch loop; the outer loop goes on with
-						' the next line.
-						If Not bReturn Then Exit For
+						' A failed batch detail write ends the save at once.
+						If Not bReturn Then Return False
 					Next
 				Next
 				Return bReturn
@@ -442,7 +441,7 @@ Public Class clsCustomerOrderLine
 			' and reapply commitments
 			If Not bDespatch Then
 				sSQL = GetSQL_ReApplyCommittments(typCustomerOrder.ID, typConnection, False, bNowPicked, typCustomerOrder.DispatchBinID, bNowExcept)
-				bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
+				bReturn = bReturn And typConnection.dbcConnector.ExecTransaction(sSQL)
 			End If
 
 			If bIsToMerge Then
@@ -1667,7 +1666,7 @@ Public Class clsCustomerOrderLine
 									If dAllocationToDo > (typBatch.Quantity - typBatch._QuantityAllocated) Then
 										typStockTrans.Qty = (typBatch.Quantity - typBatch._QuantityAllocated) * -1
 										dAllocationToDo -= (typBatch.Quantity - typBatch._QuantityAllocated)
-										typBatch._QuantityAllocated += typBatch.Quantity
+										typBatch._QuantityAllocated = typBatch.Quantity
 									Else
 										typStockTrans.Qty = dAllocationToDo * -1
 										typBatch._QuantityAllocated += dAllocationToDo
@@ -1693,7 +1692,7 @@ Public Class clsCustomerOrderLine
 							If dAllocationToDo > 0 Then
 								typStockTrans.Qty = dAllocationToDo * -1
 								typStockTrans.NonTraceSerialBatch = ""
-								typStockTrans.TransactionQty = dAllocationToDo
+								typStockTrans.TransactionQty = dAllocationToDo * -1
 								lstStockTrans.Add(typStockTrans)
 							End If
 
