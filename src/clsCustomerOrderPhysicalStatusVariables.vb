@@ -31,6 +31,7 @@ Public Class clsCustomerOrderPhysicalStatusVariables
             If _dtvData Is Nothing Then
                 LoadData(typConnection)
             End If
+            If _dtvData Is Nothing Then Return strReturn
 
             With _dtvData
                 .RowFilter = " [ID] = " & lStatusID
@@ -89,6 +90,7 @@ Public Class clsCustomerOrderPhysicalStatusVariables
             If _dtvData Is Nothing Then
                 LoadData(typConnection)
             End If
+            If _dtvData Is Nothing Then Return lReturn
             ' NumField1 holds the fixed status value. If several rows share it, the first one
             ' wins; no match returns 0.
             _dtvData.RowFilter = "NumField1 = " & CInt(eStatus)
