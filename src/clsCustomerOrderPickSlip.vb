@@ -331,7 +331,7 @@ Public Class clsCustomerOrderPickSlip
             Else
 
                 'call processing routine with chosen values and get screen-formatted result
-                PrintBatchCustomerOrders(lstPrintPickingSlip, typConnection, "")
+                PrintBatchCustomerOrders(lstPrintPickingSlip, typConnection, sPickingSlipPrinterName)
 
             End If
 
@@ -516,6 +516,7 @@ Public Class clsCustomerOrderPickSlip
                 End If
 
                 sNewPages = ClsPickSlip.PrintDocument(False, typConnection, sPrinterName)
+                If sNewPages Is Nothing Then Continue For
                 ' hstImages is replaced on every order, so the final print receives the image
                 ' table of the last order only.
                 hstImages = ClsPickSlip.Images
@@ -1610,7 +1611,7 @@ Public Class clsCustomerOrderPickSlip
             stbHeader.Replace("%CustPhone%", System.Web.HttpUtility.HtmlEncode(clsTelephone.GetDefaultPhoneFax(_typCustomerOrder.Customer.TelephoneNumbers, TelephoneType.Telephone, typConnection)))
             stbHeader.Replace("%CustFax%", System.Web.HttpUtility.HtmlEncode(clsTelephone.GetDefaultPhoneFax(_typCustomerOrder.Customer.TelephoneNumbers, TelephoneType.Fax, typConnection)))
             stbHeader.Replace("%OrderNo%", System.Web.HttpUtility.HtmlEncode(_typCustomerOrder.OrderNo))
-            stbHeader.Replace("%PrintDate%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatDate(_typCustomerOrder.DeliveryDate, "DATE_Short")))
+            stbHeader.Replace("%PrintDate%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatDate(Now, "DATE_Short")))
             stbHeader.Replace("%DelDate%", System.Web.HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatDate(_typCustomerOrder.DeliveryDate, "DATE_Short")))
             stbHeader.Replace("%CustName%", System.Web.HttpUtility.HtmlEncode(_typCustomerOrder.Customer.DebtorName))
             stbHeader.Replace("%CustDetails%", System.Web.HttpUtility.HtmlEncode(sDebtorAddress))
@@ -1943,7 +1944,7 @@ Public Class clsCustomerOrderPickSlip
                                 Next
 
                             Else
-                                iQtyTotal += Val(_dtvBinDetails(_iLineCounter)("QtyShipped").ToString)
+                                iQtyTotal = Val(_dtvBinDetails(_iLineCounter)("QtyShipped").ToString)
                             End If
 
                             ' A row that does not fit is skipped without adding totals. Because
