@@ -269,10 +269,10 @@ Partial Public Class clsCustomerOrder
                 strsql = " UPDATE WMS_Package " & vbNewLine
                 strsql &= "   SET IsDespatched = " & 0
                 strsql &= "     , IsReserved = " & 0
-                ' The bin comes from the stock records of the order's batch details, which the
-                ' first branch has just pointed at the target bin. A package with no batch detail
-                ' gets a NULL bin from the LEFT JOIN.
-                strsql &= "     , BinLocationID = BinLines.BinLocationID " & vbNewLine
+                ' When a target bin is given, every package keeps the bin the first branch gave it.
+                ' Otherwise the bin comes from the stock records of the order's batch details, and a
+                ' package with no batch detail gets a NULL bin from the LEFT JOIN.
+                strsql &= "     , BinLocationID = " & If(lBinLocationID > 0, "WMS_Package.BinLocationID", "BinLines.BinLocationID") & " " & vbNewLine
                 strsql &= " FROM WMS_Package " & vbNewLine
                 strsql &= " INNER JOIN CustomerOrderPackage ON CustomerOrderPackage.PackageID = WMS_Package.ID " & vbNewLine
                 strsql &= " LEFT JOIN ( " & vbNewLine
