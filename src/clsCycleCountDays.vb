@@ -33,8 +33,7 @@ Public Class clsCycleCountDays
 
     ''' <summary>
     ''' Each row is sent in its own ExecTransaction call, so a failure stops the later rows while
-    ''' earlier ones have already run. An empty list returns True. So does an exception raised
-    ''' before any statement runs.
+    ''' earlier ones have already run. An empty list returns True. An exception returns False.
     ''' </summary>
     Public Shared Function SaveCycleCountDays(typCycleCountSetup As cls_WMS_CycleCountSetup, typConnection As clsConnectionVars) As Boolean
         Dim bResult As Boolean = True
@@ -54,6 +53,7 @@ Public Class clsCycleCountDays
             Next
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+            bResult = False
         End Try
         Return bResult
     End Function
