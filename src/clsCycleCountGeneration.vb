@@ -152,7 +152,7 @@ Public Class clsCycleCountGeneration
 
                 End If
 
-                lstProductIDs.Add(dr("ProductID"))
+                dctPrincipalProducts(Key).Add(dr("ProductID"))
 
             Next
 
@@ -319,9 +319,9 @@ Public Class clsCycleCountGeneration
             Dim iNumCountDays As Integer
 
             'Get the Number of Days in the Counting Cycle which can possibly be Counting days
-            For i As Integer = 0 To iCycleLen
+            For i As Integer = 0 To iCycleLen - 1
 
-                ' Checks iCycleLen + 1 dates, starting with the generation date itself. Each date
+                ' Checks iCycleLen dates, starting with the generation date itself. Each date
                 ' counts when its weekday is an allowed counting day.
                 If lstCountableDays.Contains(dteGenerationDate.AddDays(i).DayOfWeek) Then iNumCountDays = iNumCountDays + 1
 
