@@ -53,9 +53,11 @@ Public Class clsCycleCountSetup
     Public Shared Function SaveCycleCountSetup(typCycleCountSetup As cls_WMS_CycleCountSetup, _
     typConnection As clsConnectionVars) As Boolean
         Dim boSuccess As Boolean = False
+        Dim boInTransaction As Boolean = False
         Try
             Dim sSQL As String = ""
             typConnection.dbcConnector.BeginTransaction()
+            boInTransaction = True
             ' If we get a DbId, it's a simple update.
             If typCycleCountSetup.ID > 0 Then
                 sSQL = GetSQL_Update_WMS_CycleCountSetup(typCycleCountSetup, typConnection)
@@ -74,6 +76,7 @@ Public Class clsCycleCountSetup
                 boSuccess = typConnection.dbcConnector.CommitTransaction
             End If
             If boSuccess = False Then
+                boInTransaction = False
                 typConnection.dbcConnector.RollbackTransaction()
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                     typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -81,6 +84,7 @@ Public Class clsCycleCountSetup
                 typConnection.dbcConnector.ClearErrorException()
             End If
         Catch ex As Exception
+            If boInTransaction Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
