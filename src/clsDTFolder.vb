@@ -46,11 +46,14 @@ Public Class clsDTFolder
                 If Directory.Exists(.TargetDirectory) Then
                     ' The WMI object path needs backslashes and quotes escaped. For example, C:\My
                     ' Data becomes Win32_Directory.Name='C:\\My Data'.
-                    Dim wmiDirectory As ManagementObject = New ManagementObject("Win32_Directory.Name='" & .TargetDirectory.Replace("\", "\\").Replace("'", "\'") & "'")
-                    wmiDirectory.Get()
-                    ' ReturnValue 0 means WMI reported success. Any other code gives False with no
-                    ' message.
-                    blnResult = Val(wmiDirectory.InvokeMethod("Delete", Nothing, Nothing).Properties("ReturnValue").Value) = 0
+                    Using wmiDirectory As ManagementObject = New ManagementObject("Win32_Directory.Name='" & .TargetDirectory.Replace("\", "\\").Replace("'", "\'") & "'")
+                        wmiDirectory.Get()
+                        ' ReturnValue 0 means WMI reported success. Any other code gives False with no
+                        ' message.
+                        Using wmiResult As ManagementBaseObject = wmiDirectory.InvokeMethod("Delete", Nothing, Nothing)
+                            blnResult = Val(wmiResult.Properties("ReturnValue").Value) = 0
+                        End Using
+                    End Using
                 Else
                     ' A folder that is already absent counts as deleted.
                     blnResult = True
