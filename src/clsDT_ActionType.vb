@@ -57,10 +57,12 @@ Public Class clsDT_ActionType
         Try
             Dim sSQL As String = ""
             sSQL = GetSQL_Update_DT_ActionType(typConnection, typDT_ActionType)
-            UpdateDT_ActionType = typConnection.dbcConnector.ExecSQL(sSQL)
-            If UpdateDT_ActionType = False Then
-                typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-            End If 'UpdateDT_ActionType = False
+            If sSQL <> "" Then
+                UpdateDT_ActionType = typConnection.dbcConnector.ExecSQL(sSQL)
+                If UpdateDT_ActionType = False Then
+                    typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                End If 'UpdateDT_ActionType = False
+            End If 'sSQL <> ""
         Catch exp As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, exp, MsgBoxStyle.Critical)
             Exit Try
@@ -262,7 +264,7 @@ Public Class clsDT_ActionType
             Dim sValue As String = "-------------------------------------"
             With GetActionType
                 'column for ControlValue
-                .Columns.Add("Value", GetType(EnumTransferType))
+                .Columns.Add("Value", GetType(EnumActionType))
                 'column for DisplayValue
                 .Columns.Add("Display", GetType(String))
 
