@@ -529,7 +529,7 @@ Public Class clsDWZ_Builder
             If sSQL <> "" Then
                 bolSuccessful = typConnection.dbcConnector.ExecSQL(sSQL)
             End If
-            bolSuccessful = typConnection.dbcConnector.CommitTransaction
+            If bolSuccessful Then bolSuccessful = typConnection.dbcConnector.CommitTransaction
             If Not bolSuccessful Then typConnection.dbcConnector.RollbackTransaction()
 
         Catch ex As Exception
@@ -576,12 +576,13 @@ Public Class clsDWZ_Builder
                     Return False
                 Case TrueFalseErrorType.False
                     ' More than one row means the name is ambiguous, so nothing is returned.
-                    ' sDescription is never written on any path.
+                    ' sDescription is written only when a single row is found.
                     If dtsDataset.Tables(0).Rows.Count > 1 Then
                         Return False
                     End If
 
                     sCode = dtsDataset.Tables(0).Rows(0)("Name")
+                    sDescription = dtsDataset.Tables(0).Rows(0)("Description").ToString
                     lID = dtsDataset.Tables(0).Rows(0)("ID")
                     Return True
 
