@@ -443,8 +443,8 @@ Public Class clsDWZ_Builder_Field
     End Function
 
     ''' <summary>
-    ''' Wraps the enum overload after parsing the text. For example, " decimal " becomes Number and
-    ''' then bigInt, so a decimal column comes back as BIGINT and loses its fraction.
+    ''' Wraps the enum overload after parsing the text. For example, " integer " becomes Number and
+    ''' then bigInt, while " decimal " gives decimalNumber so its fraction is kept.
     ''' </summary>
     Public Shared Function GetSQLDataTypeFromOverallType(SOverallType As String, typConnection As clsConnectionVars) As cls_DWZ_Builder_Field.enumSQLDataType
         Dim eSqlDataType As cls_DWZ_Builder_Field.enumSQLDataType = cls_DWZ_Builder_Field.enumSQLDataType.Unknown
@@ -452,6 +452,9 @@ Public Class clsDWZ_Builder_Field
             ' A Nothing string makes GetOverallTypeFromString report an error and return Unknown.
             ' The enum overload then maps Unknown to nVarChar, so this method still returns
             ' nVarChar rather than Unknown.
+            If SOverallType IsNot Nothing AndAlso SOverallType.ToUpper.Trim = "DECIMAL" Then
+                Return cls_DWZ_Builder_Field.enumSQLDataType.decimalNumber
+            End If
             eSqlDataType = GetSQLDataTypeFromOverallType(GetOverallTypeFromString(SOverallType, typConnection), typConnection)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
