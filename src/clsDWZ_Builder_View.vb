@@ -4,8 +4,7 @@ Public Class clsDWZ_Builder_View
 
     ''' <summary>
     ''' Builds one view object from row lRow of the first table. When the dataset is empty or
-    ''' reports an error, an unfilled object is returned, and SaveDWZ_Builder_View reads that as
-    ''' "not found".
+    ''' reports an error, an unfilled object is returned.
     ''' </summary>
     Public Shared Function Populate_DWZBuilder_View(ByVal dtsDataset As DataSet, ByVal typConnection As clsConnectionVars, Optional ByVal lRow As Long = 0) As cls_DWZ_Builder_View
         Dim typ As New cls_DWZ_Builder_View
@@ -108,11 +107,21 @@ Public Class clsDWZ_Builder_View
     ''' </summary>
     Public Shared Function SaveDWZ_Builder_View(ByVal typDWZ_Builder_View As cls_DWZ_Builder_View, ByVal typConnection As clsConnectionVars) As Boolean
         Dim fRET As Boolean
-        Dim typTemp As cls_DWZ_Builder_View
+        Dim dtsTemp As DataSet
+        Try
+            dtsTemp = typConnection.dbcConnector.GetDataSet(GetSQL_DWZBuilder_View(typConnection, " WHERE [ID] = " & typDWZ_Builder_View.ID))
+        Catch ex As Exception
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+            Return False
+        End Try
 
-        typTemp = GetDWZBuilder_View(typDWZ_Builder_View.ID, typConnection)
+        Dim eEmpty As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
+        If eEmpty = DBConnector.TrueFalseErrorType.Error Then
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+            Return False
+        End If
 
-        If typTemp.ID = 0 Then
+        If eEmpty <> DBConnector.TrueFalseErrorType.False Then
 
             fRET = Insert_DWZBuilder_View(typDWZ_Builder_View, typConnection)
 
