@@ -792,6 +792,7 @@ Public Class clsDWZ_Common
             grdExport.RefreshDataSource()
 
             BuildExportDocument = BuildExportXtraGrid(grdExport, eAttachType, strStream, typReport.ExportTXTFieldSeperator, typReport.ExportTXTFileIncludesHeaders = DBConnector.YesNoType.Yes)
+            grdExport.Dispose()
 
             If BuildExportDocument Then
                 ' A caller-supplied name takes precedence over the report name, and the extension
@@ -838,10 +839,16 @@ Public Class clsDWZ_Common
                     sOperator &= "(" & typField.FieldAlias & ")"
                     ' Each field's aggregate is computed before its own cell in the totals row is
                     ' written, so a total never includes itself.
-                    decTotal = dtsDataset.Tables(0).Compute(sOperator, "")
-                    ' Totals are stored as formatted text with up to six decimals. For example,
-                    ' 1234567.5 becomes "1,234,567.5" and 2 becomes "2".
-                    dtsDataset.Tables(0).Rows(lRowNo)(typField.FieldAlias) = Format(decTotal, "#,##0.######")
+                    Dim objTotal As Object = dtsDataset.Tables(0).Compute(sOperator, "")
+                    ' In text columns, numeric totals are stored as formatted text with up to six
+                    ' decimals. For example, 1234567.5 becomes "1,234,567.5" and 2 becomes "2".
+                    ' Typed columns receive the computed value itself.
+                    If dtsDataset.Tables(0).Columns(typField.FieldAlias).DataType Is GetType(String) AndAlso IsNumeric(objTotal) Then
+                        decTotal = CDec(objTotal)
+                        dtsDataset.Tables(0).Rows(lRowNo)(typField.FieldAlias) = Format(decTotal, "#,##0.######")
+                    Else
+                        dtsDataset.Tables(0).Rows(lRowNo)(typField.FieldAlias) = objTotal
+                    End If
                 End If
             Next
 
