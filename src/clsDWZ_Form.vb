@@ -121,7 +121,7 @@ Public Class clsDWZ_Form
 
             sSQLUpdate = GetSQL_Update_DWZ_Form(typDWZ_Form)
             ' Returns False when the SQL could not be built, which happens when Name is empty.
-            If sSQLUpdate = "" Then Exit Function
+            If sSQLUpdate = "" Then _typConnection.dbcConnector.RollbackTransaction() : Exit Function
 
             bReturn = _typConnection.dbcConnector.ExecTransaction(sSQLUpdate)
             ' ReferenceID is set before IsDirty_Schedule and the save, so the stored schedule
@@ -541,7 +541,7 @@ Public Class clsDWZ_Form
                 typDWZ_Form._mstrReportLayout.Position = 0
                 ' OleDb binds parameters by position to each ? in the SQL, not by name. The
                 ' "@ReportLayout" name is ignored, so the order of parameters is what must match.
-                dbSaveCommand.Parameters.AddWithValue("@ReportLayout", SqlDbType.VarBinary).Value = typDWZ_Form._mstrReportLayout.GetBuffer()
+                dbSaveCommand.Parameters.AddWithValue("@ReportLayout", SqlDbType.VarBinary).Value = typDWZ_Form._mstrReportLayout.ToArray()
 
                 cnSave.Open()
                 dbSaveCommand.ExecuteNonQuery()
@@ -627,8 +627,7 @@ Public Class clsDWZ_Form
 
     ''' <summary>
     ''' Deletes the DWZ_Form row, which also removes its ReportLayout. No other table is touched
-    ''' here. The value returned is the result of the commit, which overwrites the result of the
-    ''' delete statement.
+    ''' here. The value returned is False when either the delete statement or the commit fails.
     ''' </summary>
     Public Function DeleteForm(lFormID As Long) As Boolean
         Dim bReturn As Boolean = False
@@ -643,7 +642,7 @@ Public Class clsDWZ_Form
 
             If sSQLDelete <> "" Then bReturn = _typConnection.dbcConnector.ExecSQL(sSQLDelete)
 
-            bReturn = _typConnection.dbcConnector.CommitTransaction                                 'commit all deletions
+            If bReturn Then bReturn = _typConnection.dbcConnector.CommitTransaction                 'commit all deletions
 
             If Not bReturn Then
                 _typConnection.dbcConnector.RollbackTransaction()
