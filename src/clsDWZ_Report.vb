@@ -155,8 +155,8 @@ Public Class clsDWZ_Report
 
                 'and save the schedule info
                 typDWZReport._TaskSchedule.ReferenceID = typDWZReport.ID
-                ' The schedule is saved only when it already has a nonzero ID.
-                If blnRetVal And typDWZReport._TaskSchedule.ID <> 0 Then
+                ' The schedule is saved when it has been changed or already has a nonzero ID.
+                If blnRetVal And (typDWZReport.IsDirty_Schedule OrElse typDWZReport._TaskSchedule.ID <> 0) Then
                     blnRetVal = clsTaskSchedule.SaveTaskSchedule(typDWZReport._TaskSchedule, typConnection, True)
                 End If
 
