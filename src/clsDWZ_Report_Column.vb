@@ -64,6 +64,7 @@ Public Class clsDWZ_Report_Column
     End Function
     Public Shared Function InsertDWZ_Report_Column_List(ByVal typDWZReport As cls_DWZ_Report, ByVal typConnection As clsConnectionVars)
         Dim bolOK As Boolean
+        Dim bolColumnsOK As Boolean = True
         Try
             Dim strSQL As String = ""
             Dim dts As DataSet
@@ -98,7 +99,7 @@ Public Class clsDWZ_Report_Column
                         End If
                     End If
                     If item.ID > 0 Then
-                        UpdateDWZ_Report_Column(item, typConnection)
+                        If Not UpdateDWZ_Report_Column(item, typConnection) Then bolColumnsOK = False
                     Else
                         InsertDWZ_Report_Column(item, typConnection)
                     End If
@@ -108,12 +109,17 @@ Public Class clsDWZ_Report_Column
             'Now Remove the non used columns
             strSQL = "DELETE from DWZ_Report_Column WHERE Active = 0 AND "
             strSQL &= " DWZReportID = " & typDWZReport.ID
-            ' The return value is the result of this delete only. The deactivation and the
-            ' per-column updates and inserts do not change it. Each column is committed in its own
-            ' transaction inside Update or Insert.
-            bolOK = typConnection.dbcConnector.ExecSQL(strSQL)
+            ' The return value is the result of this delete, or False when an update of a reused
+            ' column failed; the delete is then skipped so that row is kept. Each column is
+            ' committed in its own transaction inside Update or Insert.
+            If bolColumnsOK Then
+                bolOK = typConnection.dbcConnector.ExecSQL(strSQL)
+            Else
+                bolOK = False
+            End If
         Catch ex As Exception
-
+            bolOK = False
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return bolOK
     End Function
