@@ -44,6 +44,8 @@ Public Class clsDWZ_View
       Try
          Dim sSQL As String = ""
 
+         Dim typOldView As cls_DWZ_View = GetDWZ_View(typDWZ_View.ID, typConnection)
+
          With typConnection.dbcConnector
             .BeginTransaction()
 
@@ -56,7 +58,18 @@ Public Class clsDWZ_View
 
             bReturnValue = .ExecTransaction(sSQL)
 
-            sSQL = "ALTER VIEW " & QuoteViewName(cls_DWZ_View.Prefix & typDWZ_View.Name) & " AS " & typDWZ_View.SQL_Statement
+            If bReturnValue AndAlso typOldView.Name <> "" AndAlso typOldView.Name <> typDWZ_View.Name _
+               AndAlso ViewExists_InDB(cls_DWZ_View.Prefix & typOldView.Name, typConnection) Then
+               bReturnValue = .ExecSQL("DROP VIEW " & QuoteViewName(cls_DWZ_View.Prefix & typOldView.Name))
+            End If
+
+            If Not ViewExists_InDB(cls_DWZ_View.Prefix & typDWZ_View.Name, typConnection) Then
+               sSQL = "CREATE VIEW "
+            Else
+               sSQL = "ALTER VIEW "
+            End If
+
+            sSQL &= QuoteViewName(cls_DWZ_View.Prefix & typDWZ_View.Name) & " AS " & typDWZ_View.SQL_Statement
 
             If bReturnValue Then
                bReturnValue = .ExecSQL(sSQL)
@@ -373,7 +386,7 @@ Public Class clsDWZ_View
 
          sSQL = "SELECT  name"
          sSQL &= " FROM sys.objects "
-         sSQL &= " WHERE type = 'V' and name like " & typConnection.dbcConnector.Str2SQL(sViewName)
+         sSQL &= " WHERE type = 'V' and name = " & typConnection.dbcConnector.Str2SQL(sViewName)
 
          dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
          With typConnection.dbcConnector
