@@ -317,7 +317,7 @@ Public Class clsDailySales
 
             ' GLPeriodID is 0 when the day has no row yet, so the period is worked out from the
             ' date instead.
-            If bPopulateMTD And typDailySales.GLPeriodID = 0 Then
+            If (bPopulateMTD Or bPopulateYTD) And typDailySales.GLPeriodID = 0 Then
                 'Get GL period from date
                 If clsGL_CalendarFunction.GetGLPeriodID(dteSalesDate, typGLPeriod, False, typConnection, eGLPeriodStatusField.PeriodStatus) = False Then
                     'Date outside last/next year's periods, return day figures only
