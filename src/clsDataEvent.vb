@@ -379,7 +379,7 @@ Public Class clsDataEvent
                     ProcessLogoff = False
                 End If
             Else
-                ProcessLogoff = True
+                ProcessLogoff = False
             End If
 
 
@@ -547,7 +547,7 @@ Public Class clsDataEvent
                     If dtvLines(lIdx).Item("LineTime") = dteTime2 Then
                         'For the last entry put in the data for the end time but the GPS logoff time.
                         dtvLines(lIdx).Item("GPSLineEndTime") = typDataEvent.EndTime
-                        If dtvLines(0).Item("GPSLineType") <> eDataEventType.Logoff Then dtvLines(0).Item("GPSLineType") = eDataEventType.EndRest
+                        If dtvLines(lIdx).Item("GPSLineType") <> eDataEventType.Logoff Then dtvLines(lIdx).Item("GPSLineType") = eDataEventType.EndRest
                     End If
                 Next
             End If
