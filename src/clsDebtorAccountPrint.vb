@@ -990,6 +990,10 @@ Public Class clsDebtorAccountPrint
 						sTransSQL = sTransSQL.Replace("%PERIOD%", _typConnection.dbcConnector.Str2SQL(_typPeriod.GLPeriod))
 						sTransSQL = sTransSQL.Replace("%LangID%", _typConnection.chlHandler.Language.CurrentLanguageID)
 						sTransSQL = sTransSQL.Replace("%IncludeChildDebtors%", 0)
+						sTransSQL &= " WHERE HideOnStatement = 0 "
+						If _bHideZeroBalances Then
+							sTransSQL &= " AND OS_Balance <> 0"
+						End If
 						sTransSQL &= " ORDER BY Reference,DocType,TxnDate "
 
 						_dtsTransactions = _typConnection.dbcConnector.GetDataSet(sTransSQL)
