@@ -131,8 +131,8 @@ Partial Public Class clsDebtorJournalDistribution
             ' Description is the only value passed through Str2SQL. The others are numeric and
             ' are written unquoted.
             strSQL += ", " & typConnection.dbcConnector.Str2SQL(typList.Description)
-            strSQL += ", " & typList.Amount
-            strSQL += ", " & typList.ForeignAmount
+            strSQL += ", " & typList.Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += ", " & typList.ForeignAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL += ", " & typList.CurrencyID
             strSQL += " ) "
             
@@ -164,8 +164,8 @@ Partial Public Class clsDebtorJournalDistribution
             strSQL += ", [GL_AccountID] = " & typList.GL_AccountID
             strSQL += ", [GL_LocationID] = " & typList.GL_LocationID
             strSQL += ", [Description] = " & typConnection.dbcConnector.Str2SQL(typList.Description)
-            strSQL += ", [Amount] = " & typList.Amount
-            strSQL += ", [ForeignAmount] = " & typList.ForeignAmount
+            strSQL += ", [Amount] = " & typList.Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += ", [ForeignAmount] = " & typList.ForeignAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL += ", [CurrencyID] = " & typList.CurrencyID
             strSQL += " WHERE "
             strSQL += " [ID] "
@@ -396,11 +396,13 @@ Partial Public Class clsDebtorJournalDistribution
         Try
            
             ReDim typJournal.JournalDistributions(dtvDataView.Count - 1)
+            Dim dtsVisible As New DataSet
+            dtsVisible.Tables.Add(dtvDataView.ToTable())
             Dim i As Integer
             For i = 0 To dtvDataView.Count - 1
-                ' Rows are read by index from Tables(0) of the view's DataSet. They therefore
-                ' follow table order, and any sort or filter on the view is ignored.
-                Dim typFMS_DebtorJournalDist As cls_FMS_DebtorJournalDist = Populate_FMS_DebtorJournalDist(dtvDataView.Table.DataSet, typConnection, i)
+                ' Rows are read by index from a copy of the view's visible rows. They therefore
+                ' follow the view's sort and filter, and deleted rows are left out.
+                Dim typFMS_DebtorJournalDist As cls_FMS_DebtorJournalDist = Populate_FMS_DebtorJournalDist(dtsVisible, typConnection, i)
                 typJournal.JournalDistributions(i) = typFMS_DebtorJournalDist
             Next
             
