@@ -145,11 +145,11 @@ Public Class clsDebtorJournalUpdate
                         Return False
                     Case TrueFalseErrorType.True, TrueFalseErrorType.False
                         'True (0 results returned) Or False - (result returned)
-                        If dtsData.Tables(0).Rows(0)("ClosingBalanceAmount") <> typJournal.Amount Then
-                            'They have an outstanding balance - can't reverse this document
+                        If eDatasetStatus = TrueFalseErrorType.True OrElse dtsData.Tables(0).Rows(0)("ClosingBalanceAmount") <> typJournal.Amount Then
+                            'No transaction found or they have an outstanding balance - can't reverse this document
                             Dim strTxnAmount As String = ""
                             Dim strJournalAmount As String = ""
-                            strTxnAmount = _typConnection.mlpProcessor.FormatNumber(CDbl(dtsData.Tables(0).Rows(0)("ClosingBalanceAmount")), "Currency")
+                            If eDatasetStatus = TrueFalseErrorType.False Then strTxnAmount = _typConnection.mlpProcessor.FormatNumber(CDbl(dtsData.Tables(0).Rows(0)("ClosingBalanceAmount")), "Currency")
                             strJournalAmount = _typConnection.mlpProcessor.FormatNumber(typJournal.Amount, "Currency")
 
                             _typConnection.chlHandler.MLMsg_Handler("clsDebtorJournalReverse_" & If(eDatasetStatus = TrueFalseErrorType.True, "4", "5"), MsgBoxStyle.Exclamation, _
