@@ -26,14 +26,14 @@ Public Class clsDebtorMonthlyMovement
             strSQL += " ( "
             strSQL += "  " & typDMM.DebtorID
             strSQL += ", " & typDMM.GLPeriodID
-            strSQL += ", " & typDMM.MTDInvoices
-            strSQL += ", " & typDMM.MTDCredits
-            strSQL += ", " & typDMM.MTDSettlementDiscounts
-            strSQL += ", " & typDMM.MTDReceipts
-            strSQL += ", " & typDMM.MTDJournals
-            strSQL += ", " & typDMM.MTDSales
-            strSQL += ", " & typDMM.MTDAdjustments
-            strSQL += ", " & typDMM.MTDWithholdingTax
+            strSQL += ", " & typDMM.MTDInvoices.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += ", " & typDMM.MTDCredits.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += ", " & typDMM.MTDSettlementDiscounts.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += ", " & typDMM.MTDReceipts.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += ", " & typDMM.MTDJournals.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += ", " & typDMM.MTDSales.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += ", " & typDMM.MTDAdjustments.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += ", " & typDMM.MTDWithholdingTax.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL += ", " & typDMM.CurrencyID
             strSQL += " ) "
 
@@ -59,14 +59,14 @@ Public Class clsDebtorMonthlyMovement
 
             strSQL = " UPDATE [FMS_DebtorMonthlyMovement] "
             strSQL += " SET "
-            strSQL += "    [MTDCredits] = [MTDCredits] + " & typDMM.MTDCredits
-            strSQL += "   ,[MTDInvoices] = [MTDInvoices] + " & typDMM.MTDInvoices
-            strSQL += "   ,[MTDJournals] = [MTDJournals] + " & typDMM.MTDJournals
-            strSQL += "   ,[MTDReceipts] = [MTDReceipts] + " & typDMM.MTDReceipts
-            strSQL += "   ,[MTDSettlementDiscounts] = [MTDSettlementDiscounts] + " & typDMM.MTDSettlementDiscounts
-            strSQL += "   ,[MTDSales] = [MTDSales] + " & typDMM.MTDSales
-            strSQL += "   ,[MTDAdjustments] = [MTDAdjustments] + " & typDMM.MTDAdjustments
-            strSQL += "   ,[MTDWithholdingTax] = [MTDWithholdingTax] + " & typDMM.MTDWithholdingTax
+            strSQL += "    [MTDCredits] = [MTDCredits] + " & typDMM.MTDCredits.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += "   ,[MTDInvoices] = [MTDInvoices] + " & typDMM.MTDInvoices.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += "   ,[MTDJournals] = [MTDJournals] + " & typDMM.MTDJournals.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += "   ,[MTDReceipts] = [MTDReceipts] + " & typDMM.MTDReceipts.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += "   ,[MTDSettlementDiscounts] = [MTDSettlementDiscounts] + " & typDMM.MTDSettlementDiscounts.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += "   ,[MTDSales] = [MTDSales] + " & typDMM.MTDSales.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += "   ,[MTDAdjustments] = [MTDAdjustments] + " & typDMM.MTDAdjustments.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL += "   ,[MTDWithholdingTax] = [MTDWithholdingTax] + " & typDMM.MTDWithholdingTax.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL += " WHERE "
             strSQL += " [DebtorID] = " & typDMM.DebtorID
             strSQL += " AND "
