@@ -369,9 +369,9 @@ Public Class clsDelivCycleSetup
 
     ''' <summary>
     ''' Counts every valid weekday in one full cycle, starting from the cycle's first day, and
-    ''' returns the number that today gets in that count. The total count comes back through
-    ''' iMaxSeqNo, which the caller uses as the wrap point. If the loop never reaches a valid
-    ''' today, the default of 1 is returned.
+    ''' returns the number that today, or the next valid day after it, gets in that count. The
+    ''' total count comes back through iMaxSeqNo, which the caller uses as the wrap point. If
+    ''' the loop never reaches today, the default of 1 is returned.
     ''' </summary>
     Private Shared Function GetStartingSequenceNo(ByVal typDelivCycleSetup As cls_TMS_DelivCycleSetup, ByVal iNumDaysInCycle As Integer, ByVal iRemainder As Integer, ByRef iMaxSeqNo As Integer, ByVal typConnection As clsConnectionVars) As Integer
         GetStartingSequenceNo = 1
@@ -405,11 +405,11 @@ Public Class clsDelivCycleSetup
                         If typDelivCycleSetup.Sunday_valid = DBConnector.YesNoType.Yes Then bUseInCycle = True
                 End Select
 
+                ' Both dates come from Today plus whole days, so both are at midnight and
+                ' the exact equality can match.
+                If dtmDate = Today Then GetStartingSequenceNo = iSeqNo + 1
                 If bUseInCycle Then
                     iSeqNo += 1
-                    ' Both dates come from Today plus whole days, so both are at midnight and
-                    ' the exact equality can match.
-                    If dtmDate = Today Then GetStartingSequenceNo = iSeqNo
                 End If
 
                 dtmDate = dtmDate.AddDays(1)
