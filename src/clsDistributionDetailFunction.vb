@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports System.Globalization
 Imports CentralHandlerLibrary
 
 Public Class clsDistributionDetailFunction
@@ -45,14 +46,14 @@ Public Class clsDistributionDetailFunction
                    sSQL &= " ( "
                    sSQL &= "  " & .GL_LocationID
                    sSQL &= ", " & .GL_AccountID
-                   sSQL &= ", " & .Amount
+                   sSQL &= ", " & Convert.ToString(.Amount, CultureInfo.InvariantCulture)
                    sSQL &= ", " & .DocumentRefID
                    sSQL &= ", " & .DocumentTypeID
                    sSQL &= ", " & typConnection.dbcConnector.Date2SQL(.DocumentDate)
                    sSQL &= ", " & .GL_PeriodID
                    sSQL &= ", " & .JournalHeaderID
                    sSQL &= ", " & .JournalLineID
-                   sSQL &= ", " & .ExchangeRate
+                   sSQL &= ", " & Convert.ToString(.ExchangeRate, CultureInfo.InvariantCulture)
                    sSQL &= ", " & .CurrencyID
                    sSQL &= ", " & lPeriod
                    sSQL &= " ) "
