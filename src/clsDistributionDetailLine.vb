@@ -156,7 +156,7 @@ Public Class clsDistributionDetailLine
 
                 '*** External Field List.
                 strReturnSQL &= "  " & .DistributionDetailID
-                strReturnSQL &= ", " & .Amount
+                strReturnSQL &= ", " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturnSQL &= ", " & .DocumentDetailID
                 strReturnSQL &= " ) "
 
@@ -186,7 +186,7 @@ Public Class clsDistributionDetailLine
                 strReturnSQL &= " SET "
                 '*** Modifiable SET values
                 strReturnSQL &= " [DistributionDetailID] = " & .DistributionDetailID
-                strReturnSQL &= ", [Amount] = " & .Amount
+                strReturnSQL &= ", [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturnSQL &= ", [DocumentDetailID] = " & .DocumentDetailID
 
                 strReturnSQL &= " WHERE "
