@@ -20,6 +20,7 @@ Public Class clsDistributionPrinting
     Dim _iPageNumber As Integer
 
     Dim _lCurrentID As Long
+    Dim _lCurrentLocationID As Long
     ''' <summary>
     ''' A value of -1 means printing has not started. GetHeader and the detail builders treat it as
     ''' row 0.
@@ -285,8 +286,8 @@ Public Class clsDistributionPrinting
             End If
 
 
-            ' This stops only when neither shared format cache holds templates.
-            If _hstInvoiceFormats Is Nothing And _hstJournalFormats Is Nothing Then
+            ' This stops when the shared format cache for the current print type holds no templates.
+            If (_bIsInvoiceDistrib = True And _hstInvoiceFormats Is Nothing) Or (_bIsInvoiceDistrib = False And _hstJournalFormats Is Nothing) Then
                 Exit Sub
             End If
             ReDim _sPages(-1)
@@ -594,7 +595,11 @@ Public Class clsDistributionPrinting
             sInvoiceHeader = sInvoiceHeader.Replace("%Invoice%", HttpUtility.HtmlEncode(drInvoiceDetails.Item("DocumentNo").ToString))
             sInvoiceHeader = sInvoiceHeader.Replace("%Customer%", HttpUtility.HtmlEncode(drInvoiceDetails.Item("CustCode").ToString))
             sInvoiceHeader = sInvoiceHeader.Replace("%CustomerName%", HttpUtility.HtmlEncode(drInvoiceDetails.Item("CustName").ToString))
-            sInvoiceHeader = sInvoiceHeader.Replace("%Date%", _typConnection.mlpProcessor.FormatDate(CDate(drInvoiceDetails.Item("DocDate")), "DATE_Medium"))
+            If Not IsDBNull(drInvoiceDetails.Item("DocDate")) Then
+                sInvoiceHeader = sInvoiceHeader.Replace("%Date%", _typConnection.mlpProcessor.FormatDate(CDate(drInvoiceDetails.Item("DocDate")), "DATE_Medium"))
+            Else
+                sInvoiceHeader = sInvoiceHeader.Replace("%Date%", "")
+            End If
 
             sInvoiceHeader = sInvoiceHeader.Replace("%LinesTotal%", _typConnection.mlpProcessor.FormatNumber(drInvoiceDetails.Item("TotalAmount"), "Currency"))
 
@@ -634,7 +639,7 @@ Public Class clsDistributionPrinting
                 _bCurrencyInstalled = True
             End If
 
-            If _iLineCounter > _dtsLines.Tables(0).Rows.Count - 1 Then
+            If _iLineCounter > _dtsLines.Tables(0).Rows.Count - 1 OrElse _dtsLines.Tables(0).Rows.Count = 0 Then
                 Return ""
             End If
 
@@ -683,8 +688,9 @@ Public Class clsDistributionPrinting
                 With _dtsLines.Tables(0).Rows(_iLineCounter)
                     ' On the first page the open account comes from the first row. On later pages
                     ' _lCurrentID keeps the account that was open when the previous page ended.
-                    ' The key is the sum of the account and location IDs.
-                    _lCurrentID = CLng(.Item("GL_AccountID") + .Item("GL_LocationID"))
+                    ' The key is the account ID together with the location ID.
+                    _lCurrentID = CLng(.Item("GL_AccountID"))
+                    _lCurrentLocationID = CLng(.Item("GL_LocationID"))
                 End With
             End If
 
@@ -710,7 +716,7 @@ Public Class clsDistributionPrinting
                         _bMoreToCome = True
 
                         'Is the current Account ID different from the previous (account change)
-                        If _lCurrentID <> .Item("GL_AccountID") + .Item("GL_LocationID") Then
+                        If _lCurrentID <> .Item("GL_AccountID") OrElse _lCurrentLocationID <> .Item("GL_LocationID") Then
                             'The previous account still needs its total, so carry its header over
                             _bIsTotalContinued = True
                         End If
@@ -719,7 +725,7 @@ Public Class clsDistributionPrinting
 
 
                     'Check if the next number being printed is different
-                    If _lCurrentID <> .Item("GL_AccountID") + .Item("GL_LocationID") Then
+                    If _lCurrentID <> .Item("GL_AccountID") OrElse _lCurrentLocationID <> .Item("GL_LocationID") Then
                         'Ok Accounts are different so, close off the previous total line
                         If _lCurrentID <> 0 Then
                             sInvoiceHeader.Append(GetAccountFooter(iPageHeight, iAccountFooterHeight))
@@ -735,7 +741,8 @@ Public Class clsDistributionPrinting
 
                         'Reinitialise var
                         _decCurTotal = 0
-                        _lCurrentID = CLng(.Item("GL_AccountID") + .Item("GL_LocationID"))
+                        _lCurrentID = CLng(.Item("GL_AccountID"))
+                        _lCurrentLocationID = CLng(.Item("GL_LocationID"))
 
                         'See if there is room to add an Acc header and 2 lines
                         If iAvailable < iInvoiceHdrHeight + (2 * iLineDetailHeight) Then
@@ -1164,7 +1171,7 @@ Public Class clsDistributionPrinting
                 ' lines match, callers use only the first row.
                 sSQL &= "(FMS_JournalDetail.GL_AccountID = " & _dtsLines.Tables(0).Rows(_iLineCounter).Item("GL_AccountID")
                 sSQL &= " AND FMS_JournalDetail.GL_LocationID = " & _dtsLines.Tables(0).Rows(_iLineCounter).Item("GL_LocationID")
-                sSQL &= " AND FMS_JournalDetail.Amount = " & _dtsLines.Tables(0).Rows(_iLineCounter).Item("Amount")
+                sSQL &= " AND FMS_JournalDetail.Amount = " & Convert.ToString(_dtsLines.Tables(0).Rows(_iLineCounter).Item("Amount"), System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " AND FMS_JournalDetail.JournalHeaderID = " & lJournalID & " )"
                 sSQL &= " WHERE FMS_JournalHeader.ID = " & lJournalID
             End If
