@@ -161,6 +161,13 @@ skip_reconciliation:
                 Next
             End If
 
+            ' Nothing was distributed, so the empty header is not kept.
+            If blnResult = True AndAlso lGLPeriodID = 0 Then
+                typConnection.dbcConnector.RollbackTransaction()
+                lstPreviewJournalIDs.Remove(lHeaderID)
+                Return True
+            End If
+
             ' This runs even after a failure. lGLPeriodID is 0 when no row was processed.
             Dim cal As cls_FMS_GL_Calendar = clsGL_Calendar.GetFMS_GL_Calendar(lGLPeriodID, typConnection)
             ' Keeps the journal date inside its period. Example: a latest date of 3 March in a
@@ -356,7 +363,7 @@ ExitRoutine:
                     'Add extra Rounding distribution
                     ReDim Preserve typDistributions(typDistributions.Length)
                     typDistributions(3) = New cls_FMS_DistributionDetail
-                    typDistributions(3).Amount = gcmlFunction.RoundNumber((dTranAmount + dTaxAmount) / dExchangeRate, -1) - (gcmlFunction.RoundNumber(dTranAmount / dExchangeRate, -1) + gcmlFunction.RoundNumber(dTaxAmount / dExchangeRate, -1))
+                    typDistributions(3).Amount = (gcmlFunction.RoundNumber(dTranAmount / dExchangeRate, -1) + gcmlFunction.RoundNumber(dTaxAmount / dExchangeRate, -1)) - gcmlFunction.RoundNumber((dTranAmount + dTaxAmount) / dExchangeRate, -1)
                     typDistributions(3).DocumentDate = typExtraLocal.TranDate
                     typDistributions(3).DocumentRefID = typExtraLocal.ID
                     typDistributions(3).DocumentTypeID = clsBankRecVariables.BankRecReferenceType_ReconciliationExtra.ID
