@@ -126,8 +126,6 @@ Public Class clsDistributions_CashReceipt
 
                 If j_ID < 1 Then bolOK = False
 
-                lstPreviewJournalIDs.Add(j_ID)
-
                 If bolOK = True Then
 
                     For intRow = 0 To dtl.Rows.Count - 1
@@ -258,6 +256,8 @@ Public Class clsDistributions_CashReceipt
                     If lCount > 0 Then
 
                         bolOK = typConnection.dbcConnector.CommitTransaction
+
+                        If bolOK = True Then lstPreviewJournalIDs.Add(j_ID)
 
                     Else
 
