@@ -88,9 +88,11 @@ Public Class clsDistributions_DebtorJournal
 
                     typDebtorJournal = GetDebtorJournal(lRecID, typConnection)
 
-                    ' Set for every row, including skipped ones. The last row read therefore
+                    If typDebtorJournal Is Nothing Then bolOK = False : Exit For
+
+                    ' Set only for rows still to be posted. The last posted row therefore
                     ' decides the period used for the calendar check and the header update.
-                    lGLPeriodID = typDebtorJournal.GLPeriodID
+                    If typDebtorJournal.IsDistributed = DBConnector.YesNoType.No Then lGLPeriodID = typDebtorJournal.GLPeriodID
 
                     ' Already-distributed rows are skipped. They add nothing to lCount or the
                     ' progress bar, so the bar can finish short of its maximum.
@@ -177,6 +179,8 @@ Public Class clsDistributions_DebtorJournal
                     ' no error is shown.
                     typConnection.dbcConnector.RollbackTransaction()
 
+                    lstPreviewJournalIDs.Remove(j_ID)
+
                 End If
 
             End If
@@ -251,8 +255,7 @@ Public Class clsDistributions_DebtorJournal
     End Function
 
     ''' <summary>
-    ''' Loads one debtor journal and its GL distributions. On error it returns whatever was loaded,
-    ''' possibly an empty object.
+    ''' Loads one debtor journal and its GL distributions. On error it returns Nothing.
     ''' </summary>
     Private Shared Function GetDebtorJournal(lDebtorJournalID As Long, typConnection As clsConnectionVars) As cls_FMS_DebtorJournal
 
@@ -276,6 +279,8 @@ Public Class clsDistributions_DebtorJournal
             clsDebtorJournalDistribution.PopulateDistributions(GetDebtorJournal, dtlDist, typConnection)
 
         Catch ex As Exception
+
+            GetDebtorJournal = Nothing
 
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
 
