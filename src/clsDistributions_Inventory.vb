@@ -113,7 +113,7 @@ Public Class clsDistributions_Inventory
                         ' After a commit, FinaliseJournal clears lstInventoryDistributions, so
                         ' each stock record update belongs to exactly one journal.
                         boolValid = FinaliseJournal(typNewJournal, dicDistributionDetail, dteJournalDate, decJournalAmount, typConnection, lstInventoryDistributions)
-                        If boolValid Then lstPreviewJournalIDs.Add(typNewJournal.ID)
+                        If boolValid AndAlso typNewJournal.ID > 0 Then lstPreviewJournalIDs.Add(typNewJournal.ID)
                         If boolValid Then boolValid = CreateHeader(rowCurrentDistribution("DocumentType"), dteCurrentJournalDate, typNewJournal, lCurrentGLPeriodID, typConnection)
                         If Not boolValid Then Exit For
                         iCurrentDocumentType = rowCurrentDistribution("DocumentType")
@@ -148,6 +148,9 @@ Public Class clsDistributions_Inventory
                     ' A failing row stops the run. The open journal is then not finalised, so
                     ' none of its rows are written.
                     If Not boolValid Then Exit For
+                    prgProgress.Value += 1
+                    lblProgress.Text = CStr(prgProgress.Value) & " / " & CStr(dtlTable.Rows.Count)
+                    lblProgress.Refresh()
                 Next
 
             End If
@@ -162,6 +165,9 @@ Public Class clsDistributions_Inventory
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             Return False
+        Finally
+            prgProgress.Visible = False
+            lblProgress.Visible = False
         End Try
     End Function
 
@@ -303,6 +309,7 @@ Public Class clsDistributions_Inventory
                 ' Without an origin warehouse, where Val gives 0, the stock transfer entry
                 ' keeps the receiving warehouse's location found above.
                 If Val(rowDistribution("OriginWarehouseID")) > 0 Then lGLLocationID = GetGLLocationID(rowDistribution("OriginWarehouseID"), typConnection)
+                If lGLLocationID < 1 Then Return False
                 sPrimaryKey = rowDistribution("DocumentID") & "." & lGLMatrixAccountID & "." & lGLLocationID
                 If Not dicDistributionDetail.ContainsKey(sPrimaryKey) Then
                     ' Cloned from the pending entry so the document fields carry over.
@@ -665,7 +672,7 @@ Public Class clsDistributions_Inventory
 
                         ' Example: invoice 100, target 120 gives stock purchases +100 and
                         ' document type -100, then document type -20 and inventory +20. The
-                        ' receipt's stock record is updated only when the two values differ.
+                        ' receipt's stock record takes the target value in both cases.
                         If decTotalAmount <> decDistribAmount Then
                             decDistribAmount = gcmlFunction.RoundNumber(decTotalAmount - decDistribAmount)
                             decDistribAmount = decDistribAmount * -1
@@ -691,6 +698,7 @@ Public Class clsDistributions_Inventory
 
                             dtlExistingDistributionDetail = dicDistributionDetail(sPrimaryKey)
                             lGLMatrixAccountID = GetGLMatrixAccountID("INVENTORY_VALUE", typConnection)
+                            If lGLMatrixAccountID < 1 Then Return False
 
                             sPrimaryKey = rowDistribution("DocumentID") & "." & lGLMatrixAccountID & "." & lGLLocationID
                             If Not dicDistributionDetail.ContainsKey(sPrimaryKey) Then
@@ -704,9 +712,10 @@ Public Class clsDistributions_Inventory
                             dicDistributionDetail(sPrimaryKey).DistributionDetailLines.Add(New cls_FMS_DistributionDetailLine With {.Amount = decDistribAmount * -1,
                                                                                                                                   .DocumentDetailID = rowDistribution("ProductID")})
 
-                            'INVENTORY DISTRIBUTIONS
-                            AddToInventoryDistributions(rowDistribution, lstDistributions, decTotalAmount, typConnection)
                         End If
+
+                        'INVENTORY DISTRIBUTIONS
+                        AddToInventoryDistributions(rowDistribution, lstDistributions, decTotalAmount, typConnection)
                     Else
                         ' Plain receipt. The change against DistributedAmount is posted,
                         ' document type account -change and inventory +change, and the stock
@@ -851,7 +860,7 @@ Public Class clsDistributions_Inventory
                     .DocumentDate = rowDistribution("DocumentDate")
                     .GL_PeriodID = lGLPeriodID
                     .JournalHeaderID = lJournalHeaderID
-                    .DistributionDetailLines.Add(New cls_FMS_DistributionDetailLine With {.Amount = decDistribAmount,
+                    .DistributionDetailLines.Add(New cls_FMS_DistributionDetailLine With {.Amount = decDistribAmount * -1,
                                                                                            .DocumentDetailID = rowDistribution("ProductID")})
                 End With
 
@@ -868,7 +877,7 @@ Public Class clsDistributions_Inventory
 
                 dicDistributionDetail(sPrimaryKey).GL_AccountID = lGLMatrixAccountID
                 dicDistributionDetail(sPrimaryKey).Amount += decDistribAmount
-                dicDistributionDetail(sPrimaryKey).DistributionDetailLines.Add(New cls_FMS_DistributionDetailLine With {.Amount = decDistribAmount * -1,
+                dicDistributionDetail(sPrimaryKey).DistributionDetailLines.Add(New cls_FMS_DistributionDetailLine With {.Amount = decDistribAmount,
                                                                                                                       .DocumentDetailID = rowDistribution("ProductID")})
             End If
             Return boolSucess
@@ -899,11 +908,11 @@ Public Class clsDistributions_Inventory
             Dim dtlExistingDistributionDetail As cls_FMS_DistributionDetail
 
             decDistribAmount = gcmlFunction.RoundNumber(decQuantity * CDec(rowDistribution("ProductCost")) - decQuantity * CDec(rowDistribution("PrevCostPrice")))
+            ' As in the generic handler, the stock record gets the full revaluation, not
+            ' the amount left after subtracting DistributedAmount.
+            AddToInventoryDistributions(rowDistribution, lstDistributions, decDistribAmount, typConnection)
             decDistribAmount = gcmlFunction.RoundNumber(decDistribAmount - CDec(rowDistribution("DistributedAmount")))
 
-            ' Unlike the generic handler, the stock record gets the amount left after
-            ' subtracting DistributedAmount, not the full revaluation.
-            AddToInventoryDistributions(rowDistribution, lstDistributions, decDistribAmount, typConnection)
             decDistribAmount = decDistribAmount * -1
 
             lGLLocationID = GetGLLocationID(rowDistribution("WarehouseID"), typConnection)
@@ -1110,7 +1119,7 @@ Public Class clsDistributions_Inventory
     ''' <summary>
     ''' Writes the queued stock records in one transaction. When any detail amount is non-zero,
     ''' the same transaction also writes the journal header, details, lines and journal detail.
-    ''' Clears the queued records after a commit and the details once they are written.
+    ''' Clears the details once they are written and, with the queued records, after a commit.
     ''' </summary>
     Private Shared Function FinaliseJournal(typJournal As cls_FMS_JournalHeader, dicDistributionDetail As Dictionary(Of String, cls_FMS_DistributionDetail),
                                             dteJournalDate As DateTime, decJournalAmount As Decimal, typConnection As clsConnectionVars,
@@ -1158,6 +1167,7 @@ Public Class clsDistributions_Inventory
                     ' preview list and the amount update.
                     typJournal.ID = typConnection.dbcConnector.Identity
                 Else
+                    typConnection.dbcConnector.RollbackTransaction()
                     Return False
                 End If
 
@@ -1167,7 +1177,7 @@ Public Class clsDistributions_Inventory
                     typCurrentDistributionDetail.JournalHeaderID = typJournal.ID
                     sSQL = clsDistributionDetailFunction.GetSQL_Insert_FMS_DistributionDetail(typCurrentDistributionDetail, typConnection)
                     boolSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
-                    If boolSuccess = False Then Return False
+                    If boolSuccess = False Then typConnection.dbcConnector.RollbackTransaction() : Return False
                     typCurrentDistributionDetail.ID = typConnection.dbcConnector.Identity
                     ' The journal amount is the sum of the positive details, which is one side
                     ' of the balanced journal. Example: details of +50, -30 and -20 give 50.
@@ -1179,20 +1189,19 @@ Public Class clsDistributions_Inventory
                         ' Lines that produce no SQL are skipped.
                         If sSQL <> "" Then
                             boolSuccess = typConnection.dbcConnector.ExecSQL(sSQL)
-                            If boolSuccess = False Then Return False
+                            If boolSuccess = False Then typConnection.dbcConnector.RollbackTransaction() : Return False
                         End If
                     Next
 
-                    If Not boolSuccess Then Return False
+                    If Not boolSuccess Then typConnection.dbcConnector.RollbackTransaction() : Return False
                 Next
                 If boolSuccess Then dicDistributionDetail.Clear()
 
                 'finalise journal
                 Dim typGLPeriod As cls_FMS_GL_Calendar = clsGL_Calendar.GetFMS_GL_Calendar(typJournal.GL_PeriodID, typConnection)
                 ' dteJournalDate keeps the document's time of day. Any date outside the period
-                ' moves to PeriodStartDate. That includes a time late on the last day when
-                ' PeriodEndDate holds midnight.
-                If dteJournalDate < typGLPeriod.PeriodStartDate Or dteJournalDate > typGLPeriod.PeriodEndDate Then dteJournalDate = typGLPeriod.PeriodStartDate
+                ' moves to PeriodStartDate. The last day counts in full, whatever the time.
+                If dteJournalDate < typGLPeriod.PeriodStartDate Or dteJournalDate.Date > typGLPeriod.PeriodEndDate Then dteJournalDate = typGLPeriod.PeriodStartDate
                 ' Runs only after every distribution detail and line has been inserted in this
                 ' transaction.
                 sSQL = clsJournalDetail.GetSQL_SaveJournalDetailFromDistribution(typJournal.ID, typConnection)
@@ -1207,6 +1216,7 @@ Public Class clsDistributions_Inventory
 
             If boolSuccess Then boolSuccess = typConnection.dbcConnector.CommitTransaction()
             If boolSuccess Then lstDistributions.Clear()
+            If boolSuccess Then dicDistributionDetail.Clear()
 
             ' An error is shown only when the connector holds one; otherwise the rollback
             ' happens without a message.
