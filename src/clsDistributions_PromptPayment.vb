@@ -158,7 +158,7 @@ Public Class clsDistributions_PromptPayment
                         Next
                         'set as distributed
                         sSQL = "UPDATE FMS_PromptPayment SET DistributedFlag = " & clsPromptPayment.ePromptPaymentDistFlags.Distributed & " WHERE ID = " & CStr(lPromptPayID)
-                        didTrans = typConnection.dbcConnector.ExecTransaction(sSQL)
+                        If didTrans Then didTrans = typConnection.dbcConnector.ExecTransaction(sSQL)
 
                         If Not didTrans Then
                             Exit For
@@ -230,6 +230,7 @@ Public Class clsDistributions_PromptPayment
             End If
 
         Catch ex As Exception
+            didTrans = False
             typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, ex)
             typConnection.dbcConnector.RollbackTransaction()
         End Try
@@ -254,6 +255,7 @@ Public Class clsDistributions_PromptPayment
 			If didTrans = True Then
 				didTrans = typConnection.dbcConnector.ExecTransaction(sSQL)
 
+				If didTrans = True Then
 				For iCount = 0 To dtvPayments.Count - 1
 					typPayment = clsPromptPayment.GetFMS_PromptPayment(CLng(dtvPayments(iCount)("ID").ToString), typConnection)
 
@@ -278,6 +280,7 @@ Public Class clsDistributions_PromptPayment
 						Exit For
 					End If
 				Next iCount
+				End If
 
 			End If  'If didTrans = True Then
 
@@ -670,6 +673,7 @@ Public Class clsDistributions_PromptPayment
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, ex)
+            ReDim aarDetails(-1)
         End Try
 
         Return aarDetails
