@@ -102,14 +102,14 @@ Public Class clsDocumentAgeing
             End If
 
             'Due date based on invoice/payment date + terms - "Trading Terms"
-            'January documents whose terms run past February are limited to the number of days in February
+            'January documents whose terms run past February are limited to the last day of February
             If dteDate.Month = 1 And iTerms <= 30 Then
                 ' Example: 31 Jan 2023 plus 30 days lands on 1 Mar, so terms drop to 28 and
                 ' the due date becomes 28 Feb. The cap runs before the Select, so method 3
                 ' also adds the capped terms.
                 If dteDate.AddDays(iTerms).Month = 3 Then
                     Dim iMaxInvoiceDays As Integer
-                    iMaxInvoiceDays = Date.DaysInMonth(dteDate.Year, 2)
+                    iMaxInvoiceDays = New Date(dteDate.Year, 2, Date.DaysInMonth(dteDate.Year, 2)).Subtract(dteDate.Date).Days
                     iTerms = Math.Min(iTerms, iMaxInvoiceDays)
                 End If
             End If
