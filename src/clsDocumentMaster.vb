@@ -57,6 +57,8 @@ Public Class clsDocumentMaster
 
             'Execute.
             bResult = typConnection.dbcConnector.ExecSQL(sSQL)
+            '-- The builder returns a logging call when it fails, so no row was updated.
+            If sSQL.StartsWith("EXEC LogCriticalError ", StringComparison.Ordinal) Then Return False
 
             'Check for a DB Error.
             If bResult = False Then
@@ -82,6 +84,8 @@ Public Class clsDocumentMaster
 
             'Execute.
             bResult = typConnection.dbcConnector.ExecSQL(sSQL)
+            '-- The builder returns a logging call when it fails, so no row was inserted.
+            If sSQL.StartsWith("EXEC LogCriticalError ", StringComparison.Ordinal) Then Return False
 
             'Check for a DB Error.
             If bResult = False Then
