@@ -50,6 +50,7 @@ Public Class clsDocumentReferenceType
 
       ' This must run before the lookups below, because they all filter dtvDocRefType.
       LoadData(typConnection)
+      If dtvDocRefType Is Nothing Then Exit Sub
       ' Val turns the returned ID text into a number, so "123" becomes 123 and the empty string
       ' from a failed lookup becomes 0.
       lDebtorInvoice = Val(GetDocumentRefType(eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.ID, typConnection))
@@ -90,8 +91,8 @@ Public Class clsDocumentReferenceType
 
   Private Sub LoadData(typConnection As clsConnectionVars)
     Try
-      ' If this fails, dtvDocRefType stays Nothing. Every later lookup then fails inside its own
-      ' handler, reports the error, and returns "".
+      ' If this fails, dtvDocRefType stays Nothing. The constructor then skips its lookups, and any
+      ' later lookup fails inside its own handler, reports the error, and returns "".
       dtvDocRefType = typConnection.prmParameters.GetParamDataView("DOCUMENT_REF_TYPE", True, False)
     Catch ex As Exception
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
