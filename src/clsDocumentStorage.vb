@@ -140,10 +140,9 @@ Public Class clsDocumentStorage
             End If
 
             If bPromptPrintsettings Then
-                ' Cancelling leaves to the final Return True without printing, and the flag
-                ' stays set.
+                ' Cancelling returns False without printing, and the flag stays set.
                 If (pssSettings.ShowPrintDialog(pstPrinterSetting) = DialogResult.OK) = False Then
-                    Exit Try
+                    Return False
                 End If
                 bPromptPrintsettings = False
             End If
