@@ -500,7 +500,7 @@ Public Class clsDocumentTemplate
 
         Try
             ' Returns False when the lookup throws.
-            Return clsCommonFunctions.GetDetail(lID, sCode, sDescription, eSearch, "Document_Template", "TxnNo", "TxnNo", False, "", chlHandler, "")
+            Return clsCommonFunctions.GetDetail(lID, sCode, sDescription, eSearch, "DocumentTemplate", "Template_Code", "Template_Name", False, "", chlHandler, "")
         Catch ex As Exception
             Call chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -922,7 +922,7 @@ Public Class clsDocumentTemplate
                 .Filename = sFileName
 
                 If .DirectoryFullPath.Trim = "" Then
-                    Call typConnection.chlHandler.MLMsg_Handler("clsDocumentTemplate_1", MsgBoxStyle.Critical, eDirectoryType.DocumentMaster.ToString)
+                    Call typConnection.chlHandler.MLMsg_Handler("clsDocumentTemplate_1", MsgBoxStyle.Critical, eDirectoryPathType.ToString)
                     Return bResult
                 End If
 
