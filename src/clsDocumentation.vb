@@ -67,6 +67,10 @@ Public Class clsDocumentation
         Try
             Dim sSQL As String = ""
             sSQL = GetSQL_Update_Documentation(typDocumentation, typConnection)
+            If sSQL.StartsWith("EXEC LogCriticalError") Then
+                typConnection.dbcConnector.ExecSQL(sSQL)
+                Exit Function
+            End If
             UpdateDocumentation = typConnection.dbcConnector.ExecSQL(sSQL)
             If Not UpdateDocumentation Then typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
         Catch ex As Exception
@@ -78,6 +82,10 @@ Public Class clsDocumentation
         Try
             Dim sSQL As String = ""
             sSQL = GetSQL_Insert_Documentation(typDocumentation, typConnection)
+            If sSQL.StartsWith("EXEC LogCriticalError") Then
+                typConnection.dbcConnector.ExecSQL(sSQL)
+                Exit Function
+            End If
             InsertDocumentation = typConnection.dbcConnector.ExecSQL(sSQL)
             If InsertDocumentation Then
                 ' The new ID is read from the connector straight after the insert, before any
@@ -128,8 +136,8 @@ Public Class clsDocumentation
                 GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & typConnection.dbcConnector.Str2SQL(.Notes)
                 GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & typConnection.dbcConnector.Str2SQL(.Documentation)
                 GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & .ModuleID
-                GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & .VersionStart
-                GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & .VersionEnd
+                GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & .VersionStart.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & .VersionEnd.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & .Status
                 GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & .EnteredByID
                 GetSQL_Insert_Documentation = GetSQL_Insert_Documentation & ", " & typConnection.dbcConnector.Date2SQL(.EnteredDate)
@@ -160,8 +168,8 @@ Public Class clsDocumentation
                 GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes)
                 GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [Documentation] = " & typConnection.dbcConnector.Str2SQL(.Documentation)
                 GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [ModuleID] = " & .ModuleID
-                GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [VersionStart] = " & .VersionStart
-                GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [VersionEnd] = " & .VersionEnd
+                GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [VersionStart] = " & .VersionStart.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [VersionEnd] = " & .VersionEnd.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [Status] = " & .Status
                 GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [EnteredByID] = " & .EnteredByID
                 GetSQL_Update_Documentation = GetSQL_Update_Documentation & ", [EnteredDate] = " & typConnection.dbcConnector.Date2SQL(.EnteredDate)
