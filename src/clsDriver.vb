@@ -185,6 +185,7 @@ Public Class clsDriver
                     bResult = True
                 Else
                     ' has been an error
+                    bResult = False
                 End If
 
             End If
@@ -284,13 +285,16 @@ Public Class clsDriver
                     bResult = True
                 Else
                     ' has been an error
+                    bResult = False
                 End If
 
             End If
 
             ' Insert the record.
-            sSQL = GetSQL_Insert_TMS_Driver(typDriver, typConnection)
-            bResult = typConnection.dbcConnector.ExecTransaction(sSQL)
+            If bResult = True Then
+                sSQL = GetSQL_Insert_TMS_Driver(typDriver, typConnection)
+                bResult = typConnection.dbcConnector.ExecTransaction(sSQL)
+            End If
 
             ' The identity is read straight after the insert and before the document and GPS
             ' saves. Those saves receive the driver object, which needs its new ID at that point.
@@ -857,8 +861,14 @@ Public Class clsDriver
                 If ._OrigGPSDriverID <> .GPSDriverID Or ._OrigGPSPinCode <> .GPSPinCode Then
                     sSQL &= ", [GPSLastUpdated] = GetDate()"
                 End If
-                sSQL &= ", [Surname] = " & typConnection.dbcConnector.Str2SQL(.Surname)
-                sSQL &= ", [FirstName] = " & typConnection.dbcConnector.Str2SQL(.FirstName)
+                ' The names are read through the translation join, so they are written back only
+                ' when they differ from the values loaded in Populate_TMS_Driver.
+                If ._OrigSurname <> .Surname Then
+                    sSQL &= ", [Surname] = " & typConnection.dbcConnector.Str2SQL(.Surname)
+                End If
+                If ._OrigFirstName <> .FirstName Then
+                    sSQL &= ", [FirstName] = " & typConnection.dbcConnector.Str2SQL(.FirstName)
+                End If
                 sSQL &= ", [SubcontractorID] = " & .SubcontractorID
                 sSQL &= ", [HourlyRate] = " & .HourlyRate
                 sSQL &= ", [LoginQuSetID] = " & .LoginQuSetID
