@@ -277,7 +277,13 @@ Public Class clsDriverPaymt
 
             sSQL = GetSQL_CancelDriverPaymtByID(lDriverPaymtID, typConnection)
 
-            CancelDriverPaymt = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+            ' When the builder fails it returns a logging call: that call runs, but the payment is
+            ' not cancelled.
+            If sSQL.StartsWith("EXEC LogCriticalError", StringComparison.Ordinal) Then
+                clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+            Else
+                CancelDriverPaymt = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+            End If
 
         Catch excError As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, excError, MsgBoxStyle.Critical)
