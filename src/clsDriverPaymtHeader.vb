@@ -148,7 +148,10 @@ Public Class clsDriverPaymtHeader
             Dim sSQL As String = ""
 
             sSQL = GetSQL_Insert_DriverPaymtHeader(typDriverPaymtHeader, typConnection)
-            If typConnection.dbcConnector.ExecSQL(sSQL) Then
+            If sSQL.StartsWith("EXEC LogCriticalError", StringComparison.Ordinal) Then
+                ' The statement could not be built, so only the logging call runs and no row is inserted.
+                typConnection.dbcConnector.ExecSQL(sSQL)
+            ElseIf typConnection.dbcConnector.ExecSQL(sSQL) Then
                 InsertDriverPaymtHeader = True
             Else
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name,
