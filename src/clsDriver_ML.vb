@@ -91,7 +91,7 @@ Public Class clsDriver_ML
         Try
             mySQL = " DELETE [TMS_Driver_ML] "
             mySQL += " WHERE "
-            mySQL += " [ID] = " & typTMS_Driver_ML.ID
+            mySQL += " [DriverID] = " & typTMS_Driver_ML.ID
         Catch ex As Exception
             mySQL = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod().Name & "'"
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
