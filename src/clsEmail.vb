@@ -235,11 +235,17 @@ Public Class clsEmail
                                 For i = 0 To .Tables(0).Rows.Count - 1
                                     With .Tables(0).Rows(i)
                                         ReDim Preserve typEmail(i)
-                                        typEmail(i) = Populate_Email(typConnection, dstData, i)
-
-                                        If .Item("EmailTypeCode").ToString = "" And _
-                                           .Item("EmailAddress").ToString = "" Then
+                                        If .RowState = DataRowState.Deleted Then
+                                            typEmail(i) = New cls_Email
+                                            typEmail(i).ID = CLng(.Item("ID", DataRowVersion.Original))
                                             typEmail(i)._IsDeleted = True
+                                        Else
+                                            typEmail(i) = Populate_Email(typConnection, dstData, i)
+
+                                            If .Item("EmailTypeCode").ToString = "" And _
+                                               .Item("EmailAddress").ToString = "" Then
+                                                typEmail(i)._IsDeleted = True
+                                            End If
                                         End If
                                     End With
                                 Next
@@ -482,6 +488,7 @@ Public Class clsEmail
             With .Tables.Item(0).Columns
                 .Add(New DataColumn("ID", GetType(Long)))
                 .Add(New DataColumn("EmailTypeID", GetType(Long)))
+                .Add(New DataColumn("EmailTypeCode", GetType(String)))
                 .Add(New DataColumn("ReferenceID", GetType(Long)))
                 .Add(New DataColumn("ReferenceType", GetType(Long)))
                 .Add(New DataColumn("EmailAddress", GetType(String)))
