@@ -109,6 +109,9 @@ Public Class clsEmailLogLineAddress
             strSQL = ""
             strSQL = "DELETE FROM EmailLogLineAddress WHERE EmailLogLineID = " & typEmailLogLine.ID
             bSucceeded = typConnection.dbcConnector.ExecTransaction(strSQL)
+            If bSucceeded = False Then
+                Return False
+            End If
 
             For Each typEmailLogLineAddress As cls_EmailLogLineAddress In typEmailLogLine.Addresses
                 ' Overwrites whatever EmailLogLineID the address carried, so every inserted row
@@ -136,7 +139,7 @@ Public Class clsEmailLogLineAddress
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
-        Return bSucceeded
+        Return False
     End Function
 
 #End Region
