@@ -830,8 +830,9 @@ Public Class clsEmailLogLines : Implements IDisposable
                     Exit For
                 End If
             Next
-            ' Rollback runs only when the commit reports failure.
-            bReturn = typConnection.dbcConnector.CommitTransaction
+            ' Commit runs only when every line succeeded. Rollback runs when a line failed or the
+            ' commit reports failure.
+            If bReturn Then bReturn = typConnection.dbcConnector.CommitTransaction
             If bReturn = False Then
                 typConnection.dbcConnector.RollbackTransaction()
                 If typConnection.dbcConnector.GetErrorException IsNot Nothing Then
