@@ -90,7 +90,7 @@ Public Class clsEmailLogLinesAttachment
                 GetSQL_Insert_EmailLogLinesAttachment &= " ( "
                 GetSQL_Insert_EmailLogLinesAttachment &= "  " & .EmaiLlogLinesID
                 GetSQL_Insert_EmailLogLinesAttachment &= ", " & typConnection.dbcConnector.Str2SQL(.FileName)
-                GetSQL_Insert_EmailLogLinesAttachment &= ", " & .FileSzie
+                GetSQL_Insert_EmailLogLinesAttachment &= ", " & .FileSzie.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' This is the parameter name, not the data. The caller binds the bytes under this
                 ' same name.
                 GetSQL_Insert_EmailLogLinesAttachment &= ", " & ._Attachment_VarName
@@ -212,11 +212,13 @@ Public Class clsEmailLogLinesAttachment
 
             Dim sourceStream As FileStream
             sourceStream = New FileStream(sFileName, FileMode.Open)
-            Dim reader As New BinaryReader(sourceStream)
-            Dim contentAsByteArray As Byte() = reader.ReadBytes(CInt(sourceStream.Length))
-            reader.Close()
-            sourceStream.Close()
-            GetFileContent = contentAsByteArray
+            Using sourceStream
+                Dim reader As New BinaryReader(sourceStream)
+                Dim contentAsByteArray As Byte() = reader.ReadBytes(CInt(sourceStream.Length))
+                reader.Close()
+                sourceStream.Close()
+                GetFileContent = contentAsByteArray
+            End Using
 
 
         Catch ex As Exception
@@ -232,12 +234,13 @@ Public Class clsEmailLogLinesAttachment
     Public Shared Function SaveToLocalDisk(ByVal sOutputPathFile As String, ByVal bytFileContent As Byte(), ByVal typConnection As clsConnectionVars) As Boolean
         SaveToLocalDisk = False
         Try
-            Dim sourceStream As New FileStream(sOutputPathFile, FileMode.Create)
-            Dim reader As New BinaryWriter(sourceStream)
-            reader.Write(bytFileContent)
-            reader.Close()
-            sourceStream.Close()
-            sourceStream.Dispose()
+            Using sourceStream As New FileStream(sOutputPathFile, FileMode.Create)
+                Dim reader As New BinaryWriter(sourceStream)
+                reader.Write(bytFileContent)
+                reader.Close()
+                sourceStream.Close()
+                sourceStream.Dispose()
+            End Using
             SaveToLocalDisk = True
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
