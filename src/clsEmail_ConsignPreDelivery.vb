@@ -48,15 +48,13 @@ Public Class clsEmail_ConsignPreDelivery
             ' no receivers.
             typEmailLogLines = GetEmailLogLines(typCNPreDel, typEmailReceivers, typEmailTemplate, typEmailLogLine, typConnection)
 
-            bReturn = clsEmailLogLines.SaveOrUpdateEmailLogLines(typEmailLogLines, typConnection)
+            bReturn = clsEmailLogLines.SaveOrUpdateEmailLogLines(typEmailLogLines, typConnection) AndAlso typEmailLogLines.Count > 0
 
             typEmailReceivers.Clear()
             typEmailLogLines.Clear()
 
             System.GC.Collect()
             System.GC.Collect()
-
-            bReturn = True
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, vbCritical)
@@ -126,7 +124,7 @@ Public Class clsEmail_ConsignPreDelivery
                 ' recipient is stored with an empty address.
                 If typEmail.EmailAddress.Trim = "" Then
                     'message "Unwanted" Email account found for Emailtemplate TypCNPreDelivery.ID, emailaccount omitted
-                    typConnection.chlHandler.MLMsg_Handler("EmailTemplate_44", CType(typCNPreDeliv.ID, MsgBoxStyle), New String() {typEmail.EmailAddress})
+                    typConnection.chlHandler.MLMsg_Handler("EmailTemplate_44", MsgBoxStyle.Exclamation, New String() {typEmail.EmailAddress})
                     Continue For
                 End If
                 ' All addresses go onto the same log line.
