@@ -260,6 +260,7 @@ Public Class clsEmail_Consignment
           Case EnumConsignmentEmailType.ForDebtor
             Dim typICSReport As clsICSForms = Nothing
             typICSReport = New clsICSForms(typConnection, enumICSFormsReportItem.Consignment)
+            Try
             typICSReport.Criteria.Item("ConsignmentID") = .RefID
             typICSReport.SetLegacyArguments(.RefID)
             typICSReport.ReportDestination = enumICSFormsOutputDestination.SaveToPDF
@@ -267,7 +268,9 @@ Public Class clsEmail_Consignment
             ' separator.
             typICSReport.ReportFilename = sOutputFolder & sDocumentFileName
             typICSReport.Print()
+            Finally
             typICSReport.Dispose()
+            End Try
             ' This report returns no result, so success is assumed once Print returns without an
             ' exception.
             blnResult = True
