@@ -49,8 +49,8 @@ Public Class clsEmail_CustomerOrderImportExceptions
             ' Recipients are a semicolon-separated config value; "a@x;b@y;" splits into three
             ' entries, the last one empty, which GetEmailLogLines skips.
             sRecipients = typTaskSchedule.GetConfigValue("CO_IMPEXCEP_RECIPIENTS")
-            ' An empty or whitespace-only list returns False and queues nothing.
-            If sRecipients.Trim = "" Then Exit Function
+            ' A list of only blanks and separators returns False and queues nothing.
+            If sRecipients.Replace(";", "").Trim = "" Then Exit Function
 
             typRecipients = New List(Of String)(sRecipients.Split(";"c))
 
@@ -79,7 +79,7 @@ Public Class clsEmail_CustomerOrderImportExceptions
         Dim typEmailLogLines As New List(Of cls_EmailLogLines)
 
         Try
-            If typRecipients.Count = 0 Then Return typEmailLogLines
+            If typRecipients.TrueForAll(Function(s) s.Trim = "") Then Return typEmailLogLines
 
 
             Dim sAttachmentType As String = ""
@@ -284,6 +284,8 @@ Public Class clsEmail_CustomerOrderImportExceptions
             vw.RefreshData()
 
             BuildExportDocument = BuildExportXtraGrid(typConnection, grd, eAttachmentType, strStream)
+            grd.Dispose()
+            vw.Dispose()
 
             If BuildExportDocument Then
                 sAttachmentName = sAttachmentName.Trim & sExt
