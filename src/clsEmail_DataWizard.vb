@@ -59,7 +59,7 @@ Public Class clsEmail_DataWizard
             System.GC.Collect()
             GC.Collect()
 
-            Return True
+            Return CreateEmail
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
