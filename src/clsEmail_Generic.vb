@@ -129,6 +129,7 @@ Public Class clsEmail_Generic
             sReportName += ".pdf"
           End If
           Dim typICSForm As New clsICSForms(typConnection, eICSFormsReportItem)
+          Try
           typICSForm.Criteria(sCriteriaField) = typEmailLogLines.RefID
           ' The output path is joined directly to the name, so a non-empty path must end with a
           ' separator. For example, "Out\" and "Invoice.pdf" give "Out\Invoice.pdf".
@@ -150,7 +151,9 @@ Public Class clsEmail_Generic
           Dim typAttachment As Attachment = New Attachment(msAttachment, objContentType)
           lstMailAttachments.Add(typAttachment)
 
-          typICSForm.Dispose()
+          Finally
+            typICSForm.Dispose()
+          End Try
         End If 'If eICSFormsReportItem <> 0 Then
       End If 'clsParamVar.GetFlag
     Catch ex As Exception
