@@ -219,11 +219,14 @@ FinishOff:
                 ' non-Nothing msPDF is what selects the stream attachment below.
                 Case eInvoiceRunType.SalesOrder
                     Dim typSalesOrderPrint As New clsSalesOrderPrint
-                    msPDF = typSalesOrderPrint.PrintInvoicePDF(lInvoiceID, "", "", typConnection)
-                    If Not msPDF Is Nothing Then
-                        bCreated = True
-                    End If
-                    typSalesOrderPrint.Dispose()
+                    Try
+                        msPDF = typSalesOrderPrint.PrintInvoicePDF(lInvoiceID, "", "", typConnection)
+                        If Not msPDF Is Nothing Then
+                            bCreated = True
+                        End If
+                    Finally
+                        typSalesOrderPrint.Dispose()
+                    End Try
 
                 Case eInvoiceRunType.WMS_Invoice
                     Dim lPrintFormID As Long = 0
@@ -278,6 +281,7 @@ FinishOff:
             Dim typICSFormsMSWord As clsICSForms
 
             typICSFormsMSWord = New clsICSForms(typConnection, eReportItem, enumICSFormsOutputDestination.SaveToPDF, lPrintFormID)
+            Try
 
             typICSFormsMSWord.Criteria("InvoiceID") = lInvoiceID
             typICSFormsMSWord.ReportDestination = enumICSFormsOutputDestination.SaveToPDF
@@ -288,7 +292,9 @@ FinishOff:
 
             'Do the report
             bReturn = typICSFormsMSWord.Print
-            typICSFormsMSWord.Dispose()
+            Finally
+                typICSFormsMSWord.Dispose()
+            End Try
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
