@@ -69,9 +69,9 @@ Public Class clsEmail_StockOrder : Implements IDisposable
 
             typEmailLogLine.StatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, CType(6, ReturnTypes))
             typEmailLogLine.GroupStatusID = clsEmailLogLineStatusVar.GetValue(EnumEmailLogDetailStatus.Pending, typConnection, CType(6, ReturnTypes))
-            ' TextField1 carries the template file name; GetMailAttachment uses it as the PDF
+            ' TextField1 carries the file name built from the template; GetMailAttachment uses it as the PDF
             ' name.
-            typEmailLogLine.TextField1 = typEmailTemplate.Filename
+            typEmailLogLine.TextField1 = CStr(GetFilename(typStockOrder, typEmailTemplate, typConnection))
             typEmailLogLine.SendAsOneEmail = typEmailTemplate.SendAsOneEmail
 
 
