@@ -125,7 +125,9 @@ Public Class clsEmployee
          End If
 
       Catch ex As Exception
+         typConnection.dbcConnector.RollbackTransaction()
          typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+         bOK = False
       End Try
 
       Return bOK
