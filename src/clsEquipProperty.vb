@@ -332,10 +332,10 @@ Public Class clsEquipProperty
                 typEquip._Properties.EnteredByID = typConnection.chlHandler.UserID
                 typEquip._Properties.EnteredDate = Now()
                 bResult = InsertFML_EquipProperty(typEquip._Properties, typConnection)
-                ' Identity() is called even when the insert failed; the lines are then skipped
-                ' because bResult is False. The ID must be set before the lines are saved, since
-                ' each line is stamped with it.
-                typEquip._Properties.ID = typConnection.dbcConnector.Identity()
+                ' Identity() is called only when the insert succeeded; otherwise the lines are
+                ' skipped because bResult is False. The ID must be set before the lines are saved,
+                ' since each line is stamped with it.
+                If bResult Then typEquip._Properties.ID = typConnection.dbcConnector.Identity()
 
             End If
 
