@@ -279,32 +279,37 @@ Public Class clsEquipPropertyLine
                                                typConnection As clsConnectionVars) As Boolean
         ' Replaces the stored lines with the list: all existing rows of the set are deleted, then
         ' every line is inserted anew. Lines removed from the list disappear, and an empty list
-        ' leaves the set with no lines and returns the delete's result.
+        ' leaves the set with no lines.
         Try
             Dim sSQL As String = "", bResult As Boolean = False
 
+            ' The delete and all inserts run in one transaction: if any of them fails, everything
+            ' is rolled back and the stored lines are left as they were.
+            typConnection.dbcConnector.BeginTransaction()
+
             'Delete ALL lines
             sSQL = GetSQL_Delete_FML_EquipPropertyLine(typEquipProperty.ID, typConnection)
-            ' If the delete fails, nothing has been inserted yet and the stored lines are left as
-            ' they were.
-            bResult = typConnection.dbcConnector.ExecSQL(sSQL)
-            If Not bResult Then Return False
+            bResult = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             For iLine As Integer = 0 To typEquipProperty.Lines.Count - 1
+                If Not bResult Then Exit For
                 ' Each line is tied to the parent's ID here, so the parent's ID must be set before
                 ' this is called.
                 typEquipProperty.Lines(iLine).EquipPropertyID = typEquipProperty.ID
                 sSQL = GetSQL_Insert_FML_EquipPropertyLine(typEquipProperty.Lines(iLine), typConnection)
-                bResult = typConnection.dbcConnector.ExecSQL(sSQL)
-                ' On a failed insert the loop stops: earlier lines stay inserted, later ones are
-                ' not written, and the old lines are already gone.
-                If Not bResult Then Exit For
+                bResult = typConnection.dbcConnector.ExecTransaction(sSQL)
             Next
+
+            If bResult Then
+                bResult = typConnection.dbcConnector.CommitTransaction()
+            Else
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
 
             Return bResult
 
         Catch ex As Exception
-            ' An exception part way through leaves the same partial state as a failed insert.
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, vbCritical)
             Return False
         End Try
