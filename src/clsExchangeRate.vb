@@ -143,8 +143,7 @@ Public Class clsExchangeRate
     ''' <summary>
     ''' Rewrites the row or rows matching CurrencyID and EffectiveDateTime, not ID. CurrencyID is
     ''' set to the value it is matched on, so it never changes here. EnteredByID and DateEntered are
-    ''' left as stored. LastUserID comes from the object, whereas the insert takes it from
-    ''' chlHandler.UserID.
+    ''' left as stored. LastUserID comes from chlHandler.UserID, as in the insert.
     ''' </summary>
     Public Shared Function GetSQL_Update_FMS_ExchangeRate(ByVal typFMS_ExchangeRate As cls_FMS_ExchangeRate, ByVal typConnection As clsConnectionVars) As String
         Dim strReturnSQL As String = ""
@@ -158,7 +157,7 @@ Public Class clsExchangeRate
                 strReturnSQL &= "  [CurrencyID] = " & .CurrencyID
                 strReturnSQL &= ", [ExchangeRate] = " & .ExchangeRate
                 strReturnSQL &= ", [EffectiveDateTime] = " & typConnection.dbcConnector.Date2SQL(.EffectiveDateTime)
-                strReturnSQL &= ", [LastUserID] = " & .LastUserID
+                strReturnSQL &= ", [LastUserID] = " & typConnection.chlHandler.UserID
                 strReturnSQL &= ", [LastUpdated] = getdate() "
                 strReturnSQL &= ", [Active] = " & .Active
 
