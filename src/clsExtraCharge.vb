@@ -734,8 +734,8 @@ Public Class clsExtraCharge
                 sSQL += " WHERE [ID] = " & lID
             Else
                 ' For the other search types, the search returns False without querying when
-                ' sCode, sSearch1 and sSearch2 are all empty.
-                If sCode = "" And sSearch1 = "" And sSearch2 = "" Then Return False
+                ' sCode, sDescription, sSearch1 and sSearch2 are all empty.
+                If sCode = "" And sDescription = "" And sSearch1 = "" And sSearch2 = "" Then Return False
                 sSQL += " WHERE "
                 Select Case eSearch
                     Case eSearchField.Code
