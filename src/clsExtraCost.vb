@@ -198,6 +198,7 @@ Public Class clsExtraCost
 				sReturn &= "  [GLAccountID] = " & .GLAccountID
 				sReturn &= ", [LastUpdated] = getdate() "
 				sReturn &= ", [LastUpdatedUserID] = " & .LastUpdatedUserID
+				sReturn &= ", [NonEditable] = " & .NonEditable
 				sReturn &= ", [Active] = " & .Active
 				sReturn &= ", [DefaultUOMID] = " & .DefaultUOMID
 				sReturn &= ", [PricingCodeID] = " & .PricingCodeID
