@@ -249,10 +249,12 @@ Public Class clsFMLStockRequired
                             If _bReduceSOHbyGraded Then
                                 typWH.SOHQty -= decGRDQty
                             End If
+                            _dicProdWH.Add(.ProductID, typWH)
                         End If
 
                         'get wastage
                         dtvWastage.RowFilter = "FormulaLineID = " & .ID & " AND FinishedProductID = " & lProductID
+                        decTargetAmount = 0
                         ' The target amount comes from the first wastage row. When there is only
                         ' one row, it is used only for lines that are not packaging or pre-pack.
                         If dtvWastage.Count > 1 Then
@@ -270,7 +272,7 @@ Public Class clsFMLStockRequired
                             ' Packaging uses the unscaled requested quantity, because it goes with
                             ' the finished units rather than the formula batch size.
                             decLineQty = .Quantity * clsUnitOfMeasure.GetStockOnHandUOMQty(lConvertUOMID, decQtyRequired, typConnection)
-                        ElseIf blnConvertToDeclaredAmount Then
+                        ElseIf blnConvertToDeclaredAmount AndAlso decTargetAmount > 0 Then
                             ' For example, target 510, declared 500, base 10 and scale 0.1 give
                             ' 510 / 500 * 10 * 0.1 = 1.02 in formula units.
                             decLineQty = decTargetAmount / CDec(typAltUOM.DeclaredWeight) * decFullFinProdQty * decScale
@@ -351,7 +353,7 @@ Public Class clsFMLStockRequired
                             If _bIncludeWIPInCalc AndAlso typWH.WIPQty > 0 Then
                                 ' WIP is used before stock on hand. For example, need 5 with WIP 3
                                 ' leaves WIP at 0 and takes the remaining 2 from stock on hand.
-                                decSOH = CDec(typWH.WIPQty)
+                                decSOH = Math.Min(CDec(typWH.WIPQty), decLineQty)
                                 typWH.WIPQty -= decLineQty
                                 If typWH.WIPQty < 0 Then
                                     typWH.WIPQty = 0
