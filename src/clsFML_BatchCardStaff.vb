@@ -483,12 +483,12 @@ Public Class clsFML_BatchCardStaff
                     '...and save the data - reconcilation will need to run to amend related batch postings and set HRS on related timecards
                     '(this allows records with postings associated to them to be deleted before the posting is deleted).
                     clsTimeCard.SaveMFG_TimeCards(lstDatabaseTimeCards, typConnection, False)
+                    dtvView.Delete(iIndex)
+                    ' AcceptChanges drops the deleted row and marks every other row in the whole
+                    ' DataSet as unchanged, so pending edits elsewhere in it no longer show as
+                    ' changes.
+                    dtvView.Table.DataSet.AcceptChanges()
                 End If
-                dtvView.Delete(iIndex)
-                ' AcceptChanges drops the deleted row and marks every other row in the whole
-                ' DataSet as unchanged, so pending edits elsewhere in it no longer show as
-                ' changes.
-                dtvView.Table.DataSet.AcceptChanges()
             Else
                 dtvView.Delete(iIndex)   'remove added row - was never in the database to begin with
                 dtvView.Table.DataSet.AcceptChanges()
@@ -510,6 +510,7 @@ Public Class clsFML_BatchCardStaff
     ''' sDateProblemField and iProblemRow.
     ''' </summary>
     Public Shared Function SaveWorkCentreStaffDataView(dtvView As DataView, dtShiftReportingDate As Date, lWorkCentreID As Long, typShift As cls_Shift, typConnection As clsConnectionVars, Optional ByRef sDateProblemField As String = "", Optional ByRef iProblemRow As Integer = 0) As Boolean
+        Dim bInTransaction As Boolean = False
 
         Try
             Dim typFML_BatchCardStaffEmployee As New cls_FML_BatchCardStaffEmployee
@@ -585,6 +586,7 @@ Public Class clsFML_BatchCardStaff
                 Exit Try
             End If
 
+            bInTransaction = True
             'if we get to here then all records are OK and changes have been made
             If SaveWorkCentreStaffDataView Then
                 'start with the batch cards since the FK for the cards is on the batch card ID
@@ -612,6 +614,7 @@ Public Class clsFML_BatchCardStaff
                             ' statement runs on the connection, or the employee row would point at
                             ' the wrong header.
                             typFML_BatchCardStaffEmployee.BatchCardStaffID = typConnection.dbcConnector.Identity
+                            typFML_BatchCardStaff.ID = typFML_BatchCardStaffEmployee.BatchCardStaffID
                         Else
                             SaveWorkCentreStaffDataView = clsFML_BatchCardStaff.UpdateFML_BatchCardStaff(typFML_BatchCardStaff, typConnection)
                             typFML_BatchCardStaffEmployee.BatchCardStaffID = typFML_BatchCardStaff.ID
@@ -656,6 +659,7 @@ Public Class clsFML_BatchCardStaff
                 'all changes combined fail - abort to purge original changes
                 typConnection.dbcConnector.RollbackTransaction()
             End If
+            bInTransaction = False
 
             'must check for a database exception - was there a database violation ??
             If typConnection.dbcConnector.GetErrorException IsNot Nothing Then
@@ -675,8 +679,11 @@ Public Class clsFML_BatchCardStaff
             sSQL += " FROM FML_BatchCardStaff "
             sSQL += " LEFT JOIN FML_BatchCardStaffEmployee EMP ON FML_BatchCardStaff.ID = EMP.BatchCardStaffID "
             sSQL += " WHERE EMP.ID IS NULL "
-            SaveWorkCentreStaffDataView = typConnection.dbcConnector.ExecSQL(sSQL)
+            SaveWorkCentreStaffDataView = typConnection.dbcConnector.ExecSQL(sSQL) And SaveWorkCentreStaffDataView
         Catch ex As Exception
+            If bInTransaction Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
 
         End Try
@@ -696,6 +703,7 @@ Public Class clsFML_BatchCardStaff
         '
         ' Return: Boolean indicating success or failure
         '---------------------------------------------------------------------------
+        Dim bInTransaction As Boolean = False
         Try
             Dim typFML_BatchCardStaffEmployee As New cls_FML_BatchCardStaffEmployee
             Dim typFML_BatchCardStaff As New cls_FML_BatchCardStaff
@@ -754,6 +762,7 @@ Public Class clsFML_BatchCardStaff
                 Exit Try
             End If
 
+            bInTransaction = True
             'if we get to here then all records are OK and changes have been made
             Dim lstWorkCentresNeedingReconciliation As New List(Of StaffCardDetails)
 
@@ -848,6 +857,7 @@ Public Class clsFML_BatchCardStaff
                 'all changes combined fail - abort to purge original changes
                 typConnection.dbcConnector.RollbackTransaction()
             End If
+            bInTransaction = False
 
             'must check for a database exception - was there a database violation ??
             If typConnection.dbcConnector.GetErrorException IsNot Nothing Then
@@ -861,8 +871,11 @@ Public Class clsFML_BatchCardStaff
             sSQL += " FROM FML_BatchCardStaff "
             sSQL += " LEFT JOIN FML_BatchCardStaffEmployee EMP ON FML_BatchCardStaff.ID = EMP.BatchCardStaffID "
             sSQL += " WHERE EMP.ID IS NULL "
-            SaveEmployeeStaffDataView = typConnection.dbcConnector.ExecSQL(sSQL)
+            SaveEmployeeStaffDataView = typConnection.dbcConnector.ExecSQL(sSQL) And SaveEmployeeStaffDataView
         Catch ex As Exception
+            If bInTransaction Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
 
         End Try
