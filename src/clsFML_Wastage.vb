@@ -49,10 +49,13 @@ Public Class clsFML_Wastage
                 Return (dicWastageForFormula(lFormulaID))
             End If
 
-            ' On the first request for a formula, the records are read from the database and
-            ' stored; later requests skip the database.
-            dicWastageForFormula.Add(lFormulaID, GetFML_WastageLinesForFormula(lFormulaID, typConnection))
-            Return (dicWastageForFormula(lFormulaID))
+            ' On the first successful request for a formula, the records are read from the
+            ' database and stored; later requests skip the database.
+            Dim dtvWastage As DataView = GetFML_WastageLinesForFormula(lFormulaID, typConnection)
+            If dtvWastage IsNot Nothing AndAlso dtvWastage.Table IsNot Nothing Then
+                dicWastageForFormula.Add(lFormulaID, dtvWastage)
+            End If
+            Return (dtvWastage)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.DeclaringType.Name & "." & Reflection.MethodBase.GetCurrentMethod.Name, ex, Constants.vbCritical)
@@ -269,9 +272,9 @@ Public Class clsFML_Wastage
                 sSQL &= ", " & .FormulaLineID
                 sSQL &= ", " & .FinishedProductID
                 sSQL &= ", " & .ProductID
-                sSQL &= ", " & .Wastage
-                sSQL &= ", " & .TargetAmount
-                sSQL &= ", " & .DeclaredAmount
+                sSQL &= ", " & Convert.ToString(.Wastage, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.TargetAmount, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.DeclaredAmount, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & .TargetUOMID
                 sSQL &= " ) "
             End With
@@ -291,9 +294,9 @@ Public Class clsFML_Wastage
                 sSQL &= ", [FormulaLineID] = " & .FormulaLineID
                 sSQL &= ", [FinishedProductID] = " & .FinishedProductID
                 sSQL &= ", [ProductID] = " & .ProductID
-                sSQL &= ", [Wastage] = " & .Wastage
-                sSQL &= ", [TargetAmount] = " & .TargetAmount
-                sSQL &= ", [DeclaredAmount] = " & .DeclaredAmount
+                sSQL &= ", [Wastage] = " & Convert.ToString(.Wastage, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [TargetAmount] = " & Convert.ToString(.TargetAmount, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [DeclaredAmount] = " & Convert.ToString(.DeclaredAmount, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [TargetUOMID] = " & .TargetUOMID
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
