@@ -133,8 +133,8 @@ Public Class clsFMS_BankReconciliation
                 sRecordset &= ",  @StatementNo "
                 sRecordset &= ", " & typConnection.dbcConnector.Str2SQL(.StatementNo)
                 sRecordset &= ", " & typConnection.dbcConnector.Date2SQL(.StatementDate)
-                sRecordset &= ", " & CStr(.OpeningBalance)
-                sRecordset &= ", " & CStr(.ClosingBalance)
+                sRecordset &= ", " & .OpeningBalance.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sRecordset &= ", " & .ClosingBalance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sRecordset &= ", " & CStr(.BankAccountID)
                 ' Both creation and last-update times come from the server clock. Both user
                 ' columns come from the handler's UserID, not from the record, so values set on
@@ -145,8 +145,8 @@ Public Class clsFMS_BankReconciliation
                 sRecordset &= ", " & CStr(typConnection.chlHandler.UserID)
                 sRecordset &= ", " & CStr(.StatusID)
                 sRecordset &= ", " & typConnection.dbcConnector.Date2SQL(.OpeningDate)
-                sRecordset &= ", " & CStr(.BankDeposits)
-                sRecordset &= ", " & CStr(.BankWithdrawals)
+                sRecordset &= ", " & .BankDeposits.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sRecordset &= ", " & .BankWithdrawals.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sRecordset &= ", " & CStr(.GLAccountID)
                 sRecordset &= " ) "
             End With
@@ -165,7 +165,7 @@ Public Class clsFMS_BankReconciliation
                 Select Case ""
                     Case .StatementNo
                         typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, "[StatementNo] cannot be empty.", MsgBoxStyle.Critical)
-                        Return sRecordset
+                        Return ""
                 End Select
                 ' FolioNo, ReconciliationNo, CreatedDate and CreatedByUserID are left out, so an
                 ' update never changes them.
@@ -173,15 +173,15 @@ Public Class clsFMS_BankReconciliation
                 sRecordset &= " SET "
                 sRecordset &= "  [StatementNo] = " & typConnection.dbcConnector.Str2SQL(.StatementNo)
                 sRecordset &= ", [StatementDate] = " & typConnection.dbcConnector.Date2SQL(.StatementDate)
-                sRecordset &= ", [OpeningBalance] = " & CStr(.OpeningBalance)
-                sRecordset &= ", [ClosingBalance] = " & CStr(.ClosingBalance)
+                sRecordset &= ", [OpeningBalance] = " & .OpeningBalance.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sRecordset &= ", [ClosingBalance] = " & .ClosingBalance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sRecordset &= ", [BankAccountID] = " & CStr(.BankAccountID)
                 sRecordset &= ", [LastUpdated] = getdate() "
                 sRecordset &= ", [LastUpdatedByUserID] = " & CStr(typConnection.chlHandler.UserID)
                 sRecordset &= ", [StatusID] = " & CStr(.StatusID)
                 sRecordset &= ", [OpeningDate] = " & typConnection.dbcConnector.Date2SQL(.OpeningDate)
-                sRecordset &= ", [BankDeposits] = " & CStr(.BankDeposits)
-                sRecordset &= ", [BankWithdrawals] = " & CStr(.BankWithdrawals)
+                sRecordset &= ", [BankDeposits] = " & .BankDeposits.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sRecordset &= ", [BankWithdrawals] = " & .BankWithdrawals.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sRecordset &= ", [GLAccountID] = " & CStr(.GLAccountID)
                 ' mandatory fields for update
                 sRecordset &= " WHERE "
