@@ -90,7 +90,7 @@ Public Class clsFMWorkCentre
 
             If bResult = True Then
                 sSQL = GetSQL_Update_FML_FMWorkCentre(typFML_FMWorkCentre, typConnection)
-                bResult = typConnection.dbcConnector.ExecSQL(sSQL)
+                bResult = typConnection.dbcConnector.ExecTransaction(sSQL)
             End If
             
             If bResult = True Then
@@ -211,9 +211,9 @@ Public Class clsFMWorkCentre
 
                 sSQL = sSQL & "  " & .FormulaID
                 sSQL = sSQL & ", " & .WorkCentreID
-                sSQL = sSQL & ", " & .MinQuantity
-                sSQL = sSQL & ", " & .MaxQuantity
-                sSQL = sSQL & ", " & .DefaultQuantity
+                sSQL = sSQL & ", " & .MinQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", " & .MaxQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", " & .DefaultQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & ", " & CInt(.Active)
                 ' Lastupdated always takes the database server's clock, not the client's.
                 sSQL = sSQL & ", getdate() "
@@ -256,9 +256,9 @@ Public Class clsFMWorkCentre
                 sSQL = sSQL & " SET "
                 sSQL = sSQL & "  [FormulaID] = " & .FormulaID
                 sSQL = sSQL & ", [WorkCentreID] = " & .WorkCentreID
-                sSQL = sSQL & ", [MinQuantity] = " & .MinQuantity
-                sSQL = sSQL & ", [MaxQuantity] = " & .MaxQuantity
-                sSQL = sSQL & ", [DefaultQuantity] = " & .DefaultQuantity
+                sSQL = sSQL & ", [MinQuantity] = " & .MinQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", [MaxQuantity] = " & .MaxQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", [DefaultQuantity] = " & .DefaultQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & ", [Active] = " & CInt(.Active)
                 ' FormulaID is rewritten as well, so an update can move a row to another
                 ' formula. The row is matched on ID alone.
