@@ -419,6 +419,9 @@ Public Class clsFatigueProcessor
 
             ' Set start date.
             dteStartDate = CDate(dtvTripPlanLines(0)("LineTime"))
+            If lDriverTimeZoneID <> lTimeZoneID Then
+                dteStartDate = clsTimeZone.ConvertDate(dteStartDate, lTimeZoneID, lDriverTimeZoneID, typConnection)
+            End If
 
             ' Create new class.
             typResult = New cls_ValidationResults
@@ -444,11 +447,11 @@ Public Class clsFatigueProcessor
             ' False.
             If dtvWorkHours IsNot Nothing Then
                 ' Convert trip plan times to UTC
-                Dim dtvTripPlanLinesUTC = ConvertTimes(dtvTripPlanLines, typConnection, lDriverTimeZoneID, lDriverTimeZoneID)
+                Dim dtvTripPlanLinesUTC = ConvertTimes(dtvTripPlanLines, typConnection, lTimeZoneID, lDriverTimeZoneID)
 
-                ' Both zone arguments given to ConvertTimes were the driver's zone, so the lines
-                ' were only expanded, not shifted. They are merged into the history and the view
-                ' is re-sorted, so positions run in time order.
+                ' The lines are expanded and shifted from the plan's zone into the driver's zone.
+                ' They are merged into the history and the view is re-sorted, so positions run in
+                ' time order.
                 dtvWorkHours.Table.Merge(dtvTripPlanLinesUTC.Table)
                 dtvWorkHours.Sort = "LineTime"
 
@@ -818,7 +821,7 @@ Public Class clsFatigueProcessor
                                     ' tested against 24 hours plus iNightRestHours. When the test
                                     ' passes, both go into lstConsecutives. The earlier one is
                                     ' added only once, so a chain of blocks is not listed twice.
-                                    If dteStartLastConsec.Subtract(dteBlockEnd).TotalHours <= 24 + iNightRestHours Then
+                                    If dteBlockEnd.Subtract(dteStartLastConsec).TotalHours <= 24 + iNightRestHours Then
                                         If Not lstConsecutives.Contains(dteStartLastConsec) Then
                                             lstConsecutives.Add(dteStartLastConsec)
                                         End If
@@ -1380,7 +1383,7 @@ Public Class clsFatigueProcessor
             InitialiseRules(typConnection)
 
             Dim dtvWorkHours As DataView
-            Dim dteTripFinishDate As Date = dteTripStartDate.AddHours(decTripLength)
+            Dim dteTripFinishDate As Date
             Dim dtvTripPlan As DataView = New DataView()
             Dim dtvWorkDiaryBlank As DataView
             Dim lstRules As List(Of cls_TMS_FatigueRule)
@@ -1388,6 +1391,7 @@ Public Class clsFatigueProcessor
             If lDriverTimeZoneID <> lTimeZoneID Then
                 dteTripStartDate = clsTimeZone.ConvertDate(dteTripStartDate, lTimeZoneID, lDriverTimeZoneID, typConnection)
             End If
+            dteTripFinishDate = dteTripStartDate.AddHours(decTripLength)
 
             'Set processing flag to false.
             _bAbortProcessing = False
@@ -1476,14 +1480,15 @@ Public Class clsFatigueProcessor
             'Set processing flag to false.
             _bAbortProcessing = False
 
-            'Work out Trip end
-            dteTripFinishTime = dteUTCTripStartTime.AddHours(decTripLength)
 
             For Each lDriverID In dicDrivers.Keys
 
                 If _bAbortProcessing Then Exit For
 
                 dteStartTime = clsTimeZone.GetFromUTCDate(dteUTCTripStartTime, dicDrivers(lDriverID), typConnection)
+
+                'Work out Trip end
+                dteTripFinishTime = dteStartTime.AddHours(decTripLength)
 
                 'Get dataview of work records
                 dtvWorkHours = GetWorkRecords(lDriverID, False, dteStartTime, dicDrivers(lDriverID), 0, typConnection)
@@ -2078,7 +2083,7 @@ Public Class clsFatigueProcessor
 
             'Check how long a rest period is in hours.
             With _typFatigueSetup
-                iNightRestHours = (iTimeIndex + (.FinishNightRestHour.AddDays(1).Subtract(.StartNightRestHour).TotalHours * 4))
+                iNightRestHours = (iTimeIndex - (.FinishNightRestHour.AddDays(1).Subtract(.StartNightRestHour).TotalHours * 4))
             End With
 
             For iCurrentIndex = iTimeIndex To iNightRestHours Step -1
