@@ -95,7 +95,7 @@ Public Class clsFatigueSetup
                 ' ignored.
                 sSQLString = sSQLString & ", " & "getdate() "
                 sSQLString = sSQLString & ", " & .LastUserID
-                sSQLString = sSQLString & ", " & .TimeBeforeRest
+                sSQLString = sSQLString & ", " & .TimeBeforeRest.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQLString = sSQLString & " ) "
             End With
         Catch ex As Exception
@@ -120,7 +120,7 @@ Public Class clsFatigueSetup
                 sSQLString = sSQLString & ", [LongHoursBaseFigure] = " & .LongHoursBaseFigure
                 sSQLString = sSQLString & ", [LastUpdated] = " & "getdate() "
                 sSQLString = sSQLString & ", [LastUserID] = " & .LastUserID
-                sSQLString = sSQLString & ", [TimeBeforeRest] = " & .TimeBeforeRest
+                sSQLString = sSQLString & ", [TimeBeforeRest] = " & .TimeBeforeRest.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQLString = sSQLString & " WHERE "
                 sSQLString = sSQLString & " [ID] "
                 sSQLString = sSQLString & " = "
