@@ -97,15 +97,17 @@ Public Class clsFile
             If sLocalPathAndName.Length >= 1 Then
                 ' FileMode.Create replaces any existing file at this path and truncates it to
                 ' zero length first.
-                Dim FSTemp As New FileStream(sLocalPathAndName, FileMode.Create)
-                Dim BWTemp As New BinaryWriter(FSTemp)
-                ' Content is written only when the structure has a file name; without one, an
-                ' empty file is still created and the function returns True.
-                If typFile.Filename.Length > 0 Then
-                    BWTemp.Write(typFile.FileContent)
-                End If
-                BWTemp.Close()
-                FSTemp.Close()
+                Using FSTemp As New FileStream(sLocalPathAndName, FileMode.Create)
+                    Using BWTemp As New BinaryWriter(FSTemp)
+                        ' Content is written only when the structure has a file name; without one, an
+                        ' empty file is still created and the function returns True.
+                        If typFile.Filename.Length > 0 Then
+                            BWTemp.Write(typFile.FileContent)
+                        End If
+                        BWTemp.Close()
+                        FSTemp.Close()
+                    End Using
+                End Using
                 ' True means only that the file was created and closed without an exception.
                 bSaved = True
             End If
