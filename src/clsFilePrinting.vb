@@ -155,9 +155,9 @@ Public Class clsFilePrinting
             procProcess.StartInfo.Arguments = String.Format("-print-to ""{1}"" ""{0}"" ", sFileName, pstPrintSettings.PrinterName)
 
             procProcess.StartInfo.UseShellExecute = False
+            procProcess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             procProcess.Start()
 
-            procProcess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
             If Not procProcess.HasExited Then
                 ' This waits up to 2 seconds for exit, then spins 3 more, so about 5 seconds pass
                 ' before the window is closed.
