@@ -394,8 +394,11 @@ Public Class clsFleetLinkLine
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
 
             If typConnection.dbcConnector.DatasetIsEmpty(dtsData) = TrueFalseErrorType.Error Then
-                ' On a read error the link gets an empty line array, and the method returns
-                ' without calling the error handler here.
+                ' On a read error the error handler is called, the link gets an empty line array,
+                ' and the method returns.
+                typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
+                                                     typConnection.dbcConnector.GetErrorException, _
+                                                     MsgBoxStyle.Critical)
                 ReDim typFleetLink.FleetLinkLines(-1)
                 Exit Sub
             End If
