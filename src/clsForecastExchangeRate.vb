@@ -167,7 +167,7 @@ Public Class clsForecastExchangeRate
                 strSQL = strSQL & " VALUES "
                 strSQL = strSQL & " ( "
                 strSQL = strSQL & "  " & .CurrencyID
-                strSQL = strSQL & ", " & .ExchangeRate
+                strSQL = strSQL & ", " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Date2SQL(.EffectiveDateTime)
                 strSQL = strSQL & ", " & .EnteredByID
                 strSQL = strSQL & ", getdate() "
@@ -201,7 +201,7 @@ Public Class clsForecastExchangeRate
                 strSQL = " UPDATE [FMS_ForecastExchangeRate] "
                 strSQL = strSQL & " SET "
                 strSQL = strSQL & "  [CurrencyID] = " & .CurrencyID
-                strSQL = strSQL & ", [ExchangeRate] = " & .ExchangeRate
+                strSQL = strSQL & ", [ExchangeRate] = " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", [EffectiveDateTime] = " & typConnection.dbcConnector.Date2SQL(.EffectiveDateTime)
                 strSQL = strSQL & ", [EnteredByID] = " & .EnteredByID
                 strSQL = strSQL & ", [DateEntered] = " & typConnection.dbcConnector.Date2SQL(.DateEntered)
