@@ -206,6 +206,7 @@ Public Class clsFormat
                         sFieldMask = ""
                     Case ","c
                         sFieldMask = sFieldMask & chItem
+                        If eMode = eMaskMode.Format Then sFieldFormat = sFieldFormat & chItem
                         eMode = eMaskMode.Format
                     Case Else
                         Select Case eMode
