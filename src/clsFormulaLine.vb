@@ -314,6 +314,7 @@ Public Class clsFormulaLine
                 GetSQL_FML_FormulaLine &= "             AND [PropertyValue].[SupplierID] = (SELECT TOP 1 [SupplierID] "
                 GetSQL_FML_FormulaLine &= "                                  FROM   [WMS_SupplierProduct]  "
                 GetSQL_FML_FormulaLine &= "                                  WHERE  [ProductID] = [PropertyValue].[ProductID] "
+                GetSQL_FML_FormulaLine &= "                                  AND    [Active]    = 1 "
                 GetSQL_FML_FormulaLine &= "                                  AND    [Ranking]   = (SELECT MIN([Ranking]) "
                 GetSQL_FML_FormulaLine &= "                                                        FROM   [WMS_SupplierProduct]  "
                 GetSQL_FML_FormulaLine &= "                                                        WHERE  [ProductID] = [PropertyValue].[ProductID] "
