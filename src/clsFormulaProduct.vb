@@ -196,7 +196,7 @@ Public Class clsFormulaProduct
                 sSQL = sSQL & "  " & .ProductID
                 sSQL = sSQL & ", " & .FormulaID
                 sSQL = sSQL & ", " & .IsDefault
-                sSQL = sSQL & ", " & .Wastage
+                sSQL = sSQL & ", " & .Wastage.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & " ) "
             End With
         Catch ex As Exception
@@ -222,7 +222,7 @@ Public Class clsFormulaProduct
                 sSQL = sSQL & "  [ProductID] = " & .ProductID
                 sSQL = sSQL & ", [FormulaID] = " & .FormulaID
                 sSQL = sSQL & ", [IsDefault] = " & .IsDefault
-                sSQL = sSQL & ", [Wastage] = " & .Wastage
+                sSQL = sSQL & ", [Wastage] = " & .Wastage.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & " WHERE "
                 sSQL = sSQL & " [ID] "
                 sSQL = sSQL & " = "
