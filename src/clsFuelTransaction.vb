@@ -297,17 +297,19 @@ Public Class clsFuelTransaction
             strSQL &= " FROM TMS_FuelTransaction "
             strSQL &= " INNER JOIN TMS_OdometerReading ON TMS_OdometerReading.ReferenceID = TMS_FuelTransaction.ID "
             strSQL &= " AND TMS_OdometerReading.TypeID = " & typFuelTransaction._OdoReadingTypeID
-            ' The next transaction is the same fleet's earliest reading dated strictly after
-            ' TransDate, skipping this transaction and cancelled ones, with the lower ID taken on
-            ' a tie. Readings on the same date are not treated as later here. If none matches, no
-            ' row is changed.
+            ' The next transaction is the same fleet's earliest reading dated after TransDate,
+            ' skipping this transaction and cancelled ones, with the lower ID taken on a tie.
+            ' Readings on the same date count as later only when their ID is higher. If none
+            ' matches, no row is changed.
             strSQL &= " WHERE TMS_FuelTransaction.ID = ( "
             strSQL &= "    SELECT TOP 1 TMS_FuelTransaction.ID "
             strSQL &= "    FROM TMS_FuelTransaction "
             strSQL &= "    INNER JOIN TMS_OdometerReading ON TMS_OdometerReading.ReferenceID = TMS_FuelTransaction.ID "
             strSQL &= "    AND TMS_OdometerReading.TypeID = " & typFuelTransaction._OdoReadingTypeID
             strSQL &= "    WHERE TMS_FuelTransaction.FleetID = " & typFuelTransaction.FleetID
-            strSQL &= "    AND TMS_OdometerReading.ReadDate > " & typConnection.dbcConnector.Date2SQL(typFuelTransaction.TransDate)
+            strSQL &= "    AND (TMS_OdometerReading.ReadDate > " & typConnection.dbcConnector.Date2SQL(typFuelTransaction.TransDate)
+            strSQL &= "    OR (TMS_OdometerReading.ReadDate = " & typConnection.dbcConnector.Date2SQL(typFuelTransaction.TransDate)
+            strSQL &= "    AND TMS_FuelTransaction.ID > " & typFuelTransaction.ID & ")) "
             strSQL &= "    AND TMS_FuelTransaction.ID <> " & typFuelTransaction.ID
             strSQL &= "    AND TMS_FuelTransaction.StatusID <> " & typFuelTransaction._CancelledStatusID
             strSQL &= "    ORDER BY TMS_OdometerReading.ReadDate ASC, TMS_FuelTransaction.ID ASC "
