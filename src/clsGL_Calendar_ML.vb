@@ -66,9 +66,9 @@ Public Class clsGL_Calendar_ML
                 sCommand = sCommand & " [LanguageID] = " & typConnection.chlHandler.Language.CurrentLanguageID & " "
 
                 sCommand = sCommand & " WHERE "
-                sCommand = sCommand & " [ID] "
+                sCommand = sCommand & " [FMS_GL_CalendarID] "
                 sCommand = sCommand & " = "
-                sCommand = sCommand & .ID
+                sCommand = sCommand & .ID & " AND [LanguageID] = " & typConnection.chlHandler.Language.CurrentLanguageID
             End With
         Catch ex As Exception
             sCommand = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
