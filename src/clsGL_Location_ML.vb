@@ -89,8 +89,8 @@ Public Class clsGL_Location_ML
 
             GetSQL_Delete_FMS_GL_Location_ML = " DELETE [FMS_GL_Location_ML] "
             GetSQL_Delete_FMS_GL_Location_ML &= " WHERE "
-            ' This matches the _ML table's own [ID] column against the ID of the passed object.
-            GetSQL_Delete_FMS_GL_Location_ML &= " [ID] = " & typFMS_GL_Location_ML.ID
+            ' This matches the _ML table's [GL_LocationID] column against the ID of the passed object.
+            GetSQL_Delete_FMS_GL_Location_ML &= " [GL_LocationID] = " & typFMS_GL_Location_ML.ID
 
         Catch e As Exception
             GetSQL_Delete_FMS_GL_Location_ML = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
