@@ -173,7 +173,7 @@ Public Class clsGL_Year
                 sCommand = sCommand & ", [NoOfPeriods] = " & .NoOfPeriods
                 sCommand = sCommand & ", [StatusID] = " & .StatusID
                 sCommand = sCommand & ", [UseThaiYear] = " & CInt(.UseThaiYear)
-                sCommand = sCommand & ", [LastUpdated] = " & typConnection.dbcConnector.Date2SQL(.EndDate)
+                sCommand = sCommand & ", [LastUpdated] = getdate() "
 
                 sCommand = sCommand & " WHERE "
                 sCommand = sCommand & " [ID] "
@@ -342,6 +342,7 @@ Public Class clsGL_Year
                     Case AdvancedTextBox.eSearchField.Code
                         sCommand = sCommand & " [Name] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                     Case AdvancedTextBox.eSearchField.Description
+                        sCommand = sCommand & " 1 = 0 "
                 End Select
                 If sSearch1 <> "" Then
                     sCommand = sCommand & " AND [StatusID] = " & chlHandler.DatabaseObject.Str2SQL(sSearch1)
