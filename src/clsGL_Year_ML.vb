@@ -56,9 +56,10 @@ Public Class clsGL_Year_ML
                 sCommand = sCommand & " [LanguageID] = " & typConnection.chlHandler.Language.CurrentLanguageID & " "
 
                 sCommand = sCommand & " WHERE "
-                sCommand = sCommand & " [ID] "
+                sCommand = sCommand & " [FMS_GL_YearID] "
                 sCommand = sCommand & " = "
                 sCommand = sCommand & .ID
+                sCommand = sCommand & " AND [LanguageID] = " & typConnection.chlHandler.Language.CurrentLanguageID
             End With
         Catch ex As Exception
             sCommand = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
