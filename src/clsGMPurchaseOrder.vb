@@ -186,7 +186,7 @@ Public Class clsGMPurchaseOrder
             End If
 
             If bResult = False Then
-                Call typConnection.dbcConnector.RollbackTransaction()
+                If bWithinTxn = False Then Call typConnection.dbcConnector.RollbackTransaction()
                 Call typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name.ToString, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If
         Catch ex As Exception
