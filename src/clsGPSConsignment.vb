@@ -592,9 +592,10 @@ Public Class clsGPSConsignment
             sSQL &= "  OR  ( MANF.ActStartDateTime >= '" & dToday & "' AND MANF.ActStartDateTime < '" & dNext21Days & "' ) "
             sSQL &= "  OR  ( MANF.DateEntered >= '" & dToday & "' AND MANF.DateEntered < '" & dNext21Days & "' ) "
             sSQL &= " )"
-            ' Existence is tested by line ID, so a record with the same consignment number on
-            ' another line does not exclude this line.
+            ' Existence is tested by line ID, and a record with the same consignment number on
+            ' another existing line also excludes this line.
             sSQL &= " AND NOT EXISTS (Select NULL from TMS_GPSConsignment WHERE TMS_GPSConsignment.ICSTrackingID = TMS_ManifestLine.ID) "
+            sSQL &= " AND NOT EXISTS (Select NULL from TMS_GPSConsignment GPSC JOIN TMS_ManifestLine GPSL ON GPSL.ID = GPSC.ICSTrackingID WHERE GPSC.GPSConsignmentID = TMS_Consignment.Consignment_Number) "
             sSQL &= " ORDER BY TMS_ManifestLine.ID "
 
             dtsData = typConnection.dbcConnector.GetDataSet(sSQL)
@@ -633,11 +634,10 @@ Public Class clsGPSConsignment
                     sSQL = " SELECT TOP 1 FleetID FROM TMS_ManifestFleet "
                     sSQL &= " JOIN Fleet ON Fleet.ID = TMS_ManifestFleet.FleetID "
                     sSQL &= " WHERE TMS_ManifestFleet.ManifestID = " & lICSManifstId
-                    ' GPSUnit > ' ' rejects empty and all-blank units. The OR lets through a
-                    ' fleet with only a unit or only a system ID, which the check after the
-                    ' fleet lookup then rejects, so such a fleet coming first gives the line
-                    ' no record.
-                    sSQL &= " AND (Fleet.GPSUnit > ' ' OR Fleet.GPSSystemID > 0) "
+                    ' GPSUnit > ' ' rejects empty and all-blank units. Both a unit and a
+                    ' non-zero system ID are required, matching the check after the fleet
+                    ' lookup.
+                    sSQL &= " AND (Fleet.GPSUnit > ' ' AND Fleet.GPSSystemID > 0) "
                     ' Ascending GPSSystemID puts fleets with system ID 0 ahead of any fleet
                     ' that has one.
                     sSQL &= " ORDER BY GPSSystemID, GPSUnit "
