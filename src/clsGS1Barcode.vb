@@ -48,6 +48,12 @@ Public Class clsGS1Barcode
                         If FixedLength = YesNoType.Yes Then
                             nNumericValue = Val(Mid(sBarcode, GS1Prefix.Length + 1, DataLength))
                             sBarcode = Mid(sBarcode, GS1Prefix.Length + DataLength + 1)
+                        Else
+                            ' Variable-length numbers run up to the first Chr(27), or to the end
+                            ' when there is none.
+                            Dim sNumFields() As String = sBarcode.Substring(GS1Prefix.Length).Split(Chr(27))
+                            nNumericValue = Val(sNumFields(0))
+                            sBarcode = Mid(sBarcode, GS1Prefix.Length + sNumFields(0).Length + 2)
                         End If
                     Case enumDataType.String
                         If FixedLength = YesNoType.Yes Then
@@ -60,7 +66,7 @@ Public Class clsGS1Barcode
                             SerialBatch = ""
                             If sFields.Length > 0 Then
                                 SerialBatch = sFields(0)
-                                sBarcode = sBarcode.Substring(GS1Prefix.Length + sFields(0).Length)
+                                sBarcode = Mid(sBarcode, GS1Prefix.Length + sFields(0).Length + 2)
                             Else
                                 sBarcode = ""
                             End If
