@@ -876,6 +876,7 @@ Public Class clsGridInfo
       GenerateSQLStatements_Script(dtsSQL_Statements, dtsGridInfoLines, stwWriter, typConnection)
       stwWriter.Close()
     Catch ex As Exception
+      typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
     End Try
   End Function
 
@@ -914,7 +915,7 @@ Public Class clsGridInfo
             strSQL = strSQL & " BEGIN " & vbNewLine
           End If
           strSQL = strSQL & "     DELETE FROM SQL_Statements WHERE [Name] = " & typConnection.dbcConnector.Str2SQL(sGridName) & vbNewLine
-          strSQL = strSQL & "     INSERT INTO SQL_Statements (Name, SQL_Statement, Order_By, ManualList, LastUpdated, UserID, IncludeSummary, IsModified, PreventInstantSearch, Notes) " & vbNewLine
+          strSQL = strSQL & "     INSERT INTO SQL_Statements (Name, SQL_Statement, Order_By, ManualList, LastUpdated, UserID, IncludeSummary, IsModified, PreventInstantSearch, Notes, Title) " & vbNewLine
           strSQL = strSQL & "     VALUES ( " & typConnection.dbcConnector.Str2SQL(sGridName)
           strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(clsSQL_Statement.Item("SQL_Statement").ToString)
           strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(clsSQL_Statement.Item("Order_By").ToString)
@@ -938,6 +939,11 @@ Public Class clsGridInfo
           Else
             strSQL = strSQL & ", " & "''"
           End If
+          If dtsSQLStatements.Tables(0).Columns.Contains("Title") Then
+            strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(clsSQL_Statement.Item("Title").ToString)
+          Else
+            strSQL = strSQL & ", " & "''"
+          End If
           strSQL = strSQL & " ) " & vbNewLine
 
           stwWriter.WriteLine(strSQL)
@@ -958,6 +964,7 @@ Public Class clsGridInfo
 
     Catch ex As Exception
       typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+      GenerateSQLStatements_Script = False
     End Try
   End Function
 
