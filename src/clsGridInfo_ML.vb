@@ -101,7 +101,7 @@ Public Class clsGridInfo_ML
 
             sSQL += " WHERE "
 
-            sSQL += " [ID] = " & typGridInfo_ML.ID
+            sSQL += " [GridInfoID] = " & typGridInfo_ML.ID
 
         Catch ex As Exception
             sSQL = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod().Name & "'"
