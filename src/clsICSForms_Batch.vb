@@ -16,6 +16,8 @@ Public Class clsICSForms_Batch
 
         Dim bolReturn As Boolean = False
         Dim i As Integer
+        Dim objICSFormsBatch As clsICSForms = Nothing
+        Dim objICSForms As clsICSForms = Nothing
 
         Try
             'batch print form
@@ -24,7 +26,7 @@ Public Class clsICSForms_Batch
 
             ' Built from the first item only to learn the batch's report format. An empty
             ' BatchItems list throws here, gets reported, and the function returns False.
-            Dim objICSFormsBatch As New clsICSForms(typConnection, icoFormIcon, typFormsBatchPrintVariables.BatchItems(0).ReportItem, typFormsBatchPrintVariables.OutputDestination)
+            objICSFormsBatch = New clsICSForms(typConnection, icoFormIcon, typFormsBatchPrintVariables.BatchItems(0).ReportItem, typFormsBatchPrintVariables.OutputDestination)
             Dim objBatchItems As New List(Of clsICSForms.BatchItem)
 
             objICSFormsBatch.PrinterSettings = typFormsBatchPrintVariables.PrinterSettings
@@ -57,7 +59,7 @@ Public Class clsICSForms_Batch
                 For Each typBatchitemLoop In objBatchItems
                     With typBatchitemLoop
                         Dim typBatchitem As clsICSForms.BatchItem = typBatchitemLoop
-                        Dim objICSForms As clsICSForms = New clsICSForms(typConnection, icoFormIcon, typBatchitemLoop.ReportItem, typFormsBatchPrintVariables.OutputDestination)
+                        objICSForms = New clsICSForms(typConnection, icoFormIcon, typBatchitemLoop.ReportItem, typFormsBatchPrintVariables.OutputDestination)
                         objICSForms.SetReportFormat(typBatchitem.ReportItem)
                         objICSForms.Criteria = typBatchitem.Criteria
                         objICSForms.PrinterSettings = typFormsBatchPrintVariables.PrinterSettings
@@ -83,8 +85,6 @@ Public Class clsICSForms_Batch
                     End With
                 Next
                 prgProgress.Value = prgProgress.Maximum
-
-                objICSFormsBatch.Dispose()
 
             End If
 
@@ -120,6 +120,14 @@ Public Class clsICSForms_Batch
 
         Catch objException As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, objException, MsgBoxStyle.Critical)
+            bolReturn = False
+        Finally
+            If objICSForms IsNot Nothing Then
+                objICSForms.Dispose()
+            End If
+            If objICSFormsBatch IsNot Nothing Then
+                objICSFormsBatch.Dispose()
+            End If
         End Try
 
         ' The outcome of the legacy printing is not part of this value.
