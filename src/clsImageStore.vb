@@ -142,18 +142,29 @@ Public Class clsImageStore
 
     End Function
     ''' <summary>
-    ''' Chooses insert or update by reading the row first. A missing row comes back as a new object
-    ''' with ID 0, so an unsaved object (ID 0) is inserted.
+    ''' Chooses insert or update by checking whether the row exists first. An unsaved object (ID 0)
+    ''' or a missing row is inserted. If the check fails, nothing is written and False is returned.
     ''' </summary>
     Public Shared Function SaveImageStore(ByVal typImageStore As cls_ImageStore, _
                 ByVal typConnection As clsConnectionVars) As Boolean
 
         Dim blnResult As Boolean
 
-        If GetImageStore(typImageStore.ID, typConnection).ID = 0 Then
+        If typImageStore.ID = 0 Then
             blnResult = InsertImageStore(typImageStore, typConnection)
         Else
-            blnResult = UpdateImageStore(typImageStore, typConnection)
+            Try
+                Select Case typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(GetSQL_ImageStore(typConnection, " WHERE [ID] = " & CStr(typImageStore.ID))))
+                    Case TrueFalseErrorType.True
+                        blnResult = InsertImageStore(typImageStore, typConnection)
+                    Case TrueFalseErrorType.False
+                        blnResult = UpdateImageStore(typImageStore, typConnection)
+                    Case TrueFalseErrorType.Error
+                        typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                End Select
+            Catch ex As Exception
+                typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            End Try
         End If
 
         Return blnResult
@@ -317,7 +328,7 @@ Public Class clsImageStore
 
 
     ''' <summary>
-    ''' When nothing matches, returns an object with ID 0. SaveImageStore depends on that.
+    ''' When nothing matches, returns an object with ID 0, the same as when the read fails.
     ''' </summary>
     Public Shared Function GetImageStore(ByVal lImageStoreID As Long, _
             ByVal typConnection As clsConnectionVars) As cls_ImageStore
