@@ -377,14 +377,18 @@ Public Class clsImages
             ' Create SQL string
             Dim sSql As String = ""
 
-            If clsImages.IsExist_Images(typImages.Name, typImages.ID, typConnection) Then
+            If clsImages.GetImages(typImages.ID, typConnection).ID > 0 Then
                 sSql = clsImages.GetSQL_Update_Images(typImages, typConnection)
             Else
                 sSql = clsImages.GetSQL_Insert_Images(typImages, typConnection)
             End If
 
+            'PICTURE
+            Dim colParam As New Hashtable()
+            colParam.Item(typImages._ImageContent_VarName) = typImages.ImageContent
+
             ' test sSql
-            If typConnection.dbcConnector.ExecSQL(sSql) Then
+            If typConnection.dbcConnector.ExecSQL(sSql, colParam) Then
                 Return True
             Else
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -464,9 +468,9 @@ Public Class clsImages
 
                 ' GetScaledImage takes height before width; the preset values are passed in that
                 ' order.
-                img = clsImages.GetScaledImage(img, typImgSize.ImageHeight, typImgSize.ImageWidth, typConnection)
-
-                img.Save(stm, typImgSize.Format)
+                Using imgScaled As Image = clsImages.GetScaledImage(img, typImgSize.ImageHeight, typImgSize.ImageWidth, typConnection)
+                    imgScaled.Save(stm, typImgSize.Format)
+                End Using
             End If
 
 
