@@ -532,9 +532,9 @@ Partial Public Class clsImport : Implements System.IDisposable
         '*** Validate header section
         If _lValidRows + _lProblemRows = 0 Then
           sHeaderCreditorCode = drwData.Item("CR Code")
-          dtHeaderInvoiceDate = drwData.Item("_InvoiceDate_")
-          decHeaderGross = CDec(drwData.Item("_Gross_"))
-          decHeaderNett = CDec(drwData.Item("_Nett_"))
+          If Not IsDBNull(drwData.Item("_InvoiceDate_")) Then dtHeaderInvoiceDate = drwData.Item("_InvoiceDate_")
+          If Not IsDBNull(drwData.Item("_Gross_")) Then decHeaderGross = CDec(drwData.Item("_Gross_"))
+          If Not IsDBNull(drwData.Item("_Nett_")) Then decHeaderNett = CDec(drwData.Item("_Nett_"))
         Else
           ' The header comparison only runs on rows with no error so far, so a row that already
           ' failed a parse or lookup never also gets "Header fields do not match".
