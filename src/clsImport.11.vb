@@ -109,6 +109,7 @@ Partial Public Class clsImport : Implements IDisposable
 
                         Else
                             .Amount = gcmlFunction.RoundNumber(dr("_LineAmount_"))
+                            .TaxInclAmount = .Amount
                         End If
 
                         If _dtImportedData.Columns.Contains("Description") = True Then
@@ -372,9 +373,9 @@ Partial Public Class clsImport : Implements IDisposable
                     rowFuel.Item("_TranFee_") = 0
                 End If
 
-                ' A row is valid only with enough parsed cells and a fully configured vehicle. All
-                ' other rows count as problems.
-                If lValidCells >= lValidColumns And bVehicleOnTheRoad Then
+                ' A row is valid only with enough parsed cells, a fully configured vehicle and no
+                ' logged error. All other rows count as problems.
+                If lValidCells >= lValidColumns And bVehicleOnTheRoad And rowFuel.Item(_sErrDescColumnName) = "" Then
                     _lValidRows += 1
                 Else
                     _lProblemRows += 1
