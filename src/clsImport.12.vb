@@ -88,8 +88,8 @@ Partial Public Class clsImport
         End If
         .AdjustNoteInvoiceID = 0
         .InvoiceDate = Now
-        .DueDate = clsDocumentAgeing.GetDueDate(.CreditorID, .InvoiceDate, Me._typConnection)
         .CreditorID = Me._lExtraID1
+        .DueDate = clsDocumentAgeing.GetDueDate(.CreditorID, .InvoiceDate, Me._typConnection, 0)
         .Reference = Me._sExtraText2
         .DocReferenceTypeID = clsCreditorInvoiceTypeVar.GetValue(e_Creditor_Invoice_Type.ManualInvoice, ManageParameters.ReturnTypes.ID, Me._typConnection)
         .GrossAmount = decTotalInclusiveValue
@@ -105,8 +105,9 @@ Partial Public Class clsImport
         If .TaxAmount = decMaxGSTAmount Then
           decUpperDollarValue = .NettAmount
         Else
-          ' For example, at a rate of 10 and tax of 5 this gives 5 * 10 + 5 = 55.
-          decUpperDollarValue = (.TaxAmount * decDefaultTaxPercent) + .TaxAmount
+          ' For example, at a rate of 10 and tax of 5 this gives 5 * (100 / 10) + 5 = 55. With
+          ' no default rate (0) it is the tax alone.
+          decUpperDollarValue = (.TaxAmount * If(decDefaultTaxPercent = 0, 0, 100 / decDefaultTaxPercent)) + .TaxAmount
         End If
 
         decLowerDollarValue = decUpperDollarValue - .TaxAmount
@@ -509,6 +510,10 @@ Partial Public Class clsImport
 
           Next
 
+          If SaveGLBudgetAmount = False Then
+            Exit For
+          End If
+
         End If
 
         ProgressIncrement()
@@ -643,6 +648,10 @@ Partial Public Class clsImport
               End If
             End If
           Next
+
+          If SaveGLBudgetRevisedAmount = False Then
+            Exit For
+          End If
 
         End If
 
