@@ -19,6 +19,7 @@ Partial Public Class clsImport
 
         Dim bReturnValue As Boolean = False
         Dim sSQL_Main As String
+        Dim bInTransaction As Boolean = False
 
         Try
 
@@ -42,6 +43,7 @@ Partial Public Class clsImport
 
 
                     bReturnValue = _typConnection.dbcConnector.BeginTransaction()
+                    bInTransaction = bReturnValue
 
                     If bReturnValue Then
 
@@ -125,6 +127,7 @@ Partial Public Class clsImport
                             bReturnValue = _typConnection.dbcConnector.RollbackTransaction
                             bReturnValue = False
                         End If
+                        bInTransaction = False
 
                         ' This reports a failed statement or a failed commit. A failed
                         ' BeginTransaction returns False without a message.
@@ -139,6 +142,10 @@ Partial Public Class clsImport
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical Or MsgBoxStyle.OkOnly)
+            If bInTransaction Then
+                _typConnection.dbcConnector.RollbackTransaction()
+                bReturnValue = False
+            End If
         End Try
 
         Return bReturnValue
