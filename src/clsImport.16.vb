@@ -213,6 +213,7 @@ Partial Public Class clsImport
             ' AcceptChanges removes the deleted rows from the table for good, so later passes over
             ' the table no longer meet them.
             _dtImportedData.AcceptChanges()
+            bResult = True
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -414,6 +415,7 @@ Partial Public Class clsImport
                             ' Clearing the query makes later calls skip the lookup.
                             LookupQuery = ""
                             LookupData = Nothing
+                            bSuccess = False
                             Throw New Exception("Lookup table Query must contain ID and Code at least")
                         End If
                     End If
