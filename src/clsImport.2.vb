@@ -500,9 +500,10 @@ Partial Public Class clsImport
                 If bErrorIfNotParsed Then
                     AppendErrorDescColumn(drRow, sImportedFieldName & " '" & drRow(sImportedFieldName) & "' not parsed")
                 End If
+                Return False
             End If
-            ' Returns True whenever no exception is raised, whether or not the text parsed. A
-            ' failed parse shows only in the error column.
+            ' Returns True only when the text parsed. A failed parse returns False and, when
+            ' requested, is also noted in the error column.
             Return True
 
         Catch ex As Exception
