@@ -125,8 +125,7 @@ Partial Public Class clsImport
                 Select Case typTemplateMap.TransformScript.ToUpper
                     Case "CONTAINS"
                         'Any [ characters cause problems magically in some part of DV processing. so just replace them
-                        sImportedValue = sImportedValue.Replace("[", "[[]")
-                        sImportedValue = sImportedValue.Replace("]", "[]]")
+                        sImportedValue = String.Concat(sImportedValue.Select(Function(c) If(c = "["c, "[[]", If(c = "]"c, "[]]", c.ToString))))
                         ' * and % are wildcards in a DataView LIKE filter. Bracketing them makes
                         ' them match literally.
                         sImportedValue = sImportedValue.Replace("*", "[*]")
