@@ -59,7 +59,7 @@ Partial Public Class clsImport
             Dim sShippingUOMCode As String = Nothing
 
             ' A mapped but empty cell reads as "" rather than Nothing, so it still takes part in
-            ' the uniqueness and match checks below. Two empty mapped codes count as equal.
+            ' the uniqueness and match checks below. Two empty alternate codes are not a clash.
             If incUOMCode IsNot Nothing Then sUOMCode = drRow(incUOMCode.MapMatrix.InColumnName).ToString
             If incUOMCode1 IsNot Nothing Then sUOMCode1 = drRow(incUOMCode1.MapMatrix.InColumnName).ToString
             If incUOMCode2 IsNot Nothing Then sUOMCode2 = drRow(incUOMCode2.MapMatrix.InColumnName).ToString
@@ -88,19 +88,19 @@ Partial Public Class clsImport
                 End If
             End If
 
-            If sUOMCode1 IsNot Nothing And sUOMCode2 IsNot Nothing Then
+            If sUOMCode1 IsNot Nothing And sUOMCode2 IsNot Nothing And sUOMCode1 <> "" Then
                 If sUOMCode1 = sUOMCode2 Then
                     AppendErrorDescColumn(drRow, "Unit of Measure for " & incUOMCode1.MapMatrix.InColumnName.ToString & " and " & incUOMCode2.MapMatrix.InColumnName.ToString & " must be unique")
                 End If
             End If
 
-            If sUOMCode1 IsNot Nothing And sUOMCode3 IsNot Nothing Then
+            If sUOMCode1 IsNot Nothing And sUOMCode3 IsNot Nothing And sUOMCode1 <> "" Then
                 If sUOMCode1 = sUOMCode3 Then
                     AppendErrorDescColumn(drRow, "Unit of Measure for " & incUOMCode1.MapMatrix.InColumnName.ToString & " and " & incUOMCode3.MapMatrix.InColumnName.ToString & " must be unique")
                 End If
             End If
 
-            If sUOMCode2 IsNot Nothing And sUOMCode3 IsNot Nothing Then
+            If sUOMCode2 IsNot Nothing And sUOMCode3 IsNot Nothing And sUOMCode2 <> "" Then
                 If sUOMCode2 = sUOMCode3 Then
                     AppendErrorDescColumn(drRow, "Unit of Measure for " & incUOMCode2.MapMatrix.InColumnName.ToString & " and " & incUOMCode3.MapMatrix.InColumnName.ToString & " must be unique")
                 End If
@@ -242,7 +242,7 @@ Partial Public Class clsImport
             ' USE_SHORT_DESCRIPTION evaluates to Yes.
             If Val(clsVar.GetValue("USE_SHORT_DESCRIPTION", clsDefaultValueVar.EnumReturnValue.DefaultValue)) <> clsYesNoVar.Yes(_typConnection) Then Exit Sub
 
-            Dim lstMatchedColumns = _lstInFields.Where(Function(x) x.MapMatrix IsNot Nothing)
+            Dim lstMatchedColumns = _lstInFields.Where(Function(x) x.MapMatrix IsNot Nothing).Where(Function(x) x.MapMatrix.ColumnType IsNot Nothing)
             Dim inc = lstMatchedColumns.Where(Function(x) x.MapMatrix.ColumnType.Type = enumImportTemplateColumnType.ProductShortDesc).ToList.FirstOrDefault
 
             If inc IsNot Nothing Then
