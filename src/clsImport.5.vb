@@ -23,6 +23,7 @@ Partial Public Class clsImport
     ''' </summary>
     Public Function CopyToNewTemplate(ByVal sNewTemplateCode As String) As Boolean
         Dim aParamTableID As Long
+        Dim bTransactionOpen As Boolean
 
         Try
 
@@ -54,6 +55,7 @@ Partial Public Class clsImport
             ' has been written and there is nothing to roll back.
             CopyToNewTemplate = _typConnection.dbcConnector.BeginTransaction
             If CopyToNewTemplate = False Then Exit Function
+            bTransactionOpen = True
 
             ' Reads the current template's Numfield by its ID; Val turns a blank or
             ' non-numeric value into 0, so the copy then gets priority 0.
@@ -87,8 +89,9 @@ Partial Public Class clsImport
                 ' to the new template.
                 aParamTableID = _typConnection.dbcConnector.Identity
 
-                If aParamTableID > 0 Then CopyToNewTemplate = True
+                CopyToNewTemplate = (aParamTableID > 0)
             Else
+                CopyToNewTemplate = False
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 _typConnection.dbcConnector.ClearErrorException()
             End If
@@ -190,13 +193,17 @@ Partial Public Class clsImport
             If Not CopyToNewTemplate Then
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 _typConnection.dbcConnector.ClearErrorException()
-                CopyToNewTemplate = _typConnection.dbcConnector.RollbackTransaction
+                bTransactionOpen = False
+                _typConnection.dbcConnector.RollbackTransaction()
             Else
+                bTransactionOpen = False
                 CopyToNewTemplate = _typConnection.dbcConnector.CommitTransaction
             End If
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            If bTransactionOpen Then _typConnection.dbcConnector.RollbackTransaction()
+            CopyToNewTemplate = False
         Finally
             ' Runs on every path, including the Exit Function lines inside the Try.
             clsParamVar.Reset(_typConnection)
@@ -393,7 +400,7 @@ Partial Public Class clsImport
             If Not DeleteTemplate Then
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 _typConnection.dbcConnector.ClearErrorException()
-                DeleteTemplate = _typConnection.dbcConnector.RollbackTransaction
+                _typConnection.dbcConnector.RollbackTransaction()
             Else
                 DeleteTemplate = _typConnection.dbcConnector.CommitTransaction
 
