@@ -137,6 +137,7 @@ Partial Public Class clsImport
                                     ' ExecSQL returning False ends the function with bVal still
                                     ' False. The commit below is never reached.
                                     If Not _typConnection.dbcConnector.ExecSQL(sSQL) Then
+                                        _typConnection.dbcConnector.RollbackTransaction()
                                         Exit Function
                                     End If
                                     strPrefix = aTable.TableParamClass.Code
@@ -161,6 +162,7 @@ Partial Public Class clsImport
                                     prmNew.NumField10 = objVars.lstCodeTables.IndexOf(aTable) + 1
                                     sSQL = GetSQL_Insert_Param("IMPORT_TEMPLATE_ORDER", prmNew, _typConnection.chlHandler)
                                     If Not _typConnection.dbcConnector.ExecSQL(sSQL) Then
+                                        _typConnection.dbcConnector.RollbackTransaction()
                                         Exit Function
                                     End If
                                 Next
@@ -203,6 +205,7 @@ Partial Public Class clsImport
                                 ' link row per table, separated by new lines. For a code with four
                                 ' tables that is five inserts in one batch.
                                 If Not _typConnection.dbcConnector.ExecSQL(sSQL) Then
+                                    _typConnection.dbcConnector.RollbackTransaction()
                                     Exit Function
                                 End If
                                 'the following adds the standard fields EffectiveDate, EndDate, ReviewDate, MaximumQtyType, MaximumQty, Minumum Value, Fixed Value and Unit value if it is QuantityBreak
@@ -508,6 +511,7 @@ Partial Public Class clsImport
                                 ' ranges from 6 to 10; a code with the minimum hidden and no
                                 ' quantity break gives 6.
                                 If Not _typConnection.dbcConnector.ExecSQL(sSQL) Then
+                                    _typConnection.dbcConnector.RollbackTransaction()
                                     Exit Function
                                 End If
                                 ' bVal becomes True only here, after a successful commit. A failed
@@ -519,6 +523,7 @@ Partial Public Class clsImport
                                     bVal = False
                                 End If
                             Else
+                                _typConnection.dbcConnector.RollbackTransaction()
                             End If
 
                         Catch ex As Exception
