@@ -531,7 +531,7 @@ Partial Public Class clsImport
                                             ' Only the first DepotFromCode map is used if the
                                             ' template has several.
                                             Dim sArrivalDepot As String = (From x In _TemplateMaps
-                                                                           Where x.ColumnType.Type = enumImportTemplateColumnType.DepotFromCode
+                                                                           Where x.ColumnType IsNot Nothing AndAlso x.ColumnType.Type = enumImportTemplateColumnType.DepotFromCode
                                                                            Select x.ColumnType.WorkingFieldName).FirstOrDefault
 
                                             Dim lArrivalDepot As Long
