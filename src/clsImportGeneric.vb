@@ -123,6 +123,7 @@ Partial Public Class clsImport
             Dim iIndexer As Int64
 
             objExcel = CreateObject("Excel.Application")
+            Try
             objExcel.Visible = False   'Let it create but hide it
             objXLSBooks = objExcel.Workbooks
 
@@ -189,8 +190,10 @@ Partial Public Class clsImport
                 ProgressIncrement()
             Next
 
-            objXLSBook.Close()
-            objExcel.Quit()
+            Finally
+                If objXLSBook IsNot Nothing Then objXLSBook.Close()
+                objExcel.Quit()
+            End Try
 
             ' Lets the released COM wrappers be collected so the Excel process can end.
             GC.Collect()
@@ -247,7 +250,7 @@ Partial Public Class clsImport
                         dicImportedData.Add(j, sRowData)
 
                     Catch ex As MalformedLineException
-                        sbErrDescKipppedRows.AppendLine("Line " & ex.Message & " is invalid.  Skipping")
+                        sbErrDescKipppedRows.AppendLine("Line " & ex.LineNumber & " is invalid.  Skipping")
                     End Try
 
                     ' The counter advances for skipped lines too, so keys follow record order in
@@ -256,6 +259,7 @@ Partial Public Class clsImport
                 End While
                 reader.Close()
             End Using
+            If sbErrDescKipppedRows.Length > 0 Then _typConnection.chlHandler.MLMsg_Handler(sbErrDescKipppedRows.ToString, MsgBoxStyle.Exclamation)
 
 
             'Loading into a data table for display and for processing.  
@@ -344,12 +348,12 @@ Partial Public Class clsImport
                     ProgressReset(dicImportedData.Count)
 
                     'loop down to fill up the data
-                    For j As Long = lRowLoopStartsAt To dicImportedData.Count
+                    For Each j As Long In dicImportedData.Keys.Where(Function(k) k >= lRowLoopStartsAt)
                         Dim arrData As New List(Of String)
                         arrData.AddRange(dicImportedData(j).ToList)
                         ' The number of columns comes from the first row. Extra fields in a longer
                         ' row are dropped, and a shorter row leaves its remaining columns empty.
-                        _dtImportedData.Rows.Add(arrData.ToArray.Take(_dtImportedData.Columns.Count).ToArray)
+                        _dtImportedData.Rows.Add(arrData.ToArray.Take(_dtImportedData.Columns.Count).Select(Function(s, k) If(s = "" AndAlso _dtImportedData.Columns(k).DataType IsNot GetType(String), CObj(DBNull.Value), CObj(s))).ToArray)
 
                         ProgressIncrement()
                     Next j
