@@ -396,9 +396,12 @@ Public Class clsImportMapping
                     ' Two matching codes count as not found, and the outputs are left as
                     ' passed in.
                     If rdoRS.Tables(0).Rows.Count > 1 Then Return False
-                    sCode = rdoRS.Tables(0).Rows(0).Item("MappingData")
-                    sDescription = rdoRS.Tables(0).Rows(0).Item("Description")
-                    lID = rdoRS.Tables(0).Rows(0).Item("ID")
+                    Dim sNewCode As String = rdoRS.Tables(0).Rows(0).Item("MappingData")
+                    Dim sNewDescription As String = rdoRS.Tables(0).Rows(0).Item("Description")
+                    Dim lNewID As Long = rdoRS.Tables(0).Rows(0).Item("ID")
+                    sCode = sNewCode
+                    sDescription = sNewDescription
+                    lID = lNewID
                     Return True
             End Select
         Catch ex As Exception
