@@ -429,7 +429,7 @@ Partial Public Class clsInvoice
             ' not found through FMS_InvoiceLines. A header whose NumField3 matches no charge
             ' deletes nothing.
             strReturnCode += " INNER JOIN FMS_InvoiceHeader ON FMS_InvoiceHeader.NumField3 = WMS_ServiceCharge.ID "
-            strReturnCode += " WHERE FMS_InvoiceHeader.ID = " & lInvoiceID
+            strReturnCode += " WHERE FMS_InvoiceHeader.ID = " & lInvoiceID & vbNewLine
             strReturnCode += "DELETE WMS_ServiceCharge FROM WMS_ServiceCharge "
             strReturnCode += " INNER JOIN FMS_InvoiceHeader ON FMS_InvoiceHeader.NumField3 = WMS_ServiceCharge.ID "
             strReturnCode += " WHERE FMS_InvoiceHeader.ID = " & lInvoiceID
