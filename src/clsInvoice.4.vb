@@ -285,7 +285,7 @@ Partial Public Class clsInvoice
 				Case DBConnector.TrueFalseErrorType.False
 
 					rowMain = dstSelect.Tables(0).Rows(0)
-					GetCustomerGroup = rowMain("CustomGroupID")
+					If Not IsDBNull(rowMain("CustomGroupID")) Then GetCustomerGroup = rowMain("CustomGroupID")
 
 				Case DBConnector.TrueFalseErrorType.True
 
@@ -319,11 +319,11 @@ Partial Public Class clsInvoice
 			' @InvoiceID is only set when SubTotal plus TotalExtras is below the minimum.
 			' Otherwise it stays NULL and the IF skips every update, so re-running the batch on a
 			' topped-up invoice changes nothing.
-			GetSQL_UpdateInvoiceMinimum &= "SELECT @InvoiceID = ID FROM [FMS_InvoiceHeader] WHERE ID = " & lInvoiceID & " AND ([SubTotal] + [TotalExtras]) < " & decInvoiceMinimumAmount & vbNewLine
+			GetSQL_UpdateInvoiceMinimum &= "SELECT @InvoiceID = ID FROM [FMS_InvoiceHeader] WHERE ID = " & lInvoiceID & " AND ([SubTotal] + [TotalExtras]) < " & decInvoiceMinimumAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "IF ISNULL(@InvoiceID,0)>0 " & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "BEGIN " & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "   UPDATE [FMS_InvoiceHeader] " & vbNewLine
-			GetSQL_UpdateInvoiceMinimum &= "   SET InvoiceMinimum = ROUND(" & decInvoiceMinimumAmount & " - ([SubTotal] + [TotalExtras]),2)" & vbNewLine
+			GetSQL_UpdateInvoiceMinimum &= "   SET InvoiceMinimum = ROUND(" & decInvoiceMinimumAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & " - ([SubTotal] + [TotalExtras]),2)" & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "   FROM [FMS_InvoiceHeader] WHERE ID = @InvoiceID " & vbNewLine
 			' This ratio only decides whether the invoice is taxed. It is rounded to one decimal,
 			' so a ratio under 0.05 (for example 1 tax on 100) counts as untaxed. The CASE avoids
@@ -331,13 +331,13 @@ Partial Public Class clsInvoice
 			GetSQL_UpdateInvoiceMinimum &= "   SELECT @TaxRate = CASE WHEN [SubTotal] + [TotalExtras] = 0 THEN 0 ELSE ROUND((TotalTax / ([SubTotal] + [TotalExtras])),1) END " & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "   FROM [FMS_InvoiceHeader] WHERE ID = @InvoiceID " & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "   IF ISNULL(@TaxRate,0) > 0 " & vbNewLine
-			GetSQL_UpdateInvoiceMinimum &= "      SET @TaxRate = " & decGSTRate & vbNewLine
+			GetSQL_UpdateInvoiceMinimum &= "      SET @TaxRate = " & decGSTRate.ToString(System.Globalization.CultureInfo.InvariantCulture) & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "   ELSE " & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "      SET @TaxRate = 0 " & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "   UPDATE [FMS_InvoiceHeader] " & vbNewLine
 			' Tax is charged on the whole minimum amount, not on the top-up. decGSTRate is a
 			' percentage, so 10 gives 0.10 * 50 = 5.00.
-			GetSQL_UpdateInvoiceMinimum &= "   SET [TotalTax] = ROUND((@TaxRate/100.0) * " & decInvoiceMinimumAmount & ",2)" & vbNewLine
+			GetSQL_UpdateInvoiceMinimum &= "   SET [TotalTax] = ROUND((@TaxRate/100.0) * " & decInvoiceMinimumAmount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",2)" & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "   FROM [FMS_InvoiceHeader] WHERE ID = @InvoiceID " & vbNewLine
 			GetSQL_UpdateInvoiceMinimum &= "   UPDATE [FMS_InvoiceHeader] " & vbNewLine
 			' Must run after InvoiceMinimum and the tax ratio are set, because both read the
