@@ -155,8 +155,8 @@ Partial Public Class clsInvoice
                                 ' processed.
                                 If _lFuelLevyTypeID = 0 Then
                                     typConnection.chlHandler.MLMsg_Handler("clsInvoice_1", MsgBoxStyle.Exclamation)
-                                    CreateInvoice = False
-                                    Exit Function
+                                    bSuccess = False
+                                    Exit For
                                 End If
                                 _sFuelLevyDesc = typConnection.prmParameters.GetParamID("SERVICE_CODE", CType(1, ManageParameters.SearchParam_Types), CStr(_lFuelLevyTypeID), CType(2, ManageParameters.SearchParam_SortByTypes))
                                 _lFuelLevyUOMID = CLng(Val(typDefaultValue.GetValue(clsFuelLevyVar.ValueType.FUEL_LEVY_UOM _
@@ -183,6 +183,7 @@ Partial Public Class clsInvoice
                         ' Invoices with NumField4 = 4 get neither an admin fee nor a fuel levy.
                         If Not typFuelInvoice.NumField4 = 4 Then
                             bSuccess = SaveWMSAdminFeeToInvoice(typFuelInvoice, typFuelInvoice.NumField2, bChargeAdminFee, typConnection)
+                            If bSuccess = False Then Exit For
                         End If
 
                         ' An admin fee and a fuel levy cannot both be charged on one invoice. When
@@ -247,6 +248,7 @@ Partial Public Class clsInvoice
                                 If sSQLStr <> "" Then
                                     bAddMinCharge = True
                                     bSuccess = typConnection.dbcConnector.ExecTransaction(sSQLStr)
+                                    If bSuccess = False Then Exit For
                                 End If
                             End If
                         End With
@@ -382,6 +384,9 @@ Partial Public Class clsInvoice
                             typMinLine.DateField1 = Now
                             typMinLine.DateField2 = Now
                             bSuccess = clsInvoiceLines.InsertFMS_InvoiceLines(typMinLine, typConnection)
+                            If Not bSuccess Then
+                                Exit For
+                            End If
                         End If
                     End If
                 End If
@@ -635,6 +640,7 @@ Partial Public Class clsInvoice
             bSuccess = True
 
         Catch ex As Exception
+            bSuccess = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
