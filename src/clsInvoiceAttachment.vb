@@ -26,7 +26,7 @@ Public Class clsInvoiceAttachment
             sSQL = clsGridInfo.GetSQLStatement(" WHERE [Name] = " & typConnection.dbcConnector.Str2SQL(sSQLLocation), typConnection).SQL_Statement
             ' Falls back to language ID 1 when the handler has no language, so the %LangID%
             ' placeholder is always filled.
-            sSQL = sSQL.Replace("%LangID%", IIf(typConnection.chlHandler.Language Is Nothing, _
+            sSQL = sSQL.Replace("%LangID%", If(typConnection.chlHandler.Language Is Nothing, _
                                                     1, typConnection.chlHandler.Language.CurrentLanguageID))
             sSQL = sSQL.Replace("%InvoiceID%", lInvoiceID)
 
@@ -125,7 +125,7 @@ Public Class clsInvoiceAttachment
                             For lCounter As Integer = 0 To dtlTable.Columns.Count - 1
                                 ' DBNull.ToString returns an empty string, so a null value is
                                 ' written as "".
-                                line.Append(",""" & dtrRow(lCounter).ToString & """")
+                                line.Append(",""" & dtrRow(lCounter).ToString.Replace("""", """""") & """")
                             Next
                             objStreamWriter.WriteLine(line.ToString.Substring(1))
                         Next
