@@ -86,7 +86,7 @@ Public Class clsInvoiceFinanceHeader
 
     ''' <summary>
     ''' Updates the header and replaces its lines in one transaction. It commits only if the header
-    ''' update succeeded. The results of the line deletes and inserts do not affect the commit.
+    ''' update and every line insert succeeded. The results of the line deletes do not affect the commit.
     ''' </summary>
     Public Shared Function UpdateFMS_InvoiceFinance(ByVal typFMS_InvoiceFinance As cls_FMS_InvoiceFinanceHeader, _
                                         ByVal bCommit As Boolean, _
@@ -107,12 +107,12 @@ Public Class clsInvoiceFinanceHeader
                 ' A line whose InvoiceHeaderID is zero or less is deleted and not re-inserted, so
                 ' it is dropped from the batch.
                 If lineItem.InvoiceHeaderID > 0 Then
-                    clsInvoiceFinanceLine.InsertFMS_InvoiceFinanceLine(lineItem, typConnection, True)
+                    If Not clsInvoiceFinanceLine.InsertFMS_InvoiceFinanceLine(lineItem, typConnection, True) Then bReturnValue = False
                 End If
 
             Next
 
-            ' Commit only when the header update succeeded. A failed commit also falls through to
+            ' Commit only when the header update and every line insert succeeded. A failed commit also falls through to
             ' the rollback below.
             If bReturnValue Then
                 bReturnValue = typConnection.dbcConnector.CommitTransaction
@@ -183,7 +183,7 @@ Public Class clsInvoiceFinanceHeader
             Dim lNewID As Long = typConnection.dbcConnector.Identity()
             For Each lineItem As cls_FMS_InvoiceFinanceLine In lstFMS_InvoiceFinanceLines
                 lineItem.HeaderID = lNewID
-                clsInvoiceFinanceLine.InsertFMS_InvoiceFinanceLine(lineItem, typConnection, True)
+                If Not clsInvoiceFinanceLine.InsertFMS_InvoiceFinanceLine(lineItem, typConnection, True) Then bReturnValue = False
             Next
 
             If bReturnValue Then
