@@ -172,7 +172,9 @@ Public Class clsInvoiceHeader
 
             sSQL = GetSQL_Update_FMS_InvoiceHeader(typFMS_InvoiceHeader, typConnection)
 
-            If typConnection.dbcConnector.ExecSQL(sSQL) Then
+            If sSQL.StartsWith("EXEC LogCriticalError '", StringComparison.Ordinal) Then
+                typConnection.dbcConnector.ExecSQL(sSQL)
+            ElseIf typConnection.dbcConnector.ExecSQL(sSQL) Then
                 blnOK = True
             Else
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
@@ -202,7 +204,9 @@ Public Class clsInvoiceHeader
 
             sSQL = GetSQL_Insert_FMS_InvoiceHeader(typFMS_InvoiceHeader, typConnection)
 
-            If typConnection.dbcConnector.ExecSQL(sSQL) Then
+            If sSQL.StartsWith("EXEC LogCriticalError '", StringComparison.Ordinal) Then
+                typConnection.dbcConnector.ExecSQL(sSQL)
+            ElseIf typConnection.dbcConnector.ExecSQL(sSQL) Then
                 blnOK = True
             Else
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
