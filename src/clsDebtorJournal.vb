@@ -122,7 +122,7 @@ Public Class clsDebtorJournal
             Dim sPrefix As String = clsWarehouse.GetOrderNumberPrefix_IfUsed(lWarehouseID, typConnection)
 
             ' When bInTransaction is True the caller owns the transaction. This method then
-            ' never begins, commits or rolls back on a False result, and the caller must
+            ' never begins, commits or rolls back, and the caller must
             ' settle it.
             If Not bInTransaction Then typConnection.dbcConnector.BeginTransaction()
 
@@ -155,7 +155,7 @@ Public Class clsDebtorJournal
                 End If
             End If
         Catch ex As Exception
-            typConnection.dbcConnector.RollbackTransaction()
+            If Not bInTransaction Then typConnection.dbcConnector.RollbackTransaction()
             bReturn = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
