@@ -474,7 +474,7 @@ Public Class clsDebtorInitialLoad
                 If ynOKToPost = True Then ynOKToPost = typConnection.dbcConnector.CommitTransaction()
 
                 'Create the Audit_Log record
-                If ynOKToPost = True Then
+                If ynOKToPost = True AndAlso sProcessSuccess = True Then
                     ' The audit record is written after the commit, so it is not part of the
                     ' item's transaction.
                     Dim clsDeb As New cls_Debtor
