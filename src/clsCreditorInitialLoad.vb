@@ -504,7 +504,7 @@ Public Class clsCreditorInitialLoad
                     bOK = typConnection.dbcConnector.CommitTransaction
                 End If
 
-                If bOK Then
+                If bOK AndAlso bOKCommitAllowed Then
 
                     Dim typu As New cls_Creditor
 
