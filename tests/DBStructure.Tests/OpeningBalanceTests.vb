@@ -27,9 +27,11 @@ Public Class OpeningBalanceTests
         Assert.Equal(lPeriodID, CLng(dtaLedger.Rows(1)("GLPeriodID")))
         Assert.Equal(500.0, clsCreditor.GetCreditor(lCreditorID, typConnection, False).CurrentBalance)
         Assert.Equal(DBConnector.YesNoType.Yes, CType(clsCreditorInitialLoad.GetFMS_CreditorInitialLoad(CLng(dtlLoads.Rows(0)("ID")), typConnection).IsUpdated, DBConnector.YesNoType))
-        ' Posted documents are not posted again.
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [AuditLog]").Rows.Count)
+        ' Posted documents are not posted again, nor logged as edited.
         Assert.True(clsCreditorInitialLoad.UpdateLoading(dtlLoads, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, dtvPeriods, typConnection))
         Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_CreditorTransaction]").Rows.Count)
+        Assert.Equal(2, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [AuditLog]").Rows.Count)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -71,6 +73,9 @@ Public Class OpeningBalanceTests
         Assert.Equal(lPeriodID, CLng(dtaLedger.Rows(0)("GLPeriodID")))
         Assert.Equal(440.0, clsDebtor.GetDebtor(typDebtor.ID, typConnection, True).CurrentBalance)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' A posted document run again is skipped, and no edit is logged for it.
+        Assert.True(clsDebtorInitialLoad.UpdateLoading(dtlLoads, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, dtvPeriods, typConnection))
+        Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [AuditLog]").Rows)
     End Sub
 
     <Fact>
