@@ -188,7 +188,13 @@ Public Class clsDriverPaymt
             sHeaderID = " @HeaderID "
             sSQL = sSQL & "DECLARE " & sHeaderID & " AS BIGINT "
 
-            sSQL = sSQL & clsDriverPaymtHeader.GetSQL_Insert_DriverPaymtHeader(typDriverPaymtHeader, typConnection)
+            Dim sHeaderSQL As String = clsDriverPaymtHeader.GetSQL_Insert_DriverPaymtHeader(typDriverPaymtHeader, typConnection)
+            ' When the header cannot be built, only its logging call runs and no lines are inserted.
+            If sHeaderSQL.StartsWith("EXEC LogCriticalError", StringComparison.Ordinal) Then
+                typConnection.dbcConnector.ExecSQL(sHeaderSQL)
+                Exit Function
+            End If
+            sSQL = sSQL & sHeaderSQL
             ' @@IDENTITY is read right after the header insert and before any line insert, because
             ' a later insert in the same session could change it to another row's ID.
             sSQL = sSQL & " SET " & sHeaderID & " = @@IDENTITY "
