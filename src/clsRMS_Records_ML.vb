@@ -78,9 +78,7 @@ Public Class clsRMS_Records_ML
         Try
             GetSQL_Delete_TMS_Driver_ML = " DELETE [TMS_Driver_ML] "
             GetSQL_Delete_TMS_Driver_ML += " WHERE "
-            ' This filters on the table's own [ID] column, whereas insert and update match .ID
-            ' against [DriverID].
-            GetSQL_Delete_TMS_Driver_ML += " [ID] = " & typTMS_Driver_ML.ID
+            GetSQL_Delete_TMS_Driver_ML += " [DriverID] = " & typTMS_Driver_ML.ID
         Catch ex As Exception
             GetSQL_Delete_TMS_Driver_ML = "EXEC LogCriticalError '" & Reflection.MethodBase.GetCurrentMethod.Name & "'"
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
