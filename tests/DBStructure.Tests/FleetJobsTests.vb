@@ -212,6 +212,30 @@ Public Class FleetJobsTests
     End Sub
 
     <Fact>
+    Public Sub ADriverSavedTwiceInASecondLanguageKeepsItsNamesAndTakesTheOneChanged()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typDriver As New cls_TMS_Driver With {.EmployeeNo = "E042", .Name = "Sam Jones", .FirstName = "Sam", .Surname = "Jones"}
+        Assert.True(clsDriver.InsertDriver(typDriver, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 'Languages', 1)"))
+        clsParamVar.Reset(typConnection, "SYS_PREFERENCES")
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+
+        ' The first save in the second language gives the driver a row of its own there; the second reads the driver through it.
+        Dim typEdit As cls_TMS_Driver = clsDriver.GetTMS_Driver(typDriver.ID, typConnection)
+        typEdit.Name = "Samuel Jones"
+        Assert.True(clsDriver.UpdateDriver(typEdit, typConnection))
+        typEdit = clsDriver.GetTMS_Driver(typDriver.ID, typConnection)
+        typEdit.FirstName = "Samuel"
+        Assert.True(clsDriver.UpdateDriver(typEdit, typConnection))
+
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Dim typRead As cls_TMS_Driver = clsDriver.GetTMS_Driver(typDriver.ID, typConnection)
+        Assert.Equal("Jones", typRead.Surname)
+        Assert.Equal("Samuel", typRead.FirstName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DebtorKeepsItsDeliveryChargeAccountsAndDropsTheOnesTakenOff()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores", .Active = 1}
