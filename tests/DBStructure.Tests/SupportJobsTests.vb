@@ -132,6 +132,18 @@ Public Class SupportJobsTests
     End Sub
 
     <Fact>
+    Public Sub ADebtorsInvoiceOfTheThirtiethOfJanuaryFallsDueOnTheLastDayOfFebruary()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc = typConnection.dbcConnector
+        ' The debtor's terms: 30 days from the document's date.
+        Assert.True(dbc.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRADING_TERMS', '30D', '30 days', 30)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [TermsID]) VALUES ('ACME', 'Acme Pty Ltd', @Terms)", New Hashtable From {{"@Terms", dbc.Identity}}))
+
+        Assert.Equal(#2026-02-28#, clsDocumentAgeing.GetDueDate(dbc.Identity, #2026-01-30#, typConnection, 1))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AProductsReportingGroupsAreReplacedWhenItIsSaved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lFoodID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_REPORTING_GROUP", "FOOD", 0)
