@@ -111,6 +111,22 @@ Public Class CommunicationTests
     End Sub
 
     <Fact>
+    Public Sub ALookupBoxFindsADocumentTemplateByItsCode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTemplate As New cls_DocumentTemplate With {.Template_Code = "OVERDUE", .Template_Name = "Overdue reminder"}
+        Assert.True(clsDocumentTemplate.InsertDocumentTemplate(typTemplate, typConnection))
+        Dim lID As Long = 0
+        Dim sCode As String = "OVERDUE"
+        Dim sName As String = ""
+
+        Assert.True(New clsDocumentTemplate().GetDetails(lID, sCode, sName, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+
+        Assert.Equal(clsDocumentTemplate.GetDocumentTemplate(" WHERE [Template_Code] = 'OVERDUE'", typConnection).ID, lID)
+        Assert.Equal("Overdue reminder", sName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DocumentTemplateWithoutACodeIsNotSaved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
 
