@@ -140,7 +140,7 @@ Public Class EmailJobsTests
 
         Assert.True(New clsEmailLog.StockOrder(typConnection).EmailStockOrder(db.Identity))
 
-        AssertQueued(typConnection, sFolder, "Your order REF-77 has arrived", "SO_Receipt", "stores@acme.test", "TextField1")
+        AssertQueued(typConnection, sFolder, "Your order REF-77 has arrived", "SO_Receipt.pdf", "stores@acme.test", "TextField1")
     End Sub
 
     <Fact>

@@ -216,10 +216,10 @@ Public Class ServicesLastJobsTests
         Dim sOutput As String = Path.Combine(sFolder, "out") & Path.DirectorySeparatorChar
         Directory.CreateDirectory(sOutput)
         Dim lstAttachments As List(Of System.Net.Mail.Attachment) = objLog.GetEmailAttachment(sOutput, typLine)
-        Assert.Equal({"SO_Receipt"}, lstAttachments.Select(Function(a) a.Name).ToArray)
+        Assert.Equal({"SO_Receipt.pdf"}, lstAttachments.Select(Function(a) a.Name).ToArray)
         lstAttachments.ForEach(Sub(a) a.Dispose())
-        Assert.StartsWith("%PDF", File.ReadAllText(sOutput & "SO_Receipt"))
-        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sOutput & "SO_Receipt").Single(), 150, 9, 50, 5))
+        Assert.StartsWith("%PDF", File.ReadAllText(sOutput & "SO_Receipt.pdf"))
+        Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sOutput & "SO_Receipt.pdf").Single(), 150, 9, 50, 5))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
