@@ -38,6 +38,33 @@ Public Class ServicesRoundSevenTests
     End Sub
 
     <Fact>
+    Public Sub AnAddressRemovedFromTheEmailGridIsDeletedWhenTheListIsSaved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 1)
+        Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')")
+        For Each sAddress In {"accounts@acme.test", "old@acme.test"}
+            Assert.True(typConnection.dbcConnector.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = lTypeID, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR,
+                                                                                                        .EmailAddress = sAddress, .IsDefault = If(sAddress = "old@acme.test", 0, 1)}, typConnection)))
+        Next
+        Dim objEmail As New clsEmail
+        Using grdEmails As New ICSGrid.StdGrid
+            objEmail.SetTableStyle(grdEmails, typConnection)
+            clsEmail.SetGrid(grdEmails, ReferenceType.DEBTOR, lDebtorID, typConnection)
+            ' The user deletes the old address in the grid, then saves.
+            CType(grdEmails.DataSource, DataSet).Tables(0).Select("EmailAddress = 'old@acme.test'").Single().Delete()
+            Dim typEmails() As cls_Email = Nothing
+            Assert.True(objEmail.Populate_Email(grdEmails, typEmails, typConnection))
+            For Each typEmail In typEmails
+                Dim sSQL As String = clsEmail.GetSQL_SaveEmail(typEmail, typConnection)
+                If sSQL <> "" Then Assert.True(typConnection.dbcConnector.ExecSQL(sSQL))
+            Next
+        End Using
+
+        Assert.Equal({"accounts@acme.test"}, clsEmail.GetEmails(ReferenceType.DEBTOR, lDebtorID, typConnection).Select(Function(e) e.EmailAddress).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ADataTransferJobsExtractStepSavesTheAttachmentsOfTheMailsItFinds()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim sWork As String = Path.Combine(Path.GetTempPath(), "ServicesRoundSevenTests-" & Guid.NewGuid().ToString("N"))
