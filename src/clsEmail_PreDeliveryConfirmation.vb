@@ -12,8 +12,8 @@ Public Class clsEmail_PreDeliveryConfirmation
     Implements IDisposable
 
     ''' <summary>
-    ''' Once the save call returns, the result is True regardless of what the save reported; only a
-    ''' missing confirmation or an exception gives False.
+    ''' The result is what the save reported, and False when no line was saved; a missing
+    ''' confirmation or an exception also gives False.
     ''' </summary>
     Public Shared Function CreateEmail(ByVal typEmailLogLine As cls_EmailLogLines, ByVal typConnection As clsConnectionVars) As Boolean
         CreateEmail = False
@@ -38,14 +38,13 @@ Public Class clsEmail_PreDeliveryConfirmation
 
             typEmailLogLines = GetEmailLogLines(typPDConfirm, typEmailReceivers, typEmailTemplate, typEmailLogLine, typConnection)
 
-            CreateEmail = clsEmailLogLines.SaveOrUpdateEmailLogLines(typEmailLogLines, typConnection)
+            CreateEmail = clsEmailLogLines.SaveOrUpdateEmailLogLines(typEmailLogLines, typConnection) AndAlso typEmailLogLines.Count > 0
 
             typEmailReceivers.Clear()
             typEmailLogLines.Clear()
 
             System.GC.Collect()
             System.GC.Collect()
-            CreateEmail = True
 
 
         Catch ex As Exception
