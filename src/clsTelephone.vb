@@ -331,6 +331,12 @@ Public Class clsTelephone
                     For iCount = 0 To dsTempNo.Tables(0).Rows.Count - 1 Step 1
                         With dsTempNo.Tables(0).Rows(iCount)
                             ReDim Preserve typTelephone(iCount)
+                            If .RowState = DataRowState.Deleted Then
+                                typTelephone(iCount) = New cls_Telephone
+                                typTelephone(iCount).ID = CLng(.Item("ID", DataRowVersion.Original))
+                                typTelephone(iCount)._IsDeleted = True
+                                Continue For
+                            End If
                             ' Each grid row is read through the dataset-row overload, so the
                             ' grid's dataset must carry a TelephoneTypeCode column.
                             typTelephone(iCount) = Populate_Telephone(typConnection, dsTempNo, iCount)
@@ -653,12 +659,13 @@ Public Class clsTelephone
         Dim result As New DataSet         'holds the empty dataset
         '************ Define dataset achema
         With result
-            ' An empty dataset with the stored Telephone columns, used when the telephone query
+            ' An empty dataset with the telephone query's columns, used when the telephone query
             ' fails.
             .Tables.Add(New DataTable("Table"))
             With .Tables(0).Columns
                 .Add(New DataColumn("ID", GetType(Long)))
                 .Add(New DataColumn("TelephoneTypeID", GetType(Long)))
+                .Add(New DataColumn("TelephoneTypeCode", GetType(String)))
                 .Add(New DataColumn("ReferenceID", GetType(Long)))
                 .Add(New DataColumn("ReferenceType", GetType(Long)))
                 .Add(New DataColumn("TelephoneNo", GetType(String)))
