@@ -176,6 +176,44 @@ Public Class CustomerOrderTests
     End Sub
 
     <Fact>
+    Public Sub TwoLinesOfOneProductShareItsPickableStock()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddStockRow(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Active]) VALUES (4, 'A-01', 1)"))
+        ' 120 stock units, 10 cartons, can be picked.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (3, 31, 4, @BinID, 120)", New Hashtable From {{"@BinID", typConnection.dbcConnector.Identity}}))
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        typOrder.CustomerOrderLines(0).QtyOrdered = 6
+        typOrder.CustomerOrderLines.Add(New cls_CustomerOrderLine With {.LineNumber = "2", .ProductID = 31, .QtyOrdered = 6, .ProductUOMID = typOrder.CustomerOrderLines(0).ProductUOMID})
+
+        Assert.True(clsCustomerOrder.PopulateAllocationsAndStatus(typOrder, typConnection))
+
+        ' The first line gets its 6 cartons and the second the 4 left.
+        Assert.Equal({72D, 48D}, typOrder.CustomerOrderLines.Select(Function(l) CDec(l.SOHQtyAllocated)).ToArray())
+        Assert.Equal({DBConnector.YesNoType.No, DBConnector.YesNoType.Yes}, typOrder.CustomerOrderLines.Select(Function(l) l.ShortStockFlag).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub OrderTotalsWithCentsAreSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        AddStockRow(typConnection)
+        Dim typOrder As cls_CustomerOrder = NewCustomerOrder(OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), AddCartonUOM(typConnection))
+        typOrder.SubTotal = 12.5
+        typOrder.TotalAmount = 13.75
+        Dim ciCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("CO000001", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ciCulture
+        End Try
+
+        Assert.Equal(13.75D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [TotalAmount] FROM [CustomerOrder] WHERE [ID] = " & typOrder.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DespatchDocketIsSavedAsAPdf()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddStockRow(typConnection)
