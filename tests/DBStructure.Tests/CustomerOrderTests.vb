@@ -214,6 +214,23 @@ Public Class CustomerOrderTests
     End Sub
 
     <Fact>
+    Public Sub StockShippedBeyondItsProductBatchGoesOutOnASecondDespatchTransaction()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typOrder As New cls_CustomerOrder With {.ID = 7, .PrincipalID = 3, .WarehouseID = 4}
+        Dim typLine As New cls_CustomerOrderLine With {.ProductID = 31, .QtyShipped = 30}
+        typLine.BatchDetailLines.Add(New cls_CustomerOrderBatchDetail With {.QtyShipped = 30, .SOHQtyShipped = 30})
+        typLine.ProductBatches.Add(New cls_WMS_ProductBatch With {.SerialBatch = "B1", .Quantity = 20})
+        typOrder.CustomerOrderLines.Add(typLine)
+
+        Dim lstTrans As List(Of cls_WMS_StockTransaction) = clsCustomerOrderLine.PopulateStockTransactions(typOrder, False, typConnection)
+
+        ' 20 leave from batch B1 and the other 10 without a batch, both as stock going out.
+        Assert.Equal({-20.0, -10.0}, lstTrans.Select(Function(t) t.Qty).ToArray())
+        Assert.Equal({-20.0, -10.0}, lstTrans.Select(Function(t) t.TransactionQty).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DespatchDocketIsSavedAsAPdf()
         Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
         AddStockRow(typConnection)
