@@ -134,6 +134,7 @@ Public Class clsSalesOrderPhysicalStatusVariables
 			If _dtvData Is Nothing Then
 				LoadData(typConnection)
 			End If
+			If _dtvData Is Nothing Then Return lReturn
 			' NumField1 holds the enum's numeric value. When several rows share it, the first row
 			' is used.
 			_dtvData.RowFilter = "NumField1 = " & eStatus
