@@ -134,18 +134,21 @@ Public Class clsDWZ_Builder_Field
     ''' <summary>
     ''' Looks up the stored row by ID. A found row is updated; otherwise the object is inserted.
     ''' Insert writes the new identity back into the object, so saving the same object a second time
-    ''' updates instead of inserting again.
+    ''' updates instead of inserting again. A failed lookup is reported and saves nothing.
     ''' </summary>
     Public Shared Function SaveDWZ_Builder_Field(typDWZ_Builder_Field As cls_DWZ_Builder_Field, typConnection As clsConnectionVars) As Boolean
         Dim lrtn As Boolean
 
         '' find Existing One
-        Dim etyTest As cls_DWZ_Builder_Field = GetDWZ_Builder_Field(typDWZ_Builder_Field.ID, typConnection)
-        If etyTest.ID = 0 Then
-            lrtn = InsertDWZ_Builder_Field(typDWZ_Builder_Field, typConnection)
-        Else
-            lrtn = UpdateDWZ_Builder_Field(typDWZ_Builder_Field, typConnection)
-        End If
+        Dim dtsTest As DataSet = typConnection.dbcConnector.GetDataSet(GetSQL_DWZ_Builder_Field(typConnection, " WHERE [ID] = " & typDWZ_Builder_Field.ID))
+        Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsTest)
+            Case DBConnector.TrueFalseErrorType.Error
+                typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+            Case DBConnector.TrueFalseErrorType.True
+                lrtn = InsertDWZ_Builder_Field(typDWZ_Builder_Field, typConnection)
+            Case Else
+                lrtn = UpdateDWZ_Builder_Field(typDWZ_Builder_Field, typConnection)
+        End Select
 
         Return lrtn
     End Function
