@@ -645,9 +645,10 @@ Public Class clsDWZ_Report
                         Return False
                     Else
 
-                        ' On success, sCode and lID are overwritten with the stored Name and ID
-                        ' through ByRef.
+                        ' On success, sCode, sDescription and lID are overwritten with the stored
+                        ' Name, Description and ID through ByRef.
                         sCode = DS.Tables(0).Rows(0).Item("Name")
+                        sDescription = DS.Tables(0).Rows(0).Item("Description").ToString
                         lID = DS.Tables(0).Rows(0).Item("ID")
                         Return True
                     End If
