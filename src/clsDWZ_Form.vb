@@ -180,7 +180,7 @@ Public Class clsDWZ_Form
             typDWZ_Form.ID = _typConnection.dbcConnector.Identity
             typDWZ_Form._TaskSchedule.ReferenceID = typDWZ_Form.ID
             'TaskSchedule
-            If bReturn And typDWZ_Form._TaskSchedule.ID <> 0 Then
+            If bReturn And (typDWZ_Form.IsDirty_Schedule(_typConnection) OrElse typDWZ_Form._TaskSchedule.ID <> 0) Then
                 bReturn = clsTaskSchedule.SaveTaskSchedule(typDWZ_Form._TaskSchedule, _typConnection, True)
             End If
             If bReturn Then bReturn = _typConnection.dbcConnector.CommitTransaction() ' commit all tables
