@@ -331,6 +331,41 @@ Public Class StockCountTests
     End Sub
 
     <Fact>
+    Public Sub CycleCountGenerationPutsEachProductOnItsOwnPrincipalsCount()
+        ' The due products come back in stock order: principal A's, then B's, then A's again.
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lWarehouseID As Long
+        Dim lPrincipalIDs(1), lProductIDs(2) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [UseCycleCounting]) VALUES ('WH9', 'Cycled warehouse', 1)"))
+            lWarehouseID = .Identity
+            For nPrincipal As Integer = 0 To 1
+                Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([CycleCountLength], [UseCycleCounting]) VALUES (6, 1)"))
+                lPrincipalIDs(nPrincipal) = .Identity
+                Dim typCategory As New cls_WMS_CycleCountCategory With {.Code = "A", .Description = "Fast movers", .MinCounts = 12, .PrincipalID = lPrincipalIDs(nPrincipal)}
+                Assert.True(clsCycleCountCategory.InsertWMS_CycleCountCategory(typCategory, typConnection))
+                Assert.True(.ExecSQL("INSERT INTO [WMS_CycleCountDays] ([WarehouseID], [PrincipalID], [MondayFlag], [TuesdayFlag], [WednesdayFlag], [ThursdayFlag], [FridayFlag], [SaturdayFlag], [SundayFlag]) VALUES (@WarehouseID, @PrincipalID, 1, 1, 1, 1, 1, 1, 1)",
+                                     New Hashtable From {{"@WarehouseID", lWarehouseID}, {"@PrincipalID", lPrincipalIDs(nPrincipal)}}))
+            Next
+            For nProduct As Integer = 0 To 2
+                Dim lPrincipalID As Long = lPrincipalIDs(nProduct Mod 2)
+                Dim colStock As New Hashtable From {{"@Code", "P" & nProduct}, {"@PrincipalID", lPrincipalID}, {"@WarehouseID", lWarehouseID}}
+                Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID], [CycleCountCategoryID]) VALUES (@Code, @Code, @PrincipalID, (SELECT [ID] FROM [WMS_CycleCountCategory] WHERE [PrincipalID] = @PrincipalID))", colStock))
+                lProductIDs(nProduct) = .Identity
+                colStock("@ProductID") = lProductIDs(nProduct)
+                Assert.True(.ExecSQL("INSERT INTO [WMS_ProdWH] ([ProductID], [WarehouseID], [PrincipalID], [SOHQty]) VALUES (@ProductID, @WarehouseID, @PrincipalID, 10)", colStock))
+            Next
+        End With
+
+        Call New clsCycleCountGeneration().GenerateCycleCounts(typConnection, lWarehouseID, Today, 0, 0)
+
+        Dim dtbLines As DataTable = typConnection.dbcConnector.GetDataSet("SELECT H.[PrincipalID], L.[ProductID] FROM [WMS_CycleCountLine] AS L INNER JOIN [WMS_CycleCountHeader] AS H ON H.[ID] = L.[CycleCountID] ORDER BY L.[ProductID]").Tables(0)
+        Assert.Equal({lPrincipalIDs(0) & "|" & lProductIDs(0), lPrincipalIDs(1) & "|" & lProductIDs(1), lPrincipalIDs(0) & "|" & lProductIDs(2)},
+                     dtbLines.Rows.Cast(Of DataRow).Select(Function(r) r(0) & "|" & r(1)).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AProductWarehousesCycleCountCategoryFollowsItsDespatches()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lWarehouseID, lPrincipalID As Long
