@@ -90,6 +90,22 @@ Public Class StandInConstructTests
     End Sub
 
     <Fact>
+    Public Sub ReportTotalsAWholeNumberColumnPastAThousand()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        SeedOrders(typConnection)
+        Dim typAmount As New cls_DWZ_Builder_Field With {.Name = "Amount", .FieldAlias = "Amount", .FieldOrder = 2, .IsVirtual = DBConnector.YesNoType.Yes,
+                                                         .VirtualString = "1000 + LEN([S].[OrderNo])", .SqlDataType = cls_DWZ_Builder_Field.enumSQLDataType.int, .TotalFunction = cls_DWZ_Builder_Field.enumTotalFunction.SUM}
+        Dim typReport As cls_DWZ_Report = SeedOrderReport(typConnection, "Orders", typAmount)
+        Dim stmExport As New IO.MemoryStream
+
+        Assert.True(New clsDWZ_Common(typConnection).BuildExportDocument(clsDWZ_Report.GetDWZReport(typReport.ID, typConnection), eEmailAttachFileType.CSV, stmExport, "", ""))
+
+        Dim sText As String = Text.Encoding.UTF8.GetString(stmExport.ToArray())
+        Assert.Equal({"Order,Amount", "SO0001,1006", "SO0002,1006", ",2012"}, sText.TrimStart(ChrW(&HFEFF)).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ScheduledReportRunsOnceInItsSlot()
         ' The schedule's query: today in style 102 and the slot's time (style 108) as the slot's time, the slot's
         ' time as CONVERT(time, ..., 108) against the time now, and DateLastRun against the slot's text as dates.
@@ -134,6 +150,22 @@ Public Class StandInConstructTests
         Assert.Equal("SO0001|4", String.Join("|", dbc.GetDataTable("SELECT * FROM [_ivOrders]").Rows(0).ItemArray))
         Assert.True(clsDWZ_View.ViewExists_InDB("_ivOrders", typConnection))
         Assert.False(clsDWZ_View.ViewExists_InDB("_ivNone", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RenamedReportViewIsMadeUnderItsNewName()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrder] ([OrderNo], [CustomerID]) VALUES ('SO0001', 4)"))
+        Dim typView As New cls_DWZ_View With {.Name = "Orders", .Description = "Orders", .Notes = "Order numbers", .SQL_Statement = "SELECT [OrderNo] FROM [SalesOrder]"}
+        Assert.True(clsDWZ_View.InsertDWZ_View(typView, typConnection))
+        typView.Name = "OpenOrders"
+
+        Assert.True(clsDWZ_View.UpdateDWZ_View(typView, typConnection))
+
+        Assert.Equal("SO0001", String.Join("|", dbc.GetDataTable("SELECT * FROM [_ivOpenOrders]").Rows(0).ItemArray))
+        Assert.False(clsDWZ_View.ViewExists_InDB("_ivOrders", typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
