@@ -49,6 +49,33 @@ Public Class SharedClassJobsTests2
     End Sub
 
     <Fact>
+    Public Sub ARestOfThreeQuartersMarksItsLastLineAsTheRestsEnd()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim fldStatuses = GetType(clsWorkDiaryStatusVar).GetField("_dtvView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        fldStatuses.SetValue(Nothing, Nothing)
+        Try
+            Dim lDriverID As Long
+            Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
+            Dim lDepotID As Long = Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name], [TimeZoneID]) VALUES ('BNE', 'Brisbane', @p0)", lTimeZoneID)
+            Add(typConnection, "UPDATE [TMS_Driver] SET [DepotID] = @p0 WHERE [ID] = @p1", lDepotID, lDriverID)
+            Dim lFleetID As Long = Add(typConnection, "INSERT INTO [Fleet] ([FleetNo], [RegistrationNo]) VALUES ('T1', '123ABC')")
+            Assert.True(clsDataEvent.SaveDataEvent(New cls_TMS_DataEvent With {.DriverID = lDriverID, .FleetID = lFleetID, .EventType = eDataEventType.Logon, .StartTime = #3/1/2026 20:07#, .StartLocation = "Depot", .StartOdometer = 120500}, typConnection), typConnection.chlHandler.GetMessageHistory())
+            ' 06:30 to 07:15 in Brisbane: the 06:30, 06:45 and 07:00 lines are rest.
+            Dim typRest As New cls_TMS_DataEvent With {.DriverID = lDriverID, .FleetID = lFleetID, .EventType = eDataEventType.EndRest, .StartTime = #3/1/2026 20:30#, .EndTime = #3/1/2026 21:15#, .StartLocation = "Gympie", .StartOdometer = 120560}
+
+            Assert.True(clsDataEvent.SaveDataEvent(typRest, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typDiary As cls_TMS_WorkDiary = clsWorkDiary.GetTMS_WorkDiary(lDriverID, "", #3/2/2026#, typConnection)
+            Dim dtvLines As DataView = clsWorkDiaryLine.GetWorkDiaryLines(typDiary.ID, typDiary.DiaryDate, typConnection)
+            dtvLines.RowFilter = "GPSLineType = " & CInt(eDataEventType.EndRest)
+            Assert.Equal({#3/2/2026 7:00#}, dtvLines.Cast(Of DataRowView).Select(Function(r) CDate(r("LineTime"))).ToArray())
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            fldStatuses.SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub APlannedBatchIsMovedIntoAnotherDaysShift()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lWorkCentreID, lShiftID As Long
