@@ -21,4 +21,25 @@ Public Class ReportDesignerTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub NewReportIsSavedWithTheScheduleSetBeforeItsFirstSave()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = "Sales", .Description = "Sales orders"}
+        typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "Sales", .ViewAlias = "S", .ViewOrder = 1})
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        Dim typReport As New cls_DWZ_Report(typConnection) With {.Name = "Open orders", .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}
+        With typReport._TaskSchedule
+            .TaskType = eTaskType.DataWizardReport
+            .ScheduleName = "Open orders"
+            .TaskFrequency.ScheduleType = eTaskScheduleType.RunManuallyOnRequest
+        End With
+
+        Assert.True(clsDWZ_Report.InsertDWZReport(typReport, typConnection))
+
+        Dim typRead As cls_DWZ_Report = clsDWZ_Report.GetDWZReport(typReport.ID, typConnection)
+        Assert.Equal("Open orders", typRead._TaskSchedule.ScheduleName)
+        Assert.Equal(DBConnector.YesNoType.Yes, typRead._TaskSchedule.Enabled)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
