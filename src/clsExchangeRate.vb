@@ -122,7 +122,7 @@ Public Class clsExchangeRate
                 strReturnSQL &= " ( "
                 '*** External Field List.
                 strReturnSQL &= "  " & .CurrencyID
-                strReturnSQL &= ", " & .ExchangeRate
+                strReturnSQL &= ", " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturnSQL &= ", " & typConnection.dbcConnector.Date2SQL(.EffectiveDateTime)
                 strReturnSQL &= ", " & typConnection.chlHandler.UserID
                 strReturnSQL &= ", getdate() "
@@ -155,7 +155,7 @@ Public Class clsExchangeRate
                 '*** Modifiable SET values
 
                 strReturnSQL &= "  [CurrencyID] = " & .CurrencyID
-                strReturnSQL &= ", [ExchangeRate] = " & .ExchangeRate
+                strReturnSQL &= ", [ExchangeRate] = " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturnSQL &= ", [EffectiveDateTime] = " & typConnection.dbcConnector.Date2SQL(.EffectiveDateTime)
                 strReturnSQL &= ", [LastUserID] = " & typConnection.chlHandler.UserID
                 strReturnSQL &= ", [LastUpdated] = getdate() "
