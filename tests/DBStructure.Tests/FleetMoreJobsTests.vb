@@ -124,6 +124,30 @@ Public Class FleetMoreJobsTests
     End Sub
 
     <Fact>
+    Public Sub CorrectedFuelFillMovesTheNextFillOfTheSameDay()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lManualID As Long = clsParamVar.GetID(typConnection, "ODOMETER_READ_TYPE", eOdomReadingType.OdometerInstall, ManageParameters.ReturnTypes.NumField1)
+        Dim typFleet As New cls_Fleet With {._AutoNumber = True, .RegistrationNo = "ABC123", .OpeningIndicatedOdometer = 1000, .OpeningActualOdometer = 1000, .OdometerIndicated = 1000, .OdometerActual = 1000, .OdometerReadingTypeID = lManualID}
+        Assert.True(clsFleet.InsertFleet(typFleet, typConnection))
+        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "FUEL_TRANSACTION_STATUS", eFuelTransactionStatus.Entered, ManageParameters.ReturnTypes.NumField1)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "FUEL_TRANSACTION_STATUS", eFuelTransactionStatus.Cancelled, ManageParameters.ReturnTypes.NumField1)
+        ' Two fills on one day; the second is the later one by its number.
+        Dim typFirst As New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(1), .IndicatedOdomKms = 1500, .ActualOdomKms = 1500, .Litres = 50, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}
+        Assert.True(clsFuelTransaction.InsertTMS_FuelTransaction(typFirst, typConnection))
+        Dim typSecond As New cls_TMS_FuelTransaction With {.FleetID = typFleet.ID, .TransDate = Today.AddDays(1), .IndicatedOdomKms = 2000, .ActualOdomKms = 2000, .Litres = 40, .StatusID = lEnteredID, ._CancelledStatusID = lCancelledID}
+        Assert.True(clsFuelTransaction.InsertTMS_FuelTransaction(typSecond, typConnection))
+
+        Dim typEdit As cls_TMS_FuelTransaction = clsFuelTransaction.GetTMS_FuelTransaction(typFirst.ID, typConnection)
+        typEdit.IndicatedOdomKms = 1600
+        typEdit.ActualOdomKms = 1600
+        typEdit._CancelledStatusID = lCancelledID
+        Assert.True(clsFuelTransaction.UpdateTMS_FuelTransaction(typEdit, typConnection))
+
+        Assert.Equal(400, clsFuelTransaction.GetTMS_FuelTransaction(typSecond.ID, typConnection).DistanceTravelled)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub TripPlanMovesOnByStatusAndAStartedOneIsNotCancelled()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lDriverID As Long
