@@ -17,6 +17,24 @@ Public Class FinanceSetupTests
     End Sub
 
     <Fact>
+    Public Sub RatesWithAFractionAreSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsForecastExchangeRate.SaveExchangeRate(New cls_FMS_ForecastExchangeRate With {.CurrencyID = 7, .ExchangeRate = 0.65, .EffectiveDateTime = #3/1/2026#}, typConnection))
+            Assert.True(clsForecastExchangeRate.SaveExchangeRate(New cls_FMS_ForecastExchangeRate With {.CurrencyID = 7, .ExchangeRate = 0.67, .EffectiveDateTime = #3/1/2026#}, typConnection))
+            Assert.True(clsExchangeRate.SaveExchangeRate(New cls_FMS_ExchangeRate With {.CurrencyID = 7, .ExchangeRate = 0.651234, .EffectiveDateTime = #3/1/2026#}, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Assert.Equal(0.67D, clsForecastExchangeRate.GetForecastExchangeRate(7, #3/2/2026#, typConnection))
+        Assert.Equal(0.651234D, clsExchangeRate.GetExchangeRateValue(7, #3/2/2026#, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub InvoiceRunIsMarkedInvoicedOnceNoPreInvoiceOfItRemains()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(clsInvoiceRun.InsertFMS_InvoiceRun(New cls_FMS_InvoiceRun With {.RunNo = "RUN-3", .RunDate = #3/31/2026#, .FromDate = #3/1/2026#, .UpToDate = #3/31/2026#}, typConnection))
