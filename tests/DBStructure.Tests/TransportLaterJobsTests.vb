@@ -216,6 +216,23 @@ Partial Public Class TransportLaterJobsTests
     End Sub
 
     <Fact>
+    Public Sub TwoLinesOfOneConsignmentKeepTheirOneTrackingRecordFromRunToRun()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFleetID As Long = Add(typConnection, "INSERT INTO [Fleet] ([FleetNo], [RegistrationNo], [GPSUnit], [GPSSystemID]) VALUES ('T01', 'ABC123', 'U77', 2)")
+        Dim lManifestID As Long = Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered]) VALUES ('M001', @p0)", Today)
+        Add(typConnection, "INSERT INTO [TMS_ManifestFleet] ([ManifestID], [FleetID]) VALUES (@p0, @p1)", lManifestID, lFleetID)
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number]) VALUES ('CN001')")
+        Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [OrderPosition], [LastMovementDate]) VALUES (@p0, @p1, 1, @p2)", lManifestID, lConsignmentID, Now.AddMinutes(-5))
+        Dim lSecondLineID As Long = Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [OrderPosition], [LastMovementDate]) VALUES (@p0, @p1, 2, @p2)", lManifestID, lConsignmentID, Now.AddMinutes(-5))
+
+        Assert.True(clsGPSConsignment.Match_TMS_GPSConsignment("", typConnection))
+        clsGPSConsignment.Match_TMS_GPSConsignment("", typConnection)
+
+        Assert.Equal("CN001|" & lSecondLineID, Rows(typConnection, "SELECT [GPSConsignmentID], [ICSTrackingID] FROM [TMS_GPSConsignment]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DesignersQueryIsBuiltFromItsViewsAndFieldsAndRunsWithItsFilterAndSorting()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lBrisbaneID As Long = Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('BNE', 'Brisbane')")
