@@ -425,9 +425,9 @@ Public Class clsExtraCost
 			If eSearch = AdvancedTextBox.eSearchField.ID Then
 				sSQL &= " WHERE [TMS_ExtraCost].[ID] = " & lID
 			Else
-				' Every non-ID search needs at least one of sCode, sSearch1 or sSearch2 filled.
-				' Otherwise False is returned without querying.
-				If sCode = "" And sSearch1 = "" And sSearch2 = "" Then
+				' Every non-ID search needs at least one of sCode, sDescription, sSearch1 or
+				' sSearch2 filled. Otherwise False is returned without querying.
+				If sCode = "" And sDescription = "" And sSearch1 = "" And sSearch2 = "" Then
 					Return False
 				End If
 				sSQL &= " WHERE "
@@ -435,8 +435,7 @@ Public Class clsExtraCost
 					Case AdvancedTextBox.eSearchField.Code
 						sSQL &= " [Code] = " & typConnection.dbcConnector.Str2SQL(sCode)
 					Case AdvancedTextBox.eSearchField.Description
-						' The Description search filters on sDescription. It is the only non-ID
-						' search whose input is not in the emptiness test above.
+						' The Description search filters on sDescription.
 						sSQL &= " [Description] = " & typConnection.dbcConnector.Str2SQL(sDescription)
 				End Select
 			End If
