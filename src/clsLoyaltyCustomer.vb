@@ -369,7 +369,7 @@ Public Class clsLoyaltyCustomer
             If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL += " WHERE [LoyaltyCustomer].[ID] = " & lID
             Else
-                If sCode = "" And sSearch1 = "" And sSearch2 = "" Then
+                If sCode = "" And sDescription = "" And sSearch1 = "" And sSearch2 = "" Then
                     Return False
                 End If
 
