@@ -945,7 +945,7 @@ Public Class clsSenderReceiver
 
                 sSQL += " WHERE [SenderReceiver].[ID] = " & lID
             Else
-                If sCode = "" And sSearch1 = "" And sSearch2 = "" Then Return False
+                If sCode = "" And sDescription = "" And sSearch1 = "" And sSearch2 = "" Then Return False
 
                 ' Closes the derived table opened by the TOP 2 select. Only active records are
                 ' offered by Code or Name. An ID lookup applies no Active filter, so inactive
