@@ -107,6 +107,39 @@ Public Class FormulaTests
     End Sub
 
     <Fact>
+    Public Sub StockUsedByOneOrderIsNotCountedAgainForTheNext()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
+        Dim lResin As Long = SeedProduct(typConnection, "RESIN")
+        Dim lOil As Long = SeedProduct(typConnection, "OIL")
+        Dim typPaint As cls_FML_Formula = SavePaintFormula(typConnection, lPaint, lResin, SeedProduct(typConnection, "SOLVENT"), 0D)
+        ' Resin is made from oil, one for one, and 100 of it is in stock.
+        Dim typResin As New cls_FML_Formula With {.Code = "RESIN", .Description = "Resin", .DefaultEntry = 1, .BaseQty = 100, .UOMID = Kilogram(typConnection)}
+        typResin.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .MixHeading = YesNoType.Yes, .MixName = "Mix"})
+        typResin.FormulaLines.Add(New cls_FML_FormulaLine With {.ID = 2, .ParentID = 1, .SortingPosition = 2, .ProductID = lOil, .Quantity = 100, .UOMID = Kilogram(typConnection)})
+        typResin.FormulaProducts.Add(New cls_FML_FormulaProduct With {.ProductID = lResin, .IsDefault = 1})
+        Assert.True(clsFormula.InsertFML_Formula(typResin, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 3, 100)", New Hashtable From {{"@ProductID", lResin}}))
+        ' Two orders of 100 kg of paint, each needing 60 of resin.
+        Dim dtSearch As New DataTable
+        For Each sColumn As String In {"ProductID", "ParamUOMID", "FormulaID"}
+            dtSearch.Columns.Add(sColumn, GetType(Long))
+        Next
+        dtSearch.Columns.Add("RequiredQty", GetType(Decimal))
+        dtSearch.Columns.Add("ProductCode", GetType(String))
+        dtSearch.Columns.Add("ProductDesc", GetType(String))
+        dtSearch.Rows.Add(lPaint, Kilogram(typConnection), typPaint.ID, 100D, "PAINT", "PAINT")
+        dtSearch.Rows.Add(lPaint, Kilogram(typConnection), typPaint.ID, 100D, "PAINT", "PAINT")
+
+        Dim dtvNeeded As DataView = New clsFMLStockRequired().GetRequiredStock(3, #1/5/2027#, dtSearch.DefaultView, True, False, typConnection)
+
+        ' The first order takes 60 of the 100 in stock, so the second finds 40 and makes the other 20 from oil.
+        Assert.Equal({"OIL", "RESIN", "SOLVENT"}, dtvNeeded.Cast(Of DataRowView).Select(Function(r) r("ProductCode").ToString).ToArray)
+        Assert.Equal({20D, 120D, 80D}, dtvNeeded.Cast(Of DataRowView).Select(Function(r) CDec(r("NeededQty"))).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub FormulaWorkCentresKeepOneDefaultAndAreCopiedToANewVersion()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPaint As Long = SeedProduct(typConnection, "PAINT")
