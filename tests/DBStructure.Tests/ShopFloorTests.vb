@@ -102,6 +102,30 @@ Public Class ShopFloorTests
     End Sub
 
     <Fact>
+    Public Sub NewStaffOfAWorkCentreShiftShareOneHeader()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDay As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 6:00:00 AM#, .EndTime = #1/1/1900 2:00:00 PM#,
+                                          .MondayFlag = YesNoType.Yes, .TuesdayFlag = YesNoType.Yes, .WednesdayFlag = YesNoType.Yes, .ThursdayFlag = YesNoType.Yes, .FridayFlag = YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typDay, typConnection))
+        typDay.ID = typConnection.dbcConnector.Identity
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        Dim dtvStaff As DataView = StaffGrid()
+        For Each sEmployee As String In {"E07", "E08"}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Employee] ([EmployeeNo], [Name], [Active]) VALUES (@No, @No, 1)", New Hashtable From {{"@No", sEmployee}}))
+            dtvStaff.Table.Rows.Add(0, 0, 3, typCentre.ID, typDay.ID, 0, typConnection.dbcConnector.Identity, 0, 0, 0, DBNull.Value, #1/5/2027 6:00:00 AM#, #1/5/2027 2:00:00 PM#, DBNull.Value, DBNull.Value, sEmployee, sEmployee)
+        Next
+
+        Assert.True(clsFML_BatchCardStaff.SaveWorkCentreStaffDataView(dtvStaff, #1/5/2027#, typCentre.ID, typDay, typConnection))
+
+        Dim lstStaff As List(Of cls_FML_BatchCardStaffEmployee) = clsFML_BatchCardStaffEmployee.GetFML_BatchCardStaffEmployees(#1/5/2027 6:00:00 AM#, typCentre.ID, typDay.ID, typConnection)
+        Assert.Equal(2, lstStaff.Count)
+        Assert.Equal(lstStaff(0).BatchCardStaffID, lstStaff(1).BatchCardStaffID)
+        Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT COUNT(*) FROM [FML_BatchCardStaff]").Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub EmployeeMovedToAnotherWorkCentreTakesTheShiftsHoursWithThem()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typDay As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 6:00:00 AM#, .EndTime = #1/1/1900 2:00:00 PM#,
