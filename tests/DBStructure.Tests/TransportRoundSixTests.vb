@@ -58,6 +58,32 @@ Public Class TransportRoundSixTests
     End Sub
 
     <Fact>
+    Public Sub RestBlocksDaysApartAreNotConsecutiveDays()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Try
+            Dim lDriverID As Long
+            ' In any seven days, 14 hours of rest in 7-hour blocks, two of them on consecutive days.
+            Dim lTimeZoneID As Long = SeedFatigue(typConnection, lDriverID, eFatigueScheme.STD, New cls_TMS_FatigueRule With {.TimePeriod = 168, .MaxWork = 200, .MinTotalRest = 14, .MinRestBlockLength = 7, .MinConsecutiveDays = 2})
+            ' The week before the 9th is worked but for two 7-hour rests, from 20:00 on the 3rd and on the 6th.
+            AddWorkedDiary(typConnection, lDriverID, lTimeZoneID, #3/2/2026#, 44)
+            AddWorkedDiary(typConnection, lDriverID, lTimeZoneID, #3/4/2026 3:00:00 AM#, 65)
+            AddWorkedDiary(typConnection, lDriverID, lTimeZoneID, #3/7/2026 3:00:00 AM#, 45)
+            Dim dtvLines As DataView = clsWorkDiaryLine.GetWorkDiaryLines(0, #3/9/2026#, typConnection)
+            For Each drvLine As DataRowView In dtvLines
+                drvLine("WorkingFlag") = If(CDate(drvLine("LineTime")).Hour < 12, 1, 0)
+            Next
+
+            Dim typResult As clsFatigueProcessor.ValidationResults = New clsFatigueProcessor().ValidateWorkDiaryLines(lDriverID, False, dtvLines, eFatigueScheme.STD, lTimeZoneID, #3/9/2026#, typConnection)
+
+            Assert.False(typResult.ValidResult)
+            Assert.Equal(eFatigueReason.NotConsecutive, typResult.BreachReason)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetFatigueCaches()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub DriversLongHoursAreSummedPerDayWithTheNightHours()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Try
