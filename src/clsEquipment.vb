@@ -197,7 +197,7 @@ Public Class clsEquipment
 
             ' The new ID must be on the object before the property values are saved, because they
             ' are stored against this equipment.
-            typEquipment.ID = typConnection.dbcConnector.Identity
+            If bReturn Then typEquipment.ID = typConnection.dbcConnector.Identity
 
             ' Property values are saved only after the equipment row itself was written. A failed
             ' property save still makes the whole call return False.
