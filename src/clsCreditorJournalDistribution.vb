@@ -99,8 +99,8 @@ Public Class clsCreditorJournalDistribution
                 ' Description is the only value passed through Str2SQL. The other values are
                 ' numbers written straight into the statement.
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Description)
-                strSQL &= ", " & .Amount
-                strSQL &= ", " & .ForeignAmount
+                strSQL &= ", " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .ForeignAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .CurrencyID
                 strSQL &= " ) "
             End With
@@ -123,8 +123,8 @@ Public Class clsCreditorJournalDistribution
                 strSQL &= ", [GL_AccountID] = " & .GL_AccountID
                 strSQL &= ", [GL_LocationID] = " & .GL_LocationID
                 strSQL &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(.Description)
-                strSQL &= ", [Amount] = " & .Amount
-                strSQL &= ", [ForeignAmount] = " & .ForeignAmount
+                strSQL &= ", [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [ForeignAmount] = " & .ForeignAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [CurrencyID] = " & .CurrencyID
                 strSQL &= " WHERE "
                 strSQL &= " [ID] "
