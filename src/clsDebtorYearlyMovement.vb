@@ -74,15 +74,15 @@ Public Class clsDebtorYearlyMovement
 
                 strSQL = " UPDATE [FMS_DebtorYearlyMovement] "
                 strSQL &= " SET "
-                strSQL &= "    [YTDCredits] = [YTDCredits] + " & .YTDCredits
-                strSQL &= "   ,[YTDInvoices] = [YTDInvoices] + " & .YTDInvoices
-                strSQL &= "   ,[YTDJournals] = [YTDJournals] + " & .YTDJournals
-                strSQL &= "   ,[YTDReceipts] = [YTDReceipts] + " & .YTDReceipts
-                strSQL &= "   ,[YTDSettlementDiscounts] = [YTDSettlementDiscounts] + " & .YTDSettlementDiscounts
-                strSQL &= "   ,[YTDSales] = [YTDSales] + " & .YTDSales
-                strSQL &= "   ,[YTDAdjustments] = [YTDAdjustments] + " & .YTDAdjustments
-                strSQL &= "   ,[YTDWithholdingTax] = [YTDWithholdingTax] + " & .YTDWithholdingTax
-                strSQL &= "   ,[CurrentBalance] = [CurrentBalance] + " & .CurrentBalance
+                strSQL &= "    [YTDCredits] = [YTDCredits] + " & .YTDCredits.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= "   ,[YTDInvoices] = [YTDInvoices] + " & .YTDInvoices.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= "   ,[YTDJournals] = [YTDJournals] + " & .YTDJournals.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= "   ,[YTDReceipts] = [YTDReceipts] + " & .YTDReceipts.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= "   ,[YTDSettlementDiscounts] = [YTDSettlementDiscounts] + " & .YTDSettlementDiscounts.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= "   ,[YTDSales] = [YTDSales] + " & .YTDSales.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= "   ,[YTDAdjustments] = [YTDAdjustments] + " & .YTDAdjustments.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= "   ,[YTDWithholdingTax] = [YTDWithholdingTax] + " & .YTDWithholdingTax.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= "   ,[CurrentBalance] = [CurrentBalance] + " & .CurrentBalance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " WHERE "
                 strSQL &= " [DebtorID] = " & .DebtorID
                 strSQL &= " AND "
@@ -92,7 +92,7 @@ Public Class clsDebtorYearlyMovement
 
                 strSQL &= " UPDATE [FMS_DebtorYearlyMovement] "
                 strSQL &= " SET "
-                strSQL &= "   [CurrentBalance] = [CurrentBalance] + " & .CurrentBalance
+                strSQL &= "   [CurrentBalance] = [CurrentBalance] + " & .CurrentBalance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " FROM "
                 strSQL &= " [FMS_DebtorYearlyMovement] "
                 strSQL &= " INNER JOIN "
