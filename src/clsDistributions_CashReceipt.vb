@@ -175,9 +175,9 @@ Public Class clsDistributions_CashReceipt
                         ' Adjustments must be loaded before the GL builder uses the receipt.
                         typCR.Adjustments = clsPaymentAdjustments.GetPaymentAdjustments(lRecID, ePaymentAdjustmentRefType.Debtor_CashReceipt, typConnection)
 
-                        ' The last row read decides the period used for the calendar check and the
+                        ' The last row posted decides the period used for the calendar check and the
                         ' header update.
-                        lGLPeriodID = typCR.GLPeriodID
+                        If typCR.IsDistributed = DBConnector.YesNoType.No Then lGLPeriodID = typCR.GLPeriodID
 
                         If typCR.IsDistributed = DBConnector.YesNoType.No Then
 
