@@ -94,7 +94,7 @@ Public Class clsDistributions_CreditorPayments
                             dblTotalAmount = typCreditorPaymentsHeader.TotalAmount + typCreditorPaymentsHeader.UnAllocatedCash + decWHTAdjusted + decPaymentAdjusted
                             If dblTotalAmount = decSumDetails Then
                                 typCreditorPaymentsHeader.Adjustments = clsPaymentAdjustments.GetPaymentAdjustments(lngDocID, ePaymentAdjustmentRefType.Creditor_Payment, typConnection)
-                                lngGLPeriodID = typCreditorPaymentsHeader.GLPeriodID
+                                If typCreditorPaymentsHeader.IsDistributed = DBConnector.YesNoType.No Then lngGLPeriodID = typCreditorPaymentsHeader.GLPeriodID
                                 ' Payments already marked distributed are skipped without
                                 ' error. They do not count as performed rows and do not move
                                 ' the progress bar.
@@ -139,7 +139,7 @@ Public Class clsDistributions_CreditorPayments
                         Next
                     End If
                     typGLPeriod = clsGL_Calendar.GetFMS_GL_Calendar(lngGLPeriodID, typConnection)
-                    ' Dates outside the GL period of the last payment read fall back to that
+                    ' Dates outside the GL period of the last payment posted fall back to that
                     ' period's start date.
                     If dtmJournalDate < typGLPeriod.PeriodStartDate Or dtmJournalDate > typGLPeriod.PeriodEndDate Then dtmJournalDate = typGLPeriod.PeriodStartDate
                     If blnGenerateJournals Then
