@@ -306,4 +306,75 @@ Public Class DistributionTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub ADebtorJournalAlreadyDistributedNeitherSetsTheNewJournalsPeriodNorLeavesAJournalToPreview()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
+        Dim dteLastMonth As Date = New Date(Today.Year, Today.Month, 1).AddMonths(-1)
+        Assert.True(clsGL_Calendar.InsertFMS_GL_Calendar(New cls_FMS_GL_Calendar With {.YearID = 1, .GLPeriod = dteLastMonth.ToString("yyyyMM"), .PeriodStartDate = dteLastMonth,
+            .PeriodEndDate = dteLastMonth.AddMonths(1).AddSeconds(-1), .PeriodName = "Last month", .PeriodShortName = "Last"}, typConnection))
+        Dim lLastPeriodID As Long = typConnection.dbcConnector.Identity()
+        Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
+        Dim lDebtorsID As Long = LedgerTests.AddGLAccount(typConnection, "1200")
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        ' This month's journal, still to post, and after it last month's, posted already.
+        For Each lJournalPeriodID As Long In {lPeriodID, lLastPeriodID}
+            Dim typJournal As New cls_FMS_DebtorJournal With {.DebtorID = 7, .Amount = 15, .JournalDate = Today, .DueDate = Today.AddDays(30), .GLPeriodID = lJournalPeriodID,
+                .StatusID = clsJournalStatus.JournalStatusID(eJournalStatus.Updated, typConnection), .ExchangeRate = 1}
+            typJournal.JournalDistributions = {New cls_FMS_DebtorJournalDist With {.GL_AccountID = lFeesID, .GL_LocationID = lLocationID, .Description = "Late fee", .Amount = -15},
+                                               New cls_FMS_DebtorJournalDist With {.GL_AccountID = lDebtorsID, .GL_LocationID = lLocationID, .Description = "Debtors", .Amount = 15}}
+            Assert.True(clsDebtorJournal.InsertFMS_DebtorJournal(typJournal, typConnection))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_DebtorJournal] SET [IsDistributed] = @Yes WHERE [GLPeriodID] = @PeriodID", New Hashtable From {{"@Yes", CInt(DBConnector.YesNoType.Yes)}, {"@PeriodID", lLastPeriodID}}))
+        Dim dtlJournals As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_DebtorJournal] ORDER BY [ID]")
+        Dim lstJournalIDs As New List(Of Long)
+
+        Assert.True(New clsDistributions_DebtorJournal().GenerateDistributions(dtlJournals, lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(lPeriodID, clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection).GL_PeriodID)
+        ' Run again, both journals are posted already: no journal is made, so none is given to preview.
+        lstJournalIDs.Clear()
+        Assert.True(New clsDistributions_DebtorJournal().GenerateDistributions(dtlJournals, lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.Empty(lstJournalIDs)
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_JournalHeader]").Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AStockIssueWithNothingLeftToPostMakesNoJournalAndLeavesNothingForTheNextDocumentTypesJournal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddDistributionSetUp(typConnection)
+        Dim lInventoryMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "INVENTORY_VALUE", 0)
+        Dim lIssueMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "OTHER_ISSUE", 0)
+        Dim lReceiptMatrixID As Long = AddParam(typConnection, "GL_MATRIX_NAME", "OTHER_RECEIPT", 0)
+        For Each kvpType As KeyValuePair(Of eStockDistributionType, Long) In {New KeyValuePair(Of eStockDistributionType, Long)(eStockDistributionType.OtherIssue, lIssueMatrixID),
+                                                                            New KeyValuePair(Of eStockDistributionType, Long)(eStockDistributionType.OtherReceipt, lReceiptMatrixID)}
+            Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField2] = @MatrixID WHERE [Param] = 'STOCK_DISTRIBUTION_DOC_TYPE' AND [NumField1] = @Type", New Hashtable From {{"@MatrixID", kvpType.Value}, {"@Type", CInt(kvpType.Key)}}))
+        Next
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'STORE_STOCK_VALUE_IN_GL', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
+        Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger With {.WarehouseLocationID = 3,
+            .MatrixAccounts = New Dictionary(Of Long, Long) From {{lInventoryMatrixID, 14}, {lIssueMatrixID, 71}, {lReceiptMatrixID, 72}}}}, typConnection)
+        Try
+            ' An issue of 10 at 2.50 whose 25.00 is distributed already, then a receipt of 4 at 2.50 not yet distributed.
+            Dim dtlRows As New DataTable
+            For Each sColumn As String In {"DistributionID", "ProductID", "DocumentID", "DocumentType", "Quantity", "ProductCost", "IsReversed", "DistributedAmount", "WarehouseID"}
+                dtlRows.Columns.Add(sColumn, GetType(Decimal))
+            Next
+            dtlRows.Columns.Add("DocumentDate", GetType(Date))
+            dtlRows.Rows.Add(0, 7, 55, eStockDistributionType.OtherIssue, 10, 2.5, 0, 25, 1, Today)
+            dtlRows.Rows.Add(0, 7, 56, eStockDistributionType.OtherReceipt, 4, 2.5, 0, 0, 1, Today)
+            Dim lstJournalIDs As New List(Of Long)
+
+            Assert.True(New clsDistributions_Inventory().GenerateDistributions(dtlRows, lstJournalIDs, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+            Dim typJournal As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(Assert.Single(lstJournalIDs), typConnection)
+            Assert.Equal("Other receipt", typJournal.JournalDescription)
+            Dim dtaDetails As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocumentRefID], [GL_AccountID], [JournalHeaderID] FROM [FMS_DistributionDetail] ORDER BY [GL_AccountID]")
+            Assert.Equal({"56:14:" & typJournal.ID, "56:72:" & typJournal.ID}, dtaDetails.Rows.Cast(Of DataRow).Select(Function(r) CLng(r(0)) & ":" & CLng(r(1)) & ":" & CLng(r(2))).ToArray())
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Mod_GlobalVariables.Initialise(Nothing, typConnection)
+        End Try
+    End Sub
+
 End Class
