@@ -240,6 +240,23 @@ Partial Public Class SharedClassLaterJobsTests
     End Sub
 
     <Fact>
+    Public Sub AScheduleListedOnADayOffNumbersTheNextDeliveryDayByItsPlaceInTheCycle()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim fnValid = Function(eDay As DayOfWeek) If(eDay = Today.DayOfWeek, DBConnector.YesNoType.No, DBConnector.YesNoType.Yes)
+        ' A one-week cycle that began three days ago and delivers on every weekday but today's.
+        Dim typCycle As New cls_TMS_DelivCycleSetup With {.StartDate = Today.AddDays(-3), .NumCycleWeeks = 1,
+            .Monday_Valid = fnValid(DayOfWeek.Monday), .Tuesday_Valid = fnValid(DayOfWeek.Tuesday), .Wednesday_Valid = fnValid(DayOfWeek.Wednesday),
+            .Thursday_Valid = fnValid(DayOfWeek.Thursday), .Friday_valid = fnValid(DayOfWeek.Friday), .Saturday_valid = fnValid(DayOfWeek.Saturday), .Sunday_valid = fnValid(DayOfWeek.Sunday)}
+
+        ' The cycle's first three days are its days 1 to 3, so tomorrow is day 4, and day 1 comes again in four days.
+        Dim dtvSchedule As DataView = clsDelivCycleSetup.GetExampleSchedule(typCycle, typConnection)
+        Assert.Equal(6, dtvSchedule.Count)
+        Assert.Equal(Today.AddDays(1), CDate(dtvSchedule(0)("ExampleDate")))
+        Assert.Equal({"04", "05", "06", "01", "02", "03"}, Enumerable.Range(0, 6).Select(Function(i) dtvSchedule(i)("SequenceNo").ToString).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ASavedSelectionIsChangedAndGetsAnotherField()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typSelection As New cls_SelectionHeader With {.ProgramsReference = "frmDebtorListing", .Code = "NSW", .Description = "NSW customers"}
