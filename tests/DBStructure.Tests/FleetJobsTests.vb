@@ -262,6 +262,28 @@ Public Class FleetJobsTests
     End Sub
 
     <Fact>
+    Public Sub DebtorsDefaultDeliveryChargeAccountStaysTheDefaultWhenSavedAndSavedAgain()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores", .Active = 1}
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
+        typDebtor = clsDebtor.GetDebtor(typDebtor.ID, typConnection)
+        typDebtor._typDeliveryChargeAccounts.Add(New cls_DeliveryChargeAccount With {.ReferenceTypeEnum = enumDeliveryChargeReferenceType.Debtor, .ReferenceID = typDebtor.ID, .ChargeAccountID = 31, .CalculateAccountID = 31, .Default = 1})
+        Assert.True(clsDebtor.SaveDebtor(typDebtor, ICS_Enums.enumFormOpeningMode.NormalMode, typConnection))
+        Dim colDebtor As New Hashtable From {{"@DebtorID", typDebtor.ID}}
+        Dim rowAccount As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID], [Default] FROM [DeliveryChargeAccount] WHERE [ReferenceID] = @DebtorID", colDebtor).Rows.Cast(Of DataRow))
+        Assert.Equal(1L, CLng(rowAccount("Default")))
+
+        ' Saved again as the screen reads it, with its ID, the account is updated and stays the default.
+        typDebtor._typDeliveryChargeAccounts = New List(Of cls_DeliveryChargeAccount) From {New cls_DeliveryChargeAccount With {.ID = CLng(rowAccount("ID")), .ReferenceTypeEnum = enumDeliveryChargeReferenceType.Debtor,
+            .ReferenceID = typDebtor.ID, .ChargeAccountID = 31, .CalculateAccountID = 32, .Default = CInt(rowAccount("Default"))}}
+        Assert.True(clsDebtor.SaveDebtor(typDebtor, ICS_Enums.enumFormOpeningMode.NormalMode, typConnection))
+        rowAccount = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [CalculateAccountID], [Default] FROM [DeliveryChargeAccount] WHERE [ReferenceID] = @DebtorID", colDebtor).Rows.Cast(Of DataRow))
+        Assert.Equal(32L, CLng(rowAccount("CalculateAccountID")))
+        Assert.Equal(1L, CLng(rowAccount("Default")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ReportBuilderIsChangedWithItsFieldsAndAFormOverrideIsFoundForItsReport()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typBuilder As New cls_DWZ_Builder With {.Name = "Sales", .Description = "Sales orders"}
