@@ -240,6 +240,30 @@ Partial Public Class FinanceJobsTests
     End Sub
 
     <Fact>
+    Public Sub EnteredDebtorJournalIsSavedWithoutTheLineDeletedFromItsGrid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDebtorID As Long = AddPaymentHeader(typConnection, "Debtor", "[DebtorNo], [DebtorName]", "'D001', 'Acme Stores'")
+        Dim lLocationID As Long = LedgerTests.AddLocation(typConnection, "HO")
+        Dim lFeesID As Long = LedgerTests.AddGLAccount(typConnection, "4900")
+        Dim lInterestID As Long = LedgerTests.AddGLAccount(typConnection, "4910")
+        Dim typJournal As New cls_FMS_DebtorJournal With {.DebtorID = lDebtorID, .Amount = 15, .JournalDate = #3/18/2026#, .DueDate = #4/17/2026#, .StatusID = clsJournalStatus.JournalStatusID(eJournalStatus.Entered, typConnection), .ExchangeRate = 1}
+        typJournal.JournalDistributions = {New cls_FMS_DebtorJournalDist With {.GL_AccountID = lFeesID, .GL_LocationID = lLocationID, .Description = "Late fee", .Amount = -10},
+                                           New cls_FMS_DebtorJournalDist With {.GL_AccountID = lInterestID, .GL_LocationID = lLocationID, .Description = "Interest", .Amount = -5}}
+        Assert.True(clsDebtorJournal.InsertFMS_DebtorJournal(typJournal, typConnection))
+
+        ' The screen's grid of the lines, from which the user deletes the late fee before saving.
+        Dim dtvLines As DataView = clsDebtorJournalDistribution.GetGLDistributions(typJournal, False, Nothing, typConnection)
+        dtvLines.Cast(Of DataRowView).First(Function(r) CLng(r("GL_AccountID")) = lFeesID).Delete()
+        clsDebtorJournalDistribution.PopulateDistributions(typJournal, dtvLines, typConnection)
+        Assert.True(clsDebtorJournal.UpdateFMS_DebtorJournal(typJournal, typConnection))
+
+        Dim rowDistribution As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount], [Description] FROM [FMS_DebtorJournalDist] WHERE [DebtorJournalID] = " & typJournal.ID).Rows)
+        Assert.Equal(lInterestID, CLng(rowDistribution("GL_AccountID")))
+        Assert.Equal(-5D, CDec(rowDistribution("Amount")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub EnteredCreditorJournalIsChangedWithItsDistributionReplaced()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lCreditorID As Long = AddPaymentHeader(typConnection, "Creditor", "[Code], [Name]", "'C001', 'Bolt Supplies'")
