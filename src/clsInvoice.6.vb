@@ -479,7 +479,7 @@ Partial Public Class clsInvoice
             Dim strSQL As String = ""
 
             strSQL = " UPDATE [FMS_InvoiceHeader] "
-            strSQL &= " SET [TaxReported] = [TaxReported] + " & decTaxAmount
+            strSQL &= " SET [TaxReported] = [TaxReported] + " & decTaxAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL &= " WHERE [ID] = " & lInvoiceID
 
             Return strSQL
