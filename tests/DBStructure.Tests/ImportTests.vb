@@ -47,4 +47,49 @@ Public Class ImportTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CreditorInvoiceImportedWithoutTaxInclusiveAmountsTakesItsTotalsFromTheLineAmounts()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typInvoice As cls_FMS_CreditorInvoice = Nothing
+        ' SHOW_TAXINCLUSIVE is not set, so the line amount is the whole line and the header's zero gross is taken from the lines.
+        Using objImport As clsImport = LoadCreditorInvoiceFile(typConnection, "ACME,Acme,INV-8,01/07/2026,31/07/2026,0,0,0,HO,6100,Freight,Carriage,100")
+            Dim grdImported As New ICSGrid.XtraDBGrid
+            objImport.DisplayInGrid(grdImported)
+            Assert.True(objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView)))
+            Assert.True(objImport.SaveImportedTable(True))
+            typInvoice = CType(objImport.ImportedClass, cls_FMS_CreditorInvoice)
+        End Using
+
+        Assert.Equal({100D, 100D, 0D}, {CDec(typInvoice.GrossAmount), CDec(typInvoice.NettAmount), CDec(typInvoice.TaxAmount)})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CreditorInvoiceWhoseFirstRowHasAnUnreadableGrossFlagsTheRow()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Using objImport As clsImport = LoadCreditorInvoiceFile(typConnection, "ACME,Acme,INV-9,01/07/2026,31/07/2026,1O0,100,0,HO,6100,Freight,Carriage,100")
+            Dim grdImported As New ICSGrid.XtraDBGrid
+            objImport.DisplayInGrid(grdImported)
+            Assert.False(objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView)))
+            Assert.Equal(1L, objImport.ImportSkippedRows)
+        End Using
+        ' The row is marked in the grid; nothing goes wrong to report.
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A creditor with a freight account at head office, and a creditor invoice file of one line loaded for import.</summary>
+    Private Shared Function LoadCreditorInvoiceFile(typConnection As clsConnectionVars, sLine As String) As clsImport
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name]) VALUES ('ACME', 'Acme')")
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Location] ([Code], [Description]) VALUES ('HO', 'Head office')")
+        Dim lAccountID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_Account] ([AccountName]) VALUES ('Freight')")
+        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Account] ([GL_AccountNo], [AccountID]) VALUES ('6100', @p0)", lAccountID)
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, 1)
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "ImportTests-" & Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllText(sFile, "CR Code,Creditor,Invoice No,Invoice Date,Due Date,Gross,Nett,Tax,Location,Account No,Account Name,Description,Line Amount" & vbCrLf & sLine & vbCrLf)
+        Dim objImport As New clsImport(clsImport.enumImportGenDestinationType.CreditorInvoice, typConnection)
+        Assert.True(objImport.LoadInputFile(sFile))
+        File.Delete(sFile)
+        Return objImport
+    End Function
+
 End Class
