@@ -216,7 +216,7 @@ Partial Public Class clsDebtorJournalDistribution
             strSQL += " SELECT CustomGroupID "
             strSQL += " FROM FMS_DebtorJournal "
             ' The LEFT JOIN keeps the journal row even with no matching debtor. CustomGroupID
-            ' is then DBNull, the Long assignment throws, and 0 is returned.
+            ' is then DBNull, and 0 is returned.
             strSQL += " LEFT JOIN Debtor ON Debtor.ID = FMS_DebtorJournal.DebtorID "
             strSQL += " WHERE FMS_DebtorJournal.ID = " & lDebtorJournalID
 
@@ -227,7 +227,7 @@ Partial Public Class clsDebtorJournalDistribution
                 Case DBConnector.TrueFalseErrorType.Error ' Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.[False] ' Not empty dataset
-                    lResult = dtsDataset.Tables(0).Rows(0)("CustomGroupID")
+                    If Not IsDBNull(dtsDataset.Tables(0).Rows(0)("CustomGroupID")) Then lResult = dtsDataset.Tables(0).Rows(0)("CustomGroupID")
             End Select
 
         Catch ex As Exception
