@@ -259,4 +259,29 @@ Public Class CommunicationTests
         File.Delete(sFile)
     End Sub
 
+    <Fact>
+    Public Sub ProductWhoseAlternateUnitColumnsAreLeftEmptyIsValid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTemplateID = AddProductImportTemplate(typConnection)
+        ' Two alternate unit columns in the template (column types of the site's own), left empty in the file.
+        For Each kvp In {New KeyValuePair(Of String, Long)("Alt Unit 1", clsImport.enumImportTemplateColumnType.ALT1_UOMCode), New KeyValuePair(Of String, Long)("Alt Unit 2", clsImport.enumImportTemplateColumnType.ALT2_UOMCode)}
+            Dim lTypeID As Long = TestDatabase.AddParam(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", kvp.Key.Replace(" ", "").ToUpper, kvp.Value)
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1], [NumField3]) VALUES ('IMPORT_TEMPLATE_FIELDS', @Code, @Column, @Column, @Template, @Type)",
+                                                           New Hashtable From {{"@Code", kvp.Key.Replace(" ", "").ToUpper}, {"@Column", kvp.Key}, {"@Template", lTemplateID}, {"@Type", lTypeID}}))
+        Next
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "CommunicationTests-" & Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllText(sFile, "Code,Name,Alt Unit 1,Alt Unit 2" & vbCrLf & "BOLT10,Bolt 10 mm,," & vbCrLf)
+
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.IMS_Product, typConnection)
+            objImport.TemplateID = lTemplateID
+            Assert.True(objImport.LoadInputFile(sFile))
+            Dim grdImported As New ICSGrid.XtraDBGrid
+            objImport.DisplayInGrid(grdImported)
+            Assert.True(objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView)))
+            Assert.Equal(1L, objImport.ImportValidRows)
+        End Using
+        File.Delete(sFile)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
