@@ -207,4 +207,27 @@ Public Class ReceiptTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub InvoiceAttachmentKeepsAQuoteInALineDescriptionInsideItsField()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInvoiceID As Long = AddChargesInvoice(typConnection, "INV0001")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FMS_InvoiceLines] SET [Notes] = @Notes WHERE [TextField1] = 'SC0002'", New Hashtable From {{"@Notes", "Pallet 48"" x 40"""}}))
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N") & ".csv")
+
+        Assert.True(clsInvoiceAttachment.CreateAttachment(lInvoiceID, sFile, "frmWarehouseInvoice_FileAttachment", typConnection))
+
+        ' Read back as a quoted comma-separated file: the last line's description is the whole note.
+        Dim lstRows As New List(Of String())
+        Using objParser As New Microsoft.VisualBasic.FileIO.TextFieldParser(sFile)
+            objParser.SetDelimiters(",")
+            objParser.HasFieldsEnclosedInQuotes = True
+            While Not objParser.EndOfData
+                lstRows.Add(objParser.ReadFields())
+            End While
+        End Using
+        File.Delete(sFile)
+        Assert.Equal("Pallet 48"" x 40""", lstRows(3)(Array.IndexOf(lstRows(0), "Description")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
