@@ -284,4 +284,21 @@ Public Class CommunicationTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ImportFileWithAMalformedLineSkipsThatLineAndNamesIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTemplateID = AddProductImportTemplate(typConnection)
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "CommunicationTests-" & Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllText(sFile, "Code,Name" & vbCrLf & "BOLT10,""Bolt 10"" mm""" & vbCrLf & "NUT10,Nut 10 mm" & vbCrLf)
+
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.IMS_Product, typConnection)
+            objImport.TemplateID = lTemplateID
+            Assert.True(objImport.LoadInputFile(sFile))
+            Assert.Equal({"NUT10"}, objImport.ImportedTable.Rows.Cast(Of DataRow).Select(Function(r) r("Code").ToString).ToArray)
+        End Using
+        File.Delete(sFile)
+        ' The user is told which line was left out.
+        Assert.Contains("Line 2 is invalid", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
