@@ -301,4 +301,31 @@ Public Class CommunicationTests
         Assert.Contains("Line 2 is invalid", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ImportFileWithABlankCellInATemplatesNumberColumnLoadsAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTemplateID = AddProductImportTemplate(typConnection)
+        ' A third template field, Weight, whose order row makes its column a number.
+        Dim lUnknownTypeID = clsParamVar.GetID(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", clsImport.enumImportTemplateColumnType.Unknown, ManageParameters.ReturnTypes.NumField1)
+        Dim lNumberID = clsParamVar.GetID(typConnection, "DATA_TYPE", enumDataType.Number, ManageParameters.ReturnTypes.NumField1)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1], [NumField3]) VALUES ('IMPORT_TEMPLATE_FIELDS', 'WEIGHT', 'Weight', 'Weight', @Template, @Type)", New Hashtable From {{"@Template", lTemplateID}, {"@Type", lUnknownTypeID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1], [NumField2], [NumField10]) VALUES ('IMPORT_TEMPLATE_ORDER', 'WEIGHT', 'Weight', 'WEIGHT', @Template, @Number, 3)", New Hashtable From {{"@Template", lTemplateID}, {"@Number", lNumberID}}))
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "CommunicationTests-" & Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllText(sFile, "Code,Name,Weight" & vbCrLf & "BOLT10,Bolt 10 mm,0.5" & vbCrLf & "NUT10,Nut 10 mm," & vbCrLf)
+
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.IMS_Product, typConnection)
+            objImport.TemplateID = lTemplateID
+            Assert.True(objImport.LoadInputFile(sFile))
+            Dim grdImported As New ICSGrid.XtraDBGrid
+            objImport.DisplayInGrid(grdImported)
+            objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView))
+            ' The file loaded again, now through the template that processing loaded.
+            Assert.True(objImport.LoadInputFile(sFile))
+            Assert.Equal(GetType(Double), objImport.ImportedTable.Columns("Weight").DataType)
+            Assert.Equal({"0.5", ""}, objImport.ImportedTable.Rows.Cast(Of DataRow).Select(Function(r) r("Weight").ToString).ToArray)
+        End Using
+        File.Delete(sFile)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
