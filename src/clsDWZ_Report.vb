@@ -155,8 +155,8 @@ Public Class clsDWZ_Report
 
                 'and save the schedule info
                 typDWZReport._TaskSchedule.ReferenceID = typDWZReport.ID
-                ' The schedule is saved only when it already has a nonzero ID.
-                If blnRetVal And typDWZReport._TaskSchedule.ID <> 0 Then
+                ' The schedule is saved when it has been changed or already has a nonzero ID.
+                If blnRetVal And (typDWZReport.IsDirty_Schedule OrElse typDWZReport._TaskSchedule.ID <> 0) Then
                     blnRetVal = clsTaskSchedule.SaveTaskSchedule(typDWZReport._TaskSchedule, typConnection, True)
                 End If
 
@@ -645,9 +645,10 @@ Public Class clsDWZ_Report
                         Return False
                     Else
 
-                        ' On success, sCode and lID are overwritten with the stored Name and ID
-                        ' through ByRef.
+                        ' On success, sCode, sDescription and lID are overwritten with the stored
+                        ' Name, Description and ID through ByRef.
                         sCode = DS.Tables(0).Rows(0).Item("Name")
+                        sDescription = DS.Tables(0).Rows(0).Item("Description").ToString
                         lID = DS.Tables(0).Rows(0).Item("ID")
                         Return True
                     End If

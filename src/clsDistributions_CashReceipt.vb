@@ -126,8 +126,6 @@ Public Class clsDistributions_CashReceipt
 
                 If j_ID < 1 Then bolOK = False
 
-                lstPreviewJournalIDs.Add(j_ID)
-
                 If bolOK = True Then
 
                     For intRow = 0 To dtl.Rows.Count - 1
@@ -177,9 +175,9 @@ Public Class clsDistributions_CashReceipt
                         ' Adjustments must be loaded before the GL builder uses the receipt.
                         typCR.Adjustments = clsPaymentAdjustments.GetPaymentAdjustments(lRecID, ePaymentAdjustmentRefType.Debtor_CashReceipt, typConnection)
 
-                        ' The last row read decides the period used for the calendar check and the
+                        ' The last row posted decides the period used for the calendar check and the
                         ' header update.
-                        lGLPeriodID = typCR.GLPeriodID
+                        If typCR.IsDistributed = DBConnector.YesNoType.No Then lGLPeriodID = typCR.GLPeriodID
 
                         If typCR.IsDistributed = DBConnector.YesNoType.No Then
 
@@ -258,6 +256,8 @@ Public Class clsDistributions_CashReceipt
                     If lCount > 0 Then
 
                         bolOK = typConnection.dbcConnector.CommitTransaction
+
+                        If bolOK = True Then lstPreviewJournalIDs.Add(j_ID)
 
                     Else
 

@@ -188,7 +188,13 @@ Public Class clsDriverPaymt
             sHeaderID = " @HeaderID "
             sSQL = sSQL & "DECLARE " & sHeaderID & " AS BIGINT "
 
-            sSQL = sSQL & clsDriverPaymtHeader.GetSQL_Insert_DriverPaymtHeader(typDriverPaymtHeader, typConnection)
+            Dim sHeaderSQL As String = clsDriverPaymtHeader.GetSQL_Insert_DriverPaymtHeader(typDriverPaymtHeader, typConnection)
+            ' When the header cannot be built, only its logging call runs and no lines are inserted.
+            If sHeaderSQL.StartsWith("EXEC LogCriticalError", StringComparison.Ordinal) Then
+                typConnection.dbcConnector.ExecSQL(sHeaderSQL)
+                Exit Function
+            End If
+            sSQL = sSQL & sHeaderSQL
             ' @@IDENTITY is read right after the header insert and before any line insert, because
             ' a later insert in the same session could change it to another row's ID.
             sSQL = sSQL & " SET " & sHeaderID & " = @@IDENTITY "
@@ -277,7 +283,13 @@ Public Class clsDriverPaymt
 
             sSQL = GetSQL_CancelDriverPaymtByID(lDriverPaymtID, typConnection)
 
-            CancelDriverPaymt = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+            ' When the builder fails it returns a logging call: that call runs, but the payment is
+            ' not cancelled.
+            If sSQL.StartsWith("EXEC LogCriticalError", StringComparison.Ordinal) Then
+                clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+            Else
+                CancelDriverPaymt = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
+            End If
 
         Catch excError As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, excError, MsgBoxStyle.Critical)

@@ -111,6 +111,22 @@ Public Class CommunicationTests
     End Sub
 
     <Fact>
+    Public Sub ALookupBoxFindsADocumentTemplateByItsCode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTemplate As New cls_DocumentTemplate With {.Template_Code = "OVERDUE", .Template_Name = "Overdue reminder"}
+        Assert.True(clsDocumentTemplate.InsertDocumentTemplate(typTemplate, typConnection))
+        Dim lID As Long = 0
+        Dim sCode As String = "OVERDUE"
+        Dim sName As String = ""
+
+        Assert.True(New clsDocumentTemplate().GetDetails(lID, sCode, sName, "", "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+
+        Assert.Equal(clsDocumentTemplate.GetDocumentTemplate(" WHERE [Template_Code] = 'OVERDUE'", typConnection).ID, lID)
+        Assert.Equal("Overdue reminder", sName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DocumentTemplateWithoutACodeIsNotSaved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
 
@@ -241,6 +257,75 @@ Public Class CommunicationTests
             Assert.False(objImport.CanSave)
         End Using
         File.Delete(sFile)
+    End Sub
+
+    <Fact>
+    Public Sub ProductWhoseAlternateUnitColumnsAreLeftEmptyIsValid()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTemplateID = AddProductImportTemplate(typConnection)
+        ' Two alternate unit columns in the template (column types of the site's own), left empty in the file.
+        For Each kvp In {New KeyValuePair(Of String, Long)("Alt Unit 1", clsImport.enumImportTemplateColumnType.ALT1_UOMCode), New KeyValuePair(Of String, Long)("Alt Unit 2", clsImport.enumImportTemplateColumnType.ALT2_UOMCode)}
+            Dim lTypeID As Long = TestDatabase.AddParam(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", kvp.Key.Replace(" ", "").ToUpper, kvp.Value)
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1], [NumField3]) VALUES ('IMPORT_TEMPLATE_FIELDS', @Code, @Column, @Column, @Template, @Type)",
+                                                           New Hashtable From {{"@Code", kvp.Key.Replace(" ", "").ToUpper}, {"@Column", kvp.Key}, {"@Template", lTemplateID}, {"@Type", lTypeID}}))
+        Next
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "CommunicationTests-" & Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllText(sFile, "Code,Name,Alt Unit 1,Alt Unit 2" & vbCrLf & "BOLT10,Bolt 10 mm,," & vbCrLf)
+
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.IMS_Product, typConnection)
+            objImport.TemplateID = lTemplateID
+            Assert.True(objImport.LoadInputFile(sFile))
+            Dim grdImported As New ICSGrid.XtraDBGrid
+            objImport.DisplayInGrid(grdImported)
+            Assert.True(objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView)))
+            Assert.Equal(1L, objImport.ImportValidRows)
+        End Using
+        File.Delete(sFile)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ImportFileWithAMalformedLineSkipsThatLineAndNamesIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTemplateID = AddProductImportTemplate(typConnection)
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "CommunicationTests-" & Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllText(sFile, "Code,Name" & vbCrLf & "BOLT10,""Bolt 10"" mm""" & vbCrLf & "NUT10,Nut 10 mm" & vbCrLf)
+
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.IMS_Product, typConnection)
+            objImport.TemplateID = lTemplateID
+            Assert.True(objImport.LoadInputFile(sFile))
+            Assert.Equal({"NUT10"}, objImport.ImportedTable.Rows.Cast(Of DataRow).Select(Function(r) r("Code").ToString).ToArray)
+        End Using
+        File.Delete(sFile)
+        ' The user is told which line was left out.
+        Assert.Contains("Line 2 is invalid", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ImportFileWithABlankCellInATemplatesNumberColumnLoadsAgain()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTemplateID = AddProductImportTemplate(typConnection)
+        ' A third template field, Weight, whose order row makes its column a number.
+        Dim lUnknownTypeID = clsParamVar.GetID(typConnection, "IMPORT_TEMPLATE_COLUMN_TYPE", clsImport.enumImportTemplateColumnType.Unknown, ManageParameters.ReturnTypes.NumField1)
+        Dim lNumberID = clsParamVar.GetID(typConnection, "DATA_TYPE", enumDataType.Number, ManageParameters.ReturnTypes.NumField1)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1], [NumField3]) VALUES ('IMPORT_TEMPLATE_FIELDS', 'WEIGHT', 'Weight', 'Weight', @Template, @Type)", New Hashtable From {{"@Template", lTemplateID}, {"@Type", lUnknownTypeID}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField1], [NumField1], [NumField2], [NumField10]) VALUES ('IMPORT_TEMPLATE_ORDER', 'WEIGHT', 'Weight', 'WEIGHT', @Template, @Number, 3)", New Hashtable From {{"@Template", lTemplateID}, {"@Number", lNumberID}}))
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "CommunicationTests-" & Guid.NewGuid().ToString("N") & ".csv")
+        File.WriteAllText(sFile, "Code,Name,Weight" & vbCrLf & "BOLT10,Bolt 10 mm,0.5" & vbCrLf & "NUT10,Nut 10 mm," & vbCrLf)
+
+        Using objImport As New clsImport(clsImport.enumImportGenDestinationType.IMS_Product, typConnection)
+            objImport.TemplateID = lTemplateID
+            Assert.True(objImport.LoadInputFile(sFile))
+            Dim grdImported As New ICSGrid.XtraDBGrid
+            objImport.DisplayInGrid(grdImported)
+            objImport.ProcessImportedTable(CType(grdImported.MainView, ICSGrid.XtraDBGridView))
+            ' The file loaded again, now through the template that processing loaded.
+            Assert.True(objImport.LoadInputFile(sFile))
+            Assert.Equal(GetType(Double), objImport.ImportedTable.Columns("Weight").DataType)
+            Assert.Equal({"0.5", ""}, objImport.ImportedTable.Rows.Cast(Of DataRow).Select(Function(r) r("Weight").ToString).ToArray)
+        End Using
+        File.Delete(sFile)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class

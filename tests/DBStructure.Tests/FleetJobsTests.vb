@@ -212,6 +212,30 @@ Public Class FleetJobsTests
     End Sub
 
     <Fact>
+    Public Sub ADriverSavedTwiceInASecondLanguageKeepsItsNamesAndTakesTheOneChanged()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typDriver As New cls_TMS_Driver With {.EmployeeNo = "E042", .Name = "Sam Jones", .FirstName = "Sam", .Surname = "Jones"}
+        Assert.True(clsDriver.InsertDriver(typDriver, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [FlagField1]) VALUES ('SYS_PREFERENCES', 'LANGCOMBO', 'Languages', 1)"))
+        clsParamVar.Reset(typConnection, "SYS_PREFERENCES")
+        typConnection.chlHandler.Language.CurrentLanguageID = 2
+
+        ' The first save in the second language gives the driver a row of its own there; the second reads the driver through it.
+        Dim typEdit As cls_TMS_Driver = clsDriver.GetTMS_Driver(typDriver.ID, typConnection)
+        typEdit.Name = "Samuel Jones"
+        Assert.True(clsDriver.UpdateDriver(typEdit, typConnection))
+        typEdit = clsDriver.GetTMS_Driver(typDriver.ID, typConnection)
+        typEdit.FirstName = "Samuel"
+        Assert.True(clsDriver.UpdateDriver(typEdit, typConnection))
+
+        typConnection.chlHandler.Language.CurrentLanguageID = 1
+        Dim typRead As cls_TMS_Driver = clsDriver.GetTMS_Driver(typDriver.ID, typConnection)
+        Assert.Equal("Jones", typRead.Surname)
+        Assert.Equal("Samuel", typRead.FirstName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DebtorKeepsItsDeliveryChargeAccountsAndDropsTheOnesTakenOff()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores", .Active = 1}
@@ -234,6 +258,28 @@ Public Class FleetJobsTests
         Assert.Equal(32L, CLng(rowKept("ChargeAccountID")))
         Assert.Equal(32L, CLng(rowKept("CalculateAccountID")))
         Assert.Equal(CLng(enumDeliveryChargeReferenceType.Debtor), CLng(rowKept("ReferenceTypeEnum")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub DebtorsDefaultDeliveryChargeAccountStaysTheDefaultWhenSavedAndSavedAgain()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001", .DebtorName = "Acme Stores", .Active = 1}
+        Assert.True(clsDebtor.InsertDebtor(typDebtor, typConnection))
+        typDebtor = clsDebtor.GetDebtor(typDebtor.ID, typConnection)
+        typDebtor._typDeliveryChargeAccounts.Add(New cls_DeliveryChargeAccount With {.ReferenceTypeEnum = enumDeliveryChargeReferenceType.Debtor, .ReferenceID = typDebtor.ID, .ChargeAccountID = 31, .CalculateAccountID = 31, .Default = 1})
+        Assert.True(clsDebtor.SaveDebtor(typDebtor, ICS_Enums.enumFormOpeningMode.NormalMode, typConnection))
+        Dim colDebtor As New Hashtable From {{"@DebtorID", typDebtor.ID}}
+        Dim rowAccount As DataRow = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [ID], [Default] FROM [DeliveryChargeAccount] WHERE [ReferenceID] = @DebtorID", colDebtor).Rows.Cast(Of DataRow))
+        Assert.Equal(1L, CLng(rowAccount("Default")))
+
+        ' Saved again as the screen reads it, with its ID, the account is updated and stays the default.
+        typDebtor._typDeliveryChargeAccounts = New List(Of cls_DeliveryChargeAccount) From {New cls_DeliveryChargeAccount With {.ID = CLng(rowAccount("ID")), .ReferenceTypeEnum = enumDeliveryChargeReferenceType.Debtor,
+            .ReferenceID = typDebtor.ID, .ChargeAccountID = 31, .CalculateAccountID = 32, .Default = CInt(rowAccount("Default"))}}
+        Assert.True(clsDebtor.SaveDebtor(typDebtor, ICS_Enums.enumFormOpeningMode.NormalMode, typConnection))
+        rowAccount = Assert.Single(typConnection.dbcConnector.GetDataTable("SELECT [CalculateAccountID], [Default] FROM [DeliveryChargeAccount] WHERE [ReferenceID] = @DebtorID", colDebtor).Rows.Cast(Of DataRow))
+        Assert.Equal(32L, CLng(rowAccount("CalculateAccountID")))
+        Assert.Equal(1L, CLng(rowAccount("Default")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
