@@ -330,10 +330,10 @@ Public Class clsInvoiceUpdate
                         'Get BAS only if TotalAmount not zero
                         If typInvHeader.TotalAmount <> 0 Then
                             'Credit Note - calculate BAS
-                            If typInvHeader.Type_InvCred = _lRecordTypeCreditNote Then
+                            If typInvHeader.Type_InvCred = _lRecordTypeCreditNote Or typInvHeader.Type_InvCred = _lRecordTypeServiceCreditNote Then
 
-                                ' Only the plain credit note record type takes the credit-note BAS
-                                ' call; service credit notes fall through to the invoice call.
+                                ' Plain and service credit note record types both take the
+                                ' credit-note BAS call.
                                 .BAS_Detail = clsBAS.GetBASDetailFromInvoice(_typBASVars, _
                                                                               CType(clsDebtorBAS_Variables.lBASDocTypeID_CreditNote, Int64), typInvHeader, _
                                                                               True, False, typConnection, bIsReverse)
@@ -401,7 +401,7 @@ Public Class clsInvoiceUpdate
                 strTotalSQL &= strTempSQL
 
                 strTempSQL = clsDebtorTransaction.GetSQL_Insert_DebtorTransaction(.DebtorTransaction, typConnection, "", "") & vbNewLine & vbNewLine
-                If strTempSQL = "" Then Exit Try
+                If strTempSQL = vbNewLine & vbNewLine Then Exit Try
                 strTotalSQL &= strTempSQL
 
                 'update GLPeriodID_FullyPaid from zero to current period if closing balance = 0
@@ -411,23 +411,23 @@ Public Class clsInvoiceUpdate
 
                 'update Movements totals
                 strTempSQL = clsDebtorMonthlyMovement.GetSQL_Save_MonthlyMovement(.MonthlyMovement, typConnection) & vbNewLine & vbNewLine
-                If strTempSQL = "" Then Exit Try
+                If strTempSQL = vbNewLine & vbNewLine Then Exit Try
                 strTotalSQL &= strTempSQL
 
                 strTempSQL = clsDebtorYearlyMovement.GetSQL_Save_YearlyMovement(.YearlyMovement, True, typConnection) & vbNewLine & vbNewLine
-                If strTempSQL = "" Then Exit Try
+                If strTempSQL = vbNewLine & vbNewLine Then Exit Try
                 strTotalSQL &= strTempSQL
 
                 'update Invoice Updated Flag
                 strTempSQL = clsInvoiceHeader.GetSQL_UpdateInvoiceUpdatedFlag(typInvoiceUpdate.InvoiceID, enuUpdated, lGLPeriodID, typConnection) & vbNewLine & vbNewLine
-                If strTempSQL = "" Then Exit Try
+                If strTempSQL = vbNewLine & vbNewLine Then Exit Try
                 strTotalSQL &= strTempSQL
 
                 'update Debtor Current Balance
                 strTempSQL = clsDebtor.GetSQL_Update_DebtorCurrentBalance(.DebtorTransaction.DebtorID, .DebtorTransaction.TransactionAmount, typConnection) & vbNewLine & vbNewLine
                 ' On reversal TransactionAmount carries the negated total, so this same statement
                 ' takes the posting back off the debtor's current balance.
-                If strTempSQL = "" Then Exit Try
+                If strTempSQL = vbNewLine & vbNewLine Then Exit Try
                 strTotalSQL &= strTempSQL
 
                 strTempSQL = ""
@@ -912,6 +912,7 @@ Public Class clsInvoiceUpdate
         'Purpose - Reverse the Debtor Transaction created by the Invoice Update
 
         Dim bSuccess As Boolean = False
+        Dim bTxnStarted As Boolean = False
 
         Try
             Dim typInvoiceHeader As cls_FMS_InvoiceHeader
@@ -990,6 +991,8 @@ Public Class clsInvoiceUpdate
                     .TotalAmount *= -1
                     .TotalTax *= -1
                     .SubTotal *= -1
+                    .TotalExtras *= -1
+                    .NumField4 *= -1
                 End With
                 lstInvoices.Add(typInvoiceHeader)
             Next
@@ -997,6 +1000,7 @@ Public Class clsInvoiceUpdate
             ' With bWithinTxn the caller owns the transaction.
             If bWithinTxn = False Then
                 bSuccess = typConnection.dbcConnector.BeginTransaction()
+                bTxnStarted = bSuccess
 
                 If bSuccess = False Then
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
@@ -1009,7 +1013,12 @@ Public Class clsInvoiceUpdate
             ' Reversal neither allocates deposits nor writes an audit entry.
             For lCount As Integer = 0 To lstInvoices.Count - 1
                 'get sql
-                strSQL = GetSQL_Save_InvoiceUpdate(GetInvoiceUpdateFromInvoice(lstInvoices(lCount).ID, typConnection, lstInvoices(lCount), True), typConnection, True)
+                Dim typRevUpdate As cls_InvoiceUpdate = GetInvoiceUpdateFromInvoice(lstInvoices(lCount).ID, typConnection, lstInvoices(lCount), True)
+                If typRevUpdate.InvoiceID < 1 Then
+                    bSuccess = False
+                    Exit For
+                End If
+                strSQL = GetSQL_Save_InvoiceUpdate(typRevUpdate, typConnection, True)
                 ' The first failing invoice stops the loop, and an owned transaction then rolls
                 ' back every reversal in the list.
                 bSuccess = typConnection.dbcConnector.ExecTransaction(strSQL)
@@ -1031,7 +1040,7 @@ Public Class clsInvoiceUpdate
             End If
 
         Catch ex As Exception
-            typConnection.dbcConnector.RollbackTransaction()
+            If bTxnStarted Then typConnection.dbcConnector.RollbackTransaction()
 
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex)
         End Try
