@@ -187,12 +187,14 @@ Public Class clsJournalDetail
             strSQL &= " " & vbTab & "SET @LineNo = [JournalLineNo] = @LineNo + 1 " & vbNewLine
             strSQL &= " WHERE [JournalHeaderID] = " & lJournalHeaderID & vbNewLine & vbNewLine
             ' This runs after the insert so that the journal line IDs exist. It writes back to
-            ' each distribution row the ID of a line with the same location, account and header.
-            ' The match uses only those three columns.
+            ' each distribution row the ID of a line with the same location, account, currency,
+            ' exchange rate and header. The match uses only those five columns.
             strSQL &= "UPDATE FMS_DistributionDetail SET JournalLineID = FMS_JournalDetail.ID " & vbNewLine
             strSQL &= "FROM FMS_DistributionDetail " & vbNewLine
             strSQL &= "INNER JOIN FMS_JournalDetail ON FMS_JournalDetail.GL_LocationID = FMS_DistributionDetail.GL_LocationID " & vbNewLine
             strSQL &= "AND FMS_JournalDetail.GL_AccountID = FMS_DistributionDetail.GL_AccountID " & vbNewLine
+            strSQL &= "AND FMS_JournalDetail.CurrencyID = FMS_DistributionDetail.CurrencyID " & vbNewLine
+            strSQL &= "AND FMS_JournalDetail.ExchangeRate = FMS_DistributionDetail.ExchangeRate " & vbNewLine
             ' No space follows the column name here, so the vbNewLine is the only separator before
             ' WHERE.
             strSQL &= "AND FMS_JournalDetail.JournalHeaderID = FMS_DistributionDetail.JournalHeaderID" & vbNewLine
@@ -239,13 +241,13 @@ Public Class clsJournalDetail
                 strSQL &= ", " & .JournalLineNo
                 strSQL &= ", " & .GL_LocationID
                 strSQL &= ", " & .GL_AccountID
-                strSQL &= ", " & .Amount
+                strSQL &= ", " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Description)
                 strSQL &= ", " & CInt(.IsReconciled)
                 strSQL &= ", " & .ParentJournalID
-                strSQL &= ", " & .EnteredAmount
+                strSQL &= ", " & .EnteredAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .BASCategoryID
-                strSQL &= ", " & .ExchangeRate
+                strSQL &= ", " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .CurrencyID
                 strSQL &= " ) "
 
@@ -273,12 +275,12 @@ Public Class clsJournalDetail
                 strSQL &= ", [JournalLineNo] = " & .JournalLineNo
                 strSQL &= ", [GL_LocationID] = " & .GL_LocationID
                 strSQL &= ", [GL_AccountID] = " & .GL_AccountID
-                strSQL &= ", [Amount] = " & .Amount
+                strSQL &= ", [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [IsReconciled] = " & CInt(.IsReconciled)
                 strSQL &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(.Description)
-                strSQL &= ", [EnteredAmount] = " & (.EnteredAmount)
+                strSQL &= ", [EnteredAmount] = " & (.EnteredAmount).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [BASCategoryID] = " & (.BASCategoryID)
-                strSQL &= ", [ExchangeRate] = " & .ExchangeRate
+                strSQL &= ", [ExchangeRate] = " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [CurrencyID] = " & .CurrencyID
 
                 strSQL &= " WHERE "
@@ -466,7 +468,7 @@ Public Class clsJournalDetail
             Dim lOperCurrencyID As Long = clsCompanyInfo.GetCompanyInfo(typConnection).OperCurrencyID
             Dim strDefaultCurrencyCode As String = clsParamVar.GetValue(typConnection, "CURRENCY_TYPE", ManageParameters.ReturnTypes.ID, lOperCurrencyID, ManageParameters.ReturnTypes.Code, False, False)
             strSQL = " SELECT " & vbNewLine
-            strSQL &= " JD.* " & vbNewLine
+            strSQL &= " JD.ID, JD.JournalHeaderID, JD.JournalLineNo, JD.GL_LocationID, JD.GL_AccountID, JD.OrigAmount, JD.Description, JD.IsReconciled, JD.ParentJournalID, JD.EnteredAmount, JD.BASCategoryID " & vbNewLine
             strSQL &= " ,CASE WHEN EnteredAmount = 0 THEN " & vbNewLine
             strSQL &= "   JD.OrigAmount " & vbNewLine
             strSQL &= " ELSE " & vbNewLine
@@ -517,7 +519,7 @@ Public Class clsJournalDetail
             strSQL &= ", ISNULL([P_Currency].Code, " & typConnection.dbcConnector.Str2SQL(strDefaultCurrencyCode) & ") AS CurrencyCode "
             strSQL &= " FROM " & vbNewLine
             strSQL &= " ( " & vbNewLine
-            ' The stored Amount is aliased to OrigAmount so that JD.* does not clash with the
+            ' The stored Amount is aliased to OrigAmount so that the JD columns do not clash with the
             ' computed Amount column above.
             strSQL &= GetSQL_FMS_JournalDetail(typConnection, " WHERE [JournalHeaderID] = " & lJournalHeaderID, "OrigAmount") & vbNewLine
             strSQL &= " ) AS [JD] " & vbNewLine
