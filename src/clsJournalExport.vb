@@ -135,10 +135,13 @@ Public Class clsJournalExport
                 ' Leaving here returns False with no file written.
                 If sPath = "" Then Exit Function
 
+                Dim sContent As String = GetExportFileContent(lJournalID, sPath, typConnection)
+                If sContent = "" Then Exit Function
+
                 ' Encoding.UTF8 makes the writer emit a byte order mark at the start of the file,
                 ' and False overwrites any existing file.
                 Using outfile As New System.IO.StreamWriter(sPath, False, System.Text.Encoding.UTF8)
-                    outfile.WriteLine(GetExportFileContent(lJournalID, sPath, typConnection))
+                    outfile.WriteLine(sContent)
                     outfile.Close()
                 End Using
 
@@ -253,7 +256,7 @@ Public Class clsJournalExport
 
                                 'Total amt of Debtors
                                 If lDebtorsID = dtvResult(no).Item("GL_AccountID").ToString And dtvResult(no).Item("JournalHeaderID").ToString = lHeader Then
-                                    decAmount = Math.Abs(dtvResult(no).Item("Amount"))
+                                    decAmount = CDec(dtvResult(no).Item("Amount"))
                                 End If
 
                                 If dtvResult(no).Item("GL_AccountID").ToString = lDebtorsID Or dtvResult(no).Item("GL_AccountID").ToString = lTaxID Then
@@ -287,7 +290,7 @@ Public Class clsJournalExport
                                 For no As Integer = 0 To dtvResult.Count - 1
                                     'Total amt of Debtors
                                     If lDebtorsID = dtvResult(no).Item("GL_AccountID").ToString And dtvResult(no).Item("JournalHeaderID").ToString = lHeader Then
-                                        decAmount = Math.Abs(dtvResult(no).Item("Amount"))
+                                        decAmount = CDec(dtvResult(no).Item("Amount"))
                                     End If
 
                                     If Not (dtvResult(no).Item("GL_AccountID").ToString = lDebtorsID) Or Not (dtvResult(no).Item("GL_AccountID").ToString = lTaxID) Then
@@ -428,6 +431,7 @@ Public Class clsJournalExport
 
             Catch ex As Exception
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+                sResult = ""
             End Try
 
             Return sResult
@@ -582,7 +586,8 @@ Public Class clsJournalExport
 
         ''' <summary>
         ''' Writes one line per row, joined with commas. A field is wrapped in double quotes only
-        ''' when it contains a comma, and numeric column names are written blank in the header row.
+        ''' when it contains a comma, a double quote or a line break, with embedded double quotes
+        ''' doubled, and numeric column names are written blank in the header row.
         ''' </summary>
         Private Shared Function DataTable2CSV(dtbTable As DataTable, sPathAndFilename As String, typConnection As clsConnectionVars, Optional bFirstRowIsHeader As Boolean = True) As Boolean
             Dim bSuccess As Boolean = False
@@ -615,8 +620,9 @@ Public Class clsJournalExport
                     sLine = ""
 
                     For Each col As DataColumn In dtbTable.Columns
-                        If row(col.ColumnName).ToString.IndexOf(",") > -1 Then
-                            sLine = String.Concat(sLine, sJoin & """" & row(col.ColumnName) & """")
+                        Dim sValue As String = row(col.ColumnName).ToString
+                        If sValue.IndexOfAny(New Char() {","c, """"c, ControlChars.Cr, ControlChars.Lf}) > -1 Then
+                            sLine = String.Concat(sLine, sJoin & """" & sValue.Replace("""", """""") & """")
                         Else
                             sLine = String.Concat(sLine, sJoin & row(col.ColumnName))
                         End If
