@@ -229,8 +229,10 @@ Public Class clsJournalFunction
 
 
                     '-----------------------------------------------------------
-                    strQuery = clsDistributionDetailFunction.GetSQL_Delete_FMS_DistributionDetail(lJournalID, typConnection)
-                    blnResult = oConnection.ExecTransaction(strQuery)
+                    If blnResult = True Then
+                        strQuery = clsDistributionDetailFunction.GetSQL_Delete_FMS_DistributionDetail(lJournalID, typConnection)
+                        blnResult = oConnection.ExecTransaction(strQuery)
+                    End If
 
                 End If
 
@@ -301,6 +303,7 @@ Public Class clsJournalFunction
                     If blnResult = True Then
                         strQuery = clsJournalFunction.GetSQL_CreateJournal(lJournalID, typConnection, eJournalReviewProcessStatus.Entered)
                         blnResult = oConnection.ExecTransaction(strQuery)
+                        If blnResult = True Then typJournal.JournalNo = clsJournalFunction.GetJournalNo(lJournalID, typConnection)
                     End If
                 End If
 
@@ -393,7 +396,7 @@ Public Class clsJournalFunction
                     ' update that journal in place instead of inserting a second one. When there
                     ' is no reverse journal yet, the ID is 0 and a new one is inserted.
                     typReverseJournal.ID = typJournal.ReverseJournalReferenceID
-                    SetReverseJournalValue(typReverseJournal, lMainJournalID, dteJournalDate, eMode, lJournalType_ReverseJournal, typConnection)
+                    blnResult = SetReverseJournalValue(typReverseJournal, lMainJournalID, dteJournalDate, eMode, lJournalType_ReverseJournal, typConnection)
 
                     If blnResult = True Then
                         ' The distributions are rebuilt after SetReverseJournalValue has negated
@@ -404,11 +407,15 @@ Public Class clsJournalFunction
                     End If
 
                     'save reverse journal
-                    blnResult = SaveSingleJournal(typReverseJournal, lReverseJournalID, eMode, typConnection)
+                    If blnResult = True Then
+                        blnResult = SaveSingleJournal(typReverseJournal, lReverseJournalID, eMode, typConnection)
+                    End If
 
                     'set the Reverse ID to main journal
-                    strQuery = GetSQL_SetReverseJournalIDToMainJournal(lMainJournalID, lReverseJournalID, typConnection)
-                    blnResult = oConnection.ExecTransaction(strQuery)
+                    If blnResult = True Then
+                        strQuery = GetSQL_SetReverseJournalIDToMainJournal(lMainJournalID, lReverseJournalID, typConnection)
+                        blnResult = oConnection.ExecTransaction(strQuery)
+                    End If
                 Else
                     ' Reversal is switched off while editing a journal that already has a reverse
                     ' journal. The old reverse journal's lines, distributions and header are
@@ -429,10 +436,11 @@ Public Class clsJournalFunction
                             blnResult = oConnection.ExecTransaction(strQuery)
                         End If
 
-                        ' This runs even when one of the deletes above returned False, and its
-                        ' result replaces blnResult.
-                        strQuery = "UPDATE FMS_JournalHeader SET ReverseJournalReferenceID = 0 WHERE ID = " & lMainJournalID
-                        blnResult = oConnection.ExecTransaction(strQuery)
+                        ' This runs only when all the deletes above succeeded.
+                        If blnResult Then
+                            strQuery = "UPDATE FMS_JournalHeader SET ReverseJournalReferenceID = 0 WHERE ID = " & lMainJournalID
+                            blnResult = oConnection.ExecTransaction(strQuery)
+                        End If
                     End If
                 End If
             End If
