@@ -184,7 +184,7 @@ Public Class clsJournalHeader
                 sSQL &= ", " & .ReverseJournalReferenceID
                 sSQL &= ", " & typConnection.dbcConnector.Str2SQL(.JournalDescription)
                 sSQL &= ", " & .ReviewProcessStatusID
-                sSQL &= ", " & .Amount
+                sSQL &= ", " & Convert.ToString(.Amount, Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & .GL_PeriodID
                 sSQL &= ", " & typConnection.dbcConnector.Date2SQL(.JournalDate)
                 ' CreatedDate and LastUpdateDate come from the server clock, and LastUpdateByID
@@ -204,7 +204,7 @@ Public Class clsJournalHeader
                 sSQL &= ", " & .CreatedByID
                 sSQL &= ", " & .SalePurchaseFlag
                 sSQL &= ", " & CInt(.TaxInclusiveFlag)
-                sSQL &= ", " & .TaxAmount
+                sSQL &= ", " & Convert.ToString(.TaxAmount, Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & CInt(.TaxOverrideFlag)
                 sSQL &= " ) "
             End With
@@ -238,7 +238,7 @@ Public Class clsJournalHeader
                 sSQL &= ", [ReverseJournalReferenceID] = " & .ReverseJournalReferenceID
                 sSQL &= ", [JournalDescription] = " & typConnection.dbcConnector.Str2SQL(.JournalDescription)
                 sSQL &= ", [ReviewProcessStatusID] = " & .ReviewProcessStatusID
-                sSQL &= ", [Amount] = " & .Amount
+                sSQL &= ", [Amount] = " & Convert.ToString(.Amount, Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [GL_PeriodID] = " & .GL_PeriodID
                 sSQL &= ", [JournalDate] = " & typConnection.dbcConnector.Date2SQL(.JournalDate)
                 sSQL &= ", [CreatedDate] = " & typConnection.dbcConnector.Date2SQL(.CreatedDate)
@@ -253,7 +253,7 @@ Public Class clsJournalHeader
                 sSQL &= ", [IsBankRec] = " & CInt(.IsBankRec)
                 sSQL &= ", [SalePurchaseFlag] = " & .SalePurchaseFlag
                 sSQL &= ", [TaxInclusiveFlag] = " & CInt(.TaxInclusiveFlag)
-                sSQL &= ", [TaxAmount] = " & .TaxAmount
+                sSQL &= ", [TaxAmount] = " & Convert.ToString(.TaxAmount, Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [TaxOverrideFlag] = " & CInt(.TaxOverrideFlag)
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
@@ -286,7 +286,7 @@ Public Class clsJournalHeader
                 sSQL &= ", [JournalTypeID] = " & .JournalTypeID
                 sSQL &= ", [ReverseJournalReferenceID] = " & .ReverseJournalReferenceID
                 sSQL &= ", [ReviewProcessStatusID] = " & .ReviewProcessStatusID
-                sSQL &= ", [Amount] = " & .Amount
+                sSQL &= ", [Amount] = " & Convert.ToString(.Amount, Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [GL_PeriodID] = " & .GL_PeriodID
                 sSQL &= ", [JournalDate] = " & typConnection.dbcConnector.Date2SQL(.JournalDate)
                 sSQL &= ", [CreatedDate] = " & typConnection.dbcConnector.Date2SQL(.CreatedDate)
@@ -299,7 +299,7 @@ Public Class clsJournalHeader
                 sSQL &= ", [Active] = " & CInt(.Active)
                 sSQL &= ", [SalePurchaseFlag] = " & .SalePurchaseFlag
                 sSQL &= ", [TaxInclusiveFlag] = " & CInt(.TaxInclusiveFlag)
-                sSQL &= ", [TaxAmount] = " & .TaxAmount
+                sSQL &= ", [TaxAmount] = " & Convert.ToString(.TaxAmount, Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [TaxOverrideFlag] = " & CInt(.TaxOverrideFlag)
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
