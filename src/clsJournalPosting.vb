@@ -79,6 +79,7 @@ Public Class clsJournalPosting
 
             Dim sSQL As String = ""
             Dim sBatchNo As String = ""
+            Dim bAllOK As Boolean = True
 
             ' The three status IDs are shared and loaded on the first post. Posting stops if they
             ' cannot all be found.
@@ -137,15 +138,19 @@ Public Class clsJournalPosting
                         End If
                     End If
 
-                End If
-
-                ' Inside a caller transaction, commit and rollback are left to the caller.
-                If bWithinTransaction Then
-                    bIsOK = typConnection.dbcConnector.ExecTransaction(sSQL)
                 Else
-                    bIsOK = CompleteTransaction(typConnection, sSQL)
+
+                    ' Inside a caller transaction, commit and rollback are left to the caller.
+                    If bWithinTransaction Then
+                        bIsOK = typConnection.dbcConnector.ExecTransaction(sSQL)
+                    Else
+                        bIsOK = CompleteTransaction(typConnection, sSQL)
+
+                    End If
 
                 End If
+
+                If bIsOK = False Then bAllOK = False
 
                 ' The audit entry is written only for journals whose SQL executed.
                 If bIsOK Then
@@ -158,8 +163,9 @@ Public Class clsJournalPosting
 
             Next
 
-            ' Reaching the end returns True even when some journals in the table were skipped.
-            bIsOK = True
+            ' Reaching the end returns True when some journals in the table were skipped, but
+            ' False if any journal's SQL or transaction failed.
+            bIsOK = bAllOK
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
@@ -247,6 +253,7 @@ Public Class clsJournalPosting
             sSQL &= "   , H.TaxOverrideFlag AS [TaxOverrideFlag] "
             sSQL &= "   , H.JournalDescription AS [JournalDescription] "
             sSQL &= "   , H.JournalDate AS [JournalDate] "
+            sSQL &= "   , H.JournalReference AS [JournalReference] "
             sSQL &= "   , FMS_GL_Account.GL_AccountNo "
             sSQL &= "   , FMS_GL_Location.Code AS LocationCode"
             ' This rounded value is compared with the stored amount further down, so any line with
@@ -296,6 +303,7 @@ Public Class clsJournalPosting
                         GetJournalDetailForPosting.TaxOverrideFlag = CInt(.Item("TaxOverrideFlag"))
                         GetJournalDetailForPosting.JournalDescription = CStr(.Item("JournalDescription"))
                         GetJournalDetailForPosting.JournalDate = CDate(.Item("JournalDate"))
+                        GetJournalDetailForPosting.JournalReference = .Item("JournalReference").ToString
 
                     End With
 
