@@ -298,8 +298,8 @@ Partial Public Class clsMFGJob
             ' DebitAssemblyOnly. Rows with no matching parent row are left unchanged.
             strSQL += "   AND EXISTS(Select PPRC.ID from MFG_JobProcess PPRC WHERE PPRC.ID = MFG_JobProcess.ParentID AND PPRC.DebitAssemblyOnly <> 1)"
             strSQL += "   AND MFG_JobProcess.ProductID = " & lProductID
-            ' Returns False only when ExecSQL reports failure. An exception is passed to the
-            ' handler and the function still ends with True.
+            ' Returns False when ExecSQL reports failure. An exception is passed to the
+            ' handler and the function also ends with False.
             If _dbcConnector.ExecSQL(strSQL) = False Then Return False
 
             strSQL = "UPDATE MFG_JobOperation set Quantity = Quantity / (1+ (WastagePercentApplied * .01)) "
@@ -308,22 +308,23 @@ Partial Public Class clsMFGJob
             strSQL += "   AND MFG_JobOperation.ProductID = " & lProductID
             If _dbcConnector.ExecSQL(strSQL) = False Then Return False
 
-            strSQL = "  UPDATE MFG_JobProcess set Quantity = Quantity * (1+ (" & decNewPercent & " * .01)) "
-            strSQL += ", SOHQuantity = SOHQuantity * (1+ (" & decNewPercent & " * .01)) "
-            strSQL += ", WastagePercentApplied = " & decNewPercent
+            strSQL = "  UPDATE MFG_JobProcess set Quantity = Quantity * (1+ (" & decNewPercent.ToString(System.Globalization.CultureInfo.InvariantCulture) & " * .01)) "
+            strSQL += ", SOHQuantity = SOHQuantity * (1+ (" & decNewPercent.ToString(System.Globalization.CultureInfo.InvariantCulture) & " * .01)) "
+            strSQL += ", WastagePercentApplied = " & decNewPercent.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL += " WHERE EXISTS(Select JOB.ID from MFG_Job JOB WHERE JOB.ID = JobID AND JOB.StatusID NOT IN (" & strStatusIDs & ") AND ScheduledStartDate > GETDATE() )"
             strSQL += "   AND EXISTS(Select PPRC.ID from MFG_JobProcess PPRC WHERE PPRC.ID = MFG_JobProcess.ParentID AND PPRC.DebitAssemblyOnly <> 1)"
             strSQL += "   AND MFG_JobProcess.ProductID = " & lProductID
             If _dbcConnector.ExecSQL(strSQL) = False Then Return False
 
-            strSQL = "UPDATE MFG_JobOperation set Quantity = Quantity * (1+ (" & decNewPercent & " * .01)) "
-            strSQL += ", WastagePercentApplied = " & decNewPercent
+            strSQL = "UPDATE MFG_JobOperation set Quantity = Quantity * (1+ (" & decNewPercent.ToString(System.Globalization.CultureInfo.InvariantCulture) & " * .01)) "
+            strSQL += ", WastagePercentApplied = " & decNewPercent.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL += " WHERE EXISTS(Select JOB.ID from MFG_Job JOB WHERE JOB.ID = JobID AND JOB.StatusID NOT IN (" & strStatusIDs & ") AND ScheduledStartDate > GETDATE() )"
             strSQL += "   AND MFG_JobOperation.ProductID = " & lProductID
             If _dbcConnector.ExecSQL(strSQL) = False Then Return False
 
         Catch ex As Exception
             _chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            Return False
         End Try
 
         Return True
@@ -343,7 +344,7 @@ Partial Public Class clsMFGJob
             strSQL += ", RequestCompletionUserID = " & typConnection.chlHandler.UserID
             strSQL += ", RequestCompletionDate = GetDate() "
             ' The cutoff uses the client clock, while RequestCompletionDate uses the server clock.
-            strSQL += " WHERE ScheduledFinishDate <= '" & Format(Date.Now, "yyyy/MM/dd HH:mm:ss") & "'"
+            strSQL += " WHERE ScheduledFinishDate <= '" & Date.Now.ToString("yyyy/MM/dd HH:mm:ss", System.Globalization.CultureInfo.InvariantCulture) & "'"
             strSQL += " AND StatusID <> " & lCompletedID
             ' Rows where RequestCompletion is NULL do not match <> 1 and are left unchanged.
             strSQL += " AND RequestCompletion <> 1"
@@ -651,6 +652,7 @@ Partial Public Class clsMFGJob
 
         Catch ex As Exception
             _chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            strCompletedMsg = ex.Message
         End Try
 
         MFGJobComplete = strCompletedMsg
