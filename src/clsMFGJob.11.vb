@@ -141,7 +141,7 @@ Partial Public Class clsMFGJob
                             decQtyDeduct = decJobProcessQty - decQtyNeeded
                             decQtyNeeded = 0
                         Else
-                            decQtyNeeded = decQtyNeeded - decQtyDeduct
+                            decQtyNeeded = decQtyNeeded - decJobProcessQty
                             decQtyDeduct = 0
                         End If
                         ' The stock-on-hand quantity is scaled by the owning job's quantity
@@ -152,7 +152,7 @@ Partial Public Class clsMFGJob
                         Else
                             decSOHQtyDeduct = decQtyDeduct
                         End If
-                        strSQL = "UPDATE MFG_JobProcess SET Quantity = " & decQtyDeduct & ", SOHQuantity = " & decSOHQtyDeduct
+                        strSQL = "UPDATE MFG_JobProcess SET Quantity = " & decQtyDeduct.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", SOHQuantity = " & decSOHQtyDeduct.ToString(System.Globalization.CultureInfo.InvariantCulture)
                         strSQL &= " WHERE ID = " & lJobProcessID
                         _dbcConnector.ExecSQL(strSQL)
                     End If
@@ -193,6 +193,7 @@ Partial Public Class clsMFGJob
 
             For Each IDSQL In dtsJobsToCancel.Tables(0).Rows
                 lThisJobID = IDSQL.Item(0)
+                If Not bAndChildJobs AndAlso lThisJobID <> lJobID Then Continue For
 
                 bCancelled = CancelJob(lThisJobID, True)
 
@@ -607,8 +608,8 @@ Partial Public Class clsMFGJob
             Dim dctPartUsed As New cls_MFG_JobPartsUsed()
 
             ' When picked rows exist, batch, grade and dates are copied from the first one.
-            ' Because of the += below, its existing used quantity is carried over and the need
-            ' is added on top.
+            ' Its existing used quantity is replaced by the quantity needed for this
+            ' completion.
             If dtvPartsUsed.Count > 0 Then
                 dctPartUsed = clsMFGPU.Populate_MFG_JobPartsUsed(dtvPartsUsed, 0)
             Else
@@ -620,7 +621,7 @@ Partial Public Class clsMFGJob
             End If
 
             dctPartUsed.PickedQty = 0
-            dctPartUsed.UsedQty += decQtyNeeded
+            dctPartUsed.UsedQty = decQtyNeeded
             dctPartUsed._ReasonID = lReasonID
 
             typMFGJob.CompletionPartsUsed.Add(dctPartUsed)
