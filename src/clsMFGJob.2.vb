@@ -92,7 +92,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                 bWithDates = False
                 sSQL0 = "SELECT TOP 1 ID, TopmostJobID FROM MFG_Job "
                 sSQL0 &= " WHERE (TopMostJobID = " & lJobID
-                sSQL0 &= " OR ParentJobID = " & lJobID & " OR JobID = " & lJobID & ")"
+                sSQL0 &= " OR ParentJobID = " & lJobID & " OR ID = " & lJobID & ")"
                 sSQL0 &= " AND RequireDateRecalc = 1"
 
                 sSQL0 &= " AND StatusID <> " & lJobStatusInProductionID
@@ -184,7 +184,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                     ' Keeps the ID and current centre of the last matching process row, so that
                     ' row can be updated further down.
                     sSQL0 = " SELECT ID, WorkCentreID  From MFG_JOBProcess "
-                    sSQL0 &= " WHERE JObID = " & typParentJob.BOMID
+                    sSQL0 &= " WHERE JObID = " & typParentJob.ID
                     sSQL0 &= " AND ProductID = " & typSubJob.ProductID
                     dtsJobProc = _dbcConnector.GetDataSet(sSQL0)
                     If _dbcConnector.DatasetIsEmpty(dtsJobProc) = TrueFalseErrorType.False Then
@@ -435,6 +435,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                                   Optional bUpdateCommittedStock As Boolean = True) As Boolean
 
         Dim bResult As Boolean = False
+        Dim bTxnOpen As Boolean = False
         Try
             Dim sSQL0 As String = ""
             Dim dtsJob As DataSet
@@ -454,6 +455,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     Exit Function
                 End If
+                bTxnOpen = bResult
             End If
 
             Try
@@ -493,10 +495,16 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                         ' Generated on a cloned connection with its own committed transaction, so
                         ' the number stays used even if this insert is rolled back.
                         Dim typConnect As clsConnectionVars = clsCommonFunctions.CloneConnection(typConnection)
-                        typConnect.dbcConnector.BeginTransaction()
-                        sJobNumber = clsCommonNumber.GenerateCommonNumber(typConnect)
-                        typConnect.dbcConnector.CommitTransaction()
-                        typConnect.Dispose()
+                        Try
+                            typConnect.dbcConnector.BeginTransaction()
+                            sJobNumber = clsCommonNumber.GenerateCommonNumber(typConnect)
+                            typConnect.dbcConnector.CommitTransaction()
+                        Catch exNum As Exception
+                            typConnect.dbcConnector.RollbackTransaction()
+                            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, exNum, MsgBoxStyle.Critical)
+                        Finally
+                            typConnect.Dispose()
+                        End Try
                     End If
 
                 Else
@@ -512,12 +520,13 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
 
             ' LINK JOB TO CHASSIS --------------------
 
+            Dim bChassisLinked As Boolean = True
             Try
                 If iLevel <= 0 And typMFG_Job._NewChassisNo > " " Then
                     _sParentJobNumber0 = typMFG_Job.JobNumber
                     _sRunReference0 = typMFG_Job.RunReference
                     _lProductID = typMFG_Job.ProductID
-                    bResult = LinkToChassis(0, 0, 0, typMFG_Job._NewChassisNo, True, typConnection)
+                    bChassisLinked = LinkToChassis(0, 0, 0, typMFG_Job._NewChassisNo, True, typConnection)
                     ' The chassis ID is read from _lChassisID0 after the link call.
                     typMFG_Job.ChassisID = _lChassisID0
                 End If
@@ -528,7 +537,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
             ' INSERT JOB RECORD -----------------------
             typMFG_Job.JobNumber = sJobNumber
             sSQL0 = GetSQL_Insert_MFG_Job(typMFG_Job)
-            bResult = typConnection.dbcConnector.ExecTransaction(sSQL0)
+            bResult = bChassisLinked AndAlso typConnection.dbcConnector.ExecTransaction(sSQL0)
 
             ' An insert that reports success but returns a NULL identity is treated as a failure,
             ' so the transaction is rolled back.
@@ -578,6 +587,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                     End If
                 End If
+                bTxnOpen = False
             End If
 
             ' Runs after the commit for top-level jobs that are not completed. When bWithinTxn is
@@ -587,6 +597,7 @@ Partial Public Class clsMFGJob : Implements AdvancedTextBox.iGetDetails
             End If
 
         Catch ex As Exception
+            If bTxnOpen Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
