@@ -90,6 +90,7 @@ Partial Public Class clsMFGJob
         Catch ex As Exception
 
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            bReturn = False
 
         End Try
 
@@ -165,6 +166,7 @@ Partial Public Class clsMFGJob
         Dim bUpdateCommittedStock As Boolean
 
         Dim clsSub As clsMFGJob
+        Dim bTxnOpen As Boolean = False
 
         Try
 
@@ -369,7 +371,11 @@ Partial Public Class clsMFGJob
 
             ' WITH bWithinTxn SET, NO TRANSACTION IS STARTED OR COMMITTED HERE.
             If Not bWithinTxn Then
-                If Not typConnection.dbcConnector.BeginTransaction Then GoTo ExitProc
+                If Not typConnection.dbcConnector.BeginTransaction Then
+                    bReturn = False
+                    GoTo ExitProc
+                End If
+                bTxnOpen = True
             End If
 
             bReturn = clsSub.InsertMFG_Job(typMFGJOb, bAllowNegativeStock, typConnection, bCreateSubJob, dtsVarAllocate, dtvParts, dtvCompleteJob, bIsComplete, iLevel, bUpdateCommittedStock)
@@ -378,6 +384,10 @@ Partial Public Class clsMFGJob
                 If bReturn Then
                     bReturn = typConnection.dbcConnector.CommitTransaction
                 End If
+                If Not bReturn Then
+                    typConnection.dbcConnector.RollbackTransaction()
+                End If
+                bTxnOpen = False
             End If
 
             ' COMPLETION RUNS ONLY WHEN THE INSERT LEFT A TOP MOST JOB ID ON clsSub. OUTSIDE A
@@ -399,6 +409,10 @@ Partial Public Class clsMFGJob
         Catch ex As Exception
 
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            If bTxnOpen Then
+                typConnection.dbcConnector.RollbackTransaction()
+                bReturn = False
+            End If
 
         End Try
 
@@ -537,6 +551,7 @@ ExitProc:
 
         Dim typJob As cls_MFG_Job
         Dim bReturn As Boolean
+        Dim bTxnOpen As Boolean = False
 
         Try
 
@@ -559,6 +574,8 @@ ExitProc:
             With _dbcConnector
 
                 If .BeginTransaction Then
+
+                    bTxnOpen = True
 
                     ' ROLL BACK COMITTED STOCK ONLY
                     sSQL = GetSQL_RollbackCommitments(typJob, True)
@@ -587,6 +604,7 @@ ExitProc:
                         .RollbackTransaction()
                         _chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, .GetErrorException, MsgBoxStyle.Critical)
                     End If
+                    bTxnOpen = False
 
                 End If
 
@@ -596,6 +614,9 @@ ExitProc:
 
         Catch ex As Exception
 
+            If bTxnOpen Then
+                _dbcConnector.RollbackTransaction()
+            End If
             _chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             Return False
 
