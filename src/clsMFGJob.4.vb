@@ -181,6 +181,7 @@ Partial Public Class clsMFGJob
 
             sSQL = "DELETE FROM MFG_JobCompleteLine WHERE JobID = " & typJob.ID
             bOK = _dbcConnector.ExecTransaction(sSQL)
+            If bOK = False Then Return False
 
             ' For any other status, completion lines are only deleted, never reinserted, and stock
             ' levels are left alone.
@@ -330,6 +331,7 @@ Partial Public Class clsMFGJob
     Private Function SaveReplaceProduct(ByVal lParentIDFrom As Long, ByVal lSubJobIDTo As Long, ByVal bWithinTxn As Boolean) As Boolean
 
         Dim bOK As Boolean = False
+        Dim bTxnStarted As Boolean = False
 
         Try
             Dim sSQL As String = ""
@@ -378,6 +380,7 @@ Partial Public Class clsMFGJob
                     _chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, _dbcConnector.GetErrorException(), vbCritical)
                     GoTo ExitPoint
                 End If
+                bTxnStarted = True
             End If
 
             ' There is no JobID filter, so rows are found by process ID alone. A child joins the
@@ -415,6 +418,7 @@ Partial Public Class clsMFGJob
                         If bOK And IsDBNull(_dbcConnector.Identity) Then
                             _chlHandler.LogError(MethodBase.GetCurrentMethod().Name, "***sql Insert MFGJobProcess OK, but NULL ID returned***")
                             bOK = False
+                            Exit For
                         End If
                         ' From here on, the remaining children hang under the new copy of the
                         ' parent.
@@ -455,6 +459,8 @@ Partial Public Class clsMFGJob
 
         Catch ex As Exception
             _chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, vbCritical)
+            bOK = False
+            If bTxnStarted Then _dbcConnector.RollbackTransaction()
         End Try
 ExitPoint:
         Return bOK
@@ -512,9 +518,9 @@ ExitPoint:
 
             sSQL = " UPDATE WMS_ProdWH "
             If bIsForecast = True Then
-                sSQL = sSQL & "   SET FcstMFGOnOrderQty = FcstMFGOnOrderQty + " & typMFG_Job.OutstandingQuantity
+                sSQL = sSQL & "   SET FcstMFGOnOrderQty = FcstMFGOnOrderQty + " & typMFG_Job.OutstandingQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
             Else
-                sSQL = sSQL & "   SET MFGOnOrderQty = MFGOnOrderQty + " & typMFG_Job.OutstandingQuantity
+                sSQL = sSQL & "   SET MFGOnOrderQty = MFGOnOrderQty + " & typMFG_Job.OutstandingQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
             End If
             sSQL = sSQL & " WHERE ID = " & lProdWHID
             bOK = _dbcConnector.ExecTransaction(sSQL)
@@ -616,9 +622,9 @@ ExitPoint:
                 If decCommitted <> 0 Then
                     sSQL = " UPDATE WMS_ProdWH "
                     If bIsForecast = True Then
-                        sSQL = sSQL & "   SET FcstMFGCommittedQty = FcstMFGCommittedQty + " & decCommitted
+                        sSQL = sSQL & "   SET FcstMFGCommittedQty = FcstMFGCommittedQty + " & decCommitted.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     Else
-                        sSQL = sSQL & "   SET MFGCommittedQty = MFGCommittedQty + " & decCommitted
+                        sSQL = sSQL & "   SET MFGCommittedQty = MFGCommittedQty + " & decCommitted.ToString(System.Globalization.CultureInfo.InvariantCulture)
                     End If
                     sSQL = sSQL & " WHERE ID = " & lProdWHID
 
