@@ -131,9 +131,8 @@ Partial Public Class clsMFGJob
 		' Only rows whose total actually changes are written.
 		sSqlCmd &= " WHERE(ISNULL(ALLLines.TotalQty, 0) <> ISNULL(WMS_ProdWH.MFGCommittedQty, 0))"
 
-		_dbcConnector.ExecSQL(sSqlCmd)
-		If _dbcConnector.GetErrorException IsNot Nothing Then
-			_dbcConnector.GetErrorException.ToString()
+		If _dbcConnector.ExecSQL(sSqlCmd) = False Then
+			_chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 		End If
 
 
@@ -211,9 +210,8 @@ Partial Public Class clsMFGJob
 		sSqlCmd &= ") As AllLines "
 		sSqlCmd &= " ON AllLines.ProductID = WMS_ProdWH.ProductID AND WMS_ProdWH.WarehouseID = AllLines.WarehouseID"
 		sSqlCmd &= " WHERE(ISNULL(ALLLines.TotalQty, 0) <> ISNULL(WMS_ProdWH.FCSTMFGCommittedQty, 0))"
-		_dbcConnector.ExecSQL(sSqlCmd)
-		If _dbcConnector.GetErrorException IsNot Nothing Then
-			_dbcConnector.GetErrorException.ToString()
+		If _dbcConnector.ExecSQL(sSqlCmd) = False Then
+			_chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 		End If
 
 		'******* MFG ON ORDER IS NEXT *******
@@ -230,13 +228,12 @@ Partial Public Class clsMFGJob
 		sSqlCmd &= "  GROUP BY MFG_Job.ProductID, MFG_Job.WarehouseID"
 		sSqlCmd &= " ) AS Lines ON Lines.ProductID = WMS_ProdWH.ProductID"
 		sSqlCmd &= " AND Lines.WarehouseID=  WMS_ProdWH.WarehouseID"
-		' Rows where MfgOnOrderQty is NULL do not satisfy this comparison. The committed update
+		' Rows where MfgOnOrderQty is NULL are compared as zero. The committed update
 		' wraps both sides in ISNULL.
-		sSqlCmd &= " WHERE (WMS_ProdWH.MfgOnOrderQty <> ISNULL(Lines.SOHQuantity, 0))"
+		sSqlCmd &= " WHERE (ISNULL(WMS_ProdWH.MfgOnOrderQty, 0) <> ISNULL(Lines.SOHQuantity, 0))"
 
-		_dbcConnector.ExecSQL(sSqlCmd)
-		If _dbcConnector.GetErrorException IsNot Nothing Then
-			_dbcConnector.GetErrorException.ToString()
+		If _dbcConnector.ExecSQL(sSqlCmd) = False Then
+			_chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 		End If
 
 
@@ -257,11 +254,10 @@ Partial Public Class clsMFGJob
 		sSqlCmd &= " ) AS Lines ON Lines.ProductID = WMS_ProdWH.ProductID"
 		sSqlCmd &= "  AND Lines.WarehouseID=  WMS_ProdWH.WarehouseID"
 		sSqlCmd &= "  left join Product on product.ID = wms_prodwh.productid"
-		sSqlCmd &= "  WHERE(WMS_ProdWH.FCSTMFGOnOrderQty <> ISNULL(Lines.SOHQuantity, 0))"
+		sSqlCmd &= "  WHERE(ISNULL(WMS_ProdWH.FCSTMFGOnOrderQty, 0) <> ISNULL(Lines.SOHQuantity, 0))"
 
-		_dbcConnector.ExecSQL(sSqlCmd)
-		If _dbcConnector.GetErrorException IsNot Nothing Then
-			_dbcConnector.GetErrorException.ToString()
+		If _dbcConnector.ExecSQL(sSqlCmd) = False Then
+			_chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, _dbcConnector.GetErrorException, MsgBoxStyle.Critical)
 		End If
 
 
@@ -664,9 +660,9 @@ Partial Public Class clsMFGJob
 
 			' The qty comes off the column the job was counted in: forecast or normal on order.
 			If bWasForecast Then
-				sSQL &= "   SET FcstMfgOnOrderQty = FcstMfgOnOrderQty - " & typMFG_Job._PreviousOutstanding
+				sSQL &= "   SET FcstMfgOnOrderQty = FcstMfgOnOrderQty - " & typMFG_Job._PreviousOutstanding.ToString(System.Globalization.CultureInfo.InvariantCulture)
 			Else
-				sSQL &= "   SET MFGOnOrderQty = MFGOnOrderQty - " & typMFG_Job._PreviousOutstanding
+				sSQL &= "   SET MFGOnOrderQty = MFGOnOrderQty - " & typMFG_Job._PreviousOutstanding.ToString(System.Globalization.CultureInfo.InvariantCulture)
 			End If
 			sSQL &= " FROM WMS_ProdWH "
 			' The previous finished goods warehouse is used, because the job may since have moved
