@@ -194,7 +194,7 @@ Partial Public Class clsMFGJob
     Public Sub UpdatePrintVersion(lJobID As Long, iVersion As Integer)
         Try
             Dim sSQl As String = ""
-            sSQl = "UPDATE MFG_Job SET PrintVersion = " & iVersion & " WHERE ID = " & lJobID
+            sSQl = "UPDATE MFG_Job SET PrintVersion = " & iVersion & " WHERE ID = " & lJobID & vbNewLine
             ' Only variance lines not yet printed (PrintVersion 0) are stamped. Earlier lines keep
             ' their version.
             sSQl = sSQl & "UPDATE MFG_JobVariance SET PrintVersion = " & iVersion & vbNewLine
