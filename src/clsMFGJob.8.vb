@@ -132,9 +132,9 @@ Partial Public Class clsMFGJob
                 If bIsForecast Then
                     ' Adds to the stored committed quantity rather than setting it, so running
                     ' this twice for the same job counts its commitments twice.
-                    strSQL &= "   SET FcstMFGCommittedQty = FcstMFGCommittedQty + " & dvJobCommits(lCount)("Quantity")
+                    strSQL &= "   SET FcstMFGCommittedQty = FcstMFGCommittedQty + " & CDec(dvJobCommits(lCount)("Quantity")).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 Else
-                    strSQL &= "   SET MFGCommittedQty = MFGCommittedQty + " & dvJobCommits(lCount)("Quantity")
+                    strSQL &= "   SET MFGCommittedQty = MFGCommittedQty + " & CDec(dvJobCommits(lCount)("Quantity")).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 strSQL &= " WHERE ProductID = " & dvJobCommits(lCount)("ProductID")
@@ -317,7 +317,7 @@ Partial Public Class clsMFGJob
                             Continue For
                         End If
                     End If
-                    lstProcesses = GetSubJobProcesses(typJob.Processes, i, typConnection)
+                    lstProcesses = GetSubJobProcesses(typJobProcesses, i, typConnection)
 
                     If lstProcesses.Count = 0 Then
                         typRouting = clsRoutingDetail.GetMFG_RoutingDetail(_typConnection, lRoutingID, False, False)
@@ -402,10 +402,12 @@ Partial Public Class clsMFGJob
                                 .ScheduledStartDate = .ScheduledFinishDate
                                 .DateRequired = .ScheduledFinishDate
                             End If
-                            ' The routing's warehouses are applied again here, so the parent-job
-                            ' warehouse fallback above only feeds the operating-day calculation.
-                            .WarehouseID = typRouting.WarehouseID
-                            .FGWarehouseID = typRouting.FGWarehouseID
+                            ' The routing's warehouses are applied again here when the routing has
+                            ' one; otherwise the parent-job warehouse fallback above is kept.
+                            If typRouting.WarehouseID <> 0 Then
+                                .WarehouseID = typRouting.WarehouseID
+                                .FGWarehouseID = typRouting.FGWarehouseID
+                            End If
 
                             typRouting = CalculateBudgets(typRouting, typConnection)
 
