@@ -161,7 +161,7 @@ Err_Handler:
             Dim sSQLString As String = ""
             Dim dteThisDate As Date
             Dim lCount As Integer = 0
-            Dim bShiftExists As Boolean = False
+            Static bShiftExists As Boolean = False
             Dim sDateString As String = ""
             If dDftHrsPerDay <= 0 Then
                 dDftHrsPerDay = 8
@@ -182,6 +182,7 @@ Err_Handler:
             ' reloaded only when either ID differs from the previous call.
             If (_lWorkCentreIDDays <> lWorkCentreID) Or
                 (_lWarehouseIDDays <> lWarehouseID) Then
+                bShiftExists = False
 
                 ' Defaults to a Mon–Fri week first, so an empty result or a failed query leaves
                 ' that week in place.
@@ -525,7 +526,7 @@ Err_Handler:
                         typNewChassis.ProductID = _lProductID
                         typNewChassis.Active = 1
                         typNewChassis.StatusID = lChassisStatus
-                        bSuccess = clsMFGChassis.InsertMFG_Chassis(typNewChassis, typConnection, True)
+                        bSuccess = bSuccess AndAlso clsMFGChassis.InsertMFG_Chassis(typNewChassis, typConnection, True)
                         ' Reads the chassis back by code to obtain the ID of the row just
                         ' inserted.
                         typNewChassis = clsMFGChassis.GetMFG_Chassis(" WHERE Code = '" & sNewChassisNo.Replace("'", "''") & "'", typConnection)
@@ -534,14 +535,15 @@ Err_Handler:
                     lNewChassisID = typNewChassis.ID
                 End If
             Catch ex As Exception
-
+                bSuccess = False
+                typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, ex, vbCritical)
             End Try
             If lJobID > 0 And
               lNewChassisID > 0 Then
                 ' Claims the chassis only if no job holds it, so a chassis linked to another job
                 ' is left alone.
                 sSQLString = "UPDATE MFG_Chassis set JobID = " & lJobID & " where ID = " & lNewChassisID & " AND JobID = 0"
-                bSuccess = typConnection.dbcConnector.ExecTransaction(sSQLString)
+                bSuccess = bSuccess AndAlso typConnection.dbcConnector.ExecTransaction(sSQLString)
             End If
 
             If bWithinTxn = False Then
