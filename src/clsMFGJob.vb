@@ -318,6 +318,7 @@ Partial Public Class clsMFGJob
                 _sRunReference0 = typMFG_Job.RunReference
                 _lProductID = typMFG_Job.ProductID
                 bSuccess = LinkToChassis(0, 0, 0, typMFG_Job._NewChassisNo, bWithinTxn, typConnection)
+                If bSuccess = False Then Return False
                 typMFG_Job.ChassisID = _lChassisID0
             End If
 
@@ -344,9 +345,9 @@ Partial Public Class clsMFGJob
 
                 dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
-                If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.False Then
-                    ' If the job row is not found, iNumDays stays 0 and the recalculation flag
-                    ' below is not set.
+                If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = TrueFalseErrorType.False AndAlso IsDBNull(dtsDataset.Tables(0).Rows(0).Item(0)) = False Then
+                    ' If the job row is not found or has no stored start date, iNumDays stays 0
+                    ' and the recalculation flag below is not set.
                     dStartDate = CDate(dtsDataset.Tables(0).Rows(0).Item(0))
                     iNumDays = typMFG_Job.ScheduledStartDate.Subtract(dStartDate).Days
 
