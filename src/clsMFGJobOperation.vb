@@ -1,5 +1,6 @@
 Imports CentralHandlerLibrary
 Imports DBConnector
+Imports System.Globalization
 
 ''' <summary>
 ''' Reads and writes MFG_JobOperation rows. Errors are reported through the central handler and
@@ -78,7 +79,7 @@ Public Class clsMFGJobOperation
 
 
             ' Val on the text form turns a null column into 0 instead of throwing.
-            MFG_JobOperation.ActualHours = Val(drwView.Item("ActualHours").ToString)
+            MFG_JobOperation.ActualHours = Val(Convert.ToString(drwView.Item("ActualHours"), CultureInfo.InvariantCulture))
             MFG_JobOperation.OperationStatusID = Val(drwView.Item("OperationStatusID").ToString)
             MFG_JobOperation.BlockText = drwView.Item("BlockText").ToString
 
@@ -172,26 +173,26 @@ Public Class clsMFGJobOperation
                 sSQL &= "  " & .OperationNo
                 sSQL &= ", " & .WorkCentreID
                 sSQL &= ", " & _dbcConnector.Str2SQL(.OperationDesc)
-                sSQL &= ", " & .SetupHours
-                sSQL &= ", " & .FabricationHours
-                sSQL &= ", " & .ActualSetupHours
-                sSQL &= ", " & .ActualFabHours
+                sSQL &= ", " & Convert.ToString(.SetupHours, CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.FabricationHours, CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.ActualSetupHours, CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.ActualFabHours, CultureInfo.InvariantCulture)
                 sSQL &= ", " & .JobID
                 sSQL &= ", " & .BOMNodeID
                 sSQL &= ", " & .ProductID
-                sSQL &= ", " & .Quantity
+                sSQL &= ", " & Convert.ToString(.Quantity, CultureInfo.InvariantCulture)
                 sSQL &= ", " & _dbcConnector.Str2SQL(.ProductDesc)
                 sSQL &= ", " & .RoutingOpID
-                sSQL &= ", " & .ProcessUnitCost
-                sSQL &= ", " & .ProcessTotalCost
+                sSQL &= ", " & Convert.ToString(.ProcessUnitCost, CultureInfo.InvariantCulture)
+                sSQL &= ", " & Convert.ToString(.ProcessTotalCost, CultureInfo.InvariantCulture)
                 ' .Date drops the time part, so only the day is stored.
                 sSQL &= ", " & _dbcConnector.Date2SQL(.StartDate.Date)
                 sSQL &= ", " & _dbcConnector.Date2SQL(.EndDate.Date)
-                sSQL &= ", " & .ActualHours
+                sSQL &= ", " & Convert.ToString(.ActualHours, CultureInfo.InvariantCulture)
                 sSQL &= ", " & .OperationStatusID
                 sSQL &= ", " & _dbcConnector.Str2SQL(.BlockText)
                 sSQL &= ", " & .OriginalProductID
-                sSQL &= ", " & .WastagePercentApplied
+                sSQL &= ", " & Convert.ToString(.WastagePercentApplied, CultureInfo.InvariantCulture)
                 sSQL &= ", " & _dbcConnector.Str2SQL(.MoveTo)
                 sSQL &= ", " & _dbcConnector.Str2SQL(.DrawingReference)
                 sSQL &= " ) "
@@ -216,21 +217,21 @@ Public Class clsMFGJobOperation
                 sSQL &= "  [OperationNo] = " & .OperationNo
                 sSQL &= ", [WorkCentreID] = " & .WorkCentreID
                 sSQL &= ", [OperationDesc] = " & _dbcConnector.Str2SQL(.OperationDesc)
-                sSQL &= ", [SetupHours] = " & .SetupHours
-                sSQL &= ", [FabricationHours] = " & .FabricationHours
-                sSQL &= ", [ActualSetupHours] = " & .ActualSetupHours
-                sSQL &= ", [ActualFabHours] = " & .ActualFabHours
+                sSQL &= ", [SetupHours] = " & Convert.ToString(.SetupHours, CultureInfo.InvariantCulture)
+                sSQL &= ", [FabricationHours] = " & Convert.ToString(.FabricationHours, CultureInfo.InvariantCulture)
+                sSQL &= ", [ActualSetupHours] = " & Convert.ToString(.ActualSetupHours, CultureInfo.InvariantCulture)
+                sSQL &= ", [ActualFabHours] = " & Convert.ToString(.ActualFabHours, CultureInfo.InvariantCulture)
                 sSQL &= ", [JobID] = " & .JobID
                 sSQL &= ", [BOMNodeID] = " & .BOMNodeID
                 sSQL &= ", [ProductID] = " & .ProductID
-                sSQL &= ", [Quantity] = " & .Quantity
+                sSQL &= ", [Quantity] = " & Convert.ToString(.Quantity, CultureInfo.InvariantCulture)
                 sSQL &= ", [ProductDesc] = " & _dbcConnector.Str2SQL(.ProductDesc)
                 sSQL &= ", [RoutingOpID] = " & .RoutingOpID
-                sSQL &= ", [ProcessUnitCost] = " & .ProcessUnitCost
-                sSQL &= ", [ProcessTotalCost] = " & .ProcessTotalCost
+                sSQL &= ", [ProcessUnitCost] = " & Convert.ToString(.ProcessUnitCost, CultureInfo.InvariantCulture)
+                sSQL &= ", [ProcessTotalCost] = " & Convert.ToString(.ProcessTotalCost, CultureInfo.InvariantCulture)
                 sSQL &= ", [StartDate] = " & _dbcConnector.Date2SQL(.StartDate.Date)
                 sSQL &= ", [EndDate] = " & _dbcConnector.Date2SQL(.EndDate.Date)
-                sSQL &= ", [ActualHours] = " & .ActualHours
+                sSQL &= ", [ActualHours] = " & Convert.ToString(.ActualHours, CultureInfo.InvariantCulture)
                 sSQL &= ", [OperationStatusID] = " & .OperationStatusID
                 sSQL &= ", [BlockText] = " & _dbcConnector.Str2SQL(.BlockText)
                 sSQL &= ", [MoveTo] = " & _dbcConnector.Str2SQL(.MoveTo)
