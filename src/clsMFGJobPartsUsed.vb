@@ -131,8 +131,8 @@ Public Class clsMFGJobPartsUsed
             strSQL &= ", " & typMFGJobPartsUsed.GradeID
             strSQL &= ", " & _dbcConnector.Date2SQL(typMFGJobPartsUsed.UseByDate)
             strSQL &= ", " & _dbcConnector.Date2SQL(typMFGJobPartsUsed.MfgDate)
-            strSQL &= ", " & typMFGJobPartsUsed.PickedQty
-            strSQL &= ", " & typMFGJobPartsUsed.UsedQty
+            strSQL &= ", " & typMFGJobPartsUsed.PickedQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL &= ", " & typMFGJobPartsUsed.UsedQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL &= ", " & typMFGJobPartsUsed.WorkCentreID
 
             strSQL &= " ) "
@@ -162,8 +162,8 @@ Public Class clsMFGJobPartsUsed
             strSQL &= " SET "
             ' Quantities are added to the stored values, not replaced. Saving UsedQty 3 against a
             ' row holding 5 leaves 8.
-            strSQL &= "  [PickedQty] = [PickedQty] + " & typMFGJobPartsUsed.PickedQty
-            strSQL &= ", [UsedQty] = [UsedQty] + " & typMFGJobPartsUsed.UsedQty
+            strSQL &= "  [PickedQty] = [PickedQty] + " & typMFGJobPartsUsed.PickedQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+            strSQL &= ", [UsedQty] = [UsedQty] + " & typMFGJobPartsUsed.UsedQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL &= " WHERE "
             strSQL &= "   ProductID = " & typMFGJobPartsUsed.ProductID
             strSQL &= "   AND SerialBatch = " & _dbcConnector.Str2SQL(typMFGJobPartsUsed.SerialBatch)
@@ -492,10 +492,10 @@ Public Class clsMFGJobPartsUsed
                 bResult = clsProductWarehouseBatchBin.UpdateStockLevels(typStockTransactions, typConnection, bAllowNegative, False)
             End If
             If bResult Then
-                ' Only short-picked rows are levelled. Over-picked rows keep their excess so
-                ' PutBackExcess can return it.
+                ' Short-picked rows and rows with negative UsedQty are levelled. Other over-picked
+                ' rows keep their excess so PutBackExcess can return it.
                 strSQL = "UPDATE MFG_JobPartsUsed SET PickedQty = UsedQty WHERE JobID = " & typMfgJob.ID
-                strSQL &= " AND PickedQty - UsedQty < 0 "
+                strSQL &= " AND (PickedQty - UsedQty < 0 OR UsedQty < 0) "
                 bResult = _dbcConnector.ExecTransaction(strSQL)
             End If
         Catch objException As Exception
@@ -588,7 +588,8 @@ Public Class clsMFGJobPartsUsed
 
                         Next
                     End If
-                    If _dtsBinsPriority Is Nothing Then
+                    If _dtsBinsPriority Is Nothing OrElse (_dbcConnector.DatasetIsEmpty(_dtsBinsPriority) = DBConnector.TrueFalseErrorType.True AndAlso
+                        _dbcConnector.DatasetIsEmpty(dsData) = DBConnector.TrueFalseErrorType.False) Then
                         _dtsBinsPriority = dsData
                     End If
                 End If
@@ -664,7 +665,7 @@ Public Class clsMFGJobPartsUsed
                     strSrc = _dtsBinsPriority.Tables(0).Rows(iRowLoop).Item("SRC")
                     ' Available quantity is on-hand minus reserved, so reserved stock is never
                     ' offered for picking.
-                    strSQL = "SELECT WHB.ID, WHB.BinLocationID, SohQty - ReservedQty AS AvailQty, BIN1.Code AS BinFr "
+                    strSQL = "SELECT WHB.ID, WHB.BinLocationID, SohQty - ReservedQty AS AvailQty, BIN1.Code AS BinFr, '" & strSrc & "' AS SRC "
                     strSQL &= " FROM WMS_ProdWHBatchBin  WHB "
                     strSQL &= " left join WMS_BinLocation BIN1 on Bin1.ID = WHB.BinLocationID"
                     strSQL &= " Where WHB.warehouseID = " & lWarehouseID
@@ -679,11 +680,11 @@ Public Class clsMFGJobPartsUsed
                     If _dbcConnector.DatasetIsEmpty(_dtsBinsQty) = DBConnector.TrueFalseErrorType.False Then
                         For iTblRowID = 0 To dsData.Tables(0).Rows.Count - 1
 
-                            lProdWHBatchBinID = dsData.Tables(0).Rows(iRowLoop).Item("ID")
-                            lWcBin = dsData.Tables(0).Rows(iRowLoop).Item("BinLocationID")
-                            dAvlQty = dsData.Tables(0).Rows(iRowLoop).Item("AvailQty")
-                            strBinFrom = dsData.Tables(0).Rows(iRowLoop).Item("BinFr")
-                            strSrc = dsData.Tables(0).Rows(iRowLoop).Item("SRC")
+                            lProdWHBatchBinID = dsData.Tables(0).Rows(iTblRowID).Item("ID")
+                            lWcBin = dsData.Tables(0).Rows(iTblRowID).Item("BinLocationID")
+                            dAvlQty = dsData.Tables(0).Rows(iTblRowID).Item("AvailQty")
+                            strBinFrom = dsData.Tables(0).Rows(iTblRowID).Item("BinFr")
+                            strSrc = dsData.Tables(0).Rows(iTblRowID).Item("SRC")
                             _dtsBinsQty.Tables(0).Rows.Add(New Object() {lProdWHBatchBinID, lWcBin, dAvlQty, strBinFrom, strSrc})
                             _dTotQtyInBins += dAvlQty
                             If dAvlQty > 0 And lGenzBin = 0 Then
@@ -841,12 +842,14 @@ Public Class clsMFGJobPartsUsed
             typOrgWh = clsWarehouse.GetWarehouse(typConnection, typMfgJob.WarehouseID, True, False)
             For iRowLoop = 0 To DrvJobParts.Count - 1
                 typJobPartUsed = Populate_MFG_JobPartsUsed(DrvJobParts, iRowLoop)
+                ' Non-inventory items never move stock.
+                If typJobPartUsed._NonInventoryItem = DBConnector.YesNoType.Yes Then Continue For
                 Dim typWhInv As cls_WMS_ProdWH = clsProductWarehouse.GetWMS_ProdWH(typMfgJob.WarehouseID, childID, typJobPartUsed.ProductID, typConnection)
                 typStockTransaction = New cls_WMS_StockTransaction
 
                 typStockTransaction.PrincipalID = childID
                 typStockTransaction.ProductID = typJobPartUsed.ProductID
-                typStockTransaction.WarehouseID = typMfgJob.FGWarehouseID
+                typStockTransaction.WarehouseID = typMfgJob.WarehouseID
                 typStockTransaction.BinLocationID = typOrgWh.WIPBinLocationID
                 typStockTransaction.Serial_Batch = typJobPartUsed.SerialBatch
                 typStockTransaction.GradeID = typJobPartUsed.GradeID
@@ -875,12 +878,15 @@ Public Class clsMFGJobPartsUsed
 
             Next
 
-            strSQL = clsStockTransaction.SaveStocktransactions(typStockTransactions, typConnection)
-            bResult = _dbcConnector.ExecTransaction(strSQL)
+            bResult = True
+            If typStockTransactions.Count > 0 Then
+                strSQL = clsStockTransaction.SaveStocktransactions(typStockTransactions, typConnection)
+                bResult = _dbcConnector.ExecTransaction(strSQL)
 
-            If bResult Then
-                ' Unlike auto-picking, negative stock is never allowed when putting back.
-                bResult = clsProductWarehouseBatchBin.UpdateStockLevels(typStockTransactions, typConnection, False, False)
+                If bResult Then
+                    ' Unlike auto-picking, negative stock is never allowed when putting back.
+                    bResult = clsProductWarehouseBatchBin.UpdateStockLevels(typStockTransactions, typConnection, False, False)
+                End If
             End If
             If bResult Then
                 ' Every row of the job is levelled, so a repeated call finds no excess to return.
