@@ -14,7 +14,8 @@ Imports ManageParameters.ReturnTypes
 Public Class clsMFGJobProcess
 
 	Private _lBinReplenMethodID As Long
-	Private _lWorkCentreIDDays As Long = 0
+	Private _lWorkCentreIDDays As Long = -1
+	Private _lWarehouseIDDays As Long = -1
 	Private _typShiftDays As New cls_Shift
 	Private _tblUnavailDates As New System.Collections.Hashtable
 	Private _chlHandler As CentralHandlerLibrary.Handler
@@ -78,6 +79,7 @@ Public Class clsMFGJobProcess
 					typMFG_JobProcess.SubstituteProductColourObjectID = CLng(.Item("SubstituteProductColourObjectID"))
 					typMFG_JobProcess.ApplyProductGrainOrientation = CInt(.Item("ApplyProductGrainOrientation"))
 					typMFG_JobProcess.BOMProcessID = CLng(.Item("BOMProcessID"))
+					typMFG_JobProcess.OriginalProductID = CLng(.Item("OriginalProductID"))
 					' These come through isnull in the SELECT, so a missing BOM process row gives
 					' "" and 0.
 					typMFG_JobProcess.DrawingReference = CStr(.Item("DrawingReference"))
@@ -210,11 +212,11 @@ Public Class clsMFGJobProcess
 				strSQL = strSQL & ", " & .TopLevel
 				strSQL = strSQL & ", " & .SortingPosition
 				strSQL = strSQL & ", " & .ProductID
-				strSQL = strSQL & ", " & .Quantity
-				strSQL = strSQL & ", " & .UnitCount
+				strSQL = strSQL & ", " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+				strSQL = strSQL & ", " & .UnitCount.ToString(System.Globalization.CultureInfo.InvariantCulture)
 				strSQL = strSQL & ", " & .UOMID
 				strSQL = strSQL & ", " & .Level
-				strSQL = strSQL & ", " & .SOHQuantity
+				strSQL = strSQL & ", " & .SOHQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
 				strSQL = strSQL & ", " & _dbcConnector.Str2SQL(.OtherBOMName)
 				strSQL = strSQL & ", " & .DebitAssemblyOnly
 				strSQL = strSQL & ", " & .WorkCentreID
@@ -222,11 +224,11 @@ Public Class clsMFGJobProcess
 				strSQL = strSQL & ", " & .ReplaceProductID
 				strSQL = strSQL & ", " & .AppliedToSubJobID
 				strSQL = strSQL & ", " & .ExpectedBinID
-				strSQL = strSQL & ", " & .ExpectedQtyToPick
+				strSQL = strSQL & ", " & .ExpectedQtyToPick.ToString(System.Globalization.CultureInfo.InvariantCulture)
 				strSQL = strSQL & ", " & _dbcConnector.Date2SQL(.ExpectedStockDate)
 				strSQL = strSQL & ", " & .ReplenIsManual
 				strSQL = strSQL & ", " & .ReplenishMethodID
-				strSQL = strSQL & ", " & .WastagePercentApplied
+				strSQL = strSQL & ", " & .WastagePercentApplied.ToString(System.Globalization.CultureInfo.InvariantCulture)
 				strSQL = strSQL & ", " & .OriginalProductID
 				strSQL = strSQL & ", " & .SubstituteProductColourObjectID
 				strSQL = strSQL & ", " & .ApplyProductGrainOrientation
@@ -258,11 +260,11 @@ Public Class clsMFGJobProcess
 				strSQL = strSQL & ", [TopLevel] = " & .TopLevel
 				strSQL = strSQL & ", [SortingPosition] = " & .SortingPosition
 				strSQL = strSQL & ", [ProductID] = " & .ProductID
-				strSQL = strSQL & ", [Quantity] = " & .Quantity
-				strSQL = strSQL & ", [UnitCount] = " & .UnitCount
+				strSQL = strSQL & ", [Quantity] = " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+				strSQL = strSQL & ", [UnitCount] = " & .UnitCount.ToString(System.Globalization.CultureInfo.InvariantCulture)
 				strSQL = strSQL & ", [UOMID] = " & .UOMID
 				strSQL = strSQL & ", [Level] = " & .Level
-				strSQL = strSQL & ", [SOHQuantity] = " & .SOHQuantity
+				strSQL = strSQL & ", [SOHQuantity] = " & .SOHQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
 				strSQL = strSQL & ", [OtherBOMName] = " & _dbcConnector.Str2SQL(.OtherBOMName)
 				strSQL = strSQL & ", [DebitAssemblyOnly] = " & .DebitAssemblyOnly
 				strSQL = strSQL & ", [WorkCentreID] = " & .WorkCentreID
@@ -270,11 +272,11 @@ Public Class clsMFGJobProcess
 				strSQL = strSQL & ", [ReplaceProductID] = " & .ReplaceProductID
 				strSQL = strSQL & ", [AppliedToSubJobID] = " & .AppliedToSubJobID
 				strSQL = strSQL & ", [ExpectedBinID] = " & .ExpectedBinID
-				strSQL = strSQL & ", [ExpectedQtyToPick] = " & .ExpectedQtyToPick
+				strSQL = strSQL & ", [ExpectedQtyToPick] = " & .ExpectedQtyToPick.ToString(System.Globalization.CultureInfo.InvariantCulture)
 				strSQL = strSQL & ", [ExpectedStockDate] = " & _dbcConnector.Date2SQL(.ExpectedStockDate)
 				strSQL = strSQL & ", [ReplenIsManual] = " & .ReplenIsManual
 				strSQL = strSQL & ", [ReplenishMethodID] = " & .ReplenishMethodID
-				strSQL = strSQL & ", [WastagePercentApplied] = " & .WastagePercentApplied
+				strSQL = strSQL & ", [WastagePercentApplied] = " & .WastagePercentApplied.ToString(System.Globalization.CultureInfo.InvariantCulture)
 				strSQL = strSQL & ", [ApplyProductGrainOrientation] = " & .ApplyProductGrainOrientation
 				strSQL = strSQL & " WHERE "
 				strSQL = strSQL & " [ID] "
@@ -533,7 +535,7 @@ Public Class clsMFGJobProcess
 			' same product used through a sub-BOM.
 			strSQL = strSQL & " GROUP BY MFG_JobProcess.ProductID, MFG_JobProcess.UOMID, MFG_JobProcess.OtherBOMID "
 			strSQL = strSQL & ", MFG_JobProcess.OtherBOMName, Product.Code, Product.LongDescription "
-			strSQL = strSQL & ", P_UOM.Code, P_UOM.Description"
+			strSQL = strSQL & ", P_UOM.Code, P_UOM.Description, Product.Wastage"
 
 			strSQL = strSQL & " ORDER BY ProcessCode "
 			Dim dsJobProcess As DataSet
@@ -779,6 +781,8 @@ Public Class clsMFGJobProcess
 			Dim dJobQty As Decimal = 0
 			Dim dJobQtyRequired As Decimal = 0
 			Dim dTotalJobQty As Decimal = 0
+			Dim lTotalJobID As Long = 0
+			Dim lTotalProductID As Long = 0
 			Dim dPickQty As Decimal = 0
 			Dim dteProdExpectedStockDate As Date
 			Dim typProdWarehouseBin As New cls_WMS_ProdWHBinRange
@@ -969,9 +973,14 @@ Public Class clsMFGJobProcess
 								End If
 						End Select
 
-						' dTotalJobQty is a running total over every row processed in this call.
+						' dTotalJobQty is a running total over the rows of the same job and product.
 						' Example: earlier rows total 6 and this line is 4, giving 10. With 7
 						' picked, 3 is required, clamped between 0 and this line's 4.
+						If lTotalJobID <> lJobID Or lTotalProductID <> lProductID Then
+							dTotalJobQty = 0
+							lTotalJobID = lJobID
+							lTotalProductID = lProductID
+						End If
 						dTotalJobQty = dTotalJobQty + dJobQty
 						dJobQtyRequired = dTotalJobQty - dPickQty
 						If dJobQtyRequired < 0 Then dJobQtyRequired = 0
@@ -981,10 +990,9 @@ Public Class clsMFGJobProcess
 						'Lets Update the Item Line
 						Dim dteWarehouseDate As Date = dteProdExpectedStockDate.AddDays(dIntervalSize * -1)
 						If bIsFixedInterval Then
-							' Operating days are looked up for this method's lWorkCentreID
-							' argument. That is 0 when no work-centre filter was given, which
-							' means Monday to Friday shift days.
-							dteWarehouseDate = fncAddOperatingDays(lWarehouseID, lWorkCentreID, dteProdExpectedStockDate, CInt(dIntervalSize * -1))
+							' Operating days are looked up for the line's resolved work
+							' centre. A work centre of 0 means Monday to Friday shift days.
+							dteWarehouseDate = fncAddOperatingDays(lWarehouseID, lProcessWorkCentreID, dteProdExpectedStockDate, CInt(dIntervalSize * -1))
 						End If
 						strSQL = "Update MFG_JobProcess SET ExpectedBinID = " & lBinLocationID & ", ExpectedQtyToPick = " & dJobQtyRequired
 						strSQL = strSQL & ", ReplenIsManual = " & dReplenAdjustmentQty
@@ -1000,7 +1008,7 @@ Public Class clsMFGJobProcess
 			Return True
 		Catch ex As Exception
 			_chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
-							_dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+							ex, MsgBoxStyle.Critical)
 			Return False
 		End Try
 	End Function
@@ -1067,9 +1075,9 @@ Public Class clsMFGJobProcess
 				_typShiftDays.SundayFlag = YesNoType.No
 			End If
 
-			' The cache is refreshed whenever the requested work centre differs from
-			' _lWorkCentreIDDays.
-			If _lWorkCentreIDDays <> lWorkCentreID Then
+			' The cache is refreshed whenever the requested work centre or warehouse differs from
+			' _lWorkCentreIDDays or _lWarehouseIDDays.
+			If _lWorkCentreIDDays <> lWorkCentreID Or _lWarehouseIDDays <> lWarehouseID Then
 				_typShiftDays.MondayFlag = YesNoType.Yes
 				_typShiftDays.TuesdayFlag = YesNoType.Yes
 				_typShiftDays.WednesdayFlag = YesNoType.Yes
@@ -1085,7 +1093,10 @@ Public Class clsMFGJobProcess
 				sSQL = sSQL & " LEFT JOIN Shift SHF ON SHF.ID  = WCS.ShiftID "
 				sSQL = sSQL & " WHERE  WCS.WorkCentreID = " & lWorkCentreID
 				dsUnavailDates = _dbcConnector.GetDataSet(sSQL)
-				If _dbcConnector.DatasetIsEmpty(dsUnavailDates) = False Then
+				' MAX over a work centre with no shift rows still returns one row of NULLs, which
+				' keeps the Monday to Friday default.
+				If lWorkCentreID > 0 AndAlso _dbcConnector.DatasetIsEmpty(dsUnavailDates) = False AndAlso
+					Not IsDBNull(dsUnavailDates.Tables(0).Rows(0).Item(0)) Then
 					_typShiftDays.MondayFlag = dsUnavailDates.Tables(0).Rows(0).Item(0)
 					_typShiftDays.TuesdayFlag = dsUnavailDates.Tables(0).Rows(0).Item(1)
 					_typShiftDays.WednesdayFlag = dsUnavailDates.Tables(0).Rows(0).Item(2)
@@ -1116,6 +1127,8 @@ Public Class clsMFGJobProcess
 						If Not _tblUnavailDates.ContainsKey(dtUnavail) Then _tblUnavailDates.Add(dtUnavail, iRow)
 					Next
 				End If
+				_lWorkCentreIDDays = lWorkCentreID
+				_lWarehouseIDDays = lWarehouseID
 			End If
 
 			Select Case dDate.DayOfWeek
