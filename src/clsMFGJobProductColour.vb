@@ -96,6 +96,7 @@ Public Class clsMFGJobProductColour
                         bReturn = clsMFGJobProcess.UpdateMFG_JobSubstituteProductID(typConnection,
                         typMFG_BOMProcess, typJobProductSubstitution.ChangeToProductID,
                            True, bDoNotUpdateCommitments)
+                        If bReturn = False Then Exit For
 
                     End If
                 End If
@@ -682,8 +683,8 @@ Public Class clsMFGJobProductColour
                 typJobProductSubstitution = New clsJobProductSubstitution
                 typJobProductSubstitution.ProductColourObjectID = drwRow("ProductColourObjectID")
                 typJobProductSubstitution.ChangeToProductColourObjectID = drwRow("ProductColourObjectID")
+                typJobProductSubstitution.ProductMaterialID = drwRow("ProductMaterialID")
                 typJobProductSubstitution.ChangeToProductMaterialID = drwRow("ProductMaterialID")
-                typJobProductSubstitution.ChangeToProductMaterialID = 0
                 typJobProductSubstitution.ChangeToProductColourID = drwRow("ProductColourID")
                 lstColours.Add(typJobProductSubstitution)
             Next
