@@ -89,10 +89,10 @@ Public Class clsMFGJobScrap
                 GetSQL_Insert_MFG_JobScrap += " VALUES "
                 GetSQL_Insert_MFG_JobScrap += " ( "
                 ' Dates and text go through Date2SQL and Str2SQL. Numbers are concatenated as they
-                ' are.
+                ' are, except Quantity, which is written in the invariant culture.
                 GetSQL_Insert_MFG_JobScrap += "  " & _dbcConnector.Date2SQL(.ScrapDate)
                 GetSQL_Insert_MFG_JobScrap += ", " & .ProductID
-                GetSQL_Insert_MFG_JobScrap += ", " & .Quantity
+                GetSQL_Insert_MFG_JobScrap += ", " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_MFG_JobScrap += ", " & .ReasonID
                 GetSQL_Insert_MFG_JobScrap += ", " & _dbcConnector.Str2SQL(.ReasonDesc)
                 GetSQL_Insert_MFG_JobScrap += ", " & .UserID
@@ -123,7 +123,7 @@ Public Class clsMFGJobScrap
                 GetSQL_Update_MFG_JobScrap += " SET "
                 GetSQL_Update_MFG_JobScrap += "  [ScrapDate] = " & _dbcConnector.Date2SQL(.ScrapDate)
                 GetSQL_Update_MFG_JobScrap += ", [ProductID] = " & .ProductID
-                GetSQL_Update_MFG_JobScrap += ", [Quantity] = " & .Quantity
+                GetSQL_Update_MFG_JobScrap += ", [Quantity] = " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_JobScrap += ", [ReasonID] = " & .ReasonID
                 GetSQL_Update_MFG_JobScrap += ", [ReasonDesc] = " & _dbcConnector.Str2SQL(.ReasonDesc)
                 GetSQL_Update_MFG_JobScrap += ", [UserID] = " & .UserID
