@@ -139,16 +139,16 @@ Public Class clsMFGJobVariance
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .ProductID
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .NewProductID
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & _dbcConnector.Date2SQL(.DateChanged)
-                GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .Quantity
+                GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .ReasonID
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & _dbcConnector.Str2SQL(.ReasonDesc)
-                GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .NewQuantity
+                GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .NewQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & _dbcConnector.Date2SQL(.DateRequired)
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .UserID
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .EmployeeID
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .PrintVersion
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .VariationType
-                GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .AmountAllocated
+                GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & ", " & .AmountAllocated.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_MFG_JobVariance = GetSQL_Insert_MFG_JobVariance & " ) "
             End With
         Catch ex As Exception
@@ -171,16 +171,16 @@ Public Class clsMFGJobVariance
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [ProductID] = " & .ProductID
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [NewProductID] = " & .NewProductID
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [DateChanged] = " & _dbcConnector.Date2SQL(.DateChanged)
-                GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [Quantity] = " & .Quantity
+                GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [Quantity] = " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [ReasonID] = " & .ReasonID
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [ReasonDesc] = " & _dbcConnector.Str2SQL(.ReasonDesc)
-                GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [NewQuantity] = " & .NewQuantity
+                GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [NewQuantity] = " & .NewQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [DateRequired] = " & _dbcConnector.Date2SQL(.DateRequired)
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [UserID] = " & .UserID
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [EmployeeID] = " & .EmployeeID
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [PrintVersion] = " & .PrintVersion
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [VariationType] = " & .VariationType
-                GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [AmountAllocated] = " & .AmountAllocated
+                GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & ", [AmountAllocated] = " & .AmountAllocated.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & " WHERE "
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & " [ID] "
                 GetSQL_Update_MFG_JobVariance = GetSQL_Update_MFG_JobVariance & " = "
