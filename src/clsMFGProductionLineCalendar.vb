@@ -388,10 +388,11 @@ Public Class clsMFGProductionLineCalendar
                 sSQL_String &= " WHERE "
 
                 ' Only the row whose start was exactly one second after the old end date is moved,
-                ' which is the period that followed this one. The match is on start date alone,
-                ' with no year or line filter, so every row in the table with that start date is
-                ' updated.
+                ' which is the period that followed this one. The match is limited to the years of
+                ' this period's production line; the period after a year's last one lies in the
+                ' line's next year.
                 sSQL_String &= " [PeriodStartDate] = " & typConnection.dbcConnector.Date2SQL(._PeriodEndDate_PreviousValue.AddSeconds(1)) & " "
+                sSQL_String &= " AND [ProductionLineYearID] IN (SELECT [ID] FROM [MFG_ProductionLineYear] WHERE [ProductionLineID] = (SELECT [ProductionLineID] FROM [MFG_ProductionLineYear] WHERE [ID] = " & .ProductionLineYearID & ")) "
             End With
         Catch ex As Exception
             sSQL_String = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod.Name & "'"
