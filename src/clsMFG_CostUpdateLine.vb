@@ -95,12 +95,12 @@ Public Class clsMFG_CostUpdateLine
                 sSQL = sSQL & ", " & .UpdateFlag
                 sSQL = sSQL & ", " & .ManualFlag
                 sSQL = sSQL & ", " & .ProductID
-                sSQL = sSQL & ", " & .RecommMaterialCost
-                sSQL = sSQL & ", " & .RecommLabourCost
-                sSQL = sSQL & ", " & .RecommOverheadCost
-                sSQL = sSQL & ", " & .RecommExternalCost
-                sSQL = sSQL & ", " & .RecommPackagingCost
-                sSQL = sSQL & ", " & .RecommTotalCost
+                sSQL = sSQL & ", " & .RecommMaterialCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", " & .RecommLabourCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", " & .RecommOverheadCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", " & .RecommExternalCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", " & .RecommPackagingCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", " & .RecommTotalCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & " ) "
             End With
 
@@ -131,12 +131,12 @@ Public Class clsMFG_CostUpdateLine
                 sSQL = sSQL & ", [UpdateFlag] = " & .UpdateFlag
                 sSQL = sSQL & ", [ManualFlag] = " & .ManualFlag
                 sSQL = sSQL & ", [ProductID] = " & .ProductID
-                sSQL = sSQL & ", [RecommMaterialCost] = " & .RecommMaterialCost
-                sSQL = sSQL & ", [RecommLabourCost] = " & .RecommLabourCost
-                sSQL = sSQL & ", [RecommOverheadCost] = " & .RecommOverheadCost
-                sSQL = sSQL & ", [RecommExternalCost] = " & .RecommExternalCost
-                sSQL = sSQL & ", [RecommPackagingCost] = " & .RecommPackagingCost
-                sSQL = sSQL & ", [RecommTotalCost] = " & .RecommTotalCost
+                sSQL = sSQL & ", [RecommMaterialCost] = " & .RecommMaterialCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", [RecommLabourCost] = " & .RecommLabourCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", [RecommOverheadCost] = " & .RecommOverheadCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", [RecommExternalCost] = " & .RecommExternalCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", [RecommPackagingCost] = " & .RecommPackagingCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & ", [RecommTotalCost] = " & .RecommTotalCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' The WHERE clause matches by ID only, so exactly one line is changed.
                 ' CostUpdateID and ProductID are overwritten like any other field.
                 sSQL = sSQL & " WHERE "
