@@ -370,6 +370,7 @@ Public Class clsMFG_ProductionSchedule
     ''' </summary>
     Public Function Generate_ProductionSchedule(ByVal typConnection As clsConnectionVars, ByVal lProductionLineID As Long, Optional ByVal dteSchedulingStartDate As Date = Nothing) As Boolean
         Dim bReturn As Boolean = False
+        Dim bInTxn As Boolean = False
 
         Try
 
@@ -416,6 +417,7 @@ Public Class clsMFG_ProductionSchedule
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Return False
             End If
+            bInTxn = True
             bReturn = True
 
 
@@ -598,6 +600,15 @@ Public Class clsMFG_ProductionSchedule
 
                 If Not bReturn Then Exit For
 
+                ' Check if all variant done 
+                If bReturn = True And ((iDoneRows < dtaVariants.Rows.Count - 1) _
+                            Or (iDoneRows = dtaVariants.Rows.Count - 1 _
+                                 AndAlso CDbl(dtaVariants.Rows(iDoneRows)("_ScheduledQty")) < CDbl(dtaVariants.Rows(iDoneRows)("VariantQty")))) Then
+                    typConnection.chlHandler.MLMsg_Handler("frmProductionScheduleCreation_4", MsgBoxStyle.Exclamation)
+                    bReturn = False
+                    Exit For
+                End If
+
                 ' flag Production Line as processed for the Today Schduling day 
                 sSqlExec = GetSQL_ProductionLineProcessed(_lProductionLineID, dteLastOnLineDate, typConnection) & vbNewLine
                 bReturn = typConnection.dbcConnector.ExecTransaction(sSqlExec)
@@ -606,14 +617,6 @@ Public Class clsMFG_ProductionSchedule
                 RaiseEvent RecordProcessed(Nothing, New System.EventArgs)
 
             Next drwProductionLine
-
-            ' Check if all variant done 
-            If bReturn = True And ((iDoneRows < dtaVariants.Rows.Count - 1) _
-                        Or (iDoneRows = dtaVariants.Rows.Count - 1 _
-                             AndAlso CDbl(dtaVariants.Rows(iDoneRows)("_ScheduledQty")) < CDbl(dtaVariants.Rows(iDoneRows)("VariantQty")))) Then
-                typConnection.chlHandler.MLMsg_Handler("frmProductionScheduleCreation_4", MsgBoxStyle.Exclamation)
-                bReturn = False
-            End If
 
             If bReturn Then
                 bReturn = typConnection.dbcConnector.CommitTransaction()
@@ -629,9 +632,14 @@ Public Class clsMFG_ProductionSchedule
 
             End If
 
+            bInTxn = False
             RaiseEvent RecordProcessed(Nothing, New System.EventArgs)
 
         Catch ex As Exception
+            If bInTxn Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
+            bReturn = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
@@ -689,6 +697,7 @@ Public Class clsMFG_ProductionSchedule
             _iProgressTotal = dtvDataView.Count * 1.2
             RaiseEvent NumRecordsAffected(Nothing, New ProductionScheduleProgress(_iProgressTotal))
 
+            bReturn = True
             dtvDataView.Sort = "RowNumber ASC"
             For Each drvScheduleRow As DataRowView In dtvDataView
 
@@ -745,7 +754,10 @@ Public Class clsMFG_ProductionSchedule
                     ' Advances iCurrentDayRow to the first available day with capacity left and
                     ' books one unit on it. Because iCurrentDayRow only moves forward, rows never
                     ' go earlier than the previous row.
-                    GetSchedule_OnLineDate(typProductionSchedule, typProductionLineCalendar._Day, iCurrentDayRow, typConnection)
+                    bReturn = GetSchedule_OnLineDate(typProductionSchedule, typProductionLineCalendar._Day, iCurrentDayRow, typConnection)
+                    If Not bReturn Then
+                        Exit For
+                    End If
 
                     ' Counts rows on the current on-line date. The off-line calculation needs this
                     ' 1-based position. The first row always starts a new count because
@@ -757,6 +769,9 @@ Public Class clsMFG_ProductionSchedule
                         iNewScheduleDayQty = iNewScheduleDayQty + 1
                     End If
 
+                    If typProductionLineCalendar._Day(iCurrentDayRow).DefaultDailyStages <= 0 Then
+                        typProductionLineCalendar._Day(iCurrentDayRow).DefaultDailyStages = CInt(_dProductionLineDefaultDailyStages)
+                    End If
                     bReturn = GetSchedule_OffLineDate(typProductionSchedule, typProductionLineCalendar._Day, iCurrentDayRow, iNewScheduleDayQty, typConnection)
                     If Not bReturn Then
                         Exit For
@@ -864,6 +879,10 @@ Public Class clsMFG_ProductionSchedule
                 End If
                 iDayRow = iDayRow + 1
             Loop
+
+            If Not bReturn Then
+                Return False
+            End If
 
             ' set the On Line Date
             typSchedule.OnLineDate = typDayList(iDayRow).DayDate
