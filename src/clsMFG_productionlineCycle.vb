@@ -109,7 +109,7 @@ Public Class clsMFG_ProductionLineCycle
             If typMFG_ProductionLineCycle.ID > 0 Then
                 ' Deactivate the previous record
                 sSQL = "UPDATE MFG_ProductionLineCycle SET Active = 0 WHERE ID = " & typMFG_ProductionLineCycle.ID
-                bSuccess = typConnection.dbcConnector.ExecSQL(sSQL)
+                bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
             End If
             If bSuccess Then
                 ' Save new ProductionLineCycle
