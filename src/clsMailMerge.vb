@@ -113,7 +113,7 @@ Public Class clsMailMerge : Implements IDisposable
 
             Dim stbSQLStatement_WHERE As String = ""
             Dim lFinanceID As Long
-            Dim bOK As Boolean = False
+            Dim bOK As Boolean = True
 
             ' Each type picks the column the WHERE filters on, and the template must end where
             ' that clause fits. For example, ID 42 for an invoice gives " WHERE
@@ -123,7 +123,7 @@ Public Class clsMailMerge : Implements IDisposable
                 Case EnumEmailAndExportType.Invoice, EnumEmailAndExportType.CreditNotes, EnumEmailAndExportType.ServiceInvoice, EnumEmailAndExportType.ServiceCreditNote, EnumEmailAndExportType.ConsignInvoiceCustSummary
 
                     ' The debtor comes from the invoice header. A CustID below 1 makes
-                    ' ReplaceMailMergeSQL return at once, leaving the placeholders in the text.
+                    ' ReplaceMailMergeSQL return False, which is reported below.
                     lFinanceID = clsInvoiceHeader.GetFMS_InvoiceHeader(lReferenceID, typConnection).CustID
                     stbSQLStatement_WHERE = " WHERE [fms_invoiceheader].[ID] = " & lReferenceID
                     bOK = clsMailMerge_SQLStatement.ReplaceMailMergeSQL(sGridName, stbSQLStatement, lFinanceID, eMailMergeInfoType, typConnection)
@@ -192,8 +192,8 @@ Public Class clsMailMerge : Implements IDisposable
             End Select
 
 
-            If Not IsDBNull(stbSQLStatement) Then
-                bOK = True
+            If stbSQLStatement Is Nothing Then
+                bOK = False
             End If
 
             If Not bOK Then
