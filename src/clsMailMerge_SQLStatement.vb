@@ -200,7 +200,7 @@ Public Class clsMailMerge_SQLStatement : Implements IDisposable
             ' Without a security object the author name is blanked, so the placeholder never
             ' reaches the database as text.
             If typConnection.chlHandler.SecurityObject IsNot Nothing Then
-                stbSQLStatement.Replace("%SystemAuthorName%", ICS_Security.clsUser.GetUser(CLng(typConnection.chlHandler.UserID)).Name)
+                stbSQLStatement.Replace("%SystemAuthorName%", Microsoft.VisualBasic.Strings.Replace(ICS_Security.clsUser.GetUser(CLng(typConnection.chlHandler.UserID)).Name, "'", "''"))
             Else
                 stbSQLStatement.Replace("%SystemAuthorName%", "")
             End If
@@ -244,7 +244,7 @@ ReturnOK:
             stbSQLStatement.Replace("%LangID%", typConnection.chlHandler.Language.CurrentLanguageID)
 
             If typConnection.chlHandler.SecurityObject IsNot Nothing Then
-                stbSQLStatement.Replace("%SystemAuthorName%", ICS_Security.clsUser.GetUser(CLng(typConnection.chlHandler.UserID)).Name)
+                stbSQLStatement.Replace("%SystemAuthorName%", Microsoft.VisualBasic.Strings.Replace(ICS_Security.clsUser.GetUser(CLng(typConnection.chlHandler.UserID)).Name, "'", "''"))
             Else
                 stbSQLStatement.Replace("%SystemAuthorName%", "")
             End If
