@@ -34,6 +34,7 @@ Public Class clsManifestActivity
     Public Shared Function SaveManifestActivity(ByVal typManifestActivity As cls_TMS_ManifestActivity, typConnection As clsConnectionVars) As Boolean
         Dim bReturn As Boolean = False
         Try
+            Dim lOriginalID As Long = typManifestActivity.ID
             Dim bNoErrors As Boolean = typConnection.dbcConnector.BeginTransaction
             ' If the transaction cannot be opened, False is returned and there is nothing to roll
             ' back.
@@ -53,6 +54,7 @@ Public Class clsManifestActivity
             ' insert.
             If bNoErrors = False Then
                 typConnection.dbcConnector.RollbackTransaction()
+                typManifestActivity.ID = lOriginalID
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
             End If
             bReturn = bNoErrors
@@ -183,11 +185,12 @@ Public Class clsManifestActivity
             End If
             strSQLCommand = clsManifestActivity.GetSQL_Insert_TMS_ManifestActivity(typTMS_ManifestActivity, typConnection)
             bNoErrors = typConnection.dbcConnector.ExecTransaction(strSQLCommand)
-            typTMS_ManifestActivity.ID = typConnection.dbcConnector.Identity
+            If bNoErrors Then typTMS_ManifestActivity.ID = typConnection.dbcConnector.Identity
             If Not bWithinTxn Then
                 If bNoErrors Then bNoErrors = typConnection.dbcConnector.CommitTransaction()
                 If Not bNoErrors Then
                     typConnection.dbcConnector.RollbackTransaction()
+                    typTMS_ManifestActivity.ID = 0
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 End If
             End If
