@@ -332,7 +332,7 @@ Public Class clsManifestLine
         Dim sSQL As String
 
         Try
-            sSQL = GetSQL_TMS_ManifestLine(" WHERE " & sCondition, typConnection)
+            sSQL = GetSQL_TMS_ManifestLine(" WHERE " & sCondition & If(String.IsNullOrEmpty(sOrderBy), "", " ORDER BY " & sOrderBy), typConnection)
             Dim dtbReturn As DataTable = typConnection.dbcConnector.GetDataTable(sSQL)
 
             ' A missing table or one with no columns is treated as a failed query, and the
@@ -736,6 +736,8 @@ Public Class clsManifestLine
             sSQL = "SELECT MAX(OrderPosition) AS OrderPosition FROM TMS_ManifestLine WHERE ManifestID = " & lManifestID
             Dim dstManList As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
             Select Case typConnection.dbcConnector.DatasetIsEmpty(dstManList)
+                Case DBConnector.TrueFalseErrorType.Error
+                    typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case DBConnector.TrueFalseErrorType.False
                     If IsDBNull(dstManList.Tables(0).Rows(0).Item("OrderPosition")) Then
                         iReturn = 0
