@@ -1,4 +1,5 @@
 Imports CommonLibrary
+Imports System.Globalization
 
 Public Class clsManualBAS
 
@@ -154,12 +155,12 @@ Public Class clsManualBAS
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(.RefName)
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(.ABNNo)
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(.Description)
-                ' The Double amounts are concatenated using the current culture's number format,
-                ' so the SQL is only valid where the decimal separator is a period.
-                strSQL = strSQL & ", " & .GrossAmount
-                strSQL = strSQL & ", " & .NetAmount
-                strSQL = strSQL & ", " & .GSTAmount
-                strSQL = strSQL & ", " & .GSTFreeAmount
+                ' The Double amounts are concatenated using the invariant culture's number format,
+                ' so the decimal separator is always a period.
+                strSQL = strSQL & ", " & .GrossAmount.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .NetAmount.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .GSTAmount.ToString(CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .GSTFreeAmount.ToString(CultureInfo.InvariantCulture)
                 strSQL = strSQL & ", " & typConnection.chlHandler.UserID
                 strSQL = strSQL & ", getdate() "
                 strSQL = strSQL & ", getdate() "
@@ -195,13 +196,11 @@ Public Class clsManualBAS
                 strSQL = strSQL & " [RefName] = " & typConnection.dbcConnector.Str2SQL(.RefName) & ", "
                 strSQL = strSQL & " [ABNNo] = " & typConnection.dbcConnector.Str2SQL(.ABNNo) & ", "
                 strSQL = strSQL & " [Description] = " & typConnection.dbcConnector.Str2SQL(.Description) & ", "
-                strSQL = strSQL & " [GrossAmount] = " & .GrossAmount & ", "
-                strSQL = strSQL & " [NetAmount] = " & .NetAmount & ", "
-                strSQL = strSQL & " [GSTAmount] = " & .GSTAmount & ", "
-                strSQL = strSQL & " [GSTFreeAmount] = " & .GSTFreeAmount & ", "
-                ' Every update replaces CreatedByUserID with the current user and leaves
-                ' CreatedDate untouched.
-                strSQL = strSQL & " [CreatedByUserID] = " & typConnection.chlHandler.UserID & ", "
+                strSQL = strSQL & " [GrossAmount] = " & .GrossAmount.ToString(CultureInfo.InvariantCulture) & ", "
+                strSQL = strSQL & " [NetAmount] = " & .NetAmount.ToString(CultureInfo.InvariantCulture) & ", "
+                strSQL = strSQL & " [GSTAmount] = " & .GSTAmount.ToString(CultureInfo.InvariantCulture) & ", "
+                strSQL = strSQL & " [GSTFreeAmount] = " & .GSTFreeAmount.ToString(CultureInfo.InvariantCulture) & ", "
+                ' Every update leaves CreatedByUserID and CreatedDate untouched.
                 strSQL = strSQL & " [LastUpdated] = getdate()  "
                 strSQL = strSQL & " WHERE "
                 strSQL = strSQL & " [ID] "
