@@ -999,7 +999,7 @@ Public Class clsMasterBatch
                     lNumBatches += 1
                 End If
                 decBatchQty = dblMaxBatchBatchCardQty
-            ElseIf decBatchQty > typFMWorkCentre.MaxQuantity And typFMWorkCentre.MaxQuantity > 0 Then
+            ElseIf decBatchQty > dblMaxBatchBatchCardQty And typFMWorkCentre.MaxQuantity > 0 Then
                 lNumBatches = gcmlFunction.RoundNumber(decBatchQty / dblMaxBatchBatchCardQty, 0)
                 ' Rounding may go down, so the count is raised by one whenever the rounded count
                 ' would leave each card above the maximum. 250 / 100 = 2.5 ends at 3 either way.
@@ -1123,7 +1123,8 @@ Public Class clsMasterBatch
                 End If
             End If
         Catch ex As Exception
-            bPassedEdits = typConnection.dbcConnector.RollbackTransaction()
+            typConnection.dbcConnector.RollbackTransaction()
+            bPassedEdits = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 ExitFrom:
@@ -1188,7 +1189,7 @@ ExitFrom:
             bReturn = GetAllChildBatchCardIDs(typMasterBatch.ID, sIDs, typConnection)
             If bReturn Then
                 Dim arrID As String() = sIDs.Split(",")
-                ReDim alBatchCardID(arrID.Count)
+                ReDim alBatchCardID(arrID.Count - 1)
                 For i As Integer = 0 To arrID.Count - 1
                     alBatchCardID(i) = Val(arrID(i))
                 Next
@@ -1661,6 +1662,9 @@ ExitFrom:
             If typMasterBatch._ChildBatchCardIDs = String.Empty Then
                 GetAllChildBatchCardIDs(typMasterBatch.ID, typMasterBatch._ChildBatchCardIDs, typConnection)
             End If
+            If typMasterBatch._ChildBatchCardIDs = String.Empty Then
+                Return True
+            End If
             strSQL = "SELECT ReferenceID, ReferenceCode "
             strSQL &= " , CASE WHEN [User].[UserName] = '' THEN [User].[Name] ELSE [User].[UserName] END AS UserName "
             strSQL &= " FROM RecordLock "
@@ -1997,6 +2001,7 @@ ExitFrom:
             If bReturn Then
                 For i As Integer = 0 To dstBatchCards.Tables(0).Rows.Count - 1
                     bReturn = clsBatchCard.CancelBatchCard(dstBatchCards.Tables(0).Rows(i)("ID"), True, typConnection, False, 0, prgProgressBar, lblProgress, False)
+                    If Not bReturn Then Exit For
                 Next
             End If
 
@@ -2071,6 +2076,7 @@ ExitFrom:
             If bReturn Then
                 For i As Integer = 0 To dstBC.Tables(0).Rows.Count - 1
                     bReturn = clsBatchCard.ConfirmForecast(dstBC.Tables(0).Rows(i)("ID"), typConnection, True, True)
+                    If Not bReturn Then Exit For
                 Next
             End If
 
