@@ -2255,7 +2255,7 @@ Public Class clsMasterBatchPlanning
                         ElseIf bProductHasChanged Then
                             ' The product changed within the same level, so dates are anchored to
                             ' the first start planned in this pass.
-                            ControlScheduleDates(typBCPlan, bProductHasChanged, dEndDate, typActualStartDate.Value, typConnection)
+                            ControlScheduleDates(typBCPlan, bProductHasChanged, dEndDate, typActualStartDate.GetValueOrDefault(dtStartOfLastBatch), typConnection)
                         Else
                             ' Same product as the card before. dActualEndDate holds the last
                             ' planned start date, not an end, so this card runs on from there.
