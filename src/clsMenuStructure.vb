@@ -82,6 +82,7 @@ Public Class clsMenuStructure
 						sSQL = GetSQL_Update_MenuStructure(typMenuStructure, typConnection)
 						bolSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
 					End If
+					If bolSuccess = False Then Exit For
 				Next
 			End If
 			'Do we commit this to the database?
@@ -328,7 +329,7 @@ Public Class clsMenuStructure
 				Case TrueFalseErrorType.Error
 					'SELECT error.
 					typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-
+					typConnection.dbcConnector.RollbackTransaction()
 					Exit Function
 				Case TrueFalseErrorType.True
 					'No children exist, so nothing to change.
@@ -361,6 +362,7 @@ Public Class clsMenuStructure
 			End If
 
 		Catch ex As Exception
+			typConnection.dbcConnector.RollbackTransaction()
 			typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
 		End Try
 	End Function
