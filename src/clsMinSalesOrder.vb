@@ -364,15 +364,15 @@ Public Class clsMinSalesOrder
             sSQL += " LEFT JOIN Param_ML AS PPG_ML ON PPG_ML.ParamID = PPG.ID "
             sSQL += " LEFT JOIN Product AS PR ON PR.ID = MSO.ProductID "
             sSQL += " LEFT JOIN Product_ML AS PR_ML ON PR_ML.ProductID = PR.ID "
-            ' Both bounds are strict, so a rule whose EffectiveFrom or EffectiveTo equals the
-            ' order date exactly is not picked up.
-            sSQL += " WHERE MSO.EffectiveFrom < " & typConnection.dbcConnector.Date2SQL(dteOrderDate)
-            sSQL += " AND   MSO.EffectiveTo > " & typConnection.dbcConnector.Date2SQL(dteOrderDate)
+            ' Both bounds are inclusive, so a rule whose EffectiveFrom or EffectiveTo equals the
+            ' order date exactly is picked up.
+            sSQL += " WHERE MSO.EffectiveFrom <= " & typConnection.dbcConnector.Date2SQL(dteOrderDate)
+            sSQL += " AND   MSO.EffectiveTo >= " & typConnection.dbcConnector.Date2SQL(dteOrderDate)
             sSQL += " AND   MSO.Active = " & CStr(1)
             ' Selects rules for all customers (both customer keys 0), for the debtor's customer
             ' group, or for the debtor itself.
             sSQL += " AND ( (MSO.CustomerID = 0 AND MSO.CustomerGroupID = 0) "
-            sSQL += "      OR MSO.CustomerGroupID = " & CStr(lCustomerGroupID)
+            sSQL += "      OR (MSO.CustomerID = 0 AND MSO.CustomerGroupID = " & CStr(lCustomerGroupID) & ") "
             sSQL += "      OR MSO.CustomerID = " & CStr(lCustomerID)
             sSQL += "     ) "
             ' This order drives the validation loop. CustomerID DESC puts customer rules first.
