@@ -1920,12 +1920,14 @@ Public Class clsModifyTraceabilityFunction
 
             If Not Me.BuildFMLCompletionsScript(typBCC) Then Exit Try
             bReturn = Me.BuildRecordLocksToCheck(typBCC)
+            If bReturn = False Then Exit Try
             Me.BuildStaffRecordLocksToCheck(_mtypBatchChangeInfo.typCompletion)
             Me.BuildStaffRecordLocksToCheck(_mtypBatchChangeInfo.typNewCompletion)
             ' This must run before RunCompiledScripts. The current-shift query finds completions
             ' by their old work centre, shift and date. After the update those rows carry the new
             ' values, so the old shifts would no longer be found and would not be recalculated.
             bReturn = Me.BuildAffectedShifts
+            If bReturn = False Then Exit Try
 
             If Not Me.CheckAnyRecordLocks Then Exit Try
 
