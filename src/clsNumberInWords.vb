@@ -94,7 +94,7 @@ Public Class clsNumberInWords
             If sAlphas.Substring(0, 1) = "Y" Then _sAnd = _hstWords.Item("and")
             If sAlphas.Substring(1, 1) = "Y" Then _sSpace = " "
             If sAlphas.Substring(2, 1) = "Y" Then _sComma = ","
-            If sAlphas.Substring(3, 1) = "Y" Then _bZeroCents = True
+            _bZeroCents = (sAlphas.Substring(3, 1) = "Y")
          Else
             ' We are using the standard translations
             _sAnd = _hstWords.Item("and")
@@ -263,7 +263,7 @@ PowerCycles:
                End If
 
                ' Don't add the comma in front of "and"
-               If sAnswer <> "" AndAlso sTemp.Length > 3 AndAlso sTemp.Substring(0, 3) <> _sAnd Then
+               If sAnswer <> "" AndAlso sTemp.Length > 3 AndAlso (_sAnd = "" OrElse Not sTemp.StartsWith(_sAnd, StringComparison.Ordinal)) Then
                   ' No comma goes before a group that starts with the "and" word. With standard
                   ' settings 1200005 gives "One Million, Two Hundred Thousand and Five".
                   sAnswer &= _sComma
@@ -291,6 +291,7 @@ PowerCycles:
       Dim sCents As String = ""
       Dim dblDollars As Double, dblCents As Double
       Try
+         num = Math.Round(num, 2)
          dblDollars = Int(num)
 
          sDollars = Words_Integer(dblDollars, typConnection, bForceInitialise)
