@@ -139,7 +139,7 @@ Public Class clsOdometerReading
             If bResult And Not bDoNoCommit Then
                 ' This runs inside the still-open transaction, after the new values are written,
                 ' so later readings are re-checked against them before the commit.
-                RefreshConfirmedFlag(typTMS_OdometerReading, typConnection)
+                bResult = RefreshConfirmedFlag(typTMS_OdometerReading, typConnection)
             End If
             If bResult And Not bDoNoCommit Then
                 bResult = typConnection.dbcConnector.CommitTransaction
