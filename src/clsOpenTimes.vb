@@ -87,9 +87,11 @@ Public Class clsOpenTimes
                 typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
                 strSQL = ""
             End Try
+            If Not bolOK Then Return False
 
             Dim iCount As Integer
             For iCount = 0 To dtsOpenTimes.Tables(0).Rows.Count - 1
+                If dtsOpenTimes.Tables(0).Rows(iCount).RowState = DataRowState.Deleted Then Continue For
                 typOpenTimes = Populate_OpenTimes(dtsOpenTimes, typConnection, iCount)
                 ' Type and sender are taken from the parameters, not from the row. Default rows
                 ' (SenderReceiverID 0) loaded into the grid are therefore saved under this sender.
@@ -99,15 +101,14 @@ Public Class clsOpenTimes
                 ' Rows without a resolved day are dropped on save.
                 If typOpenTimes.StartDayID > 0 Then
                     ' Insert Opentime
-                    bolOK = clsOpenTimes.InsertOpenTimes(typOpenTimes, typConnection)
+                    bolOK = clsOpenTimes.InsertOpenTimes(typOpenTimes, typConnection) And bolOK
                 End If
             Next
         Catch ex As Exception
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
-        ' bolOK holds only the result of the last statement run: the delete when there are no
-        ' rows, otherwise the last insert.
+        ' bolOK is True only when the delete and every insert run succeeded.
         Return bolOK
     End Function
 
@@ -571,7 +572,7 @@ Public Class clsOpenTimes
     Public Shared Function ValidateGrid(ByVal dtsOpenTimes As DataSet, ByVal typConnection As clsConnectionVars) As Boolean
         Try
             Dim iRow As Integer
-            For iRow = 0 To dtsOpenTimes.Tables(0).Rows.Count - 1
+            For iRow = 0 To dtsOpenTimes.Tables(0).Select().Length - 1
                 ' Checks run in this order: unknown day, missing opening time, missing closing
                 ' time. The first failing cell gets the focus. A row with neither day code nor day
                 ' ID passes.
