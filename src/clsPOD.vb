@@ -271,6 +271,7 @@ CleanUp:
             typFileStruct.DirectoryFullPath = typConnection.prmParameters.GetParamClass("POD_IMAGE_LOCATION", SearchParam_SortByTypes.Code, "Default").TextField1
 
             typFileStruct.FileContent = GetFileContent(sFilePathAndName, typConnection)
+            If IsNothing(typFileStruct.FileContent) Then Exit Function
 
             ' This name must match the one SavePOD writes to the database for a ".pdf" extension.
             typFileStruct.Filename = "POD_" & typPOD.ConsignmentNo & "_1.pdf"
@@ -284,7 +285,7 @@ CleanUp:
 
     Public Shared Function GetFileContent(ByVal sFilePathAndName As String, typConnection As clsConnectionVars) As Byte()
         Try
-            Dim fsPDFFile As New FileStream(sFilePathAndName, FileMode.Open)
+            Dim fsPDFFile As New FileStream(sFilePathAndName, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
             Dim brPDFFile As New BinaryReader(fsPDFFile)
             ' The whole file is read into memory at once.
             Dim bBytes As Byte() = brPDFFile.ReadBytes(fsPDFFile.Length)
@@ -294,7 +295,8 @@ CleanUp:
             GetFileContent = bBytes
 
         Catch ex As Exception
-            ' Any read failure returns Nothing, with no error reported to the caller.
+            ' Any read failure is reported and returns Nothing.
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
             Exit Function
         End Try
     End Function
