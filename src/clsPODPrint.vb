@@ -243,7 +243,7 @@ Public Class clsPODPrint
                 sCriteria &= "From "
                 sCriteria &= vbTab & "TMS_Consignment "
                 sCriteria &= "INNER JOIN TMS_ConsignmentLine ConsignmentLine ON ConsignmentLine.ConsignmentID  = TMS_Consignment.ID "
-                sCriteria &= "LEFT JOIN TMS_CNItemLine AS ConsignmentItem ON ConsignmentItem.ConsignmentLineID = ConsignmentLine.ID "
+                sCriteria &= "LEFT JOIN TMS_CNItemLine AS ConsignmentItem ON ConsignmentItem.ConsignmentLineID = ConsignmentLine.ID AND TMS_Consignment.PODID <> " & lPODID & " "
                 sCriteria &= "LEFT JOIN Param AS P_Commodity on P_Commodity.ID = ConsignmentLine.CommodityID  "
                 sCriteria &= "WHERE  TMS_Consignment.ID = " & lCNID
                 sCriteria &= "       AND  P_Commodity.FlagField1 <> 1 "
@@ -277,7 +277,7 @@ Public Class clsPODPrint
                 sCriteria &= "From "
                 sCriteria &= vbTab & "TMS_Consignment "
                 sCriteria &= "INNER JOIN TMS_ConsignmentLine ConsignmentLine ON ConsignmentLine.ConsignmentID  = TMS_Consignment.ID "
-                sCriteria &= "LEFT JOIN TMS_CNItemLine AS ConsignmentItem ON ConsignmentItem.ConsignmentLineID = ConsignmentLine.ID "
+                sCriteria &= "LEFT JOIN TMS_CNItemLine AS ConsignmentItem ON ConsignmentItem.ConsignmentLineID = ConsignmentLine.ID AND TMS_Consignment.PODID <> " & lPODID & " "
                 sCriteria &= "LEFT JOIN Param AS P_Commodity on P_Commodity.ID = ConsignmentLine.CommodityID  "
                 sCriteria &= "WHERE  TMS_Consignment.ID = " & lCNID
                 sCriteria &= "       AND  P_Commodity.FlagField1 = 1 "
@@ -355,10 +355,10 @@ Public Class clsPODPrint
 
                 'Close off the previous page
                 If _iPageNumber > 0 Then
-                    ReDim Preserve _sPages(_sPages.Length)
                     ' Pages end with </REPORT> because only the opening report tag is copied
                     ' from the definition.
                     _sPages(_sPages.Length - 1) = _sCurrPage.ToString & "</REPORT>"
+                    ReDim Preserve _sPages(_sPages.Length)
                 End If
 
                 'Initialize the variables for the new page
