@@ -313,7 +313,7 @@ Public Class clsPOReceiptLabels
                 GetLabelDetails.OrderNo = drLabelData("OrderNo") + "-" + drLabelData("BackOrderNo")
                 GetLabelDetails.SupplierName = drLabelData("SupplierName")
                 GetLabelDetails.ReceiptDate = dteReceiptDate
-                GetLabelDetails.ProductCode = drLabelData("ProductCode")
+                GetLabelDetails.ProductCode = drLabelData("ProductCode").ToString()
                 GetLabelDetails.ProductDesc = drLabelData("ProductDesc")
                 GetLabelDetails.ProductShortDesc = drLabelData("ProductShortDesc").ToString()
                 GetLabelDetails.NoLabels = Val(drLabelData("NoLabels").ToString)
@@ -516,6 +516,11 @@ Public Class clsPOReceiptLabels
             '--------------------------------
 
             ppPrintPreview.PrintPreview(strPrintingLabels, typConnection.chlHandler.ApplicationObject, hstImages, Nothing)
+
+            If PrintPreview.SuppressErrors = True AndAlso PrintPreview.ErrorException IsNot Nothing Then
+                typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, PrintPreview.ErrorException, MsgBoxStyle.Critical)
+                PrintPreview.ErrorException = Nothing
+            End If
 
         Catch excError As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, excError, MsgBoxStyle.Critical)
