@@ -93,10 +93,11 @@ Public Class clsPOSAttribute
 
 	Public Shared Function InsertPOSAttribute(ByVal typPOSAttribute As cls_POSAttribute, ByVal typConnection As clsConnectionVars) As Boolean
 		InsertPOSAttribute = False
+		Dim TransStartedHere As Boolean = False
 		Try
 			' This flag is True when a transaction is already open. In that case the caller owns
 			' commit and rollback, and this method only executes the statement.
-			Dim TransStartedHere As Boolean = typConnection.dbcConnector.IsInTransaction
+			TransStartedHere = typConnection.dbcConnector.IsInTransaction
 			Dim sQuery As String = ""
 			' An AttributeValue equal to Chr(0) counts as nothing to store. The method reports
 			' success without touching the database or opening a transaction.
@@ -117,7 +118,7 @@ Public Class clsPOSAttribute
 				End If
 			End With
 		Catch Exception As Exception
-			typConnection.dbcConnector.RollbackTransaction()
+			If Not TransStartedHere Then typConnection.dbcConnector.RollbackTransaction()
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, Exception, MsgBoxStyle.Critical)
 		End Try
 	End Function
