@@ -201,7 +201,7 @@ Public Class clsPOSClickFunction
     ''' </summary>
     Public Shared Function SavePOSClickFunctions(lPOSReferenceID As Long, lPOSReferenceTypeID As Long, typConnection As clsConnectionVars, lstClickFunctions As List(Of cls_POSClickFunction)) As Boolean
 
-        Dim bolSuccess As Boolean = False
+        Dim bolSuccess As Boolean = True
 
         Try
             For Each typPOSClickFunction As cls_POSClickFunction In lstClickFunctions
@@ -210,15 +210,15 @@ Public Class clsPOSClickFunction
 
                     typPOSClickFunction.ReferenceID = lPOSReferenceID
                     typPOSClickFunction.ReferenceTypeID = lPOSReferenceTypeID
-                    bolSuccess = InsertPOSClickFunction(typPOSClickFunction, typConnection)
+                    bolSuccess = InsertPOSClickFunction(typPOSClickFunction, typConnection) AndAlso bolSuccess
 
                 ElseIf typPOSClickFunction.State = ePOSObjectState.Update Then
 
-                    bolSuccess = UpdatePOSClickFunction(typPOSClickFunction, typConnection)
+                    bolSuccess = UpdatePOSClickFunction(typPOSClickFunction, typConnection) AndAlso bolSuccess
 
                 ElseIf typPOSClickFunction.State = ePOSObjectState.Delete Then
 
-                    bolSuccess = DeletePOSClickFunction(typPOSClickFunction, typConnection)
+                    bolSuccess = DeletePOSClickFunction(typPOSClickFunction, typConnection) AndAlso bolSuccess
 
                 End If
 
@@ -227,6 +227,7 @@ Public Class clsPOSClickFunction
             Return bolSuccess
 
         Catch ex As Exception
+            bolSuccess = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
