@@ -189,6 +189,7 @@ Public Class clsPOSDataBinding
 
     Public Shared Function SavePOSDataBindings(ByVal lPOSReferenceID As Long, ByVal lPOSReferenceTypeID As Long, ByVal typConnection As clsConnectionVars, ByVal lstDataBindings As List(Of cls_POSDataBinding)) As Boolean
         Dim bSuccessful As Boolean = False
+        Dim bAnyFailed As Boolean = False
 
         Try
 
@@ -196,18 +197,21 @@ Public Class clsPOSDataBinding
 
                 If typPOSDataBindingItem.State = ePOSObjectState.Insert Then
                     bSuccessful = InsertPOSDataBinding(typPOSDataBindingItem, typConnection)
+                    If Not bSuccessful Then bAnyFailed = True
                 ElseIf typPOSDataBindingItem.State = ePOSObjectState.Update Then
                     bSuccessful = UpdatePOSDataBinding(typPOSDataBindingItem, typConnection)
+                    If Not bSuccessful Then bAnyFailed = True
                 ElseIf typPOSDataBindingItem.State = ePOSObjectState.Delete Then
                     bSuccessful = DeletePOSDataBinding(typPOSDataBindingItem, typConnection)
+                    If Not bSuccessful Then bAnyFailed = True
                 End If
 
             Next
 
-            ' The result reflects only the last item that was inserted, updated or deleted, so an
-            ' earlier failure can be overwritten by a later success. Items in NoChange are
-            ' skipped. An empty list, or one with no changed items, returns False.
-            Return bSuccessful
+            ' The result is True only if every item that was inserted, updated or deleted
+            ' succeeded. Items in NoChange are skipped. An empty list, or one with no changed
+            ' items, returns False.
+            Return bSuccessful AndAlso Not bAnyFailed
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
