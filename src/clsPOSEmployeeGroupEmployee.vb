@@ -80,6 +80,7 @@ Public Class clsPOSEmployeeGroupEmployee
 
 				typConnection.dbcConnector.RollbackTransaction()
 				typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
+				typConnection.dbcConnector.ClearErrorException()
 			End If
 
 		Catch ex As Exception
