@@ -21,10 +21,9 @@ Public Class clsPOSGrid
                     With newPOSGrid
                         .ID = dtrDatarow.Item("ID")
                         .POSGroupID = dtrDatarow.Item("POSGroupID")
-                        ' CType of a DBNull value to String throws, so a null SQLStatementName
-                        ' ends in the error handler and leaves a partly filled object. The list
-                        ' loader turns it into an empty string instead.
-                        .SQLStatementName = CType(dtrDatarow.Item("SQLStatementName"), String)
+                        ' A null SQLStatementName becomes an empty string, as in the list
+                        ' loader.
+                        .SQLStatementName = dtrDatarow.Item("SQLStatementName").ToString
                         .Name = dtrDatarow.Item("Name").ToString
                         .Description = dtrDatarow.Item("Description").ToString
                         ' ReferenceTypeID is not a column. It comes from the
