@@ -159,6 +159,8 @@ Public Class clsPOSLabel
             Next
 
             For Each typDataBinding In typPOSLabel.DataBindingList
+                typDataBinding.ReferenceID = typPOSLabel.ID
+                typDataBinding.ReferenceTypeID = typPOSLabel.ReferenceTypeID
                 clsPOSDataBinding.InsertPOSDataBinding(typDataBinding, typConnection)
             Next
 
