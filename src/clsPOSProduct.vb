@@ -79,8 +79,8 @@ Public Class clsPOSProduct
     End Function
 
     ''' <summary>
-    ''' Inserts the product and then its attribute rows while the same transaction is open. Only the
-    ''' product insert and the commit decide the return value.
+    ''' Inserts the product and then its attribute rows while the same transaction is open. The
+    ''' product insert, every attribute insert and the commit decide the return value.
     ''' </summary>
     Public Shared Function InsertPOSProduct(ByVal typPOSProduct As cls_POSProduct, ByVal typConnection As clsConnectionVars) As Boolean
         InsertPOSProduct = False
@@ -101,10 +101,12 @@ Public Class clsPOSProduct
             For Each typAttribute As cls_POSAttribute In typPOSProduct.AttributeList
                 typAttribute.ReferenceID = typPOSProduct.ID
                 typAttribute.ReferenceTypeID = typPOSProduct.ReferenceTypeID
-                DBStructure.clsPOSAttribute.InsertPOSAttribute(typAttribute, typConnection)
+                If InsertPOSProduct Then
+                    InsertPOSProduct = DBStructure.clsPOSAttribute.InsertPOSAttribute(typAttribute, typConnection)
+                End If
             Next
 
-            ' Commits only when the product insert succeeded.
+            ' Commits only when the product insert and every attribute insert succeeded.
             If InsertPOSProduct Then
                 InsertPOSProduct = typConnection.dbcConnector.CommitTransaction()
             End If
