@@ -50,6 +50,7 @@ Public Class clsPOSScreen
                         tPOSScreen.ID = dtrRow("ID")
                         tPOSScreen.ScreenName = dtrRow("Name").ToString
                         tPOSScreen.Description = dtrRow("Description").ToString
+                        tPOSScreen.Active = dtrRow("Active")
                         tPOSScreenList.Add(tPOSScreen)
                     Next
                 Case TrueFalseErrorType.Error
