@@ -76,8 +76,9 @@ Public Class clsPOSTerminalGroup
             Dim typNewRecord As New cls_POSTerminalGroup
             With objRow
               typNewRecord.ID = .Item("ID")
-              typNewRecord.Name = .Item("Name")
-              typNewRecord.Description = .Item("Description")
+              typNewRecord.Name = .Item("Name").ToString
+              typNewRecord.Description = .Item("Description").ToString
+              typNewRecord.Active = .Item("Active").ToString
             End With
             typNewRecords.Add(typNewRecord)
           Next
