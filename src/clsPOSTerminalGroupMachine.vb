@@ -158,8 +158,8 @@ Public Class clsPOSTerminalGroupMachine
 			bolReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
 
 			sSQL = GetSQL_Insert_POSTerminalGroupMachine(typPOSTerminalGroupMachine, typConnection)
-			' bolReturn is overwritten here, so the commit depends on the result of this insert.
-			bolReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
+			' the insert runs only when the delete succeeded, so the commit depends on both.
+			bolReturn = bolReturn AndAlso typConnection.dbcConnector.ExecTransaction(sSQL)
 
 			'****commit transaction if all is well
 			If bolReturn Then
