@@ -201,6 +201,8 @@ Public Class clsPOSTextbox
 
             'Save POS DataBindings
             For Each tmp In typPOSTextbox.DataBindingList
+                tmp.ReferenceID = typPOSTextbox.ID
+                tmp.ReferenceTypeID = typPOSTextbox.ReferenceTypeID
                 DBStructure.clsPOSDataBinding.InsertPOSDataBinding(tmp, typConnection)
             Next
 
