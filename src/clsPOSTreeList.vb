@@ -99,9 +99,10 @@ Public Class clsPOSTreeList
             typConnection.dbcConnector.BeginTransaction()
             sSQL = GetSQL_Update_POSTreeList(typPOSTreeList, typConnection)
             UpdatePOSTreeList = typConnection.dbcConnector.ExecTransaction(sSQL)
-            ' Runs inside the open transaction, but its outcome does not decide the commit; only
-            ' the update statement's result does.
-            clsPOSDataBinding.SavePOSDataBindings(typPOSTreeList.ID, typPOSTreeList.ReferenceTypeID, typConnection, typPOSTreeList.DataBindingList)
+            ' Runs inside the open transaction; a failure here also prevents the commit. The save
+            ' also gives False when no binding is marked for a change, which is no failure.
+            If Not clsPOSDataBinding.SavePOSDataBindings(typPOSTreeList.ID, typPOSTreeList.ReferenceTypeID, typConnection, typPOSTreeList.DataBindingList) _
+                AndAlso typPOSTreeList.DataBindingList.Exists(Function(b) b.State <> ePOSObjectState.NoChange) Then UpdatePOSTreeList = False
 
             If UpdatePOSTreeList Then UpdatePOSTreeList = typConnection.dbcConnector.CommitTransaction()
 
@@ -133,15 +134,17 @@ Public Class clsPOSTreeList
             Dim typParam As cls_Param = clsParamVar.GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_TreeList, False)
             typPOSTreeList.ReferenceTypeId = typParam.ID
 
-            ' Attribute and binding inserts share the transaction, but their results are not
-            ' checked. Only the tree-list insert decides commit or rollback.
+            ' Attribute and binding inserts share the transaction. A failed attribute insert
+            ' prevents the commit; binding results are not checked.
             For Each typAttribute As cls_POSAttribute In typPOSTreeList.AttributeList
                 typAttribute.ReferenceID = typPOSTreeList.ID
                 typAttribute.ReferenceTypeId = typPOSTreeList.ReferenceTypeId
-                clsPOSAttribute.InsertPOSAttribute(typAttribute, typConnection)
+                If Not clsPOSAttribute.InsertPOSAttribute(typAttribute, typConnection) Then InsertPOSTreeList = False
             Next
 
             For Each typDataBinding In typPOSTreeList.DataBindingList
+                typDataBinding.ReferenceID = typPOSTreeList.ID
+                typDataBinding.ReferenceTypeID = typPOSTreeList.ReferenceTypeId
                 clsPOSDataBinding.InsertPOSDataBinding(typDataBinding, typConnection)
             Next
 
