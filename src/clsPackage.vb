@@ -251,6 +251,8 @@ Public Class clsPackage
 
          End If
 
+         If Not bReturnValue Then Exit For
+
        Next
 
      End If
@@ -373,6 +375,7 @@ Public Class clsPackage
          ' already has its ID.
          If bReturnValue Then bReturnValue = clsPackageLine.SavePackageLines(typPackage, dteAdjustmentDate, typConnection)
 
+         If Not bReturnValue Then Exit For
 
        Next
 
@@ -839,7 +842,7 @@ Public Class clsPackage
      sSQL += " DELETE FROM PurchaseOrderPackage WHERE PackageID = " & lPackageID & vbNewLine
 
      'update all child packages flags
-     sSQL += " UPDATE WMS_Package SET IsChildPackage = " & 0 & " FROM WMS_PackageLine " & vbNewLine
+     sSQL += " UPDATE ChildPackage SET IsChildPackage = " & 0 & " FROM WMS_PackageLine " & vbNewLine
      sSQL += " INNER JOIN WMS_Package AS ChildPackage ON ChildPackage.ID = WMS_PackageLine.ChildPackageID "
      sSQL += " WHERE WMS_PackageLine.PackageID = " & lPackageID
 
@@ -1085,9 +1088,11 @@ Public Class clsPackage
        If typPackageLine.ChildPackageID > 0 Then
 
          sSQL = "UPDATE WMS_Package SET IsChildPackage = " & 0 & " WHERE ID = " & typPackageLine.ChildPackageID
-         ' Holds the result of the last update run, and stays True when no line points to a child
+         ' Holds False once an update fails, and stays True when no line points to a child
          ' package. Runs inside the caller's transaction through ExecTransaction.
          ClearChildFlags = typConnection.dbcConnector.ExecTransaction(sSQL)
+
+         If Not ClearChildFlags Then Exit For
 
        End If
 
@@ -1166,7 +1171,7 @@ Public Class clsPackage
      End If
 
      'Update the WMS_PackageNumber
-     bOK = clsPackageNumber.UpdatePackageNumberStatus(typNewPalletNumber.ID, ePackageNumberStatus.Used, typConnection, bWithinTxn)
+     bOK = clsPackageNumber.UpdatePackageNumberStatus(typNewPalletNumber.ID, ePackageNumberStatus.Used, typConnection, True)
 
 
      'Update the original Package 
@@ -1219,14 +1224,14 @@ Public Class clsPackage
 
        ' Saves the reduced original with no removed-line list, so no removal transactions are
        ' raised here.
-       bOK = UpdateWMS_Package(typOrigPackage, bWithinTxn, typConnection, Today)     'adjustdate used
+       bOK = UpdateWMS_Package(typOrigPackage, True, typConnection, Today)     'adjustdate used
 
      End If
 
      'Insert the new WMS_Package Object
      '------------------------------------------------
      If bOK = True Then
-       If InsertWMS_Package(typNewPackage, typConnection, bWithinTxn) Then
+       If InsertWMS_Package(typNewPackage, typConnection, True) Then
 
          'Get the new ID
          typNewPackage.ID = typConnection.dbcConnector.Identity()
@@ -1249,7 +1254,10 @@ Public Class clsPackage
      If bWithinTxn = False Then
        If bOK = True Then bOK = typConnection.dbcConnector.CommitTransaction
        ' Inside a caller's transaction nothing is committed or rolled back here.
-       If bOK = False Then typConnection.dbcConnector.RollbackTransaction()
+       If bOK = False Then
+         typConnection.dbcConnector.RollbackTransaction()
+         SplitPackage = 0
+       End If
      End If
 
      bTxnStarted = False
@@ -1436,6 +1444,8 @@ Public Class clsPackage
        If bOK = False Then typConnection.dbcConnector.RollbackTransaction()
      End If
 
+     If bOK = False Then lNewPackageID = 0
+
      bTxnStarted = False
 
    Catch eError As Exception
@@ -1444,6 +1454,7 @@ Public Class clsPackage
      If bWithinTxn = False Then
        If bTxnStarted = True Then typConnection.dbcConnector.RollbackTransaction()
      End If
+     lNewPackageID = 0
      typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, eError, MsgBoxStyle.Critical)
 
    End Try
