@@ -173,6 +173,7 @@ Public Class clsPackageLine
                         Else
                             strSQL &= " AND MfgDate IS NULL "
                         End If
+                        strSQL &= " AND ChildPackageID = " & .ChildPackageID
                         bReturn = typConnection.dbcConnector.ExecTransaction(strSQL)
                         If Not bReturn Then Exit For
                     End If
