@@ -928,6 +928,8 @@ Public Class clsPackageNumber
                 Select Case eSearch
                     Case AdvancedTextBox.eSearchField.Code
                         strSQL &= " [PackageNumber] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
+                    Case Else
+                        strSQL &= " [PackageNumber] = " & chlHandler.DatabaseObject.Str2SQL(sDescription)
                 End Select
             End If
 
