@@ -54,6 +54,9 @@ Public Class clsPackagePrint
             Dim sChangeQuery As String = ""
             Dim iPageNo As Integer = 0
             Dim bIsEOF As Boolean = False
+            ' Added to each row index when naming barcode images, so that pages from every format
+            ' in one print job keep their own images.
+            Dim iImageOffset As Integer = 0
 
             Dim iPalletIndex As Integer = 0
             Dim lstPallet As New List(Of cls_WMS_Package)
@@ -107,8 +110,10 @@ Public Class clsPackagePrint
                 If Not dtsPrintData Is Nothing Then
                     Dim iRecordCount As Integer = dtsPrintData.Tables(0).Rows.Count - 1
                     For iRow = 0 To iRecordCount
-                        lstFile.Add(GetPageXML(sPrintingFormat, dtsPrintData, iRow, htPrintingImages, typConnection))
+                        Dim sPageXML As String = GetPageXML(sPrintingFormat, dtsPrintData, iRow, htPrintingImages, typConnection, iImageOffset)
+                        If sPageXML IsNot Nothing Then lstFile.Add(sPageXML)
                     Next
+                    iImageOffset += iRecordCount + 1
                 End If
                 If dctFormat.Count > iPalletIndex Then
                     bIsEOF = True
@@ -208,13 +213,13 @@ Public Class clsPackagePrint
     ''' <summary>
     ''' Gets the page xml filled with the values of a particular row
     ''' </summary>
-    Private Shared Function GetPageXML(ByVal sPage As String, ByVal dtsPrintData As DataSet, ByVal iRow As Integer, ByVal hstImages As Hashtable, ByVal typConnection As clsConnectionVars) As String
+    Private Shared Function GetPageXML(ByVal sPage As String, ByVal dtsPrintData As DataSet, ByVal iRow As Integer, ByVal hstImages As Hashtable, ByVal typConnection As clsConnectionVars, ByVal iImageOffset As Integer) As String
 
         Try
             ' Each %ColumnName% placeholder gets this row's value, HTML-encoded so that characters
             ' like & and < cannot break the page markup.
             Dim sbPageString As StringBuilder = New StringBuilder(sPage)
-            Dim iIntValue As Integer
+            Dim iIntValue As Long
             Dim dDecValue As Decimal
             Dim sDisplayValue As String = ""
 
@@ -236,9 +241,8 @@ Public Class clsPackagePrint
                     Case "Int16", "Int32", "Int64"
                         iIntValue = 0
                         If IsDBNull(dtsPrintData.Tables(0).Rows(iRow)(iColumn)) = False Then
-                            ' An Int64 value outside the Integer range throws here, and the page
-                            ' comes back as Nothing.
-                            iIntValue = CType(dtsPrintData.Tables(0).Rows(iRow)(iColumn), Integer)
+                            ' Values are read as Long so Int64 values keep their full range.
+                            iIntValue = CType(dtsPrintData.Tables(0).Rows(iRow)(iColumn), Long)
                         End If
                         sDisplayValue = iIntValue.ToString
 
@@ -261,11 +265,12 @@ Public Class clsPackagePrint
             Next
 
             'Replace the barcode placeholders with the names of the barcode images
-            sbPageString.Replace("%BarcodeName%", "BarCode" & CStr(iRow))
-            sbPageString.Replace("%Alt_BarcodeName%", "BarCode" & CStr(iRow))
-            sbPageString.Replace("%ConcatBarcodeName%", "ConcatBarcode" & CStr(iRow))
-            sbPageString.Replace("%Alt_ConcatBarcodeName%", "ConcatBarcode" & CStr(iRow))
-            sbPageString.Replace("%ConcatBarcode2Name%", "ConcatBarcode2Name" & CStr(iRow))
+            Dim iImageIndex As Integer = iRow + iImageOffset
+            sbPageString.Replace("%BarcodeName%", "BarCode" & CStr(iImageIndex))
+            sbPageString.Replace("%Alt_BarcodeName%", "Alt_BarCode" & CStr(iImageIndex))
+            sbPageString.Replace("%ConcatBarcodeName%", "ConcatBarcode" & CStr(iImageIndex))
+            sbPageString.Replace("%Alt_ConcatBarcodeName%", "Alt_ConcatBarcode" & CStr(iImageIndex))
+            sbPageString.Replace("%ConcatBarcode2Name%", "ConcatBarcode2Name" & CStr(iImageIndex))
 
             Dim bRepetitive As Boolean
 
@@ -280,15 +285,15 @@ Public Class clsPackagePrint
                 bRepetitive = False
             End If
             'Insert the barcode image to the hashtable
-            hstImages("BARCODE" & iRow.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_LABEL", dtsPrintData.Tables(0).Rows(iRow)("BarCode"), typConnection, bRepetitive)
-            hstImages("ALT_BARCODE" & iRow.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_ALT_LABEL", dtsPrintData.Tables(0).Rows(iRow)("BarCode"), typConnection, bRepetitive)
+            hstImages("BARCODE" & iImageIndex.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_LABEL", dtsPrintData.Tables(0).Rows(iRow)("BarCode"), typConnection, bRepetitive)
+            hstImages("ALT_BARCODE" & iImageIndex.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_ALT_LABEL", dtsPrintData.Tables(0).Rows(iRow)("BarCode"), typConnection, bRepetitive)
             ' ConcatBarCode2 is read whenever ConcatBarCode exists, so a query returning one must
             ' also return the other.
             If dtsPrintData.Tables(0).Columns.Contains("ConcatBarCode") = True Then
-                hstImages("CONCATBARCODE" & iRow.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_PROD_LABEL", dtsPrintData.Tables(0).Rows(iRow)("ConcatBarCode").ToString, typConnection, True)
-                hstImages("ALT_CONCATBARCODE" & iRow.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_ALT_PROD_LABEL", dtsPrintData.Tables(0).Rows(iRow)("ConcatBarCode").ToString, typConnection, True)
+                hstImages("CONCATBARCODE" & iImageIndex.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_PROD_LABEL", dtsPrintData.Tables(0).Rows(iRow)("ConcatBarCode").ToString, typConnection, True)
+                hstImages("ALT_CONCATBARCODE" & iImageIndex.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_ALT_PROD_LABEL", dtsPrintData.Tables(0).Rows(iRow)("ConcatBarCode").ToString, typConnection, True)
                 If dtsPrintData.Tables(0).Rows(iRow)("ConcatBarCode2").ToString <> "" Then
-                    hstImages("CONCATBARCODE2NAME" & iRow.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_ALT_PROD_LABEL", dtsPrintData.Tables(0).Rows(iRow)("ConcatBarCode2").ToString, typConnection, True)
+                    hstImages("CONCATBARCODE2NAME" & iImageIndex.ToString) = clsBarCodeInfo.GetBarCodeImage("PACKAGE_ALT_PROD_LABEL", dtsPrintData.Tables(0).Rows(iRow)("ConcatBarCode2").ToString, typConnection, True)
                 End If
             End If
 
@@ -298,7 +303,7 @@ Public Class clsPackagePrint
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, exError, MsgBoxStyle.Critical)
         End Try
 
-        ' Nothing is returned on any failure, and the caller adds it to the page list as it is.
+        ' Nothing is returned on any failure, and the caller leaves it out of the page list.
         Return Nothing
     End Function
 #End Region
