@@ -499,7 +499,7 @@ Public Class clsPalletLoad
                     typConnection.dbcConnector.ClearErrorException()
                 End If
             End If
-            Return True
+            Return bResult
         Catch ex As Exception
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
