@@ -21,10 +21,9 @@ Public Class clsPalletLoadLine
                 typWMS_PalletLoadLine.PackageID = CLng(tDRV("PackageID"))
                 typWMS_PalletLoadLine.SalesOrderLineID = CLng(tDRV("SalesOrderLineID"))
 
-                ' SalesOrderID and PalletNo come from LEFT JOINs and can be DBNull. CLng on
-                ' DBNull throws, the error is logged, and the object is returned only partly
-                ' filled.
-                typWMS_PalletLoadLine._SalesOrderID = CLng(tDRV("SalesOrderID"))
+                ' SalesOrderID and PalletNo come from LEFT JOINs and can be DBNull. A DBNull
+                ' SalesOrderID is skipped, so the field keeps its default value.
+                If Not IsDBNull(tDRV("SalesOrderID")) Then typWMS_PalletLoadLine._SalesOrderID = CLng(tDRV("SalesOrderID"))
                 ' ToString does not throw on DBNull, so PalletNo is the one joined column that
                 ' tolerates a missing package.
                 typWMS_PalletLoadLine._PalletNo = tDRV("PalletNo").ToString
