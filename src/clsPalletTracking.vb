@@ -208,9 +208,9 @@ Public Class clsPalletTracking
                 strReturn = strReturn & "  " & .ReferenceTypeID
                 strReturn = strReturn & ", " & .ReferenceID
                 strReturn = strReturn & ", " & .PalletTypeID
-                strReturn = strReturn & ", " & .QtyIn
-                strReturn = strReturn & ", " & .QtyOut
-                strReturn = strReturn & ", " & .QtyExchange
+                strReturn = strReturn & ", " & .QtyIn.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strReturn = strReturn & ", " & .QtyOut.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strReturn = strReturn & ", " & .QtyExchange.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' PalletTransferNo is the only text column and the only value passed through
                 ' Str2SQL. The numeric fields are appended as they are.
                 strReturn = strReturn & ", " & typConnection.dbcConnector.Str2SQL(.PalletTransferNo)
@@ -244,9 +244,9 @@ Public Class clsPalletTracking
                 strReturn = strReturn & "  [ReferenceTypeID] = " & .ReferenceTypeID
                 strReturn = strReturn & ", [ReferenceID] = " & .ReferenceID
                 strReturn = strReturn & ", [PalletTypeID] = " & .PalletTypeID
-                strReturn = strReturn & ", [QtyIn] = " & .QtyIn
-                strReturn = strReturn & ", [QtyOut] = " & .QtyOut
-                strReturn = strReturn & ", [QtyExchange] = " & .QtyExchange
+                strReturn = strReturn & ", [QtyIn] = " & .QtyIn.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strReturn = strReturn & ", [QtyOut] = " & .QtyOut.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strReturn = strReturn & ", [QtyExchange] = " & .QtyExchange.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturn = strReturn & ", [PalletTransferNo] = " & typConnection.dbcConnector.Str2SQL(.PalletTransferNo)
                 strReturn = strReturn & " WHERE "
                 strReturn = strReturn & " [ID] "
