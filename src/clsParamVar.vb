@@ -71,11 +71,16 @@ Public Class clsParamVar
             ' GetOrAdd may run the loader more than once when threads race on the same key, but
             ' only one result is stored and returned to all of them.
             Dim oParams As cls_CachedParameters = _dicCachedParams.GetOrAdd(sCacheKey, Function(skey) LoadCachedParameters(typConnection, sParamName))
+            If oParams Is Nothing Then
+                _dicCachedParams.TryRemove(sCacheKey, Nothing)
+                Return Nothing
+            End If
 
             ' Entries are reloaded 30 minutes after their load time; an entry stamped at 10:00 is
             ' reloaded on the first lookup after 10:30.
             If oParams.LastUpdateCheck < Now.AddMinutes(-30) Then
                 Dim oParamsNew = LoadCachedParameters(typConnection, sParamName)
+                If oParamsNew Is Nothing Then Return oParams
                 ' TryUpdate replaces the entry only if it is still the stale one; if another
                 ' thread refreshed it first, this call still returns its own fresh copy.
                 _dicCachedParams.TryUpdate(sCacheKey, oParamsNew, oParams)
@@ -127,7 +132,7 @@ Public Class clsParamVar
             ' and escaped as a string literal.
             Select Case objSearchValue.GetType().Name.ToUpper()
                 Case "STRING" : sCondition &= typConnection.dbcConnector.Str2RowFilter(CStr(objSearchValue))
-                Case "INT16", "INT32", "INT64", "DECIMAL", "LONG" : sCondition &= objSearchValue
+                Case "INT16", "INT32", "INT64", "DECIMAL", "LONG" : sCondition &= Convert.ToString(objSearchValue, Globalization.CultureInfo.InvariantCulture)
                 Case Else : sCondition &= typConnection.dbcConnector.Str2RowFilter(CStr(objSearchValue))
             End Select
 
@@ -447,7 +452,7 @@ Public Class clsParamVar
             ' A Nothing search value throws here; the Catch then returns Nothing.
             Select Case objSearchValue.GetType().Name.ToUpper()
                 Case "STRING" : sCondition &= typConnection.dbcConnector.Str2RowFilter(CStr(objSearchValue))
-                Case "INT16", "INT32", "INT64", "DECIMAL", "LONG" : sCondition &= objSearchValue
+                Case "INT16", "INT32", "INT64", "DECIMAL", "LONG" : sCondition &= Convert.ToString(objSearchValue, Globalization.CultureInfo.InvariantCulture)
                 Case Else : sCondition &= typConnection.dbcConnector.Str2RowFilter(CStr(objSearchValue))
             End Select
 
@@ -474,7 +479,12 @@ Public Class clsParamVar
             If lParamDescID > 0 Then
                 Dim sCacheKey As String = ""
                 sCacheKey = typConnection.dbcConnector.DatabaseName & ":" & lParamDescID
-                Return _dicParamDescNames.GetOrAdd(sCacheKey, Function(sKey) LoadParamDescName(typConnection, lParamDescID))
+                Dim sName As String = _dicParamDescNames.GetOrAdd(sCacheKey, Function(sKey) LoadParamDescName(typConnection, lParamDescID))
+                If sName Is Nothing Then
+                    _dicParamDescNames.TryRemove(sCacheKey, Nothing)
+                    Return sNotFound
+                End If
+                Return sName
             Else
                 Return sNotFound
             End If
@@ -508,7 +518,12 @@ Public Class clsParamVar
                 Dim sCacheKey As String = ""
                 sCacheKey = typConnection.dbcConnector.DatabaseName & ":" & lParamID
 
-                Return _dicParamNames.GetOrAdd(sCacheKey, Function(sKey) LoadParamName(typConnection, lParamID))
+                Dim sName As String = _dicParamNames.GetOrAdd(sCacheKey, Function(sKey) LoadParamName(typConnection, lParamID))
+                If sName Is Nothing Then
+                    _dicParamNames.TryRemove(sCacheKey, Nothing)
+                    Return sNotFound
+                End If
+                Return sName
             Else
                 Return sNotFound
             End If
