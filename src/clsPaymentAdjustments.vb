@@ -140,7 +140,7 @@ Public Class clsPaymentAdjustments
                 strSQL &= ", " & sSQL_ReferenceID
             End If
             strSQL &= ", " & typItem.AdjustmentTypeID
-            strSQL &= ", " & typItem.Amount
+            strSQL &= ", " & Convert.ToString(typItem.Amount, System.Globalization.CultureInfo.InvariantCulture)
             strSQL &= ", " & typItem.Additional
             strSQL &= " ) "
             typItem = Nothing
@@ -171,7 +171,7 @@ Public Class clsPaymentAdjustments
             strSQL &= "  [ReferenceType] = " & CInt(typItem.ReferenceType)
             strSQL &= ", [ReferenceID] = " & typItem.ReferenceID
             strSQL &= ", [AdjustmentTypeID] = " & typItem.AdjustmentTypeID
-            strSQL &= ", [Amount] = " & typItem.Amount
+            strSQL &= ", [Amount] = " & Convert.ToString(typItem.Amount, System.Globalization.CultureInfo.InvariantCulture)
             strSQL &= ", [Additional] = " & typItem.Additional
             strSQL &= " WHERE "
             strSQL &= " [ID] "
