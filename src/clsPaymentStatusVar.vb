@@ -43,7 +43,7 @@ Public Class clsPaymentStatusVar
 		Try
 			' Upload the relevant list if the language has changed
 			If dtvDataview Is Nothing Or lLastLanguageID <> _typConnection.chlHandler.Language.CurrentLanguageID Then
-				lLastLanguageID = sysInfo.CurrentLanguageID
+				lLastLanguageID = _typConnection.chlHandler.Language.CurrentLanguageID
 				dtvDataview = _typConnection.prmParameters.GetParamDataView("PAYMENT_STATUS", True, False)
 			End If
 		Catch ex As Exception
