@@ -73,7 +73,7 @@ Public Class clsPickJob : Implements iGetDetails
             If UpdateMFG_PickJob Then UpdateMFG_PickJob = _dbcConnector.ExecTransaction(sSQL)
             If UpdateMFG_PickJob Then UpdateMFG_PickJob = clsPickJobLine.SavePickJobLines(typMFG_PickJob, typConnection, bIsIssue)
             If UpdateMFG_PickJob And bIsIssue Then UpdateMFG_PickJob = IssueStock(typMFG_PickJob, bAllowNegative, typConnection)
-            If UpdateMFG_PickJob And bIsIssue Then UpdateJob(typMFG_PickJob, bIsIssue, False, typConnection)
+            If UpdateMFG_PickJob And bIsIssue Then UpdateMFG_PickJob = UpdateJob(typMFG_PickJob, bIsIssue, False, typConnection)
             If UpdateMFG_PickJob Then UpdateMFG_PickJob = typLocation.UpdateMFG_JobProcessBinID(typMFG_PickJob.JobID, typConnection, 0, 0, 0, 0)
             If UpdateMFG_PickJob Then UpdateMFG_PickJob = _dbcConnector.CommitTransaction
             If Not UpdateMFG_PickJob Then
@@ -110,7 +110,7 @@ Public Class clsPickJob : Implements iGetDetails
             ' Stock is issued before the job is updated, so PickedQty and parts used change only
             ' once stock levels and stock transactions have been written.
             If InsertMFG_PickJob And bIsIssue Then InsertMFG_PickJob = IssueStock(typMFG_PickJob, bAllowNegative, typConnection)
-            If InsertMFG_PickJob Then UpdateJob(typMFG_PickJob, bIsIssue, False, typConnection)
+            If InsertMFG_PickJob Then InsertMFG_PickJob = UpdateJob(typMFG_PickJob, bIsIssue, False, typConnection)
             If InsertMFG_PickJob Then InsertMFG_PickJob = typLocation.UpdateMFG_JobProcessBinID(typMFG_PickJob.JobID, typConnection, 0, 0, 0, 0)
             If InsertMFG_PickJob Then InsertMFG_PickJob = _dbcConnector.CommitTransaction
             If Not InsertMFG_PickJob Then
@@ -330,6 +330,7 @@ Public Class clsPickJob : Implements iGetDetails
                             If Not bResult Then Exit For
                         End With
                     Next
+                    If Not bResult Then Exit For
 
                     ' Non-inventory lines get one more record for the line's own SOHQuantity, in
                     ' the product's stock-on-hand unit.
@@ -496,7 +497,7 @@ Public Class clsPickJob : Implements iGetDetails
                 bResult = _dbcConnector.ExecTransaction(sSQL)
 
                 'reverse stock 
-                If bResult Then clsProductWarehouseBatchBin.UpdateStockLevels(colTransactions, typConnection, False, False)
+                If bResult Then bResult = clsProductWarehouseBatchBin.UpdateStockLevels(colTransactions, typConnection, False, False)
             End If
 
             'Update pick job line reservations
