@@ -313,7 +313,7 @@ Public Class clsPickJobBatchBin
                         ' SOHQuantity is set on the line object itself. The insert stores
                         ' SOHQuantity, so lines saved before this call keep their earlier value,
                         ' and the rollback subtracts whatever was stored.
-                        .SOHQuantity = dQty
+                        .SOHQuantity = dConvQty
                     End With
                     strSQL &= clsProductWarehouseBatchBin.GetSQL_IncreaseAmounts(dConvQty, 0, lProdWHBatchBinID, typConnection)
                 Next
