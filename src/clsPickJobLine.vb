@@ -358,6 +358,7 @@ Public Class clsPickJobLine
             Next
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            bSuccess = False
         End Try
         Return bSuccess
     End Function
@@ -430,9 +431,10 @@ Public Class clsPickJobLine
                                 Next
                             End If
                             ' Available is rebuilt as stock on hand less the adjusted committed
-                            ' figure. For example, SOH 120 and committed 50, with this order's own
-                            ' lines committing 20, gives committed 30 and available 90.
-                            dAvailQty = dSOHQty - dCommitQty
+                            ' figure and the stocktake quantity. For example, SOH 120 and committed
+                            ' 50, with this order's own lines committing 20 and no stocktake
+                            ' quantity, gives committed 30 and available 90.
+                            dAvailQty = dSOHQty - dCommitQty - dStockTakeQty
 
                             lLastUOMID = 0
                             For iCntr2 = 0 To dvBinView.Count - 1
