@@ -74,6 +74,7 @@ Public Class clsPickupDeliveryAreaDepot
             End If
 
         Catch ex As Exception
+            blnSuccess = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
@@ -282,6 +283,7 @@ Public Class clsPickupDeliveryAreaDepot
                 strSQL &= "FROM [PickupDeliveryArea] " & vbNewLine
                 strSQL &= " LEFT JOIN [PickupDeliveryAreaDepot] " & vbNewLine
                 strSQL &= " ON [PickupDeliveryAreaDepot].[PickupDeliveryAreaID] = [PickupDeliveryArea].[ID]" & vbNewLine
+                strSQL &= " AND ISNULL([PickupDeliveryArea].[DepotID], 0) <= 0 " & vbNewLine
                 strSQL &= " LEFT JOIN TMS_Depot AS HeaderDepot ON HeaderDepot.ID = PickupDeliveryArea.DepotID " & vbNewLine
                 strSQL &= " LEFT JOIN TMS_Depot_ML AS HeaderDepot_ML ON HeaderDepot_ML.DepotID = HeaderDepot.ID "
                 strSQL &= " AND HeaderDepot_ML.LanguageID = " & CStr(sysInfo.CurrentLanguageID)
