@@ -1567,6 +1567,11 @@ Public Class clsPlanMoveScheduledItems
                 Next
                 If lWorkCentreIDs.Contains(typTOWorkCentre.ID) = False Then
                     bReturn = clsRecordLock.LockRecord(Me._lWorkCentreBusyScheduling_RecLockType, typTOWorkCentre.ID, typConnection, typTOWorkCentre.Code)
+                    If bReturn = False Then
+                        For Each lHeldID As Long In lWorkCentreIDs
+                            clsRecordLock.UnLockRecord(Me._lWorkCentreBusyScheduling_RecLockType, lHeldID, typConnection)
+                        Next
+                    End If
                     lWorkCentreIDs.Add(typTOWorkCentre.ID)
                 End If
 
@@ -1691,10 +1696,10 @@ Public Class clsPlanMoveScheduledItems
 
                     If glTOGroupFMWorkCentres.ContainsKey(typFMWorkCentre.ID) = False Then
                         glTOGroupFMWorkCentres.Add(typFMWorkCentre.ID, typFMWorkCentre)
-                        glTOGroupAmountCurrentlyScheduled.Add(typFMWorkCentre.ID, Val(dtsCurrentSchedule.Tables(0).Rows(iIndex)("Quantity").ToString))
+                        glTOGroupAmountCurrentlyScheduled.Add(typFMWorkCentre.ID, dblRequirementQty)
                     Else
                         dblAmountCurrentlyScheduled = glTOGroupAmountCurrentlyScheduled(typFMWorkCentre.ID)
-                        dblAmountCurrentlyScheduled = dblAmountCurrentlyScheduled + Val(dtsCurrentSchedule.Tables(0).Rows(iIndex)("Quantity").ToString)
+                        dblAmountCurrentlyScheduled = dblAmountCurrentlyScheduled + dblRequirementQty
                         glTOGroupAmountCurrentlyScheduled(typFMWorkCentre.ID) = dblAmountCurrentlyScheduled
                     End If
 
@@ -1932,11 +1937,11 @@ Public Class clsPlanMoveScheduledItems
                 If ForceMoveSchedule Then
 
                     If bAlreadyInTransaction = False Then
-                        Me.TidyAffectedShiftList(typConnection)
-
-                        Me.BatchPlanHeaderUpdates(typConnection)
-
-                        Me.FixLinksToBatchAndMasterBatches(typConnection)
+                        If Me.TidyAffectedShiftList(typConnection) = False OrElse Me.BatchPlanHeaderUpdates(typConnection) = False OrElse Me.FixLinksToBatchAndMasterBatches(typConnection) = False Then
+                            typConnection.dbcConnector.RollbackTransaction()
+                            ForceMoveSchedule = False
+                            Exit Function
+                        End If
 
                         Me.UpdateWorkCentreLinksToBatchCards(typConnection)
                     End If
@@ -2143,11 +2148,11 @@ Public Class clsPlanMoveScheduledItems
                 Next
 
                 If SpanMoveScheduleLeaveCurrent Then
-                    Me.TidyAffectedShiftList(typConnection)
-
-                    Me.BatchPlanHeaderUpdates(typConnection)
-
-                    Me.FixLinksToBatchAndMasterBatches(typConnection)
+                    If Me.TidyAffectedShiftList(typConnection) = False OrElse Me.BatchPlanHeaderUpdates(typConnection) = False OrElse Me.FixLinksToBatchAndMasterBatches(typConnection) = False Then
+                        typConnection.dbcConnector.RollbackTransaction()
+                        SpanMoveScheduleLeaveCurrent = False
+                        Exit Function
+                    End If
 
                     Me.UpdateWorkCentreLinksToBatchCards(typConnection)
 
@@ -2223,6 +2228,7 @@ Public Class clsPlanMoveScheduledItems
             Dim dteCurrentShiftStartTime As Date
             Dim dteAutoMoveTo As Date
             Dim bShiftStartDelayedPastMidnight As Boolean
+            Dim bPlansDeletedInTransaction As Boolean = False
 
             Try
                 MoveAllBatches = False
@@ -2261,7 +2267,9 @@ Public Class clsPlanMoveScheduledItems
 
                 ' The shift comes from the list loaded at construction. A SortedDictionary lookup
                 ' throws when the ID is missing, and the Catch then returns False.
-                dtCurrentShift = Me._sdAllShifts(Me._lToShiftID).Clone(typConnection)
+                If Me._lToShiftID > 0 Then
+                    dtCurrentShift = Me._sdAllShifts(Me._lToShiftID).Clone(typConnection)
+                End If
 
                 If Me.OverLoadShiftCheck(dtCurrentShift, typConnection) = False Then
                     Exit Function
@@ -2373,6 +2381,12 @@ Public Class clsPlanMoveScheduledItems
                     Dim sBatchCardIDsammedUp As String = String.Join(",", glBatchCardIDs.Select(Function(x) x.ToString).ToArray())
                     Dim SQL_Delete_FML_BatchCardPlan As String = clsBatchCardPlan.GetSQL_Delete_FML_BatchCardPlan(" BatchCardID IN (" & sBatchCardIDsammedUp & ")", typConnection)
 
+                    If typConnection.dbcConnector.BeginTransaction() = False Then
+                        MoveAllBatches = False
+                        Exit Function
+                    End If
+                    bPlansDeletedInTransaction = True
+
                     If typConnection.dbcConnector.ExecSQL(SQL_Delete_FML_BatchCardPlan) = False Then
                         MoveAllBatches = False
                         Exit Function
@@ -2405,7 +2419,7 @@ Public Class clsPlanMoveScheduledItems
                     Dim typBatchPlanning As New clsBatchPlanning(eBatchSchedulingContents.ConfirmRealSchedule, Me.ScheduleType, typConnection)
                     Dim decStillRequired As Decimal = 0
 
-                    typBatchPlanning.BatchCardID = _hstUniqueBatchCards.Keys(iIndex)
+                    typBatchPlanning.BatchCardID = CLng(_hstUniqueBatchCards.Keys.Cast(Of Object)().ElementAt(iIndex))
                     typBatchPlanning.LeaveLocksForMasterBatch.AddRange(Me.LeaveLocksForMasterBatch)
                     typBatchPlanning.LeaveLocksForBatchCards.AddRange(Me.LeaveLocksForBatchCards)
                     typBatchPlanning._Buffer_BatchCards = _sdBuffer_BatchCard
@@ -2469,12 +2483,15 @@ Public Class clsPlanMoveScheduledItems
                             End If
                         End If
 
-                        ' The transaction begins only after every check that can ask the user a
-                        ' question.
-                        If typConnection.dbcConnector.BeginTransaction() = False Then
-                            MoveAllBatches = False
-                            Exit Function
+                        ' Unless it was opened for the plan delete above, the transaction begins
+                        ' only after every check that can ask the user a question.
+                        If bPlansDeletedInTransaction = False Then
+                            If typConnection.dbcConnector.BeginTransaction() = False Then
+                                MoveAllBatches = False
+                                Exit Function
+                            End If
                         End If
+                        bPlansDeletedInTransaction = False
 
                         'let's start with all of the items
                         For iIndex = 0 To dtsBatchesToMove.Tables(0).Rows.Count - 1
@@ -2555,11 +2572,11 @@ Public Class clsPlanMoveScheduledItems
 
                         ' Tidying, header stamps, batch and master batch links and FM work-centre
                         ' links all run before the commit, inside the same transaction.
-                        Me.TidyAffectedShiftList(typConnection)
-
-                        Me.BatchPlanHeaderUpdates(typConnection)
-
-                        Me.FixLinksToBatchAndMasterBatches(typConnection)
+                        If Me.TidyAffectedShiftList(typConnection) = False OrElse Me.BatchPlanHeaderUpdates(typConnection) = False OrElse Me.FixLinksToBatchAndMasterBatches(typConnection) = False Then
+                            typConnection.dbcConnector.RollbackTransaction()
+                            MoveAllBatches = False
+                            Exit Function
+                        End If
 
                         Me.UpdateWorkCentreLinksToBatchCards(typConnection)
 
@@ -2582,6 +2599,9 @@ Public Class clsPlanMoveScheduledItems
                 typConnection.chlHandler.ApplicationObject.Cursor = Cursors.Default
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             Finally
+                If bPlansDeletedInTransaction Then
+                    typConnection.dbcConnector.RollbackTransaction()
+                End If
                 If bGotWorkCentreLock Then
                     UnLockWorkCentres(typToWorkCentre, typConnection)
                 End If
