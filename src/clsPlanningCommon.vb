@@ -600,7 +600,7 @@ Public Class clsPlanningCommon
                                     End If
 
                                 ElseIf lstShortBatchPlans(intIndex).Quantity > 0 Then
-                                    decCompQty -= lstBatchPlans(intIndex).Quantity
+                                    decCompQty -= lstShortBatchPlans(intIndex).Quantity
                                     lstBatchPlans(intIndex).Quantity = 0
                                     bSuccess = clsBatchCardPlan.Delete_FML_BatchCardPlan(lstBatchPlans(intIndex), typConnection)
                                 End If
