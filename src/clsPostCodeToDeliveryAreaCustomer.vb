@@ -151,7 +151,11 @@ Public Class clsPostCodeToDeliveryAreaCustomer
             If bReturnValue = False Then Return False
 
             ' A null list returns before the delete step, so no stored rows are removed.
-            If typPostCodeToDeliveryArea.lstPostCodeToDeliveryAreaCustomer Is Nothing Then Return True
+            If typPostCodeToDeliveryArea.lstPostCodeToDeliveryAreaCustomer Is Nothing Then
+                If Not (bWithinTransaction) Then bReturnValue = typConnection.dbcConnector.CommitTransaction()
+                If Not (bWithinTransaction) AndAlso bReturnValue = False Then typConnection.dbcConnector.RollbackTransaction()
+                Return bReturnValue
+            End If
 
             'Do while there are PostCodeToDeliveryAreaCustomer exist OR until an error occurs
 
@@ -204,7 +208,7 @@ Public Class clsPostCodeToDeliveryAreaCustomer
             End If
             strSQLStatement &= " AND ID NOT IN (" & ListPostCodeToDeliveryAreaCustomer & ")"
 
-            bReturnValue = typConnection.dbcConnector.ExecTransaction(strSQLStatement)
+            If bReturnValue Then bReturnValue = typConnection.dbcConnector.ExecTransaction(strSQLStatement)
 
             ''  if the transaction was not past in 
             If Not (bWithinTransaction) Then
@@ -214,6 +218,7 @@ Public Class clsPostCodeToDeliveryAreaCustomer
 
             Return bReturnValue
         Catch exErr As Exception
+            If Not (bWithinTransaction) Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, exErr, MsgBoxStyle.Critical)
             Return False
         End Try
