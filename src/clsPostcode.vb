@@ -216,13 +216,14 @@ Public Class clsPostcode
                 sPercentSignAfter2 = "%"
             End If
             ' Set default based on supplied parameters
-            sSelectSQL = " WHERE " _
-                & "[" & sField1 & "] " & sPercentSignBefore1 _
-                & typConnection.dbcConnector.Str2SQL(sTest1.Trim & sPercentSignAfter1)
-            ' The Suburb condition above is always present. An empty sTest1 with a LIKE match
-            ' becomes the pattern % and matches every suburb, while an exact match only finds
-            ' an empty Suburb. Length is tested untrimmed here, so a blank-only sTest2 still
-            ' adds a condition, trimmed to a bare %.
+            sSelectSQL = " WHERE 1 = 1"
+            If sTest1.Length > 0 Then
+                sSelectSQL += " AND [" & sField1 & "] " & sPercentSignBefore1 _
+                    & typConnection.dbcConnector.Str2SQL(sTest1.Trim & sPercentSignAfter1)
+            End If
+            ' The Suburb condition above is added only for a non-empty sTest1, so an empty
+            ' sTest1 matches every suburb. Length is tested untrimmed here, so a blank-only
+            ' sTest2 still adds a condition, trimmed to a bare %.
             If sTest2.Length > 0 Then
                 sSelectSQL += " AND [" & sField2 & "] " & sPercentSignBefore2 _
                     & typConnection.dbcConnector.Str2SQL(sTest2.Trim & sPercentSignAfter2)
