@@ -192,7 +192,7 @@ Public Class clsPostcodeToDeliveryArea
                         ' Requires Active = 1. An inactive match therefore loads a blank record.
                         typPostCodeToDeliveryArea = GetPostCodeToDeliveryArea(" WHERE [ID] = " & lPostCodeToDeliveryAreaID & " AND Active = 1", typConnection)
                         ' The override replaces only PickupDeliveryAreaID.
-                        If lCusPickupDeliveryAreaID > 0 Then
+                        If lCusPickupDeliveryAreaID > 0 AndAlso typPostCodeToDeliveryArea.ID > 0 Then
                             typPostCodeToDeliveryArea.PickupDeliveryAreaID = lCusPickupDeliveryAreaID
                             typPostCodeToDeliveryArea._IsDebtorOverride = True
                         End If
