@@ -124,6 +124,7 @@ Public Class clsPreDeliveryConfirmation
             bReturnValue = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             For Each typLine As DBStructure.cls_TMS_PreDeliveryConfirmationLine In typTMS_PreDeliveryConfirmation.Lines
+                If Not bReturnValue Then Exit For
                 ' The parent key is set before the write so that newly added lines are linked to
                 ' this header.
                 typLine.PreDeliveryConfirmationID = typTMS_PreDeliveryConfirmation.ID
@@ -256,6 +257,7 @@ Public Class clsPreDeliveryConfirmation
     ''' </summary>
     Public Shared Function RemoveInvalidFromManifest(ByVal typConnection As clsConnectionVars, ByVal typTMS_PreDeliveryConfirmation As DBStructure.cls_TMS_PreDeliveryConfirmation) As Boolean
         Dim bReturnValue As Boolean = False
+        Dim bTransactionStarted As Boolean = False
 
         Try
             Dim sSQL As String = ""
@@ -336,6 +338,7 @@ Public Class clsPreDeliveryConfirmation
             sSQL_Update = ""
 
             bReturnValue = typConnection.dbcConnector.BeginTransaction
+            bTransactionStarted = True
 
             For Each typLine As DBStructure.cls_TMS_PreDeliveryConfirmationLine In typTMS_PreDeliveryConfirmation.Lines
                 If typLine._RemoveFromManifest Then
@@ -389,6 +392,7 @@ Public Class clsPreDeliveryConfirmation
                             Exit For
                         End If
                     Next
+                    If bReturnValue = False Then Exit For
 
                 End If
                 ' Dates are updated for every line with a real confirmed date, whether removed or
@@ -432,7 +436,7 @@ Public Class clsPreDeliveryConfirmation
             Next
 
             ' All date updates run as one batch at the end, inside the transaction.
-            If sSQL_Update <> "" Then
+            If bReturnValue AndAlso sSQL_Update <> "" Then
                 bReturnValue = typConnection.dbcConnector.ExecTransaction(sSQL_Update)
             End If
 
@@ -448,6 +452,8 @@ Public Class clsPreDeliveryConfirmation
 
 
         Catch err As Exception
+            If bTransactionStarted Then typConnection.dbcConnector.RollbackTransaction()
+            bReturnValue = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, err, MsgBoxStyle.Critical)
         End Try
         Return bReturnValue
@@ -516,6 +522,7 @@ Public Class clsPreDeliveryConfirmation
             typTMS_PreDeliveryConfirmation.ID = typConnection.dbcConnector.Identity
 
             For Each typLine As DBStructure.cls_TMS_PreDeliveryConfirmationLine In typTMS_PreDeliveryConfirmation.Lines
+                If Not bReturnValue Then Exit For
                 typLine.PreDeliveryConfirmationID = typTMS_PreDeliveryConfirmation.ID
                 bReturnValue = clsPreDeliveryConfirmationLine.InsertTMS_PreDeliveryConfirmationLine(typLine, typConnection, True)
                 If bReturnValue Then bReturnValue = UpdateInstructions(typLine, typConnection)
