@@ -52,7 +52,7 @@ Public Class cls_TMS_PreDeliveryConfirmation
     ''' </summary>
     Public Function IsWithinManifestDeliveryDates(dtThisDate As Date) As Boolean
         IsWithinManifestDeliveryDates = False
-        If dtThisDate.Date >= Me.ManifestStartDate And dtThisDate <= Me.ManifestFinishDate Then
+        If dtThisDate.Date >= Me.ManifestStartDate And dtThisDate.Date <= Me.ManifestFinishDate Then
             IsWithinManifestDeliveryDates = True
         End If
     End Function
