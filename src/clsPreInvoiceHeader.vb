@@ -593,13 +593,13 @@ Public Class clsPreInvoiceHeader
                 ' The tax rate is held as a percentage, so 15 becomes the factor 0.15. Tax is
                 ' taken on SubTotal plus TotalExtras and rounded to two decimals. The factor is
                 ' written into the statement text as a literal.
-                sSQL &= "   SET TotalTax = ROUND((SubTotal + TotalExtras) * " & dTaxRate / 100 & ", 2) "
+                sSQL &= "   SET TotalTax = ROUND((SubTotal + TotalExtras) * " & (dTaxRate / 100).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", 2) "
                 ' The tax expression is written out again instead of reading TotalTax, because in
                 ' an SQL UPDATE every right-hand column reads the row as it was before the
                 ' statement. Using TotalTax here would add the tax summed from the lines, not the
                 ' new tax. Example: SubTotal 100, TotalExtras 20 and rate 15 give TotalTax
                 ' ROUND(120 * 0.15, 2) = 18.00 and TotalAmount 100 + 20 + 18.00 = 138.00.
-                sSQL &= "     , TotalAmount = SubTotal + TotalExtras + ROUND((SubTotal + TotalExtras) * " & dTaxRate / 100 & ", 2)"
+                sSQL &= "     , TotalAmount = SubTotal + TotalExtras + ROUND((SubTotal + TotalExtras) * " & (dTaxRate / 100).ToString(System.Globalization.CultureInfo.InvariantCulture) & ", 2)"
                 sSQL &= " FROM FMS_PreInvoiceHeader "
                 sSQL &= " WHERE ID = " & lPreInvoiceID
             End If
