@@ -178,13 +178,13 @@ Public Class clsPreInvoiceSubline
                 GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & typConnection.dbcConnector.Str2SQL(.TextField3)
                 GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & typConnection.dbcConnector.Str2SQL(.TextField4)
                 GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & typConnection.dbcConnector.Str2SQL(.TextField5)
-                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField1
-                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField2
-                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField3
-                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField4
-                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField5
-                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField6
-                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField7
+                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField1.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField2.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField3.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField4.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField5.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField6.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .NumField7.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_FMS_PreInvoiceSublines &= ", " & .DocumentLineID
                 GetSQL_Insert_FMS_PreInvoiceSublines &= " ) "
             End With
@@ -217,15 +217,15 @@ Public Class clsPreInvoiceSubline
                 GetSQL_Update_FMS_PreInvoiceSublines &= " [TextField3] = " & typConnection.dbcConnector.Str2SQL(.TextField3) & ", "
                 GetSQL_Update_FMS_PreInvoiceSublines &= " [TextField4] = " & typConnection.dbcConnector.Str2SQL(.TextField4) & ", "
                 GetSQL_Update_FMS_PreInvoiceSublines &= " [TextField5] = " & typConnection.dbcConnector.Str2SQL(.TextField5) & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField1] = " & .NumField1 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField2] = " & .NumField2 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField3] = " & .NumField3 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField4] = " & .NumField4 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField5] = " & .NumField5 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField6] = " & .NumField6 & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField1] = " & .NumField1.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField2] = " & .NumField2.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField3] = " & .NumField3.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField4] = " & .NumField4.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField5] = " & .NumField5.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField6] = " & .NumField6.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                 ' The last SET item has no trailing comma. A column added after it must add the
                 ' comma here.
-                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField7] = " & .NumField7 & ",  "
+                GetSQL_Update_FMS_PreInvoiceSublines &= " [NumField7] = " & .NumField7.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",  "
                 GetSQL_Update_FMS_PreInvoiceSublines &= " [DocumentLineID] = " & .DocumentLineID & "  "
                 GetSQL_Update_FMS_PreInvoiceSublines &= " WHERE "
                 GetSQL_Update_FMS_PreInvoiceSublines &= " [ID] "
@@ -251,13 +251,13 @@ Public Class clsPreInvoiceSubline
                 GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " SET "
                 GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [PreInvoiceLineID] = " & .PreInvoiceLineID & ", "
                 GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [LineID] = " & .LineID & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField1] = " & .NumField1 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField2] = " & .NumField2 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField3] = " & .NumField3 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField4] = " & .NumField4 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField5] = " & .NumField5 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField6] = " & .NumField6 & ", "
-                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField7] = " & .NumField7 & ",  "
+                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField1] = " & .NumField1.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField2] = " & .NumField2.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField3] = " & .NumField3.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField4] = " & .NumField4.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField5] = " & .NumField5.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField6] = " & .NumField6.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [NumField7] = " & .NumField7.ToString(System.Globalization.CultureInfo.InvariantCulture) & ",  "
                 GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [DocumentLineID] = " & .DocumentLineID & "  "
                 GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " WHERE "
                 GetSQL_Update_FMS_PreInvoiceSublines_NonML &= " [ID] "
