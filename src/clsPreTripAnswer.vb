@@ -28,7 +28,11 @@ Public Class clsPreTripAnswer
                         typTMS_PreTripAnswer.VehicleTypeID = .Item("VehicleTypeID")
                         typTMS_PreTripAnswer.QuestionSetID = .Item("QuestionSetID")
                         If bGetImage = True Then
-                            If Not IsDBNull(drTMS_PreTripAnswer.Item("SignatureImage")) Then typTMS_PreTripAnswer.SignatureImage = clsImages.BytesToImage(drTMS_PreTripAnswer.Item("SignatureImage"), typConnection)
+                            If Not .Table.Columns.Contains("SignatureImage") Then
+                                typTMS_PreTripAnswer.SignatureImage = GetPreTripAnswerImage(typTMS_PreTripAnswer.ID, typConnection)
+                            ElseIf Not IsDBNull(drTMS_PreTripAnswer.Item("SignatureImage")) Then
+                                typTMS_PreTripAnswer.SignatureImage = clsImages.BytesToImage(drTMS_PreTripAnswer.Item("SignatureImage"), typConnection)
+                            End If
                         End If
 
                     End With
@@ -74,6 +78,13 @@ Public Class clsPreTripAnswer
                 End If
 
                 sSQL = GetSQL_Insert_TMS_PreTripAnswer(typWorkDiary.PreTripAnswers(i), typWorkDiary.TimeZoneID, typConnection)
+
+                If sSQL.StartsWith("EXEC LogCriticalError") Then
+                    ' The insert SQL could not be built; run the log statement and stop.
+                    typConnection.dbcConnector.ExecTransaction(sSQL)
+                    bOK = False
+                    Exit For
+                End If
 
                 If Not typWorkDiary.PreTripAnswers(i).SignatureImage Is Nothing Then
                     bOK = typConnection.dbcConnector.ExecTransaction(sSQL, hshSQL)
