@@ -452,9 +452,10 @@ Public Class clsPrintCashReceipt
             Next
 
 
-            ' At this point _stbCurrentPage holds the numbered last page, and the scan runs before
-            ' copy labels are substituted.
-            Call clsPrinting.GetPrintingImages(_stbCurrentPage.ToString, _hstImages, _typConnection)
+            ' The scan covers every numbered page, and runs before copy labels are substituted.
+            For iRow = 0 To _sPages.Length - 1
+                Call clsPrinting.GetPrintingImages(_sPages(iRow), _hstImages, _typConnection)
+            Next
             MakeMultipleCopies()
             'Present the print preview
             Dim preview As New PrintPreview(False) 'Testing True childscreen too buggy
@@ -1141,7 +1142,7 @@ Public Class clsPrintCashReceipt
                     stbReportXML.Append(sRow)
 
                     clsCommonFunctions.SetXMLPosition(stbReportXML, "LineYPlus", iStartPageHeight, _typConnection)
-                    stbReportXML.Replace("%LineY1%", iRowHt)
+                    stbReportXML.Replace("%LineY1%", iStartPageHeight)
 
                     With line
                         stbReportXML.Replace("%TaxCode%", System.Web.HttpUtility.HtmlEncode(._TaxCode))
