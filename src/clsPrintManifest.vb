@@ -199,7 +199,7 @@ Public Class clsPrintManifest
             Return _bShowPrintPickSlip
         End Get
         Set(value As Boolean)
-            _bPrintClientInvoice = value
+            _bShowPrintPickSlip = value
         End Set
     End Property
     Private Shared _bShowPrintPickSlip As Boolean = False
@@ -645,7 +645,7 @@ Public Class clsPrintManifest
 
                 ' see if we have enough room on this page for this line
                 ' if not - exit
-                If dAvailable < dSectionHeight + dHeight Then
+                If dAvailable < dHeight Then
                     ' Exit For leaves _iLineCounter on this row, so it is the first row of the
                     ' next page.
                     _bMoreToCome = True
@@ -1145,7 +1145,7 @@ Public Class clsPrintManifest
                     clsTotalsData.dGrandTotalWeight += CDbl(gcmlFunction.GetValue(.Item("Weight").ToString, -1))
                     clsTotalsData.dGrandTotalCubic += CDbl(gcmlFunction.GetValue(.Item("Cubic").ToString, -1))
                     clsTotalsData.dGrandTotalItems += CDbl(gcmlFunction.GetValue(.Item("Items").ToString, -1))
-                    clsTotalsData.dGrandTotalConsignmentCost = gcmlFunction.GetValue(.Item("TotalAmount").ToString, -1)
+                    clsTotalsData.dGrandTotalConsignmentCost += gcmlFunction.GetValue(.Item("TotalAmount").ToString, -1)
                 End With
 
             Next lRowCount
@@ -1273,7 +1273,7 @@ Public Class clsPrintManifest
             stbReport.Replace("%SealNumber%", HttpUtility.HtmlEncode(_dtvView.Item(_iLineCounter).Item("SealNumber").ToString))
             stbReport.Replace("%LoadedBy%", HttpUtility.HtmlEncode(_dtvView.Item(_iLineCounter).Item("LoadedBy").ToString))
 
-            stbReport.Replace("%SubcontractorCost%", HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(CDbl(_dtvView.Item(_iLineCounter).Item("SubcontractorCost")), "Currency").ToString))
+            stbReport.Replace("%SubcontractorCost%", HttpUtility.HtmlEncode(typConnection.mlpProcessor.FormatNumber(CDbl(gcmlFunction.GetValue(_dtvView.Item(_iLineCounter).Item("SubcontractorCost").ToString, -1)), "Currency").ToString))
 
             stbReport.Replace("%Note%", HttpUtility.HtmlEncode(_dtvView.Item(_iLineCounter).Item("Note").ToString))
 
@@ -1587,6 +1587,7 @@ Public Class clsPrintManifest
 
                 dWorkingHeight += dLineHeight
             Next
+            dSectionHeight = Math.Max(dSectionHeight, dWorkingHeight - _dCurrPageHeight)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, vbCritical)
@@ -1643,6 +1644,7 @@ Public Class clsPrintManifest
 
                 dWorkingHeight += dLineHeight
             Next
+            dSectionHeight = Math.Max(dSectionHeight, dWorkingHeight - _dCurrPageHeight)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, vbCritical)
@@ -1725,6 +1727,7 @@ Public Class clsPrintManifest
 
                 dWorkingHeight += dLineHeight
             Next
+            dSectionHeight = Math.Max(dSectionHeight, dWorkingHeight - _dCurrPageHeight)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, vbCritical)
@@ -1782,11 +1785,6 @@ Public Class clsPrintManifest
             ' Resumes at the row after the last one placed. Exit For below leaves the cursor on
             ' the row that did not fit.
             For _iLineCounter = _iLineCounter To _dtvView.Count - 1
-                If dAvailable < dHeight Then
-                    _bMoreToCome = True
-                    Exit For
-                End If
-
                 'Get the required height for this row based on the estimated height returned for
                 'each floating text field (the consignment FreightDesc)
 
@@ -1796,6 +1794,11 @@ Public Class clsPrintManifest
                     ' Otherwise every row uses the template height.
                     dConsignRef1Height = clsCommonFunctions.GetWrappedTextHeight(_dtvView.Item(_iLineCounter).Item("FreightDesc").ToString, dWordWrapWidth2, typConnection, dMinHeight, "Verdana", 9, FontStyle.Regular)
                     dHeight = Math.Max(dMinHeight, dConsignRef1Height)
+                End If
+
+                If dAvailable < dHeight AndAlso dSectionHeight > 0 Then
+                    _bMoreToCome = True
+                    Exit For
                 End If
 
                 stbReport.Append(sXML)
@@ -1860,9 +1863,8 @@ Public Class clsPrintManifest
                         stbReport.Replace("%TotalAmount%", HttpUtility.HtmlEncode(""))
                     End If
                     Try
-                        ' A value that cannot be read leaves dTemp and _dSubcontractorCost as they
-                        ' were after the previous row.
-                        dTemp = gcmlFunction.GetValue(CStr(.Item("SubcontractorCost")), -1)
+                        ' A null cost reads as 0, so no row keeps the previous row's cost.
+                        dTemp = gcmlFunction.GetValue(.Item("SubcontractorCost").ToString, -1)
 
                         _dSubcontractorCost = dTemp
                     Catch ex As Exception
@@ -1885,7 +1887,7 @@ Public Class clsPrintManifest
                     clsTotalData.dPageTotalWeight += CDbl(gcmlFunction.GetValue(.Item("Weight").ToString, -1))
                     clsTotalData.dPageTotalCubic += CDbl(gcmlFunction.GetValue(.Item("Cubic").ToString, -1))
                     clsTotalData.dPageTotalItems += CDbl(gcmlFunction.GetValue(.Item("Items").ToString, -1))
-                    clsTotalData.lPageTotalConsignments = _dtvView.Count
+                    clsTotalData.lPageTotalConsignments += 1
 
                     If Not IsDBNull(.Item("DGFlag")) Then
                         stbReport.Replace("%DGFlag%", HttpUtility.HtmlEncode(.Item("DGFlag").ToString))
@@ -1921,7 +1923,7 @@ Public Class clsPrintManifest
                     dAvailable -= dHeight
 
                     ' Insert the item lines for this consignment line just before we exit the consignment line loop
-                    If _dtvView.Table.Columns.Contains("CNItemLineID") AndAlso .Item("CNItemLineID") > 0 Then
+                    If _dtvView.Table.Columns.Contains("CNItemLineID") AndAlso Val(.Item("CNItemLineID").ToString) > 0 Then
                         ' dTotalAmount here receives the ItemLine section height, not an amount.
                         ' It moves the cursor past the item list and is cleared for the next row.
                         stbReport.Append(GetItemLine(dWorkingHeight, dTotalAmount, typConnection))
@@ -2233,12 +2235,15 @@ Public Class clsPrintManifest
                             ' Print the Consignment consignment using ICSForms
                             pstSettings.PrinterName = sPrinterConsignment
 
-                            ' Invoices for the consignment are sent to the consignment printer,
-                            ' because the settings are not renamed between the two calls.
+                            ' Invoices for the consignment are sent to the invoice printer when
+                            ' one was chosen, otherwise to the consignment printer.
                             clsConsignment.PrintConsignment(lConsignmentID, Nothing, pstSettings, typConnection)
 
                             If bPrintClientInvoice Then
                                 ' Print client invoice consignment
+                                If sPrinterClientInvoice <> "" Then
+                                    pstSettings.PrinterName = sPrinterClientInvoice
+                                End If
                                 bSuccess = clsTMS_ThirdPartyInvoice.PrintInvoice(lConsignmentID, strInvoiceDirectory, pstSettings, typConnection)
                             End If
                             If bShowPrintStorageCategories Then
