@@ -28,9 +28,9 @@ Public Class clsPrintManifestBulkSlip
             sSQL += " INNER JOIN CustomerOrder ON CustomerOrderLine.ID IS NOT NULL AND CustomerOrder.ID = CustomerOrderLine.CustomerOrderID"
             sSQL += " WHERE TMS_ManifestLine.ManifestID = " & lManifestID
             ' Second branch takes lines with no customer order line and uses the consignment's
-            ' order instead. UNION ALL keeps duplicates, so an order reached by both branches
-            ' appears twice.
-            sSQL += " UNION ALL "
+            ' order instead. UNION drops duplicates, so an order reached by both branches
+            ' appears once.
+            sSQL += " UNION "
             sSQL += "SELECT DISTINCT CustomerOrder.ID AS CustomerOrderID, CustomerOrder.OperationalStatusID, CustomerOrder.DeliveryRunID, CustomerOrder.BulkPickSlipID "
             sSQL += ", CustomerOrder.WarehouseID "
             sSQL += ", TMS_ManifestLine.ManifestID"
