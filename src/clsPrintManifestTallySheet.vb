@@ -221,7 +221,9 @@ Public Class clsPrintManifestTallySheet
 				_sPages(iCounter) = _stbCurrentPage.ToString
 			Next
 
-			clsPrinting.GetPrintingImages(_sPages(_sPages.Length - 1), _hstImages, typConnection)
+			For iCounter = 0 To _sPages.Length - 1
+				clsPrinting.GetPrintingImages(_sPages(iCounter), _hstImages, typConnection)
+			Next
 
 			Dim ppvPreView As New PrintPreview(False)
 			If typConnection.chlHandler.SecurityObject.IsSuperUser = True Then
@@ -381,9 +383,12 @@ Public Class clsPrintManifestTallySheet
 			sDetailLine = GetReportXML("AccountCustomerLine", dDetailLineHeight, typConnection)
 			sHeader = GetReportXML("AccountCustomerHeader", dHeaderHeight, typConnection)
 
-			' When the header does not fit, the section returns empty without setting
-			' _bMoreToCome. The next section on the same page is still tried with the same room.
-			If dAvail < dHeaderHeight Then Return stbBuff.ToString
+			' When the header does not fit, the section returns empty and sets _bMoreToCome, so
+			' it is tried again on the next page.
+			If dAvail < dHeaderHeight Then
+				_bMoreToCome = True
+				Return stbBuff.ToString
+			End If
 			' Both the account and the COD sections share one view and switch its RowFilter on
 			' every call. Each consign counter is only meaningful while its own filter is applied.
 			_dtvConsignments.RowFilter = "IsCODCust = 0"
@@ -486,7 +491,10 @@ Public Class clsPrintManifestTallySheet
 			sDetailLine = GetReportXML("CODCustomerLine", dDetailLineHeight, typConnection)
 			sHeader = GetReportXML("CODCustomerHeader", dHeaderHeight, typConnection)
 
-			If dAvail < dHeaderHeight Then Return stbBuff.ToString
+			If dAvail < dHeaderHeight Then
+				_bMoreToCome = True
+				Return stbBuff.ToString
+			End If
 			_dtvConsignments.RowFilter = "IsCODCust = 1"
 			' With no COD rows, the section is flagged as done so later pages skip it.
 			If _dtvConsignments.Count = 0 Then
@@ -566,7 +574,7 @@ Public Class clsPrintManifestTallySheet
 		Return stbBuff.ToString
 	End Function
 
-	Private Function GetReportXML(sReportName As String, ByRef dSectionHeight As Double, typConnection As clsConnectionVars, Optional dPageHeight As Double = 0) As String
+	Private Function GetReportXML(sReportName As String, ByRef dSectionHeight As Double, typConnection As clsConnectionVars, Optional ByRef dPageHeight As Double = 0) As String
 		Dim sReturn As String = ""
 		Try
 			' If no formats were loaded, the lookup throws and is reported, and an empty string is
@@ -577,7 +585,7 @@ Public Class clsPrintManifestTallySheet
 				sReturn = typFormat.TextField4
 				' When the format is missing, the caller's height is left untouched.
 				dSectionHeight = typFormat.NumField1
-				' dPageHeight is passed ByVal, so this assignment stays inside this function.
+				' dPageHeight is passed ByRef, so this assignment reaches the caller.
 				dPageHeight = typFormat.NumField2
 			End If
 		Catch ex As Exception
