@@ -700,7 +700,8 @@ Public Class clsPrintPurchaseCreditPickSlip
 			Dim iCurrentY2 As Double
 			Dim iTextLen As Integer
 			Dim sSizeF As SizeF = New SizeF()
-			Dim BrickGraphics As BrickGraphics = New PrintingSystem().Graph
+			Dim psGraphics As New PrintingSystem()
+			Dim BrickGraphics As BrickGraphics = psGraphics.Graph
 			BrickGraphics.PageUnit = GraphicsUnit.Millimeter
 			Dim Print_Font As Font = New Font("Arial", 10, FontStyle.Regular)
 			Dim hres As Double = 72.0
@@ -736,12 +737,10 @@ Public Class clsPrintPurchaseCreditPickSlip
 					End If
 
 
-					stbSection.Append(sLineSection)
-
 					With ._dtvLines(._iLineCounter)
-						' Only lines with a positive despatched quantity are measured and filled
-						' in.
-						If .Item("QtyDespatched") > 0 Then
+						' Only lines with a positive despatched quantity, or every line when zero
+						' lines are to be printed, are measured and filled in.
+						If .Item("QtyDespatched") > 0 Or _bPrintZeroLines Then
 
 							'need to convert back to mm
 							iHeight = 0
@@ -781,6 +780,8 @@ Public Class clsPrintPurchaseCreditPickSlip
 							' An empty description never enters the loop, so it gets one row.
 							If iHeight = 0 Then iHeight = iProductNameHeight
 
+							stbSection.Append(sLineSection)
+
 							stbSection.Replace("%LineHeight%", CStr(iHeight))
 
 							' The line is being resumed from the previous page, so its quantities
@@ -804,9 +805,9 @@ Public Class clsPrintPurchaseCreditPickSlip
 							stbSection.Replace("%ProductShortDescription%", HtmlEncode(.Item("ProductShortDesc").ToString))
 							stbSection.Replace("%UnitOfMeasure%", HtmlEncode(.Item("ProductUOMCode").ToString))
 
-							iCurrentY = iCurrentY + iProductNameHeight
-							iAvailable = iAvailable - iProductNameHeight
-							iSectionHeight = iSectionHeight + iProductNameHeight
+							iCurrentY = iCurrentY + CInt(iHeight)
+							iAvailable = iAvailable - CInt(iHeight)
+							iSectionHeight = iSectionHeight + CInt(iHeight)
 
 							'now we display the batch information for this line
 							Me._dtvBatches.RowFilter = "PurchaseCreditLineID = " & .Item("ID")
@@ -922,6 +923,9 @@ Public Class clsPrintPurchaseCreditPickSlip
 			End With
 
 			sSectionString = stbSection.ToString
+
+			Print_Font.Dispose()
+			psGraphics.Dispose()
 
 		Catch E As Exception
 
@@ -1227,13 +1231,14 @@ Public Class clsPrintPurchaseCreditPickSlip
 				iPos = Len(sStr)
 			End If
 
-			' A break too far away cuts at the last space within iMaxLength characters, and
-			' iIncPos is 0 because no break is skipped.
+			' A break too far away cuts at the last space within iMaxLength characters, or at
+			' iMaxLength when there is none, and iIncPos is 0 because no break is skipped.
 			If iPos > iMaxLength Then
 
 				iPos = iMaxLength
 				iIncPos = 0
 				iPos = InStrRev(Left(sStr, iMaxLength), " ")
+				If iPos = 0 Then iPos = iMaxLength
 
 			Else
 				iIncPos = 1
