@@ -366,7 +366,7 @@ Public Class clsPrintPurchaseOrderReceipt
 					iLineY += iBatchHeight
 					iSectionHeight += iBatchHeight
 					iAvailable -= iBatchHeight
-					iBatchHeight = 0
+					GetReportXML("BatchLine", typConnection, iBatchHeight)
 
 				End With
 
@@ -499,6 +499,10 @@ Public Class clsPrintPurchaseOrderReceipt
 				iSectionHeight += iBatchHeight
 				iHeight += iBatchHeight
 				iAvailable -= iBatchHeight
+				If bContinued Then
+					sBatchSnippet = GetReportXML("BatchLine", typConnection, iBatchHeight)
+					bContinued = False
+				End If
 
 
 				stbBatches.Append(GetQAQuestions(iHeight, iQuestionHeight, iAvailable, typConnection))
@@ -594,8 +598,6 @@ Public Class clsPrintPurchaseOrderReceipt
 					Exit For
 				End If
 
-				stbLines.Append(sSnippet)
-
 				iCurrentMarker = 0
 
 				iExcess = 0
@@ -621,6 +623,7 @@ Public Class clsPrintPurchaseOrderReceipt
 				' give a %LineHeight% of 15.
 				If iCurrentMarker = 0 Then iCurrentMarker = iNumLines
 
+				stbLines.Append(sSnippet)
 				stbLines.Replace("%LineY1%", iHeight)
 				stbLines.Replace("%LineY2%", iHeight + 4)
 				stbLines.Replace("%LineHeight%", iCurrentMarker)
