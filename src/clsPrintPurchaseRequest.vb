@@ -492,11 +492,14 @@ Public Class clsPrintPurchaseRequest
         Dim typSizeFLine As New SizeF
         Dim decHeight As Decimal
         Dim iNoteLength As Integer
-        Dim fntFont As Font
+        Dim fntFont As Font = Nothing
         Dim bgrBrick As DevExpress.XtraPrinting.BrickGraphics
+        Dim psPrinting As DevExpress.XtraPrinting.PrintingSystem = Nothing
+        Dim iLineStart As Integer
 
         Try
-            bgrBrick = New DevExpress.XtraPrinting.PrintingSystem().Graph
+            psPrinting = New DevExpress.XtraPrinting.PrintingSystem()
+            bgrBrick = psPrinting.Graph
             bgrBrick.PageUnit = GraphicsUnit.Millimeter
             fntFont = New Font("Arial", 10, FontStyle.Regular)
 
@@ -519,6 +522,7 @@ Public Class clsPrintPurchaseRequest
                     Exit For
                 End If
 
+                iLineStart = stbDocLines.Length
                 stbDocLines.Append(sLineDetails)
                 With _dtvLines.Item(_iLineCounter)
                     ' A line carried over from the previous page shows the continued translation
@@ -580,6 +584,7 @@ Public Class clsPrintPurchaseRequest
                             ' line, the whole line moves to the next page.
                             If iAvailable - decHeight < iLineTotalHeight Then
                                 _bMoreToCome = True
+                                stbDocLines.Length = iLineStart
                                 Exit For
                             End If
                         End If
@@ -645,6 +650,9 @@ Public Class clsPrintPurchaseRequest
             sTxt = stbDocLines.ToString
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+        Finally
+            If fntFont IsNot Nothing Then fntFont.Dispose()
+            If psPrinting IsNot Nothing Then psPrinting.Dispose()
         End Try
         Return sTxt
     End Function
@@ -782,7 +790,8 @@ Public Class clsPrintPurchaseRequest
     End Function
     ''' <summary>
     ''' Returns where the next row ends: at the first sStrChar when it lies within iMaxLength
-    ''' (iIncPos 1), otherwise at the last space in the first iMaxLength characters (iIncPos 0).
+    ''' (iIncPos 1), otherwise at the last space in the first iMaxLength characters, or at
+    ''' iMaxLength when there is none (iIncPos 0).
     ''' E.g. "Deliver to dock" followed by a newline returns 16 and the caller advances 17.
     ''' </summary>
     Private Function GetEndLine(sStr As String, sStrChar As String, iMaxLength As Integer, ByRef iIncPos As Integer, typConnection As clsConnectionVars) As Integer
@@ -795,6 +804,7 @@ Public Class clsPrintPurchaseRequest
                 iStrPos = iMaxLength
                 iIncPos = 0
                 iStrPos = InStrRev(Left(sStr, iMaxLength), " ")
+                If iStrPos = 0 Then iStrPos = iMaxLength
             Else
                 iIncPos = 1
             End If
