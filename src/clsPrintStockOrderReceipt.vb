@@ -420,7 +420,7 @@ Public Class clsPrintStockOrderReceipt
                         iSectionHeight += iBatchLineHeight
                         iAvailable -= iBatchLineHeight
 
-                        iBatchLineHeight = 0
+                        GetReportXML("BatchLine", iBatchLineHeight)
                         'Exit the loop if lines do not fit on a page
                         If _bMoreToCome Then
                             _bLineContinued = True  'So we know when we print the next page that we need the "cont - (continued)" message
