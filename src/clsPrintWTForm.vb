@@ -101,7 +101,7 @@ Public Class clsPrintWTForm
             ' A non-empty TextField1 selects a format-specific template set. For example, "L"
             ' makes the header key "DOCUMENT_HEADER_L". The same suffix is applied to header,
             ' lines and footer.
-            If _typWTaxFormat.TextField1 <> "" Then _sFormatSuffix = "_" & _typWTaxFormat.TextField1
+            If _typWTaxFormat.TextField1 <> "" Then _sFormatSuffix = "_" & _typWTaxFormat.TextField1 Else _sFormatSuffix = ""
 
             _typWTForm = typWTForm
             With _typWTForm
@@ -182,13 +182,15 @@ Public Class clsPrintWTForm
 
                 ' When FlagField1 is 1, two copy names share one page, so the page count
                 ' rounds up. For example, 5 names give Int(6 / 2) = 3 pages. On the last page
-                ' of an odd count, %CopyType2% gets no replacement.
+                ' of an odd count, %CopyType2% is cleared.
                 For i As Integer = 0 To Int((dstCopies.Tables(0).Rows.Count + 1) / 2) - 1
                     ReDim Preserve _sPages(i)
                     stbPage = New StringBuilder(_stbCurrentPage.ToString)
                     stbPage.Replace("%CopyType1%", dstCopies.Tables(0).Rows((i * 2)).Item("Description").ToString)
                     If dstCopies.Tables(0).Rows.Count > (i * 2) + 1 Then
                         stbPage.Replace("%CopyType2%", dstCopies.Tables(0).Rows((i * 2) + 1).Item("Description").ToString)
+                    Else
+                        stbPage.Replace("%CopyType2%", "")
                     End If
                     _sPages(i) = stbPage.ToString
                 Next
@@ -502,6 +504,7 @@ Public Class clsPrintWTForm
             ' which of them fall before the row limit, does not follow the order of WTLines.
             If Not IsNothing(htTaxes) Then
                 For Each sKey In htTaxes.Keys
+                    If iNoRows > 5 AndAlso sKey.StartsWith("O") Then Continue For
                     ' Replace runs over the whole builder, but earlier rows already had their
                     ' tokens replaced, so only the newly appended row changes.
                     stbReturn.Append(sPrintLine)
@@ -517,10 +520,8 @@ Public Class clsPrintWTForm
                             stbReturn.Replace("%LineY1%", iLinePosition)
                             iLinePosition = iLinePosition + iCurrRowHeight
                             iNoRows = iNoRows + 1
-                            ' The check follows the increment, so the loop stops after the
-                            ' sixth stacked row. Exit For also skips any typed lines not yet
-                            ' enumerated.
-                            If iNoRows > 5 Then Exit For
+                            ' After the sixth stacked row, further stacked rows are skipped at
+                            ' the top of the loop, while typed lines still print.
                         Else
                             stbReturn.Replace("%TaxDesc%", HttpUtility.HtmlEncode(""))
                             ' Typed lines go to their type's fixed row position instead of
