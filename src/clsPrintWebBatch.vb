@@ -63,6 +63,7 @@ Public Class clsPrintWebBatch
             If Print_Preview.PrintPreview.SuppressErrors And Print_Preview.PrintPreview.ErrorException IsNot Nothing Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, Print_Preview.PrintPreview.ErrorException, MsgBoxStyle.Critical)
                 Print_Preview.PrintPreview.ErrorException = Nothing
+                Return False
             End If
 
             Return True
@@ -88,8 +89,11 @@ Public Class clsPrintWebBatch
                 ' builds the PDF from the classic report data.
                 If typICSForm.ReportFormat = enumICSFormsReportFormat.DataWizard Then
                     'The report is set up as new (Data Wizard) style report
-                    typICSForm.Print()
-                    typICSForm.Dispose()
+                    Try
+                        typICSForm.Print()
+                    Finally
+                        typICSForm.Dispose()
+                    End Try
                     Return True
                 Else
                     'The report is set up as classical (Within DataBuilder) style report
