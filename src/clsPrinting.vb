@@ -256,6 +256,7 @@ Public Class clsPrinting
                 sName = sName.ToUpper
                 If IsNothing(hstImages(sName)) Then hstImages(sName) = GetImage(sName, typConnection)
             Next
+            GetPrintingImages = True
 
         Catch exp As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, exp, MsgBoxStyle.Critical)
@@ -281,6 +282,8 @@ Public Class clsPrinting
 
             If typConnection.chlHandler.SecurityObject.IsSuperUser Then
                 _prnPreview.EditingMode = True
+            Else
+                _prnPreview.EditingMode = False
             End If
 
             xmlDoc.LoadXml(sReportXML)
@@ -328,6 +331,7 @@ Public Class clsPrinting
             If sReportXML = "" Then Exit Sub
 
             sReportXML = Replace(sReportXML, "%UserName%", typConnection.chlHandler.UserName, 1, -1, CompareMethod.Text)
+            sReportXML = Replace(sReportXML, "%PrintedOn%", typConnection.mlpProcessor.FormatDate(Now, "DATE_AndTime"), 1, -1, CompareMethod.Text)
 
             _prnPreview.PrintToPrinter(sReportXML, dtsReport, hstImages, pstSettings)
             dtsReport.Dispose()
@@ -381,6 +385,7 @@ Public Class clsPrinting
             If typConnection.chlHandler.SuppressMessages Then Print_Preview.PrintPreview.SuppressErrors = True
 
             _prnPreview.PrintToPDF(sReportXML, dtsReport, Nothing, hstImages, sFilePathAndName, Nothing, Nothing)
+            Dim blnExported As Boolean = Print_Preview.PrintPreview.ErrorException Is Nothing
             'handle any errors now 
             If Print_Preview.PrintPreview.ErrorException IsNot Nothing Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, Print_Preview.PrintPreview.ErrorException, MsgBoxStyle.Critical)
@@ -390,7 +395,7 @@ Public Class clsPrinting
             hstImages.Clear()
             dtsReport.Dispose()
 
-            PrintToPDF = True
+            PrintToPDF = blnExported
 
         Catch exp As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, exp, MsgBoxStyle.Critical)
@@ -405,13 +410,14 @@ Public Class clsPrinting
             Print_Preview.PrintPreview.SuppressErrors = typConnection.chlHandler.SuppressMessages
 
             _prnPreview.ExportTo(typPrintInfo, sFilePathAndName, Nothing)
+            Dim blnExported As Boolean = Print_Preview.PrintPreview.ErrorException Is Nothing
             'handle any errors now 
             If Print_Preview.PrintPreview.ErrorException IsNot Nothing Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, Print_Preview.PrintPreview.ErrorException, MsgBoxStyle.Critical)
                 Print_Preview.PrintPreview.ErrorException = Nothing
             End If
 
-            PrintToPDF = True
+            PrintToPDF = blnExported
 
         Catch exp As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, exp, MsgBoxStyle.Critical)
