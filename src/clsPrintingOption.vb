@@ -414,11 +414,11 @@ Public Class clsPrintingOption
 
 
                 With typAssignedPrintingOption.ExportOptions
-                    ' GetValidFilename runs here before <<CUSTOMERNO>> is substituted on the next
-                    ' line, so the customer code is inserted without passing through it. The other
-                    ' document types substitute first and then clean the name.
-                    .Filename = clsCommonFunctions.GetValidFilename(ReplaceInternalVariable(typEmailTemplate_Debtor.Filename, "<<INVOICENO>>", typInvoice.InvoiceNo, typConnection), typConnection)
+                    ' GetValidFilename runs after <<CUSTOMERNO>> is substituted, so the customer
+                    ' code passes through it, as in the other document types.
+                    .Filename = ReplaceInternalVariable(typEmailTemplate_Debtor.Filename, "<<INVOICENO>>", typInvoice.InvoiceNo, typConnection)
                     .Filename = Replace(.Filename, "<<CUSTOMERNO>>", typInvoice.CustCode)
+                    .Filename = clsCommonFunctions.GetValidFilename(.Filename, typConnection)
                     ' The export folder comes from the TMP environment variable, not the
                     ' template's DefaultPath. If TMP is not set, GetEnvironmentVariable returns
                     ' Nothing.
@@ -900,20 +900,22 @@ Public Class clsPrintingOption
             Dim typCustomer As New cls_Email
             Dim sDocumentNo As String = ""
 
-            ' sDocumentNo is only filled while loading the order here. A caller that passes
-            ' typSalesOrder in skips this block, so <<DOCUMENTNO>> is replaced with an empty
-            ' string in the subject and the file name.
+            ' sDocumentNo is filled from the order whether it is loaded here or passed in by
+            ' the caller.
             If typSalesOrder Is Nothing Then
                 If bIsQuote Then
                     typSalesOrder = clsSalesOrder_Quote.GetSalesOrder(lSalesOrderID, typConnection, True)
-                    sDocumentNo = typSalesOrder.OrderNo
                 Else
                     typSalesOrder = clsSalesOrder.GetSalesOrder(lSalesOrderID, typConnection, False)
-                    ' A sales order's document number joins the order and back-order numbers. For
-                    ' example, OrderNo "SO100" with BackOrderNo "2" gives "SO100-2". A quote uses
-                    ' OrderNo alone.
-                    sDocumentNo = typSalesOrder.OrderNo & "-" & typSalesOrder.BackOrderNo
                 End If
+            End If
+            If bIsQuote Then
+                sDocumentNo = typSalesOrder.OrderNo
+            Else
+                ' A sales order's document number joins the order and back-order numbers. For
+                ' example, OrderNo "SO100" with BackOrderNo "2" gives "SO100-2". A quote uses
+                ' OrderNo alone.
+                sDocumentNo = typSalesOrder.OrderNo & "-" & typSalesOrder.BackOrderNo
             End If
             Dim typEmailDocumentTemplate As New cls_EmailDocumentTemplate
 
