@@ -947,7 +947,7 @@ Public Class clsProcedure
                             sSQLCmd = sSQLCmd & " [Code] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
                         End If
                     Case eSearchField.Description
-                        sSQLCmd = sSQLCmd & " [ID] = 0 "
+                        sSQLCmd = sSQLCmd & " [FML_Procedure].[ID] = 0 "
                 End Select
 
                 ' Issue numbers repeat across formulas, so without a FormulaID in sSearch1 an
