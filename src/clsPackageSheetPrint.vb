@@ -140,7 +140,7 @@ Public Class clsPackageSheetPrint
                 _dteLastUpdated = CDate(dv.Item(0).Item("LastUpdated"))
                 ' Records the language the cache was built for, so instances using the same
                 ' language reuse it.
-                _lLastLanguageID = sysInfo.CurrentLanguageID
+                _lLastLanguageID = typConnection.chlHandler.Language.CurrentLanguageID
 
             End If
 
