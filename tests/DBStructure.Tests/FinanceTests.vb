@@ -140,6 +140,28 @@ Public Class FinanceTests
     End Sub
 
     <Fact>
+    Public Sub JournalWithCentsIsSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
+        AddPeriod(typConnection, "202603", #3/1/2026#, #3/31/2026#, lOpenID)
+        Dim lPeriodID As Long = typConnection.dbcConnector.Identity()
+        Dim typJournal As New cls_FMS_JournalHeader With {.JournalDescription = "Accrual", .Amount = 12.5, .GL_PeriodID = lPeriodID, .JournalDate = #3/15/2026#, .Active = DBConnector.YesNoType.Yes}
+        typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.JournalLineNo = 1, .GL_AccountID = 11, .Amount = 12.5D, .Description = "Expense"},
+                                    New cls_FMS_JournalDetail With {.JournalLineNo = 2, .GL_AccountID = 22, .Amount = -12.5D, .Description = "Accrued"}}
+        Dim cltCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsJournalFunction.SaveJournal(typJournal, Nothing, False, ICS_Enums.enumFormOpeningMode.New_Mode, #3/15/2026#, 0, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltCulture
+        End Try
+
+        Assert.Equal(12.5, clsJournalHeader.GetFMS_JournalHeader(typJournal.ID, typConnection).Amount)
+        Assert.Equal({12.5D, -12.5D}, typConnection.dbcConnector.GetDataTable("SELECT [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typJournal.ID & " ORDER BY [JournalLineNo]").Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub InactiveBASDefaultGivesNoDefaultTax()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
