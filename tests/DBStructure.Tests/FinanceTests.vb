@@ -162,6 +162,30 @@ Public Class FinanceTests
     End Sub
 
     <Fact>
+    Public Sub JournalToReverseIsSavedOnlyWithAPeriodToReverseItIn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
+        AddPeriod(typConnection, "202603", #3/1/2026#, #3/31/2026#, lOpenID)
+        Dim lPeriodID As Long = typConnection.dbcConnector.Identity()
+        Dim lReverseTypeID As Long = clsParamVar.GetID(typConnection, "JOURNAL_TYPE", eJournalType.ReverseJournal, ManageParameters.ReturnTypes.NumField1)
+        Dim typJournal As New cls_FMS_JournalHeader With {.JournalDescription = "Accrual", .Amount = 250, .GL_PeriodID = lPeriodID, .JournalDate = #3/15/2026#, .Active = DBConnector.YesNoType.Yes}
+        typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.JournalLineNo = 1, .GL_AccountID = 11, .Amount = 250, .Description = "Expense"},
+                                    New cls_FMS_JournalDetail With {.JournalLineNo = 2, .GL_AccountID = 22, .Amount = -250, .Description = "Accrued"}}
+        Dim typReverse As cls_FMS_JournalHeader = Nothing
+
+        ' No period follows March: neither the journal nor its reversal is saved.
+        Assert.False(clsJournalFunction.SaveJournal(typJournal, typReverse, True, ICS_Enums.enumFormOpeningMode.New_Mode, #3/15/2026#, lReverseTypeID, typConnection))
+        Assert.Empty(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_JournalHeader]").Rows)
+        ' With April open, the reversal takes the lines back out on its first day.
+        AddPeriod(typConnection, "202604", #4/1/2026#, #4/30/2026#, lOpenID)
+        Dim lAprilID As Long = typConnection.dbcConnector.Identity()
+        Assert.True(clsJournalFunction.SaveJournal(typJournal, typReverse, True, ICS_Enums.enumFormOpeningMode.New_Mode, #3/15/2026#, lReverseTypeID, typConnection))
+        Dim typRead As cls_FMS_JournalHeader = clsJournalHeader.GetFMS_JournalHeader(typReverse.ID, typConnection)
+        Assert.Equal((lAprilID, #4/1/2026#, typJournal.ID), (typRead.GL_PeriodID, typRead.JournalDate, typRead.ReverseJournalReferenceID))
+        Assert.Equal({-250D, 250D}, typConnection.dbcConnector.GetDataTable("SELECT [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & typReverse.ID & " ORDER BY [JournalLineNo]").Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub InactiveBASDefaultGivesNoDefaultTax()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
