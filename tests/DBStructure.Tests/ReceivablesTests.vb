@@ -317,6 +317,32 @@ Public Class ReceivablesTests
     End Sub
 
     <Fact>
+    Public Sub ReversedSalesOrderInvoiceTakesItsSalesAndExtrasBackOutOfTheDebtorsSales()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBASYear As cls_FMS_BAS_Year = Nothing
+        Dim lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID As Long
+        Dim typOther As cls_FMS_InvoiceHeader = InvoiceToUpdate(typConnection, typBASYear, lPeriodID, lInvoiceDocTypeID, lInvoiceTxnTypeID, lDebtorID)
+        ' A sales order's invoice: 90.00 of goods and 10.00 of freight, 10.00 GST.
+        Dim typInvoice As cls_FMS_InvoiceHeader = NewInvoice()
+        typInvoice.CustID = lDebtorID
+        typInvoice.Type_InvCred = typOther.Type_InvCred
+        typInvoice.NumField10 = clsParamVar.GetClass(typConnection, "INVOICE_RUN_TYPE", ManageParameters.ReturnTypes.Code, "SO").ID
+        typInvoice.SubTotal = 90
+        typInvoice.TotalExtras = 10
+        Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
+        Assert.True(clsInvoiceUpdate.GenerateInvoiceUpdate(New List(Of Long) From {typInvoice.ID}, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Const sSales As String = "SELECT (SELECT SUM([MTDSales]) FROM [FMS_DebtorMonthlyMovement] WHERE [DebtorID] = @ID), (SELECT SUM([YTDSales]) FROM [FMS_DebtorYearlyMovement] WHERE [DebtorID] = @ID)"
+        Dim rowSales As DataRow = typConnection.dbcConnector.GetDataTable(sSales, New Hashtable From {{"@ID", lDebtorID}}).Rows(0)
+        Assert.Equal((100D, 100D), (CDec(rowSales(0)), CDec(rowSales(1))))
+
+        Assert.True(clsInvoiceUpdate.ReverseInvoiceUpdate(New List(Of Long) From {typInvoice.ID}, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' The goods and the freight both come back off the month's and the year's sales.
+        rowSales = typConnection.dbcConnector.GetDataTable(sSales, New Hashtable From {{"@ID", lDebtorID}}).Rows(0)
+        Assert.Equal((0D, 0D), (CDec(rowSales(0)), CDec(rowSales(1))))
+    End Sub
+
+    <Fact>
     Public Sub ReplacementInvoiceIsLinkedWithTheInvoiceItReplaces()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typOriginal As cls_FMS_InvoiceHeader = NewInvoice()
