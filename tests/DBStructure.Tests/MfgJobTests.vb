@@ -110,6 +110,24 @@ Public Class MfgJobTests
     End Sub
 
     <Fact>
+    Public Sub RevisedStartOfAJobWithNoStoredStartIsSaved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
+        Dim typJob As cls_MFG_Job = NewJob(SeedProduct(typConnection, "FRAME"), SeedProduct(typConnection, "TUBE"), lScheduledID)
+        ' Saved before a start was scheduled.
+        typJob.ScheduledStartDate = Nothing
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+        typJob.ScheduledStartDate = #3/9/2027#
+
+        Assert.True(clsJob.UpdateMFG_JobOnly(typJob, typConnection, False, True))
+
+        Assert.Equal(#3/9/2027#, CDate(typConnection.dbcConnector.GetDataSet("SELECT [ScheduledStartDate] FROM [MFG_Job] WHERE [ID] = " & typJob.ID).Tables(0).Rows(0)(0)))
+        Assert.False(typConnection.dbcConnector.IsInTransaction())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub SavedJobIsReadBackWithItsScrapCompletionAndVarianceLists()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
