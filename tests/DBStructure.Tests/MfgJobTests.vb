@@ -128,6 +128,29 @@ Public Class MfgJobTests
     End Sub
 
     <Fact>
+    Public Sub JobFlaggedForDateRecalcTakesItsRoutingsWorkCentre()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = NewReleasedJob(typConnection, lFrame, lTube)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [MFG_WorkCentre] ([Code], [Description], [HoursDay]) VALUES ('WELD', 'Welding', 8)"))
+        Dim lWeldingID As Long = typConnection.dbcConnector.Identity
+        Dim typRouting As New cls_MFG_RoutingDetail With {.BatchSize = 1, .WorkCentreID = lWeldingID}
+        typRouting.OperationLines = {}
+        Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(typRouting, typConnection))
+        typJob.RoutingID = typRouting.ID
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [MFG_Job] SET [RequireDateRecalc] = 1 WHERE [ID] = " & typJob.ID))
+
+        Assert.True(clsJob.UpdateMFG_Job_WorkCentres(typJob.ID, typConnection))
+
+        Dim rowJob As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [WorkCentreID], [RequireDateRecalc] FROM [MFG_Job] WHERE [ID] = " & typJob.ID).Tables(0).Rows(0)
+        Assert.Equal(lWeldingID, CLng(rowJob("WorkCentreID")))
+        Assert.Equal(0, CInt(rowJob("RequireDateRecalc")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub SavedJobIsReadBackWithItsScrapCompletionAndVarianceLists()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
