@@ -151,6 +151,27 @@ Public Class MfgJobTests
     End Sub
 
     <Fact>
+    Public Sub FractionalJobQuantityIsPutOnOrderWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = NewReleasedJob(typConnection, lFrame, lTube)
+        typJob.Quantity = 2.5
+        typJob.OriginalQuantity = 2.5
+        typJob.OutstandingQuantity = 2.5
+        Dim ciCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ciCulture
+        End Try
+
+        Assert.Equal(2.5D, StockQty(typConnection, lFrame, "MFGOnOrderQty"))
+        Assert.Equal(10D, StockQty(typConnection, lTube, "MFGCommittedQty"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub SavedJobIsReadBackWithItsScrapCompletionAndVarianceLists()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
