@@ -62,7 +62,7 @@ Partial Public Class clsMFGJob
             ' SOHQuantity on a component process line is multiplied by the previous
             ' outstanding quantity. For example, 2 per unit with 5 outstanding takes 10 off
             ' the commitment.
-            sSQL &= "			SELECT SOHQuantity * " & typMFG_Job._PreviousOutstanding & " as SOHQuantity , MFG_JobProcess.ProductID " & vbNewLine
+            sSQL &= "			SELECT SOHQuantity * " & typMFG_Job._PreviousOutstanding.ToString(System.Globalization.CultureInfo.InvariantCulture) & " as SOHQuantity , MFG_JobProcess.ProductID " & vbNewLine
             sSQL &= "			FROM MFG_JobProcess " & vbNewLine
             sSQL &= "			INNER JOIN MFG_Job ON MFG_Job.ID = MFG_JobProcess.JobID  " & vbNewLine
             ' TopLevel = 0 leaves out the job's own parent line, so the finished product is
@@ -180,8 +180,8 @@ Partial Public Class clsMFGJob
                 sSQL &= ", " & .BOMID
                 sSQL &= ", " & .RoutingID
                 sSQL &= ", " & .SpecialJobFlag
-                sSQL &= ", " & .Quantity
-                sSQL &= ", " & .OriginalQuantity
+                sSQL &= ", " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .OriginalQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' DateEntered and LastUpdated come from the database server clock, not the
                 ' client.
                 sSQL &= ", GetDate() "
@@ -192,12 +192,12 @@ Partial Public Class clsMFGJob
                 sSQL &= ", " & _dbcConnector.Date2SQL(.ScheduledFinishDate)
                 sSQL &= ", " & .WarehouseID
                 sSQL &= ", " & .FGWarehouseID
-                sSQL &= ", " & .BudgetHours
-                sSQL &= ", " & .BudgetAmount
-                sSQL &= ", " & .ActualHours
-                sSQL &= ", " & .ActualHoursEntered
-                sSQL &= ", " & .LabourRate
-                sSQL &= ", " & .ActualAmount
+                sSQL &= ", " & .BudgetHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .BudgetAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .ActualHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .ActualHoursEntered.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .LabourRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .ActualAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' CInt(True) is -1 in Visual Basic. A bit column stores any non-zero value as
                 ' 1.
                 sSQL &= ", " & CInt(.DebitMaterial)
@@ -210,19 +210,19 @@ Partial Public Class clsMFGJob
                 sSQL &= ", " & _dbcConnector.Str2SQL(.Notes)
                 ' OutstandingQuantity is taken as given and not worked out from Quantity and
                 ' CompletedQuantity, so the caller must keep them consistent.
-                sSQL &= ", " & .OutstandingQuantity
-                sSQL &= ", " & .CompletedQuantity
+                sSQL &= ", " & .OutstandingQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .CompletedQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & .RunNumber
                 sSQL &= ", " & _dbcConnector.Str2SQL(.RunReference)
                 sSQL &= ", " & .PrintVersion
                 sSQL &= ", " & .SalesOrderLineID
-                sSQL &= ", " & .TotalLabourCost
-                sSQL &= ", " & .TotalOverheadCost
-                sSQL &= ", " & .TotalMaterialCost
-                sSQL &= ", " & .TotalExternalProcCost
+                sSQL &= ", " & .TotalLabourCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .TotalOverheadCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .TotalMaterialCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .TotalExternalProcCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & _dbcConnector.Date2SQL(.LastCompletionDate)
                 sSQL &= ", " & .ActivePickJobID
-                sSQL &= ", " & .PickedQty
+                sSQL &= ", " & .PickedQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & .WorkCentreID
                 sSQL &= ", " & .ParentJobID
                 sSQL &= ", " & .TopMostJobID
@@ -255,7 +255,7 @@ Partial Public Class clsMFGJob
                 sSQL &= ", [BOMID] = " & .BOMID
                 sSQL &= ", [RoutingID] = " & .RoutingID
                 sSQL &= ", [SpecialJobFlag] = " & .SpecialJobFlag
-                sSQL &= ", [Quantity] = " & .Quantity
+                sSQL &= ", [Quantity] = " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [JobDate] = " & _dbcConnector.Date2SQL(.JobDate)
                 sSQL &= ", [DateRequired] = " & _dbcConnector.Date2SQL(.DateRequired)
                 sSQL &= ", [DateCompleted] = " & _dbcConnector.Date2SQL(.DateCompleted)
@@ -263,12 +263,12 @@ Partial Public Class clsMFGJob
                 sSQL &= ", [ScheduledFinishDate] = " & _dbcConnector.Date2SQL(.ScheduledFinishDate)
                 sSQL &= ", [WarehouseID] = " & .WarehouseID
                 sSQL &= ", [FGWarehouseID] = " & .FGWarehouseID
-                sSQL &= ", [BudgetHours] = " & .BudgetHours
-                sSQL &= ", [BudgetAmount] = " & .BudgetAmount
-                sSQL &= ", [ActualHours] = " & .ActualHours
-                sSQL &= ", [ActualHoursEntered] = " & .ActualHoursEntered
-                sSQL &= ", [LabourRate] = " & .LabourRate
-                sSQL &= ", [ActualAmount] = " & .ActualAmount
+                sSQL &= ", [BudgetHours] = " & .BudgetHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [BudgetAmount] = " & .BudgetAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [ActualHours] = " & .ActualHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [ActualHoursEntered] = " & .ActualHoursEntered.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [LabourRate] = " & .LabourRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [ActualAmount] = " & .ActualAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [DebitMaterial] = " & CInt(.DebitMaterial)
                 sSQL &= ", [CreditFinishedGoods] = " & CInt(.CreditFinishedGoods)
                 sSQL &= ", [StatusID] = " & .StatusID
@@ -277,19 +277,19 @@ Partial Public Class clsMFGJob
                 sSQL &= ", [EnteredByID] = " & .EnteredByID
                 sSQL &= ", [Drawing] = " & _dbcConnector.Str2SQL(.Drawing)
                 sSQL &= ", [Notes] = " & _dbcConnector.Str2SQL(.Notes)
-                sSQL &= ", [OutstandingQuantity] = " & .OutstandingQuantity
-                sSQL &= ", [CompletedQuantity] = " & .CompletedQuantity
+                sSQL &= ", [OutstandingQuantity] = " & .OutstandingQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [CompletedQuantity] = " & .CompletedQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [RunNumber] = " & .RunNumber
                 sSQL &= ", [RunReference] = " & _dbcConnector.Str2SQL(.RunReference)
                 sSQL &= ", [PrintVersion] = " & .PrintVersion
                 sSQL &= ", [SalesOrderLineID] = " & .SalesOrderLineID
-                sSQL &= ", [TotalLabourCost] = " & .TotalLabourCost
-                sSQL &= ", [TotalOverheadCost] = " & .TotalOverheadCost
-                sSQL &= ", [TotalMaterialCost] = " & .TotalMaterialCost
-                sSQL &= ", [TotalExternalProcCost] = " & .TotalExternalProcCost
+                sSQL &= ", [TotalLabourCost] = " & .TotalLabourCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [TotalOverheadCost] = " & .TotalOverheadCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [TotalMaterialCost] = " & .TotalMaterialCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [TotalExternalProcCost] = " & .TotalExternalProcCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [LastCompletionDate] = " & _dbcConnector.Date2SQL(.LastCompletionDate)
                 sSQL &= ", [ActivePickJobID] = " & .ActivePickJobID
-                sSQL &= ", [PickedQty] = " & .PickedQty
+                sSQL &= ", [PickedQty] = " & .PickedQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [WorkCentreID] = " & .WorkCentreID
                 sSQL &= ", [ParentJobID] = " & .ParentJobID
                 sSQL &= ", [TopMostJobID] = " & .TopMostJobID
