@@ -100,7 +100,7 @@ Public Class clsMFGJobCompleteLine
                 insSQL &= " ( "
                 insSQL &= "  " & _dbcConnector.Date2SQL(.CompleteDate)
                 insSQL &= ", " & .WarehouseID
-                insSQL &= ", " & .Quantity
+                insSQL &= ", " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 insSQL &= ", " & _dbcConnector.Str2SQL(.SerialBatch)
                 insSQL &= ", " & _dbcConnector.Date2SQL(.UseByDate)
                 insSQL &= ", " & .BinLocationID
@@ -132,7 +132,7 @@ Public Class clsMFGJobCompleteLine
                 updSQL &= " SET "
                 updSQL &= "  [CompleteDate] = " & _dbcConnector.Date2SQL(.CompleteDate)
                 updSQL &= ", [WarehouseID] = " & .WarehouseID
-                updSQL &= ", [Quantity] = " & .Quantity
+                updSQL &= ", [Quantity] = " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 updSQL &= ", [SerialBatch] = " & _dbcConnector.Str2SQL(.SerialBatch)
                 updSQL &= ", [UseByDate] = " & _dbcConnector.Date2SQL(.UseByDate)
                 updSQL &= ", [BinLocationID] = " & .BinLocationID
