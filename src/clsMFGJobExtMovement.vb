@@ -81,10 +81,10 @@ Public Class clsMFGJobExtMovement
                 insSQL &= " ( "
                 insSQL &= "  " & .JobID
                 insSQL &= ", " & .OperationID
-                insSQL &= ", " & .ReadyQty
-                insSQL &= ", " & .OffsiteQty
-                insSQL &= ", " & .ProcessedQty
-                insSQL &= ", " & .SurplusQty
+                insSQL &= ", " & .ReadyQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                insSQL &= ", " & .OffsiteQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                insSQL &= ", " & .ProcessedQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                insSQL &= ", " & .SurplusQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 insSQL &= ", " & _dbcConnector.Date2SQL(.DateRequired)
                 insSQL &= " ) "
 
@@ -110,8 +110,8 @@ Public Class clsMFGJobExtMovement
                 updSQL &= " SET "
                 updSQL &= "  [JobID] = " & .JobID
                 updSQL &= ", [OperationID] = " & .OperationID
-                updSQL &= ", [ReadyQty] = " & .ReadyQty
-                updSQL &= ", [SurplusQty] = " & .SurplusQty
+                updSQL &= ", [ReadyQty] = " & .ReadyQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                updSQL &= ", [SurplusQty] = " & .SurplusQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 updSQL &= ", [DateRequired] = " & _dbcConnector.Date2SQL(.DateRequired)
                 updSQL &= " WHERE "
                 updSQL &= " [ID] "
