@@ -418,7 +418,7 @@ Partial Public Class clsMFGJob
                sSQLCommand = CalcIsRunReleasedDateSQL(False, lWarehouseID)
                ' Lists the runs finishing on or before the checked date, as column names and then
                ' one line of values per run.
-               sSQLCommand &= " WHERE ScheduledFinishDate <= '" & Format(GetMinReleasedStartDate, "yyyy/MM/dd") & "'"
+               sSQLCommand &= " WHERE ScheduledFinishDate <= '" & GetMinReleasedStartDate.ToString("yyyy/MM/dd", System.Globalization.CultureInfo.InvariantCulture) & "'"
                dtsData = _dbcConnector.GetDataSet(sSQLCommand)
 
                strParameterError = sFailureMessage
