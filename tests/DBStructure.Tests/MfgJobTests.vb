@@ -359,4 +359,25 @@ Public Class MfgJobTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub JobCancelledWithoutItsChildJobsLeavesThemAsTheyWere()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Cancelled, ManageParameters.ReturnTypes.NumField1)
+        Dim typJob As cls_MFG_Job = NewJob(SeedProduct(typConnection, "FRAME"), SeedProduct(typConnection, "TUBE"), lScheduledID)
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+        ' A sub-job hangs off the job.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [MFG_Job] ([JobNumber], [StatusID], [ParentJobID], [TopMostJobID]) VALUES ('JOB-1-1', @StatusID, @JobID, @JobID)",
+                                                       New Hashtable From {{"@StatusID", lScheduledID}, {"@JobID", typJob.ID}}))
+        Dim lSubJobID As Long = typConnection.dbcConnector.Identity
+
+        Assert.Equal(" ", clsJob.MFGJobCancel(typJob.ID, False))
+
+        Dim StatusOf = Function(lID As Long) CLng(typConnection.dbcConnector.GetDataSet("SELECT [StatusID] FROM [MFG_Job] WHERE [ID] = " & lID).Tables(0).Rows(0)(0))
+        Assert.Equal(lCancelledID, StatusOf(typJob.ID))
+        Assert.Equal(lScheduledID, StatusOf(lSubJobID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
