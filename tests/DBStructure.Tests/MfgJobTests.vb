@@ -380,4 +380,26 @@ Public Class MfgJobTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub NegativeStockOfAJobIsFixedUpToItsShortfallOnly()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(SeedProduct(typConnection, "FRAME"), lTube, lScheduledID)
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+        ' The tube's lines are 2, -3 and -4: 5 short in all.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [MFG_JobProcess] SET [Quantity] = 2, [SOHQuantity] = 2 WHERE [JobID] = " & typJob.ID))
+        For Each decQty As Decimal In {-3D, -4D}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [MFG_JobProcess] ([JobID], [ProductID], [Quantity], [SOHQuantity]) VALUES (@JobID, @ProductID, @Qty, @Qty)",
+                                                           New Hashtable From {{"@JobID", typJob.ID}, {"@ProductID", lTube}, {"@Qty", decQty}}))
+        Next
+
+        Assert.Equal(0L, clsJob.MFGJobNegativeStock(typJob.ID, True, False))
+
+        ' Negative lines are raised only as far as the shortfall: the tube nets to 0, not above.
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataSet("SELECT SUM([Quantity]) FROM [MFG_JobProcess] WHERE [ProductID] = " & lTube).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
