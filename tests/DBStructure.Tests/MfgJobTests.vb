@@ -402,4 +402,43 @@ Public Class MfgJobTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PartStillToPickIsLookedForInEachOfItsBinRanges()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(SeedProduct(typConnection, "FRAME"), lTube, lScheduledID)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        ' Bins A01, B01 and WIP; the tube's two ranges are A01 (1 in stock) and then B01 (9 in stock).
+        Dim lBins(2) As Long
+        For i As Integer = 0 To 2
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code]) VALUES (@Code)", New Hashtable From {{"@Code", {"A01", "B01", "WIP"}(i)}}))
+            lBins(i) = dbc.Identity
+        Next
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [WIPBinLocationID]) VALUES ('MAIN', 'Main', @WIP)", New Hashtable From {{"@WIP", lBins(2)}}))
+        typJob.WarehouseID = dbc.Identity
+        typJob.WorkCentreID = 0
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, @WH, @A01, 10)",
+                                New Hashtable From {{"@ProductID", lTube}, {"@WH", typJob.WarehouseID}, {"@A01", lBins(0)}}))
+        Dim lProdWHID As Long = dbc.Identity
+        For i As Integer = 0 To 1
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBinRange] ([ProductWarehouseID], [Ranking], [BinLocationFromID], [BinLocationToID]) VALUES (@ProdWHID, @Rank, @Bin, @Bin)",
+                                    New Hashtable From {{"@ProdWHID", lProdWHID}, {"@Rank", i + 1}, {"@Bin", lBins(i)}}))
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, @WH, @Bin, @Qty)",
+                                    New Hashtable From {{"@ProductID", lTube}, {"@WH", typJob.WarehouseID}, {"@Bin", lBins(i)}, {"@Qty", {1D, 9D}(i)}}))
+        Next
+        ' 4 tubes are used and none picked yet.
+        Assert.True(dbc.ExecSQL("INSERT INTO [MFG_JobPartsUsed] ([JobID], [ProductID], [SerialBatch], [PickedQty], [UsedQty]) VALUES (@JobID, @ProductID, '', 0, 4)",
+                                New Hashtable From {{"@JobID", typJob.ID}, {"@ProductID", lTube}}))
+        typJob.CompletionPartsUsed.Clear()
+
+        Assert.True(New clsMFGJobPartsUsed(typConnection).SaveJobPartsUsed(typJob, False, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' The 4 come out of the ranges' bins, and the line is picked in full.
+        Assert.Equal(6D, CDec(dbc.GetDataSet("SELECT SUM([SOHQty]) FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] IN (" & lBins(0) & ", " & lBins(1) & ")").Tables(0).Rows(0)(0)))
+        Assert.Equal(4D, CDec(dbc.GetDataSet("SELECT [PickedQty] FROM [MFG_JobPartsUsed] WHERE [JobID] = " & typJob.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
