@@ -110,4 +110,35 @@ Public Class ProductionLineTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A year of the line whose one period runs from dteStart to dteEnd, with no working days; saved through SaveCalendar.</summary>
+    Private Shared Sub SaveOnePeriodYear(typConnection As clsConnectionVars, lLineID As Long, dteStart As Date, dteEnd As Date)
+        Dim typYear As New cls_MFG_ProductionLineYear With {.Name = CStr(dteStart.Year), .StartDate = dteStart, .EndDate = dteEnd.Date, .NoOfPeriods = 1, .ProductionLineID = lLineID, .Active = 1, .RevisionNumber = 1}
+        typYear._Calendar = {New cls_MFG_ProductionLineCalendar With {.PeriodCode = "P01", .PeriodName = "Year", .PeriodStartDate = dteStart, .PeriodEndDate = dteEnd, ._Day = New cls_MFG_ProductionLineDay() {}}}
+        Assert.True(clsMFGProductionLineYear.SaveCalendar(typYear, typConnection))
+    End Sub
+
+    <Fact>
+    Public Sub MovingTheEndOfAYearsLastPeriodMovesTheStartOfThatLinesNextYearAlone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLineID As Long = SeedProductionLine(typConnection, "LINE1")
+        Dim lOtherLineID As Long = SeedProductionLine(typConnection, "LINE2")
+        SaveOnePeriodYear(typConnection, lLineID, #1/1/2027#, #12/31/2027 11:59:59 PM#)
+        SaveOnePeriodYear(typConnection, lLineID, #1/1/2028#, #12/31/2028 11:59:59 PM#)
+        SaveOnePeriodYear(typConnection, lOtherLineID, #1/1/2028#, #12/31/2028 11:59:59 PM#)
+        Dim lstYears As List(Of cls_MFG_ProductionLineYear) = clsMFGProductionLineYear.GetMFG_ProductionLineYearList(" WHERE [ProductionLineID] = " & lLineID & " ORDER BY [StartDate]", typConnection)
+
+        ' The line's 2027 period now ends with 7 January 2028.
+        Dim typYear As cls_MFG_ProductionLineYear = clsMFGProductionLineYear.GetMFG_ProductionLineYear(lstYears(0).ID, typConnection)
+        typYear._EndDate_PreviousValue = typYear.EndDate
+        typYear._Calendar(0)._PeriodEndDate_PreviousValue = typYear._Calendar(0).PeriodEndDate
+        typYear._Calendar(0).PeriodEndDate = #1/7/2028 11:59:59 PM#
+        Assert.True(clsMFGProductionLineYear.SaveCalendar(typYear, typConnection))
+
+        ' Its 2028 period starts the second after; the other line's 2028 stays as it was.
+        Assert.Equal(#1/8/2028#, clsMFGProductionLineCalendar.GetMFG_ProductionLineCalendar_ByYearID(lstYears(1).ID, typConnection)(0).PeriodStartDate)
+        Dim lOtherYearID As Long = clsMFGProductionLineYear.GetMFG_ProductionLineYearList(" WHERE [ProductionLineID] = " & lOtherLineID, typConnection)(0).ID
+        Assert.Equal(#1/1/2028#, clsMFGProductionLineCalendar.GetMFG_ProductionLineCalendar_ByYearID(lOtherYearID, typConnection)(0).PeriodStartDate)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
