@@ -141,4 +141,21 @@ Public Class ProductionLineTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ScheduleWhoseRowsAreAllDeletedHasThemAllCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lLineID As Long = SeedProductionLine(typConnection, "LINE1")
+        For Each dteOnLine As Date In {#1/4/2027#, #1/5/2027#}
+            Assert.True(clsMFG_ProductionSchedule.InsertMFG_ProductionSchedule(New cls_MFG_ProductionSchedule With {.ProductionLineID = lLineID, .OnLineDate = dteOnLine, .OffLineDate = dteOnLine, .ScheduleDate = dteOnLine}, typConnection))
+        Next
+        Dim lIDs() As Long = clsMFG_ProductionSchedule.GetMFG_ProductionScheduleList(" WHERE [ProductionLineID] = " & lLineID, typConnection).Select(Function(s) s.ID).ToArray
+        Dim dtaGrid As DataTable = typConnection.dbcConnector.GetDataTable("SELECT *, [AssemblyOrder] AS [RowNumber] FROM [MFG_ProductionSchedule] WHERE [ProductionLineID] = @LineID", New Hashtable From {{"@LineID", lLineID}})
+
+        ' The planner deletes every row, so the grid passes on none.
+        Assert.True(New clsMFG_ProductionSchedule().Update_ProductionSchedule(typConnection, New DataView(dtaGrid, "[ID] = 0", "", DataViewRowState.CurrentRows), lIDs))
+
+        Assert.Equal(2, clsMFG_ProductionSchedule.GetMFG_ProductionScheduleList(" WHERE [ProductionLineID] = " & lLineID & " AND [IsCancelled] = 1", typConnection).Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
