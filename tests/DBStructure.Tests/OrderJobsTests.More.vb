@@ -329,4 +329,16 @@ Partial Public Class OrderJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub MinimumStartingOnTheOrdersOwnDateAppliesToIt()
+        Dim lCartonID, lEnteredID As Long
+        Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
+        Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_PHYSICAL_STATUS", eSalesOrdPhysicalStatus.Confirmed, ManageParameters.ReturnTypes.NumField1)
+        ' Product 31 is ordered by at least 6 cartons from 1 July 2026, the order's date.
+        Assert.True(clsMinSalesOrder.InsertWMS_MinSalesOrder(New cls_WMS_MinSalesOrder With {.ProductID = 31, .Quantity = 6, .EffectiveFrom = New Date(2026, 7, 1)}, typConnection))
+
+        Assert.False(clsMinSalesOrder.ValidateMinSalesOrder(SalesOrderTests.NewSalesOrder(lConfirmedID, lCartonID, 3), False, typConnection))
+        Assert.EndsWith(" clsMinSalesOrder_3: 6, 0, 0, ", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
