@@ -128,4 +128,23 @@ Public Class CostUpdateTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub CostUpdateWithFractionalCostsIsSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        Dim typProposal As cls_MFG_CostUpdate = NewCostUpdate(typConnection, lProductID)
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsMFG_CostUpdate.InsertMFG_CostUpdate(typProposal, False, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Dim rowLine As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [RecommMaterialCost], [RecommTotalCost] FROM [MFG_CostUpdateLine] WHERE [CostUpdateID] = " & typProposal.ID).Tables(0).Rows(0)
+        Assert.Equal(2.5D, CDec(rowLine("RecommMaterialCost")))
+        Assert.Equal(3.3D, CDec(rowLine("RecommTotalCost")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
