@@ -108,9 +108,12 @@ Public Class clsPOSImage
             Dim sSQL As String = clsPOSImage.GetSQL_Insert_POSImage(typPOSImage, typConnection)
             bolReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
             typPOSImage.ID = typConnection.dbcConnector.Identity()
+            typPOSImage.ReferenceTypeID = GetClass(typConnection, "POS_ATTRIBUTE_REFERENCE", ReturnTypes.NumField1, ePOSAttributeReference.POS_Image, False).ID
 
             ' Each binding is inserted inside the open transaction, before the commit.
             For Each typDataBindingItem As cls_POSDataBinding In typPOSImage.DataBindingList
+                typDataBindingItem.ReferenceID = typPOSImage.ID
+                typDataBindingItem.ReferenceTypeID = typPOSImage.ReferenceTypeID
                 clsPOSDataBinding.InsertPOSDataBinding(typDataBindingItem, typConnection)
             Next
 
