@@ -93,6 +93,19 @@ Public Class POSTests
     End Sub
 
     <Fact>
+    Public Sub ANewLabelsDataBindingsAreSavedAgainstIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLabel As New cls_POSLabel(typConnection) With {.POSGroupID = AddGroup(typConnection, "Till").ID, .Name = "lblTotal", .Description = "Total"}
+        typLabel.DataBindingList.Add(New cls_POSDataBinding With {.ReferencePropertyName = "Text", .BindingDataSource = "SalesOrder", .BindingMember = "TotalAmount"})
+        typLabel.Save()
+
+        Dim lReferenceTypeID As Long = clsPOSLabel.GetPOSLabel(typLabel.ID, typConnection).ReferenceTypeID
+        Dim typRead As cls_POSDataBinding = clsPOSDataBinding.GetPOSDataBindingList(" WHERE [ReferenceID] = " & typLabel.ID & " AND [ReferenceTypeID] = " & lReferenceTypeID, typConnection).Single()
+        Assert.Equal("TotalAmount", typRead.BindingMember)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ProductIsPlacedInAGroupAndFoundThroughIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = AddGroup(typConnection, "Bakery").ID
