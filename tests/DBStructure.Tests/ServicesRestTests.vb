@@ -218,6 +218,25 @@ Public Class ServicesRestTests
     End Sub
 
     <Fact>
+    Public Sub OpeningHoursDeletedInTheGridAreLeftOutWhenTheHoursAreSaved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each sDay In {"MON", "TUE"}
+            Dim lDayID As Long = TestDatabase.AddParam(typConnection, "DAYOFWEEK", sDay, If(sDay = "MON", 2, 3))
+            Assert.True(clsOpenTimes.InsertOpenTimes(New cls_OpenTimes With {.Type = ReferenceType.SENDERRECEIVER, .SenderReceiverID = 15, .StartDayID = lDayID, .EndDayID = lDayID,
+                                                                             .StartTime = #8:00:00 AM#, .EndTime = #5:00:00 PM#, .Description = sDay}, typConnection))
+        Next
+        Dim dtsHours As DataSet = clsOpenTimes.GetOpenTimesDataSet(typConnection, ReferenceType.SENDERRECEIVER, 15)
+        ' The user deletes Monday's row in the grid and saves.
+        dtsHours.Tables(0).Select("Description = 'MON'").Single().Delete()
+
+        Assert.True(clsOpenTimes.UpdateOpenTimesDataset(dtsHours, ReferenceType.SENDERRECEIVER, 15, typConnection))
+
+        Dim dtsSaved As DataSet = clsOpenTimes.GetOpenTimesDataSet(typConnection, ReferenceType.SENDERRECEIVER, 15)
+        Assert.Equal("TUE", dtsSaved.Tables(0).Rows.Cast(Of DataRow).Single()("Description"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ImageIsStoredAgainstItsRecordAndReplaced()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typImage As New cls_ImageStore With {.ReferenceTypeID = 3, .ReferenceID = 50, .ImageContent = {1, 2, 3, 4}, .EnteredByID = 2, .EnteredDate = #2026-05-04#}
