@@ -116,6 +116,22 @@ Public Class MailMergeTests
     End Sub
 
     <Fact>
+    Public Sub StatementMailMergesAnAuthorNameWithAnApostrophe()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim sFolder As String = PrepareFolder(typConnection)
+        Dim lDebtorID As Long = AddDebtor(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [User] ([Username], [Name]) VALUES ('MARY', @Name)", New Hashtable From {{"@Name", "Mary O'Reilly"}}))
+        typConnection.chlHandler.UserID = typConnection.dbcConnector.Identity
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.chlHandler.UserID)
+
+        Dim sText As String = Merge(typConnection, sFolder, EnumEmailAndExportType.DebtorStatement, "MAILMERGE_DEBTOR_STATEMENT", lDebtorID, "DebtorName", "AuthorName")
+
+        Assert.Equal("Acme Pty Ltd / Mary O'Reilly", sText)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
     Public Sub PurchaseOrderMailMergesTheOrderAndWhoEnteredIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim sFolder As String = PrepareFolder(typConnection)
