@@ -38,6 +38,20 @@ Public Class CustomerLookupTests
     End Sub
 
     <Fact>
+    Public Sub RetiredSuburbGivesNoDeliveryAreaEvenToACustomerWithItsOwn()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typArea As New cls_PostCodeToDeliveryArea With {.Suburb = "Harbour", .PostCode = "2000", .PickupDeliveryAreaID = 5, .Active = DBConnector.YesNoType.Yes}
+        Assert.True(clsPostcodeToDeliveryArea.InsertPostCodeToDeliveryArea(typArea, typConnection))
+        Assert.True(clsPostCodeToDeliveryAreaCustomer.InsertPostCodeToDeliveryAreaCustomer(New cls_PostCodeToDeliveryAreaCustomer With {.PostCodeToDeliveryAreaID = typArea.ID, .CustomerID = 12, .PickupDeliveryAreaID = 9}, typConnection))
+        Assert.True(clsPostcodeToDeliveryArea.Make_Inactive(typArea.ID, typConnection))
+
+        Dim typOwn As cls_PostCodeToDeliveryArea = clsPostcodeToDeliveryArea.GetPostCodeToDeliveryArea_Customer("Harbour", "2000", 12, typConnection)
+        Assert.Equal(0L, typOwn.PickupDeliveryAreaID)
+        Assert.False(typOwn._IsDebtorOverride)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub PostcodeIsSavedOnceAndFoundBySuburbOrCode()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typPostcode As New cls_Postcode With {.Postcode = "2000", .Suburb = "Harbour", .State = "NSW"}
