@@ -423,6 +423,73 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A consignment signed for as a whole counts its lines' items once, whatever item lines they have.</summary>
+    <Fact>
+    Public Sub AProofOfDeliveryOfAWholeConsignmentCountsItsLinesItemsOnceWhateverItsItemLines()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Driver] ([Name], [FirstName], [Surname]) VALUES ('Bob Ray', 'Bob', 'Ray')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_POD] ([DriverID], [ReceivedBy], [DateSigned]) VALUES (@DriverID, 'J Citizen', '2026-08-03T14:30:00')", New Hashtable From {{"@DriverID", dbc.Identity}}))
+        Dim lPODID As Long = dbc.Identity
+        Dim lPallet As Long = AddParamRow(typConnection, "COMMODITY", "PLT", 0, 0), lCarton As Long = AddParamRow(typConnection, "COMMODITY", "CTN", 0, 0)
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [FlagField1] = CASE WHEN [ID] = @Pallet THEN 1 ELSE 0 END WHERE [Param] = 'COMMODITY'", New Hashtable From {{"@Pallet", lPallet}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [PODID]) VALUES ('CN100', 'REF-100', '', '', '', '', '', @PODID)", New Hashtable From {{"@PODID", lPODID}}))
+        Dim lCNID As Long = dbc.Identity
+        ' Each line has an item line an item: 2 pallets and 3 cartons.
+        For Each kvLine As KeyValuePair(Of Long, Integer) In {New KeyValuePair(Of Long, Integer)(lPallet, 2), New KeyValuePair(Of Long, Integer)(lCarton, 3)}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [CommodityID], [Items]) VALUES (@ID, @CommodityID, @Items)", New Hashtable From {{"@ID", lCNID}, {"@CommodityID", kvLine.Key}, {"@Items", kvLine.Value}}))
+            Dim lLineID As Long = dbc.Identity
+            For iItem As Integer = 1 To kvLine.Value
+                Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items]) VALUES (@LineID, @ItemNo, 1)", New Hashtable From {{"@LineID", lLineID}, {"@ItemNo", iItem}}))
+            Next
+        Next
+
+        Dim iPreviews As Integer
+        Dim bPrinted As Boolean
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() bPrinted = clsPODPrint.PrintPOD(lPODID, 0, typConnection), iPreviews)
+
+        Assert.True(bPrinted)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">2 PALLET<", sPage)
+        Assert.Contains(">3 CARTON<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A proof of delivery too long for one page keeps its first page when the second opens.</summary>
+    <Fact>
+    Public Sub AProofOfDeliveryTooLongForAPageKeepsEveryPage()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Driver] ([Name], [FirstName], [Surname]) VALUES ('Bob Ray', 'Bob', 'Ray')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_POD] ([DriverID], [ReceivedBy], [DateSigned]) VALUES (@DriverID, 'J Citizen', '2026-08-03T14:30:00')", New Hashtable From {{"@DriverID", dbc.Identity}}))
+        Dim lPODID As Long = dbc.Identity
+        Dim lCarton As Long = AddParamRow(typConnection, "COMMODITY", "CTN", 0, 0)
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [FlagField1] = 0 WHERE [ID] = @Carton", New Hashtable From {{"@Carton", lCarton}}))
+        ' Thirteen consignments of a carton line: the A4 layout holds twelve on its first page.
+        For iCN As Integer = 1 To 13
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [PODID]) VALUES (@No, @Ref, '', '', '', '', '', @PODID)",
+                                    New Hashtable From {{"@No", "CN" & iCN.ToString("00")}, {"@Ref", "REF-" & iCN.ToString("00")}, {"@PODID", lPODID}}))
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [CommodityID], [Items]) VALUES (@ID, @Carton, 4)", New Hashtable From {{"@ID", dbc.Identity}, {"@Carton", lCarton}}))
+        Next
+
+        Dim iPreviews As Integer
+        Dim bPrinted As Boolean
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() bPrinted = clsPODPrint.PrintPOD(lPODID, 0, typConnection), iPreviews)
+
+        Assert.True(bPrinted)
+        Assert.Equal(1, iPreviews)
+        Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, sPages.Length)
+        Assert.Contains(">1/2<", sPages(0))
+        Assert.Contains(">REF-01<", sPages(0))
+        Assert.Contains(">REF-12<", sPages(0))
+        Assert.Contains(">2/2<", sPages(1))
+        Assert.Contains(">REF-13<", sPages(1))
+        Assert.Contains(">4 CARTON<", sPages(1))
+        Assert.DoesNotContain(">REF-12<", sPages(1))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>A batch pick job's slip names the job, its batch card and the card's product and work centre WIP bin.</summary>
     <Fact>
     Public Sub ABatchPickSlipNamesItsJobAndBatchCard()
