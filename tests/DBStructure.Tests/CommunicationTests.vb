@@ -67,6 +67,20 @@ Public Class CommunicationTests
     End Sub
 
     <Fact>
+    Public Sub AStoredPrintFormatThatCannotBeWrittenToPdfAnswersFalse()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typFormat As New cls_PrintingFormat With {.Name = "NOTICE", .Report = "<REPORT WIDTH=""210"" HEIGHT=""297""><HEADER HEIGHT=""20""><LABEL X=""10"" Y=""5"" WIDTH=""100"" HEIGHT=""6"">Notice</LABEL></HEADER></REPORT>", .SQL_Statement = "", .LastUpdated = Now}
+        Assert.True(clsPrintingFormat.InsertPrintingFormat(typFormat, typConnection))
+        ' A folder already has the PDF's name, so the PDF cannot be written.
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "CommunicationTests-" & Guid.NewGuid().ToString("N") & ".pdf")
+        Directory.CreateDirectory(sFile)
+
+        Assert.False(clsPrinting.PrintToPDF(sFile, "NOTICE", typConnection))
+        Assert.Contains("PrintToPDF", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFile)
+    End Sub
+
+    <Fact>
     Public Sub APrintLayoutsTextIsKeptPerLanguage()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typFormat As New cls_PrintingFormat With {.Name = "PICK_SLIP", .Report = "<REPORT>Pick slip</REPORT>", .SQL_Statement = "", .LastUpdated = Now}
