@@ -239,6 +239,25 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APurchaseCreditPickingSlipLeavesOutALineWithNothingDespatched()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lCreditID As Long = AddPurchaseCredit(typConnection)
+        ' None of the pallet goes back; a drum, on the line after it, does.
+        Assert.True(dbc.ExecSQL("UPDATE [PurchaseCreditLine] SET [QtyDespatched] = 0"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription], [LongDescription]) VALUES ('DRUM', 'Drum', 'Steel drum')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseCreditLine] ([LineNumber], [PurchaseCreditID], [ProductID], [QtyCredited], [QtyDespatched], [UnitCost], [LineExtendedCost], [Tax], [LineTotal], [ProductDesc]) VALUES ('2', @CreditID, @ProductID, 1, 1, 10, 10, 1, 11, 'Steel drum')",
+                                New Hashtable From {{"@CreditID", lCreditID}, {"@ProductID", dbc.Identity}}))
+
+        Dim iPreviews As Integer
+        Dim sPage As String = Assert.Single(PreviewMarkups(Sub() clsPrintPurchaseCreditPickSlip.PrintPurchaseCreditPickSlip(lCreditID, typConnection), iPreviews))
+
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(sPage, ">DRUM<").Count)
+        Assert.DoesNotContain("PALLET", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>
     ''' The consignment quote (through the forms printing's legacy path): its lines fill the numbered slots with a unit price
     ''' of line total over items (the total itself when there are no items), unused slots are cleared, and its extra charges,
