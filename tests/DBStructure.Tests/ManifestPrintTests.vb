@@ -83,4 +83,23 @@ Public Class ManifestPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ADangerousGoodsDeclarationFillsItsPageBeforeStartingAnother()
+        Dim typConnection As clsConnectionVars = Nothing, lConsignmentID As Long
+        Dim lManifestID As Long = AddManifest(typConnection, lConsignmentID)
+        Dim colLine As New Hashtable From {{"@ID", lConsignmentID}, {"@Class", TestDatabase.AddParam(typConnection, "DG_CLASS", "3", 0)}, {"@Group", TestDatabase.AddParam(typConnection, "DG_PACKGROUP", "II", 0)}}
+        ' The DG page keeps 150 of its 160 for rows (the weights take 10), room for ten rows of up to 15.
+        For i As Integer = 1 To 10
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Reference], [Description], [Items], [Pallets], [DGFreightFlag], [DGUNIDNumber], [DGShippingDesc], [DGClassID], [DGPackGroupID], [DGWeightValue], [DGWeightType]) VALUES " &
+                                                           "(@ID, 'R" & i & "', 'Drums', 1, 0, 1, '1993', 'Flammable liquid', @Class, @Group, 10, 'L')", colLine))
+        Next
+
+        Dim iPreviews As Integer
+        Dim sPage As String = Assert.Single(ServicesPrintTests.PreviewMarkups(Sub() Call New clsPrintManifest(lManifestID, typConnection).PrintDangerousGoodsDeclaration(e_ManifestJobType.Line_Haul, typConnection), iPreviews))
+
+        Assert.Single(sPage.Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries))
+        Assert.Equal(10, Text.RegularExpressions.Regex.Matches(sPage, ">UN 1993 Flammable liquid 3 II<").Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
