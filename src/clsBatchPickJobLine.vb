@@ -528,10 +528,11 @@ Public Class clsBatchPickJobLine
                                     Next
                                 End If
                                 ' AvailQty is worked out again here as SOH minus the adjusted
-                                ' committed quantity, and it replaces the value from the query.
-                                ' Example: SOH 100, committed 30 and own commitments 10 give
-                                ' committed 20 and available 80.
-                                availQty = CDec(sohQty - committedQty)
+                                ' committed quantity and the stocktake quantity, and it replaces
+                                ' the value from the query. Example: SOH 100, committed 30 and own
+                                ' commitments 10, with no stocktake quantity, give committed 20
+                                ' and available 80.
+                                availQty = CDec(sohQty - committedQty - stockTakeQty)
 
                                 'now loop the lines for this product so that we can add the currect stock values (incl. buspartner committments)
                                 productUOMID = 0
