@@ -126,6 +126,23 @@ Public Class TransportRecordsTests
     End Sub
 
     <Fact>
+    Public Sub PalletExchangesWithHalfPalletsAreSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lstExchanges As New List(Of cls_WMS_PalletTracking) From {New cls_WMS_PalletTracking With {.PalletTypeID = 3, .QtyOut = 2.5, .QtyIn = 1.5, .QtyExchange = 0.5}}
+        Dim ciCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsPalletTracking.SaveDocumentPalletTrackingRecords(ePalletTrackingReferenceType.SalesOrder, 91, lstExchanges, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ciCulture
+        End Try
+
+        Dim typRead As cls_WMS_PalletTracking = clsPalletTracking.Populate_WMS_PalletTracking(New DataView(typConnection.dbcConnector.GetDataTable(clsPalletTracking.GetSQL_WMS_PalletTracking(typConnection, " WHERE [ReferenceID] = 91"))), typConnection, 0)
+        Assert.Equal({2.5, 1.5, 0.5}, {typRead.QtyOut, typRead.QtyIn, typRead.QtyExchange})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub PreTripAnswerKeepsItsQuestionsAndAnswers()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typAnswer As New cls_TMS_QAAnswer With {.ManifestID = 5, .DriverID = 6, .FleetID = 8, .ReferenceType = eQA_ReferenceType.TMS_QAAnswer, .AnswerTime = #3/2/2026 6:15:00 AM#}
