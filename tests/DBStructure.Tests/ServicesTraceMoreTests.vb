@@ -45,6 +45,22 @@ Public Class ServicesTraceMoreTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    ''' <summary>A service invoice's export file name carries the customer number its template names, cleaned of characters a file name cannot hold.</summary>
+    <Fact>
+    Public Sub AServiceInvoicesExportFileNameCarriesTheCustomerNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = AddDebtorTemplate(typConnection, EnumEmailAndExportType.ServiceInvoice, "MAILMERGE_INVOICE", "Service invoice <<INVOICENO>>", "SRV_<<INVOICENO>>_<<CUSTOMERNO>>")
+        Dim lDebtorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test")
+        Assert.True(db.ExecSQL("INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [CustCode]) VALUES ('INV-8', @Debtor, 'AC/ME')", New Hashtable From {{"@Debtor", lDebtorID}}))
+
+        Dim typService As Print_Preview.PrintingOptions = clsPrintingOption.GetDebtorServiceInvoicePrintingOption(db.Identity, typConnection)
+
+        Assert.Equal("SRV_INV-8_ACME", typService.ExportOptions.Filename)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
     ''' <summary>A sales order's pro forma invoice offers its mail from its template, named by the order and back-order numbers, to the order's customer.</summary>
     <Fact>
     Public Sub ASalesOrdersProFormaInvoiceOffersItsMailToTheOrdersCustomer()
