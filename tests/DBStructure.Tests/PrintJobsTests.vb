@@ -156,6 +156,32 @@ Public Class PrintJobsTests
     End Sub
 
     <Fact>
+    Public Sub APurchaseRequestWhoseNotesHoldALongLinkPrintsToPdf()
+        Dim typConnection As clsConnectionVars = ConnectWithCompany()
+        ' The link runs past a notes row (85 characters) with no space to break at.
+        Dim sLink As String = "https://supplier.example.test/catalogue/safety/gloves/workshop-gloves-nitrile-size-large-box-of-100"
+        Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True, .RequestNotes = sLink,
+                                                        .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"}}
+        typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves, size L", .QtyRequested = 12, .QtyApproved = 10}}
+        Assert.Equal("PR0001", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+        Dim sFolder As String = NewFolder()
+
+        Dim bPrinted As Boolean
+        Dim tskPrint As System.Threading.Tasks.Task = System.Threading.Tasks.Task.Run(
+            Sub()
+                Using objPrint As New clsPrintPurchaseRequest(clsPurchaseRequest.GetPurchaseRequest(typRequest.ID, typConnection), typConnection)
+                    bPrinted = objPrint.PrintPurchaseRequestToPDF(typRequest.ID, sFolder, "PR0001.pdf", typConnection)
+                End Using
+            End Sub)
+
+        Assert.True(tskPrint.Wait(TimeSpan.FromSeconds(120)), "The print did not finish.")
+        Assert.True(bPrinted)
+        Assert.Equal(1, PdfPageCount(sFolder & "PR0001.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
     Public Sub APromptPaymentPrintsToPdf()
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
         Dim lPaymentID As Long = SeedPromptPayment(typConnection)
