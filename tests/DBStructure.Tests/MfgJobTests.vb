@@ -110,6 +110,68 @@ Public Class MfgJobTests
     End Sub
 
     <Fact>
+    Public Sub RevisedStartOfAJobWithNoStoredStartIsSaved()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
+        Dim typJob As cls_MFG_Job = NewJob(SeedProduct(typConnection, "FRAME"), SeedProduct(typConnection, "TUBE"), lScheduledID)
+        ' Saved before a start was scheduled.
+        typJob.ScheduledStartDate = Nothing
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+        typJob.ScheduledStartDate = #3/9/2027#
+
+        Assert.True(clsJob.UpdateMFG_JobOnly(typJob, typConnection, False, True))
+
+        Assert.Equal(#3/9/2027#, CDate(typConnection.dbcConnector.GetDataSet("SELECT [ScheduledStartDate] FROM [MFG_Job] WHERE [ID] = " & typJob.ID).Tables(0).Rows(0)(0)))
+        Assert.False(typConnection.dbcConnector.IsInTransaction())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub JobFlaggedForDateRecalcTakesItsRoutingsWorkCentre()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = NewReleasedJob(typConnection, lFrame, lTube)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [MFG_WorkCentre] ([Code], [Description], [HoursDay]) VALUES ('WELD', 'Welding', 8)"))
+        Dim lWeldingID As Long = typConnection.dbcConnector.Identity
+        Dim typRouting As New cls_MFG_RoutingDetail With {.BatchSize = 1, .WorkCentreID = lWeldingID}
+        typRouting.OperationLines = {}
+        Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(typRouting, typConnection))
+        typJob.RoutingID = typRouting.ID
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [MFG_Job] SET [RequireDateRecalc] = 1 WHERE [ID] = " & typJob.ID))
+
+        Assert.True(clsJob.UpdateMFG_Job_WorkCentres(typJob.ID, typConnection))
+
+        Dim rowJob As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [WorkCentreID], [RequireDateRecalc] FROM [MFG_Job] WHERE [ID] = " & typJob.ID).Tables(0).Rows(0)
+        Assert.Equal(lWeldingID, CLng(rowJob("WorkCentreID")))
+        Assert.Equal(0, CInt(rowJob("RequireDateRecalc")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub FractionalJobQuantityIsPutOnOrderWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = NewReleasedJob(typConnection, lFrame, lTube)
+        typJob.Quantity = 2.5
+        typJob.OriginalQuantity = 2.5
+        typJob.OutstandingQuantity = 2.5
+        Dim ciCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ciCulture
+        End Try
+
+        Assert.Equal(2.5D, StockQty(typConnection, lFrame, "MFGOnOrderQty"))
+        Assert.Equal(10D, StockQty(typConnection, lTube, "MFGCommittedQty"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub SavedJobIsReadBackWithItsScrapCompletionAndVarianceLists()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
@@ -294,6 +356,88 @@ Public Class MfgJobTests
         Assert.Equal(0D, ReservedQty())
         Assert.Equal(0L, clsPick.GetMFG_PickJob(typPick.ID).ID)
         Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [MFG_PickJobBatchBin] WHERE [PickJobID] = " & typPick.ID).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub JobCancelledWithoutItsChildJobsLeavesThemAsTheyWere()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
+        Dim lCancelledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Cancelled, ManageParameters.ReturnTypes.NumField1)
+        Dim typJob As cls_MFG_Job = NewJob(SeedProduct(typConnection, "FRAME"), SeedProduct(typConnection, "TUBE"), lScheduledID)
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+        ' A sub-job hangs off the job.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [MFG_Job] ([JobNumber], [StatusID], [ParentJobID], [TopMostJobID]) VALUES ('JOB-1-1', @StatusID, @JobID, @JobID)",
+                                                       New Hashtable From {{"@StatusID", lScheduledID}, {"@JobID", typJob.ID}}))
+        Dim lSubJobID As Long = typConnection.dbcConnector.Identity
+
+        Assert.Equal(" ", clsJob.MFGJobCancel(typJob.ID, False))
+
+        Dim StatusOf = Function(lID As Long) CLng(typConnection.dbcConnector.GetDataSet("SELECT [StatusID] FROM [MFG_Job] WHERE [ID] = " & lID).Tables(0).Rows(0)(0))
+        Assert.Equal(lCancelledID, StatusOf(typJob.ID))
+        Assert.Equal(lScheduledID, StatusOf(lSubJobID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub NegativeStockOfAJobIsFixedUpToItsShortfallOnly()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(SeedProduct(typConnection, "FRAME"), lTube, lScheduledID)
+        Dim clsJob As New clsMFGJob(typConnection)
+        Assert.True(clsJob.InsertMFG_Job(typJob, False, typConnection))
+        ' The tube's lines are 2, -3 and -4: 5 short in all.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [MFG_JobProcess] SET [Quantity] = 2, [SOHQuantity] = 2 WHERE [JobID] = " & typJob.ID))
+        For Each decQty As Decimal In {-3D, -4D}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [MFG_JobProcess] ([JobID], [ProductID], [Quantity], [SOHQuantity]) VALUES (@JobID, @ProductID, @Qty, @Qty)",
+                                                           New Hashtable From {{"@JobID", typJob.ID}, {"@ProductID", lTube}, {"@Qty", decQty}}))
+        Next
+
+        Assert.Equal(0L, clsJob.MFGJobNegativeStock(typJob.ID, True, False))
+
+        ' Negative lines are raised only as far as the shortfall: the tube nets to 0, not above.
+        Assert.Equal(0D, CDec(typConnection.dbcConnector.GetDataSet("SELECT SUM([Quantity]) FROM [MFG_JobProcess] WHERE [ProductID] = " & lTube).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub PartStillToPickIsLookedForInEachOfItsBinRanges()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lScheduledID As Long = clsParamVar.GetID(typConnection, "MFG_JOB_STATUS", ICS_Enums.MFG_JOB_STATUS.Scheduled, ManageParameters.ReturnTypes.NumField1)
+        Dim lTube As Long = SeedProduct(typConnection, "TUBE")
+        Dim typJob As cls_MFG_Job = NewJob(SeedProduct(typConnection, "FRAME"), lTube, lScheduledID)
+        Assert.True(New clsMFGJob(typConnection).InsertMFG_Job(typJob, False, typConnection))
+        ' Bins A01, B01 and WIP; the tube's two ranges are A01 (1 in stock) and then B01 (9 in stock).
+        Dim lBins(2) As Long
+        For i As Integer = 0 To 2
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_BinLocation] ([Code]) VALUES (@Code)", New Hashtable From {{"@Code", {"A01", "B01", "WIP"}(i)}}))
+            lBins(i) = dbc.Identity
+        Next
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_Warehouse] ([Code], [Description], [WIPBinLocationID]) VALUES ('MAIN', 'Main', @WIP)", New Hashtable From {{"@WIP", lBins(2)}}))
+        typJob.WarehouseID = dbc.Identity
+        typJob.WorkCentreID = 0
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, @WH, @A01, 10)",
+                                New Hashtable From {{"@ProductID", lTube}, {"@WH", typJob.WarehouseID}, {"@A01", lBins(0)}}))
+        Dim lProdWHID As Long = dbc.Identity
+        For i As Integer = 0 To 1
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBinRange] ([ProductWarehouseID], [Ranking], [BinLocationFromID], [BinLocationToID]) VALUES (@ProdWHID, @Rank, @Bin, @Bin)",
+                                    New Hashtable From {{"@ProdWHID", lProdWHID}, {"@Rank", i + 1}, {"@Bin", lBins(i)}}))
+            Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, @WH, @Bin, @Qty)",
+                                    New Hashtable From {{"@ProductID", lTube}, {"@WH", typJob.WarehouseID}, {"@Bin", lBins(i)}, {"@Qty", {1D, 9D}(i)}}))
+        Next
+        ' 4 tubes are used and none picked yet.
+        Assert.True(dbc.ExecSQL("INSERT INTO [MFG_JobPartsUsed] ([JobID], [ProductID], [SerialBatch], [PickedQty], [UsedQty]) VALUES (@JobID, @ProductID, '', 0, 4)",
+                                New Hashtable From {{"@JobID", typJob.ID}, {"@ProductID", lTube}}))
+        typJob.CompletionPartsUsed.Clear()
+
+        Assert.True(New clsMFGJobPartsUsed(typConnection).SaveJobPartsUsed(typJob, False, False, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        ' The 4 come out of the ranges' bins, and the line is picked in full.
+        Assert.Equal(6D, CDec(dbc.GetDataSet("SELECT SUM([SOHQty]) FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] IN (" & lBins(0) & ", " & lBins(1) & ")").Tables(0).Rows(0)(0)))
+        Assert.Equal(4D, CDec(dbc.GetDataSet("SELECT [PickedQty] FROM [MFG_JobPartsUsed] WHERE [JobID] = " & typJob.ID).Tables(0).Rows(0)(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -239,6 +239,25 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub APurchaseCreditPickingSlipLeavesOutALineWithNothingDespatched()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Dim lCreditID As Long = AddPurchaseCredit(typConnection)
+        ' None of the pallet goes back; a drum, on the line after it, does.
+        Assert.True(dbc.ExecSQL("UPDATE [PurchaseCreditLine] SET [QtyDespatched] = 0"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription], [LongDescription]) VALUES ('DRUM', 'Drum', 'Steel drum')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [PurchaseCreditLine] ([LineNumber], [PurchaseCreditID], [ProductID], [QtyCredited], [QtyDespatched], [UnitCost], [LineExtendedCost], [Tax], [LineTotal], [ProductDesc]) VALUES ('2', @CreditID, @ProductID, 1, 1, 10, 10, 1, 11, 'Steel drum')",
+                                New Hashtable From {{"@CreditID", lCreditID}, {"@ProductID", dbc.Identity}}))
+
+        Dim iPreviews As Integer
+        Dim sPage As String = Assert.Single(PreviewMarkups(Sub() clsPrintPurchaseCreditPickSlip.PrintPurchaseCreditPickSlip(lCreditID, typConnection), iPreviews))
+
+        Assert.Equal(1, Text.RegularExpressions.Regex.Matches(sPage, ">DRUM<").Count)
+        Assert.DoesNotContain("PALLET", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>
     ''' The consignment quote (through the forms printing's legacy path): its lines fill the numbered slots with a unit price
     ''' of line total over items (the total itself when there are no items), unused slots are cleared, and its extra charges,
@@ -420,6 +439,73 @@ Partial Public Class ServicesPrintTests
         Assert.Contains(">8 CARTON<", sPage)
         ' The receiver at the top right of the shipped layout.
         Assert.True(PrintedPage.HasInk(PrintLayoutsTransportServicesTests.PreviewPages(sPage)(0), 150, 10, 55, 6))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A consignment signed for as a whole counts its lines' items once, whatever item lines they have.</summary>
+    <Fact>
+    Public Sub AProofOfDeliveryOfAWholeConsignmentCountsItsLinesItemsOnceWhateverItsItemLines()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Driver] ([Name], [FirstName], [Surname]) VALUES ('Bob Ray', 'Bob', 'Ray')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_POD] ([DriverID], [ReceivedBy], [DateSigned]) VALUES (@DriverID, 'J Citizen', '2026-08-03T14:30:00')", New Hashtable From {{"@DriverID", dbc.Identity}}))
+        Dim lPODID As Long = dbc.Identity
+        Dim lPallet As Long = AddParamRow(typConnection, "COMMODITY", "PLT", 0, 0), lCarton As Long = AddParamRow(typConnection, "COMMODITY", "CTN", 0, 0)
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [FlagField1] = CASE WHEN [ID] = @Pallet THEN 1 ELSE 0 END WHERE [Param] = 'COMMODITY'", New Hashtable From {{"@Pallet", lPallet}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [PODID]) VALUES ('CN100', 'REF-100', '', '', '', '', '', @PODID)", New Hashtable From {{"@PODID", lPODID}}))
+        Dim lCNID As Long = dbc.Identity
+        ' Each line has an item line an item: 2 pallets and 3 cartons.
+        For Each kvLine As KeyValuePair(Of Long, Integer) In {New KeyValuePair(Of Long, Integer)(lPallet, 2), New KeyValuePair(Of Long, Integer)(lCarton, 3)}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [CommodityID], [Items]) VALUES (@ID, @CommodityID, @Items)", New Hashtable From {{"@ID", lCNID}, {"@CommodityID", kvLine.Key}, {"@Items", kvLine.Value}}))
+            Dim lLineID As Long = dbc.Identity
+            For iItem As Integer = 1 To kvLine.Value
+                Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items]) VALUES (@LineID, @ItemNo, 1)", New Hashtable From {{"@LineID", lLineID}, {"@ItemNo", iItem}}))
+            Next
+        Next
+
+        Dim iPreviews As Integer
+        Dim bPrinted As Boolean
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() bPrinted = clsPODPrint.PrintPOD(lPODID, 0, typConnection), iPreviews)
+
+        Assert.True(bPrinted)
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Contains(">2 PALLET<", sPage)
+        Assert.Contains(">3 CARTON<", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    ''' <summary>A proof of delivery too long for one page keeps its first page when the second opens.</summary>
+    <Fact>
+    Public Sub AProofOfDeliveryTooLongForAPageKeepsEveryPage()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Driver] ([Name], [FirstName], [Surname]) VALUES ('Bob Ray', 'Bob', 'Ray')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_POD] ([DriverID], [ReceivedBy], [DateSigned]) VALUES (@DriverID, 'J Citizen', '2026-08-03T14:30:00')", New Hashtable From {{"@DriverID", dbc.Identity}}))
+        Dim lPODID As Long = dbc.Identity
+        Dim lCarton As Long = AddParamRow(typConnection, "COMMODITY", "CTN", 0, 0)
+        Assert.True(dbc.ExecSQL("UPDATE [Param] SET [FlagField1] = 0 WHERE [ID] = @Carton", New Hashtable From {{"@Carton", lCarton}}))
+        ' Thirteen consignments of a carton line: the A4 layout holds twelve on its first page.
+        For iCN As Integer = 1 To 13
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [PODID]) VALUES (@No, @Ref, '', '', '', '', '', @PODID)",
+                                    New Hashtable From {{"@No", "CN" & iCN.ToString("00")}, {"@Ref", "REF-" & iCN.ToString("00")}, {"@PODID", lPODID}}))
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [CommodityID], [Items]) VALUES (@ID, @Carton, 4)", New Hashtable From {{"@ID", dbc.Identity}, {"@Carton", lCarton}}))
+        Next
+
+        Dim iPreviews As Integer
+        Dim bPrinted As Boolean
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() bPrinted = clsPODPrint.PrintPOD(lPODID, 0, typConnection), iPreviews)
+
+        Assert.True(bPrinted)
+        Assert.Equal(1, iPreviews)
+        Dim sPages() As String = Assert.Single(lstMarkup).Split(New String() {"<!--PAGE-->"}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.Equal(2, sPages.Length)
+        Assert.Contains(">1/2<", sPages(0))
+        Assert.Contains(">REF-01<", sPages(0))
+        Assert.Contains(">REF-12<", sPages(0))
+        Assert.Contains(">2/2<", sPages(1))
+        Assert.Contains(">REF-13<", sPages(1))
+        Assert.Contains(">4 CARTON<", sPages(1))
+        Assert.DoesNotContain(">REF-12<", sPages(1))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
