@@ -188,32 +188,29 @@ Public Class clsPOSDataBinding
 #Region "Save"
 
     Public Shared Function SavePOSDataBindings(ByVal lPOSReferenceID As Long, ByVal lPOSReferenceTypeID As Long, ByVal typConnection As clsConnectionVars, ByVal lstDataBindings As List(Of cls_POSDataBinding)) As Boolean
-        Dim bSuccessful As Boolean = False
-        Dim bAnyFailed As Boolean = False
+        Dim bSuccessful As Boolean = True
 
         Try
 
             For Each typPOSDataBindingItem As cls_POSDataBinding In lstDataBindings
 
                 If typPOSDataBindingItem.State = ePOSObjectState.Insert Then
-                    bSuccessful = InsertPOSDataBinding(typPOSDataBindingItem, typConnection)
-                    If Not bSuccessful Then bAnyFailed = True
+                    bSuccessful = InsertPOSDataBinding(typPOSDataBindingItem, typConnection) AndAlso bSuccessful
                 ElseIf typPOSDataBindingItem.State = ePOSObjectState.Update Then
-                    bSuccessful = UpdatePOSDataBinding(typPOSDataBindingItem, typConnection)
-                    If Not bSuccessful Then bAnyFailed = True
+                    bSuccessful = UpdatePOSDataBinding(typPOSDataBindingItem, typConnection) AndAlso bSuccessful
                 ElseIf typPOSDataBindingItem.State = ePOSObjectState.Delete Then
-                    bSuccessful = DeletePOSDataBinding(typPOSDataBindingItem, typConnection)
-                    If Not bSuccessful Then bAnyFailed = True
+                    bSuccessful = DeletePOSDataBinding(typPOSDataBindingItem, typConnection) AndAlso bSuccessful
                 End If
 
             Next
 
             ' The result is True only if every item that was inserted, updated or deleted
-            ' succeeded. Items in NoChange are skipped. An empty list, or one with no changed
-            ' items, returns False.
-            Return bSuccessful AndAlso Not bAnyFailed
+            ' succeeded. Items in NoChange are skipped, so an empty list, or one with no changed
+            ' items, returns True.
+            Return bSuccessful
 
         Catch ex As Exception
+            bSuccessful = False
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 

@@ -99,10 +99,8 @@ Public Class clsPOSTreeList
             typConnection.dbcConnector.BeginTransaction()
             sSQL = GetSQL_Update_POSTreeList(typPOSTreeList, typConnection)
             UpdatePOSTreeList = typConnection.dbcConnector.ExecTransaction(sSQL)
-            ' Runs inside the open transaction; a failure here also prevents the commit. The save
-            ' also gives False when no binding is marked for a change, which is no failure.
-            If Not clsPOSDataBinding.SavePOSDataBindings(typPOSTreeList.ID, typPOSTreeList.ReferenceTypeID, typConnection, typPOSTreeList.DataBindingList) _
-                AndAlso typPOSTreeList.DataBindingList.Exists(Function(b) b.State <> ePOSObjectState.NoChange) Then UpdatePOSTreeList = False
+            ' Runs inside the open transaction; a failure here also prevents the commit.
+            If Not clsPOSDataBinding.SavePOSDataBindings(typPOSTreeList.ID, typPOSTreeList.ReferenceTypeID, typConnection, typPOSTreeList.DataBindingList) Then UpdatePOSTreeList = False
 
             If UpdatePOSTreeList Then UpdatePOSTreeList = typConnection.dbcConnector.CommitTransaction()
 
