@@ -339,7 +339,7 @@ Public Class clsProdAltProd
 				sSQL &= " AND ALT.IsAutoSubstitute = 1"
 			End If
 			sSQL &= " AND PWH.WarehouseID = " & lWarehouseID
-			sSQL &= " AND (PWH.SOHQty - PWH.CommittedQty) >= " & decQty
+			sSQL &= " AND (PWH.SOHQty - PWH.CommittedQty) >= " & decQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
 			' The lowest Rank wins. Among equal ranks, the smallest free quantity that still
 			' covers decQty comes first. For example, needing 10 with free stock of 12 and 50
 			' at the same rank picks the 12, leaving the larger stock untouched.
