@@ -148,7 +148,7 @@ Public Class clsProdKitProd
                 ' Str2SQL. The VALUES order must match the column list above.
                 GetSQL_Insert_ProdKitProd &= "  " & .ProductID
                 GetSQL_Insert_ProdKitProd &= ", " & .KitProductID
-                GetSQL_Insert_ProdKitProd &= ", " & .KitQuantity
+                GetSQL_Insert_ProdKitProd &= ", " & CDec(.KitQuantity).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_ProdKitProd &= ", " & typConnection.dbcConnector.Str2SQL(.Sequence)
                 GetSQL_Insert_ProdKitProd &= ", " & .KitProductGroupID
                 GetSQL_Insert_ProdKitProd &= ", " & .ShowOnReceipt
@@ -192,7 +192,7 @@ Public Class clsProdKitProd
                 ' field must be filled, not just the changed ones.
                 GetSQL_Update_ProdKitProd &= "  [ProductID] = " & .ProductID
                 GetSQL_Update_ProdKitProd &= ", [KitProductID] = " & .KitProductID
-                GetSQL_Update_ProdKitProd &= ", [KitQuantity] = " & .KitQuantity
+                GetSQL_Update_ProdKitProd &= ", [KitQuantity] = " & CDec(.KitQuantity).ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_ProdKitProd &= ", [Sequence] = " & typConnection.dbcConnector.Str2SQL(.Sequence)
                 GetSQL_Update_ProdKitProd &= ", [KitProductGroupID] = " & .KitProductGroupID
                 GetSQL_Update_ProdKitProd &= ", [ShowOnReceipt] = " & .ShowOnReceipt
@@ -319,8 +319,8 @@ Public Class clsProdKitProd
 
             If typConnection.dbcConnector.DatasetIsEmpty(GetProdKitProdSet) = True Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
-                ' An empty result is swapped for an empty table carrying the kit columns, so
-                ' callers still get a table to bind to.
+                ' True converts to -1, so only a failed query (Error) gets here. It is swapped for
+                ' an empty table carrying the kit columns, so callers still get a table to bind to.
                 GetProdKitProdSet = InitialiseDataset(typConnection)
             End If
 
@@ -343,7 +343,7 @@ Public Class clsProdKitProd
             Dim sSQL As String = ""
 
             '   Get the total quantity of the components required for the quantity to make
-            sSQL = " SELECT SUM( KitQuantity * " & decQtyToMake & ")"
+            sSQL = " SELECT SUM( KitQuantity * " & decQtyToMake.ToString(System.Globalization.CultureInfo.InvariantCulture) & ")"
             sSQL &= " FROM [ProdKitProd]  "
             sSQL &= " WHERE ProductID = " & lProductID
             dtsProduct = typConnection.dbcConnector.GetDataSet(sSQL)
@@ -412,11 +412,12 @@ Public Class clsProdKitProd
             With InitialiseDataset.Tables(0).Columns
                 .Add(New DataColumn("ID", GetType(Long)))
                 .Add(New DataColumn("ProductID", GetType(Long)))
-                .Add(New DataColumn("KitProdID", GetType(Long)))
+                .Add(New DataColumn("KitProductID", GetType(Long)))
                 .Add(New DataColumn("KitProdCode", GetType(String)))
                 .Add(New DataColumn("KitProdDesc", GetType(String)))
                 .Add(New DataColumn("KitQuantity", GetType(Decimal)))
                 .Add(New DataColumn("KitProductGroupID", GetType(Long)))
+                .Add(New DataColumn("KitProductGroup", GetType(String)))
                 .Add(New DataColumn("Sequence", GetType(String)))
                 .Add(New DataColumn("ShowOnReceipt", GetType(Boolean)))
                 .Add(New DataColumn("ExcludeFromSalesStats", GetType(Boolean)))
