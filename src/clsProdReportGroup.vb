@@ -334,6 +334,7 @@ Public Class clsProdReportGroup
 
                For i = 0 To dtsGroups.Tables(0).Rows.Count - 1
                    Dim drwGroup As DataRow = dtsGroups.Tables(0).Rows(i)
+                   If drwGroup.RowState = DataRowState.Deleted Then Continue For
                    ' A code typed in the grid that did not resolve to a group leaves GroupID at
                    ' 0. Links collected from earlier rows stay in ReportingGroups when this
                    ' returns False.
