@@ -67,10 +67,9 @@ Public Class clsProdSchedule_Services
             Dim strCaption As String = String.Empty
             Try
                 Dim datCaptionData As Date = _XtraScheduler.WeekView.GetVisibleIntervals.Interval.Start
-                ' The offset is the day's numeric value minus one, counted from the visible
-                ' interval start: a value of 1 is the start day itself, a value of 0 is the day
-                ' before it.
-                datCaptionData = datCaptionData.AddDays(header.DayOfWeek - 1)
+                ' The offset is the number of days from the visible interval start's weekday
+                ' forward to the header's weekday, so it always falls within the visible week.
+                datCaptionData = datCaptionData.AddDays((CInt(header.DayOfWeek) - CInt(datCaptionData.DayOfWeek) + 7) Mod 7)
                 Dim katHoliday As Holiday = FindHoliday(datCaptionData)
                 If katHoliday Is Nothing = False Then
                     strCaption = String.Concat(katHoliday.DisplayName, " ")
@@ -474,7 +473,10 @@ Public Class clsProdSchedule_TimeScale
 
         Public Overrides Function Floor(ByVal [date] As Date) As Date
             Dim intValue As Integer = DateTime.Compare([date], MyBase.Floor([date]))
-            Return MyBase.Floor([date])
+            Dim datAnchor As Date = [date].Date.Add(_tspShiftStart)
+            If datAnchor > [date] Then datAnchor = datAnchor.AddDays(-1)
+            Dim lngSteps As Long = ([date] - datAnchor).Ticks \ MyBase.Value.Ticks
+            Return datAnchor.AddTicks(lngSteps * MyBase.Value.Ticks)
         End Function
 
         Protected Overrides ReadOnly Property SortingWeight() As TimeSpan
@@ -488,10 +490,10 @@ Public Class clsProdSchedule_TimeScale
             Try
                 If MyBase.Value = TimeSpan.FromDays(1) Then
                     strReturn = start.ToShortDateString
+                Else
+                    ' With the default format this gives "◄ Monday <shift name> ►".
+                    strReturn = String.Concat("◄ ", start.ToString(ActualDisplayFormat), " ", _typShift.Name, " ►")
                 End If
-
-                ' With the default format this gives "◄ Monday <shift name> ►".
-                strReturn = String.Concat("◄ ", start.ToString(ActualDisplayFormat), " ", _typShift.Name, " ►")
 
             Catch ex As Exception
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
