@@ -333,8 +333,10 @@ Public Class clsProdWHBatchBinReceipt
                 End If
             End If
 
-            ' typBinReceipt still carries any fields read from the negative row. Only the fields
-            ' assigned below are replaced.
+            ' typBinReceipt still carries some fields read from the negative row. The ID, the
+            ' flag and the fields assigned below are replaced.
+            typBinReceipt.ID = 0
+            typBinReceipt.NegativeReceiptFlag = YesNoType.No
             typBinReceipt.ProdWHBatchBinID = typProdWHBatchBin.ID
             typBinReceipt.SOHQty = decRemaining
 
@@ -481,7 +483,7 @@ Public Class clsProdWHBatchBinReceipt
     ''' <param name="typTransaction">cls_WMS_StockTransaction object containing the details of the current reversal transaction.</param>
     ''' <param name="typProdWHBatchBin">cls_WMS_ProdWHBatchBin object containing details of the stock bin where the product was added as a reversed despatch.</param>
     ''' <param name="typConnection">clsConnectionVars object containing connection details for the Grid Framework application.</param>
-    ''' <returns>True if the original receipts were re-created, False if none were found or saving failed, Error on failure.</returns>
+    ''' <returns>True if the original receipts were re-created, False if none were found, Error if saving failed or on failure.</returns>
     ''' <remarks>
     ''' </remarks>
     Private Shared Function FindOriginalReceiptDatesForReverseDespatch(ByVal typTransaction As cls_WMS_StockTransaction, ByVal typProdWHBatchBin As cls_WMS_ProdWHBatchBin, ByVal typConnection As clsConnectionVars) As TrueFalseErrorType
@@ -555,7 +557,7 @@ Public Class clsProdWHBatchBinReceipt
                                        .ProdWHBatchBinID = typProdWHBatchBin.ID},
                                              typTransaction, typConnection) Then
                             ' Rows saved before this failure stay saved.
-                            Return TrueFalseErrorType.False
+                            Return TrueFalseErrorType.Error
                         End If
                     Next
             End Select
