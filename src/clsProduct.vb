@@ -85,6 +85,7 @@ Public Class clsProduct
         Dim bReturn As Boolean = False
         Dim lCount As Integer
         Dim sSQL As String = ""
+        Dim bTxnOpen As Boolean = False
 
         Try
 
@@ -154,7 +155,10 @@ Public Class clsProduct
 
             ' A transaction is opened only when the caller has none. With bWIthinTxn True the
             ' caller must commit or roll back.
-            If Not bWIthinTxn Then typConnection.dbcConnector.BeginTransaction()
+            If Not bWIthinTxn Then
+                typConnection.dbcConnector.BeginTransaction()
+                bTxnOpen = True
+            End If
             If typProduct._ImageHasChanged Then
                 typParams(sImageName) = clsImages.ImageToBytes(typProduct.ProductImage, eImageDocType.Product, typConnection)
                 bReturn = typConnection.dbcConnector.ExecTransaction(sSQL, typParams)
@@ -198,11 +202,11 @@ Public Class clsProduct
             ' WMSProductID 0, so this branch does not fire again and the recursion stops after one
             ' level.
             If bLinkIMS_Products_To_WMS And typProduct.WMSProductID > 0 Then
-                UpdateWMSProduct(typProduct, typConnection)
+                If bReturn Then bReturn = UpdateWMSProduct(typProduct, typConnection)
             End If
 
             'Copy Product Description
-            If typProduct.ProductDescription IsNot Nothing Then
+            If bReturn And typProduct.ProductDescription IsNot Nothing Then
                 ' The description save and the custom field save run even when bHeaderOnly is
                 ' True.
                 bReturn = clsProductDescription.SaveProductDescription(typProduct.ProductDescription, typConnection)
@@ -210,7 +214,7 @@ Public Class clsProduct
 
 
             'Copy Product Custom Fields
-            If typProduct.CustomFields.CustomFieldValues.Count > 0 Then
+            If bReturn AndAlso typProduct.CustomFields.CustomFieldValues.Count > 0 Then
                 bReturn = clsProductCustomField.SaveProductCustomField(typProduct.CustomFields, typConnection)
             End If
 
@@ -218,6 +222,7 @@ Public Class clsProduct
                 ' Commit only when everything succeeded; otherwise roll back and report the
                 ' connector's last error.
                 If bReturn Then bReturn = typConnection.dbcConnector.CommitTransaction()
+                bTxnOpen = False
                 If Not bReturn Then
                     typConnection.dbcConnector.RollbackTransaction()
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -225,6 +230,10 @@ Public Class clsProduct
             End If
 
         Catch ex As Exception
+            If bTxnOpen Then
+                typConnection.dbcConnector.RollbackTransaction()
+                bReturn = False
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
@@ -326,18 +335,22 @@ Public Class clsProduct
                 ' Reuse the WMS row ID when the WMS product already has this UOM, so UpdateProduct
                 ' updates that row. Otherwise ID 0 makes it insert a new one.
                 typExistingUOM = typarWMSAltUOM.FirstOrDefault(Function(typCurrentUOM) typCurrentUOM.UOMID = typIMSAltUOM.UOMID)
-                ' These objects belong to typProduct.AlternateUnitOfMeasures, so after this call
-                ' they carry the WMS product ID, row ID and principal.
-                typIMSAltUOM.ProductID = typProduct.WMSProductID
+                ' A copy for the WMS row, so only the copy carries the WMS product ID, row ID and
+                ' principal, and the IMS product's own units stay as they are.
+                Dim typWMSAltUOM As New cls_ProdAltUOM
+                For Each fldField As Reflection.FieldInfo In GetType(cls_ProdAltUOM).GetFields()
+                    fldField.SetValue(typWMSAltUOM, fldField.GetValue(typIMSAltUOM))
+                Next
+                typWMSAltUOM.ProductID = typProduct.WMSProductID
 
                 If typExistingUOM Is Nothing Then
-                    typIMSAltUOM.ID = 0
-                    typIMSAltUOM.PrincipalID = typPrincipal.ID
+                    typWMSAltUOM.ID = 0
+                    typWMSAltUOM.PrincipalID = typPrincipal.ID
                 Else
-                    typIMSAltUOM.ID = typExistingUOM.ID
-                    typIMSAltUOM.PrincipalID = typPrincipal.ID
+                    typWMSAltUOM.ID = typExistingUOM.ID
+                    typWMSAltUOM.PrincipalID = typPrincipal.ID
                 End If
-                typarAltUOM.Add(typIMSAltUOM)
+                typarAltUOM.Add(typWMSAltUOM)
             Next
             typWMSProduct.AlternateUnitOfMeasures = typarAltUOM.ToArray
 
@@ -369,6 +382,7 @@ Public Class clsProduct
         Dim lCount As Integer
         Dim sProductCodeSQL As String = ""
         Dim bSowFileMakerID As Boolean = False
+        Dim bTxnOpen As Boolean = False
 
         Try
             If typProductDefaults Is Nothing Then
@@ -456,7 +470,10 @@ Public Class clsProduct
                     sSQL = GetSQL_Insert_Product(typProduct, "NULL", bSowFileMakerID, typConnection, sProductCodeSQL)
                 End If
 
-                If bWithinTxn = False Then typConnection.dbcConnector.BeginTransaction()
+                If bWithinTxn = False Then
+                    typConnection.dbcConnector.BeginTransaction()
+                    bTxnOpen = True
+                End If
 
                 If typProduct._ImageHasChanged Then
                     bReturn = typConnection.dbcConnector.ExecTransaction(sSQL, typParams)
@@ -503,6 +520,7 @@ Public Class clsProduct
                 ' ID; the first failure stops the loop.
                 If bReturn And .IsKitProduct = DBConnector.YesNoType.Yes Then
                     For Each kitProduct As cls_ProdKitProd In .KitProducts
+                        If kitProduct.KitProductID <= 0 Then Continue For
                         kitProduct.ProductID = typProduct.ID
                         sSQL = clsProdKitProd.GetSQL_Insert_ProdKitProd(kitProduct, typConnection)
 
@@ -515,7 +533,7 @@ Public Class clsProduct
 
                 'Copy the non multi-ligual portion to WMS_Product
                 'because the IMS products and WMS products are stored inside the same table
-                If bLinkIMS_Products_To_WMS And typProduct.PrincipalID = -1 And typProduct.CustomerID > 0 Then
+                If bReturn And bLinkIMS_Products_To_WMS And typProduct.PrincipalID = -1 And typProduct.CustomerID > 0 Then
                     ' Only a stock product (PrincipalID -1) owned by a customer that has a WMS
                     ' principal gets a WMS twin. The twin takes the principal's positive ID as
                     ' PrincipalID, so the nested InsertProduct does not come back here.
@@ -527,7 +545,7 @@ Public Class clsProduct
                 End If
 
                 'Copy Product Description
-                If typProduct.ProductDescription IsNot Nothing Then
+                If bReturn And typProduct.ProductDescription IsNot Nothing Then
                     ' The description and custom fields are stamped with the new product ID before
                     ' saving. Custom fields also get ID 0 so they are inserted rather than
                     ' updated.
@@ -537,7 +555,7 @@ Public Class clsProduct
 
 
                 'Copy Product Custom Fields
-                If typProduct.CustomFields.CustomFieldValues.Count > 0 Then
+                If bReturn AndAlso typProduct.CustomFields.CustomFieldValues.Count > 0 Then
                     typProduct.CustomFields.ID = 0
                     typProduct.CustomFields.ProductID = typProduct.ID
                     bReturn = clsProductCustomField.InsertProductCustomField(typProduct.CustomFields, typConnection)
@@ -546,6 +564,7 @@ Public Class clsProduct
 
                 If bWithinTxn = False Then
                     If bReturn Then bReturn = typConnection.dbcConnector.CommitTransaction()
+                    bTxnOpen = False
                     If Not bReturn Then
                         typConnection.dbcConnector.RollbackTransaction()
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -554,6 +573,10 @@ Public Class clsProduct
             End With
 
         Catch ex As Exception
+            If bTxnOpen Then
+                typConnection.dbcConnector.RollbackTransaction()
+                bReturn = False
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
