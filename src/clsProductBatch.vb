@@ -107,7 +107,10 @@ Public Class clsProductBatch
                 End If
             End If
         Catch ex As Exception
-            typConnection.dbcConnector.RollbackTransaction()
+            If bWithinTxn = False Then
+                'Only roll back if the caller wasn't already in a txn
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return InsertWMS_ProductBatch
@@ -206,7 +209,7 @@ Public Class clsProductBatch
                 sSQL += ", " & "GetDate() "
                 sSQL += ", " & .InStockFlag
                 sSQL += ", " & .DocumentLineID
-                sSQL += ", " & .Quantity
+                sSQL += ", " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", " & .GradeID
                 sSQL += ", " & .BinLocationID
                 sSQL += ", " & .AuthorisedUserID
@@ -242,7 +245,7 @@ Public Class clsProductBatch
                 sSQL += ", [TransactionDate] = " & typConnection.dbcConnector.Date2SQL(.TransactionDate)
                 sSQL += ", [InStockFlag] = " & .InStockFlag
                 sSQL += ", [DocumentLineID] = " & .DocumentLineID
-                sSQL += ", [Quantity] = " & .Quantity
+                sSQL += ", [Quantity] = " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", [GradeID] = " & .GradeID
                 sSQL += ", [BinLocationID] = " & .BinLocationID
                 sSQL += ", [AuthorisedUserID] = " & .AuthorisedUserID
