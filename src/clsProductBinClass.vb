@@ -53,7 +53,7 @@ Public Class clsProductBinClass
                     typTemp.ProductID = Val(.Item("ProductID").ToString)
                     typTemp.UOMID = Val(.Item("UOMID").ToString)
                     typTemp.BinClassID = Val(.Item("BinClassID").ToString)
-                    typTemp.Qty = Val(.Item("Qty").ToString)
+                    typTemp.Qty = Val(Convert.ToString(.Item("Qty"), System.Globalization.CultureInfo.InvariantCulture))
                 End With
                 ' The fields go into a temporary object first, so a failure part way through still
                 ' returns a blank object.
@@ -146,7 +146,7 @@ Public Class clsProductBinClass
                 End If
                 strSQL &= ", " & .UOMID
                 strSQL &= ", " & .BinClassID
-                strSQL &= ", " & .Qty
+                strSQL &= ", " & .Qty.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " ) "
             End With
         Catch ex As Exception
@@ -187,7 +187,7 @@ Public Class clsProductBinClass
                 strSQL &= "  [ProductID] = " & .ProductID
                 strSQL &= ", [UOMID] = " & .UOMID
                 strSQL &= ", [BinClassID] = " & .BinClassID
-                strSQL &= ", [Qty] = " & .Qty
+                strSQL &= ", [Qty] = " & .Qty.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " WHERE "
                 strSQL &= " [ID] "
                 strSQL &= " = "
