@@ -76,7 +76,13 @@ Public Class clsProductCustomField
         Dim bIsSuccess As Boolean
         ' Insert when the row fetched by this ID has ID 0, otherwise update it by ID. This
         ' costs one extra SELECT before every save.
-        If GetProductCustomFields(" WHERE ID = " & typProductCustomField.ID, typConnection).ID = 0 Then
+        Dim dtsDataset As DataSet = typConnection.dbcConnector.GetDataSet(GetSQL_ProductCustomField(typConnection, " WHERE ID = " & typProductCustomField.ID))
+        If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = -1 Then
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
+            Return False
+        End If
+        Dim listExisting As List(Of cls_ProductCustomFields) = Populate_ProductCustomFieldList(dtsDataset, typConnection)
+        If listExisting.Count = 0 OrElse listExisting(0).ID = 0 Then
             bIsSuccess = InsertProductCustomField(typProductCustomField, typConnection)
         Else
             bIsSuccess = UpdateProductCustomField(typProductCustomField, typConnection)
