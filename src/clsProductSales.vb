@@ -29,7 +29,7 @@ Public Class clsProductSales
             sSQL &= " DECLARE @SalesOrderRunType AS BIGINT"
             sSQL &= " DECLARE @CancelInvStatusID AS BIGINT"
             sSQL &= " DECLARE @GLYearID		AS BIGINT"
-            sSQL &= " DECLARE @GLPeriodID	AS DATETIME"
+            sSQL &= " DECLARE @GLPeriodID	AS BIGINT"
             sSQL &= " DECLARE @FinancialStatusID_Invoiced			    AS BIGINT"
             ' Month to date is the only type that sets @YTD to 0; any other type sets it to 1.
             If eType = EnumProductSalesToDateType.MonthToDate Then
@@ -120,8 +120,8 @@ Public Class clsProductSales
                     With typDataset.Tables(0)
                         ' Only the first row is read, matching the single grouped row. A NULL sum
                         ' becomes an empty string and Val turns it into 0.
-                        typProductSales.TotalSalesQty = Val(.Rows(0)("TotalSalesQty").ToString)
-                        typProductSales.TotalSalesPrice = Val(.Rows(0)("TotalSalesPrice").ToString)
+                        typProductSales.TotalSalesQty = Val(Convert.ToString(.Rows(0)("TotalSalesQty"), Globalization.CultureInfo.InvariantCulture))
+                        typProductSales.TotalSalesPrice = Val(Convert.ToString(.Rows(0)("TotalSalesPrice"), Globalization.CultureInfo.InvariantCulture))
 
                     End With
             End Select
