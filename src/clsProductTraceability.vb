@@ -95,7 +95,7 @@ Public Class clsProductTraceability
                             If typTraceability.BatchSerialEnterable Then
                                 If .Item(lCount).Width = 0 Then
                                     .Item(lCount).Width = 150
-                                    If grdGrid.ColIndex("GradeDesc") > 0 Then
+                                    If grdGrid.ColIndex("GradeDesc") > -1 Then
                                         If .Item(grdGrid.ColIndex("GradeDesc")).Width > 100 Then
                                             .Item(grdGrid.ColIndex("GradeDesc")).Width = 90
                                         End If
