@@ -514,6 +514,7 @@ Public Class clsProductWarehouseBatchBin
             Next
 
         Catch ex As Exception
+            bSuccess = False
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
         Return bSuccess
@@ -1684,6 +1685,7 @@ Public Class clsProductWarehouseBatchBin
             sSQL &= ", [WMS_ProdWHBatchBin].[Active] " & vbNewLine
             sSQL &= ", [WMS_ProdWHBatchBin].[WarehouseID] " & vbNewLine
             sSQL &= ", [WMS_BinLocation].[Code] " & vbNewLine
+            sSQL &= ", [WMS_BinLocation].[Description] " & vbNewLine
             sSQL &= " FROM [WMS_ProdWHBatchBin] "
             sSQL &= " LEFT JOIN [WMS_BinLocation] ON [WMS_ProdWHBatchBin].BinLocationID = WMS_BinLocation.ID "
 
@@ -1717,7 +1719,7 @@ Public Class clsProductWarehouseBatchBin
                         Return False
                     Else
                         sCode = dtsTmp.Tables(0).Rows(0).Item("Code")
-                        sDescription = dtsTmp.Tables(0).Rows(0).Item("LongDescription")
+                        sDescription = dtsTmp.Tables(0).Rows(0).Item("Description").ToString
                         lID = dtsTmp.Tables(0).Rows(0).Item("ID")
                         Return True
                     End If
