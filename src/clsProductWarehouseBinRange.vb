@@ -161,8 +161,8 @@ Public Class clsProductWarehouseBinRange
                 sSQL += ", " & .Ranking
                 sSQL += ", " & .BinLocationFromID
                 sSQL += ", " & .BinLocationToID
-                sSQL += ", " & .MinStockLevel
-                sSQL += ", " & .MaxStockLevel
+                sSQL += ", " & .MinStockLevel.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", " & .MaxStockLevel.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", " & .ReplenishMethodID
                 sSQL += " ) "
             End With
@@ -194,8 +194,8 @@ Public Class clsProductWarehouseBinRange
                 sSQL += " [Ranking] = " & .Ranking
                 sSQL += ", [BinLocationFromID] = " & .BinLocationFromID
                 sSQL += ", [BinLocationToID] = " & .BinLocationToID
-                sSQL += ", [MinStockLevel] = " & .MinStockLevel
-                sSQL += ", [MaxStockLevel] = " & .MaxStockLevel
+                sSQL += ", [MinStockLevel] = " & .MinStockLevel.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", [MaxStockLevel] = " & .MaxStockLevel.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", [ReplenishMethodID] = " & .ReplenishMethodID
                 sSQL += " WHERE "
                 sSQL += " [ID] "
