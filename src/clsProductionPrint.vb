@@ -331,7 +331,9 @@ Public Class clsProductionPrint
             ReDim Preserve _sPages(_sPages.Length)
             _sPages(_sPages.Length - 1) = _stbCurrentPage.ToString
 
-            clsPrinting.GetPrintingImages(_sPages(_sPages.Length - 1), _hstImages, typConnection)
+            For Each sPage As String In _sPages
+                clsPrinting.GetPrintingImages(sPage, _hstImages, typConnection)
+            Next
 
             Dim intCounter As Integer
             ' Page numbers are filled only once all pages exist, so %NumPages% is known. Numbering
@@ -431,6 +433,7 @@ Public Class clsProductionPrint
                     _stbCurrentPage.Append(strTotalStr)
 
                 End If
+                dFinalFooterPosition = _kdPageHeight - dFooterHeight
                 strFooter = GetDailyFooter(dFinalFooterPosition, clsTotalData, dFooterHeight, typConnection)
                 _stbCurrentPage.Append(strFooter)
             End While
@@ -1001,14 +1004,6 @@ Public Class clsProductionPrint
             End If
 
             For _iLineCounter = _iLineCounter To _dtvView.Count - 1
-                ' The test runs before this row's wrapped height is measured. It therefore
-                ' compares against the previous row's height, or the template height for the first
-                ' row of a call.
-                If dAvailable < dXMLHeight Then
-                    _bMoreToCome = True
-                    Exit For
-                End If
-
                 ' A wrap width of 0 in the template turns off wrapping for that column.
                 If dXMLWidth1 <> 0 Then
                     ' The measuring font is fixed at Calibri 8 regular. It has to match the
@@ -1027,6 +1022,13 @@ Public Class clsProductionPrint
                 ' A row is as tall as the tallest of the template height and the wrapped code and
                 ' description. Example: template 4 with a code wrapping to 8 gives a row of 8.
                 dXMLHeight = Math.Max(dHeight, Math.Max(dProductCodeHeight, dProductDescHeight))
+
+                ' The test runs after this row's wrapped height is measured, so it compares
+                ' against this row's own height.
+                If dAvailable < dXMLHeight Then
+                    _bMoreToCome = True
+                    Exit For
+                End If
 
                 stbLines.Append(strLine)
                 stbLines.Replace("%LineY1%", dNowY)
