@@ -450,7 +450,7 @@ Public Class clsProspect
             'Save Operational Address
             If bResult = True Then
                 typProspect.OperationalAddressID = clsAddress.SaveAddress(typProspect.OperationalAddress, typConnection)
-                If typProspect.OperationalAddressID > -1 Then bResult = True
+                bResult = (typProspect.OperationalAddressID > -1)
             End If
 
             If bResult = True Then
@@ -532,7 +532,7 @@ Public Class clsProspect
             If bResult = True Then
                 typProspect.OperationalAddressID = clsAddress.SaveAddress(typProspect.OperationalAddress, typConnection)
 
-                If typProspect.OperationalAddressID > -1 Then bResult = True
+                bResult = (typProspect.OperationalAddressID > -1)
             End If
 
             'Update Prospect
