@@ -141,17 +141,17 @@ Public Class clsPurchaseCreditExtraCharges
                 strSQL &= "  " & .PurchaseCreditID
                 strSQL &= ", " & .ChargeID
                 strSQL &= ", " & .ChargePriority
-                strSQL &= ", " & .ChargeQuantity
+                strSQL &= ", " & Convert.ToString(.ChargeQuantity, System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .ChargeTaxID
-                strSQL &= ", " & .TaxRate
-                strSQL &= ", " & .Tax
-                strSQL &= ", " & .ChargeTotal
+                strSQL &= ", " & Convert.ToString(.TaxRate, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & Convert.ToString(.Tax, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & Convert.ToString(.ChargeTotal, System.Globalization.CultureInfo.InvariantCulture)
                 ' Comment is the only value passed through Str2SQL. All other values are appended
                 ' as bare literals.
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Comment)
                 strSQL &= ", " & .ManualOverride
                 strSQL &= ", " & .ChargeUOMID
-                strSQL &= ", " & .ChargeRate
+                strSQL &= ", " & Convert.ToString(.ChargeRate, System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .ProductGroupID
                 strSQL &= " ) "
             End With
@@ -181,15 +181,15 @@ Public Class clsPurchaseCreditExtraCharges
                 strSQL &= "  [PurchaseCreditID] = " & .PurchaseCreditID
                 strSQL &= ", [ChargeID] = " & .ChargeID
                 strSQL &= ", [ChargePriority] = " & .ChargePriority
-                strSQL &= ", [ChargeQuantity] = " & .ChargeQuantity
+                strSQL &= ", [ChargeQuantity] = " & Convert.ToString(.ChargeQuantity, System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [ChargeTaxID] = " & .ChargeTaxID
-                strSQL &= ", [TaxRate] = " & .TaxRate
-                strSQL &= ", [Tax] = " & .Tax
-                strSQL &= ", [ChargeTotal] = " & .ChargeTotal
+                strSQL &= ", [TaxRate] = " & Convert.ToString(.TaxRate, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [Tax] = " & Convert.ToString(.Tax, System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [ChargeTotal] = " & Convert.ToString(.ChargeTotal, System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [Comment] = " & typConnection.dbcConnector.Str2SQL(.Comment)
                 strSQL &= ", [ManualOverride] = " & .ManualOverride
                 strSQL &= ", [ChargeUOMID] = " & .ChargeUOMID
-                strSQL &= ", [ChargeRate] = " & .ChargeRate
+                strSQL &= ", [ChargeRate] = " & Convert.ToString(.ChargeRate, System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [ProductGroupID] = " & .ProductGroupID
                 ' Only ID selects the row. An ID with no stored row updates nothing.
                 strSQL &= " WHERE "
