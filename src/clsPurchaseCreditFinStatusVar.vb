@@ -85,6 +85,9 @@ Public Class clsPurchaseCreditFinStatusVar
             If _dtvView Is Nothing Then
                 LoadData(typConnection)
             End If
+            If _dtvView Is Nothing Then
+                Return 0
+            End If
 
             _dtvView.RowFilter = "NumField1 = " & eStatus
 
