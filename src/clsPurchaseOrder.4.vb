@@ -287,8 +287,8 @@ Partial Public Class clsPurchaseOrder
                                                         ByRef decTradeCreditorAmount As Decimal, _
                                                         ByVal typConnection As clsConnectionVars)
 
-        ' Exceptions here are reported and swallowed. The caller carries on and still adds the
-        ' item lines and the creditor line.
+        ' Exceptions here are reported and then rethrown, so the caller stops and returns
+        ' False without adding the item lines and the creditor line.
         Try
             Dim lngTaxGLLocation As Long = 0
             Dim lngTaxGLAccount As Long = 0
@@ -347,6 +347,7 @@ Partial Public Class clsPurchaseOrder
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, VB.MsgBoxStyle.Critical)
+            Throw
         End Try
 
     End Sub    'SetTaxAndDiscountGLDistributions
