@@ -195,9 +195,9 @@ Partial Public Class clsPurchaseOrder
             End If
 
         Catch ex As Exception
-            ' The error is reported, and the function returns whatever bResult held when the
-            ' exception occurred.
+            ' The error is reported, and the function returns False.
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            bResult = False
         End Try
 
         Return bResult
