@@ -151,10 +151,9 @@ Public Class clsPurchaseOrderAnswer
                 .PurchaseOrderAnswers.Item(iBatchDetail).PurchaseOrderBatchDetailID = .ID
                 sSQL = GetSQL_Insert_PurchaseOrderAnswer(.PurchaseOrderAnswers.Item(iBatchDetail), typConnection)
                 bRetVal = typConnection.dbcConnector.ExecTransaction(sSQL)
-                ' Exit For leaves only the loop over this detail's answers; the loops over other
-                ' batch details and order lines keep running, and each later insert overwrites
+                ' A failed insert ends the save at once, so a later insert cannot overwrite
                 ' bRetVal.
-                If Not bRetVal Then Exit For
+                If Not bRetVal Then Return False
               End With
             Next
           Next
