@@ -87,23 +87,23 @@ Public Class clsPurchaseOrderBatchDetail
                 sSQL &= " ( "
                 sSQL &= "  " & .PurchaseOrderID
                 sSQL &= ", " & .PurchaseOrderLineID
-                ' Numbers are concatenated with the current culture's formatting, so the
-                ' decimal separator depends on the machine's regional settings.
-                sSQL &= ", " & .QtyOrdered
-                sSQL &= ", " & .SOHQtyOrdered
-                sSQL &= ", " & .QtyReceived
-                sSQL &= ", " & .SOHQtyReceived
+                ' Numbers are formatted with the invariant culture, so the decimal
+                ' separator does not depend on the machine's regional settings.
+                sSQL &= ", " & .QtyOrdered.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .SOHQtyOrdered.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .QtyReceived.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .SOHQtyReceived.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & typConnection.dbcConnector.Str2SQL(.SerialBatch)
                 sSQL &= ", " & typConnection.dbcConnector.Date2SQL(.UseByDate)
                 sSQL &= ", " & typConnection.dbcConnector.Date2SQL(.MfgDate)
                 sSQL &= ", " & .GradeID
                 sSQL &= ", " & .BinLocationID
-                sSQL &= ", " & .QtyBackOrder
-                sSQL &= ", " & .QtyConfirmed
-                sSQL &= ", " & .SOHQtyConfirmed
-                sSQL &= ", " & .UnitCost
+                sSQL &= ", " & .QtyBackOrder.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .QtyConfirmed.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .SOHQtyConfirmed.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .UnitCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Notes)
-                sSQL &= ", " & .PDAQtyReceived
+                sSQL &= ", " & .PDAQtyReceived.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " ) "
             End With
 
@@ -132,21 +132,21 @@ Public Class clsPurchaseOrderBatchDetail
                 sSQL &= " SET "
                 sSQL &= "  [PurchaseOrderID] = " & .PurchaseOrderID
                 sSQL &= ", [PurchaseOrderLineID] = " & .PurchaseOrderLineID
-                sSQL &= ", [QtyOrdered] = " & .QtyOrdered
-                sSQL &= ", [SOHQtyOrdered] = " & .SOHQtyOrdered
-                sSQL &= ", [QtyReceived] = " & .QtyReceived
-                sSQL &= ", [SOHQtyReceived] = " & .SOHQtyReceived
+                sSQL &= ", [QtyOrdered] = " & .QtyOrdered.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [SOHQtyOrdered] = " & .SOHQtyOrdered.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [QtyReceived] = " & .QtyReceived.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [SOHQtyReceived] = " & .SOHQtyReceived.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [SerialBatch] = " & typConnection.dbcConnector.Str2SQL(.SerialBatch)
                 sSQL &= ", [UseByDate] = " & typConnection.dbcConnector.Date2SQL(.UseByDate)
                 sSQL &= ", [MfgDate] = " & typConnection.dbcConnector.Date2SQL(.MfgDate)
                 sSQL &= ", [GradeID] = " & .GradeID
                 sSQL &= ", [BinLocationID] = " & .BinLocationID
-                sSQL &= ", [QtyBackOrder] = " & .QtyBackOrder
-                sSQL &= ", [QtyConfirmed] = " & .QtyConfirmed
-                sSQL &= ", [SOHQtyConfirmed] = " & .SOHQtyConfirmed
-                sSQL &= ", [UnitCost] = " & .UnitCost
+                sSQL &= ", [QtyBackOrder] = " & .QtyBackOrder.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [QtyConfirmed] = " & .QtyConfirmed.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [SOHQtyConfirmed] = " & .SOHQtyConfirmed.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [UnitCost] = " & .UnitCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes)
-                sSQL &= ", [PDAQtyReceived] = " & .PDAQtyReceived
+                sSQL &= ", [PDAQtyReceived] = " & .PDAQtyReceived.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
                 sSQL &= " = "
