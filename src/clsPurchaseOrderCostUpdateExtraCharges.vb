@@ -255,7 +255,7 @@ Public Class clsPurchaseOrderCostUpdateExtraCharges
             sSQL &= "  " & typ.PurchaseOrderCostUpdateID
             sSQL &= ", " & typ.CreditorInvoiceID
             sSQL &= ", " & typ.ExtraChargeID
-            sSQL &= ", " & typ.ChargeAmount
+            sSQL &= ", " & Convert.ToString(typ.ChargeAmount, System.Globalization.CultureInfo.InvariantCulture)
             sSQL &= ", " & typ.ApportionMethodID
             sSQL &= " ) "
             typ = Nothing
@@ -286,7 +286,7 @@ Public Class clsPurchaseOrderCostUpdateExtraCharges
             sSQL &= "  [PurchaseOrderCostUpdateID] = " & typ.PurchaseOrderCostUpdateID
             sSQL &= ", [CreditorInvoiceID] = " & typ.CreditorInvoiceID
             sSQL &= ", [ExtraChargeID] = " & typ.ExtraChargeID
-            sSQL &= ", [ChargeAmount] = " & typ.ChargeAmount
+            sSQL &= ", [ChargeAmount] = " & Convert.ToString(typ.ChargeAmount, System.Globalization.CultureInfo.InvariantCulture)
             sSQL &= ", [ApportionMethodID] = " & typ.ApportionMethodID
             sSQL &= " WHERE "
             sSQL &= " [ID] "
