@@ -156,10 +156,10 @@ Public Class clsPurchaseOrderCostUpdateLineExtraCharge
                 sSQL &= "  " & .PurchaseOrderCostUpdateID
                 sSQL &= ", " & .PurchaseOrderLineID
                 sSQL &= ", " & .PurchaseOrderID
-                sSQL &= ", " & .ProductCost
+                sSQL &= ", " & .ProductCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & .ExtraChargeID
                 sSQL &= ", " & .ManualOverrideFlag
-                sSQL &= ", " & .ProductCostPerc
+                sSQL &= ", " & .ProductCostPerc.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " ) "
 
             End With
@@ -184,10 +184,10 @@ Public Class clsPurchaseOrderCostUpdateLineExtraCharge
                 sSQL &= "  [PurchaseOrderCostUpdateID] = " & .PurchaseOrderCostUpdateID
                 sSQL &= ", [PurchaseOrderLineID] = " & .PurchaseOrderLineID
                 sSQL &= ", [PurchaseOrderID] = " & .PurchaseOrderID
-                sSQL &= ", [ProductCost] = " & .ProductCost
+                sSQL &= ", [ProductCost] = " & .ProductCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [ExtraChargeID] = " & .ExtraChargeID
                 sSQL &= ", [ManualOverrideFlag] = " & .ManualOverrideFlag
-                sSQL &= ", [ProductCostPerc] = " & .ProductCostPerc
+                sSQL &= ", [ProductCostPerc] = " & .ProductCostPerc.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
                 sSQL &= " = "
