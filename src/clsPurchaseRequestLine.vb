@@ -530,7 +530,7 @@ Public Class clsPurchaseRequestLine
 				Case Else
 					For iLine = 0 To dstStatus.Tables(0).Rows.Count - 1
 						With dstStatus.Tables(0).Rows(iLine)
-							If .Item("LineStatusValue") > iMaxValue Then
+							If Not IsDBNull(.Item("LineStatusValue")) AndAlso .Item("LineStatusValue") > iMaxValue Then
 								iMaxValue = .Item("LineStatusValue")
 							End If
 						End With
