@@ -583,6 +583,7 @@ Public Class clsPutAwayBatchBin
                     typStockTrans.TransactionType = StockTransType.PUTAWAY
                     typStockTrans.ReferenceID = typPutaway.ID
                     typStockTrans.PackageID = .PackageID
+                    typStockTrans.UserID = typConnection.chlHandler.UserID
                     If typPutaway.MfgJobID > 0 Or typPutaway.BatchCardID > 0 Then typStockTrans._IsWIPLocation = True
                 End With
                 lstStockTransactions.Add(typStockTrans)
