@@ -22,13 +22,14 @@ Public Class clsPutAwayLine
             ElseIf dtvView.Count > iRow Then
                 Dim drTemp As DataRowView
                 drTemp = dtvView(iRow)
-                ' PrincipalID is not read here, so it stays 0 on the returned line.
+                ' PrincipalID is read last, so a DBNull there loses only that field.
                 typThis.ID = drTemp.Item("ID")
                 typThis.ProductID = drTemp.Item("ProductID")
                 typThis.UOMID = drTemp.Item("UOMID")
                 typThis.StockQty = drTemp.Item("StockQty")
                 typThis.PickedQty = drTemp.Item("PickedQty")
                 typThis.PutAwayID = drTemp.Item("PutAwayID")
+                typThis.PrincipalID = drTemp.Item("PrincipalID")
                 drTemp = Nothing
             End If
 
