@@ -150,7 +150,7 @@ Public Class clsQAMasterProperties
                 GetSQL_Insert_QA_MasterProperties = GetSQL_Insert_QA_MasterProperties & ", " & .ValueTypePID
                 GetSQL_Insert_QA_MasterProperties = GetSQL_Insert_QA_MasterProperties & ", " & .ValueRequiredFlag
                 GetSQL_Insert_QA_MasterProperties = GetSQL_Insert_QA_MasterProperties & ", " & typConnection.dbcConnector.Str2SQL(.ExampleTextValue)
-                GetSQL_Insert_QA_MasterProperties = GetSQL_Insert_QA_MasterProperties & ", " & .DisplayOrder
+                GetSQL_Insert_QA_MasterProperties = GetSQL_Insert_QA_MasterProperties & ", " & .DisplayOrder.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_QA_MasterProperties = GetSQL_Insert_QA_MasterProperties & ", " & .EnteredByID
                 GetSQL_Insert_QA_MasterProperties = GetSQL_Insert_QA_MasterProperties & ", " & typConnection.dbcConnector.Date2SQL(.EnteredDate)
                 GetSQL_Insert_QA_MasterProperties = GetSQL_Insert_QA_MasterProperties & ", " & .LastUserID  'LastUserID
@@ -189,7 +189,7 @@ Public Class clsQAMasterProperties
                 GetSQL_Update_QA_MasterProperties = GetSQL_Update_QA_MasterProperties & ", [ValueTypePID] = " & .ValueTypePID
                 GetSQL_Update_QA_MasterProperties = GetSQL_Update_QA_MasterProperties & ", [ValueRequiredFlag] = " & .ValueRequiredFlag
                 GetSQL_Update_QA_MasterProperties = GetSQL_Update_QA_MasterProperties & ", [ExampleTextValue] = " & typConnection.dbcConnector.Str2SQL(.ExampleTextValue)
-                GetSQL_Update_QA_MasterProperties = GetSQL_Update_QA_MasterProperties & ", [DisplayOrder] = " & .DisplayOrder
+                GetSQL_Update_QA_MasterProperties = GetSQL_Update_QA_MasterProperties & ", [DisplayOrder] = " & .DisplayOrder.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_QA_MasterProperties = GetSQL_Update_QA_MasterProperties & ", [EnteredByID] = " & .EnteredByID
                 GetSQL_Update_QA_MasterProperties = GetSQL_Update_QA_MasterProperties & ", [EnteredDate] = " & typConnection.dbcConnector.Date2SQL(.EnteredDate)
                 GetSQL_Update_QA_MasterProperties = GetSQL_Update_QA_MasterProperties & ", [LastUserID] = " & .LastUserID  'LastUserID
@@ -475,7 +475,7 @@ Public Class clsQAMasterProperties
                         End If
                         ' Remembered only after a successful pick that is not a duplicate.
                         _sLastCategoryUsed = typMasterProperty.CategoryText
-                        If iCurrentRow = dvwView.Table.Rows.Count - 1 Then
+                        If iCurrentRow = dvwView.Count - 1 Then
                             .Item("DisplayOrder") = iCurrentRow + 1
                             AddNewPropertyLine(gdvGrid, typConnection)
                         End If
