@@ -154,12 +154,11 @@ Public Class clsQA_PropertyValueLine
 						.ValueText = myRow("ValueText").ToString
 						.ValueNumber = Val(myRow("ValueNumber").ToString)
 						.ValueNotes = myRow("ValueNotes").ToString
-						' Unlike the Val-wrapped fields above, these three are assigned as they
-						' come. A NULL from the LEFT JOIN raises an exception that the Catch
-						' reports, and the fields after it keep their defaults.
-						._CategoryText = myRow("CategoryText")
-						._Property = myRow("Property")
-						._Description = myRow("Description")
+						' These three come from the LEFT JOIN; ToString turns a NULL into an
+						' empty string.
+						._CategoryText = myRow("CategoryText").ToString
+						._Property = myRow("Property").ToString
+						._Description = myRow("Description").ToString
 				End Select
 			End With
 		Catch ex As Exception
