@@ -98,7 +98,7 @@ Public Class clsQA_QuestionSet
             sSQL = GetSQL_SetOtherQuestionSetsForType_To_NotDefault(typQA_QuestionSet, typConnection)
             blnOK = .dbcConnector.ExecSQL(sSQL)
           End If
-          blnOK = clsQA_QuestionSetLine.SaveQuestionSetLines(typQA_QuestionSet, typConnection)
+          If blnOK Then blnOK = clsQA_QuestionSetLine.SaveQuestionSetLines(typQA_QuestionSet, typConnection)
         End If
         If blnOK Then blnOK = .dbcConnector.CommitTransaction()
         If blnOK = False Then
