@@ -103,15 +103,15 @@ Public Class clsQCIntervalRecordLine
 
           'record user updates
           Dim typUpdateLog As New clsUserUpdateLog(eUserUpdateReferenceType.FML_QC_IntervalLine, typConnection)
-          ' Each stamp overwrites blnReturn, so the result reflects the last StampUserUpdate call
-          ' rather than every call.
+          ' Each stamp is combined into blnReturn, so the result is True only when every
+          ' StampUserUpdate call succeeds.
           blnReturn = typUpdateLog.StampUserUpdate(eUserUpdateType.UpdateSaved, typFML_QCIntervalRecordLine.ID)
 
           ' Positions are logged 1-based. For example, a change to reading t0 is stamped as
           ' position 1.
           For iPos As Integer = 1 To 24
             If typFML_QCIntervalRecordLine._abValueChanged(iPos - 1) Then
-              blnReturn = typUpdateLog.StampUserUpdate(eUserUpdateType.UpdateSaved, typFML_QCIntervalRecordLine.ID, iPos)
+              blnReturn = typUpdateLog.StampUserUpdate(eUserUpdateType.UpdateSaved, typFML_QCIntervalRecordLine.ID, iPos) And blnReturn
             End If
           Next
 
