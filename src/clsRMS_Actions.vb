@@ -364,6 +364,7 @@ Public Class clsRMS_Actions
             Next iPtr
 
         Catch ex As Exception
+            bRetValue = False
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return bRetValue
