@@ -22,14 +22,14 @@ Public Class clsRMS_Contents
                 ' the new empty object is returned.
                 rowRMS_Contents = dtsDataset.Tables(0).Rows(CInt(lRow))
                 With rowRMS_Contents
-                    typRMS_Contents.ID = CLng(.Item("ID"))
-                    typRMS_Contents.RecordID = CLng(.Item("RecordID"))
+                    If Not (IsDBNull(.Item("ID"))) Then typRMS_Contents.ID = CLng(.Item("ID"))
+                    If Not (IsDBNull(.Item("RecordID"))) Then typRMS_Contents.RecordID = CLng(.Item("RecordID"))
                     typRMS_Contents.ContentTypeID = CLng(.Item("ContentTypeID"))
                     typRMS_Contents.ProductID = CLng(.Item("ProductID"))
                     typRMS_Contents.Description = .Item("Description").ToString
                     typRMS_Contents.Quantity = CDec(.Item("Quantity"))
-                    ' Only the two dates tolerate DBNull. A null in any other column throws, is
-                    ' reported, and leaves the object partly filled.
+                    ' ID, RecordID and the two dates tolerate DBNull. A null in any other column
+                    ' throws, is reported, and leaves the object partly filled.
                     If Not (IsDBNull(.Item("CreatedDate"))) Then typRMS_Contents.CreatedDate = CDate(.Item("CreatedDate"))
                     If Not (IsDBNull(.Item("LastUpdated"))) Then typRMS_Contents.LastUpdated = CDate(.Item("LastUpdated"))
                     typRMS_Contents.UserID = CLng(.Item("UserID"))
@@ -166,7 +166,7 @@ Public Class clsRMS_Contents
                 strSQL += ", " & CStr(.ContentTypeID)
                 strSQL += ", " & CStr(.ProductID)
                 strSQL += ", " & typConnection.dbcConnector.Str2SQL(.Description)
-                strSQL += ", " & CStr(.Quantity)
+                strSQL += ", " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL += ", " & typConnection.dbcConnector.Date2SQL(.CreatedDate)
                 ' LastUpdated always takes the server time from getdate(), so the object's
                 ' LastUpdated is never written.
@@ -199,7 +199,7 @@ Public Class clsRMS_Contents
                 strSQL += ", [ContentTypeID] = " & CStr(.ContentTypeID)
                 strSQL += ", [ProductID] = " & CStr(.ProductID)
                 strSQL += ", [Description] = " & typConnection.dbcConnector.Str2SQL(.Description)
-                strSQL += ", [Quantity] = " & CStr(.Quantity)
+                strSQL += ", [Quantity] = " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' CreatedDate is written back from the object, so it must still hold the loaded
                 ' value or the stored creation date is replaced.
                 strSQL += ", [CreatedDate] = " & typConnection.dbcConnector.Date2SQL(.CreatedDate)
@@ -409,9 +409,8 @@ Public Class clsRMS_Contents
             Next
 
         Catch ex As Exception
-            ' After an exception this falls through and returns the last result held. That result
-            ' is True if the delete or an insert had just succeeded, which differs from
-            ' SaveRMS_Contents, where an exception returns False.
+            ' After an exception this returns False, as SaveRMS_Contents does.
+            bln_Result = False
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return bln_Result
@@ -476,8 +475,8 @@ Public Class clsRMS_Contents
                     ' Rows with ContentTypeID 0 pass validation but are not kept. The array grows
                     ' by one element for each kept row.
                     ReDim Preserve typRecord.Contents(intNextElement)
-                    ' Populate_RMS_Contents catches its own errors. A grid row with a null ID,
-                    ' RecordID, ProductID, UserID or Active is reported there but still gives a
+                    ' Populate_RMS_Contents catches its own errors. A grid row with a null
+                    ' ProductID, UserID or Active is reported there but still gives a
                     ' partly filled line here, and this loop carries on and can still return True.
                     typRecord.Contents(intNextElement) = clsRMS_Contents.Populate_RMS_Contents(dtsDataset, typConnection, intRow)
                 End If
