@@ -98,6 +98,7 @@ Public Class clsRMS_RecordStatusVar
         Try
             ' When no row matches, nothing assigns the result, so the ID returned is 0.
             If _dtvCurStatus Is Nothing Then LoadData(typConnection)
+            If _dtvCurStatus Is Nothing Then Return 0
             _dtvCurStatus.RowFilter = "NumField1 = " & eStatus
             If _dtvCurStatus.Count > 0 Then
                 GetCurStatusID = _dtvCurStatus.Item(0)("ID")
@@ -110,6 +111,7 @@ Public Class clsRMS_RecordStatusVar
     Public Shared Function GetActStatusID(eStatus As eRMS_RecordActStatus, typConnection As clsConnectionVars) As Long
         Try
             If _dtvActStatus Is Nothing Then LoadData(typConnection)
+            If _dtvActStatus Is Nothing Then Return 0
             _dtvActStatus.RowFilter = "NumField1 = " & eStatus
             If _dtvActStatus.Count > 0 Then
                 GetActStatusID = _dtvActStatus.Item(0)("ID")
