@@ -152,6 +152,7 @@ Public Class clsRMS_Records
 													 vbCritical)
 			End If
 		Catch ex As Exception
+			typConnection.dbcConnector.RollbackTransaction()
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
 												 ex, _
 												 vbCritical)
@@ -232,6 +233,7 @@ Public Class clsRMS_Records
 			End If
 
 		Catch ex As Exception
+			typConnection.dbcConnector.RollbackTransaction()
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
 												 ex, _
 												 vbCritical)
@@ -347,7 +349,7 @@ Public Class clsRMS_Records
 
 	''' <summary>
 	''' Builds the UPDATE for one record by ID. An empty RecordNo is reported and returns "".
-	''' WarehouseID, LocationID, SignoutID, DueDate and LanguageID are not in the SET list, so this
+	''' WarehouseID, LocationID, SignoutID and DueDate are not in the SET list, so this
 	''' statement never changes them.
 	''' </summary>
 	Public Shared Function GetSQL_Update_RMS_Records(ByVal typRMS_Records As cls_RMS_Records, _
@@ -380,6 +382,7 @@ Public Class clsRMS_Records
 				sSQL &= ", [OwnerID] = " & .[OwnerID]
 				sSQL &= ", [ProductID] = " & .[ProductID]
 				sSQL &= ", [DisposalID] = " & .[DisposalID]
+				sSQL &= ", [LanguageID] = " & .[LanguageID]
 				sSQL &= ", [SecurityLevelID] = " & .[SecurityLevelID]
 				sSQL &= ", [Creator] = " & typConnection.dbcConnector.Str2SQL(.[Creator])
 				sSQL &= ", [BarCode] = " & typConnection.dbcConnector.Str2SQL(.[BarCode])
