@@ -40,6 +40,7 @@ Public Class clsRMS_Reservations
 						typRMS_Reservations.ReceiverName = .Item("ReceiverName").ToString
 						typRMS_Reservations.ReceiverContactName = .Item("ReceiverContactName").ToString
 						typRMS_Reservations.ReceiverTelephoneNo = .Item("ReceiverTelephoneNo").ToString
+						typRMS_Reservations.ReceiverAreaID = .Item("ReceiverAreaID")
 					End With
 
 				Case DBConnector.TrueFalseErrorType.Error
