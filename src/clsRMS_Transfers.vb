@@ -72,7 +72,6 @@ Public Class clsRMS_Transfers
       ' Any Descendants value other than 1 or 2 skips child handling entirely.
       If typRMS_Transfers.Descendants = 2 Or typRMS_Transfers.Descendants = 1 Then
         '> This needs to happen for each Descendant...
-        strSQL &= GetSQL_Update_TransferStatus(typRMS_Transfers, True, typConnection)
         If typRMS_Transfers.Status = eRMS_TransferStatus.Completed _
          Or typRMS_Transfers.Status = eRMS_TransferStatus.Receipted _
          Or typRMS_Transfers.Status = eRMS_TransferStatus.Cancelled Then
@@ -83,6 +82,7 @@ Public Class clsRMS_Transfers
           ' Enum values must keep that gap.
           strSQL &= clsRMS_Transactions.GetSQL_Insert_Transfer_Transactions(._TransactionType + 100, .ID, typConnection)
         End With
+        strSQL &= GetSQL_Update_TransferStatus(typRMS_Transfers, True, typConnection)
       End If
 
       '> This function executes the SQL and creates a Transaction if required
