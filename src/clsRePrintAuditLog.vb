@@ -201,6 +201,9 @@ Public Class clsRePrintAuditLog
             End If
 
         Catch ex As Exception
+            If Not bWithinTxn Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
