@@ -307,15 +307,14 @@ Public Class clsRecentOrderedProd
             ' An empty list returns True without touching the database, because "IN()" is not
             ' valid SQL.
             If lstProducts.Count = 0 Then Return True
-            Dim lFirstProduct = lstProducts(0)
 
             ' For warehouse 4 and products 7 and 9 the statement is "DELETE FROM
             ' WMS_RecentOrderedProd WHERE WarehouseID = 4 AND ProductID IN(7, 9)".
             sSQL = "DELETE FROM WMS_RecentOrderedProd WHERE WarehouseID = " & lWarehouseID & " AND ProductID IN("
             For Each lProduct As Long In lstProducts
-                ' A separator is written before each value that differs from the first entry in
-                ' the list.
-                If lProduct <> lFirstProduct Then
+                ' A separator is written before each value except the first one written after
+                ' the opening bracket.
+                If Not sSQL.EndsWith("(") Then
                     sSQL &= ", "
                 End If
 
