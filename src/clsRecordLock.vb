@@ -531,6 +531,7 @@ Public Class clsRecordLock
 
             If bRes Then
                 bRes = typConnection.dbcConnector.ExecTransaction(sbSQL.ToString())
+                If Not bRes And Not bWithinTxn Then typConnection.dbcConnector.RollbackTransaction()
             End If
 
             If bRes And Not bWithinTxn Then
