@@ -375,7 +375,9 @@ Public Class clsRoutingDetail
             ' exception.
             UpdateMFG_RoutingDetail = bComplete
         Catch ex As Exception
-            typConnection.dbcConnector.RollbackTransaction()
+            If Not bWithinTxn Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex)
         End Try
     End Function
@@ -485,11 +487,11 @@ Public Class clsRoutingDetail
                 GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & "  " & .BOMID
                 GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & sSQL_IssueNo
                 GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .DefaultEntry
-                GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .BatchSize
+                GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .BatchSize.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .WarehouseID
                 GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .FGWarehouseID
-                GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .BudgetHours
-                GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .BudgetAmount
+                GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .BudgetHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .BudgetAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .DebitMaterial
                 GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & .CreditFinishedGoods
                 GetSQL_Insert_MFG_RoutingDetail = GetSQL_Insert_MFG_RoutingDetail & ", " & typConnection.dbcConnector.Str2SQL(.Notes)
@@ -523,11 +525,11 @@ Public Class clsRoutingDetail
                 GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & "  [BOMID] = " & .BOMID
                 GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [IssueNo] = " & .IssueNo
                 GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [DefaultEntry] = " & .DefaultEntry
-                GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [BatchSize] = " & .BatchSize
+                GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [BatchSize] = " & .BatchSize.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [WarehouseID] = " & .WarehouseID
                 GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [FGWarehouseID] = " & .FGWarehouseID
-                GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [BudgetHours] = " & .BudgetHours
-                GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [BudgetAmount] = " & .BudgetAmount
+                GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [BudgetHours] = " & .BudgetHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [BudgetAmount] = " & .BudgetAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [DebitMaterial] = " & .DebitMaterial
                 GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [CreditFinishedGoods] = " & .CreditFinishedGoods
                 GetSQL_Update_MFG_RoutingDetail = GetSQL_Update_MFG_RoutingDetail & ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes)
@@ -1110,15 +1112,15 @@ Public Class clsRoutingDetail
             If eSearch = AdvancedTextBox.eSearchField.ID Then
                 sSQL = sSQL & " WHERE MFG_RoutingDetail.[ID] = " & lID
             Else
-                sSQL = sSQL & " WHERE "
+                sSQL = sSQL & " WHERE 1 = 1 "
                 Select Case eSearch
                     Case AdvancedTextBox.eSearchField.Code
                         ' The code is matched against MFG_BOM.Name, so a BOM with more than
                         ' one routing yields several rows and is rejected below.
-                        sSQL = sSQL & " [Name] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
+                        sSQL = sSQL & " AND [Name] = " & chlHandler.DatabaseObject.Str2SQL(sCode)
 
                     Case AdvancedTextBox.eSearchField.Code
-                        sSQL = sSQL & " [ID] = 0 "
+                        sSQL = sSQL & " AND [ID] = 0 "
 
                     Case AdvancedTextBox.eSearchField.Description
 
@@ -1151,7 +1153,7 @@ Public Class clsRoutingDetail
                     End If
 
                     'Only one record found - this is good.
-                    sCode = dtsMFGRouting.Tables(0).Rows(0).Item("Name")
+                    sCode = dtsMFGRouting.Tables(0).Rows(0).Item("Name").ToString
                     sDescription = ""
                     lID = dtsMFGRouting.Tables(0).Rows(0).Item("ID")
                     Return True
