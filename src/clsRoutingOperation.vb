@@ -107,24 +107,24 @@ Public Class clsRoutingOperation
 
 
                 ' The values must follow the column list above one to one. String fields go
-                ' through Str2SQL, and numbers are appended as formatted by Visual Basic. ID is
-                ' not supplied.
+                ' through Str2SQL, and fractional numbers are formatted with the invariant
+                ' culture. ID is not supplied.
                 strSQL &= "  " & .OperationNo
                 strSQL &= ", " & .WorkCentreID
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.OperationDesc)
-                strSQL &= ", " & .SetupHours
-                strSQL &= ", " & .FabricationHours
+                strSQL &= ", " & .SetupHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .FabricationHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .RoutingDetailID
                 strSQL &= ", " & .BOMNodeID
                 strSQL &= ", " & .ProductID
-                strSQL &= ", " & .Quantity
+                strSQL &= ", " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.ProductDesc)
-                strSQL &= ", " & .ProcessUnitCost
-                strSQL &= ", " & .ProcessTotalCost
+                strSQL &= ", " & .ProcessUnitCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .ProcessTotalCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.DrawingReference)
-                strSQL &= ", " & .UnitLength
-                strSQL &= ", " & .UnitWidth
-                strSQL &= ", " & .UnitCount
+                strSQL &= ", " & .UnitLength.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .UnitWidth.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .UnitCount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .OperationTypeID
                 strSQL &= ", " & .CommentID
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.BlockText)
@@ -158,19 +158,19 @@ Public Class clsRoutingOperation
                 strSQL &= "  [OperationNo] = " & .OperationNo
                 strSQL &= ", [WorkCentreID] = " & .WorkCentreID
                 strSQL &= ", [OperationDesc] = " & typConnection.dbcConnector.Str2SQL(.OperationDesc)
-                strSQL &= ", [SetupHours] = " & .SetupHours
-                strSQL &= ", [FabricationHours] = " & .FabricationHours
+                strSQL &= ", [SetupHours] = " & .SetupHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [FabricationHours] = " & .FabricationHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [RoutingDetailID] = " & .RoutingDetailID
                 strSQL &= ", [BOMNodeID] = " & .BOMNodeID
                 strSQL &= ", [ProductID] = " & .ProductID
-                strSQL &= ", [Quantity] = " & .Quantity
+                strSQL &= ", [Quantity] = " & .Quantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [ProductDesc] = " & typConnection.dbcConnector.Str2SQL(.ProductDesc)
-                strSQL &= ", [ProcessUnitCost] = " & .ProcessUnitCost
-                strSQL &= ", [ProcessTotalCost] = " & .ProcessTotalCost
+                strSQL &= ", [ProcessUnitCost] = " & .ProcessUnitCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [ProcessTotalCost] = " & .ProcessTotalCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [DrawingReference] = " & typConnection.dbcConnector.Str2SQL(.DrawingReference)
-                strSQL &= ", [UnitLength] = " & .UnitLength
-                strSQL &= ", [UnitWidth] = " & .UnitWidth
-                strSQL &= ", [UnitCount] = " & .UnitCount
+                strSQL &= ", [UnitLength] = " & .UnitLength.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [UnitWidth] = " & .UnitWidth.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [UnitCount] = " & .UnitCount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [OperationTypeID] =" & .OperationTypeID
                 strSQL &= ", [CommentID] = " & .CommentID
                 strSQL &= ", [BlockText] = " & typConnection.dbcConnector.Str2SQL(.BlockText)
