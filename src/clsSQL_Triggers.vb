@@ -87,8 +87,12 @@ Public Class clsSQL_Triggers
         Dim sFuncName As String = MethodBase.GetCurrentMethod.Name
         Dim bResult As Boolean = False
         Dim sSQL As String = ""
+        Dim sOldName As String = ""
 
         Try
+            ' The stored name is read first so a trigger created under a previous name can be dropped.
+            sOldName = GetSQL_Triggers(CLng(typSQL_Triggers.ID), typConnection).Name
+
             typConnection.dbcConnector.BeginTransaction()
 
             '====  Prepare SQL statement ====
@@ -96,6 +100,11 @@ Public Class clsSQL_Triggers
 
             '====  Save changes ====
             bResult = typConnection.dbcConnector.ExecTransaction(sSQL)
+
+            '====  Drop the trigger under its previous name ===
+            If bResult = True AndAlso sOldName <> "" AndAlso sOldName <> typSQL_Triggers.Name Then
+                bResult = typConnection.dbcConnector.ExecSQL(GET_SQL_DropFunctionIfExists(typConnection, sOldName))
+            End If
 
             '====  Create a function in the DB ===
             If bResult = True Then
