@@ -310,9 +310,12 @@ Public Class clsSYN_Job
           Else
             ' A NULL Code or Description fails this cast, and the Catch below reports it and
             ' returns False.
-            sCode = CType(datRecords.Tables(0).Rows(0)("Code"), String)
-            sDescription = CType(datRecords.Tables(0).Rows(0)("Description"), String)
-            lID = CType(datRecords.Tables(0).Rows(0)("ID"), Long)
+            Dim strCode As String = CType(datRecords.Tables(0).Rows(0)("Code"), String)
+            Dim strDescription As String = CType(datRecords.Tables(0).Rows(0)("Description"), String)
+            Dim lngID As Long = CType(datRecords.Tables(0).Rows(0)("ID"), Long)
+            sCode = strCode
+            sDescription = strDescription
+            lID = lngID
             Return True
           End If
       End Select
