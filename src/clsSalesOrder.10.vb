@@ -48,6 +48,7 @@ Partial Public Class clsSalesOrder
 
             ' Reached only from the False_ case, because every other branch has already returned.
             strSql = "UPDATE SalesOrder SET WarehouseID = " & lNewWarehouseID & " WHERE ID = " & lSalesOrderID
+            strSql &= " AND OperationalStatusID = " & lExpectedStatusID & " AND WarehouseID = " & lOldWarehouseID
             Return clsCommonFunctions.CompleteTransaction(typConnection, strSql)
         Catch Except As Exception
             typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, Except, MsgBoxStyle.Critical)
@@ -243,7 +244,7 @@ Partial Public Class clsSalesOrder
             strSql &= "  " & lSalesOrderID
             strSql &= ", " & lSalesOrderLineID
             strSql &= ", " & lProductUOMID
-            strSql &= ", " & dOrderQuantity
+            strSql &= ", " & dOrderQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
             CreateBackOrderLine = typConnection.dbcConnector.ExecSQL(strSql)
         Catch Except As Exception
