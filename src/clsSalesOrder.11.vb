@@ -342,7 +342,7 @@ Partial Public Class clsSalesOrder
                     'check if the product is a make item
                     If clsProduct.GetProduct(typConnection, typLine.ProductID, False, False).MakeItem = CType(0, DBConnector.YesNoType) Then Continue For
                     ' create an mfg job
-                    bMFGJobCreated = clsMFGJob.MakeProduct(typConnection, typLine.ProductID, decOrderQty, typSalesOrder.WarehouseID, typSalesOrder.MFGWarehouseID, typLine.ID, lngWOResId, True, bWithinTxn, True)
+                    If clsMFGJob.MakeProduct(typConnection, typLine.ProductID, decOrderQty, typSalesOrder.WarehouseID, typSalesOrder.MFGWarehouseID, typLine.ID, lngWOResId, True, bWithinTxn, True) = False Then bMFGJobCreated = False
                 End If
             Next
         Catch ex As Exception
