@@ -87,7 +87,7 @@ Partial Public Class clsSalesOrder
             ' An address ID of -1 or below is the failure signal from SaveAddress.
             If typSalesOrder.DestinationAddressID > -1 Then bOK = True
 
-            If typSalesOrder._HasFleetDetails Then
+            If bOK AndAlso typSalesOrder._HasFleetDetails Then
 
                 ' NumField1 holds the fleet ID. Zero means no fleet record exists yet; after the
                 ' insert it carries the new ID that the chassis update below tests for.
