@@ -32,7 +32,8 @@ Partial Public Class clsSalesOrder
                                              , ByVal typConnection As clsConnectionVars _
                                              , Optional ByVal lPreferManifestID As Long = Nothing) As Boolean
 
-        Dim bOK As Boolean
+        Dim bOK As Boolean = True
+        Dim bTxnStarted As Boolean = False
         Try
             Dim typConsignment As New cls_TMS_Consignment
             Dim typZone As New cls_ChargeZone
@@ -114,7 +115,10 @@ Partial Public Class clsSalesOrder
             End If
 
             'Start Transaction
-            If bWithinTxn = False Then typConnection.dbcConnector.BeginTransaction()
+            If bWithinTxn = False Then
+                typConnection.dbcConnector.BeginTransaction()
+                bTxnStarted = True
+            End If
 
             'Setup Consignment.
             With typConsignment
@@ -212,7 +216,7 @@ Partial Public Class clsSalesOrder
             Else 'It is not Required to Split
 
                 If Not bConsCreatedWithNoLines Then  'Just COPY the Sales Order Lines directly to the Consignment. This is used for Parameter 'SO_CREATE_CONSIGNMENT_WITH_NO_LINES'
-                    PopulateConsignmentLines(typConsignment, typSalesOrder, bUseShippedQty, typConnection)
+                    bOK = PopulateConsignmentLines(typConsignment, typSalesOrder, bUseShippedQty, typConnection)
                 Else
                     ' The PhysicalStatusID is forced to Entered, but eConsignStatus keeps the
                     ' value worked out above, so the auto-manifest check below still uses that
@@ -225,7 +229,7 @@ Partial Public Class clsSalesOrder
 
 
                 'Insert into Database.
-                bOK = clsConsignment.InsertConsignment(typConsignment, typConnection, True, False, False, "", 0)
+                If bOK Then bOK = clsConsignment.InsertConsignment(typConsignment, typConnection, True, False, False, "", 0)
                 sMsg = typConsignment.Consignment_Number
 
                 'Link the Sales Order Lines to the Consignment
@@ -272,6 +276,7 @@ Partial Public Class clsSalesOrder
 
 
         Catch ex As Exception
+            If bTxnStarted Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
             Return False
         End Try
@@ -474,10 +479,10 @@ Partial Public Class clsSalesOrder
 
                         typConsignmentLine = New cls_TMS_ConsignmentLine
                         With typConsignmentLine
-                            ' Line numbers follow the sales order line position, not iCount. If
+                            ' Line numbers follow iCount, not the sales order line position. If
                             ' the second of three lines is skipped, the consignment lines are
-                            ' numbered 1 and 3.
-                            .LineNumber = I + 1
+                            ' numbered 1 and 2.
+                            .LineNumber = iCount + 1
                             .Reference = typSalesOrder.SalesOrderLines(I)._ProductCode
                             .Description = typSalesOrder.SalesOrderLines(I)._ProductDesc
                             .ProductID = typSalesOrder.SalesOrderLines(I).ProductID
@@ -668,6 +673,7 @@ Partial Public Class clsSalesOrder
                                              , ByVal typConnection As clsConnectionVars _
                                              , Optional ByVal bWithinTxn As Boolean = False) As Boolean
 
+        Dim bTxnStarted As Boolean = False
         Try
             Dim bOK As Boolean = False
             Dim sConsignmentNos As String = ""
@@ -676,6 +682,7 @@ Partial Public Class clsSalesOrder
             If bWithinTxn = False Then 'Start Transaction
                 bok2 = typConnection.dbcConnector.BeginTransaction()
                 If bok2 = False Then Exit Try
+                bTxnStarted = True
             End If
 
 
@@ -722,6 +729,7 @@ Partial Public Class clsSalesOrder
             bOK = bok2
             Return bOK
         Catch ex As Exception
+            If bTxnStarted Then typConnection.dbcConnector.RollbackTransaction()
             ' After a caught exception, control reaches End Function and the default False is
             ' returned.
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
