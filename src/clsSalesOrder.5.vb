@@ -82,6 +82,9 @@ Partial Public Class clsSalesOrder
                             If Not CreateManifestFromTemplate(typSalesOrder, typConsignment, dteSchedDate, lManifestID, bWithinTxn, typConnection) Then
                                 Return False
                             End If
+                            If lManifestID = 0 Then
+                                Return True
+                            End If
                             ' lManifestID already holds the new manifest's ID, so the code after
                             ' the Select uses it for the link.
                             lPreferManifestID = lManifestID
