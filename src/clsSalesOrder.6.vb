@@ -216,6 +216,7 @@ Partial Public Class clsSalesOrder
                 sCommand &= " ) "
             End With
         Catch ex As Exception
+            sCommand = "EXEC LogCriticalError '" & MethodInfo.GetCurrentMethod.Name & "'"
             typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return sCommand
@@ -343,8 +344,9 @@ Partial Public Class clsSalesOrder
                 sCommand &= .ID
             End With
         Catch ex As Exception
-            ' As in the INSERT, a failure part-way returns a partial SET list with no WHERE
-            ' clause. The caller gets this text back just as if it had succeeded.
+            ' As in the INSERT, a failure part-way returns a call that fails when run, rather than
+            ' a partial SET list.
+            sCommand = "EXEC LogCriticalError '" & MethodInfo.GetCurrentMethod.Name & "'"
             typConnection.chlHandler.Err_Handler(MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return sCommand
