@@ -304,6 +304,7 @@ Partial Public Class clsSalesOrder
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            bSuccess = False
         End Try
 
         Return bSuccess
@@ -594,7 +595,7 @@ Partial Public Class clsSalesOrder
                 sSQL = clsSalesOrderLine.GetSQL_RollbackCommitments(typSalesOrder.ID, typSalesOrder.DispatchBinID, _
                                                                     typSalesOrder.OperationalStatusID, typConnection, True, False)
 
-                bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
+                If bSuccess Then bSuccess = typConnection.dbcConnector.ExecTransaction(sSQL)
 
                 If bSuccess Then bSuccess = clsSalesOrderLine.AddOrderToRecentProduct(typSalesOrder.ID, typSalesOrder.WarehouseID, typConnection)
             End If
@@ -645,6 +646,7 @@ Partial Public Class clsSalesOrder
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             ' This rolls back only when this method began the transaction.
             If bWithinTxn = False Then typConnection.dbcConnector.RollbackTransaction()
+            bSuccess = False
         End Try
 
         Return bSuccess
