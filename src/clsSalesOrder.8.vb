@@ -265,15 +265,16 @@ Partial Public Class clsSalesOrder
                                                 typConnection.dbcConnector.GetErrorException, vbCritical)
                     End If
                 End If
-                If bEditOrder Then
+                If bolSuccessful AndAlso bEditOrder Then
                     ' The order is entered but uninvoiced and can be edited.
                     typConnection.chlHandler.MLMsg_Handler("clsSalesOrder_7", vbExclamation)
                 End If
             End If
 
         Catch Exc As Exception
-            ' Any exception rolls back and returns bolSuccessful as it stood at that moment.
-            typConnection.dbcConnector.RollbackTransaction()
+            ' Any exception returns False. Outside a caller's transaction it also rolls back.
+            bolSuccessful = False
+            If Not bWithinTxn Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, Exc, vbCritical)
         End Try
 
