@@ -324,6 +324,7 @@ Partial Public Class clsSalesOrder
         Catch ex As Exception
             Call typConnection.chlHandler.Err_Handler _
                     (MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            bOK = False
         End Try
         Return bOK
 
@@ -483,7 +484,7 @@ Partial Public Class clsSalesOrder
                 bOK = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
             End If
 
-            bDatabaseError = bOK
+            bDatabaseError = Not bOK
             Return bOK
 
         Catch ex As Exception
