@@ -315,20 +315,25 @@ Partial Public Class clsSalesOrder
             ' transaction, so it neither commits nor rolls back on its own.
             typConnection.dbcConnector.BeginTransaction()
 
+            UpdateSalesOrders = True
+
             For Each typSalesOrder In lstSalesOrders
 
                 If typSalesOrder.ID <= 0 Then
-                    InsertSalesOrder(typSalesOrder, False, False, False, False, typConnection, True, 0)
+                    UpdateSalesOrders = (InsertSalesOrder(typSalesOrder, False, False, False, False, typConnection, True, 0) <> "")
                 Else
-                    UpdateSalesOrder(typSalesOrder, False, False, False, False, typConnection, False, True, Nothing, Nothing, False, 0)
+                    UpdateSalesOrders = UpdateSalesOrder(typSalesOrder, False, False, False, False, typConnection, False, True, Nothing, Nothing, False, 0)
                 End If
+
+                If Not UpdateSalesOrders Then Exit For
 
             Next
 
-            typConnection.dbcConnector.CommitTransaction()
+            If UpdateSalesOrders Then UpdateSalesOrders = typConnection.dbcConnector.CommitTransaction()
+            If UpdateSalesOrders = False Then typConnection.dbcConnector.RollbackTransaction()
 
         Catch ex As Exception
-            ' Only an exception rolls the whole batch back.
+            ' An exception also rolls the whole batch back.
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -354,7 +359,7 @@ Partial Public Class clsSalesOrder
                 If typSalesOrder.DestinationAddressID > -1 Then UpdateSalesOrder = True
             End If
 
-            If typSalesOrder._HasFleetDetails Then
+            If (UpdateSalesOrder Or bFinancialOnly) AndAlso typSalesOrder._HasFleetDetails Then
                 ' NumField1 holds the fleet ID. A value of 0 means no fleet record exists yet, so
                 ' one is inserted and its ID is stored.
                 If typSalesOrder.NumField1 = 0 Then
@@ -463,7 +468,7 @@ Partial Public Class clsSalesOrder
             If _typDefault.GetValue_DefaultValue("UPDATE_CONSIGNMENT") = clsYesNoVar.Yes(typConnection) Then
                 ' The live consignment update applies only to an order that already has a
                 ' consignment.
-                If typSalesOrder.SalesOrderLines(0).ConsignmentID > 0 Then
+                If typSalesOrder.SalesOrderLines.Count > 0 AndAlso typSalesOrder.SalesOrderLines(0).ConsignmentID > 0 Then
                     If UpdateSalesOrder Then UpdateSalesOrder = UpdateConsignment(typSalesOrder, typConnection)
                 End If
             End If
@@ -485,7 +490,7 @@ Partial Public Class clsSalesOrder
             End If
 
             ' On despatch, a linked stock reorder has its status updated.
-            If bDespatch And typSalesOrder.StockReOrderID > 0 Then UpdateSalesOrder = UpdateStockReOrderStatus(typSalesOrder, typConnection)
+            If UpdateSalesOrder And bDespatch And typSalesOrder.StockReOrderID > 0 Then UpdateSalesOrder = UpdateStockReOrderStatus(typSalesOrder, typConnection)
 
             ' When the caller owns the transaction, nothing is committed or rolled back here. The
             ' caller acts on the returned flag.
