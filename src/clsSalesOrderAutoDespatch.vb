@@ -463,7 +463,7 @@ Public Class clsSalesOrderAutoDespatch
 
                 ''Get Pick Bins
                 Dim dtsPickBins As DataSet
-                dtsPickBins = clsSalesOrderPickBin.GetPickBins(typSalesOrder.OrderDate, lstExistingPackageID, oLine.ProductID, CDec(oLine.QtyShipped), oLine.WarehouseID, padReservations, typConnection, oLine.BatchDetailLines(iCount).SerialBatchID, bRequirePackage, bPickNegative, -1, -1, False, False, 0, False, False)
+                dtsPickBins = clsSalesOrderPickBin.GetPickBins(typSalesOrder.OrderDate, lstExistingPackageID, oLine.ProductID, CDec(oLine.SOHQtyShipped), oLine.WarehouseID, padReservations, typConnection, oLine.BatchDetailLines(iCount).SerialBatchID, bRequirePackage, bPickNegative, -1, -1, False, False, 0, False, False)
 
                 ' An empty result for any one batch fails the whole line.
                 If typConnection.dbcConnector.DatasetIsEmpty(dtsPickBins) = TriState.True Then
