@@ -43,13 +43,12 @@ Public Class clsSalesOrderAutoFillShippedQty
 
     ''' <summary>
     ''' Each branch works on copies of both lists, so sibling branches are unaffected. Depth is
-    ''' bounded by the bin count because each level removes one bin. The result is ordered
-    ''' selections: with bins 2 and 3 and a goal of 5, both [2,3] and [3,2] are added unless only
-    ''' the first result is wanted.
+    ''' bounded by the bin count because each level removes one bin. Each subset is found once,
+    ''' in list order: with bins 2 and 3 and a goal of 5, only [2,3] is added.
     ''' </summary>
     Private Sub FindNumber(ByRef lstResult As List(Of List(Of cls_PickBinDetail)), ByVal decGoal As Decimal, ByVal decCurrentSum As Decimal, ByVal lstIncluded As List(Of cls_PickBinDetail), ByVal lstNotIncluded As List(Of cls_PickBinDetail), iStartIndex As Integer, ByVal typConnection As clsConnectionVars)
         'If getting first result only then return result,if present.
-        For i As Integer = 0 To lstNotIncluded.Count - 1
+        For i As Integer = iStartIndex To lstNotIncluded.Count - 1
             Dim objNumber As cls_PickBinDetail = lstNotIncluded.Item(i)
             ' The search can grow exponentially with the bin count. This keeps the form
             ' responsive, and it also lets UI events run in the middle of a search.
@@ -72,7 +71,7 @@ Public Class clsSalesOrderAutoFillShippedQty
                 lstnotIncludedTemp.Remove(objNumber)
                 ''increase start index
                 iStartIndex += 1
-                FindNumber(lstResult, decGoal, decCurrentSum + objNumber.AvailableQty, lstIncludedTemp, lstnotIncludedTemp, iStartIndex, typConnection)
+                FindNumber(lstResult, decGoal, decCurrentSum + objNumber.AvailableQty, lstIncludedTemp, lstnotIncludedTemp, i, typConnection)
             End If
             ''In case of filter is applied,and needs single result then no need to consider further so simply return here.
             If _bGetFirstResultOnly AndAlso lstResult.Count > 0 Then
