@@ -337,7 +337,7 @@ Public Class clsSalesOrderBatchDetail
             GetSQL_RollbackCommitments &= "          AND (Batch.MfgDate = Bin.MfgDate OR (Batch.MfgDate IS NULL AND Bin.MfgDate IS NULL)) "
             GetSQL_RollbackCommitments &= "          AND Batch.WarehouseID = Bin.WarehouseID "
             GetSQL_RollbackCommitments &= " 		   WHERE [SalesOrderBatchDetail].[SalesOrderID] = " & lSalesOrderID & vbNewLine
-            GetSQL_RollbackCommitments &= " 		   GROUP BY [SerialBatchID], Batch.ID " & vbNewLine
+            GetSQL_RollbackCommitments &= " 		   GROUP BY CASE WHEN Batch.ID IS NOT NULL THEN Batch.ID ELSE [SalesOrderBatchDetail].[SerialBatchID] END " & vbNewLine
             GetSQL_RollbackCommitments &= " 	     ) AS [SalesOrderBatchDetail] " & vbNewLine
             GetSQL_RollbackCommitments &= "  	    ON " & vbNewLine
             GetSQL_RollbackCommitments &= "  	    ( " & vbNewLine
@@ -518,7 +518,11 @@ Public Class clsSalesOrderBatchDetail
                             ' order could take.
                             dblCurrentQty = gcmlFunction.GetValue(drvRow.Item("AvailQty").ToString, 6)
                             For intCounter = 0 To dtvSource.Count - 1
-                                dblCurrentQty += dtvSource.Item(intCounter).Item("OrigSOHQuantity")
+                                If bIsBatch = True Then
+                                    dblCurrentQty += dtvSource.Item(intCounter).Item("OrigSOHQuantity")
+                                Else
+                                    dblCurrentQty += dtvSource.Item(intCounter).Item("OrigSOHQtyShipped")
+                                End If
                             Next
                             ' Reset for each group because dblCurrentQty differs per bin or batch.
                             ' Without it, a group whose first UOM matched the previous group's
