@@ -43,6 +43,7 @@ Public Class clsSalesOrderBulk
                     If success Then
                         success = SaveOrderLines(lstOrders(lR), typConnection)
                     End If
+                    If Not success Then Exit For
                 Next
             End If
             If success Then
@@ -294,7 +295,9 @@ Public Class clsSalesOrderBulk
                     ElseIf dsType.Tables(0).Rows(0).Item("NumLines") = 1 Then
                         success = clsSalesOrder.CancelSalesOrder(typOrderLine.SalesOrderID, typConnection, True, True)
                     Else
-                        strSQL = clsSalesOrderLine.GetSQL_RollbackCommitments(typOrderLine.SalesOrderID, 0, typOrderLine._OrigProductUOMID, typConnection, True, False) & vbNewLine
+                        Dim dsStatus As DataSet = typConnection.dbcConnector.GetDataSet("SELECT OperationalStatusID FROM SalesOrder WHERE ID = @ID", New Hashtable From {{"@ID", typOrderLine.SalesOrderID}})
+                        Dim lStatusID As Long = CLng(Val(dsStatus.Tables(0).Rows(0).Item("OperationalStatusID").ToString))
+                        strSQL = clsSalesOrderLine.GetSQL_RollbackCommitments(typOrderLine.SalesOrderID, 0, lStatusID, typConnection, True, False) & vbNewLine
                         strSQL &= "DELETE FROM SalesOrderBatchDetail WHERE SalesOrderLineID = " & typOrderLine.ID & vbNewLine
                         strSQL &= "DELETE FROM SalesOrderLine WHERE ID = " & typOrderLine.ID
                         success = typConnection.dbcConnector.ExecTransaction(strSQL)
@@ -302,7 +305,7 @@ Public Class clsSalesOrderBulk
                             success = clsSalesOrderLine.AddRecentProduct(typOrderLine._OrigProductID, typOrderLine.WarehouseID, typConnection, typOrderLine.ID)
                         End If
                         If success Then
-                            success = clsSalesOrderLine.ReApplyCommittments(typOrderLine.SalesOrderID, typOrderLine._OrigProductUOMID, typConnection)
+                            success = clsSalesOrderLine.ReApplyCommittments(typOrderLine.SalesOrderID, lStatusID, typConnection)
                         End If
                         If success Then
                             success = UpdateOrderTotals(typOrderLine.SalesOrderID, typConnection)
