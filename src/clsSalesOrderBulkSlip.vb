@@ -347,7 +347,7 @@ Public Class clsSalesOrderBulkSlip
                     ' This costs one extra query per slip when codes are wanted.
                     sSQL = "SELECT dbo.ConcatSalesBulkDelivRuns(" & typNewRow.ID & ", 1) AS DelivRunCodes"
                     dtsDatasetLines = typConnection.dbcConnector.GetDataSet(sSQL)
-                    Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDataset)
+                    Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsDatasetLines)
                         Case DBConnector.TrueFalseErrorType.True
                         Case DBConnector.TrueFalseErrorType.Error
                             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
@@ -423,6 +423,8 @@ Public Class clsSalesOrderBulkSlip
             Dim lstPickedOrders As New List(Of Long)
             'Variant to keep track of orders that are skipped
             Dim lstSkippedOrders As New List(Of Long)
+            'Orders stamped with this slip's ID, with the slip ID they held before
+            Dim dicStampedOrders As New Dictionary(Of Long, Long)
 
             Dim bSkip As Boolean
             Dim bOK As Boolean
@@ -452,8 +454,9 @@ Public Class clsSalesOrderBulkSlip
                             ' are either stamped with this slip's ID and kept for printing, or
                             ' dropped as skipped.
                             If bIncludeAllOrders Then
-                                typConnection.dbcConnector.ExecSQL("UPDATE SalesOrder SET BulkPickSlipID = " & typBulkSlip.ID & " WHERE ID = " & CStr(lSalesOrderID))
-                                bOK = True
+                                bOK = typConnection.dbcConnector.ExecSQL("UPDATE SalesOrder SET BulkPickSlipID = " & typBulkSlip.ID & " WHERE ID = " & CStr(lSalesOrderID))
+                                If Not bOK Then Exit For
+                                dicStampedOrders(lSalesOrderID) = typSalesOrder.BulkPickSlipID
                             Else
                                 lstSkippedOrders.Add(lSalesOrderID)
                             End If
@@ -498,6 +501,10 @@ Public Class clsSalesOrderBulkSlip
                     ' ID. The slip record is then deleted.
                     For Each iOrderID As Long In lstPickedOrders
                         clsSalesOrder.ReverseSalesOrder(iOrderID, lUnpickedStatusID, False, 0, True, typConnection)
+                    Next
+
+                    For Each kvpStamped As KeyValuePair(Of Long, Long) In dicStampedOrders
+                        typConnection.dbcConnector.ExecSQL("UPDATE SalesOrder SET BulkPickSlipID = @BulkPickSlipID WHERE ID = @ID", New Hashtable From {{"@BulkPickSlipID", kvpStamped.Value}, {"@ID", kvpStamped.Key}})
                     Next
 
                     DeleteSalesOrderBulkSlip(typBulkSlip.ID, typConnection)
@@ -682,7 +689,7 @@ Public Class clsSalesOrderBulkSlip
             dvBatchData.RowFilter = "SalesOrderLineID = " & typLine.ID
             If dvBatchData.Count > 0 Then
                 'A line exists, update the QtyShipped and SOHQtyShipped entries
-                decTotal = dvBatchData(0).Item("QtyShipped")
+                decTotal = dvBatchData(0).Item("QtyShipped") * typLine._UOMConvQty
                 decTotal += decSOHQtyRemain
                 ' When the total matches the line's SOH quantity, the line's own QtyShipped is
                 ' copied, which avoids rounding. Otherwise it is derived: for example, 10 /
