@@ -231,8 +231,11 @@ Public Class clsSalesOrderBulkSlipDelivRun
 
 			sSQL = GetSQL_Delete_SalesOrderBulkSlipDelivRun(typSalesBulkSlip.ID, typConnection)
 
-			' The result of the delete is not checked.
-			typConnection.dbcConnector.ExecTransaction(sSQL)
+			' Nothing is inserted when the delete fails.
+			If Not typConnection.dbcConnector.ExecTransaction(sSQL) Then
+				typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
+				Exit Sub
+			End If
 
 			Dim iDeliveryRunCount As Integer = typSalesBulkSlip.DeliveryRuns.Count
 
@@ -242,8 +245,11 @@ Public Class clsSalesOrderBulkSlipDelivRun
 				deliveryRun.SalesOrderBulkSlipID = typSalesBulkSlip.ID
 				sSQL = GetSQL_Insert_SalesOrderBulkSlipDelivRun(deliveryRun, typConnection)
 				' Inserting stops at the first failure. Runs inserted before it stay, and the
-				' caller gets no result.
-				If Not typConnection.dbcConnector.ExecTransaction(sSQL) Then Exit For
+				' failure is reported.
+				If Not typConnection.dbcConnector.ExecTransaction(sSQL) Then
+					typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
+					Exit For
+				End If
 			Next deliveryRun
 
 		Catch ex As Exception
