@@ -39,6 +39,7 @@ Public Class clsSalesOrderDelivLabelPrint
 
             'generate report pages
             sModifiedXML = GetPageXML(sReportXML, dtsPrintData, typConnection)
+            If sModifiedXML = "" Then Exit Sub
             ' Data fields are filled first. A data column named NumLabels or PageNo would take
             ' those placeholders before the copy values. Example: iNumCopies 3 gives three
             ' pages with %PageNo% 1, 2, 3, each showing %NumLabels% 3. Zero or less gives an
@@ -77,10 +78,9 @@ Public Class clsSalesOrderDelivLabelPrint
                             sFieldValue = typConnection.mlpProcessor.FormatNumber(dblValue, "Decimal")
 
                         Case "Int16", "Int32", "Int64"
-                            Dim intValue As Integer = 0
-                            ' CInt on an Int64 beyond the Int32 range overflows, and the page
-                            ' becomes "".
-                            If Not IsDBNull(.Tables(0).Rows(0).Item(i)) Then intValue = CInt(.Tables(0).Rows(0).Item(i))
+                            Dim intValue As Long = 0
+                            ' CLng holds the full Int64 range, so large values do not overflow.
+                            If Not IsDBNull(.Tables(0).Rows(0).Item(i)) Then intValue = CLng(.Tables(0).Rows(0).Item(i))
                             sFieldValue = intValue.ToString
 
                         Case "DateTime"
