@@ -132,12 +132,12 @@ Public Class clsSalesOrderExtraCharge
                 GetSQL_Insert_SalesOrderExtraCharge &= "  " & .SalesOrderID
                 GetSQL_Insert_SalesOrderExtraCharge &= ", " & .ChargeID
                 GetSQL_Insert_SalesOrderExtraCharge &= ", " & .ChargeTaxID
-                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .Tax
-                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .ChargeTotal
-                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .LocalChargeTotal
-                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .DiscPercent
-                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .DiscAmount
-                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .OnCostTotal
+                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .Tax.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .ChargeTotal.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .LocalChargeTotal.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .DiscPercent.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .DiscAmount.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_SalesOrderExtraCharge &= ", " & .OnCostTotal.ToString(Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_SalesOrderExtraCharge &= ", " & .ManualOverride
 
                 GetSQL_Insert_SalesOrderExtraCharge &= " ) "
@@ -162,12 +162,12 @@ Public Class clsSalesOrderExtraCharge
                 GetSQL_Update_SalesOrderExtraCharge &= "  [SalesOrderID] = " & .SalesOrderID
                 GetSQL_Update_SalesOrderExtraCharge &= ", [ChargeID] = " & .ChargeID
                 GetSQL_Update_SalesOrderExtraCharge &= ", [ChargeTaxID] = " & .ChargeTaxID
-                GetSQL_Update_SalesOrderExtraCharge &= ", [Tax] = " & .Tax
-                GetSQL_Update_SalesOrderExtraCharge &= ", [ChargeTotal] = " & .ChargeTotal
-                GetSQL_Update_SalesOrderExtraCharge &= ", [LocalChargeTotal] = " & .LocalChargeTotal
-                GetSQL_Update_SalesOrderExtraCharge &= ", [DiscPercent] = " & .DiscPercent
-                GetSQL_Update_SalesOrderExtraCharge &= ", [DiscAmount] = " & .DiscAmount
-                GetSQL_Update_SalesOrderExtraCharge &= ", [OnCostTotal] = " & .OnCostTotal
+                GetSQL_Update_SalesOrderExtraCharge &= ", [Tax] = " & .Tax.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_SalesOrderExtraCharge &= ", [ChargeTotal] = " & .ChargeTotal.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_SalesOrderExtraCharge &= ", [LocalChargeTotal] = " & .LocalChargeTotal.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_SalesOrderExtraCharge &= ", [DiscPercent] = " & .DiscPercent.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_SalesOrderExtraCharge &= ", [DiscAmount] = " & .DiscAmount.ToString(Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_SalesOrderExtraCharge &= ", [OnCostTotal] = " & .OnCostTotal.ToString(Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_SalesOrderExtraCharge &= ", [ManualOverride] = " & .ManualOverride
                 GetSQL_Update_SalesOrderExtraCharge &= " WHERE [ID] = " & .ID
             End With
@@ -370,9 +370,10 @@ Public Class clsSalesOrderExtraCharge
             End If
 
         Catch ex As Exception
+            bSuccessful = False
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
-        ' Stays False when an exception occurs before the delete completes.
+        ' False whenever an exception occurs.
         Return bSuccessful
     End Function
 
