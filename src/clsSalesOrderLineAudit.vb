@@ -108,14 +108,14 @@ Public Class clsSalesOrderLineAudit
 			strReturn += "  " & typSalesOrderLineAudit.ID
 			' The change time comes from the database server's clock, not the client's.
 			strReturn += ", GetDate() "
-			strReturn += ", " & typSalesOrderLineAudit._OrigUnitPrice
-			strReturn += ", " & typSalesOrderLineAudit.UnitPrice
-			strReturn += ", " & typSalesOrderLineAudit._OrigQtyOrdered
-			strReturn += ", " & typSalesOrderLineAudit.QtyOrdered
+			strReturn += ", " & Convert.ToString(typSalesOrderLineAudit._OrigUnitPrice, System.Globalization.CultureInfo.InvariantCulture)
+			strReturn += ", " & Convert.ToString(typSalesOrderLineAudit.UnitPrice, System.Globalization.CultureInfo.InvariantCulture)
+			strReturn += ", " & Convert.ToString(typSalesOrderLineAudit._OrigQtyOrdered, System.Globalization.CultureInfo.InvariantCulture)
+			strReturn += ", " & Convert.ToString(typSalesOrderLineAudit.QtyOrdered, System.Globalization.CultureInfo.InvariantCulture)
 			strReturn += ", " & typSalesOrderLineAudit._OrigProductUOMID
 			strReturn += ", " & typSalesOrderLineAudit.ProductUOMID
-			strReturn += ", " & typSalesOrderLineAudit._OrigDiscPercentage
-			strReturn += ", " & typSalesOrderLineAudit.DiscPercentage
+			strReturn += ", " & Convert.ToString(typSalesOrderLineAudit._OrigDiscPercentage, System.Globalization.CultureInfo.InvariantCulture)
+			strReturn += ", " & Convert.ToString(typSalesOrderLineAudit.DiscPercentage, System.Globalization.CultureInfo.InvariantCulture)
 			' The user is taken from the connection handler, not from the order line.
 			strReturn += ", " & typConnection.chlHandler.UserID
 			strReturn += " ) "
@@ -147,14 +147,14 @@ Public Class clsSalesOrderLineAudit
 			' Unlike the insert, this keeps the stored change time instead of stamping the current
 			' one.
 			strReturn += ", [DateChange] = " & typConnection.dbcConnector.Date2SQL(lAudit.DateChange)
-			strReturn += ", [PreviousPrice] = " & lAudit.PreviousPrice
-			strReturn += ", [NewPrice] = " & lAudit.NewPrice
-			strReturn += ", [PreviousOrdered] = " & lAudit.PreviousOrdered
-			strReturn += ", [OrderedQty] = " & lAudit.OrderedQty
+			strReturn += ", [PreviousPrice] = " & Convert.ToString(lAudit.PreviousPrice, System.Globalization.CultureInfo.InvariantCulture)
+			strReturn += ", [NewPrice] = " & Convert.ToString(lAudit.NewPrice, System.Globalization.CultureInfo.InvariantCulture)
+			strReturn += ", [PreviousOrdered] = " & Convert.ToString(lAudit.PreviousOrdered, System.Globalization.CultureInfo.InvariantCulture)
+			strReturn += ", [OrderedQty] = " & Convert.ToString(lAudit.OrderedQty, System.Globalization.CultureInfo.InvariantCulture)
 			strReturn += ", [PrevUOMID] = " & lAudit.PrevUOMID
 			strReturn += ", [UOMID] = " & lAudit.UOMID
-			strReturn += ", [PrevDiscountPrec] = " & lAudit.PrevDiscountPrec
-			strReturn += ", [DiscountPerc] = " & lAudit.DiscountPerc
+			strReturn += ", [PrevDiscountPrec] = " & Convert.ToString(lAudit.PrevDiscountPrec, System.Globalization.CultureInfo.InvariantCulture)
+			strReturn += ", [DiscountPerc] = " & Convert.ToString(lAudit.DiscountPerc, System.Globalization.CultureInfo.InvariantCulture)
 			strReturn += ", [UserID] = " & lAudit.UserID
 
 			strReturn += " WHERE "
