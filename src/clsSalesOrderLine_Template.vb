@@ -710,13 +710,19 @@ Error_Handler:
                                 dblUOMConvQty = CDec(dvUOMView.Item(lRowUOMDV)("UOMConvQty"))
                                 ' Converts base stock into this row's unit. For example, SOH 120,
                                 ' committed 30 and conversion 12 give SOH 10, committed 2.5 and
-                                ' available 7.5. A zero conversion quantity skips the division.
+                                ' available 7.5. A zero conversion quantity gives zero figures.
                                 If dblUOMConvQty <> 0 Then
                                     dblAvailQty = wrkAvailQty / dblUOMConvQty
                                     dblAvailCommittedQty = dblCommittedQty / dblUOMConvQty
                                     dblAvailSOHQty = dblSOHQty / dblUOMConvQty
                                     dblAvailOnOrderQty = dblOnOrderQty / dblUOMConvQty
                                     dblAvailStocktakeQty = dblStocktakeQty / dblUOMConvQty
+                                Else
+                                    dblAvailQty = 0
+                                    dblAvailCommittedQty = 0
+                                    dblAvailSOHQty = 0
+                                    dblAvailOnOrderQty = 0
+                                    dblAvailStocktakeQty = 0
                                 End If
                             End If
                             ' These values are written to every row of the product, including
