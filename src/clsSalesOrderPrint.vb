@@ -565,7 +565,7 @@ HasError:
             If _typInvoice.InvoiceUpdated = YesNoType.No Then
                 ' Not yet updated: outstanding is the total minus the sum of matching receipts on
                 ' the pro forma invoice. Example: total 500 and receipts of 200 give 300. When no
-                ' receipt matches, SUM is NULL and the balance stays 0.
+                ' receipt matches, SUM is NULL and the full total is outstanding.
                 sSQL = "SELECT SUM(TotalAmount) AS TotalReceived FROM FMS_CashReceiptsHeader "
                 sSQL &= "WHERE ProFormaInvoiceID = " & _typInvoice.ID
                 sSQL &= " AND StatusID = " & clsParamVar.GetID(_typConnection, ICS_Enums.enumParameters.CASH_RECEIPT_STATUS, 0)
@@ -578,6 +578,8 @@ HasError:
                     If Not IsDBNull(dts.Tables(0).Rows(0)("TotalReceived")) Then
                         _decInvoiceCurrentBalance = dts.Tables(0).Rows(0)("TotalReceived")
                         _decInvoiceCurrentBalance = _typInvoice.TotalAmount - _decInvoiceCurrentBalance
+                    Else
+                        _decInvoiceCurrentBalance = _typInvoice.TotalAmount
                     End If
                 End If
             Else
@@ -700,7 +702,9 @@ HasError:
                 _sPages(iIndex) = _stbCurrentPage.ToString
             Next
 
-            Call clsPrinting.GetPrintingImages(_stbCurrentPage.ToString, _hstImages, _typConnection)
+            For Each sPageText As String In _sPages
+                Call clsPrinting.GetPrintingImages(sPageText, _hstImages, _typConnection)
+            Next
 
             If clsSignatureModule.SignatureModuleInstalled(_typConnection) Then
                 clsInvoice.SetInvoiceSignature(_typInvoice.ID, _hstImages, "INVOICE_SIGNATURE_" & _typInvoice.ID, _typConnection)
@@ -1235,7 +1239,6 @@ HasError:
             ' Resumes at _iLineCounter. When the loop runs to the end the counter equals the line
             ' count, so later pages add no lines.
             For _iLineCounter = _iLineCounter To _typInvoice.InvoiceLines.Length - 1
-                _iSelectedLineCount += 1
                 'Sales Order Line
                 sTint = ""
                 ' Invoice lines and sales-order lines are paired by position, so both arrays must
@@ -1272,6 +1275,7 @@ HasError:
                 ' A continued line already printed its detail on the previous page; only its
                 ' remaining rows follow here.
                 If _bLineContinued = False Then 'Not Continued Line
+                    _iSelectedLineCount += 1
                     With _typInvoice.InvoiceLines(_iLineCounter)
                         ' Rounding-charge lines print no detail row. If no rounding description
                         ' was found, every line prints.
@@ -1282,6 +1286,7 @@ HasError:
                             ' after. When it is set, the detail is not appended and the page ends
                             ' on this line.
                             If _bMoreToCome Then
+                                _iSelectedLineCount -= 1
                                 Exit For
                             Else
                                 stb.Append(sLineDetail)
@@ -1511,6 +1516,12 @@ HasError:
                                 ' ends via Skip with the line still marked continued.
                                 If iAvailable - dblLineHeight < iLineHeight Then
 
+                                    stb.Append(sNotes)
+                                    stb.Replace("%LineY1%", CStr(iHeight))
+                                    stb.Replace("%LineHeight%", CStr(dblLineHeight))
+                                    stb.Replace("%LineNotes%", Web.HttpUtility.HtmlEncode(sRemainingNotes.Substring(0, iTotalWrapText)))
+                                    iSectionHeight += dblLineHeight
+
                                     _sRemainingNotes = sRemainingNotes.Substring(iTotalWrapText)
 
                                     _bLineContinued = True
@@ -1549,6 +1560,8 @@ Skip:  'here we skipped once the page has exceeded the word wrapping length
             ' Reached by GoTo from the notes wrap, which bypasses the flag reset inside the loop
             ' so the line stays continued.
             GetLines = stb.ToString
+            drawFont.Dispose()
+            objPrintingSystem.Dispose()
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
@@ -1638,13 +1651,16 @@ Skip:  'here we skipped once the page has exceeded the word wrapping length
                 Exit Function
             End If
 
+            Dim sDGDetail As String = GetReportXML("LineDGDetails", iSectionHeight)
             If iAvailable < iSectionHeight Then
                 iSectionHeight = 0
+                _bMoreToCome = True
+                _bLineContinued = True
                 GetProductDGLines = ""
                 Exit Function
             End If
 
-            stb.Append(GetReportXML("LineDGDetails", iSectionHeight))
+            stb.Append(sDGDetail)
 
             dtr = _dtvProducts.Item(0)
             stb.Replace("%LineY1%", iHeight)
@@ -1806,6 +1822,9 @@ Skip:  'here we skipped once the page has exceeded the word wrapping length
             End With
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+        Finally
+            If drawFont IsNot Nothing Then drawFont.Dispose()
+            If objPrintingSystem IsNot Nothing Then objPrintingSystem.Dispose()
         End Try
 
         GetInstructionsLine = stb.ToString
