@@ -86,12 +86,13 @@ Public Class clsSalesOrderProFormaInvoice
     ''' </summary>
     Public Shared Sub PrintProFormaInvoice(ByVal lSalesOrderID As Long, ByVal typConnection As clsConnectionVars, Optional ByVal bReprint As Boolean = False, Optional ByVal typSalesOrder As cls_SalesOrder = Nothing, Optional ByVal bIsQuote As Boolean = False, Optional pstPrinterSettings As System.Drawing.Printing.PrinterSettings = Nothing)
         Try
-            ' This flag is Shared, so it also applies to later instances that do not set it, such
-            ' as a PDF export.
+            ' This flag is Shared, so it also applies to later instances; the PDF export sets its
+            ' own value.
             _bReprinted = bReprint
 
             If bIsQuote Then
                 typSalesOrder = clsSalesOrder_Quote.GetSalesOrder(lSalesOrderID, typConnection)
+                If typSalesOrder Is Nothing Then Exit Sub
             End If
 
             If typSalesOrder Is Nothing Then
@@ -115,8 +116,10 @@ Public Class clsSalesOrderProFormaInvoice
     Public Shared Function PrintProFormaInvoiceToPDF(ByVal lSalesOrderID As Long, ByVal sPdfOutputFolder As String, ByVal sFilename As String, ByVal typConnection As clsConnectionVars, Optional ByVal bIsQuote As Boolean = False, Optional ByVal typSalesOrder As cls_SalesOrder = Nothing) As Boolean
 
         Try
+            _bReprinted = False
             If bIsQuote Then
                 typSalesOrder = clsSalesOrder_Quote.GetSalesOrder(lSalesOrderID, typConnection)
+                If typSalesOrder Is Nothing Then Return False
             End If
             If typSalesOrder Is Nothing Then
                 typSalesOrder = clsSalesOrder.GetSalesOrder(lSalesOrderID, typConnection)
@@ -313,7 +316,7 @@ Public Class clsSalesOrderProFormaInvoice
             ' replace the Shared page height that the line layout reads below.
             sPageHeader = GetHeader(iHeaderHeight, typConnection)
 
-            ' This runs before any line is laid out, while _bMoreToCome is still False. The first
+            ' This runs before any line is laid out, while _bMoreToCome is still False. Every
             ' page therefore reserves the DocumentFooter height, and only that height is used from
             ' this result.
             sPageFooter = GetFooter(iFooterHeight, typConnection)
@@ -349,9 +352,9 @@ Public Class clsSalesOrderProFormaInvoice
 
                 iLineHeight = 0
                 ' This call comes after GetLines because the footer choice depends on
-                ' _bMoreToCome. It also updates iFooterHeight ByRef, so the room reserved for
-                ' lines on the next page is the height of the footer just appended.
-                _stbCurrentPage.Append(GetFooter(iFooterHeight, typConnection))
+                ' _bMoreToCome. Its height goes to iLineHeight, so iFooterHeight keeps the
+                ' DocumentFooter height reserved on every page.
+                _stbCurrentPage.Append(GetFooter(iLineHeight, typConnection))
             Loop
             ' The loop stores a page only at the start of the next pass, so the last page is
             ' stored here.
@@ -397,12 +400,13 @@ Public Class clsSalesOrderProFormaInvoice
             If Not PrintPreview.ErrorException Is Nothing Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, PrintPreview.ErrorException, MsgBoxStyle.Critical)
                 PrintPreview.ErrorException = Nothing
+                ReDim _sPages(-1)
             End If
         Catch e As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, e, MsgBoxStyle.Critical)
-
+            ReDim _sPages(-1)
         End Try
-        ' Returns whatever pages were built, even when an exception stopped the work partway.
+        ' Returns the pages built, or an empty array when the work failed.
         Return _sPages
     End Function
 
@@ -622,10 +626,11 @@ Public Class clsSalesOrderProFormaInvoice
         Dim dWidth As Double
         Dim dWidthNotes As Double
         Dim sPackedQty As String = ""
+        Dim pstPrintingSystem As DevExpress.XtraPrinting.PrintingSystem = Nothing
 
         Try
 
-            Dim pstPrintingSystem As New DevExpress.XtraPrinting.PrintingSystem()
+            pstPrintingSystem = New DevExpress.XtraPrinting.PrintingSystem()
             Dim prbPrintBrickGraphics As DevExpress.XtraPrinting.BrickGraphics = pstPrintingSystem.Graph
             prbPrintBrickGraphics.PageUnit = GraphicsUnit.Millimeter
             fntDescFont = New Font("Arial", 10, FontStyle.Regular)
@@ -776,7 +781,7 @@ Public Class clsSalesOrderProFormaInvoice
                     sDescription = _dtsOrderLines.Tables(0).Rows(_iLineCounter).Item("Comment").ToString()
 
                 End If
-                If sDescription <> "" Then
+                If sDescription <> "" And Not _bMoreToCome Then
                     'Get the note and length
 
                     If iAvailable < iLNotesHeight Then
@@ -810,6 +815,11 @@ Public Class clsSalesOrderProFormaInvoice
                                 _sRemainingNotes = sDescription.Substring(iIndex)
                                 _bLineContinued = True
                                 _bMoreToCome = True
+                                stbLine.Append(sLineNotes)
+                                stbLine.Replace("%LineY1%", iHeight)
+                                stbLine.Replace("%LineHeight%", iLineHeight)
+                                stbLine.Replace("%LineNotes%", HttpUtility.HtmlEncode(sDescription.Substring(0, iIndex)))
+                                iSectionHeight += iLineHeight
                                 Exit For
                             End If
                         End If
@@ -839,6 +849,10 @@ Public Class clsSalesOrderProFormaInvoice
         Catch e As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, e, MsgBoxStyle.Critical)
             Return ""
+        Finally
+            If pstPrintingSystem IsNot Nothing Then pstPrintingSystem.Dispose()
+            If fntDescFont IsNot Nothing Then fntDescFont.Dispose()
+            If fntNotesFont IsNot Nothing Then fntNotesFont.Dispose()
         End Try
 
         Return sLine
