@@ -94,7 +94,7 @@ Public Class clsSalesOrderTypeVar
                 LoadData(typConnection)
             End If
             If _dtvView Is Nothing Then
-                Return 0
+                Return ""
             End If
             ' An ID with no matching row returns "".
             _dtvView.RowFilter = "ID = " & lID
