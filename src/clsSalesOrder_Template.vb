@@ -141,7 +141,7 @@ Public Class clsSalesOrder_Template
 
             End If
 
-            If typSalesOrder._HasFleetDetails = True Then
+            If typSalesOrder._HasFleetDetails = True AndAlso (bSuccess = True Or bFinancialOnly = True) Then
                 ' A zero NumField1 means no fleet record is linked yet, so a new one is inserted.
                 ' Otherwise the existing fleet only gets a new odometer reading, and only when one
                 ' was entered.
@@ -263,7 +263,7 @@ Public Class clsSalesOrder_Template
                 bSuccess = True
             End If
 
-            If typSalesOrder._HasFleetDetails = True Then
+            If typSalesOrder._HasFleetDetails = True AndAlso bSuccess = True Then
 
                 If typSalesOrder.NumField1 = 0 Then
 
@@ -367,6 +367,9 @@ Public Class clsSalesOrder_Template
 
 
         Catch ex As Exception
+            If bWithinTxn = False Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
