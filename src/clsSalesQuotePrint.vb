@@ -55,6 +55,7 @@ Public Class clsSalesQuotePrint
     Private _iExtraChargesLineCounter As Integer
     Private _bMoreToCome As Boolean
     Private _bLineContinued As Boolean
+    Private _bCustProdDescDue As Boolean
     Private _iCurrPageHeight As Integer
     Private _typCustAddress As New cls_Address
     Private _typDestAddress As New cls_Address
@@ -96,7 +97,7 @@ Public Class clsSalesQuotePrint
 
         Try
 
-            prtQuote = New clsSalesQuotePrint(lQuoteID, typConnection)
+            prtQuote = New clsSalesQuotePrint(lQuoteID, typConnection, typSalesOrderQuote)
             ' An empty folder means the quote is printed directly when printer settings are given
             ' and previewed otherwise. The folder and file name are joined exactly as given, so
             ' the folder must already end with a path separator.
@@ -152,7 +153,9 @@ Public Class clsSalesQuotePrint
             For iQuoteCtr = 0 To lQuoteIDs.Length - 1
                 prtQuote = New clsSalesQuotePrint(lQuoteIDs(iQuoteCtr), typConnection)
                 sCurrDocument = prtQuote.PrintDocument(False, typConnection)
-                hstImages = prtQuote.Images
+                For Each entImage As DictionaryEntry In prtQuote.Images
+                    hstImages(entImage.Key) = entImage.Value
+                Next entImage
 
                 ' Reallocate memory to the page array to handle concaternation of
                 ' next batch of pages.
@@ -179,7 +182,9 @@ Public Class clsSalesQuotePrint
                 prvPreview.PrintToPrinter(sPages, typConnection.chlHandler.ApplicationObject, hstImages, True)
             End If
 
-            prtQuote.Dispose()
+            If prtQuote IsNot Nothing Then
+                prtQuote.Dispose()
+            End If
             prtQuote = Nothing
 
         Catch excError As Exception
@@ -210,7 +215,7 @@ Public Class clsSalesQuotePrint
         Dim prtQuote As clsSalesQuotePrint
 
         Try
-            prtQuote = New clsSalesQuotePrint(lQuoteID, typConnection)
+            prtQuote = New clsSalesQuotePrint(lQuoteID, typConnection, typSalesOrderQuote)
             ' Returns True only when at least one page came back. Any error inside PrintDocument
             ' is reported there.
             If prtQuote.PrintDocument(True, typConnection, Nothing, sPdfOutputFolder & sFilename).Length > 0 Then
@@ -463,7 +468,9 @@ Public Class clsSalesQuotePrint
             Next iPage
 
             ' Get printing images
-            clsPrinting.GetPrintingImages(_stbCurrentPage.ToString, _hstImages, typConnection)
+            For Each sPageText As String In _sPages
+                clsPrinting.GetPrintingImages(sPageText, _hstImages, typConnection)
+            Next
             ' The quote is marked as printed on every run, including preview, batch and PDF. After
             ' this, the header shows the Reprint text.
             clsSalesOrder_Quote.UpdateOrderPrintedFlag(_typSalesOrder.ID, DBConnector.YesNoType.Yes, typConnection)
@@ -768,7 +775,8 @@ Public Class clsSalesQuotePrint
         Dim iCharsCtr As Integer
         Dim sngSize As New SizeF
         Dim iNoteHeight As Integer
-        Dim fFont As Font
+        Dim fFont As Font = Nothing
+        Dim prsSystem As DevExpress.XtraPrinting.PrintingSystem = Nothing
         Dim optUnitPrice As Decimal
         Dim optPricePreDiscount As Decimal
         Dim optUnitTax As Decimal
@@ -783,7 +791,8 @@ Public Class clsSalesQuotePrint
             sIPageNotes = GetReportXML("LineNotes", iNoteHeight, typConnection)
 
             ' Note wrapping is measured in millimetres, at a width of 180, using Arial 10.
-            prtGraph = New DevExpress.XtraPrinting.PrintingSystem().Graph
+            prsSystem = New DevExpress.XtraPrinting.PrintingSystem()
+            prtGraph = prsSystem.Graph
             prtGraph.PageUnit = GraphicsUnit.Millimeter
 
             fFont = New Font("Arial", 10, FontStyle.Regular)
@@ -888,10 +897,20 @@ Public Class clsSalesQuotePrint
                 End If
 
                 iCustProdHeight = 0
-                sPage.Append(GetCustProdDescLines(iAvailable, iHeight, iCustProdHeight, typConnection))
+                If _bLineContinued = False Or _bCustProdDescDue Then
+                    _bCustProdDescDue = False
+                    sPage.Append(GetCustProdDescLines(iAvailable, iHeight, iCustProdHeight, typConnection))
+                End If
                 iSectionHeight += iCustProdHeight
                 iHeight += iCustProdHeight
                 iAvailable -= iCustProdHeight
+                ' A customer product description with no room goes to the next page, and the
+                ' line's notes follow it there.
+                If _bMoreToCome Then
+                    _bCustProdDescDue = True
+                    _sRemainingNotes = _typSalesOrder.SalesOrderLines(_iLineCounter).Comment
+                    Exit For
+                End If
 
                 ' If there are notes to include on this line, then
                 ' Add notes to the report.
@@ -916,6 +935,7 @@ Public Class clsSalesQuotePrint
                     dWidth = 180
                     dNoteHeight = 0
                     iCharsCtr = 0
+                    _sRemainingNotes = ""
                     While iCharsCtr < sNotes.Length And _bMoreToCome = False
                         If dNoteHeight = 0 Then
                             dNoteHeight += iNoteHeight
@@ -933,9 +953,10 @@ Public Class clsSalesQuotePrint
                                 ' less than one line height, the rest is kept for the next page.
                                 If iAvailable - dNoteHeight < iLineHeight Then
                                     _sRemainingNotes = sNotes.Substring(iCharsCtr)
+                                    sNotes = sNotes.Substring(0, iCharsCtr)
                                     _bLineContinued = True
                                     _bMoreToCome = True
-                                    Exit For
+                                    Exit While
                                 End If
                             End If
                         Else
@@ -951,6 +972,9 @@ Public Class clsSalesQuotePrint
                     iSectionHeight += dNoteHeight
                     iHeight += dNoteHeight
                     iAvailable -= dNoteHeight
+                    If _bMoreToCome Then
+                        Exit For
+                    End If
                 End If
 
                 iBatchHeight = 0
@@ -958,9 +982,11 @@ Public Class clsSalesQuotePrint
                 iSectionHeight += iBatchHeight
                 iHeight += iBatchHeight
                 iAvailable -= iBatchHeight
-                ' The current line is complete, so the next pass starts a new line with its detail
+                ' Once the current line is complete, the next pass starts a new line with its detail
                 ' row.
-                _bLineContinued = False
+                If _bMoreToCome = False Then
+                    _bLineContinued = False
+                End If
 
                 If _bMoreToCome Then
                     Exit For
@@ -973,6 +999,13 @@ Public Class clsSalesQuotePrint
 
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, excError, MsgBoxStyle.Critical)
 
+        Finally
+            If fFont IsNot Nothing Then
+                fFont.Dispose()
+            End If
+            If prsSystem IsNot Nothing Then
+                prsSystem.Dispose()
+            End If
         End Try
 
         Return sReturn
@@ -1083,6 +1116,10 @@ Public Class clsSalesQuotePrint
             ' The charge counter resumes where the previous page stopped. Charges with both code
             ' and description blank are skipped and use no space.
             For _iExtraChargesLineCounter = _iExtraChargesLineCounter To _typSalesOrder.SalesOrderExtraCharges.Count - 1
+                ' Charges follow the last quote line, so none are placed while lines remain.
+                If _bMoreToCome Then
+                    Exit For
+                End If
                 If iAvailable < iLineHeight Then
                     _bMoreToCome = True
                     _bLineContinued = True
