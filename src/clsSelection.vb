@@ -100,10 +100,11 @@ Public Class clsSelectionHeader
         typSelectionDetail = typSelectionHeader.SelectionDetails(i)
         typSelectionDetail.SelectionHeaderID = typSelectionHeader.ID
 
-        Call clsSelectionDetail.UpdateOrAddSelectionDetail(typSelectionDetail, typConnection)
+        If Not clsSelectionDetail.UpdateOrAddSelectionDetail(typSelectionDetail, typConnection) Then bRet = False
       Next
 
     Catch ex As Exception
+      bRet = False
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, _
                                             ex, MsgBoxStyle.Critical)
     End Try
