@@ -169,7 +169,7 @@ Public Class clsSendSMS
                     typColumn.DataType.Name = "DateTime" Or typColumn.DataType.Name = "Date" Then
 
                     'check if the date contains a time as well
-                    If CDate(dvQueryData.Item(0).Item(typColumn.ColumnName)).Hour > 0 Then
+                    If CDate(dvQueryData.Item(0).Item(typColumn.ColumnName)).TimeOfDay > TimeSpan.Zero Then
                         'yep, it contains time
                         stbMessage.Replace("<<" & typColumn.ColumnName & ">>", typConnection.mlpProcessor.FormatDate(CDate(dvQueryData.Item(0).Item(typColumn.ColumnName)), "DATE_AndTime"))
                     Else
