@@ -67,10 +67,10 @@ Public Class clsSendSMS_MessageMedia
             sHost = ConnParam.TextField2
 
             If sHost.ToUpper.StartsWith("HTTPS") = True Then
-                sHost = sHost.Substring(7, sHost.Length - 7)
+                sHost = sHost.Substring(8, sHost.Length - 8)
             End If
             If sHost.ToUpper.StartsWith("HTTP") = True Then
-                sHost = sHost.Substring(6, sHost.Length - 6)
+                sHost = sHost.Substring(7, sHost.Length - 7)
             End If
 
             Dim clsEnCrypt As New CommonLibrary.Encryption()
