@@ -586,6 +586,8 @@ Public Class clsSenderReceiver
             typSenderReceiver.AddressID = clsAddress.SaveAddress(typSenderReceiver.Address, typConnection)
             If typSenderReceiver.AddressID > -1 Then
                 bReturn = True
+            Else
+                bReturn = False
             End If
 
             ' This must run before the update SQL is built below. A record moved to another
@@ -639,6 +641,8 @@ Public Class clsSenderReceiver
             End If
 
         Catch ex As Exception
+            bReturn = False
+            If Not bWIthinTxn Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
@@ -712,7 +716,7 @@ Public Class clsSenderReceiver
                 ' The new ID is set before depots and charge accounts are saved so they point
                 ' at the new row.
                 typSenderReceiver.ID = lNewID
-                clsSenderReceiverDepot.SaveSenderReceiverDepot(typSenderReceiver, typConnection)
+                bReturn = clsSenderReceiverDepot.SaveSenderReceiverDepot(typSenderReceiver, typConnection)
             End If
 
             If bReturn Then
@@ -741,6 +745,8 @@ Public Class clsSenderReceiver
             End If
 
         Catch ex As Exception
+            bReturn = False
+            If Not bWithinTxn Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
