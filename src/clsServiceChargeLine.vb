@@ -190,12 +190,12 @@ Public Class clsServiceChargeLine
                 GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & " ( "
                 GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & "  " & .ChargeTypeID
                 GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .ProductGroupID
-                GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .ChargeQuantity
-                GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .ChargeRate
+                GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .ChargeQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .ChargeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .UOMID
                 GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .TaxID
-                GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .LineTotal
-                GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .Tax
+                GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .LineTotal.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .Tax.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .ServiceChargeID
                 GetSQL_Insert_WMS_ServiceChargeLine = GetSQL_Insert_WMS_ServiceChargeLine & ", " & .ChargeZoneID
                 ' Only Notes goes through Str2SQL. The numeric fields are appended as their string
@@ -237,12 +237,12 @@ Public Class clsServiceChargeLine
                 GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & " SET "
                 GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & "  [ChargeTypeID] = " & .ChargeTypeID
                 GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [ProductGroupID] = " & .ProductGroupID
-                GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [ChargeQuantity] = " & .ChargeQuantity
-                GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [ChargeRate] = " & .ChargeRate
+                GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [ChargeQuantity] = " & .ChargeQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [ChargeRate] = " & .ChargeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [UOMID] = " & .UOMID
                 GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [TaxID] = " & .TaxID
-                GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [LineTotal] = " & .LineTotal
-                GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [Tax] = " & .Tax
+                GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [LineTotal] = " & .LineTotal.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [Tax] = " & .Tax.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [ServiceChargeID] = " & .ServiceChargeID
                 GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [ChargeZoneID] = " & .ChargeZoneID
                 GetSQL_Update_WMS_ServiceChargeLine = GetSQL_Update_WMS_ServiceChargeLine & ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes)
