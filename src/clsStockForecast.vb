@@ -810,7 +810,7 @@ Public Class clsStockForecast
                         End If
 
                         iNumDays = iNumDays + 1
-                        If iNumDays < _lstWorkDatesForSALESAvg.Count - 1 Then
+                        If iNumDays < _lstWorkDatesForSALESAvg.Count Then
                             dteAvgDate = _lstWorkDatesForSALESAvg(iNumDays)
                         Else
                             dteAvgDate = dteUpToDate.AddDays(1)
@@ -1330,9 +1330,8 @@ Public Class clsStockForecast
             ' A separate DataView keeps this filter and sort off the dataset's default view.
             dtvProductForecast = New DataView(dtsProductForecast.Tables(0))
             dtvProductForecast.RowFilter = strSelect
-            ' With a descending sort, the first row is the latest date below the limit, not the
-            ' earliest.
-            dtvProductForecast.Sort = "ETADate DESC"
+            ' With an ascending sort, the first row is the earliest date below the limit.
+            dtvProductForecast.Sort = "ETADate ASC"
 
             If dtvProductForecast.Count = 0 Then Return dteMinDate
             For Each rowView In dtvProductForecast
@@ -1655,9 +1654,9 @@ Public Class clsStockForecast
 
                 ' Worked example for one customer: forecast 100 and actual 60 count only forecast
                 ' lines, giving 100. Forecast 60 and actual 100 count only actual lines, giving
-                ' 100. When the two are equal, both kinds of line are counted.
+                ' 100. When the two are equal, only actual lines are counted.
                 If Not (decForecast > decActual And rowSale("IsForecast") = 0) _
-                 And Not (decForecast < decActual And rowSale("IsForecast") = 1) Then
+                 And Not (decForecast <= decActual And rowSale("IsForecast") = 1) Then
                     decSales += rowSale("SOHQtyOrdered")
                 End If
             Next
