@@ -542,7 +542,7 @@ Public Class clsStockMovement
                 Dim lGradeID As Long
                 Dim dtUseByDate As Date
                 Dim dtMfgDate As Date
-                Dim dBatchCommitment As Decimal = .SOHQuantity
+                Dim dBatchCommitment As Decimal = .BatchDetailLines(iBatchCounter).SOHQuantity
                 sBatchNumber = .BatchDetailLines(iBatchCounter).SerialBatch
                 lGradeID = .BatchDetailLines(iBatchCounter).GradeID
                 dtUseByDate = .BatchDetailLines(iBatchCounter).UseByDate
@@ -617,6 +617,8 @@ Public Class clsStockMovement
                 If SaveTransactions = True Then
                     SaveTransactions = clsProductWarehouseBatchBin.UpdateStockLevels(lstStockTransactions, typConnection, bAllowNegative, False)
                 End If
+            Else
+                SaveTransactions = True
             End If
             If SaveTransactions = True Then
                 SaveTransactions = clsStockMovementPackage.UpdatePackages(typStockMovement, typConnection)
@@ -733,6 +735,9 @@ Public Class clsStockMovement
                         End If
                     End With
                 Next
+                If bReturn = False Then
+                    Exit For
+                End If
             Next
             Return bReturn
         Catch ex As Exception
