@@ -134,8 +134,8 @@ Public Class clsStockMovementBatchDetail
                 strSQL &= " ) "
                 strSQL &= " VALUES "
                 strSQL &= " ( "
-                ' Numeric fields are concatenated as they stand. Only text goes through Str2SQL
-                ' and only dates through Date2SQL.
+                ' Numeric fields are concatenated, the quantities written in the invariant
+                ' culture. Only text goes through Str2SQL and only dates through Date2SQL.
                 strSQL &= "  " & .StockMovementLineID
                 strSQL &= ", " & .StockMovementID
                 strSQL &= ", " & .ProductID
@@ -143,14 +143,14 @@ Public Class clsStockMovementBatchDetail
                 strSQL &= ", " & .GradeID
                 strSQL &= ", " & typConnection.dbcConnector.Date2SQL(.MfgDate)
                 strSQL &= ", " & typConnection.dbcConnector.Date2SQL(.UseByDate)
-                strSQL &= ", " & .TransferQty
-                strSQL &= ", " & .SOHQuantity
+                strSQL &= ", " & .TransferQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .SOHQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .FromProdWHBatchBinID
                 strSQL &= ", " & .ToBinLocationID
                 strSQL &= ", " & .NewGradeID
-                strSQL &= ", " & .FromSOHQtyPicked
-                strSQL &= ", " & .ToSOHQtyPutAway
-                strSQL &= ", " & .SOHQtyReserved
+                strSQL &= ", " & .FromSOHQtyPicked.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .ToSOHQtyPutAway.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .SOHQtyReserved.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .RegradeReasonID
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.ManualReason)
                 strSQL &= ", " & .ToProductID
@@ -198,14 +198,14 @@ Public Class clsStockMovementBatchDetail
                 strSQL &= ", [GradeID] = " & .GradeID
                 strSQL &= ", [MfgDate] = " & typConnection.dbcConnector.Date2SQL(.MfgDate)
                 strSQL &= ", [UseByDate] = " & typConnection.dbcConnector.Date2SQL(.UseByDate)
-                strSQL &= ", [TransferQty] = " & .TransferQty
-                strSQL &= ", [SOHQuantity] = " & .SOHQuantity
+                strSQL &= ", [TransferQty] = " & .TransferQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [SOHQuantity] = " & .SOHQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [FromProdWHBatchBinID] = " & .FromProdWHBatchBinID
                 strSQL &= ", [ToBinLocationID] = " & .ToBinLocationID
                 strSQL &= ", [NewGradeID] = " & .NewGradeID
-                strSQL &= ", [FromSOHQtyPicked] = " & .FromSOHQtyPicked
-                strSQL &= ", [ToSOHQtyPutAway] = " & .ToSOHQtyPutAway
-                strSQL &= ", [SOHQtyReserved] = " & .SOHQtyReserved
+                strSQL &= ", [FromSOHQtyPicked] = " & .FromSOHQtyPicked.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [ToSOHQtyPutAway] = " & .ToSOHQtyPutAway.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [SOHQtyReserved] = " & .SOHQtyReserved.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [RegradeReasonID] = " & .RegradeReasonID
                 strSQL &= ", [ManualReason] = " & typConnection.dbcConnector.Str2SQL(.ManualReason)
                 strSQL &= ", [ToProductID] = " & .ToProductID
@@ -658,7 +658,8 @@ Public Class clsStockMovementBatchDetail
             Next
 
         Catch excError As Exception
-            ' After an exception, the result of the last insert is returned.
+            ' After an exception, False is returned.
+            blnResult = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, excError, MsgBoxStyle.Critical)
         End Try
 
@@ -715,6 +716,11 @@ Public Class clsStockMovementBatchDetail
                 typStockMovementLine = clsStockMovementLine.GetStockMovementLine("WHERE StockMovementID = " & typStockMovementBatchDetail.StockMovementID & " AND ProductID = " & typStockMovementBatchDetail.ProductID & " AND UOMID = " & typStockMovementBatchDetail._UOMID & " AND ToProductID = " & typStockMovementBatchDetail.ToProductID, typConnection)
                 typStockMovementBatchDetail.StockMovementLineID = typStockMovementLine.ID
             End If
+            ' When bWithinTxn is True the caller owns the transaction, and this method never
+            ' begins, commits or rolls it back.
+            If bWithinTxn = False Then
+                typConnection.dbcConnector.BeginTransaction()
+            End If
             If typStockMovementBatchDetail.StockMovementLineID = 0 Then
                 typStockMovementLine.ID = 0
                 typStockMovementLine.ProductID = typStockMovementBatchDetail.ProductID
@@ -725,16 +731,17 @@ Public Class clsStockMovementBatchDetail
                 typStockMovementLine.ToProductID = typStockMovementBatchDetail.ToProductID
                 typStockMovementLine.ProductCost = typStockMovementBatchDetail._ProductCost
 
-                blnResult = clsStockMovementLine.InsertStockMovementLine(typStockMovementLine, typConnection, bWithinTxn)
+                blnResult = clsStockMovementLine.InsertStockMovementLine(typStockMovementLine, typConnection, True)
+                If Not blnResult Then
+                    If bWithinTxn = False Then
+                        typConnection.dbcConnector.RollbackTransaction()
+                    End If
+                    Return False
+                End If
                 typStockMovementLine.ID = typConnection.dbcConnector.Identity
                 typStockMovementBatchDetail.StockMovementLineID = typStockMovementLine.ID
             End If
             typStockMovementLine = clsStockMovementLine.GetStockMovementLine(typStockMovementBatchDetail.StockMovementLineID, typConnection)
-            ' When bWithinTxn is True the caller owns the transaction, and this method never
-            ' begins, commits or rolls it back.
-            If bWithinTxn = False Then
-                typConnection.dbcConnector.BeginTransaction()
-            End If
 
             ' ID 0 marks a new detail. Its new key is read from Identity right after the insert
             ' and is used by every statement below.
@@ -755,7 +762,7 @@ Public Class clsStockMovementBatchDetail
                 strSQL &= " WHERE StockMovementLineID = " & lStockMovementLineID & ")"
                 strSQL &= ", TransferQty = (SELECT SUM(TransferQty) FROM StockMovementBatchDetail "
                 strSQL &= " WHERE StockMovementLineID = " & lStockMovementLineID & ")"
-                strSQL &= ", ProductCost = " & typStockMovementBatchDetail._ProductCost
+                strSQL &= ", ProductCost = " & typStockMovementBatchDetail._ProductCost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " WHERE ID = " & lStockMovementLineID
                 blnResult = typConnection.dbcConnector.ExecTransaction(strSQL)
             End If
@@ -776,16 +783,16 @@ Public Class clsStockMovementBatchDetail
                     ' batch level is skipped when no matching batch row is found.
                     lNewProductWHID = clsStockMovement.GetProdWHID(.ProductID, typStockMovement.FromWarehouseID, typStockMovement.PrincipalID, typConnection)
                     strSQL = clsProductWarehouse.GetSQL_IncreaseAmounts(dcTransferDiff, 0, lNewProductWHID, typConnection)
-                    blnResult = typConnection.dbcConnector.ExecTransaction(strSQL)
+                    blnResult = blnResult AndAlso typConnection.dbcConnector.ExecTransaction(strSQL)
 
                     lNewProductWHBatchID = clsProductWarehouseBatch.GetWMS_ProdWHBatchID(typStockMovement.PrincipalID, .ProductID, typStockMovement.FromWarehouseID,
                                                            .SerialBatch, .GradeID, .UseByDate, .MfgDate, typConnection)
                     If lNewProductWHBatchID > 0 Then
                         strSQL = clsProductWarehouseBatch.GetSQL_IncreaseAmounts(dcTransferDiff, 0, lNewProductWHBatchID, typConnection)
-                        blnResult = typConnection.dbcConnector.ExecTransaction(strSQL)
+                        blnResult = blnResult AndAlso typConnection.dbcConnector.ExecTransaction(strSQL)
                     End If
                     strSQL = clsProductWarehouseBatchBin.GetSQL_IncreaseAmounts(dcTransferDiff, 0, .FromProdWHBatchBinID, typConnection)
-                    blnResult = typConnection.dbcConnector.ExecTransaction(strSQL)
+                    blnResult = blnResult AndAlso typConnection.dbcConnector.ExecTransaction(strSQL)
                     .SOHQtyReserved = dcOldReservedQty + dcTransferDiff
                 End With
             End If
@@ -793,8 +800,8 @@ Public Class clsStockMovementBatchDetail
                 ' The insert or update above wrote SOHQtyReserved as it was passed in. This writes
                 ' the value worked out from the difference, so the stored reservation matches what
                 ' was added to the stock tables.
-                strSQL = "Update StockMovementBatchDetail SET SOHQtyReserved = " & typStockMovementBatchDetail.SOHQtyReserved
-                strSQL &= " , ToSOHQtyPutAway = " & typStockMovementBatchDetail.ToSOHQtyPutAway
+                strSQL = "Update StockMovementBatchDetail SET SOHQtyReserved = " & typStockMovementBatchDetail.SOHQtyReserved.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= " , ToSOHQtyPutAway = " & typStockMovementBatchDetail.ToSOHQtyPutAway.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " WHERE ID = " & typStockMovementBatchDetail.ID
                 blnResult = typConnection.dbcConnector.ExecTransaction(strSQL)
             End If
@@ -819,6 +826,7 @@ Public Class clsStockMovementBatchDetail
             End If
 
         Catch excError As Exception
+            blnResult = False
             If bWithinTxn = False Then
                 typConnection.dbcConnector.RollbackTransaction()
             End If
@@ -872,7 +880,7 @@ Public Class clsStockMovementBatchDetail
 
             ' Amounts already posted for this detail at the source bin are taken off
             ' ToSOHQtyPutAway. When that leaves 0, nothing is written and True is returned.
-            dcTransferredQty = TransferStockGetTotal(lTransactionType, typstockmovement.ID, typStockMovementBatchDetail.ProductID, typStockMovementBatchDetail.ID, lBinLocationID, typConnection)
+            dcTransferredQty = TransferStockGetTotal(lTransactionType, typstockmovement.ID, typStockMovementBatchDetail.ProductID, typStockMovementBatchDetail.ID, lBinLocationID, typConnection) * -1
 
             dcStockToTransfer = typStockMovementBatchDetail.ToSOHQtyPutAway - dcTransferredQty
 
