@@ -181,8 +181,8 @@ Public Class clsStockMovementPackage
         With typStockMovement.StockMovementPackages(iPackageNo)
           Dim typTransOUT As cls_WMS_StockTransaction
           ' Each package line adds two transactions in order: outbound, then inbound. So the list
-          ' holds twice as many entries as there are package lines. If an exception occurs, the
-          ' lines built so far are still returned.
+          ' holds twice as many entries as there are package lines. If an exception occurs, an
+          ' empty list is returned.
           For iPL As Integer = 0 To ._PackageLines.Count - 1
             With ._PackageLines(iPL)
               typTransOUT = New cls_WMS_StockTransaction
@@ -234,6 +234,7 @@ Public Class clsStockMovementPackage
       End With
 
     Catch ex As Exception
+      lstPackageTransactions.Clear()
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, vbCritical)
     End Try
     Return lstPackageTransactions
