@@ -326,7 +326,7 @@ Public Class clsStockOrder
 
                 If bResult = True Then
                     typStockOrder.ReceiverAddressID = clsAddress.SaveAddress(typStockOrder.ReceiverAddress, typConnection)
-                    If typStockOrder.ReceiverAddressID > -1 Then bResult = True
+                    bResult = (typStockOrder.ReceiverAddressID > -1)
                 End If
 
             End If
@@ -451,7 +451,7 @@ Public Class clsStockOrder
 
             If bResult = True Then
                 typStockOrder.ReceiverAddressID = clsAddress.SaveAddress(typStockOrder.ReceiverAddress, typConnection)
-                If typStockOrder.ReceiverAddressID > -1 Then bResult = True
+                bResult = (typStockOrder.ReceiverAddressID > -1)
             End If
 
             If bResult = True Then
@@ -1880,7 +1880,7 @@ Public Class clsStockOrder
                 If bResult = True Then bResult = CreateCancellingTransactions(typStockOrder, typConnection)
             ElseIf typStockOrder.IsStockReturn = DBConnector.YesNoType.No Then
                 sSQLstring = clsStockOrderLine.GetSQL_RollbackStockOrderLines(typStockOrder.ID, typConnection, True, bIsPartReceipt)
-                bResult = typConnection.dbcConnector.ExecTransaction(sSQLstring)
+                If bResult = True Then bResult = typConnection.dbcConnector.ExecTransaction(sSQLstring)
             End If
 
             If bResult = True Then
@@ -1915,7 +1915,8 @@ Public Class clsStockOrder
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex)
-            typConnection.dbcConnector.RollbackTransaction()
+            bResult = False
+            If bWithinTxn = False Then typConnection.dbcConnector.RollbackTransaction()
         End Try
 
         Return bResult
@@ -2150,6 +2151,7 @@ Public Class clsStockOrder
             If clsRecordLock.LockRecord(typRecordLock, typConnection) = False Then Return False
 
             If typConnection.dbcConnector.BeginTransaction = False Then
+                clsRecordLock.UnLockRecord(typRecordLock, typConnection)
                 Return False
             End If
 
@@ -2425,7 +2427,10 @@ Public Class clsStockOrder
 
             If clsRecordLock.LockRecord(_lLockTypeID, lStockOrderID, typConnection, typStockOrder.OrderNo) = False Then Return False
 
-            If typConnection.dbcConnector.BeginTransaction = False Then Return False
+            If typConnection.dbcConnector.BeginTransaction = False Then
+                clsRecordLock.UnLockRecord(_lLockTypeID, lStockOrderID, typConnection)
+                Return False
+            End If
 
             sSQLstring = " UPDATE StockOrder "
             sSQLstring &= " SET StatusID = " & clsStockOrderStatusVar.GetValue(StockOrderStatus.PartReceived, typConnection, ManageParameters.ReturnTypes.ID)
