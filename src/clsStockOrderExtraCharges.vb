@@ -262,16 +262,16 @@ PopulateError:
                 strSQL &= "  " & .StockOrderID
                 strSQL &= ", " & .ChargeID
                 strSQL &= ", " & .ChargePriority
-                strSQL &= ", " & .ChargeQuantity
+                strSQL &= ", " & .ChargeQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .ChargeTaxID
-                strSQL &= ", " & .TaxRate
-                strSQL &= ", " & .Tax
-                strSQL &= ", " & .ChargeTotal
+                strSQL &= ", " & .TaxRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .Tax.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .ChargeTotal.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' Comment is the only text value and goes through Str2SQL. All other values are
                 ' concatenated as numbers.
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Comment)
                 strSQL &= ", " & CInt(.ManualOverride)
-                strSQL &= ", " & .ChargeRate
+                strSQL &= ", " & .ChargeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .ChargeUOMID
                 strSQL &= ", " & .ProductGroupID
                 strSQL &= ", " & CInt(.AutoPopulated)
@@ -309,14 +309,14 @@ PopulateError:
                 strSQL &= " [StockOrderID] = " & .StockOrderID & ", "
                 strSQL &= " [ChargeID] = " & .ChargeID & ", "
                 strSQL &= " [ChargePriority] = " & .ChargePriority & ", "
-                strSQL &= " [ChargeQuantity] = " & .ChargeQuantity & ", "
+                strSQL &= " [ChargeQuantity] = " & .ChargeQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                 strSQL &= " [ChargeTaxID] = " & .ChargeTaxID & ", "
-                strSQL &= " [TaxRate] = " & .TaxRate & ", "
-                strSQL &= " [Tax] = " & .Tax & ", "
-                strSQL &= " [ChargeTotal] = " & .ChargeTotal & ", "
+                strSQL &= " [TaxRate] = " & .TaxRate.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                strSQL &= " [Tax] = " & .Tax.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
+                strSQL &= " [ChargeTotal] = " & .ChargeTotal.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
                 strSQL &= " [Comment] = " & typConnection.dbcConnector.Str2SQL(.Comment) & ", "
                 strSQL &= " [ManualOverride] = " & CInt(.ManualOverride) & " "
-                strSQL &= " , [ChargeRate] = " & .ChargeRate
+                strSQL &= " , [ChargeRate] = " & .ChargeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= " , [ChargeUOMID] = " & .ChargeUOMID
                 strSQL &= " , [ProductGroupID] = " & .ProductGroupID
                 strSQL &= " , [AutoPopulated] = " & CInt(.AutoPopulated)
