@@ -298,19 +298,21 @@ Public Class clsStockOrderImportException
 
         Try
             sSQL = ""
+            SaveStockOrderExceptions = True
             For Each typStockOrderImportException As cls_StockOrderImportException In typStockOrder.StockOrderImportExceptions
                 ' Each exception is stamped with the order's ID before it is inserted, so the
                 ' stock order must already be saved and have its ID.
                 typStockOrderImportException.StockOrderID = typStockOrder.ID
                 sSQL = GetSQL_Insert_StockOrderImportException(typStockOrderImportException, typConnection)
                 ' Stops at the first failed insert. Rows inserted before it are not undone here.
-                ' With an empty collection the result is never set, so the function returns False.
+                ' With an empty collection nothing is inserted and the function returns True.
                 SaveStockOrderExceptions = typConnection.dbcConnector.ExecTransaction(sSQL)
                 If Not SaveStockOrderExceptions Then
                     Exit For
                 End If
             Next
         Catch ex As Exception
+            SaveStockOrderExceptions = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
