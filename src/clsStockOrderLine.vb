@@ -192,8 +192,8 @@ Public Class clsStockOrderLine
                         sSQLInstruction = GetSQL_Delete_StockOrderLine(typStockOrder.StockOrderLines(iLoop), typConnection)
                         bResult = typConnection.dbcConnector.ExecTransaction(sSQLInstruction)
 
-                    ' Only lines with an ID of 0 or less are inserted. Any positive ID, including
-                    ' a temporary one, is treated as an existing row and updated by that ID.
+                    ' Only lines with an ID of 0 or less are inserted, which includes the negative
+                    ' temporary IDs of new grid rows. Any positive ID is updated by that ID.
                     ElseIf .ID > 0 Then
                         '//If we are editing an order which has already been saved then update the Stock Order Line if it has changed
                         sSQLInstruction = GetSQL_Update_StockOrderLine(typStockOrder.StockOrderLines(iLoop), typConnection) & vbNewLine & vbNewLine
@@ -294,6 +294,7 @@ Public Class clsStockOrderLine
 
         Catch e As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, e, MsgBoxStyle.Critical)
+            bResult = False
         End Try
 
         Return bResult
@@ -933,9 +934,10 @@ Public Class clsStockOrderLine
                     'a new record in a table, it populates it with a temp number
                     dtsStockOrderLine.Tables(0).Columns("ID").DefaultValue = Nothing
                     dtsStockOrderLine.Tables(0).Columns("ID").AutoIncrement = True
-                    ' New rows added to this table get temporary IDs that count up from the
-                    ' current tick count. These are positive values.
-                    dtsStockOrderLine.Tables(0).Columns("ID").AutoIncrementSeed = Now.Ticks 'Skip the row so the seed is an arbitrary number to insure uniqueness
+                    ' New rows added to this table get temporary IDs that count down from the
+                    ' negated current tick count. These are negative values.
+                    dtsStockOrderLine.Tables(0).Columns("ID").AutoIncrementStep = -1
+                    dtsStockOrderLine.Tables(0).Columns("ID").AutoIncrementSeed = -Now.Ticks 'Skip the row so the seed is an arbitrary number to insure uniqueness
                     dtvStockOrderLine = New DataView(dtsStockOrderLine.Tables(0))
             End Select
 
@@ -976,7 +978,7 @@ Public Class clsStockOrderLine
             End If
 
             'Check that there were results
-            If dtvOrderLines IsNot Nothing Then
+            If dtvOrderLines IsNot Nothing AndAlso dtvOrderLines.Table IsNot Nothing Then
 
                 ReDim typStockOrder.StockOrderLines(dtvOrderLines.Count - 1)
 
@@ -1004,8 +1006,8 @@ Public Class clsStockOrderLine
                 Next iLineLoop
 
             Else
-                ' False is returned only when no DataView came back. An empty result still counts
-                ' as success.
+                ' False is returned only when no DataView or no table came back. An empty result
+                ' still counts as success.
                 Return False
             End If
 
