@@ -360,10 +360,11 @@ Public Class clsStockOrderPrint
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex)
+            If sPDFPath <> "" Then ReDim _sPages(-1)
         End Try
 
         ' Returned even when an exception was handled above, so callers may receive only the pages
-        ' built so far.
+        ' built so far. A PDF request that failed returns no pages.
         Return _sPages
 
     End Function
@@ -711,14 +712,9 @@ Public Class clsStockOrderPrint
 
                 End If
 
-                ' The batch position is reset only once the line is finished. After an overflow it
-                ' must survive so the next page carries on from the right batch.
-                If _bMoreToCome = False Then
-                    _iBatchLineCounter = 0
-                End If
-
-                ' Pre-planned bin rows follow each product line only for status enum 1.
-                If _typStockorder.StatusID = clsParamVar.GetID(_typConnection, "STOCK_ORDER_STATUS", 1) Then
+                ' Pre-planned bin rows follow each product line only for status enum 1, once all
+                ' its batch rows are printed.
+                If _bMoreToCome = False AndAlso _typStockorder.StatusID = clsParamVar.GetID(_typConnection, "STOCK_ORDER_STATUS", 1) Then
                     iPlanSize = 0
 
                     stbBuffer.Append(GetPrePlanLines(iPlanSize, iTmpSectionHeight, iAvailable))
@@ -730,6 +726,7 @@ Public Class clsStockOrderPrint
                     ' A plan overflow ends the page here; the plan counter keeps its position for
                     ' the next page.
                     If _bMoreToCome = True Then
+                        _bLineContinued = True
                         Exit For
                     End If
                 End If
@@ -737,6 +734,10 @@ Public Class clsStockOrderPrint
                 If _bMoreToCome = True Then
                     Exit For
                 End If
+
+                ' The batch position is reset only once the line is finished. After an overflow it
+                ' must survive so the next page carries on from the right batch.
+                _iBatchLineCounter = 0
 
             Next
 
