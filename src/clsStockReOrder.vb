@@ -150,9 +150,11 @@ Public Class clsStockReOrder
             End If
 
         Catch ex As Exception
-            ' This rollback runs even when bWithinTxn is True, so an exception here also ends a
-            ' transaction the caller started.
-            typConnection.dbcConnector.RollbackTransaction()
+            ' This rollback runs only when this method began the transaction. A transaction the
+            ' caller started is left for the caller to roll back.
+            If Not bWithinTxn Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
@@ -219,9 +221,11 @@ Public Class clsStockReOrder
             End If
 
         Catch ex As Exception
-            ' This rollback runs even when bWithinTxn is True, so an exception here also ends a
-            ' transaction the caller started.
-            typConnection.dbcConnector.RollbackTransaction()
+            ' This rollback runs only when this method began the transaction. A transaction the
+            ' caller started is left for the caller to roll back.
+            If Not bWithinTxn Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
 
