@@ -175,27 +175,27 @@ Public Class clsStockReOrderLine
 
                 GetSQL_Insert_StockReOrderLine &= ", " & .ProductID
                 GetSQL_Insert_StockReOrderLine &= ", " & .ProductUOMID
-                GetSQL_Insert_StockReOrderLine &= ", " & .OrderQty
-                GetSQL_Insert_StockReOrderLine &= ", " & .CostPrice
+                GetSQL_Insert_StockReOrderLine &= ", " & .OrderQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .CostPrice.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_StockReOrderLine &= ", " & .SupplierID
                 GetSQL_Insert_StockReOrderLine &= ", " & .PurchaseUOMID
                 GetSQL_Insert_StockReOrderLine &= ", " & .WarehouseID
                 GetSQL_Insert_StockReOrderLine &= ", " & .ManuallyAddedLine
                 GetSQL_Insert_StockReOrderLine &= ", " & .StorageUOMID
 
-                GetSQL_Insert_StockReOrderLine &= ", " & .SOHQty
-                GetSQL_Insert_StockReOrderLine &= ", " & .InTransitQty
-                GetSQL_Insert_StockReOrderLine &= ", " & .CommittedQty
-                GetSQL_Insert_StockReOrderLine &= ", " & .OnOrderQty
-                GetSQL_Insert_StockReOrderLine &= ", " & .MinStockLevel
-                GetSQL_Insert_StockReOrderLine &= ", " & .MaxStockLevel
-                GetSQL_Insert_StockReOrderLine &= ", " & .CalcReorder
-                GetSQL_Insert_StockReOrderLine &= ", " & .StorageConversion
-                GetSQL_Insert_StockReOrderLine &= ", " & .StorageQty
-                GetSQL_Insert_StockReOrderLine &= ", " & .SourceSOHQty
-                GetSQL_Insert_StockReOrderLine &= ", " & .SourceAvailQty
-                GetSQL_Insert_StockReOrderLine &= ", " & .OrdersOnTheWay
-                GetSQL_Insert_StockReOrderLine &= ", " & .WIPQty
+                GetSQL_Insert_StockReOrderLine &= ", " & .SOHQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .InTransitQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .CommittedQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .OnOrderQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .MinStockLevel.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .MaxStockLevel.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .CalcReorder.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .StorageConversion.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .StorageQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .SourceSOHQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .SourceAvailQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .OrdersOnTheWay.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_StockReOrderLine &= ", " & .WIPQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                 GetSQL_Insert_StockReOrderLine &= " ) "
 
@@ -229,27 +229,27 @@ Public Class clsStockReOrderLine
                 GetSQL_Update_StockReOrderLine &= "  [StockReOrderID] = " & .StockReOrderID
                 GetSQL_Update_StockReOrderLine &= ", [ProductID] = " & .ProductID
                 GetSQL_Update_StockReOrderLine &= ", [ProductUOMID] = " & .ProductUOMID
-                GetSQL_Update_StockReOrderLine &= ", [OrderQty] = " & .OrderQty
-                GetSQL_Update_StockReOrderLine &= ", [CostPrice] = " & .CostPrice
+                GetSQL_Update_StockReOrderLine &= ", [OrderQty] = " & .OrderQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [CostPrice] = " & .CostPrice.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_StockReOrderLine &= ", [SupplierID] = " & .SupplierID
                 GetSQL_Update_StockReOrderLine &= ", [PurchaseUOMID] = " & .PurchaseUOMID
                 GetSQL_Update_StockReOrderLine &= ", [WarehouseID] = " & .WarehouseID
                 GetSQL_Update_StockReOrderLine &= ", [ManuallyAddedLine] = " & .ManuallyAddedLine
                 GetSQL_Update_StockReOrderLine &= ", [StorageUOMID] = " & .StorageUOMID
 
-                GetSQL_Update_StockReOrderLine &= ", [SOHQty] = " & .SOHQty
-                GetSQL_Update_StockReOrderLine &= ", [InTransitQty] = " & .InTransitQty
-                GetSQL_Update_StockReOrderLine &= ", [CommittedQty] = " & .CommittedQty
-                GetSQL_Update_StockReOrderLine &= ", [OnOrderQty] = " & .OnOrderQty
-                GetSQL_Update_StockReOrderLine &= ", [MinStockLevel] = " & .MinStockLevel
-                GetSQL_Update_StockReOrderLine &= ", [MaxStockLevel] = " & .MaxStockLevel
-                GetSQL_Update_StockReOrderLine &= ", [CalcReorder] = " & .CalcReorder
-                GetSQL_Update_StockReOrderLine &= ", [StorageConversion] = " & .StorageConversion
-                GetSQL_Update_StockReOrderLine &= ", [StorageQty] = " & .StorageQty
-                GetSQL_Update_StockReOrderLine &= ", [SourceSOHQty] = " & .SourceSOHQty
-                GetSQL_Update_StockReOrderLine &= ", [SourceAvailQty] = " & .SourceAvailQty
-                GetSQL_Update_StockReOrderLine &= ", [OrdersOnTheWay] = " & .OrdersOnTheWay
-                GetSQL_Update_StockReOrderLine &= ", [WIPQty] = " & .WIPQty
+                GetSQL_Update_StockReOrderLine &= ", [SOHQty] = " & .SOHQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [InTransitQty] = " & .InTransitQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [CommittedQty] = " & .CommittedQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [OnOrderQty] = " & .OnOrderQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [MinStockLevel] = " & .MinStockLevel.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [MaxStockLevel] = " & .MaxStockLevel.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [CalcReorder] = " & .CalcReorder.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [StorageConversion] = " & .StorageConversion.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [StorageQty] = " & .StorageQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [SourceSOHQty] = " & .SourceSOHQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [SourceAvailQty] = " & .SourceAvailQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [OrdersOnTheWay] = " & .OrdersOnTheWay.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_StockReOrderLine &= ", [WIPQty] = " & .WIPQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                 GetSQL_Update_StockReOrderLine &= " WHERE "
                 GetSQL_Update_StockReOrderLine &= " [ID] "
