@@ -144,13 +144,17 @@ Public Class clsStockRegrade
                 End If
             End With
 
-            ' sSQL is only set when a line insert runs, so an empty string here means the
-            ' stock-on-hand check dropped every line. The header insert is then rolled back and
-            ' TRUE is returned. bAllLinesSaved being False is what tells the caller that nothing
-            ' was regraded.
-            If sSQL.Trim = String.Empty Then
-                typConnection.dbcConnector.RollbackTransaction()
-                Return TRUE
+            ' sSQL is only set when a line insert runs. After a successful header insert, an
+            ' empty string with bAllLinesSaved False means the stock-on-hand check dropped every
+            ' line. The header insert is then rolled back and TRUE is returned. bAllLinesSaved
+            ' being False is what tells the caller that nothing was regraded. With no lines at
+            ' all, the save fails and is rolled back below.
+            If bSuccess AndAlso sSQL.Trim = String.Empty Then
+                If bAllLinesSaved = FALSE Then
+                    typConnection.dbcConnector.RollbackTransaction()
+                    Return TRUE
+                End If
+                bSuccess = FALSE
             End If
 
             ' Order matters here. The transaction list needs the ID and RegradeNo set above, stock
@@ -303,7 +307,7 @@ Public Class clsStockRegrade
                             ' increased if it does. For example, moving 5 of 8 from grade A leaves
                             ' A at 3 and adds 5 to grade B.
                             sSQL = "UPDATE WMS_PackageLine " & vbNewLine
-                            sSQL &= " SET Quantity = Quantity - " & .SOHRegradeQty & vbNewLine
+                            sSQL &= " SET Quantity = Quantity - " & Convert.ToString(.SOHRegradeQty, Globalization.CultureInfo.InvariantCulture) & vbNewLine
                             sSQL &= sCondition & vbNewLine
                             sSQL &= " AND GradeID = " & .OldGradeID & vbNewLine
 
@@ -314,7 +318,7 @@ Public Class clsStockRegrade
                             sSQL &= " END " & vbNewLine
                             sSQL &= " ELSE " & vbNewLine
                             sSQL &= " BEGIN " & vbNewLine
-                            sSQL &= "   UPDATE WMS_PackageLine SET Quantity = Quantity + " & .SOHRegradeQty & vbNewLine
+                            sSQL &= "   UPDATE WMS_PackageLine SET Quantity = Quantity + " & Convert.ToString(.SOHRegradeQty, Globalization.CultureInfo.InvariantCulture) & vbNewLine
                             sSQL &= sCondition & vbNewLine
                             sSQL &= " AND GradeID = " & .NewGradeID
                             sSQL &= " END " & vbNewLine
@@ -784,7 +788,7 @@ Public Class clsStockRegrade
                     sSQL &= "    , WMS_Package.BinLocationID " & vbNewLine
                     sSQL &= "   FROM WMS_Package" & vbNewLine
                     sSQL &= "   LEFT JOIN WMS_PackageLine ON WMS_PackageLine.PackageID = WMS_Package.ID" & vbNewLine
-                    sSQL &= "   WHERE WMS_Package.PrincipalID = " & typStockRegrade.PrincipalID & " AND WMS_Package.WarehouseID = " & typStockRegrade.WarehouseID & vbNewLine
+                    sSQL &= "   WHERE (" & typStockRegrade.PrincipalID & " = 0 OR WMS_Package.PrincipalID = " & typStockRegrade.PrincipalID & ") AND (" & typStockRegrade.WarehouseID & " = 0 OR WMS_Package.WarehouseID = " & typStockRegrade.WarehouseID & ")" & vbNewLine
                     sSQL &= " AND WMS_Package.IsDespatched = 0 " & vbNewLine
                     ' A package line must match the bin on principal, warehouse, bin location,
                     ' product, batch, grade and both dates. Despatched packages are excluded.
