@@ -51,7 +51,7 @@ Public Class clsStockRegradeLine
                 typStockRegradeLine.PackageID = .Item("PackageID")
 
                 If dtvView.Table.Columns.Contains("WMS_WBatchBinID") Then
-                    typStockRegradeLine._WMS_WBatchBinID = .Item("ID")
+                    typStockRegradeLine._WMS_WBatchBinID = .Item("WMS_WBatchBinID")
                 End If
 
                 ' The WMS quantity is optional. It stays 0 when the column is absent or null, as
@@ -109,8 +109,8 @@ Public Class clsStockRegradeLine
                 sSQL = sSQL & vbTab & vbTab & ", " & typConnection.dbcConnector.Date2SQL(.UseByDate)
                 sSQL = sSQL & vbTab & vbTab & ", " & .OldGradeID
                 sSQL = sSQL & vbTab & vbTab & ", " & .NewGradeID
-                sSQL = sSQL & vbTab & vbTab & ", " & .SOHQty
-                sSQL = sSQL & vbTab & vbTab & ", " & .SOHRegradeQty
+                sSQL = sSQL & vbTab & vbTab & ", " & .SOHQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & vbTab & vbTab & ", " & .SOHRegradeQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & vbTab & vbTab & ", " & .BinLocationID
                 sSQL = sSQL & vbTab & vbTab & ", " & typConnection.dbcConnector.Str2SQL(.Notes)
                 sSQL = sSQL & vbTab & vbTab & ", " & .PackageID
@@ -145,8 +145,8 @@ Public Class clsStockRegradeLine
                 sSQL = sSQL & vbTab & ", [UseByDate] = " & typConnection.dbcConnector.Date2SQL(.UseByDate)
                 sSQL = sSQL & vbTab & ", [OldGradeID] = " & .OldGradeID
                 sSQL = sSQL & vbTab & ", [NewGradeID] = " & .NewGradeID
-                sSQL = sSQL & vbTab & ", [SOHQty] = " & .SOHQty
-                sSQL = sSQL & vbTab & ", [SOHRegradeQty] = " & .SOHRegradeQty
+                sSQL = sSQL & vbTab & ", [SOHQty] = " & .SOHQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL = sSQL & vbTab & ", [SOHRegradeQty] = " & .SOHRegradeQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & vbTab & ", [BinLocationID] = " & .BinLocationID
                 sSQL = sSQL & vbTab & ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes)
                 sSQL = sSQL & vbTab & ", [PackageID] = " & .PackageID
