@@ -56,7 +56,7 @@ Public Class clsStockTransaction
             Else
 
                 blnFunctionReturnValue = typConnection.dbcConnector.ExecTransaction(strSQL)
-                typWMS_StockTransaction.ID = typConnection.dbcConnector.Identity
+                If blnFunctionReturnValue = True Then typWMS_StockTransaction.ID = typConnection.dbcConnector.Identity
 
             End If
 
@@ -416,7 +416,7 @@ Public Class clsStockTransaction
             strFunctionReturnValue += ", " & len_DataManager.BinLocationID
             strFunctionReturnValue += ", " & typConnection.dbcConnector.Str2SQL(len_DataManager.Serial_Batch)
             strFunctionReturnValue += ", " & len_DataManager.GradeID
-            strFunctionReturnValue += ", " & len_DataManager.Qty
+            strFunctionReturnValue += ", " & Convert.ToString(len_DataManager.Qty, System.Globalization.CultureInfo.InvariantCulture)
             strFunctionReturnValue += ", GetDate() "
             strFunctionReturnValue += ", " & len_DataManager.TransactionType
             If len_DataManager._SQL_ReferenceID.Length > 0 Then
@@ -429,7 +429,7 @@ Public Class clsStockTransaction
             strFunctionReturnValue += ", " & typConnection.dbcConnector.Str2SQL(len_DataManager.ManualReason)
             strFunctionReturnValue += ", " & typConnection.dbcConnector.Str2SQL(len_DataManager.Reference)
             strFunctionReturnValue += ", " & len_DataManager.UOMID
-            strFunctionReturnValue += ", " & len_DataManager.TransactionQty
+            strFunctionReturnValue += ", " & Convert.ToString(len_DataManager.TransactionQty, System.Globalization.CultureInfo.InvariantCulture)
             strFunctionReturnValue += ", " & typConnection.dbcConnector.Date2SQL(len_DataManager.DocumentDate)
             strFunctionReturnValue += ", " & typConnection.dbcConnector.Date2SQL(len_DataManager.UseByDate)
             strFunctionReturnValue += ", " & typConnection.dbcConnector.Date2SQL(len_DataManager.MfgDate)
@@ -470,7 +470,7 @@ Public Class clsStockTransaction
             strFunctionReturnValue += ", [BinLocationID] = " & len_DataManager.BinLocationID
             strFunctionReturnValue += ", [Serial_Batch] = " & typConnection.dbcConnector.Str2SQL(len_DataManager.Serial_Batch)
             strFunctionReturnValue += ", [GradeID] = " & len_DataManager.GradeID
-            strFunctionReturnValue += ", [Qty] = " & len_DataManager.Qty
+            strFunctionReturnValue += ", [Qty] = " & Convert.ToString(len_DataManager.Qty, System.Globalization.CultureInfo.InvariantCulture)
             strFunctionReturnValue += ", [TransactionDate] = " & typConnection.dbcConnector.Date2SQL(len_DataManager.TransactionDate)
             strFunctionReturnValue += ", [TransactionType] = " & len_DataManager.TransactionType
             strFunctionReturnValue += ", [ReferenceID] = " & len_DataManager.ReferenceID
@@ -479,7 +479,7 @@ Public Class clsStockTransaction
             strFunctionReturnValue += ", [ManualReason] = " & typConnection.dbcConnector.Str2SQL(len_DataManager.ManualReason)
             strFunctionReturnValue += ", [Reference] = " & typConnection.dbcConnector.Str2SQL(len_DataManager.Reference)
             strFunctionReturnValue += ", [UOMID] = " & len_DataManager.UOMID
-            strFunctionReturnValue += ", [TransactionQty] = " & len_DataManager.TransactionQty
+            strFunctionReturnValue += ", [TransactionQty] = " & Convert.ToString(len_DataManager.TransactionQty, System.Globalization.CultureInfo.InvariantCulture)
             strFunctionReturnValue += ", [DocumentDate] = " & typConnection.dbcConnector.Date2SQL(len_DataManager.DocumentDate)
             strFunctionReturnValue += ", [UseByDate] = " & typConnection.dbcConnector.Date2SQL(len_DataManager.UseByDate)
             strFunctionReturnValue += ", [MfgDate] = " & typConnection.dbcConnector.Date2SQL(len_DataManager.MfgDate)
