@@ -370,7 +370,7 @@ Public Class clsStockValuation
             sbSQL.AppendLine(" WHERE WMS_StockValuationBatchBin.StockValuationID = " & typStockValuation.ID)
             sbSQL.AppendLine(" GROUP BY WarehouseID, ProductID, ReceiptDate, StockValuationID")
             sbSQL.AppendLine(vbNewLine)
-            sbSQL.AppendLine("DELETE FROM WMS_StockValuationBatchBin")
+            sbSQL.AppendLine("DELETE FROM WMS_StockValuationBatchBin WHERE StockValuationID = " & typStockValuation.ID)
             sbSQL.AppendLine("DELETE FROM WMS_StockValuationDetail WHERE SOHQty = 0 AND WIPQty = 0 ")
             sbSQL.AppendLine(" AND StockValuationID = " & typStockValuation.ID)
             sbSQL.AppendLine(" UPDATE WMS_StockValuationDetail ")
