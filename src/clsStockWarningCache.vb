@@ -185,6 +185,8 @@ Public Class clsStockWarningCache
                                 typActualLines.Add(typActualLine)
                                 typCache.DateLines.Add(typActualLine.EndOfDay, typActualLines)
                             End If
+                            Dim typStoredLine As cls_StockForecastWarningCacheLine = typActualLine
+                            typActualLine = New cls_StockForecastWarningCacheLine With {.ID = typStoredLine.ID, .ProductID = typStoredLine.ProductID, .EndOfDay = typStoredLine.EndOfDay, .SOHQty = typStoredLine.SOHQty, ._ProductCode = typStoredLine._ProductCode, ._ProductDesc = typStoredLine._ProductDesc}
                     End Select
                     ' Only real ETA dates move the day forward. Rows with a null ETA leave it
                     ' unchanged.
