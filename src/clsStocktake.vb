@@ -99,10 +99,10 @@ Public Class clsStocktake
                     ' the row number 'll be order by 
                     '          1 - bin which don not have any items in WIP
                     '          2 - Bin which have items in WIP
-                    '          3 - By grade and batch
+                    '          3 - By batch and grade
                     ' The row number will be sorted back using different column before 
                     ' display or insert to StocktakeLine
-                    sSQLString &= " , [GradeCode] , [Serial_Batch]"
+                    sSQLString &= " , [Serial_Batch] , [GradeCode]"
 
                     ' The LineNo alias is also the name used by GetSQL_Insert_StocktakeLine_SQL
                     ' ([DataTable].[LineNo]), so it must not be renamed.
@@ -1558,8 +1558,8 @@ Public Class clsStocktake
                         If BRowExist Then
                             If ResetIncorrectStocktakeFlags(typConnection, typStocktake.WarehouseID) Then
                                 dtsExistRecord = typConnection.dbcConnector.GetDataSet(sSQLString)
-                                If typConnection.dbcConnector.DatasetIsEmpty(dtsExistRecord) = DBConnector.TrueFalseErrorType.True Then
-                                    BRowExist = False
+                                If typConnection.dbcConnector.DatasetIsEmpty(dtsExistRecord) = DBConnector.TrueFalseErrorType.False Then
+                                    BRowExist = CBool(dtsExistRecord.Tables(0).Rows(0).Item("TotalRecord") > 0)
                                 End If
                             End If
                         End If
@@ -2389,7 +2389,7 @@ Public Class clsStocktake
             sSQLString &= ", CASE WHEN R_Group_ML.[ID] IS NULL THEN " & vbNewLine
             sSQLString &= "   R_Group.Code " & vbNewLine
             sSQLString &= "  ELSE " & vbNewLine
-            sSQLString &= "   R_Group_ML.Description " & vbNewLine
+            sSQLString &= "   R_Group_ML.Code " & vbNewLine
             sSQLString &= "  END AS [ReportGroup] " & vbNewLine
             sSQLString &= ", CASE WHEN Customer_ML.[ID] IS NULL THEN " & vbNewLine
             sSQLString &= "   Customer.DebtorNo " & vbNewLine
@@ -2739,7 +2739,7 @@ Public Class clsStocktake
 
             dtvStock = New System.Data.DataView(dtvStock.Table)
             dtvStock.RowFilter = "PackageID > 0 AND LooseStockQty > 0 "
-            Do While dtvStock.Count > 1
+            Do While dtvStock.Count > 0
                 drwNewLooseLine = dtvStock.Table.NewRow
                 For ii As Int32 = 0 To dtvStock.Table.Columns.Count - 1
                     drwNewLooseLine(ii) = dtvStock(0)(ii)
