@@ -98,13 +98,17 @@ Public Class clsStocktakeDepartment
     ''' object.
     ''' </summary>
     Public Shared Function SaveStocktakeDepartment(typStocktakeDepartment As cls_StocktakeDepartment, typConnection As clsConnectionVars) As Boolean
-        Dim boSuccess As Boolean
-        ' A record that does not exist yet is inserted, otherwise it is updated.
-        If GetStocktakeDepartment(typStocktakeDepartment.ID, typConnection).ID = 0 Then
-            boSuccess = InsertStocktakeDepartment(typStocktakeDepartment, typConnection)
-        Else
-            boSuccess = UpdateStocktakeDepartment(typStocktakeDepartment, typConnection)
-        End If
+        Dim boSuccess As Boolean = False
+        Try
+            ' A record that does not exist yet is inserted, otherwise it is updated.
+            If GetStocktakeDepartment(typStocktakeDepartment.ID, typConnection).ID = 0 Then
+                boSuccess = InsertStocktakeDepartment(typStocktakeDepartment, typConnection)
+            Else
+                boSuccess = UpdateStocktakeDepartment(typStocktakeDepartment, typConnection)
+            End If
+        Catch ex As Exception
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+        End Try
         Return boSuccess
     End Function
 
