@@ -51,9 +51,11 @@ Public Class clsStocktakeLine
             typStocktakeLine.LineNotes = .Item("LineNotes").ToString
             ' The column check comes first, and AndAlso skips the read when it fails. Views
             ' without IsManualReason, such as the one from GetSQL_StocktakeLine, then load without
-            ' error and leave ManualReason unset.
+            ' error and take ManualReason from its own column when present.
             If dtvView.Table.Columns.Contains("IsManualReason") = True AndAlso .Item("IsManualReason") = DBConnector.YesNoType.Yes Then
               typStocktakeLine.ManualReason = .Item("ReasonDesc").ToString
+            ElseIf dtvView.Table.Columns.Contains("IsManualReason") = False AndAlso dtvView.Table.Columns.Contains("ManualReason") = True Then
+              typStocktakeLine.ManualReason = .Item("ManualReason").ToString
             End If
           End With
         End If
