@@ -79,15 +79,15 @@ Public Class clsStocktakeLineCount
    ' Now we need to update the Stocktake line qty
    If bCreated = True Then
     ' Recomputes the parent line's CountQty as the sum of all its count rows, for example counts
-    ' of 5 and 7 give 12. It must run after the count row is written, inside the same
-    ' transaction, so the new value is included. If the line has no count rows, the INNER JOIN
-    ' matches nothing and CountQty is left unchanged.
-    sSQL = "UPDATE StocktakeLine SET CountQty = CountLines.CountQty FROM StocktakeLine "
-    sSQL &= " INNER JOIN (SELECT SUM(CountQty) AS CountQty, StocktakeLineID FROM StocktakeLineCount WHERE StocktakeLineID ="
-    sSQL &= typStocktakeLineCount.StocktakeLine.ID
-    sSQL &= " GROUP BY StocktakeLineCount.StocktakeLineID "
-    sSQL &= ") AS CountLines ON CountLines.StocktakeLineID = StocktakeLine.ID "
-    bCreated = typConnection.dbcConnector.ExecTransaction(sSQL)
+    ' of 5 and 7 give 12, and does the same for the old line when the count moved. It must run
+    ' after the count row is written, inside the same transaction, so the new value is included.
+    ' A line left with no count rows gets a NULL CountQty, so it reads as not yet counted.
+    For Each lLineID As Long In vParameters
+     If bCreated = True Then
+      sSQL = "UPDATE StocktakeLine SET CountQty = (SELECT SUM(CountQty) FROM StocktakeLineCount WHERE StocktakeLineID = @StocktakeLineID) WHERE ID = @StocktakeLineID"
+      bCreated = typConnection.dbcConnector.ExecTransaction(sSQL, New Hashtable From {{"@StocktakeLineID", lLineID}})
+     End If
+    Next
    End If
 
    If bCreated = True Then
@@ -246,6 +246,7 @@ Public Class clsStocktakeLineCount
       typCountLine.StocktakeLineID = typCountLine.StocktakeLine.ID
       Return True
      End If
+     Return False
 
    End Select
 
@@ -469,7 +470,7 @@ Public Class clsStocktakeLineCount
      ' executed.
      bIsSaved = typConnection.dbcConnector.ExecTransaction(sSQL)
 
-     If .CountLines(i).ID = 0 Then ' Populate ID for new record.
+     If bIsSaved = True AndAlso .CountLines(i).ID = 0 Then ' Populate ID for new record.
       .CountLines(i).ID = typConnection.dbcConnector.Identity
      End If
      If bIsSaved = False Then
