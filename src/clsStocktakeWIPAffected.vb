@@ -145,7 +145,7 @@ Public Class clsStocktakeWIPAffected
 				'JobID 
 				strSQL &= ", " & .JobID & ""
 				'AlterQty
-				strSQL &= ", " & .AlterQty & ""
+				strSQL &= ", " & .AlterQty.ToString(System.Globalization.CultureInfo.InvariantCulture) & ""
 				strSQL &= " ) "
 			End With
 
@@ -183,7 +183,7 @@ Public Class clsStocktakeWIPAffected
 				'JobID 
 				strSQL &= ", [JobID] = " & .JobID & ""
 				'AlterQty 
-				strSQL &= ", [AlterQty] = " & .AlterQty & ""
+				strSQL &= ", [AlterQty] = " & .AlterQty.ToString(System.Globalization.CultureInfo.InvariantCulture) & ""
 
 				strSQL &= " WHERE "
 				strSQL &= " [ID] "
