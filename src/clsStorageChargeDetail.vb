@@ -135,7 +135,7 @@ Public Class clsStorageChargeDetail
                 ' Sends what is left when the count is not a multiple of 50. With an empty
                 ' collection nothing is sent here, and the result is that of the delete, so saving
                 ' an empty collection clears the charge's lines.
-                If strSQL <> "" Then SaveStorageChargeDetail = typConnection.dbcConnector.ExecTransaction(strSQL)
+                If SaveStorageChargeDetail AndAlso strSQL <> "" Then SaveStorageChargeDetail = typConnection.dbcConnector.ExecTransaction(strSQL)
             End If
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -227,9 +227,9 @@ Public Class clsStorageChargeDetail
                 GetSQL_Insert_WMS_StorageChargeDetail &= ", " & (.PackageID)
                 GetSQL_Insert_WMS_StorageChargeDetail &= ", " & (.PackageTypeID)
                 GetSQL_Insert_WMS_StorageChargeDetail &= ", " & (.ChargeTypeID)
-                GetSQL_Insert_WMS_StorageChargeDetail &= ", " & (.Qty)
-                GetSQL_Insert_WMS_StorageChargeDetail &= ", " & (.ChargeQty)
-                GetSQL_Insert_WMS_StorageChargeDetail &= ", " & (.ChargeRate)
+                GetSQL_Insert_WMS_StorageChargeDetail &= ", " & .Qty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_WMS_StorageChargeDetail &= ", " & .ChargeQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_WMS_StorageChargeDetail &= ", " & .ChargeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_WMS_StorageChargeDetail &= ", " & (.ChargeFlag)
                 GetSQL_Insert_WMS_StorageChargeDetail &= ", " & (.ChargeByStorageUOMID)
                 GetSQL_Insert_WMS_StorageChargeDetail &= " ) "
@@ -272,9 +272,9 @@ Public Class clsStorageChargeDetail
                 GetSQL_Update_WMS_StorageChargeDetail &= ", [PackageID] = " & (.PackageID)
                 GetSQL_Update_WMS_StorageChargeDetail &= ", [PackageTypeID] = " & (.PackageTypeID)
                 GetSQL_Update_WMS_StorageChargeDetail &= ", [ChargeTypeID] = " & (.ChargeTypeID)
-                GetSQL_Update_WMS_StorageChargeDetail &= ", [Qty] = " & (.Qty)
-                GetSQL_Update_WMS_StorageChargeDetail &= ", [ChargeQty] = " & (.ChargeQty)
-                GetSQL_Update_WMS_StorageChargeDetail &= ", [ChargeRate] = " & (.ChargeRate)
+                GetSQL_Update_WMS_StorageChargeDetail &= ", [Qty] = " & .Qty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_WMS_StorageChargeDetail &= ", [ChargeQty] = " & .ChargeQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_WMS_StorageChargeDetail &= ", [ChargeRate] = " & .ChargeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_WMS_StorageChargeDetail &= ", [ChargeFlag] = " & (.ChargeFlag)
                 GetSQL_Update_WMS_StorageChargeDetail &= ", [ChargeByStorageUOMID] = " & (.ChargeByStorageUOMID)
                 GetSQL_Update_WMS_StorageChargeDetail &= " WHERE "
