@@ -257,9 +257,9 @@ Public Class clsStorageChargeSummary
                     ' already sent by this method.
                     If iLineCount >= 50 Then
                         SaveStorageChargeSummary = typConnection.dbcConnector.ExecTransaction(sSQL)
+                        sSQL = ""
                         ' A failed batch ends the loop and leaves SaveStorageChargeSummary False.
                         If Not SaveStorageChargeSummary Then Exit For
-                        sSQL = ""
                         iLineCount = 0
                     End If
                 Next
@@ -340,9 +340,9 @@ Public Class clsStorageChargeSummary
                 GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .ProductGroupID
                 GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .PackageTypeID
                 GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .ChargeTypeID
-                GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .ChargeQty
-                GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .ChargeRate
-                GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .ChargeTotal
+                GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .ChargeQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .ChargeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .ChargeTotal.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .NumBins
                 GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & ", " & .ChargeByStorageUOMID
                 GetSQL_Insert_WMS_StorageChargeSummary = GetSQL_Insert_WMS_StorageChargeSummary & " ) "
@@ -376,9 +376,9 @@ Public Class clsStorageChargeSummary
                 GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [ProductGroupID] = " & .ProductGroupID
                 GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [PackageTypeID] = " & .PackageTypeID
                 GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [ChargeTypeID] = " & .ChargeTypeID
-                GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [ChargeQty] = " & .ChargeQty
-                GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [ChargeRate] = " & .ChargeRate
-                GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [ChargeTotal] = " & .ChargeTotal
+                GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [ChargeQty] = " & .ChargeQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [ChargeRate] = " & .ChargeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [ChargeTotal] = " & .ChargeTotal.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [NumBins] = " & .NumBins
                 GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & ", [ChargeByStorageUOMID] = " & .ChargeByStorageUOMID
                 GetSQL_Update_WMS_StorageChargeSummary = GetSQL_Update_WMS_StorageChargeSummary & " WHERE "
