@@ -35,6 +35,42 @@ Public Class WarehouseRoundEightTests
     End Sub
 
     <Fact>
+    Public Sub AnImsProductSavedTwiceWithItsWmsLinkStillWritesItsOwnUnit()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lEachID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "EA", 0)
+        Dim lIDs(3) As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('C1', 'Client')"))
+            Dim colIDs As New Hashtable From {{"@CustomerID", .Identity}, {"@UOMID", lEachID}}
+            Assert.True(.ExecSQL("INSERT INTO [WMS_Principal] ([CustomerID], [Active]) VALUES (@CustomerID, 1)", colIDs))
+            colIDs("@PrincipalID") = .Identity
+            ' The client's copy of the bolt and the stock bolt linked to it, each with its own each unit.
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID]) VALUES ('BOLT', 'Bolt', @PrincipalID)", colIDs))
+            lIDs(0) = .Identity
+            colIDs("@WMSProductID") = lIDs(0)
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [CustomerID], [WMSProductID]) VALUES ('BOLT', 'Bolt', @CustomerID, @WMSProductID)", colIDs))
+            lIDs(1) = .Identity
+            colIDs("@ProductID") = lIDs(0)
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([PrincipalID], [ProductID], [UOMID], [Description]) VALUES (@PrincipalID, @ProductID, @UOMID, 'Each')", colIDs))
+            lIDs(2) = .Identity
+            colIDs("@ProductID") = lIDs(1)
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([PrincipalID], [ProductID], [UOMID], [Description]) VALUES (-1, @ProductID, @UOMID, 'Each')", colIDs))
+            lIDs(3) = .Identity
+        End With
+        Dim typProduct As cls_Product = clsProduct.GetProduct(typConnection, lIDs(1))
+        typProduct.AlternateUnitOfMeasures = clsProdAltUOM.GetProductUnitsOfMeasure(lIDs(1), -1, typConnection).ToArray()
+        Assert.True(clsProduct.UpdateProduct(typProduct, typConnection, False, False, True))
+
+        ' The unit renamed on the same object and saved again: both rows take the new name, each for its own product.
+        typProduct.AlternateUnitOfMeasures(0).Description = "Single"
+        Assert.True(clsProduct.UpdateProduct(typProduct, typConnection, False, False, True))
+
+        Dim dtRows As DataTable = typConnection.dbcConnector.GetDataSet("SELECT [ID], [ProductID], [Description] FROM [ProdAltUOM] ORDER BY [ID]").Tables(0)
+        Assert.Equal({lIDs(2) & " " & lIDs(0) & " Single", lIDs(3) & " " & lIDs(1) & " Single"}, dtRows.Rows.Cast(Of DataRow)().Select(Function(r) CLng(r(0)) & " " & CLng(r(1)) & " " & r(2).ToString).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub LinesForOneBinAreCheckedTogetherEvenWhenAnotherBinsNumberSortsBetweenThem()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lEachID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "EA", 0)
