@@ -253,6 +253,23 @@ Partial Public Class FinanceJobsTests
     End Sub
 
     <Fact>
+    Public Sub AReceiptThatCoversABinsShortfallKeepsTheRestAsAnOrdinaryReceipt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Lot LOT-1 of product 5 in bin 9 is 4 short, held as a negative receipt row.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (-1, 5, 4, 9, 'LOT-1', -4)"))
+        Dim colIDs As New Hashtable From {{"@BinID", typConnection.dbcConnector.Identity()}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBinReceipt] ([ProdWHBatchBinID], [ReceiptDate], [SOHQty], [NegativeReceiptFlag]) VALUES (@BinID, '2026-03-01T00:00:00', -4, 1)", colIDs))
+
+        Assert.True(clsProdWHBatchBinReceipt.ProcessTransaction(New cls_WMS_StockTransaction With {.ID = 501, .TransactionType = StockTransType.STOCKRECEIPT, .Qty = 10, .DocumentDate = #3/5/2026#, .ReferenceID = 100,
+            .PrincipalID = -1, .ProductID = 5, .WarehouseID = 4, .BinLocationID = 9, .Serial_Batch = "LOT-1"}, typConnection))
+
+        ' The 10 fill the 4 short, and the other 6 are an ordinary receipt of the 5th.
+        Dim dtaReceipts As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [SOHQty], [NegativeReceiptFlag], [ReferenceID] FROM [WMS_ProdWHBatchBinReceipt] WHERE [ProdWHBatchBinID] = @BinID ORDER BY [ID]", colIDs)
+        Assert.Equal({"0 1 0", "6 0 100"}, dtaReceipts.Rows.Cast(Of DataRow).Select(Function(r) CDec(r(0)).ToString("0") & " " & CLng(r(1)) & " " & CLng(r(2))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ReceivedPurchaseOrderLineGetsALabelPerStorageUnitOfEachBatch()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lReceiptedID As Long = clsParamVar.GetID(typConnection, "PURCHASE_ORDER_STATUS", ePurchaseOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1)
