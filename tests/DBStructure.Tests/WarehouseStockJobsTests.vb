@@ -38,6 +38,21 @@ Public Class WarehouseStockJobsTests
     End Sub
 
     <Fact>
+    Public Sub ABinsStockRecordIsFoundByItsBinCodeInTheLookup()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTwoBins(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, 'B1', 5)",
+                                                       New Hashtable From {{"@ProductID", lIDs(3)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}))
+        Dim lRecordID As Long = typConnection.dbcConnector.Identity
+
+        Dim lID As Long, sCode As String = "A-01", sDescription As String = ""
+        Assert.True(New clsProductWarehouseBatchBin().GetDetails(lID, sCode, sDescription, lIDs(0).ToString, "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal(lRecordID, lID)
+        Assert.Equal("A-01", sDescription)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ABinsStockIsFoundWithItsReservationsAndItsStocktake()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTwoBins(typConnection)
