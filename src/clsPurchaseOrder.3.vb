@@ -471,7 +471,7 @@ Partial Public Class clsPurchaseOrder
             'used to update the database. 
             UpdateCreditorInvoice_FromPurchaseOrder = SaveGLDistributionToClass(typinvoice, DstDistribution, typConnection)
 
-            UpdateCreditorInvoice_FromPurchaseOrder = clsCreditorInvoice.UpdateFMS_CreditorInvoice(typinvoice, typConnection, True, True)
+            If UpdateCreditorInvoice_FromPurchaseOrder Then UpdateCreditorInvoice_FromPurchaseOrder = clsCreditorInvoice.UpdateFMS_CreditorInvoice(typinvoice, typConnection, True, True)
 
         Catch ex As Exception
             typconnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
