@@ -197,6 +197,28 @@ Public Class PurchasingTests
     End Sub
 
     <Fact>
+    Public Sub BatchWithAFractionalCostIsSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long
+        Dim lUOMID As Long = SeedProductUOM(typConnection, lProductID, 12)
+        Dim typOrder As cls_PurchaseOrder = NewOrder(typConnection, lProductID, lUOMID)
+        Assert.NotEqual("", clsPurchaseOrder.InsertPurchaseOrder(typOrder, False, typConnection))
+        Dim typLine As cls_PurchaseOrderLine = typOrder.PurchaseOrderLines(0)
+        typLine.BatchDetailLines.Add(New cls_PurchaseOrderBatchDetail With {.PurchaseOrderID = typOrder.ID, .PurchaseOrderLineID = typLine.ID, .SerialBatch = "B1", .QtyOrdered = 3, .UnitCost = 2.5})
+
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsPurchaseOrderBatchDetail.SaveBatchDetails(typOrder, typLine, False, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Assert.Equal(2.5D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [UnitCost] FROM [PurchaseOrderBatchDetail] WHERE [SerialBatch] = 'B1'").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub BestSupplierIsTheActiveOneRankedFirstAndANewFirstMovesTheOthersDown()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         For Each typSupplierProduct In {New cls_WMS_SupplierProduct With {.ProductID = 31, .SupplierID = 7, .UOMID = 4, .Ranking = 1, .Active = DBConnector.YesNoType.No, .ProductCode = "AC-31", .CurrentPrice = 2.1D},
