@@ -163,6 +163,21 @@ Public Class PurchaseOrderDetailsTests
     End Sub
 
     <Fact>
+    Public Sub HighestLineStatusPassesOverALineSavedWithoutAStatus()
+        Dim typConnection As clsConnectionVars = FinanceTests.ConnectWithoutGeocoding()
+        Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop", .RequestDate = Today, ._IsSundry = True, .ReceiverAddress = New cls_Address With {.Address = "9 Mill Lane", .Suburb = "Hilltop", .Postcode = "4100"},
+                                                        .StatusID = CLng(clsPurchaseRequestVar.GetStatusValue(ePurchaseRequestStatus.Approved, typConnection, ManageParameters.ReturnTypes.ID))}
+        ' The gloves are ordered; the goggles line has no status yet.
+        typRequest.PurchaseRequestLines = {New cls_PurchaseRequestLine With {.LineNumber = "1", .ProductDesc = "Gloves", .QtyRequested = 12, .QtyApproved = 12, .WarehouseID = 1,
+                                                                             .LineStatusID = CLng(clsPurchaseRequestVar.GetLineStatusValue(ePurchaseRequestLineStatus.Completed, typConnection, ManageParameters.ReturnTypes.ID))},
+                                           New cls_PurchaseRequestLine With {.LineNumber = "2", .ProductDesc = "Goggles", .QtyRequested = 2, .WarehouseID = 1}}
+        Assert.NotEqual("", clsPurchaseRequest.InsertPurchaseRequest(typRequest, typConnection))
+
+        Assert.Equal(ePurchaseRequestLineStatus.Completed, clsPurchaseRequestLine.GetMaxLineStatus(typRequest.ID, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub PurchaseCreditInvoicePrintsToPdf()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lProductID As Long
