@@ -176,6 +176,29 @@ Public Class RecordsStorageLaterJobsTests
     End Sub
 
     <Fact>
+    Public Sub CompletingATransferWithItsDescendantsMovesTheFilesInTheBoxToo()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBox As cls_RMS_Records = AddRecord(typConnection, "Box 1", 0, eRMS_RecordCurStatus.InStorage)
+        Dim typFile As cls_RMS_Records = AddRecord(typConnection, "File A", typBox.ID, eRMS_RecordCurStatus.InStorage)
+        Assert.True(clsRMS_Transfers.InsertRMS_Transfers(New cls_RMS_Transfers With {.RecordID = typBox.ID, .OldWarehouseID = 2, .NewWarehouseID = 3, .OldLocationID = 5, .NewLocationID = 9,
+            .TransferDate = Today, .Status = eRMS_TransferStatus.PickTransfer, .Descendants = eRMS_TransferComplete.SameLocAsParent, .CurStatusID = typBox.CurStatusID, .PrevStatusID = typBox.CurStatusID}, typConnection))
+
+        Dim typCurrent As cls_RMS_Transfers = clsRMS_Transfers.GetCurrentTransfer(typBox.ID, typConnection)
+        typCurrent.Status = eRMS_TransferStatus.Completed
+        typCurrent.CompletionDate = Today
+        typCurrent.CurStatusID = typBox.CurStatusID
+        typCurrent._TransactionType = eRMS_TransactionType.TfrComplete
+        typCurrent._DescendentCompletion = True
+        Assert.True(clsRMS_Transfers.UpdateRMS_Transfers(typCurrent, typConnection))
+
+        Assert.Equal(3L, clsRMS_Records.GetRMS_Records(typFile.ID, typConnection).WarehouseID)
+        Assert.Equal(9L, clsRMS_Records.GetRMS_Records(typFile.ID, typConnection).LocationID)
+        ' The file's move is logged as the descendant kind of the completion.
+        Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [RMS_Transactions] WHERE [RecordID] = " & typFile.ID & " AND [TransactionType] = " & (eRMS_TransactionType.TfrComplete + 100)).Tables(0).Rows.Count)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub APickRequestAddedAloneIsEditedInPlace()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(clsRMS_PickPutaway.InsertRMS_PickPutaway(New cls_RMS_PickPutaway With {.RecordID = 4, .PickPutAwayType = eRMS_PickPutawayType.Reservation, .PickTypeID = 6,
