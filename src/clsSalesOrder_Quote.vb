@@ -152,7 +152,7 @@ Public Class clsSalesOrder_Quote
 				End If
 			End If
 
-			If typSalesOrder._HasFleetDetails Then
+			If (fOK Or bFinancialOnly) AndAlso typSalesOrder._HasFleetDetails Then
 
 				' NumField1 holds the fleet ID. Zero means no fleet record exists yet, so one is
 				' inserted and its new ID is copied into NumField1 before the row is written.
@@ -257,7 +257,7 @@ Public Class clsSalesOrder_Quote
 				fOK = True
 			End If
 
-			If typSalesOrder._HasFleetDetails Then
+			If fOK AndAlso typSalesOrder._HasFleetDetails Then
 
 				If typSalesOrder.NumField1 = 0 Then
 					fOK = clsFleet.InsertFleet(typSalesOrder.Fleet, typConnection, True)
