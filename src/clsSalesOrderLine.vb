@@ -2053,7 +2053,7 @@ Public Class clsSalesOrderLine
                 ' detail updates nothing. The unpicked branch below falls back instead.
                 sSQLStr = sSQLStr & "          AND Batch.WarehouseID = @DespatchWHID "
                 sSQLStr = sSQLStr & " 		   WHERE [SalesOrderBatchDetail].[SalesOrderID] = " & lSalesOrderID & vbCrLf
-                sSQLStr = sSQLStr & " 		   GROUP BY [SerialBatchID], Batch.ID " & vbCrLf
+                sSQLStr = sSQLStr & " 		   GROUP BY Batch.ID " & vbCrLf
                 sSQLStr = sSQLStr & " 	     ) AS [SalesOrderBatchDetail] " & vbCrLf
                 sSQLStr = sSQLStr & "  	    ON " & vbCrLf
                 sSQLStr = sSQLStr & "  	    ( " & vbCrLf
@@ -2092,7 +2092,7 @@ Public Class clsSalesOrderLine
                 sSQLStr = sSQLStr & "          AND (Batch.MfgDate = Bin.MfgDate OR (Batch.MfgDate IS NULL AND Bin.MfgDate IS NULL)) "
                 sSQLStr = sSQLStr & "          AND Batch.WarehouseID = Bin.WarehouseID "
                 sSQLStr = sSQLStr & " 		   WHERE [SalesOrderBatchDetail].[SalesOrderID] = " & lSalesOrderID & vbCrLf
-                sSQLStr = sSQLStr & " 		   GROUP BY [SerialBatchID], Batch.ID " & vbCrLf
+                sSQLStr = sSQLStr & " 		   GROUP BY CASE WHEN Batch.ID IS NOT NULL THEN Batch.ID ELSE [SalesOrderBatchDetail].[SerialBatchID] END " & vbCrLf
                 sSQLStr = sSQLStr & " 	     ) AS [SalesOrderBatchDetail] " & vbCrLf
                 sSQLStr = sSQLStr & "  	    ON " & vbCrLf
                 sSQLStr = sSQLStr & "  	    ( " & vbCrLf
