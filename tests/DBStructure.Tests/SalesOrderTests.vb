@@ -59,6 +59,18 @@ Public Class SalesOrderTests
     End Sub
 
     <Fact>
+    Public Sub OrdersSavedTogetherAreCommittedAndReportedSaved()
+        Dim lCartonID, lEnteredID As Long
+        Dim typConnection As clsConnectionVars = ConnectWithStock(lCartonID, lEnteredID)
+        Dim typOrder As cls_SalesOrder = NewSalesOrder(lEnteredID, lCartonID, 2)
+
+        Assert.True(clsSalesOrder.UpdateSalesOrders(typConnection, New List(Of cls_SalesOrder) From {typOrder}), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal("SO0001", clsSalesOrder.GetSalesOrder(typOrder.ID, typConnection, True).OrderNo)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub OrderIsSavedWithItsExtraChargesAndReadBackWithTheirCodes()
         Dim lCartonID, lEnteredID As Long
         Dim typConnection As clsConnectionVars = ConnectWithStock(lCartonID, lEnteredID)
