@@ -100,6 +100,30 @@ Public Class WarehouseStockJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ABatchDetailPutAwayAndSavedAgainMovesItsStockOnce()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim lPendingID As Long = clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
+        Dim lMovementID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [StockMovement] ([StockMovementNo], [StockMovementDate], [FromWarehouseID], [ToWarehouseID], [StatusID]) VALUES ('SM0001', @Today, @WarehouseID, @WarehouseID, @StatusID)",
+                                 New Hashtable From {{"@Today", Today}, {"@WarehouseID", lIDs(0)}, {"@StatusID", lPendingID}}))
+            lMovementID = .Identity
+        End With
+        ' 4 of the nut put away from bin A into bin B, and the detail saved a second time unchanged.
+        Dim typDetail As New cls_StockMovementBatchDetail With {.StockMovementID = lMovementID, .ProductID = lIDs(3), ._UOMID = lIDs(4), ._FromBinLocationID = lIDs(1), .ToBinLocationID = lIDs(2),
+            .FromProdWHBatchBinID = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0)),
+            .SOHQuantity = 4, .TransferQty = 4, .ToSOHQtyPutAway = 4}
+
+        Assert.True(clsStockMovementBatchDetail.UpdateAddStockMovementBatchDetail(typDetail, typConnection, False, lPendingID), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsStockMovementBatchDetail.UpdateAddStockMovementBatchDetail(typDetail, typConnection, False, lPendingID), typConnection.chlHandler.GetMessageHistory())
+
+        Dim dtsBins As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [BinLocationID], SUM([SOHQty]) AS [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ProductID] = " & lIDs(3) & " GROUP BY [BinLocationID] ORDER BY [BinLocationID]")
+        Assert.Equal({6D, 4D}, dtsBins.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CDec(r("SOHQty"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>An entered order of principal 3 from warehouse 4 for iCartons cartons of 12 of product 31, grade PRIME, whose stock is 40 in bin A-01
     ''' and 30 in bin B-01, and its lines and batch details as its despatch reads them. Returns the grade's ID.</summary>
     Private Shared Function SeedGradedOrder(typConnection As clsConnectionVars, iCartons As Integer, ByRef dtsLines As DataSet, ByRef dtsBatches As DataSet) As Long
