@@ -213,6 +213,26 @@ Public Class WarehouseTests
     End Sub
 
     <Fact>
+    Public Sub APendingStockMovementPickedFromTwoBatchRowsCommitsEachRowsOwnQuantity()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenInBinA(typConnection)
+        Dim lBatchBinID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0))
+        ' A line of 10 picked as 4 and 6 from the same batch.
+        Dim typMovement As cls_StockMovement = MovementFromAToB(lIDs, 10)
+        With typMovement.StockMovementLines(0).BatchDetailLines
+            .Item(0).TransferQty = 4
+            .Add(New cls_StockMovementBatchDetail With {.TransferQty = 6, ._FromBinLocationID = lIDs(1), .ToBinLocationID = lIDs(2)})
+            .ForEach(Sub(typDetail) typDetail.FromProdWHBatchBinID = lBatchBinID)
+        End With
+
+        Assert.True(clsStockMovement.InsertStockMovement(typMovement, True, False, typConnection))
+
+        Assert.Equal(10D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [CommittedQty] FROM [WMS_ProdWHBatch] WHERE [ProductID] = " & lIDs(3)).Tables(0).Rows(0)(0)))
+        Assert.Equal(10D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub MovingMoreThanTheBinHoldsIsRefusedAndUndone()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTenInBinA(typConnection)
