@@ -83,6 +83,25 @@ Public Class StockCountTests
     End Sub
 
     <Fact>
+    Public Sub ACountMovedToAnotherBatchLeavesItsOldLineUncounted()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dicStatus = SeedStatuses(typConnection)
+        Dim lIDs() As Long = SeedStocktake(typConnection, dicStatus(eStocktakeStatus.Generated))
+        Dim typCount As New cls_StocktakeLineCount With {.StocktakeID = lIDs(2), .CountQty = 5, .EnteredQty = 5}
+        typCount.StocktakeLine = New cls_StocktakeLine With {.StocktakeID = lIDs(2), .WarehouseID = lIDs(0), .BinLocationID = 3, .ProductID = 7}
+        Assert.True(clsStocktakeLineCount.InsertStocktakeLineCount(typCount, typConnection))
+        typCount = clsStocktakeLineCount.GetStocktakeLineCount(CLng(ReadValue(typConnection, "SELECT [ID] FROM [StocktakeLineCount] WHERE [StocktakeLineID] = @ID", lIDs(3))), typConnection)
+        typCount.StocktakeLine.Serial_Batch = "B2"
+
+        Assert.True(clsStocktakeLineCount.UpdateStocktakeLineCount(typCount, typConnection))
+
+        Assert.NotEqual(lIDs(3), typCount.StocktakeLineID)
+        Assert.Equal(5D, ReadValue(typConnection, "SELECT [CountQty] FROM [StocktakeLine] WHERE [ID] = @ID", typCount.StocktakeLineID))
+        Assert.True(IsDBNull(typConnection.dbcConnector.GetDataSet("SELECT [CountQty] FROM [StocktakeLine] WHERE [ID] = " & lIDs(3)).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub CompletingTheCountReleasesStockButAnUpdatedStocktakeKeepsItsStatus()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dicStatus = SeedStatuses(typConnection)
