@@ -305,6 +305,17 @@ Public Class StockCountTests
     End Sub
 
     <Fact>
+    Public Sub AStocktakeFlagLeftWithNoOpenStocktakeIsClearedAndIsNoConflict()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTenToCount(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [InStockTake] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(3)}}))
+
+        Assert.False(clsStocktake.StocktakeConflictExist(New cls_Stocktake With {.WarehouseID = lIDs(0)}, False, typConnection))
+        Assert.Equal(0D, ReadValue(typConnection, "SELECT [InStockTake] FROM [WMS_ProdWHBatchBin] WHERE [ID] = @ID", lIDs(3)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub CountsSummariseIntoEachLinesCountedQuantity()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dicStatus = SeedStatuses(typConnection)
