@@ -759,8 +759,7 @@ Public Class clsSalesOrderLine_Quote
                                     lLastProductUOMID = dtvSalesOrderLineUOM.Item(cntUOM).Item("ProductUOMID")
                                     dDefaultConvQty = dtvSalesOrderLineUOM.Item(cntUOM).Item("UOMConvQty")
                                     ' A zero conversion quantity is skipped to avoid dividing by
-                                    ' zero. Those rows then receive whatever dNew values were
-                                    ' computed last.
+                                    ' zero, and gives zero figures.
                                     If dDefaultConvQty <> 0 Then
                                         ' This turns stock-unit quantities into the line's unit.
                                         ' Example: 75 available with a conversion quantity of 12
@@ -770,6 +769,12 @@ Public Class clsSalesOrderLine_Quote
                                         dNewStockSOHQty = dStockSOHQty / dDefaultConvQty
                                         dNewOnOrderQty = dStockOnOrderQty / dDefaultConvQty
                                         dNewStocktakeQty = dStocktakeQty / dDefaultConvQty
+                                    Else
+                                        dNewSOHQty = 0
+                                        dNewCommittedQty = 0
+                                        dNewStockSOHQty = 0
+                                        dNewOnOrderQty = 0
+                                        dNewStocktakeQty = 0
                                     End If
                                 End If
 
