@@ -493,13 +493,15 @@ Public Class clsPurchaseOrderBulk
                             ' Commitments for the order are removed before the delete and re-added
                             ' afterwards, so the remaining lines are counted and the deleted line
                             ' is not.
-                            strSQL = clsPurchaseOrderLine.GetSQL_RollbackPurchaseOrderLines(.PurchaseOrderID, ._UOMID, ._OrderTypeID, typConnection, True) & vbNewLine
+                            Dim dsStatus As DataSet = typConnection.dbcConnector.GetDataSet("SELECT StatusID FROM PurchaseOrder WHERE ID = @ID", New Hashtable From {{"@ID", .PurchaseOrderID}})
+                            Dim lStatusID As Long = CLng(Val(dsStatus.Tables(0).Rows(0).Item("StatusID").ToString))
+                            strSQL = clsPurchaseOrderLine.GetSQL_RollbackPurchaseOrderLines(.PurchaseOrderID, lStatusID, ._OrderTypeID, typConnection, True) & vbNewLine
                             strSQL = strSQL & "DELETE FROM PurchaseOrderBatchDetail WHERE PurchaseOrderLineID = " & .ID & vbNewLine
                             strSQL = strSQL & "DELETE FROM PurchaseOrderLine WHERE ID = " & .ID
 
                             blResult = typConnection.dbcConnector.ExecTransaction(strSQL)
 
-                            If blResult = True Then blResult = clsPurchaseOrderBulk.ReApplyCommittments(.PurchaseOrderID, ._UOMID, typConnection)
+                            If blResult = True Then blResult = clsPurchaseOrderBulk.ReApplyCommittments(.PurchaseOrderID, lStatusID, typConnection)
 
                             If blResult = True Then blResult = clsPurchaseOrderBulk.UpdateOrderTotals(.PurchaseOrderID, ._BuyExchangeRate, typConnection)
 
