@@ -76,6 +76,25 @@ Public Class OrderRoundSixTests
     End Sub
 
     <Fact>
+    Public Sub SalesOrderShortOfStockIsOverpickedInStockUnitsOntoItsBin()
+        Dim typConnection As clsConnectionVars = SalesDespatchTests.ConnectWithoutGeocoding()
+        Dim lCartonID, lBatchBinID As Long
+        Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 30, lCartonID, lBatchBinID)
+        Dim lOrderID As Long = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5).ID
+        clsParamVar.Reset(typConnection)
+        Dim bSkip As Boolean
+
+        ' 30 of the 60 units wanted are in the bin; overpicking takes the whole 5 cartons from it.
+        Assert.True(New clsSalesOrderBulkSlip().AutoPickOrder(clsSalesOrder.GetSalesOrder(lOrderID, typConnection), 9, False, False, bSkip, True, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.False(bSkip)
+        Dim rowDetail As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [QtyShipped], [SOHQtyShipped] FROM [SalesOrderBatchDetail]").Tables(0).Rows.Cast(Of DataRow).Single()
+        Assert.Equal(5D, CDec(rowDetail("QtyShipped")))
+        Assert.Equal(60D, CDec(rowDetail("SOHQtyShipped")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub CancelledOrdersMadeProductCancelsTheMasterBatchMadeForItsLine()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lResin As Long
