@@ -315,9 +315,9 @@ Public Class clsServiceCharge : Implements AdvancedTextBox.iGetDetails
 			sReturnValue &= ", " & typNewWMS_ServiceCharge.WarehouseID
 			sReturnValue &= ", " & typConnection.dbcConnector.Date2SQL(typNewWMS_ServiceCharge.ChargeDate)
 			sReturnValue &= ", " & typConnection.dbcConnector.Str2SQL(typNewWMS_ServiceCharge.CustomerReference)
-			sReturnValue &= ", " & typNewWMS_ServiceCharge.ChargeTotal
-			sReturnValue &= ", " & typNewWMS_ServiceCharge.Tax
-			sReturnValue &= ", " & typNewWMS_ServiceCharge.SubTotal
+			sReturnValue &= ", " & typNewWMS_ServiceCharge.ChargeTotal.ToString(System.Globalization.CultureInfo.InvariantCulture)
+			sReturnValue &= ", " & typNewWMS_ServiceCharge.Tax.ToString(System.Globalization.CultureInfo.InvariantCulture)
+			sReturnValue &= ", " & typNewWMS_ServiceCharge.SubTotal.ToString(System.Globalization.CultureInfo.InvariantCulture)
 			sReturnValue &= ", " & typConnection.dbcConnector.Str2SQL(typNewWMS_ServiceCharge.Notes)
 			sReturnValue &= ", " & typNewWMS_ServiceCharge.StatusID
 			sReturnValue &= ", getdate() "
@@ -363,9 +363,9 @@ Public Class clsServiceCharge : Implements AdvancedTextBox.iGetDetails
 			sReturnValue &= ", [WarehouseID] = " & typNewWMS_ServiceCharge.WarehouseID
 			sReturnValue &= ", [ChargeDate] = " & typConnection.dbcConnector.Date2SQL(typNewWMS_ServiceCharge.ChargeDate)
 			sReturnValue &= ", [CustomerReference] = " & typConnection.dbcConnector.Str2SQL(typNewWMS_ServiceCharge.CustomerReference)
-			sReturnValue &= ", [ChargeTotal] = " & typNewWMS_ServiceCharge.ChargeTotal
-			sReturnValue &= ", [Tax] = " & typNewWMS_ServiceCharge.Tax
-			sReturnValue &= ", [SubTotal] = " & typNewWMS_ServiceCharge.SubTotal
+			sReturnValue &= ", [ChargeTotal] = " & typNewWMS_ServiceCharge.ChargeTotal.ToString(System.Globalization.CultureInfo.InvariantCulture)
+			sReturnValue &= ", [Tax] = " & typNewWMS_ServiceCharge.Tax.ToString(System.Globalization.CultureInfo.InvariantCulture)
+			sReturnValue &= ", [SubTotal] = " & typNewWMS_ServiceCharge.SubTotal.ToString(System.Globalization.CultureInfo.InvariantCulture)
 			sReturnValue &= ", [Notes] = " & typConnection.dbcConnector.Str2SQL(typNewWMS_ServiceCharge.Notes)
 			sReturnValue &= ", [StatusID] = " & typNewWMS_ServiceCharge.StatusID
 			sReturnValue &= ", [LastUpdated] = getdate() "
