@@ -196,6 +196,30 @@ Public Class ManufacturingTests
     End Sub
 
     <Fact>
+    Public Sub RoutingWithFractionalHoursIsSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTable As Long = SeedProduct(typConnection, "TABLE")
+        Dim typBOM As New cls_MFG_BOM With {.Name = "TABLE", .ProductID = lTable, .DefaultEntry = 1}
+        typBOM.Processes = {New cls_MFG_BOMProcess With {.ID = 1, .TopLevel = 1, .SortingPosition = 1, .ProductID = lTable, .Quantity = 1, ._IsNew = True}}
+        Assert.True(clsBOM.InsertMFG_BOM(typBOM, typConnection))
+        Dim typRouting As New cls_MFG_RoutingDetail With {.BOMID = typBOM.ID, .BatchSize = 1, .BudgetHours = 2.5}
+        typRouting.OperationLines = {New cls_MFG_RoutingOperation With {.OperationNo = 10, .OperationDesc = "Assemble", .SetupHours = 0.5, .FabricationHours = 1.5}}
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsRoutingDetail.InsertMFG_RoutingDetail(typRouting, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Dim typRead As cls_MFG_RoutingDetail = clsRoutingDetail.GetMFG_RoutingDetail(typRouting.ID, typConnection)
+        Assert.Equal(2.5, typRead.BudgetHours)
+        Assert.Equal({0.5}, typRead.OperationLines.Select(Function(o) o.SetupHours).ToArray)
+        Assert.Equal({1.5}, typRead.OperationLines.Select(Function(o) o.FabricationHours).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub RoutingDefaultMovesOnlyBetweenActiveRoutings()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lTable As Long = SeedProduct(typConnection, "TABLE")
