@@ -73,6 +73,33 @@ Public Class SharedClassSmsTests
     End Sub
 
     <Fact>
+    Public Sub AnSmsIsSentToAProviderWhoseHostIsStoredWithItsScheme()
+        Dim sDatabase As String = TestDatabase.CreateDatabase()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect(sDatabase)
+        Dim chlHandler As CentralHandlerLibrary.Handler = typConnection.chlHandler
+        Using smsServer As New SmsServerStandIn()
+            Dim lConsignmentID As Long = SeedConsignmentCreatedSms(typConnection, "https://" & smsServer.HostAndPort, "0400 000 001")
+            Assert.True(clsSMSLog.CreateSMSLog(EnumEmailAndExportType.Consignment_Created_Alert, lConsignmentID, typConnection, 1))
+
+            Dim bTestingMode As Boolean = clsTestingMode.TestingMode
+            Net.ServicePointManager.ServerCertificateValidationCallback = Function(oSender, crtServer, chnChain, eErrors) crtServer.Subject = "CN=127.0.0.1"
+            Try
+                Call New clsSendSMS().ProcessSMSLog(typConnection)
+                smsServer.WaitForRequest()
+            Finally
+                Net.ServicePointManager.ServerCertificateValidationCallback = Nothing
+                clsTestingMode.TestingMode = bTestingMode
+            End Try
+
+            Assert.Equal("POST /v1/messages HTTP/1.1", smsServer.RequestLine)
+            Assert.Equal(smsServer.HostAndPort, smsServer.Headers("Host"))
+            Dim typCheck As clsConnectionVars = TestDatabase.Connect(sDatabase)
+            Assert.Equal(clsParamVar.GetID(typCheck, "EMAILLOG_STATUS", EnumEmailLogStatus.Complete, ManageParameters.ReturnTypes.NumField1), CLng(typCheck.dbcConnector.GetDataTable("SELECT [StatusID] FROM [SMSLog]").Rows(0)("StatusID")))
+        End Using
+        Assert.Equal("", chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AnSmsWithNoReceiverNumberIsFailedWithItsReasonAndNotSent()
         Dim sDatabase As String = TestDatabase.CreateDatabase()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect(sDatabase)
