@@ -133,6 +133,31 @@ Public Class PrintJobsTests
     End Sub
 
     <Fact>
+    Public Sub ASalesQuoteTooLongForAPagePrintsEveryPage()
+        Dim typConnection As clsConnectionVars = ConnectWithCompany()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D012', 'Harbour Traders')"))
+        Dim lDebtorID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [Product] ([Code], [ShortDescription]) VALUES ('WIDGET', 'Widget')"))
+        Dim lProductID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [Description], [ConversionQty]) VALUES (@ProductID, 'Carton', 12)", New Hashtable From {{"@ProductID", lProductID}}))
+        Dim lCartonID As Long = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) VALUES (-1, @ProductID, 4, 500)", New Hashtable From {{"@ProductID", lProductID}}))
+        Dim typQuote As New cls_SalesOrder With {.OrderDate = New Date(2026, 7, 1), .CustomerID = lDebtorID, .WarehouseID = 4, .SalesOrderExtraCharges = {},
+                                                 .DestinationAddress = New cls_Address With {.Address = "3 Quay Street", .Suburb = "Harbour", .Postcode = "2000"}}
+        ' 40 lines of 6 mm do not fit between the 50 mm header and the 35 mm footer of one page.
+        typQuote.SalesOrderLines = Enumerable.Range(1, 40).Select(Function(i) New cls_SalesOrderLine With {.LineNumber = i.ToString, .ProductID = lProductID, .WarehouseID = 4, .ProductDesc = "Widget", .QtyOrdered = 1, .ProductUOMID = lCartonID, .UnitPrice = 2.5, .LineExtension = 2.5}).ToArray()
+        Assert.Equal("SQ0001", clsSalesOrder_Quote.InsertSalesOrder(typQuote, typConnection))
+        Dim sFolder As String = NewFolder()
+
+        Assert.True(clsSalesQuotePrint.PrintQuoteToPDF(typQuote.ID, sFolder, "SQ0001.pdf", typConnection))
+
+        Assert.Equal(2, PdfPageCount(sFolder & "SQ0001.pdf"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
     Public Sub APurchaseRequestPrintsToPdf()
         Dim typConnection As clsConnectionVars = ConnectWithCompany()
         Dim typRequest As New cls_PurchaseRequest With {.Reference = "Workshop gloves", .RequestDate = New Date(2026, 5, 4), ._IsSundry = True,
