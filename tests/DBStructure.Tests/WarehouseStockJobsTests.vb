@@ -38,6 +38,21 @@ Public Class WarehouseStockJobsTests
     End Sub
 
     <Fact>
+    Public Sub ABinsStockRecordIsFoundByItsBinCodeInTheLookup()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = SeedTwoBins(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([ProductID], [WarehouseID], [BinLocationID], [Serial_Batch], [SOHQty]) VALUES (@ProductID, @WarehouseID, @BinID, 'B1', 5)",
+                                                       New Hashtable From {{"@ProductID", lIDs(3)}, {"@WarehouseID", lIDs(0)}, {"@BinID", lIDs(1)}}))
+        Dim lRecordID As Long = typConnection.dbcConnector.Identity
+
+        Dim lID As Long, sCode As String = "A-01", sDescription As String = ""
+        Assert.True(New clsProductWarehouseBatchBin().GetDetails(lID, sCode, sDescription, lIDs(0).ToString, "", AdvancedTextBox.eSearchField.Code, typConnection.chlHandler))
+        Assert.Equal(lRecordID, lID)
+        Assert.Equal("A-01", sDescription)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ABinsStockIsFoundWithItsReservationsAndItsStocktake()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = SeedTwoBins(typConnection)
@@ -82,6 +97,30 @@ Public Class WarehouseStockJobsTests
         Assert.Equal(1, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [StockMovementLine] WHERE [StockMovementID] = " & lMovementID).Tables(0).Rows.Count)
         Assert.Equal(6D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [ReservedQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID).Tables(0).Rows(0)(0)))
         Assert.Equal(6D, CDec(typConnection.dbcConnector.GetDataSet("SELECT [SOHQtyReserved] FROM [StockMovementBatchDetail] WHERE [ID] = " & typDetail.ID).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub ABatchDetailPutAwayAndSavedAgainMovesItsStockOnce()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Dim lPendingID As Long = clsParamVar.GetID(typConnection, "STOCK_MOVEMENT_STATUS", 1, ManageParameters.ReturnTypes.NumField1, False)
+        Dim lMovementID As Long
+        With typConnection.dbcConnector
+            Assert.True(.ExecSQL("INSERT INTO [StockMovement] ([StockMovementNo], [StockMovementDate], [FromWarehouseID], [ToWarehouseID], [StatusID]) VALUES ('SM0001', @Today, @WarehouseID, @WarehouseID, @StatusID)",
+                                 New Hashtable From {{"@Today", Today}, {"@WarehouseID", lIDs(0)}, {"@StatusID", lPendingID}}))
+            lMovementID = .Identity
+        End With
+        ' 4 of the nut put away from bin A into bin B, and the detail saved a second time unchanged.
+        Dim typDetail As New cls_StockMovementBatchDetail With {.StockMovementID = lMovementID, .ProductID = lIDs(3), ._UOMID = lIDs(4), ._FromBinLocationID = lIDs(1), .ToBinLocationID = lIDs(2),
+            .FromProdWHBatchBinID = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lIDs(1)).Tables(0).Rows(0)(0)),
+            .SOHQuantity = 4, .TransferQty = 4, .ToSOHQtyPutAway = 4}
+
+        Assert.True(clsStockMovementBatchDetail.UpdateAddStockMovementBatchDetail(typDetail, typConnection, False, lPendingID), typConnection.chlHandler.GetMessageHistory())
+        Assert.True(clsStockMovementBatchDetail.UpdateAddStockMovementBatchDetail(typDetail, typConnection, False, lPendingID), typConnection.chlHandler.GetMessageHistory())
+
+        Dim dtsBins As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [BinLocationID], SUM([SOHQty]) AS [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ProductID] = " & lIDs(3) & " GROUP BY [BinLocationID] ORDER BY [BinLocationID]")
+        Assert.Equal({6D, 4D}, dtsBins.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CDec(r("SOHQty"))).ToArray())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
