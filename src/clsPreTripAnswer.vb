@@ -79,13 +79,6 @@ Public Class clsPreTripAnswer
 
                 sSQL = GetSQL_Insert_TMS_PreTripAnswer(typWorkDiary.PreTripAnswers(i), typWorkDiary.TimeZoneID, typConnection)
 
-                If sSQL.StartsWith("EXEC LogCriticalError") Then
-                    ' The insert SQL could not be built; run the log statement and stop.
-                    typConnection.dbcConnector.ExecTransaction(sSQL)
-                    bOK = False
-                    Exit For
-                End If
-
                 If Not typWorkDiary.PreTripAnswers(i).SignatureImage Is Nothing Then
                     bOK = typConnection.dbcConnector.ExecTransaction(sSQL, hshSQL)
                 Else

@@ -337,10 +337,7 @@ Public Class clsProduct
                 typExistingUOM = typarWMSAltUOM.FirstOrDefault(Function(typCurrentUOM) typCurrentUOM.UOMID = typIMSAltUOM.UOMID)
                 ' A copy for the WMS row, so only the copy carries the WMS product ID, row ID and
                 ' principal, and the IMS product's own units stay as they are.
-                Dim typWMSAltUOM As New cls_ProdAltUOM
-                For Each fldField As Reflection.FieldInfo In GetType(cls_ProdAltUOM).GetFields()
-                    fldField.SetValue(typWMSAltUOM, fldField.GetValue(typIMSAltUOM))
-                Next
+                Dim typWMSAltUOM As cls_ProdAltUOM = clsCommonFunctions.CopyObjectFields(typIMSAltUOM, New cls_ProdAltUOM)
                 typWMSAltUOM.ProductID = typProduct.WMSProductID
 
                 If typExistingUOM Is Nothing Then

@@ -153,7 +153,7 @@ Public Class clsProduct_ML
 
             ' Checks for an existing row first, so the product ends up with at most one row per
             ' language from this path.
-            Dim typExist As DBConnector.TrueFalseErrorType = GetExistState_Product_ML(typProduct.ID, typConnection.chlHandler.Language.CurrentLanguageID, typConnection)
+            Dim typExist As DBConnector.TrueFalseErrorType = typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(GetSQL_Product_ML(typConnection, " WHERE [ProductID] = " & typProduct.ID & " AND [LanguageID] = " & typConnection.chlHandler.Language.CurrentLanguageID)))
             If typExist = DBConnector.TrueFalseErrorType.Error Then
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name _
                     , typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
@@ -217,13 +217,6 @@ Public Class clsProduct_ML
 
         Return bReturn
 
-    End Function
-
-    Private Shared Function GetExistState_Product_ML(ByVal lProductID As Long _
-                                            , ByVal iLanguageID As Integer _
-                                            , ByVal typConnection As clsConnectionVars) As DBConnector.TrueFalseErrorType
-        Dim sSQL As String = GetSQL_Product_ML(typConnection, " WHERE [ProductID] = " & lProductID & " AND [LanguageID] = " & iLanguageID)
-        Return typConnection.dbcConnector.DatasetIsEmpty(typConnection.dbcConnector.GetDataSet(sSQL))
     End Function
 #End Region 'Function Get Class
 

@@ -70,12 +70,6 @@ Public Class clsQA_Answer
                 'Insert a row into the QA_Answer table
                 Dim typPreTripAnswer As cls_TMS_PreTripAnswer = typWorkDiary.PreTripAnswers(iNumPreTripAnswers)
                 sSQL = clsQA_Answer.GetSQL_Insert_QA_Answer(New cls_QA_Answer With {.AnswerTime = typPreTripAnswer.AnswerTime, .VehicleTypeID = typPreTripAnswer.VehicleTypeID, .QuestionSetID = typPreTripAnswer.QuestionSetID, .SignatureImage = typPreTripAnswer.SignatureImage}, typWorkDiary.TimeZoneID, typConnection)
-                If sSQL.StartsWith("EXEC LogCriticalError") Then
-                    ' The insert SQL could not be built; run the log statement and stop.
-                    typConnection.dbcConnector.ExecTransaction(sSQL)
-                    bOK = False
-                    Exit For
-                End If
                 If Not typWorkDiary.PreTripAnswers(iNumPreTripAnswers).SignatureImage Is Nothing Then
                     bOK = typConnection.dbcConnector.ExecTransaction(sSQL, ccolParameters)
                 Else
