@@ -1,4 +1,5 @@
 Imports System.Data.OleDb
+Imports System.Globalization
 Imports DBConnector
 Imports CentralHandlerLibrary
 Imports DBStructure.TableStructure
@@ -172,19 +173,19 @@ Public Class clsSubcontractorPaymentHeader
 				sSQL += "  " & sPaymentNo
 				sSQL += ", " & typConnection.dbcConnector.Date2SQL(.PaymentDate)
 				sSQL += ", " & .SubcontractorID
-				sSQL += ", " & .HourlyRate
+				sSQL += ", " & .HourlyRate.ToString(CultureInfo.InvariantCulture)
 				sSQL += ", " & typConnection.dbcConnector.Str2SQL(.Notes)
-				sSQL += ", " & .TotalDeliveryHours
-				sSQL += ", " & .TotalPickupHours
-				sSQL += ", " & .TotalDeliveryCost
-				sSQL += ", " & .TotalPickupCost
-				sSQL += ", " & .TotalAmount
+				sSQL += ", " & .TotalDeliveryHours.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", " & .TotalPickupHours.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", " & .TotalDeliveryCost.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", " & .TotalPickupCost.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", " & .TotalAmount.ToString(CultureInfo.InvariantCulture)
 				sSQL += ", " & .StatusID
 				sSQL += ", " & .GLLocationID
 				sSQL += ", " & .CreatedBy
 				sSQL += ", " & .LastUpdatedBy
-				sSQL += ", " & .NetAmount
-				sSQL += ", " & .TotalTax
+				sSQL += ", " & .NetAmount.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", " & .TotalTax.ToString(CultureInfo.InvariantCulture)
 				' CreatedDate and LastUpdated take the database server's clock. Any values
 				' already on the instance are ignored.
 				sSQL += ", getdate() "
@@ -217,17 +218,17 @@ Public Class clsSubcontractorPaymentHeader
 				sSQL += " SET "
 				sSQL += "  [PaymentDate] = " & typConnection.dbcConnector.Date2SQL(.PaymentDate)
 				sSQL += ", [SubcontractorID] = " & .SubcontractorID
-				sSQL += ", [HourlyRate] = " & .HourlyRate
+				sSQL += ", [HourlyRate] = " & .HourlyRate.ToString(CultureInfo.InvariantCulture)
 				sSQL += ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes)
-				sSQL += ", [TotalDeliveryHours] = " & .TotalDeliveryHours
-				sSQL += ", [TotalPickupHours] = " & .TotalPickupHours
-				sSQL += ", [TotalDeliveryCost] = " & .TotalDeliveryCost
-				sSQL += ", [TotalPickupCost] = " & .TotalPickupCost
-				sSQL += ", [TotalAmount] = " & .TotalAmount
+				sSQL += ", [TotalDeliveryHours] = " & .TotalDeliveryHours.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", [TotalPickupHours] = " & .TotalPickupHours.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", [TotalDeliveryCost] = " & .TotalDeliveryCost.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", [TotalPickupCost] = " & .TotalPickupCost.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", [TotalAmount] = " & .TotalAmount.ToString(CultureInfo.InvariantCulture)
 				sSQL += ", [StatusID] = " & .StatusID
 				sSQL += ", [GLLocationID] = " & .GLLocationID
-				sSQL += ", [NetAmount] = " & .NetAmount
-				sSQL += ", [TotalTax] = " & .TotalTax
+				sSQL += ", [NetAmount] = " & .NetAmount.ToString(CultureInfo.InvariantCulture)
+				sSQL += ", [TotalTax] = " & .TotalTax.ToString(CultureInfo.InvariantCulture)
 				sSQL += ", [LastUpdatedBy] = " & .LastUpdatedBy
 				sSQL += ", [LastUpdated] = getdate() "
 				sSQL += ", [Printed] = " & CType(.Printed, Integer)
