@@ -57,7 +57,7 @@ Public Class clsSupportEmail
 
                             ' This re-test is needed because rows that matched only on the task
                             ' clause are also returned.
-                            If drv("SupportNoteFollowUpOverDueDays") > 0 OrElse drv("SupportNoteEstCompleteOverDueDays") > 0 Then
+                            If (drv("SupportNoteFollowUpOverDueDays") > 0 OrElse drv("SupportNoteEstCompleteOverDueDays") > 0) AndAlso Not IsDBNull(drv("NoteNumRemindersSent")) AndAlso drv("NoteNumRemindersSent") = 0 Then
                                 Dim typSupportNoteTask As New clsNoteTasks
                                 typSupportNoteTask.TxnNo = drv("TxnNo")
                                 typSupportNoteTask.NoteID = drv("SupportNotesID")
@@ -85,7 +85,7 @@ Public Class clsSupportEmail
 
                             ' Rows that matched only on the note clause are returned too, so the
                             ' task's own overdue days are checked again.
-                            If drv("SupportTaskFollowUpOverDueDays") > 0 Then
+                            If drv("SupportTaskFollowUpOverDueDays") > 0 AndAlso Not IsDBNull(drv("TaskNumRemindersSent")) AndAlso drv("TaskNumRemindersSent") = 0 Then
                                 Dim typNoteTask As New clsNoteTasks
                                 typNoteTask.TxnNo = drv("TxnNo")
                                 typNoteTask.NoteID = drv("SupportNotesID")
@@ -101,7 +101,8 @@ Public Class clsSupportEmail
 
                     ' Notes are sent before tasks. Each loop stops at its own first failure, but
                     ' the task loop still runs after a note failure, and the value returned is
-                    ' whatever the last step set.
+                    ' False if either loop failed, otherwise whatever the last step set.
+                    Dim blnNoteFailed As Boolean = False
                     Using typEmailLog As New clsEmailLog.SupportNote(typConnection)
 
                         For Each drItem In lstSupportNoteTask
@@ -119,6 +120,7 @@ Public Class clsSupportEmail
                                 blnResult = clsSupport_Notes.UpdateSupportNotes_ReminderEmailSent(drItem.NoteID, typConnection)
                             End If
                             If blnResult = False Then
+                                blnNoteFailed = True
                                 Exit For
                             End If
                         Next drItem
@@ -135,6 +137,7 @@ Public Class clsSupportEmail
                                 Exit For
                             End If
                         Next drItem
+                        If blnNoteFailed Then blnResult = False
 
                     End Using
 
@@ -441,6 +444,7 @@ Public Class clsSupportEmail
                 If sFrom = "" Then Return False
             End If
 
+            Dim blnAllSent As Boolean = True
             With New CentralHandlerLibrary.clsMail(sMailServer)
                 For Each kvpEmailData In lstEmailsToSend
                     Dim sTo As String = kvpEmailData.Key
@@ -452,17 +456,16 @@ Public Class clsSupportEmail
                         sTo = ShouldSendToDefaultEmailAddress(typUserInfo, typConnection)
                     End If
                     If clsTestingMode.TestingMode = False Then
-                        ' The result of SendMail is not checked, so the function returns True
-                        ' whenever no exception is raised.
-                        .SendMail(sSubject, kvpEmailData.Value, sFrom, sTo, "", "", True, Nothing)
+                        ' A failed send or an empty recipient makes the function return False.
+                        If .SendMail(sSubject, kvpEmailData.Value, sFrom, sTo, "", "", True, Nothing) = False OrElse sTo = "" Then blnAllSent = False
                     Else
-                        .SendMail(sSubject, kvpEmailData.Value, sFrom, clsTestingMode.Email.Receiver, "", "", True, Nothing)
+                        If .SendMail(sSubject, kvpEmailData.Value, sFrom, clsTestingMode.Email.Receiver, "", "", True, Nothing) = False Then blnAllSent = False
                     End If
                 Next
             End With
 
 
-            Return True
+            Return blnAllSent
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
