@@ -244,13 +244,8 @@ Public Class clsSupportFollowUpHistory
    '__ First delete all records 
    sSQL = GetSQL_Delete_SupportFollowUpHistory(typSupportNote.ID, typConnection)
    ' Replaces the note's whole follow-up list: every existing row for the note is deleted, then
-   ' each entry in the array is inserted again. Each statement goes through its own
-   ' ExecTransaction call, so if an insert fails, the delete and any earlier inserts are not
-   ' undone.
-   bSaved = typConnection.dbcConnector.ExecTransaction(sSQL)
-   If bSaved = False Then
-    Return False
-   End If
+   ' each entry in the array is inserted again. The delete and all inserts are sent as one batch
+   ' and run in one transaction below.
 
    ' With an empty array, only the delete runs, and its result is returned.
    For i = 0 To typSupportNote.SupportFollowUpHistory.Length - 1
@@ -258,15 +253,18 @@ Public Class clsSupportFollowUpHistory
     ' in place.
     typSupportNote.SupportFollowUpHistory(i).SupportNoteID = typSupportNote.ID
 
-    sSQL = GetSQL_Insert_SupportFollowUpHistory(typSupportNote.SupportFollowUpHistory(i), typConnection)
-    bSaved = typConnection.dbcConnector.ExecTransaction(sSQL)
-    If bSaved = False Then
-     ' Stops at the first failed insert and returns False. Later entries are not attempted.
-     Exit For
-    End If
+    sSQL &= vbCrLf & GetSQL_Insert_SupportFollowUpHistory(typSupportNote.SupportFollowUpHistory(i), typConnection)
    Next
+   ' The transaction is the caller's when it holds one; otherwise it is begun here, and a failure
+   ' anywhere in the batch rolls it back, keeping the old rows, and returns False.
+   Dim bOwnTransaction As Boolean = Not typConnection.dbcConnector.IsInTransaction()
+   If bOwnTransaction AndAlso typConnection.dbcConnector.BeginTransaction() = False Then Return False
+   bSaved = typConnection.dbcConnector.ExecTransaction(sSQL)
+   If bOwnTransaction Then
+    If bSaved Then bSaved = typConnection.dbcConnector.CommitTransaction() Else typConnection.dbcConnector.RollbackTransaction()
+   End If
   Catch ex As Exception
-   ' A Nothing array or entry lands here and returns False after the delete has already run.
+   ' A Nothing array or entry lands here and returns False before anything has run.
    typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
    Return False
   End Try
