@@ -217,9 +217,9 @@ Public Class clsSupportLine
                 strSQL = strSQL & ", " & .TypeID
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Date2SQL(.TransactionDate)
                 strSQL = strSQL & ", " & typConnection.dbcConnector.Str2SQL(.LineDetail)
-                strSQL = strSQL & ", " & .Hours
-                strSQL = strSQL & ", " & .Rate
-                strSQL = strSQL & ", " & .Extension
+                strSQL = strSQL & ", " & .Hours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .Rate.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL = strSQL & ", " & .Extension.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' EnteredByID is always the current user from chlHandler, not the value held on
                 ' the object. LastUpdated is always the server time from getdate().
                 strSQL = strSQL & ", " & typConnection.chlHandler.UserID
@@ -258,9 +258,9 @@ Public Class clsSupportLine
                 sSql = sSql & ", [TypeID] = " & .TypeID
                 sSql = sSql & ", [TransactionDate] = " & typConnection.dbcConnector.Date2SQL(.TransactionDate)
                 sSql = sSql & ", [LineDetail] = " & typConnection.dbcConnector.Str2SQL(.LineDetail)
-                sSql = sSql & ", [Hours] = " & .Hours
-                sSql = sSql & ", [Rate] = " & .Rate
-                sSql = sSql & ", [Extension] = " & .Extension
+                sSql = sSql & ", [Hours] = " & .Hours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", [Rate] = " & .Rate.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", [Extension] = " & .Extension.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' As with inserts, an update reassigns EnteredByID to the current user.
                 sSql = sSql & ", [EnteredByID] = " & typConnection.chlHandler.UserID
                 sSql = sSql & ", [LastUpdated] = getdate() "
