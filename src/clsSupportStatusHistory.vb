@@ -253,14 +253,6 @@ Public Class clsSupportStatusHistory
         Try
             Dim sSql As String = ""
             sSql = GetSQL_Delete_SupportStatusHistory(typSupportNote.ID, typConnection)
-            ''execute SQL
-            bRet = typConnection.dbcConnector.ExecTransaction(sSql)
-
-            ''if SQL failed/didn't affect anything
-            If bRet = False Then
-                ' A failed delete returns False without showing an error.
-                Return False
-            End If
 
             With typSupportNote
                 ' A SupportStatusHistory array that is Nothing throws here and is caught,
@@ -269,15 +261,24 @@ Public Class clsSupportStatusHistory
                     ' The note's ID is written back onto each entry, which changes the caller's
                     ' objects.
                     typSupportNote.SupportStatusHistory(iLoop).SupportNoteID = typSupportNote.ID
-                    sSql = GetSQL_Insert_SupportStatusHistory(typSupportNote.SupportStatusHistory(iLoop), typConnection)
-                    bRet = typConnection.dbcConnector.ExecTransaction(sSql)
-                    If bRet = False Then
-                        ' Entries after the failing one are not attempted. The result is False,
-                        ' and no error is shown here.
-                        Exit For
-                    End If
+                    sSql = sSql & vbCrLf & GetSQL_Insert_SupportStatusHistory(typSupportNote.SupportStatusHistory(iLoop), typConnection)
                 Next
             End With
+
+            ''execute the delete and all inserts as one transaction: the caller's when it holds one,
+            ''otherwise one begun here, which a failure anywhere in the batch rolls back
+            Dim bOwnTransaction As Boolean = Not typConnection.dbcConnector.IsInTransaction()
+            If bOwnTransaction AndAlso typConnection.dbcConnector.BeginTransaction() = False Then Return False
+            bRet = typConnection.dbcConnector.ExecTransaction(sSql)
+            If bOwnTransaction Then
+                If bRet Then bRet = typConnection.dbcConnector.CommitTransaction() Else typConnection.dbcConnector.RollbackTransaction()
+            End If
+
+            ''if SQL failed/didn't affect anything
+            If bRet = False Then
+                ' A failed save returns False without showing an error.
+                Return False
+            End If
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
