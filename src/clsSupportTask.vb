@@ -409,6 +409,7 @@ Public Class clsSupportTask
 				If bWithinTxn = False Then
 					bStartedTxn = typConnection.dbcConnector.BeginTransaction()
 					bSaved = bStartedTxn
+					If bStartedTxn = False Then Exit Try
 				End If
 				For Each key As Long In typSupportTasks.Keys
 					' The filter checks the task's own ID, not the dictionary key.
