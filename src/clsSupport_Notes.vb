@@ -1394,33 +1394,36 @@ Public Class clsSupport_Notes
             End If
 
             objOutlookMsg = New MailMessage()
+            Using objOutlookMsg
 
-            ' From, Sender and To are all the configured address, so the message arrives as sent
-            ' by that mailbox.
-            objOutlookMsg.From = New MailAddress(sEmailTo)
+                ' From, Sender and To are all the configured address, so the message arrives as sent
+                ' by that mailbox.
+                objOutlookMsg.From = New MailAddress(sEmailTo)
 
-            ' Set the e-mail sender
-            objOutlookMsg.Sender = New MailAddress(sEmailTo)
+                ' Set the e-mail sender
+                objOutlookMsg.Sender = New MailAddress(sEmailTo)
 
-            ' Add recipients
-            objOutlookMsg.To.Add(New MailAddress(sEmailTo))
+                ' Add recipients
+                objOutlookMsg.To.Add(New MailAddress(sEmailTo))
 
-            ' Set the e-mail subject
-            Select Case typIssueType
-                ' Any other issue type leaves the subject empty.
-                Case eSupportType.SupportCall
-                    objOutlookMsg.Subject = sTxnNo & " - " & sDebtorCode & " - " & sNoteDesc & " - (SUPPORT)"
-                Case eSupportType.Modification
-                    objOutlookMsg.Subject = sTxnNo & " - " & sDebtorCode & " - " & sNoteDesc & " - (NEW FEATURE)"
+                ' Set the e-mail subject
+                Select Case typIssueType
+                    ' Any other issue type leaves the subject empty.
+                    Case eSupportType.SupportCall
+                        objOutlookMsg.Subject = sTxnNo & " - " & sDebtorCode & " - " & sNoteDesc & " - (SUPPORT)"
+                    Case eSupportType.Modification
+                        objOutlookMsg.Subject = sTxnNo & " - " & sDebtorCode & " - " & sNoteDesc & " - (NEW FEATURE)"
 
-            End Select
-            objOutlookMsg.Body = sNoteDesc & vbNewLine & sDescription
+                End Select
+                objOutlookMsg.Body = sNoteDesc & vbNewLine & sDescription
 
-            NetworkCred = New NetworkCredential("jira@helpdesk.example", "SMTP_PASSWORD_PLACEHOLDER")
-            Dim smtp As SmtpClient = New SmtpClient() With {.UseDefaultCredentials = False, .Credentials = NetworkCred, .Host = "smtp.office365.com", .Port = 587, .EnableSsl = True}
-            ' A failed send throws into the Catch, so the note is flagged only after a successful
-            ' send.
-            smtp.Send(objOutlookMsg)
+                NetworkCred = New NetworkCredential("jira@helpdesk.example", "SMTP_PASSWORD_PLACEHOLDER")
+                Using smtp As SmtpClient = New SmtpClient() With {.UseDefaultCredentials = False, .Credentials = NetworkCred, .Host = "smtp.office365.com", .Port = 587, .EnableSsl = True}
+                    ' A failed send throws into the Catch, so the note is flagged only after a successful
+                    ' send.
+                    smtp.Send(objOutlookMsg)
+                End Using
+            End Using
 
             SetEmailedToJira(lNoteID, typConnection)
 
