@@ -79,12 +79,12 @@ Public Class clsSyncConfigProcess
           .ID = CLng(row.Item("ID"))
           .SyncConfigId = CLng(row.Item("SyncConfigId"))
           .HostId = CLng(row.Item("HostId"))
-          ' Host and RunMode come from LEFT JOINed Param rows. A missing row gives DBNull, and
-          ' CInt then throws, ending the loop with only earlier rows in the list.
-          .Host = CType(CInt(row.Item("Host")), cls_SyncConfigProcess.SyncHost)
+          ' Host and RunMode come from LEFT JOINed Param rows. A missing row gives DBNull, which
+          ' leaves the property at its default.
+          If Not IsDBNull(row.Item("Host")) Then .Host = CType(CInt(row.Item("Host")), cls_SyncConfigProcess.SyncHost)
           .HostDescription = If(row.Item("HostDescription") Is DBNull.Value, "", row.Item("HostDescription"))
           .RunModeId = CLng(row.Item("RunModeId"))
-          .RunMode = CType(CInt(row.Item("RunMode")), cls_SyncConfigProcess.SyncRunMode)
+          If Not IsDBNull(row.Item("RunMode")) Then .RunMode = CType(CInt(row.Item("RunMode")), cls_SyncConfigProcess.SyncRunMode)
           .RunModeDescription = If(row.Item("RunModeDescription") Is DBNull.Value, "", row.Item("RunModeDescription"))
           .SequenceNo = CInt(row.Item("SequenceNo"))
           ' ToString turns a DBNull method name into "".
