@@ -165,16 +165,16 @@ Public Class clsSyncLogStatus
                 GetSQL_Insert_SyncLogStatus &= " ( "
 
                 GetSQL_Insert_SyncLogStatus &= "  " & typConnection.dbcConnector.Str2SQL(CStr(.ClassName))
-                ' For 14:05:09 at UTC+2, the time part renders as "02:05:09 PM +02:00". The month
-                ' is an abbreviated name from the current culture, so the server must accept that
-                ' text.
-                GetSQL_Insert_SyncLogStatus &= ", " & typConnection.dbcConnector.Str2SQL(.SyncRequestDateTime.ToString("yyyy-MMM-dd hh:mm:ss tt zzz"))
-                GetSQL_Insert_SyncLogStatus &= ", " & typConnection.dbcConnector.Str2SQL(.LastGetSyncDateTime.ToString("yyyy-MMM-dd hh:mm:ss tt zzz"))
+                ' For 14:05:09 at UTC+2, the time part renders as "14:05:09 +02:00". The month
+                ' is numeric and the invariant culture is used, so the text does not depend on
+                ' the current culture.
+                GetSQL_Insert_SyncLogStatus &= ", " & typConnection.dbcConnector.Str2SQL(.SyncRequestDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture))
+                GetSQL_Insert_SyncLogStatus &= ", " & typConnection.dbcConnector.Str2SQL(.LastGetSyncDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture))
                 GetSQL_Insert_SyncLogStatus &= ", " & typConnection.dbcConnector.Str2SQL(.LastGetSyncGUID.ToString)
                 ' Numeric fields are appended without quotes.
                 GetSQL_Insert_SyncLogStatus &= ", " & (.WarehouseID)
                 GetSQL_Insert_SyncLogStatus &= ", " & (.SyncStatus)
-                GetSQL_Insert_SyncLogStatus &= ", " & typConnection.dbcConnector.Str2SQL(.LastPostSyncDateTime.ToString("yyyy-MMM-dd hh:mm:ss tt zzz"))
+                GetSQL_Insert_SyncLogStatus &= ", " & typConnection.dbcConnector.Str2SQL(.LastPostSyncDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture))
                 GetSQL_Insert_SyncLogStatus &= ", " & typConnection.dbcConnector.Str2SQL(.LastPostSyncGUID.ToString)
                 GetSQL_Insert_SyncLogStatus &= ", " & (.SyncConfigID)
                 GetSQL_Insert_SyncLogStatus &= " ) "
@@ -205,12 +205,12 @@ Public Class clsSyncLogStatus
 
                 ' ID is not in the SET list, so an update never changes it.
                 GetSQL_Update_SyncLogStatus &= "  [ClassName] = " & typConnection.dbcConnector.Str2SQL(CStr(.ClassName))
-                GetSQL_Update_SyncLogStatus &= ", [SyncRequestDateTime] = " & typConnection.dbcConnector.Str2SQL(.SyncRequestDateTime.ToString("yyyy-MMM-dd hh:mm:ss tt zzz"))
-                GetSQL_Update_SyncLogStatus &= ", [LastGetSyncDateTime] = " & typConnection.dbcConnector.Str2SQL(.LastGetSyncDateTime.ToString("yyyy-MMM-dd hh:mm:ss tt zzz"))
+                GetSQL_Update_SyncLogStatus &= ", [SyncRequestDateTime] = " & typConnection.dbcConnector.Str2SQL(.SyncRequestDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture))
+                GetSQL_Update_SyncLogStatus &= ", [LastGetSyncDateTime] = " & typConnection.dbcConnector.Str2SQL(.LastGetSyncDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture))
                 GetSQL_Update_SyncLogStatus &= ", [LastGetSyncGUID] = " & typConnection.dbcConnector.Str2SQL(.LastGetSyncGUID.ToString)
                 GetSQL_Update_SyncLogStatus &= ", [WarehouseID] = " & (.WarehouseID)
                 GetSQL_Update_SyncLogStatus &= ", [SyncStatus] = " & (.SyncStatus)
-                GetSQL_Update_SyncLogStatus &= ", [LastPostSyncDateTime] = " & typConnection.dbcConnector.Str2SQL(.LastPostSyncDateTime.ToString("yyyy-MMM-dd hh:mm:ss tt zzz"))
+                GetSQL_Update_SyncLogStatus &= ", [LastPostSyncDateTime] = " & typConnection.dbcConnector.Str2SQL(.LastPostSyncDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture))
                 GetSQL_Update_SyncLogStatus &= ", [LastPostSyncGUID] = " & typConnection.dbcConnector.Str2SQL(.LastPostSyncGUID.ToString)
                 GetSQL_Update_SyncLogStatus &= ", [SyncConfigID] = " & (.SyncConfigID)
 
