@@ -129,7 +129,7 @@ Public Class clsStockDistribution
                 sSQL &= ", " & .DocumentType
                 sSQL &= ", " & .DocumentID
                 sSQL &= ", " & typConnection.dbcConnector.Date2SQL(.DocumentDate)
-                sSQL &= ", " & .DistributedAmount
+                sSQL &= ", " & .DistributedAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & .NeedsRedistributionFlag
                 sSQL &= " ) "
             End With
@@ -152,7 +152,7 @@ Public Class clsStockDistribution
                 sSQL &= ", [DocumentType] = " & .DocumentType
                 sSQL &= ", [DocumentID] = " & .DocumentID
                 sSQL &= ", [DocumentDate] = " & typConnection.dbcConnector.Date2SQL(.DocumentDate)
-                sSQL &= ", [DistributedAmount] = " & .DistributedAmount
+                sSQL &= ", [DistributedAmount] = " & .DistributedAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [NeedsRedistributionFlag] = " & .NeedsRedistributionFlag
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
