@@ -32,6 +32,7 @@ Friend Class clsTMSInvoicePrint
     Private _lCurrentID As Long
     Private _iLineCounter As Integer
     Private _iSubLineCounter As Integer = -1
+    Private _iConsLineCounter As Integer
     Private _bMoreToCome As Boolean
     Private _iCurrPageHeight As Integer
     Private _typConnection As clsConnectionVars
@@ -212,11 +213,16 @@ Friend Class clsTMSInvoicePrint
                 ' others are paged by this class without printing.
                 If (typInvoice.NumField3 = _lDetailedInvoiceID) Then
                     sNaPages = clsTMSInvoicePrint_Detail.GetInvoiceDetail_PrintPages(typInvoice.ID, typConnection, typInvoice)
-                    clsPrinting.GetPrintingImages(sNaPages(0), hstImages, typConnection)
+                    For Each sPage As String In sNaPages
+                        clsPrinting.GetPrintingImages(sPage, hstImages, typConnection)
+                    Next
                 Else
+                    _typConsignment = New cls_TMS_Consignment()
                     Dim clsInvoicePrint As clsTMSInvoicePrint = New clsTMSInvoicePrint(typInvoice, typConnection)
                     sNaPages = clsInvoicePrint.PrintDocument(False)
-                    hstImages = clsInvoicePrint.Images
+                    For Each oKey As Object In clsInvoicePrint.Images.Keys
+                        hstImages(oKey) = clsInvoicePrint.Images(oKey)
+                    Next
                 End If
                 iArrCounter = sArrPrint.Length
                 ' This grows the array by the new invoice's page count, so its pages are
@@ -836,7 +842,9 @@ Friend Class clsTMSInvoicePrint
             Next
 
             ' This fills _hstImages, which the Images property returns to batch printing.
-            clsPrinting.GetPrintingImages(Me._stbCurrentPage.ToString(), Me._hstImages, Me._typConnection)
+            For Each sPage As String In Me._sPages
+                clsPrinting.GetPrintingImages(sPage, Me._hstImages, Me._typConnection)
+            Next
 
             Dim ppPrinting = New Print_Preview.PrintPreview(False)
 
@@ -948,7 +956,10 @@ Friend Class clsTMSInvoicePrint
                         If _typConsignmentInvoicing.GetValue_DefaultValue("CN_INV_RAISE_AGAINST_PARENT") = clsYesNoVar.Yes(Me._typConnection) AndAlso
                             (Me._typInvoice.InvoiceLines(Me._iLineCounter).NumField8 > 0 And
                             Not Me._typInvoice.InvoiceLines(Me._iLineCounter).NumField8 = Me._typInvoice.CustID) Then
+                            Dim iDebtorTop As Integer = dPageHeight
                             sbLines.AppendLine(Me.GetDebtorHeader(dPageHeight))
+                            iSectionHeight += dPageHeight - iDebtorTop
+                            iAvailable -= dPageHeight - iDebtorTop
                         End If
                         sbLines.Append(Me.GetConsignmentHeader(sConsignHeader, dPageHeight))
                         bConsignHeaderAdded = True
@@ -980,7 +991,9 @@ Friend Class clsTMSInvoicePrint
                 dPageHeight += iLineDetailHeight
 
                 ' Adding footer to consignment
-                sbLines.Append(Me.GetConsignmentFooter(iAvailable, dPageHeight, iFooterHeight, Me._iCurrPageHeight + iSectionHeight))
+                If Not Me._bMoreToCome Then
+                    sbLines.Append(Me.GetConsignmentFooter(iAvailable, dPageHeight, iFooterHeight, Me._iCurrPageHeight + iSectionHeight))
+                End If
 
                 ' When the consignment footer does not fit, _iLineCounter is not advanced, so
                 ' the next page revisits this line. Its sublines are already used up, so only
@@ -1852,9 +1865,10 @@ Friend Class clsTMSInvoicePrint
 
                 If Me._typConsignment.ID <> Me._typInvoice.InvoiceLines(Me._iLineCounter).NumField1 Then GetConsignment(Me._typInvoice.InvoiceLines(Me._iLineCounter).NumField1, Me._typConnection)
 
-                For iConsLineCount As Integer = 0 To _typConsignment.ConsignmentLines.Length - 1
+                For iConsLineCount As Integer = _iConsLineCounter To _typConsignment.ConsignmentLines.Length - 1
                     If iAvailable < iLineDetailHeadHeight Then
                         Me._bMoreToCome = True
+                        _iConsLineCounter = iConsLineCount
                         Exit For
                     End If
                     With _typConsignment.ConsignmentLines(iConsLineCount)
@@ -1897,6 +1911,7 @@ Friend Class clsTMSInvoicePrint
                     Exit Do
                 End If
 
+                _iConsLineCounter = 0
                 _iLineCounter += 1
             Loop
 
