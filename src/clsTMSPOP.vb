@@ -445,9 +445,9 @@ Public Class clsTMSPOP
     ''' </summary>
     Public Shared Function ProcessPDAPickups(ByVal typConnection As clsConnectionVars) As Boolean
         Dim bReturn As Boolean = False
+        Dim lUserID As Long = typConnection.chlHandler.UserID
         Try
             Dim lstManifestIDs As New List(Of Long)
-            Dim lUserID As Long = typConnection.chlHandler.UserID
             Dim lDriverUserID As Long = 0
             Dim lLastDriverID As Long = 0
             Dim typTP As New clsTrackingParams(typConnection)
@@ -473,8 +473,8 @@ Public Class clsTMSPOP
                     lDriverUserID = GetUserID_FromDriver(Row.DriverID, lManifestLineID, typConnection)
                     lLastDriverID = Row.DriverID
                     ' The handler's UserID is switched to the driver's user for every later row
-                    ' until the reset after the loop. If an exception reaches the Catch, that
-                    ' reset is not run and the handler keeps the driver's user.
+                    ' until the reset after the loop. If an exception reaches the Catch, the
+                    ' Catch restores the original user.
                     typConnection.chlHandler.UserID = lDriverUserID
                 End If
 
@@ -561,6 +561,7 @@ Public Class clsTMSPOP
 
         Catch merr As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod.Name, merr, MsgBoxStyle.Critical)
+            typConnection.chlHandler.UserID = lUserID
         End Try
         ' bReturn holds only the result of the last write attempted. It stays False when there are
         ' no unprocessed rows.
