@@ -37,7 +37,7 @@ Public Class clsTMSPOPCNItemLine
                             If IsDBNull(.Item("ProcessedDatetime")) = False Then typTMS_POP_CNItemLine.ProcessedDatetime = .Item("ProcessedDatetime")
                             ' The column check lets datasets from queries without the consignment
                             ' join be read. _FreightTypeID then stays 0.
-                            If dtsDataset.Tables(0).Columns.Contains("FreightTypeID") Then typTMS_POP_CNItemLine._FreightTypeID = .Item("FreightTypeID")
+                            If dtsDataset.Tables(0).Columns.Contains("FreightTypeID") AndAlso IsDBNull(.Item("FreightTypeID")) = False Then typTMS_POP_CNItemLine._FreightTypeID = .Item("FreightTypeID")
                         End With
                         typTMS_POP_CNItemLines.Add(typTMS_POP_CNItemLine)
                     Next
@@ -303,7 +303,7 @@ Public Class clsTMSPOPCNItemLine
 
         Dim typTMS_POP_CNItemLine As New cls_TMS_POP_CNItemLine
         Try
-            typTMS_POP_CNItemLine = GetTMS_POP_CNItemLine(" WHERE [ID] = " & lTMS_POP_CNItemLineID, typConnection)
+            typTMS_POP_CNItemLine = GetTMS_POP_CNItemLine(" WHERE [TMS_POP_CNItemLine].[ID] = " & lTMS_POP_CNItemLineID, typConnection)
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
