@@ -96,6 +96,7 @@ Public Class clsTMSQAAnswer
                 typ_TMS_QAAnswer.DriverID = CLng(Val(drow("DriverID").ToString))
                 typ_TMS_QAAnswer.VehicleTypeID = CLng(Val(drow("VehicleTypeID").ToString))
                 typ_TMS_QAAnswer.FleetID = CLng(Val(drow("FleetID").ToString))
+                typ_TMS_QAAnswer.TripPlanID = CLng(Val(drow("TripPlanID").ToString))
                 typ_TMS_QAAnswer.ReferenceType = CLng(Val(drow("ReferenceType").ToString))
                 typ_TMS_QAAnswer.QuestionSetID = CLng(Val(drow("QuestionSetID").ToString))
                 typ_TMS_QAAnswer.Latitude = CDec(Val(drow("Latitude").ToString))
