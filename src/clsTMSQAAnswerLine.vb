@@ -42,7 +42,7 @@ Public Class clsTMSQAAnswerLine
         Try
             Dim sSQL As String
             sSQL = ""
-            sSQL = GetSQL_Update_TMS_QAAnswerLine(typTMS_QAAnswerLine, dtUpdated, typConnection)
+            sSQL = GetSQL_Update_TMS_QAAnswerLine(typTMS_QAAnswerLine, If(dtUpdated.HasValue, dtUpdated.Value, typTMS_QAAnswerLine.LastUpdated), typConnection)
             blnReturn = typConnection.dbcConnector.ExecSQL(sSQL)
             If Not blnReturn Then typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
         Catch ex As Exception
@@ -162,10 +162,10 @@ Public Class clsTMSQAAnswerLine
                 sSQL = sSQL & ", [AnswerText] = " & typConnection.dbcConnector.Str2SQL(.AnswerText)
                 sSQL = sSQL & ", [AnswerNumber] = " & .AnswerNumber
                 sSQL = sSQL & ", [DisplayOrder] = " & .DisplayOrder
-                sSQL = sSQL & ", [EnteredByID] = 0 "
-                sSQL = sSQL & ", [EnteredDate] = NULL "
-                sSQL = sSQL & ", [LastUpdatedByID] = 0 "
-                sSQL = sSQL & ", [LastUpdated] = NULL "
+                sSQL = sSQL & ", [EnteredByID] = " & .EnteredByID
+                sSQL = sSQL & ", [EnteredDate] = " & typConnection.dbcConnector.Date2SQL(.EnteredDate)
+                sSQL = sSQL & ", [LastUpdatedByID] = " & .LastUpdatedByID
+                sSQL = sSQL & ", [LastUpdated] = " & typConnection.dbcConnector.Date2SQL(dtUpdated)
                 sSQL = sSQL & " WHERE "
                 sSQL = sSQL & " [ID] "
                 sSQL = sSQL & " = "
