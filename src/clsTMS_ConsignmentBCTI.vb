@@ -166,8 +166,8 @@ Public Class clsTMS_ConsignmentBCTI
                 sSQL += " ( "
                 sSQL += "  " & .DebtorID
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.BCTI_Reference)
-                sSQL += ", " & .BCTI_ProposedAmt
-                sSQL += ", " & .BCTI_PaymentAmt
+                sSQL += ", " & .BCTI_ProposedAmt.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", " & .BCTI_PaymentAmt.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.BCTI_InvoiceNo)
                 sSQL += ", " & typConnection.dbcConnector.Date2SQL(.BCTI_InvoiceDate)
                 sSQL += ", " & typConnection.dbcConnector.Date2SQL(.BCTI_FileDate)
@@ -201,8 +201,8 @@ Public Class clsTMS_ConsignmentBCTI
                 sSQL += " SET "
                 sSQL += "  [DebtorID] = " & .DebtorID
                 sSQL += ", [BCTI_Reference] = " & typConnection.dbcConnector.Str2SQL(.BCTI_Reference)
-                sSQL += ", [BCTI_ProposedAmt] = " & .BCTI_ProposedAmt
-                sSQL += ", [BCTI_PaymentAmt] = " & .BCTI_PaymentAmt
+                sSQL += ", [BCTI_ProposedAmt] = " & .BCTI_ProposedAmt.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", [BCTI_PaymentAmt] = " & .BCTI_PaymentAmt.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", [BCTI_InvoiceNo] = " & typConnection.dbcConnector.Str2SQL(.BCTI_InvoiceNo)
                 sSQL += ", [BCTI_InvoiceDate] = " & typConnection.dbcConnector.Date2SQL(.BCTI_InvoiceDate)
                 sSQL += ", [BCTI_FileDate] = " & typConnection.dbcConnector.Date2SQL(.BCTI_FileDate)
