@@ -299,7 +299,7 @@ Public Class clsTMS_ConsignmentChangeLog
     Try
 
       Dim sSQL As String = ""
-      sSQL = "SELECT PRSF.TextField3 as ReasonCode, PRSF.TextField4 as EventCode " & vbCrLf
+      sSQL = "SELECT IsNull(PRSF.TextField3,'') as ReasonCode, IsNull(PRSF.TextField4,'') as EventCode " & vbCrLf
       sSQL &= " FROM Param as PRSF WHERE PRSF.Numfield1 = " & typConsignmentChangeLog._ChangedFieldID & vbCrLf
       sSQL &= " AND PRSF.TextField1 = " & typConnection.dbcConnector.Str2SQL(typConsignmentChangeLog._ChangedFieldValue) & vbCrLf
       sSQL &= " AND (PRSF.TextField2 =  '' "
