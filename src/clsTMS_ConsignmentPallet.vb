@@ -515,6 +515,8 @@ Public Class clsTMS_ConsignmentPallet
     ''' </summary>
     Public Sub ProcessPDAConsignmentPalletQueue(ByVal typConnection As clsConnectionVars)
 
+        Dim lOriginalUserID As Long? = Nothing
+
         Try
             Dim sSQL As String = ""
             Dim bSuccessful As Boolean = False
@@ -522,7 +524,7 @@ Public Class clsTMS_ConsignmentPallet
             Dim lstIDsProcessed As New List(Of Long)
             Dim dstDataSet As DataSet
             ' Kept so the user can be put back after it is switched for each queued row.
-            Dim lOriginalUserID As Long = typConnection.chlHandler.UserID
+            lOriginalUserID = typConnection.chlHandler.UserID
             Dim lUserID As String = 0
             Dim lConsignmentID As Long = 0
             Dim lPalletCompanyID As Long = 0
@@ -558,6 +560,8 @@ Public Class clsTMS_ConsignmentPallet
                         ' row, if there is one.
                         If lUserID > 0 Then
                             typConnection.chlHandler.UserID = lUserID
+                        Else
+                            typConnection.chlHandler.UserID = lOriginalUserID.Value
                         End If
                         bSuccessful = typConnection.dbcConnector.BeginTransaction
                         If Not bSuccessful Then
@@ -629,13 +633,12 @@ Public Class clsTMS_ConsignmentPallet
                     Next
 
 
-                ' A connector error while reading the queue does nothing here; the user is
+                ' A connector error while reading the queue is reported; the user is
                 ' restored and the event is still raised.
                 Case DBConnector.TrueFalseErrorType.Error
+                    typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException(), MsgBoxStyle.Critical)
                 Case Else
             End Select
-            ' Early Exit Sub paths and exceptions skip this line.
-            typConnection.chlHandler.UserID = lOriginalUserID
         Catch ex As Exception
             ' When chlHandler itself cannot be used, the error goes to the Windows Application
             ' event log under the source "ICS". The source is registered on first use.
@@ -657,6 +660,10 @@ Public Class clsTMS_ConsignmentPallet
                 typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             End If
         Finally
+            ' The original user is put back on every exit path, including early exits and exceptions.
+            If lOriginalUserID.HasValue Then
+                typConnection.chlHandler.UserID = lOriginalUserID.Value
+            End If
             ' Raised on every exit path, so listeners hear back exactly once per call.
             RaiseEvent ProcessingComplete(Me, New EventArgs)
         End Try
