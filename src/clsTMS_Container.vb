@@ -74,6 +74,7 @@ Public Class clsTMS_Container
             Dim sSQL As String
             sSQL = ""
             sSQL = GetSQL_Update_TMS_Container(typTMS_Container, typConnection)
+            If sSQL = "" Then Return bolReturn
             ' This moves every tracking row of the container, not only the latest, to the current
             ' _DepotID and _SenderReceiverID.
             sSQL += vbNewLine & GetSQLUpdateContainerTrackingToNewSenderReceiverOrDepot(typTMS_Container, typConnection)
@@ -106,7 +107,7 @@ Public Class clsTMS_Container
             bolReturn = typConnection.dbcConnector.BeginTransaction
             If bolReturn Then
                 sSQL = GetSQL_Insert_TMS_Container(typTMS_Container, typConnection) & vbNewLine
-                bolReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
+                If sSQL.Trim = "" Then bolReturn = False Else bolReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
             End If
 
             ' Identity has to be read straight after the container insert, before any other
