@@ -355,12 +355,14 @@ Public Class clsTMS_Depot
                 ' written only in display-only mode or when the current language is the default.
                 ' Otherwise only the language-neutral columns are updated here, and the text goes
                 ' through clsDepot_ML below.
+                Dim sDepotSQL As String = ""
                 If Mod_GlobalVariables.sysInfo.MultiLingualDisplayOnly Or typConnection.chlHandler.Language.DefaultLanguageID = typConnection.chlHandler.Language.CurrentLanguageID Then
-                    sSQL &= GetSQL_Update_TMS_Depot(typTMS_Depot, typConnection)
+                    sDepotSQL = GetSQL_Update_TMS_Depot(typTMS_Depot, typConnection)
                 Else
-                    sSQL &= GetSQL_Update_TMS_Depot_NonML(typTMS_Depot, typConnection)
+                    sDepotSQL = GetSQL_Update_TMS_Depot_NonML(typTMS_Depot, typConnection)
                 End If
-                bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
+                sSQL &= sDepotSQL
+                If sDepotSQL = "" Then bReturn = False Else bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
             End If
 
             If bReturn = True Then
@@ -423,7 +425,8 @@ Public Class clsTMS_Depot
                 sSQL &= "DECLARE @DepotID as BigInt " & vbNewLine
 
                 'Insert Table
-                sSQL &= GetSQL_Insert_TMS_Depot(typTMS_Depot, typConnection)
+                Dim sInsertSQL As String = GetSQL_Insert_TMS_Depot(typTMS_Depot, typConnection)
+                sSQL &= sInsertSQL
                 ' This must directly follow the depot INSERT so @DepotID holds the new depot's
                 ' identity before the e-mail and telephone statements run and add identities of
                 ' their own.
@@ -434,7 +437,7 @@ Public Class clsTMS_Depot
                 sSQL &= SaveEmails(typTMS_Depot, typConnection) & vbNewLine
                 sSQL &= SaveTelephoneNumbers(typTMS_Depot, typConnection) & vbNewLine
 
-                bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
+                If sInsertSQL = "" Then bReturn = False Else bReturn = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             End If
 
