@@ -234,7 +234,7 @@ Public Class clsTMS_ItemForAttention
             GetSQL_ItemForAttentionGrid &= ", IFA.[LastUpdated] "
             ' Select is 1 for an item linked to a job. For example, JobID 42 gives 1 and JobID
             ' 0 gives 0.
-            GetSQL_ItemForAttentionGrid &= ", CASE WHEN IFA.JobID > 0 THEN 1 ELSE 0 END AS Select "
+            GetSQL_ItemForAttentionGrid &= ", CASE WHEN IFA.JobID > 0 THEN 1 ELSE 0 END AS [Select] "
             GetSQL_ItemForAttentionGrid &= ", Priority.Code AS PriorityCode "
             GetSQL_ItemForAttentionGrid &= ", Priority.Desc AS PriorityDesc "
             GetSQL_ItemForAttentionGrid &= ", Priority.Numfield1 AS Priority "
@@ -335,7 +335,7 @@ Public Class clsTMS_ItemForAttention
                         Dim lTyreRepairStatusID As Long = typConnection.prmParameters.GetParamID("REPAIRS_ITEM_STATUS", SearchParam_Types.NumField1, 0, SearchParam_SortByTypes.ID)
                         sSQL &= "   , [StatusID] = " & lTyreRepairStatusID
                         sSQL &= "   , [CompletedDate] = NULL "
-                        sSQL &= "   , [JobID] = 0 "
+                        sSQL = sSQL.Replace(" SET [JobID] = " & lJobID, " SET [JobID] = 0")
                 End Select
             End If
             sSQL &= " WHERE [ID] = " & lItemForAttentionID
