@@ -175,7 +175,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
 
                                     If bResult Then
                                         bIsDelivery = (rowConsignmentLine("CNItemLineID") > 0)
-                                        DeliverManifestLine(lPlanningID, CLng(rowConsignmentLine("ConsignmentID")), typConnection, CLng(rowConsignmentLine("FreightTypeID")), typTracking, udtTMS_Manifest.ToDepotID,
+                                        DeliverManifestLine(lPlanningID, CLng(rowConsignmentLine("ConsignmentID")), typConnection, CLng(Val(rowConsignmentLine("FreightTypeID").ToString)), typTracking, udtTMS_Manifest.ToDepotID,
                                                             bIsDelivery)
                                     End If
                                 End If
@@ -191,19 +191,23 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
                         If rowConsignmentLine IsNot Nothing Then
                             If bResult Then
                                 ' Tracking line doesnt exist for this manifest, add it and set to arrived
-                                SetConsignmentToActiveManifest(0, CLng(rowConsignmentLine("CurrentPlanningID")), lManifestID, 0, udtManifestType, typTracking, typConnection, False, 0, False, False)
+                                bResult = SetConsignmentToActiveManifest(0, CLng(rowConsignmentLine("CurrentPlanningID")), lManifestID, 0, udtManifestType, typTracking, typConnection, False, 0, False, False)
 
                                 If bResult Then
-                                    ' Takes the new planning ID from dbcConnector.Identity, so no
-                                    ' other database insert may run between the attach call and
-                                    ' this read.
-                                    lPlanningID = typConnection.dbcConnector.Identity
+                                    ' The new line is read back from this manifest to get its
+                                    ' planning ID.
+                                    rowConsignmentLine = GetManifestLineDataRow(udtBarcodeScanLog.Barcode, lManifestID, typConnection)
+                                    If rowConsignmentLine IsNot Nothing Then
+                                        lPlanningID = CLng(rowConsignmentLine("CurrentPlanningID"))
+                                    Else
+                                        bResult = False
+                                    End If
                                 End If
                             End If
 
                             If bResult Then
                                 bIsDelivery = (rowConsignmentLine("CNItemLineID") > 0)
-                                DeliverManifestLine(lPlanningID, CLng(rowConsignmentLine("ConsignmentID")), typConnection, CLng(rowConsignmentLine("FreightTypeID")), typTracking, udtTMS_Manifest.ToDepotID,
+                                DeliverManifestLine(lPlanningID, CLng(rowConsignmentLine("ConsignmentID")), typConnection, CLng(Val(rowConsignmentLine("FreightTypeID").ToString)), typTracking, udtTMS_Manifest.ToDepotID,
                                                     bIsDelivery)
                             End If
                         Else
@@ -277,6 +281,7 @@ Partial Public Class clsTMS_Manifest : Implements iGetDetails
                     Case TrueFalseErrorType.True
                     Case TrueFalseErrorType.[Error]
                         typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                        bResult = False
 
                     Case Else
 
