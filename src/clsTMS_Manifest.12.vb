@@ -121,14 +121,14 @@ Partial Public Class clsTMS_Manifest
                     ' These updates run in the order extend, return to pickup, undo load, and each
                     ' sets PhysicalStatusID. When more than one flag is set, the last one run
                     ' decides the status.
-                    If bReturnToPU Then
+                    If bSuccess AndAlso bReturnToPU Then
                         strSQL = "UPDATE TMS_Consignment SET PhysicalStatusID = " & vbNewLine
                         strSQL &= clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 2, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine
                         strSQL &= " FROM TMS_Consignment WHERE ID = " & lConsignmentID & vbNewLine & vbNewLine
                         bSuccess = typConnection.dbcConnector.ExecTransaction(strSQL)
                     End If
 
-                    If bUndoLoad Then
+                    If bSuccess AndAlso bUndoLoad Then
                         strSQL = "UPDATE TMS_Consignment SET PhysicalStatusID = " & vbNewLine
                         strSQL &= clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", 0, ManageParameters.ReturnTypes.NumField1, False) & vbNewLine
                         strSQL &= " FROM TMS_Consignment WHERE ID = " & lConsignmentID & vbNewLine & vbNewLine
@@ -328,13 +328,13 @@ Partial Public Class clsTMS_Manifest
                 strSQL &= " LEFT JOIN TMS_ManifestLine ON TMS_Consignment.ID = TMS_ManifestLine.ConsignmentID "
                 strSQL &= " LEFT JOIN TMS_Manifest ON TMS_ManifestLine.ManifestID = TMS_Manifest.ID AND TMS_Manifest.FromDepotID <> TMS_Manifest.ToDepotID "
                 strSQL &= " WHERE TMS_Consignment.ID = " & intConsignmentID & " "
+                strSQL &= " ORDER BY ISNULL(TMS_Manifest.ID, -1) DESC "
                 dsCN = typConnection.dbcConnector.GetDataSet(strSQL)
                 If typConnection.dbcConnector.DatasetIsEmpty(dsCN) <> TrueFalseErrorType.Error Then
                     ' No row means intConsignmentID matched nothing, for example 0 when the
-                    ' manifest line was not found. Returning True here also stops the remaining
-                    ' scan rows.
+                    ' manifest line was not found. Only this scan row is then skipped.
                     If dsCN.Tables(0).Rows.Count = 0 Then
-                        Return True
+                        Continue For
                     End If
 
                     With dsCN.Tables(0).Rows(0)
