@@ -60,20 +60,20 @@ Partial Public Class clsTMS_Manifest
                         ' returned row is used.
                         Dim typTaskScheduleConfig_Lines As List(Of cls_TaskScheduleConfig) = clsTaskScheduleConfig.GetTaskScheduleConfig_Lines(lTaskScheduleID, typConnection, False)
 
-                        ' Order matters: DONE_FOLDER is prepended to whatever sFileName holds
-                        ' at that point, so a FILE_PREFIX line that comes after it replaces
-                        ' the folder.
+                        ' DONE_FOLDER is prepended and FILE_PREFIX is appended to whatever
+                        ' sFileName holds at that point, so the folder is kept whichever
+                        ' line comes first.
                         For Each typTaskScheduleConfig As cls_TaskScheduleConfig In typTaskScheduleConfig_Lines
 
                             Dim sConfigName As String = clsParamVar.GetValue(typConnection, "TASKSCHEDULECONFIG", 6, typTaskScheduleConfig.TaskConfigID, ReturnTypes.Description, False, False)
 
                             If sConfigName = "FILE_PREFIX" Then
-                                sFileName = typTaskScheduleConfig.ConfigValue
+                                sFileName = sFileName & typTaskScheduleConfig.ConfigValue
                             ElseIf sConfigName = "FILE_FORMAT" Then
                                 sFileFormat = typTaskScheduleConfig.ConfigValue
                             ElseIf sConfigName = "DONE_FOLDER" Then
 
-                                If typTaskScheduleConfig.ConfigValue <> "" AndAlso typTaskScheduleConfig.ConfigValue.EndsWith("\") Then
+                                If typTaskScheduleConfig.ConfigValue = "" OrElse typTaskScheduleConfig.ConfigValue.EndsWith("\") Then
                                     sFileName = typTaskScheduleConfig.ConfigValue & sFileName
                                 Else
                                     sFileName = typTaskScheduleConfig.ConfigValue & "\" & sFileName
@@ -129,7 +129,7 @@ Partial Public Class clsTMS_Manifest
             grdExport.RefreshData()
 
             ' No data: exits without marking the manifest as sent.
-            If grdExport.DataSource Is Nothing OrElse CType(grdExport.DataSource, DataView).Table Is Nothing Then
+            If grdExport.DataSource Is Nothing OrElse CType(grdExport.DataSource, DataView).Table Is Nothing OrElse CType(grdExport.DataSource, DataView).Table.Rows.Count = 0 Then
                 Exit Sub
             End If
 
