@@ -212,10 +212,10 @@ Partial Public Class clsTMS_Manifest
 
             If bPreventAddToNonSchedRuns Then
                 If lstTrackingID IsNot Nothing Then
-                    ' Only the first tracking ID is checked, and the result decides for the whole
-                    ' batch. The check queries the database now, while the script is being built,
-                    ' not when the script later executes.
-                    If Not CheckIfDeliveryRunValidForAdd(lManifestID, lstTrackingID(0), typConnection) Then
+                    ' Every tracking ID is checked, stopping at the first that fails, and any failure
+                    ' decides for the whole batch. The check queries the database now, while the script
+                    ' is being built, not when the script later executes.
+                    If Not lstTrackingID.TrueForAll(Function(lID) CheckIfDeliveryRunValidForAdd(lManifestID, lID, typConnection)) Then
                         ' This IF can never be true, so the BEGIN/END block after it is skipped
                         ' and nothing is inserted or updated. The outer BEGIN/END still stays
                         ' balanced, and the rest of the script still runs.
@@ -227,6 +227,12 @@ Partial Public Class clsTMS_Manifest
                     sSQL &= " BEGIN " & vbNewLine
                 End If
             End If
+
+            ' When a line already holds iOrderPosition, every line at or after it moves down by the
+            ' number of lines being added, so the new lines keep their slots.
+            sSQL &= " IF EXISTS (SELECT [ID] FROM [TMS_ManifestLine] WHERE [ManifestID] = " & lManifestID & " AND [OrderPosition] = " & iOrderPosition & ")" & vbNewLine
+            sSQL &= " UPDATE [TMS_ManifestLine] SET [OrderPosition] = [OrderPosition] + (SELECT COUNT(*) FROM [TMS_ConsignmentPlanning] WHERE ID IN " & sTrackingSelect & ")" & vbNewLine
+            sSQL &= "   ,[LastMovementDate] = GetDate() WHERE [ManifestID] = " & lManifestID & " AND [OrderPosition] >= " & iOrderPosition & vbNewLine & vbNewLine
 
             sSQL &= " INSERT INTO [TMS_ManifestLine] "
             sSQL &= " ( "
@@ -417,10 +423,8 @@ Partial Public Class clsTMS_Manifest
                 End If
             End If
 
-            ' Runs after the script has executed, outside its transaction, and whatever bSuccess
-            ' is. The first tracking ID is passed, and the new line's PrevPlanningID equals it, so
-            ' the line just added is excluded from the clash check.
-            CheckOrderPosition(iOrderPosition, lstTrackingID(0), lManifestID, typConnection)
+            ' Existing lines at or after iOrderPosition are moved down inside the script, in the
+            ' same block as the insert, so nothing is renumbered when no line is added.
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
