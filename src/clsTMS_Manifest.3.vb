@@ -100,7 +100,7 @@ Partial Public Class clsTMS_Manifest
             sSQL &= " , [Items] = [Items] - ItemTotals.[TotalItems] " & vbNewLine
             sSQL &= " , [Pallets] = [Pallets] - ItemTotals.[TotalPallets] " & vbNewLine
             sSQL &= " , [PalletSpaces] = [PalletSpaces] - ItemTotals.[TotalPalletSpaces] " & vbNewLine
-            sSQL &= " , [Consignments] = [Consignments] - 1 " & vbNewLine
+            sSQL &= " , [Consignments] = [Consignments] - ItemTotals.[TotalConsignments] " & vbNewLine
             sSQL &= " FROM " & vbNewLine
             sSQL &= " (SELECT " & " " & vbNewLine
             ' Item lines (CNItemLineID > 0) take the item's measures, and the other lines take the
@@ -111,6 +111,7 @@ Partial Public Class clsTMS_Manifest
             sSQL &= "     , SUM(CASE WHEN ManifestLine.CNItemLineID > 0 THEN TMS_CNItemLine.Items ELSE TMS_ConsignmentLine.Items END) AS [TotalItems] " & vbNewLine
             sSQL &= "     , SUM(CASE WHEN ManifestLine.CNItemLineID > 0 THEN TMS_CNItemLine.Pallets ELSE TMS_ConsignmentLine.Pallets END) AS [TotalPallets] " & vbNewLine
             sSQL &= "     , SUM(CASE WHEN ManifestLine.CNItemLineID > 0 THEN TMS_CNItemLine.PalletSpaces ELSE TMS_ConsignmentLine.PalletSpaces END) AS [TotalPalletSpaces] " & vbNewLine
+            sSQL &= "     , COUNT(DISTINCT ManifestLine.ID) AS [TotalConsignments] " & vbNewLine
             sSQL &= "     , ManifestLine.ManifestFleetID "
             sSQL &= "   FROM " & vbNewLine
             sSQL &= "       [TMS_ManifestLine] AS [ManifestLine] " & vbNewLine
