@@ -247,8 +247,8 @@ Partial Public Class clsTMS_Manifest
             sSQL &= "    [StatusID] = " & GetManifestStatusID(eManifestStatus, typConnection)
 
             sSQL &= ",    [LastUpdated] = getdate() "
-            ' lUserID is written as given, so the default of 0 is stored as UpdatedByID.
-            ' GetSQLManifest_SetLastUpdated substitutes the handler's user instead.
+            ' A zero user ID falls back to the logged-in user, as in GetSQLManifest_SetLastUpdated.
+            If lUserID = 0 Then lUserID = typConnection.chlHandler.UserID
             sSQL &= ",    [UpdatedByID] = " & lUserID
 
             sSQL &= " WHERE " & vbNewLine
