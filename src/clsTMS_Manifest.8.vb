@@ -202,7 +202,7 @@ RemoveAllConsFromManifest_Err:
                     typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
                 Case TrueFalseErrorType.True 'Dataset is empty
                 Case TrueFalseErrorType.False
-                    lWarehouseID = CLng(dtsData.Tables(0).Rows(0)("ID").ToString)
+                    lWarehouseID = CLng(Val(dtsData.Tables(0).Rows(0)("ID").ToString))
                     GetManifestWarehouse = lWarehouseID
             End Select
 
@@ -299,10 +299,14 @@ RemoveAllConsFromManifest_Err:
             End If
             dtvLines.Table.DataSet.Tables.Add(dtbConsignmentLines)
 
-            dtvLines.Table.Columns.Add(New DataColumn("Deleted", GetType(Integer)))
+            If Not dtvLines.Table.Columns.Contains("Deleted") Then
+                dtvLines.Table.Columns.Add(New DataColumn("Deleted", GetType(Integer)))
+            End If
             dtvLines.Table.AcceptChanges()
 
-            dtbConsignmentLines.Columns.Add(New DataColumn("Deleted", GetType(Integer)))
+            If Not dtbConsignmentLines.Columns.Contains("Deleted") Then
+                dtbConsignmentLines.Columns.Add(New DataColumn("Deleted", GetType(Integer)))
+            End If
 
             dtvLines.RowFilter = "CNItemLineID > 0 "
 
