@@ -59,6 +59,7 @@ Partial Public Class clsTMS_Manifest
                             dicConsignmentIDs.Add(CLng(row.Item("ConsignmentID")), row.Item("ConsignmentDeliveryDate"))
                         Else
                             dicConsignmentIDs.Add(CLng(row.Item("ConsignmentID")), Now())
+                            row.Item("ConsignmentDeliveryDate") = dicConsignmentIDs(CLng(row.Item("ConsignmentID")))
                         End If
                     Else
                         ' 1388 - if consignment has a delivery date set, and it is within the Manifest start/finish date range, keep the consignment booking date.
