@@ -125,8 +125,8 @@ Public Class clsTMS_ManifestConsignmentCost
     End Function
 
     ''' <summary>
-    ''' Rows with ID &gt; 0 are updated and the rest inserted, all in one transaction. blnReturn
-    ''' holds only the last statement's result, so that result alone decides commit or rollback.
+    ''' Rows with ID &gt; 0 are updated and the rest inserted, all in one transaction. The loop
+    ''' stops at the first failed statement, so any failure decides rollback.
     ''' </summary>
     Public Shared Function InsertUpdateTMS_ManifestConsignmentCosts(ByVal lstTMS_ManifestConsignmentCosts As List(Of cls_TMS_ManifestConsignmentCost), ByVal typConnection As clsConnectionVars, Optional ByVal IsInTransaction As Boolean = False) As Boolean
 
@@ -156,6 +156,8 @@ Public Class clsTMS_ManifestConsignmentCost
                     End If
 
                 End If
+
+                If Not blnReturn Then Exit For
 
             Next
 
@@ -230,9 +232,9 @@ Public Class clsTMS_ManifestConsignmentCost
                 strReturn &= " ( "
                 strReturn &= "  " & .ManifestID
                 strReturn &= ", " & .ConsignmentID
-                strReturn &= ", " & .Cost
+                strReturn &= ", " & .Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturn &= ", " & .Override
-                strReturn &= ", " & .ManifestRevenue
+                strReturn &= ", " & .ManifestRevenue.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturn &= ", GetDate() "
                 strReturn &= " ) "
 
@@ -261,9 +263,9 @@ Public Class clsTMS_ManifestConsignmentCost
                 strReturn &= " SET "
                 strReturn &= "  [ManifestID] = " & .ManifestID
                 strReturn &= ", [ConsignmentID] = " & .ConsignmentID
-                strReturn &= ", [Cost] = " & .Cost
+                strReturn &= ", [Cost] = " & .Cost.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturn &= ", [Override] = " & .Override
-                strReturn &= ", [ManifestRevenue] = " & .ManifestRevenue
+                strReturn &= ", [ManifestRevenue] = " & .ManifestRevenue.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturn &= ", [DateUpdated] = GetDate() "
                 strReturn &= " WHERE "
                 strReturn &= " [ID] "
@@ -427,6 +429,7 @@ Public Class clsTMS_ManifestConsignmentCost
 
                 If typManifestConsignmentCost._Status = "REMOVED" Then
                     DeleteTMS_ManifestConsignmentCost(typManifestConsignmentCost, typConnection)
+                    Continue For
                 End If
 
                 If Not dicConsignmentTotals.ContainsKey(typManifestConsignmentCost.ConsignmentID) Then
@@ -438,6 +441,8 @@ Public Class clsTMS_ManifestConsignmentCost
                 dicConsignmentTotals(typManifestConsignmentCost.ConsignmentID).Add(typManifestConsignmentCost)
 
             Next
+
+            dicManifestConsignments(lManifestID).RemoveAll(Function(x) x._Status = "REMOVED")
 
         Next
 
@@ -531,12 +536,12 @@ Public Class clsTMS_ManifestConsignmentCost
             Next
 
             'Update Consignment TotalCost
-            typConnection.dbcConnector.ExecSQL("UPDATE TMS_Consignment SET TotalCost = " & decTotalConsignmentCost & " WHERE ID = " & lConsignmentID)
+            typConnection.dbcConnector.ExecSQL("UPDATE TMS_Consignment SET TotalCost = " & decTotalConsignmentCost.ToString(System.Globalization.CultureInfo.InvariantCulture) & " WHERE ID = " & lConsignmentID)
 
         Next
 
-        ' Only this last stage is caught. Any exception here returns Nothing without calling the
-        ' handler. Earlier inserts, deletes and TotalCost updates have already run in their own
+        ' Only this last stage is caught. Any exception here is reported and returns Nothing.
+        ' Earlier inserts, deletes and TotalCost updates have already run in their own
         ' transactions and stay applied.
         Try
 
@@ -566,7 +571,7 @@ Public Class clsTMS_ManifestConsignmentCost
 
                 Next
 
-                sSQL = "UPDATE TMS_Manifest SET TotalRevenue = " & decTotalManifestRevenue & ", TotalRevenueUpdated = GetDate() WHERE ID = " & lManifestID
+                sSQL = "UPDATE TMS_Manifest SET TotalRevenue = " & decTotalManifestRevenue.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", TotalRevenueUpdated = GetDate() WHERE ID = " & lManifestID
                 typConnection.dbcConnector.ExecSQL(sSQL)
 
             Next
@@ -576,6 +581,7 @@ Public Class clsTMS_ManifestConsignmentCost
             Return cls_TMS_ManifestConsignmentCost.ToDataView(dicConsignmentTotals)
 
         Catch ex As Exception
+            typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
             Return Nothing
         End Try
 
