@@ -1,4 +1,5 @@
 Imports System.Reflection
+Imports System.Globalization
 
 Public Class clsTMS_ManifestExtraCost
 
@@ -139,9 +140,9 @@ Public Class clsTMS_ManifestExtraCost
             ' Description is the only value passed through Str2SQL. The others are concatenated
             ' unquoted.
             sSQL &= ", " & typConnection.dbcConnector.Str2SQL(c.Description)
-            sSQL &= ", " & c.Quantity
-            sSQL &= ", " & c.Rate
-            sSQL &= ", " & c.Total
+            sSQL &= ", " & Convert.ToString(c.Quantity, CultureInfo.InvariantCulture)
+            sSQL &= ", " & Convert.ToString(c.Rate, CultureInfo.InvariantCulture)
+            sSQL &= ", " & Convert.ToString(c.Total, CultureInfo.InvariantCulture)
             sSQL &= ", " & c.Override
             sSQL &= " ) "
             c = Nothing
@@ -177,9 +178,9 @@ Public Class clsTMS_ManifestExtraCost
             sSQL &= ", [ChargeID] = " & c.ChargeID
             sSQL &= ", [UOMID] = " & c.UOMID
             sSQL &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(c.Description)
-            sSQL &= ", [Quantity] = " & c.Quantity
-            sSQL &= ", [Rate] = " & c.Rate
-            sSQL &= ", [Total] = " & c.Total
+            sSQL &= ", [Quantity] = " & Convert.ToString(c.Quantity, CultureInfo.InvariantCulture)
+            sSQL &= ", [Rate] = " & Convert.ToString(c.Rate, CultureInfo.InvariantCulture)
+            sSQL &= ", [Total] = " & Convert.ToString(c.Total, CultureInfo.InvariantCulture)
             sSQL &= ", [Override] = " & c.Override
 
             sSQL &= " WHERE "
