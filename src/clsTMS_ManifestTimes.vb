@@ -24,12 +24,11 @@ Public Class clsTMS_ManifestTimes
 						If Not IsDBNull(.Item("EstEndTime")) Then typTMS_ManifestTimes.EstEndTime = .Item("EstEndTime")
 						If Not IsDBNull(.Item("ActStartTime")) Then typTMS_ManifestTimes.ActStartTime = .Item("ActStartTime")
 						If Not IsDBNull(.Item("ActEndTime")) Then typTMS_ManifestTimes.ActEndTime = .Item("ActEndTime")
-						' These have no DBNull check. A NULL here jumps to the Catch, and the
-						' object is returned with ID and the fields before it set and the rest
-						' left at defaults.
-						typTMS_ManifestTimes.ActStartOdo = .Item("ActStartOdo")
-						typTMS_ManifestTimes.ActEndOdo = .Item("ActEndOdo")
-						typTMS_ManifestTimes.RowOrder = .Item("RowOrder")
+						' NULL odometer or row-order values are skipped and stay at their
+						' defaults.
+						If Not IsDBNull(.Item("ActStartOdo")) Then typTMS_ManifestTimes.ActStartOdo = .Item("ActStartOdo")
+						If Not IsDBNull(.Item("ActEndOdo")) Then typTMS_ManifestTimes.ActEndOdo = .Item("ActEndOdo")
+						If Not IsDBNull(.Item("RowOrder")) Then typTMS_ManifestTimes.RowOrder = .Item("RowOrder")
 					End With
 				Case DBConnector.TrueFalseErrorType.Error
 					typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, _
