@@ -11,8 +11,8 @@ Imports Newtonsoft.Json
 Public Class clsTMS_SubcontractorInvoiceUpload
     ''' <summary>
     ''' Holds the IDs of manifests whose consignment costs were changed by
-    ''' ProcessSubcontractorInvoice, for UpdateAllManifests to total afterwards. It is Shared, so
-    ''' its contents carry over between calls within the process.
+    ''' ProcessSubcontractorInvoice, for UpdateAllManifests to total afterwards. It is Shared and
+    ''' is cleared at the start of each ProcessSubcontractorInvoices run.
     ''' </summary>
     Private Shared _lstManifestsToUpdate As New List(Of Long)
 
@@ -448,19 +448,21 @@ Public Class clsTMS_SubcontractorInvoiceUpload
         Try
             Dim strSQL As String = ""
             strSQL = CStr(InsertSubcontractorInvoices(typConnection))
-            Dim cnConnection As SqlConnection = typConnection.dbcConnector.GetSqlConnection()
-            Dim cmdCommand As New SqlCommand
-            ' @SCUI is sent as a structured table-valued parameter. Its columns must line up with
-            ' the table type the stored procedure expects.
-            cmdCommand.Parameters.Add("@SCUI", SqlDbType.Structured).Value = dtSubcontractorInvoices
-            cmdCommand.Connection = cnConnection
-            cmdCommand.CommandText = strSQL
-            cmdCommand.CommandType = CommandType.StoredProcedure
-            ' This uses its own connection, opened and closed here, outside any transaction held
-            ' by the connector.
-            cnConnection.Open()
-            cmdCommand.ExecuteNonQuery()
-            cnConnection.Close()
+            Using cnConnection As SqlConnection = typConnection.dbcConnector.GetSqlConnection()
+                Using cmdCommand As New SqlCommand
+                    ' @SCUI is sent as a structured table-valued parameter. Its columns must line up with
+                    ' the table type the stored procedure expects.
+                    cmdCommand.Parameters.Add("@SCUI", SqlDbType.Structured).Value = dtSubcontractorInvoices
+                    cmdCommand.Connection = cnConnection
+                    cmdCommand.CommandText = strSQL
+                    cmdCommand.CommandType = CommandType.StoredProcedure
+                    ' This uses its own connection, opened and closed here, outside any transaction held
+                    ' by the connector.
+                    cnConnection.Open()
+                    cmdCommand.ExecuteNonQuery()
+                    cnConnection.Close()
+                End Using
+            End Using
             bResult = True
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -527,7 +529,7 @@ Public Class clsTMS_SubcontractorInvoiceUpload
                 strSQL &= "  " & typConnection.dbcConnector.Str2SQL(.SubcontractorCode)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.InvoiceNo)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.ConsignmentNo)
-                strSQL &= ", " & .Charges
+                strSQL &= ", " & .Charges.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & typConnection.dbcConnector.Date2SQL(.UploadDateTime)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.ManifestNo)
                 strSQL &= ", " & .Processed
@@ -550,7 +552,7 @@ Public Class clsTMS_SubcontractorInvoiceUpload
                 strSQL &= "  [SubcontractorCode] = " & typConnection.dbcConnector.Str2SQL(.SubcontractorCode)
                 strSQL &= ", [InvoiceNo] = " & typConnection.dbcConnector.Str2SQL(.InvoiceNo)
                 strSQL &= ", [ConsignmentNo] = " & typConnection.dbcConnector.Str2SQL(.ConsignmentNo)
-                strSQL &= ", [Charges] = " & .Charges
+                strSQL &= ", [Charges] = " & .Charges.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [UploadDateTime] = " & typConnection.dbcConnector.Date2SQL(.UploadDateTime)
                 strSQL &= ", [ManifestNo] = " & typConnection.dbcConnector.Str2SQL(.ManifestNo)
                 strSQL &= ", [Processed] = " & .Processed
@@ -700,6 +702,7 @@ Public Class clsTMS_SubcontractorInvoiceUpload
         Dim bResult As Boolean = False
         Dim dvProcessing As DataView
         Try
+            _lstManifestsToUpdate.Clear()
             dvProcessing = GetTMS_SubcontractorInvoiceUploadProcessing(typConnection)
             ' Each invoice commits separately inside the loop. The manifest totals are then
             ' updated in one further transaction, so a failure there leaves the consignment costs
@@ -715,7 +718,7 @@ Public Class clsTMS_SubcontractorInvoiceUpload
                 If Not bResult Then
                     typConnection.dbcConnector.RollbackTransaction()
                 Else
-                    typConnection.dbcConnector.CommitTransaction()
+                    bResult = typConnection.dbcConnector.CommitTransaction()
                 End If
             End If
         Catch ex As Exception
@@ -812,7 +815,7 @@ Public Class clsTMS_SubcontractorInvoiceUpload
                                 ' because the current row is one of them. The Decimal share is
                                 ' converted to Double, so the parts may not add back exactly to
                                 ' the charge. For example, 100 over 3 rows gives 33.333... each.
-                                clsTMS_ManifestConsignmentCost.InsertTMS_ManifestConsignmentCost(New cls_TMS_ManifestConsignmentCost With {.ConsignmentID = lConsignmentID, .ManifestID = CLng(drManifest.Item("ManifestID")), .Cost = Convert.ToDouble(decCharges / dtManifests.Select("Ignore = false").Length), .Override = 1}, typConnection, True)
+                                bResult = clsTMS_ManifestConsignmentCost.InsertTMS_ManifestConsignmentCost(New cls_TMS_ManifestConsignmentCost With {.ConsignmentID = lConsignmentID, .ManifestID = CLng(drManifest.Item("ManifestID")), .Cost = Convert.ToDouble(decCharges / dtManifests.Select("Ignore = false").Length), .Override = 1}, typConnection, True)
                             Else
                                 Dim typManifestConsignmentCost As cls_TMS_ManifestConsignmentCost = clsTMS_ManifestConsignmentCost.GetTMS_ManifestConsignmentCost(drManifest.Item("MCCID"), typConnection)
                                 ' Override 1 means earlier uploaded charges are already in Cost,
@@ -825,8 +828,9 @@ Public Class clsTMS_SubcontractorInvoiceUpload
                                     typManifestConsignmentCost.Cost = Convert.ToDouble(decCharges / dtManifests.Select("Ignore = false").Length)
                                     typManifestConsignmentCost.Override = 1
                                 End If
-                                clsTMS_ManifestConsignmentCost.UpdateTMS_ManifestConsignmentCost(typManifestConsignmentCost, typConnection, True)
+                                bResult = clsTMS_ManifestConsignmentCost.UpdateTMS_ManifestConsignmentCost(typManifestConsignmentCost, typConnection, True)
                             End If
+                            If Not bResult Then Exit For
                             ' Records each touched manifest once, so its subcontractor total can
                             ' be recomputed after all invoices are done.
                             If _lstManifestsToUpdate.Where(Function(f) f = drManifest.Item("ManifestID")).Count = 0 Then
@@ -849,7 +853,7 @@ Public Class clsTMS_SubcontractorInvoiceUpload
                 Return False
             End If
             bResult = typConnection.dbcConnector.CommitTransaction()
-            Return True
+            Return bResult
         Catch ex As Exception
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
