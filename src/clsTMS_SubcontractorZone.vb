@@ -585,7 +585,7 @@ Public Class clsTMS_SubcontractorZone
                     ' Only the first clashing row is reported, even if several postcodes clash.
                     ' The message has the form "Duplicate found <Suburb> <Postcode> in Zone <Code>
                     ' <Description>".
-                    sResult = "Duplicate found " & dstResult.Tables(0)(0).Item("Suburb") & " " & dstResult.Tables(0)(0).Item("Postcode") & " in Zone " & dstResult.Tables(0)(0).Item("Code") & " " & dstResult.Tables(0)(0).Item("Description")
+                    sResult = "Duplicate found " & dstResult.Tables(0).Rows(0).Item("Suburb") & " " & dstResult.Tables(0).Rows(0).Item("Postcode") & " in Zone " & dstResult.Tables(0).Rows(0).Item("Code") & " " & dstResult.Tables(0).Rows(0).Item("Description")
             End Select
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
