@@ -316,9 +316,9 @@ Public Class clsTMS_SubcontractorZoneUpload
                 End If
             Next
 
-            If blnSuccess Then blnSuccess = typConnection.dbcConnector.CommitTransaction()
+            blnSuccess = typConnection.dbcConnector.CommitTransaction()
 
-            Return True
+            Return blnSuccess
         Catch ex As Exception
             ' Rolling back here undoes any lines already inserted when an exception stops the
             ' loop.
