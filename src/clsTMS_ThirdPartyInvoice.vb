@@ -109,10 +109,12 @@ Public Class clsTMS_ThirdPartyInvoice
                 Exit Try
             End If
 
-            clsFilePrinting.PrintFile(sTempFilename, pstSettings, typConnection)
-
-            'Remove Temp file
-            RemoveTemporaryFile(sTempFilename, typConnection)
+            Try
+                clsFilePrinting.PrintFile(sTempFilename, pstSettings, typConnection)
+            Finally
+                'Remove Temp file
+                RemoveTemporaryFile(sTempFilename, typConnection)
+            End Try
 
             bError = True
 
@@ -231,7 +233,12 @@ Public Class clsTMS_ThirdPartyInvoice
                 End If
 
                 AddDocToPDF(sTempFileLocation, myPDFdoc, typConnection)
+                RemoveTemporaryFile(sTempFileLocation, typConnection)
             Next
+
+            If myPDFdoc.PageCount = 0 Then
+                myPDFdoc.AddPage()
+            End If
 
             ' Uses a fixed name in TMP, so each run writes to the same file.
             sTempFilename = System.Environment.GetEnvironmentVariable("TMP").TrimEnd("\"c) & "\ThirdPartyInvoice" & ".pdf"
@@ -298,8 +305,9 @@ Public Class clsTMS_ThirdPartyInvoice
     ''' </summary>
     Public Shared Function ReturnCompatiblePdfFromInputStream(ByVal sFilename As String, ByVal typConnection As clsConnectionVars) As MemoryStream
         'This will take the PDF and turn it into an iTextSharp pdf, then write that to the memory stream
+        Dim reader As iTextSharp.text.pdf.PdfReader = Nothing
         Try
-            Dim reader As New iTextSharp.text.pdf.PdfReader(sFilename)
+            reader = New iTextSharp.text.pdf.PdfReader(sFilename)
             Dim sjz As New MemoryStream
             Dim n As Integer = reader.NumberOfPages
             ' The initial size is taken from page 1. Each page resets the size before NewPage, so
@@ -339,6 +347,10 @@ Public Class clsTMS_ThirdPartyInvoice
 
         Catch ex As Exception
             Return Nothing
+        Finally
+            If reader IsNot Nothing Then
+                reader.Close()
+            End If
         End Try
 
 
