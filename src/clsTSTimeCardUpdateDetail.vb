@@ -106,7 +106,7 @@ Public Class clsTSTimeCardUpdateDetail
                 sSQL &= " ( "
                 sSQL &= "  " & .FML_TSTimeCardUpdateID
                 sSQL &= ", " & .MFG_TimeCardID
-                sSQL &= ", " & .HoursAdded
+                sSQL &= ", " & .HoursAdded.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " ) "
             End With
         Catch ex As Exception
@@ -128,7 +128,7 @@ Public Class clsTSTimeCardUpdateDetail
                 ' it is updated.
                 sSQL &= "  [FML_TSTimeCardUpdateID] = " & .FML_TSTimeCardUpdateID
                 sSQL &= ", [MFG_TimeCardID] = " & .MFG_TimeCardID
-                sSQL &= ", [HoursAdded] = " & .HoursAdded
+                sSQL &= ", [HoursAdded] = " & .HoursAdded.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
                 sSQL &= " = "
