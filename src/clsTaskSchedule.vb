@@ -187,6 +187,7 @@ Public Class clsTaskSchedule
             End If
 
         Catch ex As System.Exception
+            If Not bWithinTransaction Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, Microsoft.VisualBasic.MsgBoxStyle.Critical)
         End Try
         Return bReturn
@@ -254,6 +255,7 @@ Public Class clsTaskSchedule
             End If
 
         Catch ex As System.Exception
+            If Not bWithinTransaction Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, Microsoft.VisualBasic.MsgBoxStyle.Critical)
         End Try
         Return bReturn
@@ -446,10 +448,9 @@ Public Class clsTaskSchedule
             sSQL &= ", TS.[RunNow] "
             sSQL &= ", TS.[MaxRunTimeSeconds]"
             sSQL &= ", TS.[AbortNow]"
-            ' MaxInstances is read from the task's Param row (NumField2, or 0 when there is no
-            ' such row). It does not come from the TaskSchedule column that insert and update
-            ' write, so a saved value is not what comes back here.
-            sSQL &= ", ISNULL([Task].[NumField2], 0) AS MaxInstances "
+            ' MaxInstances is read from the TaskSchedule column that insert and update write
+            ' (0 when the column is NULL), so a saved value is what comes back here.
+            sSQL &= ", ISNULL(TS.[MaxInstances], 0) AS MaxInstances "
             sSQL &= ", TS.[SchedulerInstance] "
             sSQL &= ", ISNULL([Task].[Code],'') AS TaskCode "
             sSQL &= ", ISNULL([Task].[Description],'') AS TaskDescription "
@@ -1207,7 +1208,7 @@ Public Class clsTaskSchedule
             ' becomes 09:30:00, "14.5" becomes 14:50:00, and "7" becomes 07:00:00.
             If sMinutes.Length = 1 Then sMinutes = sMinutes & "0"
             If sMinutes.Length > 2 Then sMinutes = "00"
-            If sMinutes > "60" Then sMinutes = "00"
+            If sMinutes > "59" Then sMinutes = "00"
             If sMinutes < "0" Then sMinutes = "00" ' this is for when someone thinks they can get away with a decimal.
 
             'Seconds
@@ -1275,7 +1276,7 @@ Public Class clsTaskSchedule
                 sTime = "0"
             End If
             If sMinutes.Length = 1 Then sMinutes = sMinutes & "0"
-            If sMinutes > "60" Then sMinutes = "00"
+            If sMinutes > "59" Then sMinutes = "00"
             If sMinutes < "0" Then sMinutes = "00" ' this is for when someone thinks they can get away with a decimal.
 
             sTime = sHours & ":" & sMinutes
