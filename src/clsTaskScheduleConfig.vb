@@ -153,6 +153,7 @@ Public Class clsTaskScheduleConfig
                 End If
             End If
         Catch ex As Exception
+            If Not bWithInTxn Then typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             ' After an exception the result is always False.
             bResult = False
