@@ -403,6 +403,8 @@ Public Class clsTaskSchedulerTestConfiguration
     Public Shared Function FileCompare(ByVal file1 As String, ByVal file2 As String) As Boolean
         Dim int1 As Integer
         Dim int2 As Integer
+        Dim fs1 As FileStream = Nothing
+        Dim fs2 As FileStream = Nothing
         ' Determine if the same file was referenced two times.
         Try
             ' Only the path strings are compared. An identical string returns True without
@@ -414,10 +416,10 @@ Public Class clsTaskSchedulerTestConfiguration
             End If
 
             ' Open the two files.
-            Dim fs1 As FileStream = New FileStream(file1, FileMode.Open)
+            fs1 = New FileStream(file1, FileMode.Open, FileAccess.Read, FileShare.Read)
             ' FileMode.Open throws when the file is absent. That lands in the Catch below, so
             ' a missing file counts as "different".
-            Dim fs2 As FileStream = New FileStream(file2, FileMode.Open)
+            fs2 = New FileStream(file2, FileMode.Open, FileAccess.Read, FileShare.Read)
 
             ' Check the file sizes. If they are not the same, the files 
             ' are not the same.
@@ -455,6 +457,9 @@ Public Class clsTaskSchedulerTestConfiguration
             ' apart.
             Return False
 
+        Finally
+            If fs1 IsNot Nothing Then fs1.Close()
+            If fs2 IsNot Nothing Then fs2.Close()
         End Try
 
     End Function
