@@ -114,7 +114,7 @@ Public Class clsTermsAndConditions
 
                     ' nStart is a 1-based position for Mid. Each pass moves it on by the number of
                     ' characters the wrap placed on the page.
-                    While nStart > 0 And nStart < sFullDesc.Length - 1
+                    While nStart > 0 And nStart <= sFullDesc.Length
                         ' Grows the array by one slot, so each pass adds exactly one page.
                         ReDim Preserve BlankPages(BlankPages.Length)
                         dblOrgNewTermsHeight = sngTermsHeight
