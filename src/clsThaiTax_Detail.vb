@@ -577,7 +577,8 @@ Public Class clsThaiTax_Detail
 
     ''' <summary>
     ''' Returns INSERT statements that re-record the original invoice's tax as Replaced. Returns an
-    ''' empty string when no details come back.
+    ''' empty string when the invoice has no details, and the LogCriticalError call when they could
+    ''' not be built.
     ''' </summary>
     Public Shared Function GetSQL_Insert_Replaced(lReplDetailID As Long, _
                                                   typConnection As clsConnectionVars) As String
@@ -610,6 +611,8 @@ Public Class clsThaiTax_Detail
 
                     sSQLInsert &= GetSQL_Insert_ThaiTax_Detail(typThaiTaxDetails(j), typConnection) & vbNewLine & vbNewLine
                 Next
+            Else
+                sSQLInsert = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
             End If
         Catch ex As Exception
             sSQLInsert = "EXEC LogCriticalError '" & System.Reflection.MethodInfo.GetCurrentMethod.Name & "'"
@@ -1672,6 +1675,8 @@ Exit_Sub:
             End If
 
             If typThaiTaxDetails Is Nothing Then
+                bResult = False
+            ElseIf typThaiTaxDetails.Length = 0 Then
                 bResult = True
             Else
 
