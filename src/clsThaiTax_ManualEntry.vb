@@ -48,6 +48,7 @@ Public Class clsThaiTax_ManualEntry
             End Select
 
         Catch ex As Exception
+            typThaiTax_ManualEntry = New DBStructure.cls_ThaiTax_ManualEntry
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
 
