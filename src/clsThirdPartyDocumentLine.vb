@@ -145,19 +145,19 @@ Public Class clsThirdPartyDocumentLine
                 sSQL += " ) "
                 sSQL += " VALUES "
                 sSQL += " ( "
-                ' Text values go through Str2SQL; numbers are appended as they are.
+                ' Text values go through Str2SQL; numbers are appended in the invariant culture.
                 sSQL += "  " & .ThirdPartyDocumentID
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.ProductNumber)
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.ProductDescription)
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.ProductWarehouse)
-                sSQL += ", " & .Quantity
+                sSQL += ", " & Convert.ToString(.Quantity, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.UnitOfMeasure)
-                sSQL += ", " & .UnitPrice
+                sSQL += ", " & Convert.ToString(.UnitPrice, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", " & typConnection.dbcConnector.Str2SQL(.PriceUOM)
-                sSQL += ", " & .DiscountPercent
-                sSQL += ", " & .SubTotal
-                sSQL += ", " & .TaxTotal
-                sSQL += ", " & .TotalAmount
+                sSQL += ", " & Convert.ToString(.DiscountPercent, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.SubTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.TaxTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", " & Convert.ToString(.TotalAmount, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += " ) "
 
             End With
@@ -191,14 +191,14 @@ Public Class clsThirdPartyDocumentLine
                 sSQL += ", [ProductNumber] = " & typConnection.dbcConnector.Str2SQL(.ProductNumber)
                 sSQL += ", [ProductDescription] = " & typConnection.dbcConnector.Str2SQL(.ProductDescription)
                 sSQL += ", [ProductWarehouse] = " & typConnection.dbcConnector.Str2SQL(.ProductWarehouse)
-                sSQL += ", [Quantity] = " & .Quantity
+                sSQL += ", [Quantity] = " & Convert.ToString(.Quantity, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", [UnitOfMeasure] = " & typConnection.dbcConnector.Str2SQL(.UnitOfMeasure)
-                sSQL += ", [UnitPrice] = " & .UnitPrice
+                sSQL += ", [UnitPrice] = " & Convert.ToString(.UnitPrice, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", [PriceUOM] = " & typConnection.dbcConnector.Str2SQL(.PriceUOM)
-                sSQL += ", [DiscountPercent] = " & .DiscountPercent
-                sSQL += ", [SubTotal] = " & .SubTotal
-                sSQL += ", [TaxTotal] = " & .TaxTotal
-                sSQL += ", [TotalAmount] = " & .TotalAmount
+                sSQL += ", [DiscountPercent] = " & Convert.ToString(.DiscountPercent, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", [SubTotal] = " & Convert.ToString(.SubTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", [TaxTotal] = " & Convert.ToString(.TaxTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSQL += ", [TotalAmount] = " & Convert.ToString(.TotalAmount, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += " WHERE "
                 sSQL += " [ID] "
                 sSQL += " = "
@@ -398,6 +398,10 @@ Public Class clsThirdPartyDocumentLine
                         ' The new key is read back straight after the insert. A second save then
                         ' updates this line instead of inserting it again.
                         .ID = typConnection.dbcConnector.Identity
+                    End If
+
+                    If Not bCompleted Then
+                        Return False
                     End If
 
                 End With
