@@ -141,7 +141,7 @@ Public Class clsTill
                 sSQL += ", " & .BankAccountID
                 sSQL += ", " & .PrinterID
                 sSQL += ", " & .CashDrawerID
-                sSQL += ", " & .CashBalance
+                sSQL += ", " & .CashBalance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL += ", " & .CutPaperID
                 sSQL += ", " & .UserID
                 ' LastUpdated always takes the database server's clock, not the client's.
@@ -338,7 +338,7 @@ Public Class clsTill
             'Update the till balanced based on total payments received for the Tender Type and TillID
             sSQL = " UPDATE [Till] "
             sSQL += " SET "
-            sSQL += "  [CashBalance] = [CashBalance] + " & decAmount
+            sSQL += "  [CashBalance] = [CashBalance] + " & decAmount.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sSQL += " WHERE [ID] = " & lTillID
 
             'Is this already within a transaction ?
