@@ -72,9 +72,9 @@ Public Class clsTillRegister
 
         Try
             Dim sSQL As String = ""
-            ' Deactivate matches on [ID], so this passes the registration's own ID. Its result is
+            ' Deactivate matches on [TillID], so this passes the registration's till ID. Its result is
             ' overwritten by the insert below, so only an insert failure is reported.
-            sSQL = GetSQL_Deactivate_TillRegister(typTillRegister.ID, typConnection)
+            sSQL = GetSQL_Deactivate_TillRegister(typTillRegister.TillID, typConnection)
             blnRetVal = typConnection.dbcConnector.ExecSQL(sSQL)
 
             sSQL = GetSQL_Insert_TillRegister(typTillRegister, typConnection)
@@ -84,8 +84,10 @@ Public Class clsTillRegister
                 typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod().Name, typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
             End If
 
-            ' Runs whether or not the insert succeeded.
-            typTillRegister.ID = typConnection.dbcConnector.Identity()
+            ' Runs only when the insert succeeded.
+            If blnRetVal Then
+                typTillRegister.ID = typConnection.dbcConnector.Identity()
+            End If
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(Reflection.MethodInfo.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -171,7 +173,7 @@ Public Class clsTillRegister
             ' the same values for deactivated rows to drop out of that query. Rows already
             ' inactive are not touched, so running this twice changes nothing.
             sSQL += "  [Active] = " & CStr(0)
-            sSQL += " WHERE [ID] = " & CStr(lTillID)
+            sSQL += " WHERE [TillID] = " & CStr(lTillID)
             sSQL += " AND [Active] = " & CStr(1)
 
         Catch ex As Exception
@@ -297,9 +299,9 @@ Public Class clsTillRegister
             ' settings were rejected.
             lTillID = 0
 
-            ' Split gets only the first character of vbCrLf, which is vbCr, so every line after
-            ' the first still starts with vbLf; the Replace below strips it.
-            sLineContents = sContents.Split(vbCrLf)
+            ' Splits on both vbCr and vbLf, so CR, LF and CRLF endings all work; the empty
+            ' entries between vbCr and vbLf are skipped below.
+            sLineContents = sContents.Split(New Char() {CChar(vbCr), CChar(vbLf)})
             For i = 0 To sLineContents.Length - 1
 
                 sLine = sLineContents(i)
