@@ -193,7 +193,7 @@ Public Class clsTillTransaction
                 sSQL &= ", " & .TransactionType
                 sSQL &= ", " & .TypeID
                 sSQL &= ", " & .TenderType
-                sSQL &= ", " & .Amount
+                sSQL &= ", " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
 
                 ' Date2SQL formats the date; every other value is appended as it stands.
                 sSQL &= ", " & typConnection.dbcConnector.Date2SQL(.TxnDateTime)
@@ -242,7 +242,7 @@ Public Class clsTillTransaction
                 ' Every column is overwritten. Unlike the insert, changing Amount or TenderType
                 ' here leaves the till cash balance untouched.
                 sSQL &= ", [TenderType] = " & .TenderType
-                sSQL &= ", [Amount] = " & .Amount
+                sSQL &= ", [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [TxnDateTime] = " & typConnection.dbcConnector.Date2SQL(.TxnDateTime)
                 sSQL &= ", [UserID] = " & .UserID
                 sSQL &= ", [EmployeeID] = " & .EmployeeID
