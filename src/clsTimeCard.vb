@@ -345,13 +345,14 @@ Public Class clsTimeCard
                     'Handle shifts that may start yesterday and finish today
                     While dtmToday.Subtract(dtmShiftStart).Days > 0
                         'Update, one day after last day at the time
-                        Call ReconcileShiftBatchTimeCards(dtmShiftStart, typWorkCentre, typPreferredShift.ShiftID, False, typConnection)
+                        If Not ReconcileShiftBatchTimeCards(dtmShiftStart, typWorkCentre, typPreferredShift.ShiftID, False, typConnection) Then bSuccess = False
                         dtmShiftStart = dtmShiftStart.AddDays(1)
                     End While
                 Next
             Next
 
         Catch ex As Exception
+            bSuccess = False
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return bSuccess
@@ -562,11 +563,11 @@ Public Class clsTimeCard
                     Dim decHoursMinsTotal As Decimal = (From x As KeyValuePair(Of Long, Decimal) In sortBatchDurations Select x.Value).Sum
                     For Each kvpTime As KeyValuePair(Of Long, Decimal) In sortBatchDurations
                         Dim decPerc As Decimal
-                        ' When the durations total 0, every batch gets 100%, so each batch
-                        ' timecard gets the employee's full hours.
+                        ' When the durations total 0, the employee's hours are split equally
+                        ' between the batch timecards.
                         If decHoursMinsTotal = 0 Then
-                            'Only one batch on this timecard
-                            decPerc = 100
+                            'Split equally between the batches on this timecard
+                            decPerc = 100D / sortBatchDurations.Count
                         Else
                             decPerc = CDbl(kvpTime.Value / decHoursMinsTotal) * 100
                         End If
@@ -815,10 +816,10 @@ Public Class clsTimeCard
                     Dim decMinutes As Decimal
                     If decQtyDelta = 0 Then
                         'If the quantity in the first completion, determine the hours/min based on the completion qty and production rate
-                        If IsDBNull(dtvrComp("UnitsPerHour")) OrElse dtvrComp("UnitsPerHour") = 0 Then
+                        If decProductivityCoeffEst = 0 Then
                             decMinutes = 0
                         Else
-                            decMinutes = dtvrComp("CompletedQty") / dtvrComp("UnitsPerHour") * 60
+                            decMinutes = decLastCompletionQty / decProductivityCoeffEst * 60
                         End If
                         sortBatchDurations(lLastBatchID) += decMinutes
                     Else
@@ -1009,6 +1010,7 @@ Public Class clsTimeCard
                 ' The inner saves are always told a transaction is open, so they never commit
                 ' on their own. The commit happens once below.
                 bSuccess = SaveMFG_TimeCard(typTimeCard, typConnection, bIsWithinTxn Or bOwnTxn)
+                If Not bSuccess Then Exit For
             Next
 
             If bIsWithinTxn = False Then
