@@ -488,7 +488,7 @@ Public Class clsTriggerQueue
             sSQL.AppendLine("   WHERE TriggerQueue_ManifestLine.ConsolidationGUID = @GUID ")
             sSQL.AppendLine("   AND InnerManifestLine.ConsignmentID = TMS_ManifestLine.ConsignmentID ")
 
-            sSQL.AppendLine("   FOR XML PATH('')),''),1,1,''))) AS ItemsAffected ")
+            sSQL.AppendLine("   FOR XML PATH('')),''),1,2,''))) AS ItemsAffected ")
 
             sSQL.AppendLine(" , TriggerQueue.NewValue AS NewStatusID ")
 
