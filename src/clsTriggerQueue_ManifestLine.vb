@@ -32,9 +32,8 @@ Public Class clsTriggerQueue_ManifestLine
                         ' A NULL CompletedDateTime leaves the field at Date's default of 1
                         ' January 0001.
                         If IsDBNull(.Item("CompletedDateTime")) = False Then typTriggerQueue_ManifestLine.CompletedDateTime = CType(.Item("CompletedDateTime"), Date)
-                        ' CType on a NULL ConsolidationGUID raises an exception, which is
-                        ' reported by the Catch below.
-                        typTriggerQueue_ManifestLine.ConsolidationGUID = CType(.Item("ConsolidationGUID"), String)
+                        ' A NULL ConsolidationGUID leaves the field at its default value.
+                        If IsDBNull(.Item("ConsolidationGUID")) = False Then typTriggerQueue_ManifestLine.ConsolidationGUID = CType(.Item("ConsolidationGUID"), String)
                     End With
                 Case Else
             End Select
