@@ -100,10 +100,10 @@ Public Class clsTyreRepairs
                     sSQL += clsTyre.GetSQL_Retread_Apply(.TyreID, typConnection)
                 End If
 
-                'if the repair record was repaired and now
+                'if the repair record was repaired or completed and now
                 ' its entered or cancelled, reverse the retread addition
-                If .RepairType = eTyreRepairType.Retread And ._Orig_StatusID = clsTyreRepairStatusVar.StatusID_Repaired And (.StatusID = clsTyreRepairStatusVar.StatusID_Entered Or .StatusID = clsTyreRepairStatusVar.StatusID_Cancelled) Then
-                    ' Reversal is made only when the loaded status was Repaired and the new status
+                If .RepairType = eTyreRepairType.Retread And (._Orig_StatusID = clsTyreRepairStatusVar.StatusID_Repaired Or ._Orig_StatusID = clsTyreRepairStatusVar.StatusID_Completed) And (.StatusID = clsTyreRepairStatusVar.StatusID_Entered Or .StatusID = clsTyreRepairStatusVar.StatusID_Cancelled) Then
+                    ' Reversal is made only when the loaded status was Repaired or Completed and the new status
                     ' is Entered or Cancelled. CInt rounds RetreadKms to the nearest whole number,
                     ' with halves going to the even number: 1500.5 gives 1500 and 1501.5 gives
                     ' 1502.
