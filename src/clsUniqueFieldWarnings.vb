@@ -254,10 +254,10 @@ Public Class clsUniqueFieldWarnings
       If bFromSystemWideCheck = True Then
         ' Once cleared here, _sFromUpdateCheck stays empty for the rest of this call, because it
         ' is Shared. That is why the system-wide passes run only after the record's own table has
-        ' been checked. From here on, the edited record is excluded through the link column in
-        ' sIDCheck instead.
+        ' been checked. From here on, an edited consignment is excluded through the link column
+        ' in sIDCheck instead.
         _sFromUpdateCheck = "" 'Never check current record for duplicates if it is the first field check (as opposed to the system wide check)
-        If _lDatabaseRecordID > 0 Then sIDCheck = " AND ConsignmentID <> " & _lDatabaseRecordID
+        If _lDatabaseRecordID > 0 AndAlso _eDatabaseTable = DatabaseTable.Consignment Then sIDCheck = " AND ConsignmentID <> " & _lDatabaseRecordID
 
       End If
 
@@ -287,7 +287,7 @@ Public Class clsUniqueFieldWarnings
       Dim sIDCheck As String = ""
       If bFromSystemWideCheck = True Then
         _sFromUpdateCheck = "" 'Never check current record for duplicates if it is the first field check (as opposed to the system wide check)
-        If _lDatabaseRecordID > 0 Then sIDCheck = " AND ConsignmentID <> " & _lDatabaseRecordID
+        If _lDatabaseRecordID > 0 AndAlso _eDatabaseTable = DatabaseTable.Consignment Then sIDCheck = " AND ConsignmentID <> " & _lDatabaseRecordID
 
       End If
 
