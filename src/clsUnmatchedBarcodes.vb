@@ -346,6 +346,8 @@ Public Class clsUnmatchedBarcodes
         Catch ex As Exception
             Call typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
+
+        Return New cls_UnmatchedBarcodes
     End Function
 
     '**************************************************************************************************************************************************
