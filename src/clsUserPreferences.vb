@@ -113,6 +113,7 @@ Public Class clsUserPreferences
         typConnection.dbcConnector.ClearErrorException()
       End If
     Catch ex As Exception
+      Call typConnection.dbcConnector.RollbackTransaction()
       typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
     End Try
 
