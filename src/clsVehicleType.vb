@@ -159,9 +159,9 @@ Public Class clsVehicleType
                 sSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Description)
                 sSQL &= ", " & .Tyres
                 sSQL &= ", " & .Spares
-                sSQL &= ", " & .KGCapacity
-                sSQL &= ", " & .CubicCapacity
-                sSQL &= ", " & .ContainerCapacity
+                sSQL &= ", " & .KGCapacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .CubicCapacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", " & .ContainerCapacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & .PreTripQuestionSetID
                 sSQL &= ", " & .PrimeMoverFlag
                 sSQL &= ", " & .Active
@@ -171,7 +171,7 @@ Public Class clsVehicleType
                 ' LastUpdated is always stamped with the server's getdate(); the object's
                 ' LastUpdated value is never written.
                 sSQL &= ", getdate() "
-                sSQL &= ", " & .AverageDistance
+                sSQL &= ", " & .AverageDistance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & .CasualFlag
                 sSQL &= ", " & .CategoryID
                 sSQL &= ", " & .ManifestStartQuSetID
@@ -202,9 +202,9 @@ Public Class clsVehicleType
                 sSQL &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(.Description)
                 sSQL &= ", [Tyres] = " & .Tyres
                 sSQL &= ", [Spares] = " & .Spares
-                sSQL &= ", [KGCapacity] = " & .KGCapacity
-                sSQL &= ", [CubicCapacity] = " & .CubicCapacity
-                sSQL &= ", [ContainerCapacity] = " & .ContainerCapacity
+                sSQL &= ", [KGCapacity] = " & .KGCapacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [CubicCapacity] = " & .CubicCapacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [ContainerCapacity] = " & .ContainerCapacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [PreTripQuestionSetID] = " & .PreTripQuestionSetID
                 sSQL &= ", [PrimeMoverFlag] = " & .PrimeMoverFlag
                 sSQL &= ", [Active] = " & .Active
@@ -213,7 +213,7 @@ Public Class clsVehicleType
                 sSQL &= ", [LastUserID] = " & .LastUserID
                 ' Server time replaces whatever LastUpdated the object holds, as on insert.
                 sSQL &= ", [LastUpdated] = getdate() "
-                sSQL &= ", [AverageDistance] = " & .AverageDistance
+                sSQL &= ", [AverageDistance] = " & .AverageDistance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [CasualFlag] = " & .CasualFlag
                 sSQL &= ", [CategoryID] = " & .CategoryID
                 sSQL &= ", [ManifestStartQuSetID] = " & .ManifestStartQuSetID
@@ -242,9 +242,9 @@ Public Class clsVehicleType
                 sSQL &= " SET "
                 sSQL &= "  [Tyres] = " & .Tyres
                 sSQL &= ", [Spares] = " & .Spares
-                sSQL &= ", [KGCapacity] = " & .KGCapacity
-                sSQL &= ", [CubicCapacity] = " & .CubicCapacity
-                sSQL &= ", [ContainerCapacity] = " & .ContainerCapacity
+                sSQL &= ", [KGCapacity] = " & .KGCapacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [CubicCapacity] = " & .CubicCapacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                sSQL &= ", [ContainerCapacity] = " & .ContainerCapacity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [PreTripQuestionSetID] = " & .PreTripQuestionSetID
                 sSQL &= ", [PrimeMoverFlag] = " & .PrimeMoverFlag
                 sSQL &= ", [Active] = " & .Active
@@ -252,7 +252,7 @@ Public Class clsVehicleType
                 sSQL &= ", [EnteredDate] = " & typConnection.dbcConnector.Date2SQL(.EnteredDate)
                 sSQL &= ", [LastUserID] = " & .LastUserID
                 sSQL &= ", [LastUpdated] = getdate() "
-                sSQL &= ", [AverageDistance] = " & .AverageDistance
+                sSQL &= ", [AverageDistance] = " & .AverageDistance.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [CasualFlag] = " & .CasualFlag
                 sSQL &= ", [CategoryID] = " & .CategoryID
                 sSQL &= ", [ManifestStartQuSetID] = " & .ManifestStartQuSetID
