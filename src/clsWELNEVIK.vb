@@ -27,6 +27,7 @@ Public Class clsWELNEVIK
         Catch ex As Exception
             'Error, could not create header string
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+            Throw
         End Try
 
         Return sbHeader
@@ -91,6 +92,7 @@ Public Class clsWELNEVIK
         Catch ex As Exception
             'Error, could not create detail string
             typConnection.chlHandler.Err_Handler(Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+            Throw
         End Try
 
         Return sbDetail
@@ -98,8 +100,8 @@ Public Class clsWELNEVIK
     End Function
 
     ''' <summary>
-    ''' Header and Detail must be arrays. Nothing throws here and returns False. Errors inside
-    ''' GetHeader and GetDetail are reported there and do not reach this Catch.
+    ''' Header and Detail must be arrays. Errors inside GetHeader and GetDetail are reported
+    ''' there and then passed on to this Catch, which returns False.
     ''' </summary>
     Public Shared Function GenerateWELNEVIKFile(ByRef typWELNEVIKFile As cls_WELNEVIK_File, ByVal sRegisterNo As String, ByVal typConnection As clsConnectionVars) As Boolean
         Dim blnOK As Boolean = False
