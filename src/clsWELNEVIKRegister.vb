@@ -70,20 +70,6 @@ Public Class clsWELNEVIKRegister
                         .RegisterNo = sRegisterNo
                         If clsWELNEVIK.GenerateWELNEVIKFile(.WELNEVIK, sRegisterNo, typConnection) Then
                             bSuccess = clsWELNEVIKRegisterHeader.SaveWELNEVIKFileToDatabase(.WELNEVIK.FileContent, .WELNEVIK.Filename_ForExport, lWELNEVIK_RegisterID, typConnection)
-
-                            If bSuccess Then
-                                saveFileDialogBox.Filter = "ABA Files (*.ABA)|*.ABA"
-                                saveFileDialogBox.FileName = .WELNEVIK.Filename_ForExport
-                                ' Cancelling this dialog does not undo the register. The file is
-                                ' already stored and the transaction still commits, so the file
-                                ' can be saved later through ExportWELNEVIKFile.
-                                If (saveFileDialogBox.ShowDialog(typConnection.chlHandler.ApplicationObject) = DialogResult.OK) Then
-                                    Dim myStream As New System.IO.StreamWriter(saveFileDialogBox.FileName, False)
-                                    myStream.Write(.WELNEVIK.FileContent.ToString)
-                                    myStream.Close()
-                                End If
-
-                            End If
                         End If
                     End With
                 End If
@@ -96,6 +82,24 @@ Public Class clsWELNEVIKRegister
             ' rollback also undoes the exported flags.
             If bSuccess Then
                 bSuccess = typConnection.dbcConnector.CommitTransaction()
+                If bSuccess Then
+                    With typWELNEVIKRegisterHeader
+                        saveFileDialogBox.Filter = "ABA Files (*.ABA)|*.ABA"
+                        saveFileDialogBox.FileName = .WELNEVIK.Filename_ForExport
+                        ' Cancelling this dialog does not undo the register. The file is
+                        ' already stored and the transaction has already committed, so the file
+                        ' can be saved later through ExportWELNEVIKFile.
+                        If (saveFileDialogBox.ShowDialog(typConnection.chlHandler.ApplicationObject) = DialogResult.OK) Then
+                            Try
+                                Using myStream As New System.IO.StreamWriter(saveFileDialogBox.FileName, False)
+                                    myStream.Write(.WELNEVIK.FileContent.ToString)
+                                End Using
+                            Catch ex As Exception
+                                typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+                            End Try
+                        End If
+                    End With
+                End If
             Else
                 typConnection.dbcConnector.RollbackTransaction()
             End If
@@ -202,9 +206,10 @@ Public Class clsWELNEVIKRegister
             sfdSaveFileDialog.Filter = "WELNEVIK Files (*.WELNEVIK)|*.WELNEVIK"
             sfdSaveFileDialog.FileName = sDefaultFilename
             If (sfdSaveFileDialog.ShowDialog(typConnection.chlHandler.ApplicationObject) = DialogResult.OK) Then
-                Dim sOutputStream As New System.IO.StreamWriter(sfdSaveFileDialog.FileName, False)
-                sOutputStream.Write(stbFileContent.ToString)
-                sOutputStream.Close()
+                Using sOutputStream As New System.IO.StreamWriter(sfdSaveFileDialog.FileName, False)
+                    sOutputStream.Write(stbFileContent.ToString)
+                End Using
+                bSuccess = True
             End If
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
@@ -272,7 +277,7 @@ Public Class clsWELNEVIKRegister
 
             End Select
 
-            gcmlFunction.ResizeGrid(grdGrid, grdGrid.ColIndex("CustName"), 300)
+            gcmlFunction.ResizeGrid(grdGrid, grdGrid.ColIndex("DebtorName"), 300)
 
             bSuccess = True
         Catch ex As Exception
@@ -362,9 +367,8 @@ Public Class clsWELNEVIKRegister
                 sFilename = dsData.Tables(0).Rows(0).Item("WELNEVIK_Filename").ToString
                 sFile = dsData.Tables(0).Rows(0).Item("WELNEVIK_File").ToString
 
+                bSuccess = SaveWELNEVIKFile(sFile, sFilename, typConnection)
             End If
-
-            SaveWELNEVIKFile(sFile, sFilename, typConnection)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
