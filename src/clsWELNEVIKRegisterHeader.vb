@@ -132,7 +132,7 @@ Public Class clsWELNEVIKRegisterHeader
                 strSQL &= ", " & .DebtorID
                 strSQL &= ", " & typConnection.dbcConnector.Date2SQL(.DateFrom)
                 strSQL &= ", " & typConnection.dbcConnector.Date2SQL(.DateTo)
-                strSQL &= ", " & .TotalAmount
+                strSQL &= ", " & Convert.ToString(.TotalAmount, System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Notes)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.WELNEVIK_File)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.WELNEVIK_Filename)
@@ -171,7 +171,7 @@ Public Class clsWELNEVIKRegisterHeader
                 strSQL &= ", [DebtorID] = " & .DebtorID
                 strSQL &= ", [DateFrom] = " & typConnection.dbcConnector.Date2SQL(.DateFrom)
                 strSQL &= ", [DateTo] = " & typConnection.dbcConnector.Date2SQL(.DateTo)
-                strSQL &= ", [TotalAmount] = " & .TotalAmount
+                strSQL &= ", [TotalAmount] = " & Convert.ToString(.TotalAmount, System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [Notes] = " & typConnection.dbcConnector.Str2SQL(.Notes)
                 strSQL &= ", [WELNEVIK_File] = " & typConnection.dbcConnector.Str2SQL(.WELNEVIK_File)
                 strSQL &= ", [WELNEVIK_Filename] = " & typConnection.dbcConnector.Str2SQL(.WELNEVIK_Filename)
