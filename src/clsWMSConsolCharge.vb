@@ -80,7 +80,7 @@ Public Class clsWMSConsolCharge
 
             If UpdateWMS_ConsolCharge Then
                 strSQL = GetSQL_Update_WMS_ConsolCharge(typWMS_ConsolCharge, typConnection)
-                UpdateWMS_ConsolCharge = typConnection.dbcConnector.ExecSQL(strSQL)
+                UpdateWMS_ConsolCharge = typConnection.dbcConnector.ExecTransaction(strSQL)
             End If
 
             If bIsRegenerate And UpdateWMS_ConsolCharge Then
