@@ -94,15 +94,15 @@ Public Class clsWMSConsolChargeSummary
                 sSQL = sSQL & " ( "
                 sSQL = sSQL & "  " & .ChargeTypeID
                 sSQL = sSQL & ", " & .ProductGroupID
-                sSQL = sSQL & ", " & .ChargeQuantity
+                sSQL = sSQL & ", " & Convert.ToString(.ChargeQuantity, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & ", " & .UOMID
                 sSQL = sSQL & ", " & .ChargeZoneID
-                sSQL = sSQL & ", " & .LineTotal
+                sSQL = sSQL & ", " & Convert.ToString(.LineTotal, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & ", " & .ConsolChargeID
                 ' The date text comes from the connector's Date2SQL; the other values are appended
                 ' as plain numbers.
                 sSQL = sSQL & ", " & typConnection.dbcConnector.Date2SQL(.ChargeDate)
-                sSQL = sSQL & ", " & .ChargeRate
+                sSQL = sSQL & ", " & Convert.ToString(.ChargeRate, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & " ) "
             End With
         Catch ex As Exception
@@ -121,13 +121,13 @@ Public Class clsWMSConsolChargeSummary
                 sSQL = sSQL & " SET "
                 sSQL = sSQL & "  [ChargeTypeID] = " & .ChargeTypeID
                 sSQL = sSQL & ", [ProductGroupID] = " & .ProductGroupID
-                sSQL = sSQL & ", [ChargeQuantity] = " & .ChargeQuantity
+                sSQL = sSQL & ", [ChargeQuantity] = " & Convert.ToString(.ChargeQuantity, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & ", [UOMID] = " & .UOMID
                 sSQL = sSQL & ", [ChargeZoneID] = " & .ChargeZoneID
-                sSQL = sSQL & ", [LineTotal] = " & .LineTotal
+                sSQL = sSQL & ", [LineTotal] = " & Convert.ToString(.LineTotal, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & ", [ConsolChargeID] = " & .ConsolChargeID
                 sSQL = sSQL & ", [ChargeDate] = " & typConnection.dbcConnector.Date2SQL(.ChargeDate)
-                sSQL = sSQL & ", [ChargeRate] = " & .ChargeRate
+                sSQL = sSQL & ", [ChargeRate] = " & Convert.ToString(.ChargeRate, System.Globalization.CultureInfo.InvariantCulture)
                 sSQL = sSQL & " WHERE "
                 sSQL = sSQL & " [ID] "
                 sSQL = sSQL & " = "
