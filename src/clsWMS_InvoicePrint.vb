@@ -446,10 +446,10 @@ Public Class clsWMS_InvoicePrint
 				_stbCurrentPage = New StringBuilder(_sPages(iPage))
 				_stbCurrentPage.Replace("%PageNo%", iPage + 1)
 				_sPages(iPage) = _stbCurrentPage.ToString
-			Next
 
-			' Get the images
-			clsPrinting.GetPrintingImages(_stbCurrentPage.ToString, _hstImages, _typConnection)
+				' Get the images of every page
+				clsPrinting.GetPrintingImages(_sPages(iPage), _hstImages, _typConnection)
+			Next
 
 			' Update the PrintFlag
 			clsInvoice.UpdatePrintedFlag(_typInvoice.ID, DBConnector.YesNoType.Yes, _typConnection)
@@ -1234,7 +1234,11 @@ Public Class clsWMS_InvoicePrint
 							iSectionHeight += iStorageHeight
 							iHeight += iStorageHeight
 							iAvailable -= iStorageHeight
-							If _bMoreToCome Then Exit For
+							If _bMoreToCome Then
+								' The sub-lines are done, so the next page resumes with the storage products only.
+								_iSubLineCounter = .InvoiceSublines.Length
+								Exit For
+							End If
 
 						End If
 					End If
