@@ -145,7 +145,7 @@ Public Class clsWMS_ReceiptTransaction
                 sSQL &= ", " & typConnection.dbcConnector.Date2SQL(.TransactionDate)
                 ' The sign comes from the transaction Qty and the size from the bin receipt
                 ' SOHQty. For example, Qty -5 with SOHQty 3 stores -3.
-                sSQL &= ", " & .Qty / Math.Abs(.Qty) * Math.Abs(typBinReceipt.SOHQty)
+                sSQL &= ", " & Math.Sign(.Qty) * Math.Abs(typBinReceipt.SOHQty)
                 sSQL &= ", " & .TransactionType
                 sSQL &= " ) " & vbNewLine
             End With
