@@ -163,7 +163,9 @@ Public Class clsWMS_Variables
         Catch ex As Exception
             ' The exception is reported and not rethrown. The caller carries on, and the fields
             ' set before the failure keep their values, for example a DBNull ID that fails the
-            ' Long conversion. Fields not yet reached stay 0.
+            ' Long conversion, except the load flag, which is cleared so the next call reloads.
+            ' Fields not yet reached stay 0.
+            _lCustOrdFinStatusID_PreInvoice = 0
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
         End Try
     End Sub
