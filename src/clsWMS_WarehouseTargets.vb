@@ -153,9 +153,9 @@ Public Class clsWarehouseTargets
                 GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & " ( "
                 GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & "  " & .WarehouseID
                 GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & ", " & .TargetMonth
-                GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & ", " & .AvgPerSale
-                GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & ", " & .ItemsPerTxn
-                GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & ", " & .StoreTarget
+                GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & ", " & .AvgPerSale.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & ", " & .ItemsPerTxn.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & ", " & .StoreTarget.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Insert_WMS_WarehouseTargets = GetSQL_Insert_WMS_WarehouseTargets & " ) "
             End With
         Catch ex As Exception
@@ -179,9 +179,9 @@ Public Class clsWarehouseTargets
                 GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & " SET "
                 GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & "  [WarehouseID] = " & .WarehouseID
                 GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & ", [TargetMonth] = " & .TargetMonth
-                GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & ", [AvgPerSale] = " & .AvgPerSale
-                GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & ", [ItemsPerTxn] = " & .ItemsPerTxn
-                GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & ", [StoreTarget] = " & .StoreTarget
+                GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & ", [AvgPerSale] = " & .AvgPerSale.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & ", [ItemsPerTxn] = " & .ItemsPerTxn.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & ", [StoreTarget] = " & .StoreTarget.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & " WHERE "
                 GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & " [ID] "
                 GetSQL_Update_WMS_WarehouseTargets = GetSQL_Update_WMS_WarehouseTargets & " = "
