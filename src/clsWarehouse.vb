@@ -384,9 +384,9 @@ Public Class clsWarehouse
                 ' bytes are bound only in that case.
                 If typWarehouse._ImageHasChanged Then
                     hshImage(sImageVariable) = clsImages.ImageToBytes(typWarehouse.WarehouseImage, eImageDocType.Warehouse, typConnection)
-                    bOK = typConnection.dbcConnector.ExecTransaction(sSQL, hshImage)
+                    bOK = bOK AndAlso typConnection.dbcConnector.ExecTransaction(sSQL, hshImage)
                 Else
-                    bOK = typConnection.dbcConnector.ExecTransaction(sSQL)
+                    bOK = bOK AndAlso typConnection.dbcConnector.ExecTransaction(sSQL)
                 End If
             End If
 
@@ -413,6 +413,9 @@ Public Class clsWarehouse
 
             Return bOK
         Catch ex As Exception
+            If Not bWIthinTxn Then
+                typConnection.dbcConnector.RollbackTransaction()
+            End If
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             Return False
         End Try
