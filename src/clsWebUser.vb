@@ -108,7 +108,7 @@ Public Class clsWebUser
 			' Execute the SQL statements and Commit or RollBack depending on outcome
 			bReturnValue = typConnection.dbcConnector.ExecTransaction(sSQL)
 			If bReturnValue = True Then
-				typConnection.dbcConnector.CommitTransaction()
+				bReturnValue = typConnection.dbcConnector.CommitTransaction()
 			Else
 				typConnection.dbcConnector.RollbackTransaction()
 				typConnection.chlHandler.Err_Handler(
