@@ -323,6 +323,7 @@ Public Class clsWebUserPasswordRequest
         Catch excError As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, excError, MsgBoxStyle.Critical)
         End Try
+        Return New cls_WebUserPasswordRequest
     End Function
 
 End Class
