@@ -83,6 +83,7 @@ Public Class clsProdWHPickFace
         Catch Exp As Exception
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, Exp, MsgBoxStyle.Critical)
+            blnOK = False
         End Try
 
         Return blnOK
@@ -120,6 +121,7 @@ Public Class clsProdWHPickFace
         Catch Exp As Exception
             typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, Exp, MsgBoxStyle.Critical)
+            blnOK = False
         End Try
 
         Return blnOK
@@ -221,8 +223,8 @@ Public Class clsProdWHPickFace
                 strReturn = strReturn & " ( "
                 strReturn = strReturn & "  " & .ProductWarehouseID
                 strReturn = strReturn & ", " & .BinLocationID
-                strReturn = strReturn & ", " & .MinQuantity
-                strReturn = strReturn & ", " & .MaxQuantity
+                strReturn = strReturn & ", " & .MinQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strReturn = strReturn & ", " & .MaxQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strReturn = strReturn & ", " & typConnection.dbcConnector.Date2SQL(.LastUpdated)
                 strReturn = strReturn & ", " & .LastUserID
                 ' CInt writes the numeric value of the YesNoType enum.
@@ -253,8 +255,8 @@ Public Class clsProdWHPickFace
                 strReturn = strReturn & " SET "
                 strReturn = strReturn & "  [ProductWarehouseID] = " & .ProductWarehouseID
                 strReturn = strReturn & ", [BinLocationID] = " & .BinLocationID
-                strReturn = strReturn & ", [MinQuantity] = " & .MinQuantity
-                strReturn = strReturn & ", [MaxQuantity] = " & .MaxQuantity
+                strReturn = strReturn & ", [MinQuantity] = " & .MinQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strReturn = strReturn & ", [MaxQuantity] = " & .MaxQuantity.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 ' Server time is written, and the structure's LastUpdated is ignored.
                 strReturn = strReturn & ", [LastUpdated] = GetDate()"
                 ' The session user wins when its UserID is positive. With 0 or less, the
