@@ -147,6 +147,8 @@ Public Class clsWorkCentre
             End If
 
         Catch ex As Exception
+            UpdateMFG_WorkCentre = False
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
@@ -184,15 +186,16 @@ Public Class clsWorkCentre
             End If
 
         Catch ex As Exception
+            InsertMFG_WorkCentre = False
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
     End Function
 
     ''' <summary>
-    ''' Text values go through Str2SQL, and everything else goes through CStr. CStr on the YesNoType
-    ''' Active value writes the enum's underlying number, not its name. Doubles and the Decimal use
-    ''' the current culture's number format, so the SQL expects a point as decimal separator: 12.5
-    ''' must render as 12.5.
+    ''' Text values go through Str2SQL, Doubles and Decimals through the invariant number format
+    ''' (12.5 renders as 12.5 whatever the culture), and everything else through CStr. CStr on the
+    ''' YesNoType Active value writes the enum's underlying number, not its name.
     ''' </summary>
     Public Shared Function GetSQL_Insert_MFG_WorkCentre(ByVal typMFG_WorkCentre As cls_MFG_WorkCentre _
         , ByVal typConnection As clsConnectionVars) As String
@@ -238,10 +241,10 @@ Public Class clsWorkCentre
                 GetSQL_Insert_MFG_WorkCentre += "  " + typConnection.dbcConnector.Str2SQL(.Code) ' [Code]
                 GetSQL_Insert_MFG_WorkCentre += ", " + typConnection.dbcConnector.Str2SQL(.Description) ' [Description]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.NoShifts) ' [NoShifts]
-                GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.HoursDay) ' [HoursDay]
-                GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.DirectHour) ' [DirectHour]
-                GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.OverheadPerc) ' [OverheadPerc]
-                GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.OverheadHour) ' [OverheadHour]
+                GetSQL_Insert_MFG_WorkCentre += ", " + Convert.ToString(.HoursDay, System.Globalization.CultureInfo.InvariantCulture) ' [HoursDay]
+                GetSQL_Insert_MFG_WorkCentre += ", " + Convert.ToString(.DirectHour, System.Globalization.CultureInfo.InvariantCulture) ' [DirectHour]
+                GetSQL_Insert_MFG_WorkCentre += ", " + Convert.ToString(.OverheadPerc, System.Globalization.CultureInfo.InvariantCulture) ' [OverheadPerc]
+                GetSQL_Insert_MFG_WorkCentre += ", " + Convert.ToString(.OverheadHour, System.Globalization.CultureInfo.InvariantCulture) ' [OverheadHour]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.Offsite) ' [Offsite]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.CreditorID) ' [CreditorID]
                 GetSQL_Insert_MFG_WorkCentre += ", " + typConnection.dbcConnector.Str2SQL(.Notes) ' [Notes]
@@ -251,21 +254,21 @@ Public Class clsWorkCentre
                 GetSQL_Insert_MFG_WorkCentre += ", " + typConnection.chlHandler.UserID.ToString ' [UpdatedByID]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.PurchaseCategoryID) ' [PurchaseCategoryID]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.Active) ' [Active]
-                GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.MaxKGCapacity) ' [MaxKGCapacity]
-                GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.MaxLitreCapacity) ' [MaxLitreCapacity]
+                GetSQL_Insert_MFG_WorkCentre += ", " + Convert.ToString(.MaxKGCapacity, System.Globalization.CultureInfo.InvariantCulture) ' [MaxKGCapacity]
+                GetSQL_Insert_MFG_WorkCentre += ", " + Convert.ToString(.MaxLitreCapacity, System.Globalization.CultureInfo.InvariantCulture) ' [MaxLitreCapacity]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.ShiftStartQuSetID) ' [ShiftStartQuSetID]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.ShiftFinishQuSetID) ' [ShiftFinishQuSetID]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.IntervalQuSetID) ' [IntervalQuSetID]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.TypeID) ' [TypeID]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.FinGoodsWhsID) ' [FinGoodsWhsID]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.ComponentsWhsID) ' [ComponentsWhsID]
-                GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.OffsetDays) ' [OffsetDays]
+                GetSQL_Insert_MFG_WorkCentre += ", " + Convert.ToString(.OffsetDays, System.Globalization.CultureInfo.InvariantCulture) ' [OffsetDays]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.FinGoodsBinID) ' [FinGoodsBinID]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.GroupJobComplete) ' [GroupJobComplete]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.ReportSequence) ' [ReportSequence]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.OffsetIsStartDate) ' [OffsetIsStartDate]
-                GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.OffsetStages) ' [OffsetStages]
-                GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.EfficiencyPercent) ' [EfficiencyPercent]
+                GetSQL_Insert_MFG_WorkCentre += ", " + Convert.ToString(.OffsetStages, System.Globalization.CultureInfo.InvariantCulture) ' [OffsetStages]
+                GetSQL_Insert_MFG_WorkCentre += ", " + Convert.ToString(.EfficiencyPercent, System.Globalization.CultureInfo.InvariantCulture) ' [EfficiencyPercent]
                 GetSQL_Insert_MFG_WorkCentre += ", " + CStr(.IsAutoComplete) ' [IsAutoComplete]
                 GetSQL_Insert_MFG_WorkCentre += " ) "
             End With
@@ -291,10 +294,10 @@ Public Class clsWorkCentre
                 GetSQL_Update_MFG_WorkCentre += "  [Code] = " + typConnection.dbcConnector.Str2SQL(.Code) ' [Code]
                 GetSQL_Update_MFG_WorkCentre += ", [Description] = " + typConnection.dbcConnector.Str2SQL(.Description) ' [Description]
                 GetSQL_Update_MFG_WorkCentre += ", [NoShifts] = " + CStr(.NoShifts) ' [NoShifts]
-                GetSQL_Update_MFG_WorkCentre += ", [HoursDay] = " + CStr(.HoursDay) ' [HoursDay]
-                GetSQL_Update_MFG_WorkCentre += ", [DirectHour] = " + CStr(.DirectHour) ' [DirectHour]
-                GetSQL_Update_MFG_WorkCentre += ", [OverheadPerc] = " + CStr(.OverheadPerc) ' [OverheadPerc]
-                GetSQL_Update_MFG_WorkCentre += ", [OverheadHour] = " + CStr(.OverheadHour) ' [OverheadHour]
+                GetSQL_Update_MFG_WorkCentre += ", [HoursDay] = " + Convert.ToString(.HoursDay, System.Globalization.CultureInfo.InvariantCulture) ' [HoursDay]
+                GetSQL_Update_MFG_WorkCentre += ", [DirectHour] = " + Convert.ToString(.DirectHour, System.Globalization.CultureInfo.InvariantCulture) ' [DirectHour]
+                GetSQL_Update_MFG_WorkCentre += ", [OverheadPerc] = " + Convert.ToString(.OverheadPerc, System.Globalization.CultureInfo.InvariantCulture) ' [OverheadPerc]
+                GetSQL_Update_MFG_WorkCentre += ", [OverheadHour] = " + Convert.ToString(.OverheadHour, System.Globalization.CultureInfo.InvariantCulture) ' [OverheadHour]
                 GetSQL_Update_MFG_WorkCentre += ", [Offsite] = " + CStr(.Offsite) ' [Offsite]
                 GetSQL_Update_MFG_WorkCentre += ", [CreditorID] = " + CStr(.CreditorID) ' [CreditorID]
                 GetSQL_Update_MFG_WorkCentre += ", [Notes] = " + typConnection.dbcConnector.Str2SQL(.Notes) ' [Notes]
@@ -302,21 +305,21 @@ Public Class clsWorkCentre
                 GetSQL_Update_MFG_WorkCentre += ", [UpdatedByID] = " + CStr(typConnection.chlHandler.UserID) ' [UpdatedByID]
                 GetSQL_Update_MFG_WorkCentre += ", [PurchaseCategoryID] = " + CStr(.PurchaseCategoryID) ' [PurchaseCategoryID]
                 GetSQL_Update_MFG_WorkCentre += ", [Active] = " + CStr(.Active) ' [Active]
-                GetSQL_Update_MFG_WorkCentre += ", [MaxKGCapacity] = " + CStr(.MaxKGCapacity) ' [MaxKGCapacity]
-                GetSQL_Update_MFG_WorkCentre += ", [MaxLitreCapacity] = " + CStr(.MaxLitreCapacity) ' [MaxLitreCapacity]
+                GetSQL_Update_MFG_WorkCentre += ", [MaxKGCapacity] = " + Convert.ToString(.MaxKGCapacity, System.Globalization.CultureInfo.InvariantCulture) ' [MaxKGCapacity]
+                GetSQL_Update_MFG_WorkCentre += ", [MaxLitreCapacity] = " + Convert.ToString(.MaxLitreCapacity, System.Globalization.CultureInfo.InvariantCulture) ' [MaxLitreCapacity]
                 GetSQL_Update_MFG_WorkCentre += ", [ShiftStartQuSetID] = " + CStr(.ShiftStartQuSetID) ' [ShiftStartQuSetID]
                 GetSQL_Update_MFG_WorkCentre += ", [ShiftFinishQuSetID] = " + CStr(.ShiftFinishQuSetID) ' [ShiftFinishQuSetID]
                 GetSQL_Update_MFG_WorkCentre += ", [IntervalQuSetID] = " + CStr(.IntervalQuSetID) ' [IntervalQuSetID]
                 GetSQL_Update_MFG_WorkCentre += ", [TypeID] = " + CStr(.TypeID) ' [TypeID]
                 GetSQL_Update_MFG_WorkCentre += ", [FinGoodsWhsID] = " + CStr(.FinGoodsWhsID) ' [FinGoodsWhsID]
                 GetSQL_Update_MFG_WorkCentre += ", [ComponentsWhsID] = " + CStr(.ComponentsWhsID) ' [ComponentsWhsID]
-                GetSQL_Update_MFG_WorkCentre += ", [OffsetDays] = " + CStr(.OffsetDays)
+                GetSQL_Update_MFG_WorkCentre += ", [OffsetDays] = " + Convert.ToString(.OffsetDays, System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_WorkCentre += ", [FinGoodsBinID] = " + CStr(.FinGoodsBinID)
                 GetSQL_Update_MFG_WorkCentre += ", [GroupJobComplete] = " + CStr(.GroupJobComplete)
                 GetSQL_Update_MFG_WorkCentre += ", [ReportSequence] = " + CStr(.ReportSequence)
                 GetSQL_Update_MFG_WorkCentre += ", [OffsetIsStartDate] = " + CStr(.OffsetIsStartDate)
-                GetSQL_Update_MFG_WorkCentre += ", [OffsetStages] = " + CStr(.OffsetStages)
-                GetSQL_Update_MFG_WorkCentre += ", [EfficiencyPercent] = " + CStr(.EfficiencyPercent)
+                GetSQL_Update_MFG_WorkCentre += ", [OffsetStages] = " + Convert.ToString(.OffsetStages, System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_MFG_WorkCentre += ", [EfficiencyPercent] = " + Convert.ToString(.EfficiencyPercent, System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_WorkCentre += ", [IsAutoComplete] = " + CStr(.IsAutoComplete)
                 GetSQL_Update_MFG_WorkCentre += " WHERE "
                 GetSQL_Update_MFG_WorkCentre += " [ID] "
@@ -341,31 +344,31 @@ Public Class clsWorkCentre
                 GetSQL_Update_MFG_WorkCentre_NonML = " UPDATE [MFG_WorkCentre] "
                 GetSQL_Update_MFG_WorkCentre_NonML += " SET "
                 GetSQL_Update_MFG_WorkCentre_NonML += "  [NoShifts] = " + CStr(.NoShifts) ' [NoShifts]
-                GetSQL_Update_MFG_WorkCentre_NonML += ", [HoursDay] = " + CStr(.HoursDay) ' [HoursDay]
-                GetSQL_Update_MFG_WorkCentre_NonML += ", [DirectHour] = " + CStr(.DirectHour) ' [DirectHour]
-                GetSQL_Update_MFG_WorkCentre_NonML += ", [OverheadPerc] = " + CStr(.OverheadPerc) ' [OverheadPerc]
-                GetSQL_Update_MFG_WorkCentre_NonML += ", [OverheadHour] = " + CStr(.OverheadHour) ' [OverheadHour]
+                GetSQL_Update_MFG_WorkCentre_NonML += ", [HoursDay] = " + Convert.ToString(.HoursDay, System.Globalization.CultureInfo.InvariantCulture) ' [HoursDay]
+                GetSQL_Update_MFG_WorkCentre_NonML += ", [DirectHour] = " + Convert.ToString(.DirectHour, System.Globalization.CultureInfo.InvariantCulture) ' [DirectHour]
+                GetSQL_Update_MFG_WorkCentre_NonML += ", [OverheadPerc] = " + Convert.ToString(.OverheadPerc, System.Globalization.CultureInfo.InvariantCulture) ' [OverheadPerc]
+                GetSQL_Update_MFG_WorkCentre_NonML += ", [OverheadHour] = " + Convert.ToString(.OverheadHour, System.Globalization.CultureInfo.InvariantCulture) ' [OverheadHour]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [Offsite] = " + CStr(.Offsite) ' [Offsite]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [CreditorID] = " + CStr(.CreditorID) ' [CreditorID]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [LastUpdated] = getdate() " ' [LastUpdated]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [UpdatedByID] = " + CStr(typConnection.chlHandler.UserID) ' [UpdatedByID]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [PurchaseCategoryID] = " + CStr(.PurchaseCategoryID) ' [PurchaseCategoryID]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [Active] = " + CStr(.Active) ' [Active]
-                GetSQL_Update_MFG_WorkCentre_NonML += ", [MaxKGCapacity] = " + CStr(.MaxKGCapacity) ' [MaxKGCapacity]
-                GetSQL_Update_MFG_WorkCentre_NonML += ", [MaxLitreCapacity] = " + CStr(.MaxLitreCapacity) ' [MaxLitreCapacity]
+                GetSQL_Update_MFG_WorkCentre_NonML += ", [MaxKGCapacity] = " + Convert.ToString(.MaxKGCapacity, System.Globalization.CultureInfo.InvariantCulture) ' [MaxKGCapacity]
+                GetSQL_Update_MFG_WorkCentre_NonML += ", [MaxLitreCapacity] = " + Convert.ToString(.MaxLitreCapacity, System.Globalization.CultureInfo.InvariantCulture) ' [MaxLitreCapacity]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [ShiftStartQuSetID] = " + CStr(.ShiftStartQuSetID) ' [ShiftStartQuSetID]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [ShiftFinishQuSetID] = " + CStr(.ShiftFinishQuSetID) ' [ShiftFinishQuSetID]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [IntervalQuSetID] = " + CStr(.IntervalQuSetID) ' [IntervalQuSetID]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [TypeID] = " + CStr(.TypeID) ' [TypeID]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [FinGoodsWhsID] = " + CStr(.FinGoodsWhsID) ' [FinGoodsWhsID]
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [ComponentsWhsID] = " + CStr(.ComponentsWhsID) ' [ComponentsWhsID]
-                GetSQL_Update_MFG_WorkCentre_NonML += ", [OffsetDays] = " + CStr(.OffsetDays)
+                GetSQL_Update_MFG_WorkCentre_NonML += ", [OffsetDays] = " + Convert.ToString(.OffsetDays, System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [FinGoodsBinID] = " + CStr(.FinGoodsBinID)
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [GroupJobComplete] = " + CStr(.GroupJobComplete)
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [ReportSequence] = " + CStr(.ReportSequence)
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [OffsetIsStartDate] = " + CStr(.OffsetIsStartDate)
-                GetSQL_Update_MFG_WorkCentre_NonML += ", [OffsetStages] = " + CStr(.OffsetStages)
-                GetSQL_Update_MFG_WorkCentre_NonML += ", [EfficiencyPercent] = " + CStr(.EfficiencyPercent)
+                GetSQL_Update_MFG_WorkCentre_NonML += ", [OffsetStages] = " + Convert.ToString(.OffsetStages, System.Globalization.CultureInfo.InvariantCulture)
+                GetSQL_Update_MFG_WorkCentre_NonML += ", [EfficiencyPercent] = " + Convert.ToString(.EfficiencyPercent, System.Globalization.CultureInfo.InvariantCulture)
                 GetSQL_Update_MFG_WorkCentre_NonML += ", [IsAutoComplete] = " + CStr(.IsAutoComplete)
                 GetSQL_Update_MFG_WorkCentre_NonML += " WHERE "
                 GetSQL_Update_MFG_WorkCentre_NonML += " [ID] "
