@@ -10,9 +10,10 @@ Imports DBStructure.clsFatigueProcessor.eFatigueScheme
 Public Class clsWorkDiary
 
     ''' <summary>
-    ''' These shared fields hold one diary and connection for the whole class. Each DoRevalidate
-    ''' call replaces them before starting its thread.
+    ''' These shared fields hold one diary and connection for the whole class. Each revalidation
+    ''' thread replaces them under a lock before it runs.
     ''' </summary>
+    Private Shared ReadOnly _objReValidateLock As New Object
     Private Shared _thrReValidate As Thread
     Private Shared _typWorkDiary As cls_TMS_WorkDiary
     Private Shared _typConnection As clsConnectionVars
@@ -195,20 +196,25 @@ Public Class clsWorkDiary
     End Function
     Public Shared Sub DoRevalidate(ByVal typWorkDiary As cls_TMS_WorkDiary, ByVal typConnection As clsConnectionVars)
         Try
-            ' The diary and connection are stored before the thread starts, since
-            ' ReValidateOtherWorkDiary reads the diary from the shared field.
-            _typWorkDiary = typWorkDiary
-            _typConnection = typConnection
-            _thrReValidate = New Thread(AddressOf ReValidateOtherWorkDiary)
+            ' The diary and connection are stored in the shared fields by the thread itself,
+            ' under a lock, since ReValidateOtherWorkDiary reads the diary from the shared field.
+            _thrReValidate = New Thread(Sub() RunReValidate(typWorkDiary, typConnection))
             ' Runs on a foreground thread, so the process does not exit until revalidation
-            ' finishes. The diary is handed over through the shared fields, not the start
-            ' argument, so the thread reads whichever diary the latest call stored.
-            _thrReValidate.Start(typConnection)
+            ' finishes. Each thread holds the lock while it runs, so every call revalidates
+            ' its own diary.
+            _thrReValidate.Start()
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name,
                                                      ex,
                                                      MsgBoxStyle.Critical)
         End Try
+    End Sub
+    Private Shared Sub RunReValidate(ByVal typWorkDiary As cls_TMS_WorkDiary, ByVal typConnection As clsConnectionVars)
+        SyncLock _objReValidateLock
+            _typWorkDiary = typWorkDiary
+            _typConnection = typConnection
+            ReValidateOtherWorkDiary(typConnection)
+        End SyncLock
     End Sub
     Public Shared Sub ReValidateOtherWorkDiary(ByVal typConnection As clsConnectionVars)
         Dim sSQL As String = ""
@@ -338,12 +344,12 @@ Public Class clsWorkDiary
 
                     sSQL &= " UPDATE TMS_TripPlanActLine SET CompliesFlag = 1, CompCompliesFlag = 1, BreachTime = NULL, ReasonID = 0, RuleID = 0 "
                     sSQL &= " WHERE TripPlanID IN (" & strTripPlanIDs & ")"
-                    ' Clears trip plan action lines for this diary's day only, from DiaryDate to
-                    ' 23:59:59 that day, both converted to UTC. Both bounds are exclusive, so
-                    ' lines exactly on either bound keep their flags.
-                    sSQL &= " AND LineTime > " & typConnection.dbcConnector.Date2SQL(clsTimeZone.GetDateInUTC(typWorkDiary.DiaryDate, typWorkDiary.TimeZoneID, typConnection))
+                    ' Clears trip plan action lines for this diary's day only, from DiaryDate up to
+                    ' the start of the next day, both converted to UTC. The start bound is
+                    ' inclusive and the end bound exclusive.
+                    sSQL &= " AND LineTime >= " & typConnection.dbcConnector.Date2SQL(clsTimeZone.GetDateInUTC(typWorkDiary.DiaryDate, typWorkDiary.TimeZoneID, typConnection))
                     With typWorkDiary.DiaryDate
-                        sSQL &= " AND LineTime < " & typConnection.dbcConnector.Date2SQL(clsTimeZone.GetDateInUTC(New DateTime(.Year, .Month, .Day, 23, 59, 59), typWorkDiary.TimeZoneID, typConnection))
+                        sSQL &= " AND LineTime < " & typConnection.dbcConnector.Date2SQL(clsTimeZone.GetDateInUTC(New DateTime(.Year, .Month, .Day).AddDays(1), typWorkDiary.TimeZoneID, typConnection))
                     End With
                     sSQL &= vbNewLine
                 End If
@@ -353,9 +359,12 @@ Public Class clsWorkDiary
                 ' trip plans are linked.
                 sSQL &= "UPDATE TMS_WorkDiaryLine SET CompBreachFlag = " & 0
                 sSQL &= ", ReasonID = 0 "
+                sSQL &= ", RuleID = 0 "
                 sSQL &= ", BreachFlag = " & 0
 
                 sSQL &= " WHERE WorkDiaryID = " & typWorkDiary.ID & vbNewLine
+
+                sSQL &= "UPDATE TMS_WorkDiary SET CompBreachFlag = 0, BreachFlag = 0 WHERE ID = " & typWorkDiary.ID & vbNewLine
 
                 If Not typValResult.ValidResult Then
 
@@ -414,11 +423,14 @@ Public Class clsWorkDiary
                         sSQL &= " WHERE TripPlanID IN (" & strTripPlanIDs & ") "
                         sSQL &= " AND LineTime > " & typConnection.dbcConnector.Date2SQL(clsTimeZone.GetDateInUTC(typValResult.BreachTime, typWorkDiary.TimeZoneID, typConnection))
                         With typWorkDiary.DiaryDate
-                            sSQL &= " AND LineTime < " & typConnection.dbcConnector.Date2SQL(clsTimeZone.GetDateInUTC(New DateTime(.Year, .Month, .Day, 23, 59, 59), typWorkDiary.TimeZoneID, typConnection))
+                            sSQL &= " AND LineTime < " & typConnection.dbcConnector.Date2SQL(clsTimeZone.GetDateInUTC(New DateTime(.Year, .Month, .Day).AddDays(1), typWorkDiary.TimeZoneID, typConnection))
                         End With
 
                         sSQL &= " ORDER BY LineTime) " & vbNewLine
+                    End If
+                End If
 
+                If aryTripPlanIDs.Count > 0 Then
                         ' Trip plan header flags are set if any action line on the trip plan is
                         ' non-compliant on any day, not just this diary's day. This restores flags
                         ' that the reset above cleared.
@@ -432,7 +444,6 @@ Public Class clsWorkDiary
                             sSQL &= aryTripPlanIDs(x) & " )" & vbNewLine
                             sSQL &= "   UPDATE TMS_TripPlan SET ActualCompBreachFlag = 1 WHERE ID = " & aryTripPlanIDs(x) & vbNewLine
                         Next
-                    End If
                 End If
 
                 'Open the DB Connection
