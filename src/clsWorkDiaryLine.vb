@@ -345,9 +345,14 @@ Public Class clsWorkDiaryLine
                          & " ORDER BY LineTime ", typConnection, True)
 
                     ' The rest line for a day adds on actuals after the given time until the next working line
-                    decDuration = CDec(typNextWorkingLine.LineTime.Subtract(typLastLine.LineTime).TotalHours)
+                    If typNextWorkingLine.ID > 0 Then
+                        decDuration = CDec(typNextWorkingLine.LineTime.Subtract(typLastLine.LineTime).TotalHours)
+                    Else
+                        decDuration = CDec(typJourneyStartLine.LineTime.Subtract(typLastLine.LineTime).TotalHours)
+                    End If
                     ' The closing Rest sits at the trip's last line and runs until the
-                    ' earliest working line of the next day on this trip or unassigned. The
+                    ' earliest working line of the next day on this trip or unassigned, or
+                    ' when there is none, until the trip's next actual. The
                     ' breach reason is passed as 0 here.
                     typActLine = PopulateActLine(lTripPlanID, eTripPlanBreakType.Rest, decDuration, typLastLine, dteBreachTime, lRuleID, bIndustryBreach, 0, lPreTripAnswerID, typConnection)
                     lstActualLine.Add(typActLine)
