@@ -87,7 +87,7 @@ Public Class clsXtraGridEditorHelper
             End If
             'OK, now add the dataview items in the table and sort by enumvalue (Numfield1 from dataview
             ParamView.Sort = "Numfield1"
-            For Each DataRow As DataRow In ParamView.Table.Rows
+            For Each DataRow As DataRowView In ParamView
                 GridObject = New clsGenericSimpleGridObject(_typConnection, bUseCodeForToString)
                 GridObject.ID = DataRow("ID")
                 GridObject.Code = DataRow("Code")
