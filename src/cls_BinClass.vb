@@ -151,16 +151,16 @@ Public Class clsBinClass
                 ' ID is not in the insert; the row's ID comes from the database. Text fields
                 ' go through Str2SQL, while numbers are appended as they are.
                 SQL &= "  " & .BinTypeID
-                SQL &= ", " & .Length
-                SQL &= ", " & .Width
-                SQL &= ", " & .Height
-                SQL &= ", " & .Volume
-                SQL &= ", " & .Weight
+                SQL &= ", " & .Length.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", " & .Width.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", " & .Height.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", " & .Volume.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", " & .Weight.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SQL &= ", " & CInt(.Warning)
-                SQL &= ", " & .MaxVolumeFillPercent
-                SQL &= ", " & .MaxWeightFillPercent
-                SQL &= ", " & .VolumeWarning
-                SQL &= ", " & .WeightWarning
+                SQL &= ", " & .MaxVolumeFillPercent.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", " & .MaxWeightFillPercent.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", " & .VolumeWarning.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", " & .WeightWarning.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SQL &= ", " & .TemperatureZoneID
                 SQL &= ", " & .AccessRatingID
                 SQL &= ", " & .DGClassID
@@ -196,16 +196,16 @@ Public Class clsBinClass
                 SQL = " UPDATE [WMS_BinClass] "
                 SQL &= " SET "
                 SQL &= "  [BinTypeID] = " & .BinTypeID
-                SQL &= ", [Length] = " & .Length
-                SQL &= ", [Width] = " & .Width
-                SQL &= ", [Height] = " & .Height
-                SQL &= ", [Volume] = " & .Volume
-                SQL &= ", [Weight] = " & .Weight
+                SQL &= ", [Length] = " & .Length.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", [Width] = " & .Width.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", [Height] = " & .Height.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", [Volume] = " & .Volume.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", [Weight] = " & .Weight.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SQL &= ", [Warning] = " & CInt(.Warning)
-                SQL &= ", [MaxVolumeFillPercent] = " & .MaxVolumeFillPercent
-                SQL &= ", [MaxWeightFillPercent] = " & .MaxWeightFillPercent
-                SQL &= ", [VolumeWarning] = " & .VolumeWarning
-                SQL &= ", [WeightWarning] = " & .WeightWarning
+                SQL &= ", [MaxVolumeFillPercent] = " & .MaxVolumeFillPercent.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", [MaxWeightFillPercent] = " & .MaxWeightFillPercent.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", [VolumeWarning] = " & .VolumeWarning.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                SQL &= ", [WeightWarning] = " & .WeightWarning.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 SQL &= ", [TemperatureZoneID] = " & .TemperatureZoneID
                 SQL &= ", [AccessRatingID] = " & .AccessRatingID
                 SQL &= ", [DGClassID] = " & .DGClassID
@@ -427,9 +427,12 @@ Public Class clsBinClass
                     ' nothing is returned through the ByRef arguments.
                     If dtsDataset.Tables(0).Rows.Count > 1 Then Return False
 
-                    sCode = dtsDataset.Tables(0).Rows(0)("Code")
-                    sDescription = dtsDataset.Tables(0).Rows(0)("Description")
-                    lID = dtsDataset.Tables(0).Rows(0)("ID")
+                    Dim sNewCode As String = dtsDataset.Tables(0).Rows(0)("Code")
+                    Dim sNewDescription As String = dtsDataset.Tables(0).Rows(0)("Description")
+                    Dim lNewID As Long = dtsDataset.Tables(0).Rows(0)("ID")
+                    sCode = sNewCode
+                    sDescription = sNewDescription
+                    lID = lNewID
                     Return True
             End Select
 
