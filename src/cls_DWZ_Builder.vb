@@ -73,7 +73,7 @@ Public Class cls_DWZ_Builder
     Public ReadOnly Property SQLString(bIncludeWhere As Boolean, bIncludeOrder As Boolean, Optional iTopRows As Integer = 0, Optional IncludeNaturalDisplayOrder As Boolean = False, Optional bDontWrapInSelectTop As Boolean = False) As String
         Get
             Dim s As String = GenerateSQLSelect(iTopRows, IncludeNaturalDisplayOrder, bDontWrapInSelectTop, bIncludeWhere)
-            If bIncludeOrder Then
+            If bIncludeOrder AndAlso Not (Me.UseManualSQLString = YesNoType.Yes AndAlso bIncludeWhere) Then
                 s &= vbNewLine & GenerateSQLSortBy()
             End If
 
@@ -107,6 +107,7 @@ Public Class cls_DWZ_Builder
             For Each v In Views
                 If v.JoinType <> cls_DWZ_Builder_View.eJoinType.None And v.JoinToViewID = 0 Then
                     sSQL = "Error"
+                    Exit Try
                 End If
             Next
 
@@ -236,7 +237,7 @@ Public Class cls_DWZ_Builder
                 If i < 0 Then Exit While 'found no select so don't wrap
                 If i >= 2 Then
                     'check for x( by referencing backwards by two chars
-                    sGrabString = sSQL.Substring(i - 3, 3)
+                    sGrabString = sSQL.Substring(Math.Max(i - 3, 0), Math.Min(i, 3))
                     If sGrabString.Contains("(") Or sGrabString.Contains("=") Then
                         'not select insert top statement, continue look for better SELECT
                         i = i + 1
@@ -686,7 +687,10 @@ Public Class cls_DWZ_Builder
             For Each dvw As cls_DWZ_Builder_View In Me.Views
                 ' Joins that pointed at the removed view are cleared.
                 If dvw.JoinType <> cls_DWZ_Builder_View.eJoinType.None Then
-                    If dvw.JoinToDBObject.Equals(typViewToRemove) Then dvw.JoinToDBObject = Nothing
+                    If dvw.JoinToDBObject.Equals(typViewToRemove) Then
+                        dvw.JoinToDBObject = Nothing
+                        dvw.JoinType = cls_DWZ_Builder_View.eJoinType.None
+                    End If
                 End If
                 If dvw.ViewOrder > iOrder Then
                     dvw.ViewOrder -= 1
