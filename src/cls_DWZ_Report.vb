@@ -164,7 +164,7 @@ Public Class cls_DWZ_Report
     <cls_Sync.Field(Sync:=False)>
     Public ReadOnly Property ExportFileNameWithReplacements() As String
         Get
-            Return ExportFileName.Replace(ExportFilenameVariableDate, Format(Now, "yyyyMMdd")).Replace(
+            Return (ExportFileName & "").Replace(ExportFilenameVariableDate, Format(Now, "yyyyMMdd")).Replace(
                 ExportFilenameVariableTime, Format(Now, "HHmmss"))
         End Get
     End Property
@@ -271,7 +271,7 @@ Public Class cls_DWZ_Report
                 If _DWZBuilder.GenerateSQLWhere() = "" Then
                     GenerateWhere = " WHERE " & GenerateWhere.Trim.TrimStart("AND".ToArray()).TrimStart("OR".ToArray())
                 Else
-                    GenerateWhere = _DWZBuilder.GenerateSQLWhere() & vbCrLf & GenerateWhere
+                    GenerateWhere = _DWZBuilder.GenerateSQLWhere() & vbCrLf & " AND (" & GenerateWhere.Substring(strOperator.Length) & ")"
                 End If
             Else
                 GenerateWhere = _DWZBuilder.GenerateSQLWhere
@@ -459,6 +459,7 @@ Public Class cls_DWZ_Report
                     sb.Append(sbwhere)
                     sb.Append(") AS DBGridLines WHERE _icsOrderByForPaging BETWEEN " & ((iPageNumber - 1) * iTopRows) + 1)
                     sb.Append(" AND " & (iPageNumber * iTopRows))
+                    sb.Append(" ORDER BY _icsOrderByForPaging")
                 Else
                     sb.Append("SELECT TOP " & iTopRows & " ")
                     sb.Append(sbwhere & GenerateOrderBy)
