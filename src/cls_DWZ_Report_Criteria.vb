@@ -144,7 +144,7 @@ Public Class cls_DWZ_Report_Criteria
                     strFilterString = " (MONTH([" & FieldAlias & "]) = MONTH(GETDATE()) " & " AND YEAR([" & FieldAlias & "]) = YEAR(GETDATE())) "
 
                 Case enumSearchType.Last7Days
-                    strFilterString = " ([" & FieldAlias & "] >= DATEADD(day, -7, " & strActualTimeToday & ") AND [" & FieldAlias & "] <= " & strActualTimeTomorrow & ") "
+                    strFilterString = " ([" & FieldAlias & "] >= DATEADD(day, -7, " & strActualTimeToday & ") AND [" & FieldAlias & "] < " & strActualTimeTomorrow & ") "
 
                 Case enumSearchType.LastMonth
                     strFilterString = " (MONTH([" & FieldAlias & "]) = MONTH(DATEADD(month, -1, GETDATE())) AND YEAR([" & FieldAlias & "]) = YEAR(DATEADD(month, -1, GETDATE()))) "
@@ -167,12 +167,11 @@ Public Class cls_DWZ_Report_Criteria
                     Dim searchListString = String.Empty
                     Dim splittedString = SearchString.Split(","c).ToList()
                     For Each element In splittedString
-                        If searchListString <> "" Then
-                            searchListString = searchListString & ","
-                        End If
-
                         Dim parsedDate As Date
                         If Date.TryParse(element, parsedDate) Then
+                            If searchListString <> "" Then
+                                searchListString = searchListString & ","
+                            End If
                             searchListString = searchListString & (_typConnection.dbcConnector.Date2SQL(parsedDate))
                         End If
                     Next
@@ -371,13 +370,13 @@ Public Class cls_DWZ_Report_Criteria
     End Function
 
     ''' <summary>
-    ''' Empty input and blank parts count as numeric, so "" and "1,,2" both return True. Non-blank
-    ''' parts are checked with IsNumeric.
+    ''' Empty input counts as numeric and returns True, but a blank part, as in "1,,2", returns
+    ''' False. Non-blank parts are checked with IsNumeric.
     ''' </summary>
     Private Shared Function IsNumericList(ByVal strValue As String) As Boolean
         If String.IsNullOrEmpty(strValue) Then Return True
         For Each strPart As String In strValue.Split(","c)
-            If strPart.Trim() <> "" AndAlso Not IsNumeric(strPart) Then Return False
+            If strPart.Trim() = "" OrElse Not IsNumeric(strPart) Then Return False
         Next
         Return True
     End Function
