@@ -149,7 +149,7 @@ Public Class cls_DataMap
                         iEndPos = sLine.IndexOf("=", iStartPosSearch)
                         If iEndPos > 0 Then
 
-                            sEqualFieldName = sLine.Substring(0, iEndPos - 1).Trim
+                            sEqualFieldName = sLine.Substring(0, iEndPos).Trim
                             sEqualRightField = LastSplitOf(sEqualFieldName, cls_DataMap._Sep).Trim
                             sEqualLeftField = FirstSplitOf(sEqualFieldName, cls_DataMap._Sep).Trim
                             sEqualFieldName = sEqualLeftField & cls_DataMap._Sep & sEqualRightField
@@ -1091,8 +1091,8 @@ Public Class cls_DataMap
                 ' number. The increment is stored before the text is used.
                 nCounter = fncGetAndIncrementCounter("EDI_MESSAGE_NUMBER", typConnection) ' using an SQL function for now
                 sTFS = sTFS.Replace("[@MessageNumber]", nCounter)
-                Dim iLCount As Integer = sTFS.Split("L").Length - 1
-                sTFS = sTFS.Replace("[@LINCount]", nCounter)
+                Dim iLCount As Integer = sTFS.Split({"LIN+"}, StringSplitOptions.None).Length - 1
+                sTFS = sTFS.Replace("[@LINCount]", iLCount)
                 sTFS = sTFS.Replace("[@Date]", Format(Date.Today, "yyyyMMdd"))
                 sTFS = sTFS.Replace("[@Time]", Format(Date.Now, "HHmm"))
 
@@ -3407,7 +3407,7 @@ Public Class cls_DataMap
                     MoveFileAfterProcessing(typConnection, bFileInOK, sSourceFile, sProcessingFolder, sSaveFolder,
                                             sErrorFolder, sLogMessage) Then
                         If bFileInOK Then
-                            MoveFile(typConnection, sIncomingFolder, sErrorFolder, sSourceFile, sSourceFile)
+                            MoveFile(typConnection, sProcessingFolder, sErrorFolder, sSourceFile, sSourceFile)
                             sLogMessage = "Cannot move file to SaveFolder: " & sSaveFolder
                             bFileInOK = False
                             lstError.Add(New clsResult(sJobDescription, False, sLogMessage))
@@ -3741,12 +3741,13 @@ Public Class cls_DataMap
                                           Optional sEndOfRecord As String = "'") _
                                           As Boolean
 
+        Dim objStreamWriter As StreamWriter = Nothing
         Try
 
             ' The first file opens at the given path. Each "#EndOfFile" row closes it, and the
             ' next data row opens a new unique file. A file closed with no lines written is
             ' deleted.
-            Dim objStreamWriter As New StreamWriter(sFileAndPAthInitial)
+            objStreamWriter = New StreamWriter(sFileAndPAthInitial)
             Dim sFileAndPAth As String = sFileAndPAthInitial
             Dim sInfo As String = ""
             Dim sEndOfFile As String = "#EndOfFile"
@@ -3792,9 +3793,7 @@ Public Class cls_DataMap
 
             Next
 
-            If nOutputLineNo > 0 Then
-                objStreamWriter.Close()
-            End If
+            objStreamWriter.Close()
 
             ' Only the first table is written; False is returned when the dataset has more tables.
             If dtsDataset.Tables.Count > 1 Then
@@ -3809,6 +3808,7 @@ Public Class cls_DataMap
 
         Catch ex As Exception
 
+            If objStreamWriter IsNot Nothing Then objStreamWriter.Close()
             Throw New Exception("WriteDatasetAsEDIFACT " & ex.Message)
         End Try
 
@@ -4041,11 +4041,11 @@ Public Class cls_DataMap
             If bAllOK Then
 
                 ' Save processed file if OK
-                MoveFile(typConnection, sProcessingFolder, sSaveFolder, sFile, sFile)
+                bOK = MoveFile(typConnection, sProcessingFolder, sSaveFolder, sFile, sFile)
 
             Else
                 ' Quarantine file if not OK
-                MoveFile(typConnection, sProcessingFolder, sErrorFolder, sFile, sFile)
+                bOK = MoveFile(typConnection, sProcessingFolder, sErrorFolder, sFile, sFile)
 
             End If
 
