@@ -213,6 +213,9 @@ Public Class cls_Debtor : Inherits icsSync.cls_Sync
                 If Not IsNothing(Me.DebtorCommsDetails) Then
                     .DebtorCommsDetails = CType(Me.DebtorCommsDetails.Clone, cls_DebtorCommsDetails())
                 End If
+                If Not IsNothing(Me._typDeliveryChargeAccounts) Then
+                    ._typDeliveryChargeAccounts = New List(Of cls_DeliveryChargeAccount)(Me._typDeliveryChargeAccounts)
+                End If
 
             End With
 
