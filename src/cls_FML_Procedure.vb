@@ -37,9 +37,10 @@ Public Class cls_FML_Procedure
         Try
             With typCopy
                 ' Array.Clone copies the array only, so both procedures hold the same line
-                ' records. A Nothing array raises here, and the copy then keeps the original's
-                ' ProcedureFinProducts list.
-                .ProcedureLines = DirectCast(Me.ProcedureLines.Clone(), cls_FML_ProcedureLine())
+                ' records. A Nothing array is left as Nothing in the copy.
+                If Me.ProcedureLines IsNot Nothing Then
+                    .ProcedureLines = DirectCast(Me.ProcedureLines.Clone(), cls_FML_ProcedureLine())
+                End If
                 .ProcedureFinProducts = New List(Of cls_FML_ProcedureFinProduct)
                 For Each typFinProduct As cls_FML_ProcedureFinProduct In Me.ProcedureFinProducts
                     .ProcedureFinProducts.Add(typFinProduct.Clone(typConnection))
