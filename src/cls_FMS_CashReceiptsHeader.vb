@@ -107,7 +107,12 @@ Public Class cls_FMS_CashReceiptsHeader
             typReturn.WithholdingTax = New List(Of cls_FMS_WithholdingTax)
             typReturn.Adjustments = New List(Of cls_PaymentAdjustments)
             With typReturn
-                If Not IsNothing(Details) Then .Details = Details.Clone
+                If Not IsNothing(Details) Then
+                    .Details = Details.Clone
+                    For intLine As Integer = 0 To .Details.Length - 1
+                        If Not IsNothing(.Details(intLine)) Then .Details(intLine) = .Details(intLine).Clone(typConnection)
+                    Next
+                End If
                 ' Each item's own Clone is used. If one fails partway, the error is reported and a
                 ' partly copied header is returned.
                 For Each typSubLine As cls_FMS_CashReceiptSubLine In SubLines
