@@ -67,9 +67,12 @@ Public Class cls_FMS_DebtorJournal
             With ocClone
                 ' JournalDistributions may be Nothing, and the clone then keeps Nothing too.
                 If IsNothing(JournalDistributions) = False Then
-                    ' Array.Clone gives a new array, but it holds the same distribution
-                    ' objects. Editing an element through the clone also changes the original.
+                    ' Array.Clone gives a new array, and each distribution object in it is then
+                    ' cloned, so editing an element through the clone leaves the original as it was.
                     .JournalDistributions = DirectCast(JournalDistributions.Clone, cls_FMS_DebtorJournalDist())
+                    For i As Integer = 0 To .JournalDistributions.Length - 1
+                        If IsNothing(.JournalDistributions(i)) = False Then .JournalDistributions(i) = .JournalDistributions(i).Clone(typConnection)
+                    Next
                 End If
             End With
 
