@@ -329,7 +329,7 @@ Public Class clsGLMappingHeader
                 typGLMappingHeader = Nothing
             End If
             If blnOK Then
-                bln_RetVal = db.CommitTransaction
+                blnOK = db.CommitTransaction
             Else
                 db.RollbackTransaction()
             End If
