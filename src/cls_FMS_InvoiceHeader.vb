@@ -134,6 +134,7 @@ Public Class cls_FMS_InvoiceHeader
             ' The error goes to the connection's handler with the method name and is not
             ' rethrown.
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+            typNewInfo = Nothing
             Return Nothing
         Finally
             Clone = typNewInfo
