@@ -32,7 +32,7 @@ Public Class clsPickJobStatusVar
             If _dtvView Is Nothing Then LoadData(typConnection)
 
             If _dtvView Is Nothing Then
-                GetValue = False
+                GetValue = ""
                 Exit Function
             End If
 
