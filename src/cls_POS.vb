@@ -248,9 +248,11 @@ Public Class cls_POSOrderPaymentSummary
             Return gcmlFunction.FormatCurrency(_decPaymentAmount, 2, 2)
         End Get
         Set(value As String)
-            ' Val reads only up to the first character it can't parse, so "12.50" gives 12.5,
-            ' "1,234.50" gives 1 and non-numeric text gives 0.
-            _decPaymentAmount = Val(value)
+            ' Currency text such as the getter's own output is parsed with the current culture.
+            ' Text that does not parse falls back to Val, so non-numeric text gives 0.
+            If Not Decimal.TryParse(value, Globalization.NumberStyles.Currency, Globalization.CultureInfo.CurrentCulture, _decPaymentAmount) Then
+                _decPaymentAmount = Val(value)
+            End If
         End Set
     End Property
 
@@ -411,7 +413,8 @@ Public Class cls_POSProduct
 
         Catch ex As Exception
 
-            ' Nothing to delete 
+            ' Re-throw the error to be handled by the calling code
+            Throw
 
         End Try
     End Sub
@@ -431,8 +434,8 @@ Public Class cls_POSProduct
     End Function
 
     ''' <summary>
-    ''' The base delete runs before DeleteObject, and any error from DeleteObject is swallowed
-    ''' there.
+    ''' The base delete runs before DeleteObject, and any error from DeleteObject reaches the
+    ''' caller.
     ''' </summary>
     Public Overloads Function Delete()
 
