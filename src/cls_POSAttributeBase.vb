@@ -39,7 +39,7 @@ Public MustInherit Class cls_POSAttributeBase
             End If
 
         Catch ex As Exception
-            Me.typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, Me.typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+            Me.typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return Nothing
 
@@ -59,7 +59,7 @@ Public MustInherit Class cls_POSAttributeBase
                 ' are not overwritten by the object's current values.
                 Dim Attribute As cls_POSAttribute = AttributeList.Where(Function(f) f.AttributeName = prop.Name).FirstOrDefault
                 If Attribute Is Nothing Then
-                    Attribute = New cls_POSAttribute()
+                    Attribute = New cls_POSAttribute() With {.ReferenceTypeID = Me.ReferenceTypeID}
                     ' An exception on one property skips only that property. It is not added, and
                     ' the loop goes on with the next one.
                     Try
@@ -97,7 +97,7 @@ Public MustInherit Class cls_POSAttributeBase
             Next
 
         Catch ex As Exception
-            Me.typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, Me.typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+            Me.typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return Nothing
     End Function
@@ -137,7 +137,7 @@ Public MustInherit Class cls_POSAttributeBase
             End If
 
         Catch ex As Exception
-            Me.typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, Me.typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+            Me.typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return Nothing
     End Function
@@ -163,7 +163,7 @@ Public MustInherit Class cls_POSAttributeBase
             End If
 
         Catch ex As Exception
-            Me.typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, Me.typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+            Me.typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
         Return Nothing
     End Function
