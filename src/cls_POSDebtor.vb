@@ -133,7 +133,7 @@ Public Class cls_POSDebtor
         End Get
         Set(value As String)
             _typAddress.Postcode = value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("Postcode"))
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("PostCode"))
         End Set
     End Property
     <Bindable(True)>
