@@ -16,9 +16,9 @@ Public Class cls_POSPayout
     <Bindable(True)> _
     Public Property TaxValue() As Decimal
         Get
-            ' Reading passes the value through a two-decimal currency format, so it comes back
+            ' Reading rounds the value to two decimal places, so it comes back
             ' with at most two decimal places. The field keeps its full precision.
-            Return CDec(Format(_decTaxValue, "$#,##0.00"))
+            Return Math.Round(_decTaxValue, 2, MidpointRounding.AwayFromZero)
         End Get
         Set(ByVal Value As Decimal)
             _decTaxValue = Value
@@ -30,7 +30,7 @@ Public Class cls_POSPayout
     <Bindable(True)> _
     Public Property TotalValue() As Decimal
         Get
-            Return CDec(Format(_decTotalValue, "$#,##0.00"))
+            Return Math.Round(_decTotalValue, 2, MidpointRounding.AwayFromZero)
         End Get
         Set(ByVal Value As Decimal)
             _decTotalValue = Value
