@@ -266,7 +266,7 @@ Public Class cls_POSSalesOrder
             End If
             OutstandingAmount = _dblTotalAmount - _decTenderTotal
             Change = 0
-        ElseIf Mod_GlobalVariables.gcmlFunction.RoundNumber(_decTenderTotal, 2) >= Mod_GlobalVariables.gcmlFunction.RoundNumber(_dblTotalAmount, -1) Then
+        ElseIf Mod_GlobalVariables.gcmlFunction.RoundNumber(_decTenderTotal, 2) >= Mod_GlobalVariables.gcmlFunction.RoundNumber(_dblTotalAmount, 2) Then
 
             _bFullyPaid = True
             OutstandingAmount = 0
