@@ -54,7 +54,7 @@ Public Class cls_POSStocktake
         End Get
         Set(ByVal Value As Long)
             _lStocktakeStatusID = Value
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("StatusID"))
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("StocktakeStatusID"))
         End Set
     End Property
 
@@ -94,7 +94,7 @@ Public Class cls_POSStocktake
             _eStatus = value
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CanPrintCountSheets"))
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CanEnterCount"))
-            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CanUpdateStockTake"))
+            RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("CanUpdateStocktake"))
         End Set
     End Property
 
