@@ -58,6 +58,10 @@ Public Class cls_POSTill
             ' through these notifications.
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("EFTPOSAmount"))
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("EFTPOSDiscrepancy"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("Discrepancy"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("DiscrepancyString"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("IsRegisteredAndDiscrepancy"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("IsNotRegisteredOrNoDiscrepancy"))
         End Set
     End Property
 
@@ -71,6 +75,10 @@ Public Class cls_POSTill
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("TyroBalance"))
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("TyroAmount"))
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("TyroDiscrepancy"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("Discrepancy"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("DiscrepancyString"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("IsRegisteredAndDiscrepancy"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("IsNotRegisteredOrNoDiscrepancy"))
         End Set
     End Property
 
@@ -84,6 +92,10 @@ Public Class cls_POSTill
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("AfterpayBalance"))
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("AfterpayAmount"))
             RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("AfterpayDiscrepancy"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("Discrepancy"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("DiscrepancyString"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("IsRegisteredAndDiscrepancy"))
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs("IsNotRegisteredOrNoDiscrepancy"))
         End Set
     End Property
 
