@@ -105,6 +105,7 @@ Public Class cls_ParamSync
                 Dim sqlStatement As String = GetSQL_Update(typConnection, params, r, syncConfig)
                 Try
                     Result.SQL = sqlStatement
+                    If sqlStatement Is Nothing Then Throw New InvalidOperationException("No SQL statement was built for this row.")
                     ' Clears any earlier error first, so a leftover error is not read as this
                     ' row's failure.
                     typConnection.dbcConnector.ClearErrorException()
@@ -230,9 +231,6 @@ Public Class cls_ParamSync
                     Dim matchedSyncfilters = syncFilters.Where(Function(f) f.FieldName.ToUpper = fa.FilterName.ToUpper).ToList
                     If matchedSyncfilters.Count = 1 Then
                         Dim f = matchedSyncfilters.Item(0)
-                        If whereclause.Length > 0 Then
-                            whereclause.AppendLine("AND")
-                        End If
 
                         If fa.DBFieldName <> String.Empty Then
                             Select Case cf.FieldType
@@ -240,6 +238,7 @@ Public Class cls_ParamSync
                                     ' The filter value is a GUID, turned into the local ID through
                                     ' the lookup table. This only happens for numeric and Boolean
                                     ' field types.
+                                    If whereclause.Length > 0 Then whereclause.AppendLine("AND")
                                     whereclause.AppendLine(strField & " = ( SELECT ID FROM " & cf.FieldAttributes.GUIDLookupTable & " WHERE GUID = " & typConnection.dbcConnector.Str2SQL(f.Value.ToString) & ")")
                             End Select
 
@@ -258,7 +257,7 @@ Public Class cls_ParamSync
             ' An omitted dteProcessStartTime is DateTimeOffset.MinValue, year 1, so only a real
             ' time adds the constant ProcessStartTime column.
             If dteProcessStartTime.Year > 1 Then
-                sqlStatement.AppendLine("CAST('" & dteProcessStartTime.ToString("yyyy-MM-dd hh:mm:ss tt zzz") & "' AS DateTimeOffset) AS ProcessStartTime,")
+                sqlStatement.AppendLine("CAST('" & dteProcessStartTime.ToString("yyyy-MM-dd HH:mm:ss zzz", CultureInfo.InvariantCulture) & "' AS DateTimeOffset) AS ProcessStartTime,")
             End If
 
             ' Removes the comma after the last column but keeps the final line break. For example,
@@ -279,7 +278,7 @@ Public Class cls_ParamSync
             ' 10:00:00 picks up rows from 10:00:01.
             If lastSyncDate <> Nothing Then
                 If whereclause.Length > 0 Then whereclause.AppendLine("AND")
-                whereclause.AppendFormat("[" & syncConfig.SyncConfigClassAttributes.Name & "].UpdateDateTimeOffset >= DATEADD(s,1,CONVERT(datetimeoffset,'{0}'))" & vbNewLine, lastSyncDate.ToString("yyyy-MM-dd hh:mm:ss tt zzz"))
+                whereclause.AppendFormat("[" & syncConfig.SyncConfigClassAttributes.Name & "].UpdateDateTimeOffset >= DATEADD(s,1,CONVERT(datetimeoffset,'{0}'))" & vbNewLine, lastSyncDate.ToString("yyyy-MM-dd HH:mm:ss zzz", CultureInfo.InvariantCulture))
             End If
 
             ' WHERE is always written, because the Param condition below is always added.
@@ -358,14 +357,14 @@ Public Class cls_ParamSync
                                     Else
                                         tableName = CStr(param("TableName"))
                                     End If
-                                    valueList.AppendLine(" ( SELECT ID FROM [" & tableName & "] WHERE GUID = " & typConnection.dbcConnector.Str2SQL(GUID) & "),")
+                                    valueList.Append(" ( SELECT ID FROM [" & tableName & "] WHERE GUID = " & typConnection.dbcConnector.Str2SQL(GUID) & "),")
                                 Else
                                     ' A zero or negative reference is inserted as 0.
-                                    valueList.AppendLine(" 0,")
+                                    valueList.Append(" 0,")
                                 End If
                             Else
                                 ' NumField columns with no matching parameter are plain numbers.
-                                valueList.AppendLine(Num2SQL(row(cf.Name)) & " ,")
+                                valueList.Append(Num2SQL(row(cf.Name)) & " ,")
                             End If
                         ElseIf fa.GUIDLookup = False Then
                             Select Case cf.FieldType
@@ -381,7 +380,7 @@ Public Class cls_ParamSync
                                     valueList.Append(typConnection.dbcConnector.Str2SQL(CStr(row(cf.Name))) & ",")
                             End Select
                         Else
-                            valueList.Append(" (SELECT GUID FROM " & fa.GUIDLookupTable & " WHERE GUID = " & typConnection.dbcConnector.Str2SQL(CStr(row(cf.Name))) & "),")
+                            valueList.Append(" (SELECT ID FROM " & fa.GUIDLookupTable & " WHERE GUID = " & typConnection.dbcConnector.Str2SQL(CStr(row(fa.GUIDLookupTable.ToString.Trim & "GUID"))) & "),")
                         End If
                     End If
 
