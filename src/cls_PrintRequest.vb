@@ -284,42 +284,54 @@ Public Class clsPrintRequest
                     Case EnumPrintRequestDocumentType.SalesOrderDespatch
 
                         Dim typForms As New clsICSForms(typConnection, enumICSFormsReportItem.SalesOrderDespatchDocket)
-                        typForms.Criteria("SalesOrderID") = CLng(.DocumentID)
-                        typForms.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
-                        typForms.SetLegacyArguments(.DocumentID, Nothing, Nothing, CObj(oPrinterSettings))
-                        typForms.Print()
-                        typForms.Dispose()
+                        Try
+                            typForms.Criteria("SalesOrderID") = CLng(.DocumentID)
+                            typForms.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
+                            typForms.SetLegacyArguments(.DocumentID, Nothing, Nothing, CObj(oPrinterSettings))
+                            typForms.Print()
+                        Finally
+                            typForms.Dispose()
+                        End Try
 
                         blOK = True
 
                     Case EnumPrintRequestDocumentType.PalletLabel
 
                         Dim tForm As New clsICSForms(typConnection, enumICSFormsReportItem.PackageLabel)
-                        tForm.Criteria("ID") = CLng(.DocumentID)
-                        tForm.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
-                        tForm.SetLegacyArguments(.DocumentID, False, True, sPrinterName, True)
-                        tForm.Print()
-                        tForm.Dispose()
+                        Try
+                            tForm.Criteria("ID") = CLng(.DocumentID)
+                            tForm.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
+                            tForm.SetLegacyArguments(.DocumentID, False, True, sPrinterName, True)
+                            tForm.Print()
+                        Finally
+                            tForm.Dispose()
+                        End Try
                         blOK = True
 
                     Case EnumPrintRequestDocumentType.ConsignmentLabel
 
                         Dim tForm As New clsICSForms(typConnection, enumICSFormsReportItem.Consignment_Label, enumICSFormsOutputDestination.DirectToPrinter)
-                        tForm.Criteria("ID") = CLng(.DocumentID)
-                        tForm.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
-                        tForm.SetLegacyArguments(.DocumentID, oPrinterSettings)
-                        tForm.Print()
-                        tForm.Dispose()
+                        Try
+                            tForm.Criteria("ID") = CLng(.DocumentID)
+                            tForm.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
+                            tForm.SetLegacyArguments(.DocumentID, oPrinterSettings)
+                            tForm.Print()
+                        Finally
+                            tForm.Dispose()
+                        End Try
                         blOK = True
 
                     Case EnumPrintRequestDocumentType.SalesPickingSlip
 
                         Dim typForms As New clsICSForms(typConnection, enumICSFormsReportItem.SalesOrderPickingSlip)
-                        typForms.Criteria("SalesOrderID") = CLng(.DocumentID)
-                        typForms.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
-                        typForms.SetLegacyArguments(.DocumentID, False, Nothing, CObj(oPrinterSettings))
-                        typForms.Print()
-                        typForms.Dispose()
+                        Try
+                            typForms.Criteria("SalesOrderID") = CLng(.DocumentID)
+                            typForms.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
+                            typForms.SetLegacyArguments(.DocumentID, False, Nothing, CObj(oPrinterSettings))
+                            typForms.Print()
+                        Finally
+                            typForms.Dispose()
+                        End Try
 
                         blOK = True
 
@@ -340,8 +352,7 @@ Public Class clsPrintRequest
 
                     Case EnumPrintRequestDocumentType.CustOrdDocumentStorageThirdPartyInvoice
 
-                        PrintCustOrdDocumentStorageThirdPartyInvoice(.DocumentID, typConnection, oPrinterSettings)
-                        blOK = True
+                        blOK = PrintCustOrdDocumentStorageThirdPartyInvoice(.DocumentID, typConnection, oPrinterSettings)
 
                     Case EnumPrintRequestDocumentType.Manifest
 
