@@ -77,8 +77,8 @@ Public Class clsQA_AnswerLine
             Dim strSQL As String = ""
             Dim iCounter As Integer
 
-            Dim blnInsertResult As Boolean = False
-            ' An empty AnswerLines list skips the loop, so the result is False even though nothing
+            Dim blnInsertResult As Boolean = True
+            ' An empty AnswerLines list skips the loop, so the result stays True as nothing
             ' failed.
             For iCounter = 0 To typPreTripAnswer.AnswerLines.Count - 1
                 ' Each line takes the parent's ID here, overwriting any earlier PreTripAnswerID,
@@ -115,7 +115,7 @@ Public Class clsQA_AnswerLine
             Dim strSQL As String = ""
             Dim iCounter As Integer
 
-            Dim blnInsertResult As Boolean = False
+            Dim blnInsertResult As Boolean = True
             For iCounter = 0 To typPreTripAnswer.AnswerLines.Count - 1
                 typPreTripAnswer.AnswerLines(iCounter).PreTripAnswerID = typPreTripAnswer.ID
 
