@@ -66,7 +66,7 @@ Public Class cls_SyncConfig
     ''' </summary>
     <Field(Sync:=False)> Public ReadOnly Property SyncTypeAssemblyName() As String
         Get
-            If _SyncConfigClassAttributes.SyncType.contains(".") Then
+            If _SyncConfigClassAttributes IsNot Nothing AndAlso _SyncConfigClassAttributes.SyncType.contains(".") Then
                 Dim values As String()
                 values = _SyncConfigClassAttributes.SyncType.Split(CChar("."))
                 ' Class name always follows the assembly name
