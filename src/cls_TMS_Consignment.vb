@@ -239,6 +239,7 @@ Public Class cls_TMS_Consignment
                        If ConsignmentLines Is Nothing = False AndAlso ConsignmentLines.Count > 0 Then
                            For i As Integer = 0 To ConsignmentLines.Count - 1
                                Dim cl As cls_TMS_ConsignmentLine = ConsignmentLines(i)
+                               If lCommodityID >= 0 AndAlso cl.CommodityID <> lCommodityID Then Continue For
                                Dim decConvertedWeight As Decimal = 0
                                ' The dictionary is keyed by each line's position in
                                ' ConsignmentLines, not by a line ID, so it must be rebuilt
