@@ -136,15 +136,17 @@ Public Class cls_TMS_ConsignmentLine
 	''' </summary>
 	Public Property Metrics As LineMetrics
 		Set(ByVal value As LineMetrics)
+			Dim incoming As LineMetrics = CType(value.Clone, LineMetrics)
+			SaveMetricFieldsToClass()
 			If (_IsQuote = True) Then
 				'Quote metrics are stored on the separate class
-				_quoteMetrics = value
+				_quoteMetrics = incoming
 			Else
-				_normalMetrics = value
+				_normalMetrics = incoming
 			End If
-			' Both field sets are reloaded, not just the one being replaced. Fields of the other
-			' set that were edited since Metrics was last read are overwritten with the stored
-			' values.
+			' Both field sets are reloaded, not just the one being replaced. The current fields
+			' are saved first, so edits to the other set made since Metrics was last read are
+			' kept.
 			LoadMetricFieldsFromClass()
 		End Set
 		Get
