@@ -60,10 +60,9 @@ Public Class cls_TMS_ManifestConsignmentCost
 
             Return dvResult
         Catch ex As Exception
-
+            Throw
         End Try
-        ' Any exception, including a Nothing dictionary, ends here, so callers must handle
-        ' Nothing.
+        ' Any exception, including a Nothing dictionary, is passed on to the caller.
         Return Nothing
     End Function
 End Class
