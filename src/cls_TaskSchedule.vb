@@ -82,7 +82,8 @@ Public Class cls_TaskScheduleDayTime
             If dtUseDatePart Is Nothing Then
                 ' With no date given, the time is placed on the first day of the current month.
                 ' For example, TimeFrom "14:30" gives 1st of this month at 14:30:00.
-                dtTimeStamp = New Date(Now().Year, Now.Month, 1, GetTimeFromHours(typConnection), GetTimeFromMinutes(typConnection), 0)
+                Dim dtNow As Date = Now()
+                dtTimeStamp = New Date(dtNow.Year, dtNow.Month, 1, GetTimeFromHours(typConnection), GetTimeFromMinutes(typConnection), 0)
             Else
                 dtTimeStamp = New Date(dtUseDatePart.Value.Year, dtUseDatePart.Value.Month, dtUseDatePart.Value.Day, GetTimeFromHours(typConnection), GetTimeFromMinutes(typConnection), 0)
             End If
@@ -97,7 +98,8 @@ Public Class cls_TaskScheduleDayTime
         Dim dtTimeStamp As Date = Nothing
         Try
             If dtUseDatePart Is Nothing Then
-                dtTimeStamp = New Date(Now().Year, Now.Month, 1, GetTimeToHours(typConnection), GetTimeToMinutes(typConnection), 0)
+                Dim dtNow As Date = Now()
+                dtTimeStamp = New Date(dtNow.Year, dtNow.Month, 1, GetTimeToHours(typConnection), GetTimeToMinutes(typConnection), 0)
             Else
                 dtTimeStamp = New Date(dtUseDatePart.Value.Year, dtUseDatePart.Value.Month, dtUseDatePart.Value.Day, GetTimeToHours(typConnection), GetTimeToMinutes(typConnection), 0)
             End If
@@ -326,6 +328,7 @@ Public Class cls_TaskSchedule
     Public Sub New(typConnection As clsConnectionVars, Optional eTaskRefType As eTaskType = eTaskType.Undefined)
         Try
             _typConnection = typConnection
+            If eTaskRefType <> eTaskType.Undefined Then TaskType = eTaskRefType
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
