@@ -361,7 +361,7 @@ Public Class frmClientPreferences
                     pnlBackColor.BackColor = clr
 
                     pnlWithBorder.Controls.Add(pnlBackColor)
-                    pnlWithBorder.Name = "pnlInner"
+                    pnlBackColor.Name = "pnlInner"
                     If pnlWithBorder.Right > lPanelWidth Then
                         lPanelWidth = pnlWithBorder.Right
                     End If
@@ -628,9 +628,10 @@ Public Class frmClientPreferences
 
             typClientPref = Nothing
 
-            Dim frm As New frmClientPreferencesDetailsPopup
-            frm.txtMessage.Text = strMessage
-            frm.ShowDialog()
+            Using frm As New frmClientPreferencesDetailsPopup
+                frm.txtMessage.Text = strMessage
+                frm.ShowDialog()
+            End Using
 
         Catch ex As Exception
             _typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
