@@ -79,7 +79,7 @@ Partial Public Class frmClientPreferencesListing
                 Case DBConnector.EnumSQLIsolation.SQLIsolation_Undefined
                     s = s + "SQL Isolation level Undefined"
                 Case DBConnector.EnumSQLIsolation.SQLIsolation_Committed
-                    s = s + "SQL Isolation level READ UNCOMMITTED"
+                    s = s + "SQL Isolation level READ COMMITTED"
                 Case DBConnector.EnumSQLIsolation.SQLIsolation_Snapshot
                     s = s + "SQL Isolation level SNAPSHOT"
             End Select

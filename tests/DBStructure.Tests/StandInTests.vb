@@ -215,7 +215,7 @@ Public Class StandInTests
             frm.Show()
             Dim sLabel As String = frm.Controls.Find("lblSQLIsolationInUse", True)(0).Text
             ' SQLIsolation reads sys.dm_exec_sessions for @@SPID: SQL Server's default, READ COMMITTED, is SQLIsolation_Committed.
-            Assert.Equal("DB Server " & Environment.MachineName & ", using SQL Isolation level READ UNCOMMITTED in database " & typConnection.dbcConnector.DatabaseName, sLabel)
+            Assert.Equal("DB Server " & Environment.MachineName & ", using SQL Isolation level READ COMMITTED in database " & typConnection.dbcConnector.DatabaseName, sLabel)
         End Using
         ' Load reported nothing (the listing's grid statement, SQL_Statements 'frmClientPreferencesListing', is still to write).
         Assert.DoesNotContain("_Load:", typConnection.chlHandler.GetMessageHistory())
