@@ -255,7 +255,13 @@ Public Class frmCostUpdatePrompt
     ''' </summary>
     Private Sub _typGetAffectedProducts_ProcessedRecord(sender As Object, e As EventArgs) Handles _typGetAffectedProducts.ProcessedRecord
         Try
-            prgProgress.Increment(1)
+            If prgProgress.InvokeRequired Then
+                If Me.IsHandleCreated And Me.IsDisposed = False Then
+                    BeginInvoke(New MethodInvoker(Sub() prgProgress.Increment(1)))
+                End If
+            Else
+                prgProgress.Increment(1)
+            End If
         Catch ex As Exception
             _chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
         End Try
