@@ -93,7 +93,7 @@ Public Class frmNumberSelection
         Set(ByVal Value As Double)
             ' This only fills the textbox. The value is not checked until Save is pressed, and
             ' EnteredNumber stays 0 until then.
-            txtNumber.Text = Value
+            txtNumber.Text = Value.ToString(System.Globalization.CultureInfo.InvariantCulture)
         End Set
     End Property
 
