@@ -119,6 +119,7 @@ Public Class frmQuestionBox
 
             For iButtonNo As Integer = 0 To sButtonText.Length - 1
                 btnResponse = New Button
+                Me.Controls.Add(btnResponse)
                 With btnResponse
                     .Name = "btnResponse_" & iButtonNo + 1
                     .Left = _iButtonLeft
@@ -145,7 +146,6 @@ Public Class frmQuestionBox
                     If .Bottom > _iButtonBottom Then _iButtonBottom = .Bottom
                 End With
                 AddHandler btnResponse.Click, AddressOf btnResponse_Click
-                Me.Controls.Add(btnResponse)
             Next
 
             If bShowCancel Then
