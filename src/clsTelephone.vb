@@ -806,8 +806,8 @@ Public Class clsTelephone
                 With typPhoneFax(i)
                     ' The fax type ID is the ID of the type's row, and Val turns a
                     ' non-numeric value into 0. For Fax, only a default whose type equals that ID
-                    ' qualifies. For any other type, the first default row of any type is
-                    ' returned, fax included. Returns "" when nothing matches.
+                    ' qualifies. For any other type, the first default row whose type is not a
+                    ' fax type is returned. Returns "" when nothing matches.
                     If .IsDefault <> 0 Then
                         'return the default telephone number
                         If eType = TelephoneType.Fax Then
@@ -818,7 +818,7 @@ Public Class clsTelephone
                                 result = .TelephoneNo
                                 Exit For
                             End If
-                        Else
+                        ElseIf clsTelephoneVar.GetEnumValue(.TelephoneTypeID, typConnection) <> TelephoneType.Fax Then
                             result = .TelephoneNo
                             Exit For
                         End If
@@ -1090,9 +1090,9 @@ Public Class clsTelephone
                         End If
                     End If
 
-                    ' Text is set for every row with IsDefault = 1, whether or not its number
-                    ' passed the filter, and the last such row wins.
-                    If typTelephone.IsDefault = 1 Then .Text = typTelephone.TelephoneNo
+                    ' Text is set for every row with IsDefault = 1 whose number passed the
+                    ' filter, and the last such row wins.
+                    If typTelephone.IsDefault = 1 AndAlso (objParam.FlagField1 = 0) = bIsTelephone Then .Text = typTelephone.TelephoneNo
 
                 Next
 
