@@ -397,8 +397,8 @@ Public Class clsSubcontractorPaymentDetail
                 End If
 
                 strSQL &= ", " & typConnection.dbcConnector.Date2SQL(.WorkingDate)
-                strSQL &= ", " & .WorkingHours
-                strSQL &= ", " & .HourlyRate
+                strSQL &= ", " & .WorkingHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", " & .HourlyRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & .TypeID
                 ' The Override enum is stored as its integer value.
                 strSQL &= ", " & CInt(.Override)
@@ -424,8 +424,8 @@ Public Class clsSubcontractorPaymentDetail
                 strSQL &= " SET "
                 strSQL &= "  [SubcontractorPaymentHeaderID] = " & .SubcontractorPaymentHeaderID
                 strSQL &= ", [WorkingDate] = " & typConnection.dbcConnector.Date2SQL(.WorkingDate)
-                strSQL &= ", [WorkingHours] = " & .WorkingHours
-                strSQL &= ", [HourlyRate] = " & .HourlyRate
+                strSQL &= ", [WorkingHours] = " & .WorkingHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [HourlyRate] = " & .HourlyRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [TypeID] = " & .TypeID
                 strSQL &= ", [Override] = " & CInt(.Override)
                 strSQL &= ", [LineNotes] = " & typConnection.dbcConnector.Str2SQL(.LineNotes)
@@ -457,8 +457,8 @@ Public Class clsSubcontractorPaymentDetail
                 strSQL &= " SET "
                 strSQL &= "  [SubcontractorPaymentHeaderID] = " & .SubcontractorPaymentHeaderID
                 strSQL &= ", [WorkingDate] = " & typConnection.dbcConnector.Date2SQL(.WorkingDate)
-                strSQL &= ", [WorkingHours] = " & .WorkingHours
-                strSQL &= ", [HourlyRate] = " & .HourlyRate
+                strSQL &= ", [WorkingHours] = " & .WorkingHours.ToString(System.Globalization.CultureInfo.InvariantCulture)
+                strSQL &= ", [HourlyRate] = " & .HourlyRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [TypeID] = " & .TypeID
                 strSQL &= ", [Override] = " & CInt(.Override)
                 strSQL &= " WHERE "
