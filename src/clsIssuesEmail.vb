@@ -462,6 +462,7 @@ Public Class clsIssuesEmail
             End If
 
             Dim clsEmail = New CentralHandlerLibrary.clsMail(sEmailServer)
+            Dim blnAllSent As Boolean = True
 
             'Send Emails
             For Each individualEmail As KeyValuePair(Of String, String) In lstEmailsToSend
@@ -471,13 +472,13 @@ Public Class clsIssuesEmail
                 ' goes ahead with whatever address results.
                 If sReceiver = "" Then sReceiver = ShouldSendToDefaultEmailAddress(typUser, typConnection)
 
-                clsEmail.SendMail(sSubject, individualEmail.Value, sSender, sReceiver, "", "", True, Nothing)
+                If clsEmail.SendMail(sSubject, individualEmail.Value, sSender, sReceiver, "", "", True, Nothing) = False Then blnAllSent = False
             Next
 
             clsEmail = Nothing
 
-            ' True is returned after the loop whatever the individual SendMail results.
-            Return True
+            ' False when any send failed, such as one to an empty receiver the user declined.
+            Return blnAllSent
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
