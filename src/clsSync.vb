@@ -11,7 +11,7 @@ Public Class clsSync
     Implements cls_SyncConfig.ISyncConfigMethod
     Implements INotifyPropertyChanged
     Private _gchlHandler As Handler
-    Const formatDateTimeOffset As String = "yyyy-MM-dd hh:mm:ss tt zzz"
+    Const formatDateTimeOffset As String = "yyyy-MM-dd HH:mm:ss zzz"
 
 #Region "Is Symc Config CLass Required"
 
