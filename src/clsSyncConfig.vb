@@ -1828,11 +1828,11 @@ Public Class clsSyncConfig
                 strSQL &= " ( "
                 strSQL &= "  " & typConnection.dbcConnector.Str2SQL(.FullClassName)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(CStr(.SyncDirectionParamID))
-                strSQL &= ", '" & .SyncRequestDateTime.ToString("yyyy-MM-dd hh:mm:ss tt zzz") & "'"
-                strSQL &= ", '" & .LastUpdated.ToString("yyyy-MM-dd hh:mm:ss tt zzz") & "'"
-                strSQL &= ", '" & .LastGetSyncDateTime.ToString("yyyy-MM-dd hh:mm:ss tt zzz") & "'"
+                strSQL &= ", '" & .SyncRequestDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture) & "'"
+                strSQL &= ", '" & .LastUpdated.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture) & "'"
+                strSQL &= ", '" & .LastGetSyncDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.LastGetSyncGUID.ToString())
-                strSQL &= ", '" & .LastPostSyncDateTime.ToString("yyyy-MM-dd hh:mm:ss tt zzz") & "'"
+                strSQL &= ", '" & .LastPostSyncDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.LastPostSyncGUID.ToString())
                 strSQL &= ", CAST(CAST('" & typSyncConfig.Active & "' AS BIT) AS INT)"
                 strSQL &= ", '" & .GUID.ToString() & "'"
@@ -1870,11 +1870,11 @@ Public Class clsSyncConfig
                 strSQL &= " SET "
                 strSQL &= "  [ClassName] = " & typConnection.dbcConnector.Str2SQL(.FullClassName)
                 strSQL &= ", [SyncDirectionParamID] = " & typConnection.dbcConnector.Str2SQL(CStr(.SyncDirectionParamID))
-                strSQL &= ", [SyncRequestDateTime] = '" & .SyncRequestDateTime.ToString("yyyy-MMM-dd hh:mm:ss tt zzz") & "'"
+                strSQL &= ", [SyncRequestDateTime] = '" & .SyncRequestDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 strSQL &= ", [LastUpdated] = SYSDATETIMEOFFSET()"
-                strSQL &= ", [LastGetSyncDateTime] = '" & typSyncConfig.LastGetSyncDateTime.ToString("yyyy-MMM-dd hh:mm:ss tt zzz") & "'"
+                strSQL &= ", [LastGetSyncDateTime] = '" & typSyncConfig.LastGetSyncDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 strSQL &= ", [LastGetSyncGUID] = " & typConnection.dbcConnector.Str2SQL(.LastGetSyncGUID.ToString())
-                strSQL &= ", [LastPostSyncDateTime] = '" & typSyncConfig.LastPostSyncDateTime.ToString("yyyy-MMM-dd hh:mm:ss tt zzz") & "'"
+                strSQL &= ", [LastPostSyncDateTime] = '" & typSyncConfig.LastPostSyncDateTime.ToString("yyyy-MM-dd HH:mm:ss zzz", System.Globalization.CultureInfo.InvariantCulture) & "'"
                 strSQL &= ", [LastPostSyncGUID] = " & typConnection.dbcConnector.Str2SQL(.LastPostSyncGUID.ToString())
                 strSQL &= ", [Active] = " & IIf(typSyncConfig.Active, 1, 0)
                 strSQL &= ", [GUID] = " & typConnection.dbcConnector.Str2SQL(.GUID.ToString())
