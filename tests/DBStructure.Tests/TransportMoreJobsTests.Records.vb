@@ -27,6 +27,28 @@ Partial Public Class TransportMoreJobsTests
     End Sub
 
     <Fact>
+    Public Sub SubcontractorPaymentWithFractionalHoursIsSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typHeader As New cls_SubcontractorPaymentHeader With {.PaymentDate = #3/6/2026#, .SubcontractorID = 4, .HourlyRate = 45.5D, .TotalPickupHours = 2.5D, .TotalAmount = 113.75D}
+        Dim typLine As New cls_SubcontractorPaymentDetail With {.WorkingDate = #3/2/2026#, .WorkingHours = 2.5, .HourlyRate = 45.5, .LineNotes = "Pickups", .LineTotalCost = "113.75"}
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsSubcontractorPaymentHeader.InsertSubcontractorPaymentHeader(typHeader, typConnection))
+            typLine.SubcontractorPaymentHeaderID = clsSubcontractorPaymentHeader.GetSubcontractorPaymentHeader(" WHERE [SubcontractorID] = 4", typConnection).ID
+            Assert.True(clsSubcontractorPaymentDetail.InsertSubcontractorPaymentDetail(typLine, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Dim typRead As cls_SubcontractorPaymentHeader = clsSubcontractorPaymentHeader.GetSubcontractorPaymentHeader(" WHERE [SubcontractorID] = 4", typConnection)
+        Assert.Equal({45.5D, 2.5D, 113.75D}, {typRead.HourlyRate, typRead.TotalPickupHours, typRead.TotalAmount})
+        Dim typReadLine As cls_SubcontractorPaymentDetail = clsSubcontractorPaymentDetail.GetSubcontractorPaymentDetail(" WHERE [SubcontractorPaymentHeaderID] = " & typRead.ID, typConnection)
+        Assert.Equal({2.5, 45.5}, {typReadLine.WorkingHours, typReadLine.HourlyRate})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub PalletLoadIsFlaggedForExportAndThenAsExported()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lLoadID As Long = Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate], [NumPallets]) VALUES ('PL00001', @p0, 2)", #3/2/2026#)
