@@ -129,6 +129,31 @@ Public Class ServicesTraceMoreTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    ''' <summary>A note already reminded is not reminded again when its task falls overdue later; only the task is.</summary>
+    <Fact>
+    Public Sub ANoteRemindedOnceIsNotRemindedAgainWhenItsTaskFallsOverdue()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.SupportNote, EnumEmailLogDetailRunType.SupportNote)
+        EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.SupportNote_Overdue, "MAILMERGE_SUPPORT_NOTES", "Issue <<ISSUENO>> is overdue", "Issue_<<ISSUENO>>")
+        clsSupport_StatusVariables.LoadData(typConnection)
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
+                                                   .StatusID = clsSupport_StatusVariables.lStatusID_Open, .FollowupDate = Today.AddDays(-2)}
+        typNote.SupportTasks.Add(0, New cls_SupportTask With {.Detail = "Replace the cable", .FollowUpDate = Today.AddDays(3)})
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
+        Dim sIssues As String = ""
+        Assert.True(clsSupportEmail.FindSupportIssuesThatNeedReminders(sIssues, typConnection))
+        Assert.Equal("Support Note: " & typNote.TxnNo & " Desc: Printer offline", sIssues)
+
+        Assert.True(db.ExecSQL("UPDATE [SupportTask] SET [FollowUpDate] = @Date", New Hashtable From {{"@Date", Today.AddDays(-1)}}))
+        Dim sSecond As String = ""
+        Assert.True(clsSupportEmail.FindSupportIssuesThatNeedReminders(sSecond, typConnection))
+
+        Assert.Equal("Support Note: " & typNote.TxnNo & " Task detail: Replace the cable", sSecond)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
     ''' <summary>Orders read by a map's SQL source and written out as EDIFACT messages are marked exported by the map's update statement; other orders are not.</summary>
     <Fact>
     Public Sub OrdersReadByAnSqlSourceAndWrittenAsEdifactAreMarkedExported()
