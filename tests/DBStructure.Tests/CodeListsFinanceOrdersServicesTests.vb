@@ -107,4 +107,15 @@ Public Class CodeListsFinanceOrdersServicesTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ThePartysDefaultTelephoneIsNotTheDefaultFaxListedBeforeIt()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typNumbers() As cls_Telephone = {
+            New cls_Telephone With {.TelephoneTypeID = CLng(clsTelephoneVar.GetValue(TelephoneType.Fax, typConnection)), .TelephoneNo = "02 9999 0001", .IsDefault = 1},
+            New cls_Telephone With {.TelephoneTypeID = CLng(clsTelephoneVar.GetValue(TelephoneType.Telephone, typConnection)), .TelephoneNo = "02 9999 0000", .IsDefault = 1}}
+
+        Assert.Equal("02 9999 0000", clsTelephone.GetDefaultPhoneFax(typNumbers, TelephoneType.Telephone, typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
