@@ -192,6 +192,27 @@ Public Class ServicesJobsTests
     End Sub
 
     <Fact>
+    Public Sub ASyncStatusKeepsItsAfternoonTimesWhereTheCultureIsGerman()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dtoRequest As New DateTimeOffset(2026, 5, 4, 14, 5, 9, TimeSpan.FromHours(2))
+        Dim typStatus As New cls_SyncLogStatus With {.ClassName = "cls_Debtor", .WarehouseID = 1, .SyncRequestDateTime = dtoRequest, .LastGetSyncDateTime = dtoRequest, .LastPostSyncDateTime = dtoRequest}
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsSyncLogStatus.InsertSyncLogStatus(typStatus, typConnection))
+            typStatus = clsSyncLogStatus.GetSyncLogStatus(" WHERE [ClassName] = 'cls_Debtor'", typConnection)
+            typStatus.LastPostSyncDateTime = dtoRequest.AddHours(1)
+            Assert.True(clsSyncLogStatus.UpdateSyncLogStatus(typStatus, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Dim typRead As cls_SyncLogStatus = clsSyncLogStatus.GetSyncLogStatus(typStatus.ID, typConnection)
+        Assert.Equal({dtoRequest, dtoRequest.AddHours(1)}, {typRead.SyncRequestDateTime, typRead.LastPostSyncDateTime})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AUsersGridLayoutIsSavedUnderItsViewAndRemoved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim clsLayouts As New clsGridLayouts(typConnection, typConnection.chlHandler)
