@@ -133,11 +133,11 @@ Public Class clsPreTripAnswerLine
         Try
             Dim strSQL As String = ""
             Dim lngLine As Integer
-            Dim blnTransaction As Boolean
+            Dim blnTransaction As Boolean = True
 
             ' Each line is stamped with the parent's ID before its insert is built, so the parent
             ' answer must already have its ID. An empty AnswerLines list skips the loop and
-            ' returns False.
+            ' returns True, as nothing failed.
             For lngLine = 0 To (typPreTripAnswer.AnswerLines.Count - 1)
                 typPreTripAnswer.AnswerLines(lngLine).PreTripAnswerID = typPreTripAnswer.ID
                 strSQL = DBStructure.clsPreTripAnswerLine.GetSQL_Insert_TMS_PreTripAnswerLine(typPreTripAnswer.AnswerLines(lngLine), typConnection)
