@@ -296,7 +296,9 @@ Public Class clsTMSInvoicePrint_Detail
                 Dim typTMSInvoicePrint_Detail As New clsTMSInvoicePrint_Detail(typInvoice, typConnection, "INVOICE_PRINTING_FORMAT")
 
                 sNextPages = typTMSInvoicePrint_Detail.PrintDocument(False, False)
-                htReplacements = typTMSInvoicePrint_Detail.Images
+                For Each oKey As Object In typTMSInvoicePrint_Detail.Images.Keys
+                    htReplacements(oKey) = typTMSInvoicePrint_Detail.Images(oKey)
+                Next
 
                 ' Appends this invoice's pages after those already collected, so the whole batch
                 ' prints as one job.
@@ -732,7 +734,9 @@ Public Class clsTMSInvoicePrint_Detail
                 _sPages(i) = _stbCurrentPage.ToString
             Next
 
-            clsPrinting.GetPrintingImages(_stbCurrentPage.ToString, _hstImages, _typConnection)
+            For Each sPage As String In _sPages
+                clsPrinting.GetPrintingImages(sPage, _hstImages, _typConnection)
+            Next
 
             Dim c = New Print_Preview.PrintPreview(False)
             If _typConnection.chlHandler.SuppressMessages Then Print_Preview.PrintPreview.SuppressErrors = True
