@@ -338,4 +338,23 @@ Public Class TransportTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DepotWithoutACodeIsNotReportedSaved()
+        Dim typConnection As clsConnectionVars = ConnectWithoutGeocoding()
+        Dim typDepot As New cls_TMS_Depot With {.Code = "SYD", .Name = "Sydney depot"}
+        typDepot.Address = New cls_Address With {.Address = "5 Dock Road", .Suburb = "Botany", .Postcode = "2019"}
+        Assert.True(clsTMS_Depot.InsertTMS_Depot(typDepot, typConnection))
+        Dim lDepotID As Long = typConnection.dbcConnector.Identity
+
+        Dim typRead As cls_TMS_Depot = clsTMS_Depot.GetTMS_Depot(lDepotID, typConnection)
+        typRead.Code = ""
+        typRead.Name = "Renamed depot"
+        Assert.False(clsTMS_Depot.UpdateTMS_Depot(typRead, typConnection))
+        Assert.False(clsTMS_Depot.InsertTMS_Depot(New cls_TMS_Depot With {.Name = "Nameless", .Address = New cls_Address With {.Address = "1 Quay", .Suburb = "Botany", .Postcode = "2019"}}, typConnection))
+
+        Assert.Equal("Sydney depot", clsTMS_Depot.GetTMS_Depot(lDepotID, typConnection).Name)
+        Assert.Equal(1, CInt(typConnection.dbcConnector.GetDataTable("SELECT COUNT(*) FROM [TMS_Depot]").Rows(0)(0)))
+        Assert.Contains("[Code] cannot be empty.", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
