@@ -415,4 +415,17 @@ Public Class TransportJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DevicePickupItemLineIsFoundByItsID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsTMSPOPCNItemLine.InsertTMS_POP_CNItemLine(New cls_TMS_POP_CNItemLine With {.POPID = 3, .CNItemLineID = 4, .ManifestLineID = 5, .ReasonNote = "ok"}, typConnection))
+        Dim lLineID As Long = typConnection.dbcConnector.Identity()
+
+        Dim typRead As cls_TMS_POP_CNItemLine = clsTMSPOPCNItemLine.GetTMS_POP_CNItemLine(lLineID, typConnection)
+
+        Assert.Equal(lLineID, typRead.ID)
+        Assert.Equal(4L, typRead.CNItemLineID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
