@@ -303,4 +303,17 @@ Public Class TransportRecordsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PreTripAnswerKeepsItsTripPlanWhenUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typAnswer As New cls_TMS_QAAnswer With {.ManifestID = 5, .DriverID = 6, .FleetID = 8, .TripPlanID = 12, .ReferenceType = eQA_ReferenceType.TMS_QAAnswer, .AnswerTime = #3/2/2026 6:15:00 AM#}
+        Assert.True(clsTMSQAAnswer.InsertTMS_QAAnswer(typAnswer, typConnection))
+
+        ' Loaded, then saved back unchanged.
+        Assert.True(clsTMSQAAnswer.UpdateTMS_QAAnswer(clsTMSQAAnswer.GetTMS_QAAnswer(typAnswer.ID, typConnection), typConnection))
+
+        Assert.Equal(12L, clsTMSQAAnswer.GetTMS_QAAnswer(typAnswer.ID, typConnection).TripPlanID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
