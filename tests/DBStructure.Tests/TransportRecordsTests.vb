@@ -316,4 +316,25 @@ Public Class TransportRecordsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnswerLineKeepsWhoEnteredItWhenUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLine As New cls_TMS_QAAnswerLine With {.QAAnswerID = 1, .Question = "Tyres checked?", .AnswerText = "Yes", .EnteredByID = 7, .EnteredDate = #3/2/2026 6:15:00 AM#}
+        Assert.True(clsTMSQAAnswerLine.InsertTMS_QAAnswerLine(typLine, typConnection))
+        typLine.AnswerText = "No"
+        typLine.LastUpdatedByID = 8
+        Assert.True(clsTMSQAAnswerLine.UpdateTMS_QAAnswerLine(typLine, #3/2/2026 7:00:00 AM#, typConnection))
+
+        Dim typRead As cls_TMS_QAAnswerLine = Assert.Single(clsTMSQAAnswerLine.GetTMS_QAAnswerLines(" WHERE [QAAnswerID] = 1", typConnection))
+        Assert.Equal("No", typRead.AnswerText)
+        Assert.Equal(7L, typRead.EnteredByID)
+        Assert.Equal(#3/2/2026 6:15:00 AM#, typRead.EnteredDate)
+        Assert.Equal(8L, typRead.LastUpdatedByID)
+        Assert.Equal(#3/2/2026 7:00:00 AM#, typRead.LastUpdated)
+        ' With no update date given, the line keeps the one it holds.
+        Assert.True(clsTMSQAAnswerLine.UpdateTMS_QAAnswerLine(typRead, Nothing, typConnection))
+        Assert.Equal(#3/2/2026 7:00:00 AM#, Assert.Single(clsTMSQAAnswerLine.GetTMS_QAAnswerLines(" WHERE [QAAnswerID] = 1", typConnection)).LastUpdated)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
