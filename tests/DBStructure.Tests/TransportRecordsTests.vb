@@ -337,4 +337,26 @@ Public Class TransportRecordsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub RemittanceAmountsAreSavedUnderACommaDecimalCulture()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim ciBefore As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim typBCTI As New cls_TMS_ConsignmentBCTI With {.DebtorID = 4, .BCTI_Reference = "RCTI-502", .BCTI_ProposedAmt = 180.5, .BCTI_PaymentAmt = 175.25, .ConsignmentID = 30}
+            Assert.True(clsTMS_ConsignmentBCTI.InsertTMS_ConsignmentBCTI(typBCTI, typConnection))
+            Dim typRead As cls_TMS_ConsignmentBCTI = clsTMS_ConsignmentBCTI.GetTMS_ConsignmentBCTI(" WHERE [BCTI_Reference] = 'RCTI-502'", typConnection)
+            Assert.Equal(180.5, typRead.BCTI_ProposedAmt)
+            typRead.BCTI_PaymentAmt = 170.75
+            Assert.True(clsTMS_ConsignmentBCTI.UpdateTMS_ConsignmentBCTI(typRead, typConnection))
+
+            typRead = clsTMS_ConsignmentBCTI.GetTMS_ConsignmentBCTI(typRead.ID, typConnection)
+            Assert.Equal(180.5, typRead.BCTI_ProposedAmt)
+            Assert.Equal(170.75, typRead.BCTI_PaymentAmt)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ciBefore
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
