@@ -482,8 +482,6 @@ Partial Public Class clsTMS_Manifest
                 Else
                     bResult = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
                 End If
-                ' This runs whether or not the batch succeeded, and outside the batch.
-                CheckOrderPosition(iOrderPosition, lTrackingID, lManifestID, typConnection)
             End If
         Catch excError As Exception
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod().Name, excError, MsgBoxStyle.Critical)
