@@ -48,11 +48,6 @@ Partial Public Class clsTMS_Manifest
                 bComplete = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
             End If
 
-            ' This runs after the write whatever bComplete is, and it receives only the first
-            ' tracking ID. The list must therefore hold at least one entry, or the index throws
-            ' and is reported through Err_Handler.
-            CheckOrderPosition(iStartOrderPosition, lstTrackingID(0), lManifestID, typConnection)
-
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex)
         End Try
