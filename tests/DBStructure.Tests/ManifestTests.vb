@@ -54,7 +54,8 @@ Public Class ManifestTests
 
         Dim dvResult As DataView = clsTMS_ManifestConsignmentCost.ProcessDataAnalysis(typConnection)
 
-        Assert.Equal(4, dvResult.Count)
+        ' A on both manifests and B; C's cost row is deleted and left out.
+        Assert.Equal(3, dvResult.Count)
         ' Manifest 1's 1000 goes 30 : 70 by weight; A's manifest 2 leg is its whole 200.
         Dim sCost As String = "SELECT [Cost] FROM [TMS_ManifestConsignmentCost] WHERE [ManifestID] = @ManifestID AND [ConsignmentID] = @ConsignmentID"
         Assert.Equal(300D, Value(typConnection, sCost, New Hashtable From {{"@ManifestID", lFirstID}, {"@ConsignmentID", lAID}}))
@@ -69,6 +70,27 @@ Public Class ManifestTests
         Assert.Equal(1300D, Value(typConnection, sRevenue, New Hashtable From {{"@ID", lFirstID}}))
         Assert.Equal(100D, Value(typConnection, sRevenue, New Hashtable From {{"@ID", lSecondID}}))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub CostAnalysisUnderACommaCultureWritesAFractionalCostWhole()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            ' One consignment alone on a manifest that cost 100.25.
+            Dim lAID As Long = SeedConsignment(typConnection, "CNA", 500D, 0D, 300D, 1, #1/5/2026#)
+            Dim lManifestID As Long = SeedManifest(typConnection, "M1", 100.25D, #1/5/2026#)
+            SeedManifestLine(typConnection, lManifestID, lAID)
+
+            Assert.NotNull(clsTMS_ManifestConsignmentCost.ProcessDataAnalysis(typConnection))
+
+            Assert.Equal(100.25D, Value(typConnection, "SELECT [Cost] FROM [TMS_ManifestConsignmentCost] WHERE [ManifestID] = @ID", New Hashtable From {{"@ID", lManifestID}}))
+            Assert.Equal(100.25D, Value(typConnection, "SELECT [TotalCost] FROM [TMS_Consignment] WHERE [ID] = @ID", New Hashtable From {{"@ID", lAID}}))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
     End Sub
 
     <Fact>
