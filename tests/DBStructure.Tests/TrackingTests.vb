@@ -71,6 +71,29 @@ Public Class TrackingTests
     End Sub
 
     <Fact>
+    Public Sub ItemsAddedTogetherAtATakenSlotTakeItAndTheLinesThereMoveDownPastThem()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lActiveID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Active, ManageParameters.ReturnTypes.NumField1)
+        Dim typParams As New clsTrackingParams(typConnection)
+        Dim lConsignmentID As Long
+        Dim lstIDs As New List(Of Long)
+        For Each sNumber As String In {"CN000001", "CN000002", "CN000003", "CN000004"}
+            lstIDs.Add(SeedPlanning(typConnection, sNumber, lActiveID, 1, lConsignmentID))
+        Next
+        Dim lManifestID As Long = NewManifest(typConnection)
+        Assert.True(clsTMS_Manifest.SetConsignmentToActiveManifest(1, lstIDs(0), lManifestID, 0, e_ManifestType.Delivery, typParams, typConnection))
+        Assert.True(clsTMS_Manifest.SetConsignmentToActiveManifest(2, lstIDs(1), lManifestID, 0, e_ManifestType.Delivery, typParams, typConnection))
+
+        ' The third and fourth go on together at position 1.
+        Assert.True(clsTMS_Manifest.SetConsignmentToActiveManifest(1, lstIDs.GetRange(2, 2), lManifestID, 0, e_ManifestType.Delivery, typParams, typConnection))
+
+        Dim rows As DataRow() = typConnection.dbcConnector.GetDataSet("SELECT [PrevPlanningID], [OrderPosition] FROM [TMS_ManifestLine] ORDER BY [OrderPosition], [ID]").Tables(0).Rows.Cast(Of DataRow)().ToArray()
+        Assert.Equal({lstIDs(2), lstIDs(3), lstIDs(0), lstIDs(1)}, rows.Select(Function(r) CLng(r("PrevPlanningID"))).ToArray())
+        Assert.Equal({1, 2, 3, 4}, rows.Select(Function(r) CInt(r("OrderPosition"))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub TrackAndTraceTellsDepotThenTransitThenDelivered()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
