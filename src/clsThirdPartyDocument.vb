@@ -229,11 +229,11 @@ Public Class clsThirdPartyDocument
                 sSql = sSql & ", " & typDatadictionary.CreatePDF
                 sSql = sSql & ", " & typDatadictionary.LinkedToDocReference
                 sSql = sSql & ", " & .dbcConnector.Str2SQL(typDatadictionary.Currency)
-                sSql = sSql & ", " & typDatadictionary.DiscountPercent
-                sSql = sSql & ", " & typDatadictionary.DiscountTotal
-                sSql = sSql & ", " & typDatadictionary.SubTotal
-                sSql = sSql & ", " & typDatadictionary.TaxTotal
-                sSql = sSql & ", " & typDatadictionary.TotalAmount
+                sSql = sSql & ", " & Convert.ToString(typDatadictionary.DiscountPercent, System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", " & Convert.ToString(typDatadictionary.DiscountTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", " & Convert.ToString(typDatadictionary.SubTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", " & Convert.ToString(typDatadictionary.TaxTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", " & Convert.ToString(typDatadictionary.TotalAmount, System.Globalization.CultureInfo.InvariantCulture)
                 ' CInt(True) is -1 in Visual Basic. A bit column stores any nonzero value as 1, so
                 ' True saves as 1 and False as 0.
                 sSql = sSql & ", " & CInt(typDatadictionary.Active)
@@ -294,11 +294,11 @@ Public Class clsThirdPartyDocument
                 sSql = sSql & ", [CreatePDF] = " & typDatadictionary.CreatePDF
                 sSql = sSql & ", [LinkedToDocReference] = " & typDatadictionary.LinkedToDocReference
                 sSql = sSql & ", [Currency] = " & .dbcConnector.Str2SQL(typDatadictionary.Currency)
-                sSql = sSql & ", [DiscountPercent] = " & typDatadictionary.DiscountPercent
-                sSql = sSql & ", [DiscountTotal] = " & typDatadictionary.DiscountTotal
-                sSql = sSql & ", [SubTotal] = " & typDatadictionary.SubTotal
-                sSql = sSql & ", [TaxTotal] = " & typDatadictionary.TaxTotal
-                sSql = sSql & ", [TotalAmount] = " & typDatadictionary.TotalAmount
+                sSql = sSql & ", [DiscountPercent] = " & Convert.ToString(typDatadictionary.DiscountPercent, System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", [DiscountTotal] = " & Convert.ToString(typDatadictionary.DiscountTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", [SubTotal] = " & Convert.ToString(typDatadictionary.SubTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", [TaxTotal] = " & Convert.ToString(typDatadictionary.TaxTotal, System.Globalization.CultureInfo.InvariantCulture)
+                sSql = sSql & ", [TotalAmount] = " & Convert.ToString(typDatadictionary.TotalAmount, System.Globalization.CultureInfo.InvariantCulture)
                 sSql = sSql & ", [Active] = " & CInt(typDatadictionary.Active)
                 sSql = sSql & ", [LastUpdated] = getdate() "
                 sSql = sSql & ", [DateCreated] = " & .dbcConnector.Date2SQL(typDatadictionary.DateCreated)
