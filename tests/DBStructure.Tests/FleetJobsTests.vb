@@ -126,6 +126,31 @@ Public Class FleetJobsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub RetreadRepairSavedAsCompletedGivesTheTreadBackWhenCancelled()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ForgetCachedLists()
+        Try
+            clsTyreRepairStatusVar.Initialise(typConnection)
+            Dim typType As cls_TMS_TyreType = Nothing
+            Dim typTyre As cls_TMS_Tyre = SaveTyre(typConnection, typType)
+            Assert.True(clsTyreRepairs.InsertTMS_TyreRepairs(New cls_TMS_TyreRepairs With {.RepairType = eTyreRepairType.Retread, .TyreID = typTyre.ID, .RepairDate = #4/2/2026#, .RepairCost = 300,
+                                                                                           .RetreadKms = 42000, .StatusID = clsTyreRepairStatusVar.StatusID_Completed}, typConnection))
+            Assert.Equal(1, clsTyre.GetTMS_Tyre(typTyre.ID, typConnection).CaseActualRetreads)
+
+            Dim typRepair As cls_TMS_TyreRepairs = clsTyreRepairs.GetTMS_TyreRepairs(" WHERE [RepairType] = " & CInt(eTyreRepairType.Retread), typConnection)
+            typRepair.StatusID = clsTyreRepairStatusVar.StatusID_Cancelled
+            Assert.True(clsTyreRepairs.UpdateTMS_TyreRepairs(typRepair, typConnection))
+
+            Dim typRead As cls_TMS_Tyre = clsTyre.GetTMS_Tyre(typTyre.ID, typConnection)
+            Assert.Equal(0, typRead.CaseActualRetreads)
+            Assert.Equal(100000, typRead.RetreadProposedKms)
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            ForgetCachedLists()
+        End Try
+    End Sub
+
     ''' <summary>The status lists keep their rows in a Shared view loaded from the first database a process uses; each test has a database of its own.</summary>
     Private Shared Sub ForgetCachedLists()
         For Each typType As Type In {GetType(clsFatigueReasonVar), GetType(clsTripPlanBreakTypeVar), GetType(clsVehicleStatusVar), GetType(clsWorkDiaryStatusVar)}
