@@ -80,6 +80,33 @@ Partial Public Class TransportLaterJobsTests
     End Sub
 
     <Fact>
+    Public Sub RevalidatedDiaryThatNowKeepsTheRulesLosesItsEarlierBreachFlags()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim fldReasons As Reflection.FieldInfo = GetType(clsFatigueReasonVar).GetField("_dtvView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        fldReasons.SetValue(Nothing, Nothing)
+        Try
+            Dim lDriverID As Long
+            Dim lTimeZoneID As Long = FatigueTests.SeedTripPlanning(typConnection, lDriverID)
+            Dim lStandardID As Long = clsParamVar.GetID(typConnection, "FATIGUE_SCHEME", eFatigueScheme.STD, ManageParameters.ReturnTypes.NumField1)
+            Assert.True(clsFatigueRule.InsertTMS_FatigueRule(New cls_TMS_FatigueRule With {.FatigueSchemeID = lStandardID, .TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7}, typConnection))
+            Dim typEdited As New cls_TMS_WorkDiary With {.DriverID = lDriverID, .DiaryDate = #2026-03-02#, .TimeZoneID = lTimeZoneID}
+            Assert.True(clsWorkDiary.InsertTMS_WorkDiary(typEdited, typConnection))
+            ' The next day's diary has fourteen hours of work, flagged as a breach; the driver then corrects it to eight.
+            Dim lNextID As Long = AddFourteenHourDiary(typConnection, lDriverID, lTimeZoneID, #2026-03-03#)
+            Add(typConnection, "UPDATE [TMS_WorkDiary] SET [BreachFlag] = 1, [CompBreachFlag] = 1 WHERE [ID] = @p0", lNextID)
+            Add(typConnection, "UPDATE [TMS_WorkDiaryLine] SET [WorkingFlag] = 0 WHERE [WorkDiaryID] = @p0 AND [LineTime] >= '2026-03-03 04:00'", lNextID)
+
+            clsWorkDiary.DoRevalidate(typEdited, typConnection)
+            CType(GetType(clsWorkDiary).GetField("_thrReValidate", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing), Threading.Thread).Join()
+
+            Assert.Equal("0|0", Rows(typConnection, "SELECT [BreachFlag], [CompBreachFlag] FROM [TMS_WorkDiary] WHERE [ID] = " & lNextID))
+            Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Finally
+            fldReasons.SetValue(Nothing, Nothing)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub SavedTripPlanRevalidatesTheDriversProposedTripsOfTheNextFortnight()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim fldReasons As Reflection.FieldInfo = GetType(clsFatigueReasonVar).GetField("_dtvView", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
