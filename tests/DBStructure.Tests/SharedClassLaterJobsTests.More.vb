@@ -369,4 +369,32 @@ Partial Public Class SharedClassLaterJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AShiftsHoursAreSplitEquallyBetweenBatchCardsCompletedWithNoProductionRate()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDay As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 6:00:00 AM#, .EndTime = #1/1/1900 2:00:00 PM#, .MondayFlag = DBConnector.YesNoType.Yes,
+                                          .TuesdayFlag = DBConnector.YesNoType.Yes, .WednesdayFlag = DBConnector.YesNoType.Yes, .ThursdayFlag = DBConnector.YesNoType.Yes,
+                                          .FridayFlag = DBConnector.YesNoType.Yes, .SaturdayFlag = DBConnector.YesNoType.Yes, .SundayFlag = DBConnector.YesNoType.Yes}
+        Assert.True(clsShift.InsertShift(typDay, typConnection))
+        typDay.ID = typConnection.dbcConnector.Identity
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 8}
+        Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+        Add(typConnection, "INSERT INTO [MFG_WorkCentreShift] ([WorkCentreID], [ShiftID], [Preference]) VALUES (@p0, @p1, 1)", typCentre.ID, typDay.ID)
+        Dim lEmployeeID As Long = Add(typConnection, "INSERT INTO [Employee] ([EmployeeNo], [Name], [Active]) VALUES ('E07', 'Kim Lee', 1)")
+        ' Yesterday Kim worked the eight-hour day shift, in which batch cards 8 and 9 were each completed once.
+        Dim dtYesterday As Date = Today.AddDays(-1)
+        For Each lBatchCardID As Long In {8L, 9L}
+            Add(typConnection, "INSERT INTO [FML_BatchCardCompletion] ([BatchCardID], [ProductID], [WorkCentreID], [ShiftID], [CompletionDate], [ActualQty], [UOMID], [IsReversed], [ReverseCompletionID]) VALUES (@p0, 3, @p1, @p2, @p3, 50, 0, 0, 0)",
+                lBatchCardID, typCentre.ID, typDay.ID, dtYesterday.AddHours(lBatchCardID + 2))
+        Next
+        Dim lStaffID As Long = Add(typConnection, "INSERT INTO [FML_BatchCardStaff] ([WarehouseID], [WorkCentreID], [ShiftID], [BatchCardID], [ShiftStartDate]) VALUES (3, @p0, @p1, 0, @p2)", typCentre.ID, typDay.ID, dtYesterday.AddHours(6))
+        Add(typConnection, "INSERT INTO [FML_BatchCardStaffEmployee] ([BatchCardStaffID], [EmployeeID], [StartDateTime], [EndDateTime]) VALUES (@p0, @p1, @p2, @p3)", lStaffID, lEmployeeID, dtYesterday.AddHours(6), dtYesterday.AddHours(14))
+        Add(typConnection, "INSERT INTO [FML_TSTimeCardUpdate] ([WorkCentreID], [ShiftID], [ShiftStartDate], [TimeCardsUpdatedFlag]) VALUES (0, 0, @p0, 1)", Today.AddDays(-2))
+
+        Assert.True(clsTimeCard.ReconcileBatchCards(typConnection))
+
+        Assert.Equal("8 4;9 4", String.Join(";", From c In clsTimeCard.GetMFG_TimeCards(" WHERE [EmployeeID] = " & lEmployeeID & " ORDER BY [BatchCardID]", typConnection) Select c.BatchCardID & " " & c.NormalHours))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
