@@ -135,6 +135,34 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
+    Public Sub ALaterInvoiceRunLeavesTheManifestsOfAnEarlierRunAlone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [Creditor] ([Code], [Name]) VALUES ('TRK01', 'Fast Trucks')"))
+        Assert.True(clsSubcontractor.InsertSubcontractor(New cls_TMS_Subcontractor With {.CreditorID = dbc.Identity}, typConnection))
+        Dim lSubcontractorID As Long = clsSubcontractor.FindFirstSubcontractor("TRK01", typConnection)
+        Dim lstManifestIDs As New List(Of Long)
+        For Each sNo As String In {"1", "2"}
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES (@No, '', '', '', '', '')", New Hashtable From {{"@No", "CN00000" & sNo}}))
+            Dim lConsignmentID As Long = dbc.Identity
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Manifest] ([ManifestNumber], [SubcontractorID]) VALUES (@No, @SubcontractorID)", New Hashtable From {{"@No", "M0000" & sNo}, {"@SubcontractorID", lSubcontractorID}}))
+            lstManifestIDs.Add(dbc.Identity)
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (@ManifestID, @ConsignmentID)", New Hashtable From {{"@ManifestID", lstManifestIDs.Last}, {"@ConsignmentID", lConsignmentID}}))
+        Next
+        ' The first run charges manifest 1; its subcontractor cost is then set by hand before a second run charges manifest 2.
+        For Each sNo As String In {"1", "2"}
+            Dim lstUpload As New List(Of cls_TMS_SubcontractorInvoiceUpload) From {New cls_TMS_SubcontractorInvoiceUpload With {.SubcontractorCode = "TRK01", .InvoiceNo = "INV-" & sNo, .ConsignmentNo = "CN00000" & sNo, .ManifestNo = "M0000" & sNo, .Charges = 300D}}
+            Assert.True(clsTMS_SubcontractorInvoiceUpload.InsertSubcontractorInvoices(lstUpload, typConnection))
+            Assert.True(clsTMS_SubcontractorInvoiceUpload.ProcessSubcontractorInvoices(typConnection), typConnection.chlHandler.GetMessageHistory())
+            If sNo = "1" Then Assert.True(dbc.ExecSQL("UPDATE [TMS_Manifest] SET [SubcontractorCost] = 450 WHERE [ID] = @ID", New Hashtable From {{"@ID", lstManifestIDs(0)}}))
+        Next
+
+        Assert.Equal(450D, CDec(dbc.GetDataSet("SELECT [SubcontractorCost] FROM [TMS_Manifest] WHERE [ID] = @ID", New Hashtable From {{"@ID", lstManifestIDs(0)}}).Tables(0).Rows(0)(0)))
+        Assert.Equal(300D, CDec(dbc.GetDataSet("SELECT [SubcontractorCost] FROM [TMS_Manifest] WHERE [ID] = @ID", New Hashtable From {{"@ID", lstManifestIDs(1)}}).Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub SubcontractorZoneIsFoundByItsPostcodesWhileActive()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
