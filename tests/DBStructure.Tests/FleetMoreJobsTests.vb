@@ -28,6 +28,22 @@ Public Class FleetMoreJobsTests
     End Sub
 
     <Fact>
+    Public Sub VehicleTypesCapacitiesWithDecimalsAreSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
+        Dim typType As New cls_TMS_VehicleType With {.Code = "RIGID", .Description = "Rigid truck", .KGCapacity = 8500.5, .CubicCapacity = 42.25, .AverageDistance = 450.5}
+        Dim ciCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsVehicleType.InsertTMS_VehicleType(typType, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ciCulture
+        End Try
+
+        Assert.Equal("8500.5|42.25|450.5", String.Join("|", typConnection.dbcConnector.GetDataSet("SELECT [KGCapacity], [CubicCapacity], [AverageDistance] FROM [TMS_VehicleType] WHERE [Code] = 'RIGID'").Tables(0).Rows(0).ItemArray.Select(Function(o) CDbl(o).ToString(Globalization.CultureInfo.InvariantCulture))))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub DriversGPSIDIsKeptUniqueAmongActiveDriversAndTheirCategoryRead()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim typActive As New cls_TMS_Driver With {.EmployeeNo = "E042", .Name = "Sam Jones", .FirstName = "Sam", .Surname = "Jones", .GPSDriverID = "G42", .CategoryID = 5}
