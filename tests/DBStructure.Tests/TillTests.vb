@@ -47,6 +47,21 @@ Public Class TillTests
     End Sub
 
     <Fact>
+    Public Sub RegisteringATillAgainClosesItsEarlierRegister()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTillID As Long = AddTill(typConnection, "T5")
+        Dim typFirst As New cls_TillRegister With {.TillID = lTillID, .MachineName = "TILL-5", .RegisterDateTime = New Date(2026, 8, 3, 8, 0, 0), .UserID = 1, .Active = DBConnector.YesNoType.Yes}
+        Dim typSecond As New cls_TillRegister With {.TillID = lTillID, .MachineName = "TILL-5", .RegisterDateTime = New Date(2026, 8, 4, 8, 0, 0), .UserID = 1, .Active = DBConnector.YesNoType.Yes}
+
+        Assert.True(clsTillRegister.InsertTillRegister(typFirst, typConnection))
+        Assert.True(clsTillRegister.InsertTillRegister(typSecond, typConnection))
+
+        Assert.Equal(DBConnector.YesNoType.No, clsTillRegister.GetTillRegister(typFirst.ID, typConnection).Active)
+        Assert.Equal(typSecond.ID, clsTillRegister.GetActiveTillRegister(lTillID, "TILL-5", typConnection).ID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub FloatCountedIntoARegisterIsListedByRegister()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         For Each typFloat In {New cls_TillRegisterFloat With {.TillRegisterID = 6, .PaymentMethodID = 1, .DenominationID = 20, .Quantity = 3, .Amount = 60, .Reference = "Open"},
