@@ -62,6 +62,18 @@ Public Class TillTests
     End Sub
 
     <Fact>
+    Public Sub TillSettingsWithLineFeedEndingsFindTheTill()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTillID As Long = AddTill(typConnection, "T6")
+        Dim lFoundTillID As Long
+
+        clsTillRegister.GetSettings("[TillID]=" & lTillID & vbLf & "[MachineName]=" & Environment.MachineName & vbLf, lFoundTillID, typConnection)
+
+        Assert.Equal(lTillID, lFoundTillID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub FloatCountedIntoARegisterIsListedByRegister()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         For Each typFloat In {New cls_TillRegisterFloat With {.TillRegisterID = 6, .PaymentMethodID = 1, .DenominationID = 20, .Quantity = 3, .Amount = 60, .Reference = "Open"},
