@@ -74,6 +74,23 @@ Public Class TillTests
     End Sub
 
     <Fact>
+    Public Sub CashTakenWhereTheDecimalSeparatorIsACommaIsSavedAndMovesTheTillBalance()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lTillID As Long = AddTill(typConnection, "T7")
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsTillTransaction.InsertTillTransaction(New cls_TillTransaction With {.TillID = lTillID, .TillRegisterID = 8, .TransactionType = 2, .TenderType = 1, .Amount = 12.5, .TxnDateTime = New Date(2026, 8, 3, 9, 0, 0)}, False, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Assert.Equal(12.5, clsTillTransaction.GetTillTransaction(" WHERE [TillRegisterID] = 8", typConnection).Amount, 2)
+        Assert.Equal(12.5, clsTill.GetTill(lTillID, typConnection).CashBalance, 2)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub FloatCountedIntoARegisterIsListedByRegister()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         For Each typFloat In {New cls_TillRegisterFloat With {.TillRegisterID = 6, .PaymentMethodID = 1, .DenominationID = 20, .Quantity = 3, .Amount = 60, .Reference = "Open"},
