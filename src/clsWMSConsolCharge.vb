@@ -264,7 +264,7 @@ Public Class clsWMSConsolCharge
             GetSQL_Insert_WMS_ConsolCharge = GetSQL_Insert_WMS_ConsolCharge & ", " & typConnection.chlHandler.UserID
             GetSQL_Insert_WMS_ConsolCharge = GetSQL_Insert_WMS_ConsolCharge & ", getdate() "
             GetSQL_Insert_WMS_ConsolCharge = GetSQL_Insert_WMS_ConsolCharge & ", " & typConnection.chlHandler.UserID
-            GetSQL_Insert_WMS_ConsolCharge = GetSQL_Insert_WMS_ConsolCharge & ", " & typRecord.ChargeTotal
+            GetSQL_Insert_WMS_ConsolCharge = GetSQL_Insert_WMS_ConsolCharge & ", " & Convert.ToString(typRecord.ChargeTotal, System.Globalization.CultureInfo.InvariantCulture)
             GetSQL_Insert_WMS_ConsolCharge = GetSQL_Insert_WMS_ConsolCharge & " ) "
 
             typRecord = Nothing
@@ -297,7 +297,7 @@ Public Class clsWMSConsolCharge
             'EnteredByID
             GetSQL_Update_WMS_ConsolCharge = GetSQL_Update_WMS_ConsolCharge & ", [LastUpdated] = getdate() "
             GetSQL_Update_WMS_ConsolCharge = GetSQL_Update_WMS_ConsolCharge & ", [LastUserID] = " & typConnection.chlHandler.UserID
-            GetSQL_Update_WMS_ConsolCharge = GetSQL_Update_WMS_ConsolCharge & ", [ChargeTotal] = " & typRecord.ChargeTotal
+            GetSQL_Update_WMS_ConsolCharge = GetSQL_Update_WMS_ConsolCharge & ", [ChargeTotal] = " & Convert.ToString(typRecord.ChargeTotal, System.Globalization.CultureInfo.InvariantCulture)
             GetSQL_Update_WMS_ConsolCharge = GetSQL_Update_WMS_ConsolCharge & " WHERE "
             GetSQL_Update_WMS_ConsolCharge = GetSQL_Update_WMS_ConsolCharge & " [ID] "
             GetSQL_Update_WMS_ConsolCharge = GetSQL_Update_WMS_ConsolCharge & " = "
