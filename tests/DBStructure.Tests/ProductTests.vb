@@ -118,6 +118,26 @@ Public Class ProductTests
     End Sub
 
     <Fact>
+    Public Sub ABinClassWithFractionalSizesIsSavedAndUpdatedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsBinClass.InsertWMS_BinClass(New cls_WMS_BinClass With {.Code = "PALLET", .Description = "Pallet racking", .Height = 1.8, .Weight = 1000}, typConnection))
+            Dim typRead As cls_WMS_BinClass = clsBinClass.GetWMS_BinClass(" WHERE [Code] = 'PALLET'", typConnection)
+            typRead.Width = 1.2
+            Assert.True(clsBinClass.UpdateWMS_BinClass(typRead, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Dim typSaved As cls_WMS_BinClass = clsBinClass.GetWMS_BinClass(" WHERE [Code] = 'PALLET'", typConnection)
+        Assert.Equal(1.8, typSaved.Height)
+        Assert.Equal(1.2, typSaved.Width)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub APrincipalsPickMethodsAreReplacedInRankingOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lstOld As New List(Of cls_PickMethodPriority) From {New cls_PickMethodPriority With {.PickMethodEnum = EnumPickMethod.PickFace, .Ranking = 1, .PrincipalID = 4}}
