@@ -123,6 +123,25 @@ Partial Public Class WarehouseLaterJobsTests
     End Sub
 
     <Fact>
+    Public Sub AWarehouseEditedKeepsItsFractionalTargetWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typWarehouse As New cls_WMS_Warehouse With {.Code = "EAST", .Description = "East"}
+        typWarehouse.WarehouseTargets.Add(New cls_WMS_WarehouseTargets With {.TargetMonth = 3, .AvgPerSale = 25, .StoreTarget = 9000})
+        Assert.True(clsWarehouse.InsertWarehouse(typWarehouse, typConnection))
+        typWarehouse.WarehouseTargets(0).AvgPerSale = 25.5
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsWarehouse.UpdateWarehouse(typWarehouse, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Assert.Equal(25.5, clsWarehouseTargets.GetWMS_WarehouseTargets(" WHERE [WarehouseID] = " & typWarehouse.ID, typConnection).AvgPerSale)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AWarehouseSyncedInKeepsItsGuidAndIsFoundByIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim gidWarehouse As Guid = Guid.NewGuid()
