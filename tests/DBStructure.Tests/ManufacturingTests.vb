@@ -272,6 +272,27 @@ Public Class ManufacturingTests
     End Sub
 
     <Fact>
+    Public Sub WorkCentreWithFractionalRatesIsSavedAndUpdatedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typCentre As New cls_MFG_WorkCentre With {.Code = "MIX1", .Description = "Mixing", .NoShifts = 1, .HoursDay = 7.5, .DirectHour = 42.5, .EfficiencyPercent = 87.5D}
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsWorkCentre.InsertMFG_WorkCentre(typCentre, typConnection))
+            typCentre.OverheadPerc = 12.5
+            Assert.True(clsWorkCentre.UpdateMFG_WorkCentre(typCentre, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Dim typRead As cls_MFG_WorkCentre = clsWorkCentre.GetMFG_WorkCentre(typCentre.ID, typConnection)
+        Assert.Equal(42.5, typRead.DirectHour)
+        Assert.Equal(12.5, typRead.OverheadPerc)
+        Assert.Equal(87.5D, typRead.EfficiencyPercent)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ContainerIsSavedWithItsPartsAndListedForAFormula()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lDrum As Long = SeedProduct(typConnection, "DRUM20")
