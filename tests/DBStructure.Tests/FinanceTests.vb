@@ -256,4 +256,18 @@ Public Class FinanceTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DeliveryChargeAccountAddedToACopiedDebtorIsNotAddedToTheOriginal()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typDebtor As New cls_Debtor With {.DebtorNo = "D001"}
+        typDebtor._typDeliveryChargeAccounts.Add(New cls_DeliveryChargeAccount With {.ChargeAccountID = 11})
+
+        Dim typCopy As cls_Debtor = typDebtor.Clone(typConnection)
+        typCopy._typDeliveryChargeAccounts.Add(New cls_DeliveryChargeAccount With {.ChargeAccountID = 12})
+
+        Assert.Equal({11L}, typDebtor._typDeliveryChargeAccounts.Select(Function(a) a.ChargeAccountID).ToArray())
+        Assert.Equal({11L, 12L}, typCopy._typDeliveryChargeAccounts.Select(Function(a) a.ChargeAccountID).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
