@@ -230,4 +230,18 @@ Public Class ReceiptTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AmountPaidOnACopiedReceiptsLineLeavesTheOriginalsLineAlone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typReceipt As New cls_FMS_CashReceiptsHeader With {.TotalAmount = 50}
+        typReceipt.Details = {New cls_FMS_CashReceiptsLines With {.DocRefID = 501, .AmountPaid = 50}}
+
+        Dim typCopy As cls_FMS_CashReceiptsHeader = typReceipt.Clone(typConnection)
+        typCopy.Details(0).AmountPaid = 20
+
+        Assert.Equal(50D, typReceipt.Details(0).AmountPaid)
+        Assert.Equal(20D, typCopy.Details(0).AmountPaid)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
