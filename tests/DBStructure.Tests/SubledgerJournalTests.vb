@@ -47,4 +47,18 @@ Public Class SubledgerJournalTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub DistributionEditedOnACopiedDebtorJournalLeavesTheOriginalsAlone()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typJournal As New cls_FMS_DebtorJournal With {.Amount = 15}
+        typJournal.JournalDistributions = {New cls_FMS_DebtorJournalDist With {.GL_AccountID = 11, .Description = "Late fee", .Amount = -15}}
+
+        Dim typCopy As cls_FMS_DebtorJournal = typJournal.Clone(typConnection)
+        typCopy.JournalDistributions(0).Amount = -20
+
+        Assert.Equal(-15.0, typJournal.JournalDistributions(0).Amount)
+        Assert.Equal(-20.0, typCopy.JournalDistributions(0).Amount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
