@@ -145,4 +145,23 @@ Public Class SharedClassDialogTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AFractionalDefaultIsTakenAsItIsWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim cltCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Using frmNumber As New frmNumberSelection(typConnection) With {.HeaderText = "Weight", .DefaultNumber = 2.5}
+                frmNumber.Show()
+                Find(Of Button)(frmNumber, "btnSave").PerformClick()
+
+                Assert.True(frmNumber.Successful)
+                Assert.Equal(2.5, frmNumber.EnteredNumber)
+            End Using
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltCulture
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
