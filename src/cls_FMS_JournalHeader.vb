@@ -45,14 +45,19 @@ Public Class cls_FMS_JournalHeader
             Clone = MemberwiseClone()
             With Clone
                 If Not IsNothing(JournalDetail) Then
-                    ' Array.Clone copies only the references, so the detail objects are shared
-                    ' with the original. Changing a line's Amount in the copy also changes the
-                    ' original.
+                    ' Array.Clone copies only the references, so each detail object is then
+                    ' cloned too. Changing a line's Amount in the copy leaves the original alone.
                     .JournalDetail = CType(JournalDetail.Clone(), cls_FMS_JournalDetail())
+                    For i As Integer = 0 To .JournalDetail.Length - 1
+                        If Not IsNothing(.JournalDetail(i)) Then .JournalDetail(i) = .JournalDetail(i).Clone(typConnection)
+                    Next
                 End If
 
                 If Not IsNothing(_DistributionDetail) Then
                     ._DistributionDetail = CType(_DistributionDetail.Clone(), cls_FMS_DistributionDetail())
+                    For i As Integer = 0 To ._DistributionDetail.Length - 1
+                        If Not IsNothing(._DistributionDetail(i)) Then ._DistributionDetail(i) = ._DistributionDetail(i).Clone(typConnection)
+                    Next
                 End If
             End With
 
