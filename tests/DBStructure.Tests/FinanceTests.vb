@@ -186,6 +186,26 @@ Public Class FinanceTests
     End Sub
 
     <Fact>
+    Public Sub JournalSavedWithItsReversalKeepsItsOwnLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lOpenID As Long = clsParamVar.GetID(typConnection, "GL_PERIOD_STATUS", eGL_Period_Status.OPEN, ManageParameters.ReturnTypes.NumField1)
+        AddPeriod(typConnection, "202603", #3/1/2026#, #3/31/2026#, lOpenID)
+        Dim lPeriodID As Long = typConnection.dbcConnector.Identity()
+        AddPeriod(typConnection, "202604", #4/1/2026#, #4/30/2026#, lOpenID)
+        Dim lReverseTypeID As Long = clsParamVar.GetID(typConnection, "JOURNAL_TYPE", eJournalType.ReverseJournal, ManageParameters.ReturnTypes.NumField1)
+        Dim typJournal As New cls_FMS_JournalHeader With {.JournalDescription = "Accrual", .Amount = 250, .GL_PeriodID = lPeriodID, .JournalDate = #3/15/2026#, .Active = DBConnector.YesNoType.Yes}
+        typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.JournalLineNo = 1, .GL_AccountID = 11, .Amount = 250, .Description = "Expense"},
+                                    New cls_FMS_JournalDetail With {.JournalLineNo = 2, .GL_AccountID = 22, .Amount = -250, .Description = "Accrued"}}
+        Dim typReverse As cls_FMS_JournalHeader = Nothing
+
+        Assert.True(clsJournalFunction.SaveJournal(typJournal, typReverse, True, ICS_Enums.enumFormOpeningMode.New_Mode, #3/15/2026#, lReverseTypeID, typConnection))
+
+        ' The journal still holds its own lines as saved, not the reversal's negated ones.
+        Assert.Equal({(250D, typJournal.ID), (-250D, typJournal.ID)}, typJournal.JournalDetail.Select(Function(l) (l.Amount, l.JournalHeaderID)).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub InactiveBASDefaultGivesNoDefaultTax()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGSTID As Long = AddParam(typConnection, "TAX", "GST", 10)
