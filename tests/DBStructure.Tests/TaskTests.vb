@@ -178,4 +178,14 @@ Public Class TaskTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AScheduleReadBackKeepsTheMaxInstancesItWasSavedWith()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typSchedule As New cls_TaskSchedule(typConnection) With {.ScheduleName = "Nightly", .Description = "Nightly run", .Enabled = DBConnector.YesNoType.Yes, .MaxInstances = 3}
+
+        Assert.True(clsTaskSchedule.SaveTaskSchedule(typSchedule, typConnection, False))
+        Assert.Equal(3, clsTaskSchedule.GetTaskSchedule(typSchedule.ID, typConnection).MaxInstances)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
