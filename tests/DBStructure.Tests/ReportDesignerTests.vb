@@ -42,4 +42,18 @@ Public Class ReportDesignerTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AReportsScheduleMadeForDataWizardReportsIsFoundAgainWithTheReport()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typBuilder As New cls_DWZ_Builder With {.Name = "Sales", .Description = "Sales orders"}
+        typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "Sales", .ViewAlias = "S", .ViewOrder = 1})
+        Assert.True(clsDWZ_Builder.InsertDWZBuilder(typBuilder, typConnection))
+        Dim typReport As New cls_DWZ_Report(typConnection) With {.Name = "Open orders", .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport) With {.ScheduleName = "Open orders"}}
+        typReport._TaskSchedule.TaskFrequency.ScheduleType = eTaskScheduleType.RunManuallyOnRequest
+
+        Assert.True(clsDWZ_Report.InsertDWZReport(typReport, typConnection))
+        Assert.Equal("Open orders", clsDWZ_Report.GetDWZReport(typReport.ID, typConnection)._TaskSchedule.ScheduleName)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
