@@ -101,4 +101,17 @@ Partial Class TransportRoundSixTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AManualQueryAskedForWithItsFilterAndItsSortRuns()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each sDepot As String In {"BNE|Brisbane", "SYD|Sydney", "MEL|Melbourne"}
+            TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES (@p0, @p1)", sDepot.Split("|"c)(0), sDepot.Split("|"c)(1))
+        Next
+        Dim typBuilder As New cls_DWZ_Builder(typConnection) With {.UseManualSQLString = DBConnector.YesNoType.Yes, .ManualSQLString = "SELECT [Code], [Name] FROM [TMS_Depot]", .sqlFilterString = "[Code] <> 'MEL'"}
+        typBuilder.Fields.Add(New cls_DWZ_Builder_Field With {.Name = "Name", .FieldAlias = "Name", .SortBy = DBConnector.YesNoType.Yes, .SortOrder = 1, .SortAscending = DBConnector.YesNoType.No})
+
+        Assert.Equal("SYD|Sydney;BNE|Brisbane", TransportLastJobsTests.Rows(typConnection, typBuilder.SQLString(True, True)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
