@@ -358,4 +358,27 @@ Public Class ServicesSyncRoundSixTests
         Assert.Equal("", typServer.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnEdifactMessageCountsItsOwnLines()
+        Dim typConnection = TestDatabase.Connect()
+        Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [NumField1]) VALUES ('SYSTEM_COUNTERS', 'EDI_MESSAGE_NUMBER', 41)")
+        Dim dsOrders As New DataSet("DestinationDataSet")
+        Dim tblMsg = dsOrders.Tables.Add("Msg")
+        tblMsg.Columns.Add("Msg_Id", GetType(Integer))
+        tblMsg.Columns.Add("Ref")
+        Dim tblLine = dsOrders.Tables.Add("Line")
+        tblLine.Columns.Add("Msg_Id", GetType(Integer))
+        tblLine.Columns.Add("No")
+        dsOrders.Relations.Add("Msg_Line", tblMsg.Columns("Msg_Id"), tblLine.Columns("Msg_Id"))
+        tblMsg.Rows.Add(0, "PO7")
+        tblLine.Rows.Add(0, "1")
+        tblLine.Rows.Add(0, "2")
+        Dim typDefinition As New clsDataMapDefinition With {.DestFileType = "EDIFACT", .DataMapInstructionText = "",
+            .DestFileSchema = String.Join(vbCrLf, {"-#Msg", "UNH+[@MessageNumber]+[Msg.Ref]'", "-#Line", "LIN+[Line.No]'", "-#Msg.Summary", "CNT+2:[@LINCount]'"})}
+
+        Dim dsText As DataSet = New cls_DataMap().GetEDIFactDataset(typConnection, typDefinition, dsOrders, Nothing)
+        Assert.EndsWith("CNT+2:2'", dsText.Tables(0).Rows(0)(0).ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
