@@ -219,7 +219,7 @@ Partial Public Class clsTMS_Manifest
                         ' This IF can never be true, so the BEGIN/END block after it is skipped
                         ' and nothing is inserted or updated. The outer BEGIN/END still stays
                         ' balanced, and the rest of the script still runs.
-                        sSQL &= " IF EXISTS (SELECT 1 WHERE 1 = 0) --Manifest is not valid for addition"
+                        sSQL &= " IF EXISTS (SELECT 1 WHERE 1 = 0) --Manifest is not valid for addition" & vbNewLine
                     End If
                     ' Paired with the END added after the slip-print update. Both are emitted only
                     ' when bPreventAddToNonSchedRuns is set and lstTrackingID is not Nothing.

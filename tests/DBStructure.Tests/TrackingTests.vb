@@ -94,6 +94,28 @@ Public Class TrackingTests
     End Sub
 
     <Fact>
+    Public Sub ABatchWithAConsignmentOfAnotherRunIsNotAddedToADoNotScheduleRunsManifest()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lActiveID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", e_TrackingStatus.Active, ManageParameters.ReturnTypes.NumField1)
+        Dim lFirstConsignmentID, lSecondConsignmentID As Long
+        Dim lstIDs As New List(Of Long) From {SeedPlanning(typConnection, "CN000001", lActiveID, 1, lFirstConsignmentID), SeedPlanning(typConnection, "CN000002", lActiveID, 1, lSecondConsignmentID)}
+        Assert.True(dbc.ExecSQL("INSERT INTO [DeliveryRun] ([Code], [DoNotScheduleFlag]) VALUES ('HOLD', 1), ('NORTH', 0)"))
+        Dim lNorthID As Long = dbc.Identity
+        Dim lManifestID As Long = NewManifest(typConnection)
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ManifestDeliveryRun] ([ManifestID], [DeliveryRunID]) VALUES (@ManifestID, @RunID)", New Hashtable From {{"@ManifestID", lManifestID}, {"@RunID", lNorthID - 1}}))
+        ' Only the second consignment's order belongs to another run.
+        Assert.True(dbc.ExecSQL("INSERT INTO [SalesOrder] ([DeliveryRunID]) VALUES (@RunID)", New Hashtable From {{"@RunID", lNorthID}}))
+        Assert.True(dbc.ExecSQL("UPDATE [TMS_Consignment] SET [CustomerOrderID] = @OrderID WHERE [ID] = @ID", New Hashtable From {{"@OrderID", dbc.Identity}, {"@ID", lSecondConsignmentID}}))
+
+        Assert.True(clsTMS_Manifest.SetConsignmentToActiveManifest(1, lstIDs, lManifestID, 0, e_ManifestType.Delivery, New clsTrackingParams(typConnection), typConnection, bPreventAddToNonSchedRuns:=True), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.Equal(0, dbc.GetDataSet("SELECT [ID] FROM [TMS_ManifestLine]").Tables(0).Rows.Count)
+        ' The user is told the run's code, and nothing else is reported.
+        Assert.EndsWith(" clsTMS_Manifest_1: HOLD", Assert.Single(typConnection.chlHandler.GetMessageHistory().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)))
+    End Sub
+
+    <Fact>
     Public Sub TrackAndTraceTellsDepotThenTransitThenDelivered()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
