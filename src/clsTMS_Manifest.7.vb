@@ -48,11 +48,6 @@ Partial Public Class clsTMS_Manifest
                 bComplete = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
             End If
 
-            ' This runs after the write whatever bComplete is, and it receives only the first
-            ' tracking ID. The list must therefore hold at least one entry, or the index throws
-            ' and is reported through Err_Handler.
-            CheckOrderPosition(iStartOrderPosition, lstTrackingID(0), lManifestID, typConnection)
-
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, ex)
         End Try
@@ -247,8 +242,8 @@ Partial Public Class clsTMS_Manifest
             sSQL &= "    [StatusID] = " & GetManifestStatusID(eManifestStatus, typConnection)
 
             sSQL &= ",    [LastUpdated] = getdate() "
-            ' lUserID is written as given, so the default of 0 is stored as UpdatedByID.
-            ' GetSQLManifest_SetLastUpdated substitutes the handler's user instead.
+            ' A zero user ID falls back to the logged-in user, as in GetSQLManifest_SetLastUpdated.
+            If lUserID = 0 Then lUserID = typConnection.chlHandler.UserID
             sSQL &= ",    [UpdatedByID] = " & lUserID
 
             sSQL &= " WHERE " & vbNewLine

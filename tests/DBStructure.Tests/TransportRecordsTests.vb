@@ -303,4 +303,60 @@ Public Class TransportRecordsTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub PreTripAnswerKeepsItsTripPlanWhenUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typAnswer As New cls_TMS_QAAnswer With {.ManifestID = 5, .DriverID = 6, .FleetID = 8, .TripPlanID = 12, .ReferenceType = eQA_ReferenceType.TMS_QAAnswer, .AnswerTime = #3/2/2026 6:15:00 AM#}
+        Assert.True(clsTMSQAAnswer.InsertTMS_QAAnswer(typAnswer, typConnection))
+
+        ' Loaded, then saved back unchanged.
+        Assert.True(clsTMSQAAnswer.UpdateTMS_QAAnswer(clsTMSQAAnswer.GetTMS_QAAnswer(typAnswer.ID, typConnection), typConnection))
+
+        Assert.Equal(12L, clsTMSQAAnswer.GetTMS_QAAnswer(typAnswer.ID, typConnection).TripPlanID)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AnswerLineKeepsWhoEnteredItWhenUpdated()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typLine As New cls_TMS_QAAnswerLine With {.QAAnswerID = 1, .Question = "Tyres checked?", .AnswerText = "Yes", .EnteredByID = 7, .EnteredDate = #3/2/2026 6:15:00 AM#}
+        Assert.True(clsTMSQAAnswerLine.InsertTMS_QAAnswerLine(typLine, typConnection))
+        typLine.AnswerText = "No"
+        typLine.LastUpdatedByID = 8
+        Assert.True(clsTMSQAAnswerLine.UpdateTMS_QAAnswerLine(typLine, #3/2/2026 7:00:00 AM#, typConnection))
+
+        Dim typRead As cls_TMS_QAAnswerLine = Assert.Single(clsTMSQAAnswerLine.GetTMS_QAAnswerLines(" WHERE [QAAnswerID] = 1", typConnection))
+        Assert.Equal("No", typRead.AnswerText)
+        Assert.Equal(7L, typRead.EnteredByID)
+        Assert.Equal(#3/2/2026 6:15:00 AM#, typRead.EnteredDate)
+        Assert.Equal(8L, typRead.LastUpdatedByID)
+        Assert.Equal(#3/2/2026 7:00:00 AM#, typRead.LastUpdated)
+        ' With no update date given, the line keeps the one it holds.
+        Assert.True(clsTMSQAAnswerLine.UpdateTMS_QAAnswerLine(typRead, Nothing, typConnection))
+        Assert.Equal(#3/2/2026 7:00:00 AM#, Assert.Single(clsTMSQAAnswerLine.GetTMS_QAAnswerLines(" WHERE [QAAnswerID] = 1", typConnection)).LastUpdated)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub RemittanceAmountsAreSavedUnderACommaDecimalCulture()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim ciBefore As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Dim typBCTI As New cls_TMS_ConsignmentBCTI With {.DebtorID = 4, .BCTI_Reference = "RCTI-502", .BCTI_ProposedAmt = 180.5, .BCTI_PaymentAmt = 175.25, .ConsignmentID = 30}
+            Assert.True(clsTMS_ConsignmentBCTI.InsertTMS_ConsignmentBCTI(typBCTI, typConnection))
+            Dim typRead As cls_TMS_ConsignmentBCTI = clsTMS_ConsignmentBCTI.GetTMS_ConsignmentBCTI(" WHERE [BCTI_Reference] = 'RCTI-502'", typConnection)
+            Assert.Equal(180.5, typRead.BCTI_ProposedAmt)
+            typRead.BCTI_PaymentAmt = 170.75
+            Assert.True(clsTMS_ConsignmentBCTI.UpdateTMS_ConsignmentBCTI(typRead, typConnection))
+
+            typRead = clsTMS_ConsignmentBCTI.GetTMS_ConsignmentBCTI(typRead.ID, typConnection)
+            Assert.Equal(180.5, typRead.BCTI_ProposedAmt)
+            Assert.Equal(170.75, typRead.BCTI_PaymentAmt)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ciBefore
+        End Try
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
