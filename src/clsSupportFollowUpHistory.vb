@@ -255,13 +255,12 @@ Public Class clsSupportFollowUpHistory
 
     sSQL &= vbCrLf & GetSQL_Insert_SupportFollowUpHistory(typSupportNote.SupportFollowUpHistory(i), typConnection)
    Next
-   ' The transaction is the caller's when it holds one; otherwise it is begun here, and a failure
-   ' anywhere in the batch rolls it back, keeping the old rows, and returns False.
-   Dim bOwnTransaction As Boolean = Not typConnection.dbcConnector.IsInTransaction()
-   If bOwnTransaction AndAlso typConnection.dbcConnector.BeginTransaction() = False Then Return False
-   bSaved = typConnection.dbcConnector.ExecTransaction(sSQL)
-   If bOwnTransaction Then
-    If bSaved Then bSaved = typConnection.dbcConnector.CommitTransaction() Else typConnection.dbcConnector.RollbackTransaction()
+   ' The transaction is the caller's when it holds one; otherwise CompleteTransaction begins one,
+   ' and a failure anywhere in the batch rolls it back, keeping the old rows, and returns False.
+   If typConnection.dbcConnector.IsInTransaction() Then
+    bSaved = typConnection.dbcConnector.ExecTransaction(sSQL)
+   Else
+    bSaved = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
    End If
   Catch ex As Exception
    ' A Nothing array or entry lands here and returns False before anything has run.

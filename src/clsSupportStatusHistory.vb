@@ -266,17 +266,16 @@ Public Class clsSupportStatusHistory
             End With
 
             ''execute the delete and all inserts as one transaction: the caller's when it holds one,
-            ''otherwise one begun here, which a failure anywhere in the batch rolls back
-            Dim bOwnTransaction As Boolean = Not typConnection.dbcConnector.IsInTransaction()
-            If bOwnTransaction AndAlso typConnection.dbcConnector.BeginTransaction() = False Then Return False
-            bRet = typConnection.dbcConnector.ExecTransaction(sSql)
-            If bOwnTransaction Then
-                If bRet Then bRet = typConnection.dbcConnector.CommitTransaction() Else typConnection.dbcConnector.RollbackTransaction()
+            ''otherwise one that CompleteTransaction begins, and that a failure anywhere in the batch
+            ''rolls back and reports
+            If typConnection.dbcConnector.IsInTransaction() Then
+                bRet = typConnection.dbcConnector.ExecTransaction(sSql)
+            Else
+                bRet = clsCommonFunctions.CompleteTransaction(typConnection, sSql)
             End If
 
             ''if SQL failed/didn't affect anything
             If bRet = False Then
-                ' A failed save returns False without showing an error.
                 Return False
             End If
 

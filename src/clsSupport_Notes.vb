@@ -1328,6 +1328,7 @@ Public Class clsSupport_Notes
     ''' the user to review.
     ''' </summary>
     Public Shared Sub GenerateJiraTask(ByVal lNoteID As Long, ByVal typConnection As clsConnectionVars, ByVal typIssueType As ICS_Enums.eSupportType)
+        Dim objOutlookMsg As MailMessage = Nothing
         Try
             Dim sSQL As String = ""
             Dim dtsTemp As DataSet
@@ -1360,7 +1361,6 @@ Public Class clsSupport_Notes
             sSQL = GetSQL_Support_Notes(typConnection, "Where ID = " & lNoteID)
             dtsTemp = typConnection.dbcConnector.GetDataSet(sSQL)
             Dim eVariable As TrueFalseErrorType
-            Dim objOutlookMsg As MailMessage
             Dim NetworkCred As NetworkCredential
             eVariable = typConnection.dbcConnector.DatasetIsEmpty(dtsTemp)
             Select Case eVariable
@@ -1394,41 +1394,41 @@ Public Class clsSupport_Notes
             End If
 
             objOutlookMsg = New MailMessage()
-            Using objOutlookMsg
 
-                ' From, Sender and To are all the configured address, so the message arrives as sent
-                ' by that mailbox.
-                objOutlookMsg.From = New MailAddress(sEmailTo)
+            ' From, Sender and To are all the configured address, so the message arrives as sent
+            ' by that mailbox.
+            objOutlookMsg.From = New MailAddress(sEmailTo)
 
-                ' Set the e-mail sender
-                objOutlookMsg.Sender = New MailAddress(sEmailTo)
+            ' Set the e-mail sender
+            objOutlookMsg.Sender = New MailAddress(sEmailTo)
 
-                ' Add recipients
-                objOutlookMsg.To.Add(New MailAddress(sEmailTo))
+            ' Add recipients
+            objOutlookMsg.To.Add(New MailAddress(sEmailTo))
 
-                ' Set the e-mail subject
-                Select Case typIssueType
-                    ' Any other issue type leaves the subject empty.
-                    Case eSupportType.SupportCall
-                        objOutlookMsg.Subject = sTxnNo & " - " & sDebtorCode & " - " & sNoteDesc & " - (SUPPORT)"
-                    Case eSupportType.Modification
-                        objOutlookMsg.Subject = sTxnNo & " - " & sDebtorCode & " - " & sNoteDesc & " - (NEW FEATURE)"
+            ' Set the e-mail subject
+            Select Case typIssueType
+                ' Any other issue type leaves the subject empty.
+                Case eSupportType.SupportCall
+                    objOutlookMsg.Subject = sTxnNo & " - " & sDebtorCode & " - " & sNoteDesc & " - (SUPPORT)"
+                Case eSupportType.Modification
+                    objOutlookMsg.Subject = sTxnNo & " - " & sDebtorCode & " - " & sNoteDesc & " - (NEW FEATURE)"
 
-                End Select
-                objOutlookMsg.Body = sNoteDesc & vbNewLine & sDescription
+            End Select
+            objOutlookMsg.Body = sNoteDesc & vbNewLine & sDescription
 
-                NetworkCred = New NetworkCredential("jira@helpdesk.example", "SMTP_PASSWORD_PLACEHOLDER")
-                Using smtp As SmtpClient = New SmtpClient() With {.UseDefaultCredentials = False, .Credentials = NetworkCred, .Host = "smtp.office365.com", .Port = 587, .EnableSsl = True}
-                    ' A failed send throws into the Catch, so the note is flagged only after a successful
-                    ' send.
-                    smtp.Send(objOutlookMsg)
-                End Using
+            NetworkCred = New NetworkCredential("jira@helpdesk.example", "SMTP_PASSWORD_PLACEHOLDER")
+            Using smtp As SmtpClient = New SmtpClient() With {.UseDefaultCredentials = False, .Credentials = NetworkCred, .Host = "smtp.office365.com", .Port = 587, .EnableSsl = True}
+                ' A failed send throws into the Catch, so the note is flagged only after a successful
+                ' send.
+                smtp.Send(objOutlookMsg)
             End Using
 
             SetEmailedToJira(lNoteID, typConnection)
 
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, ex, MsgBoxStyle.Critical)
+        Finally
+            If objOutlookMsg IsNot Nothing Then objOutlookMsg.Dispose()
         End Try
     End Sub
 

@@ -283,55 +283,43 @@ Public Class clsPrintRequest
 
                     Case EnumPrintRequestDocumentType.SalesOrderDespatch
 
-                        Dim typForms As New clsICSForms(typConnection, enumICSFormsReportItem.SalesOrderDespatchDocket)
-                        Try
+                        Using typForms As New clsICSForms(typConnection, enumICSFormsReportItem.SalesOrderDespatchDocket)
                             typForms.Criteria("SalesOrderID") = CLng(.DocumentID)
                             typForms.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
                             typForms.SetLegacyArguments(.DocumentID, Nothing, Nothing, CObj(oPrinterSettings))
                             typForms.Print()
-                        Finally
-                            typForms.Dispose()
-                        End Try
+                        End Using
 
                         blOK = True
 
                     Case EnumPrintRequestDocumentType.PalletLabel
 
-                        Dim tForm As New clsICSForms(typConnection, enumICSFormsReportItem.PackageLabel)
-                        Try
+                        Using tForm As New clsICSForms(typConnection, enumICSFormsReportItem.PackageLabel)
                             tForm.Criteria("ID") = CLng(.DocumentID)
                             tForm.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
                             tForm.SetLegacyArguments(.DocumentID, False, True, sPrinterName, True)
                             tForm.Print()
-                        Finally
-                            tForm.Dispose()
-                        End Try
+                        End Using
                         blOK = True
 
                     Case EnumPrintRequestDocumentType.ConsignmentLabel
 
-                        Dim tForm As New clsICSForms(typConnection, enumICSFormsReportItem.Consignment_Label, enumICSFormsOutputDestination.DirectToPrinter)
-                        Try
+                        Using tForm As New clsICSForms(typConnection, enumICSFormsReportItem.Consignment_Label, enumICSFormsOutputDestination.DirectToPrinter)
                             tForm.Criteria("ID") = CLng(.DocumentID)
                             tForm.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
                             tForm.SetLegacyArguments(.DocumentID, oPrinterSettings)
                             tForm.Print()
-                        Finally
-                            tForm.Dispose()
-                        End Try
+                        End Using
                         blOK = True
 
                     Case EnumPrintRequestDocumentType.SalesPickingSlip
 
-                        Dim typForms As New clsICSForms(typConnection, enumICSFormsReportItem.SalesOrderPickingSlip)
-                        Try
+                        Using typForms As New clsICSForms(typConnection, enumICSFormsReportItem.SalesOrderPickingSlip)
                             typForms.Criteria("SalesOrderID") = CLng(.DocumentID)
                             typForms.PrinterSettings = oPrinterSettings ' This will allow us to specify a printer name in advance.
                             typForms.SetLegacyArguments(.DocumentID, False, Nothing, CObj(oPrinterSettings))
                             typForms.Print()
-                        Finally
-                            typForms.Dispose()
-                        End Try
+                        End Using
 
                         blOK = True
 
