@@ -5157,7 +5157,7 @@ CREATE TABLE [FMS_CreditorYearlyMovement] (
     [CurrentBalance] DECIMAL(18,4) NOT NULL DEFAULT 0
 )
 GO
--- ==== The stand-in's part: procedures the whole product shares (LogCriticalError, ...) ====
+-- ==== Shared procedures: the procedures the whole product shares (LogCriticalError, ...) ====
 -- Functions and procedures: each CREATE FUNCTION or CREATE PROCEDURE is a batch of its own. A function is
 -- scalar (RETURNS type AS BEGIN ... RETURN expr END) or inline table-valued (RETURNS TABLE AS RETURN
 -- (SELECT ...)); no multi-statement table functions (RETURNS @t TABLE). A body takes its parameters as
@@ -5175,7 +5175,6 @@ BEGIN
 END
 GO
 -- ==== Transport (TMS): tables, functions, procedures and stored statements ====
--- (issue 13 writes here)
 -- The True/False list (Code and NumField1 0 or 1): a new consolidated parent picks up automatically
 -- when the AUTO_PICKUP consignment default holds the ID of code 1.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('TRUEFALSE', '0', 'False', 0)
@@ -8354,7 +8353,6 @@ CREATE TABLE [WMS_ConsolChargeSummary] (
     [ChargeRate] DECIMAL(18,6) NOT NULL DEFAULT 0
 )
 GO
--- (issue 14 writes here)
 -- Product functions other areas call: a product's cost on a date (its latest ProductCost row on or
 -- before the date), a quantity in a product unit (UNIT_OF_MEASURE row; a unit with no ProdAltUOM row, as the stock unit, counts one for one) converted to stock on hand
 -- units, and a product's shelf life in days (ShelfLifeInterval of the INTERVAL row ShelfLifeIntervalID,
@@ -9265,7 +9263,6 @@ CREATE TABLE [WMS_PrincipalDefault] (
 )
 GO
 -- ==== Finance (FMS, GL): tables, functions, procedures and stored statements ====
--- (issue 15 writes here)
 -- Aged trial balances (clsDebtorTransaction.GetAgeings and GetAgeingsFull, clsCreditorTransaction.GetAgeings): each
 -- document's amount outstanding at the end of period %Current%, in the bucket of the GL period it was first posted in
 -- (%30Days% to %120Days% are the periods 1 to 4 months back); the caller appends the WHERE on the account.
@@ -10533,7 +10530,6 @@ VALUES ('DEBTOR_ACCOUNT_PRINTINGFORMAT', 'DocumentHeader', 'Statement header',
  '<FOOTER HEIGHT="0"><LINE X1="10" Y1="262" X2="200" Y2="262"/><LABEL X="10" Y="264" WIDTH="30" HEIGHT="5">Current</LABEL><LABEL X="42" Y="264" WIDTH="30" HEIGHT="5">30 days</LABEL><LABEL X="74" Y="264" WIDTH="30" HEIGHT="5">60 days</LABEL><LABEL X="106" Y="264" WIDTH="30" HEIGHT="5">90 days</LABEL><LABEL X="138" Y="264" WIDTH="30" HEIGHT="5">120 days</LABEL><LABEL X="170" Y="264" WIDTH="30" HEIGHT="5" FONT-BOLD="TRUE">Total due</LABEL><LABEL X="10" Y="270" WIDTH="30" HEIGHT="5">%CURRENT%</LABEL><LABEL X="42" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE30%</LABEL><LABEL X="74" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE60%</LABEL><LABEL X="106" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE90%</LABEL><LABEL X="138" Y="270" WIDTH="30" HEIGHT="5">%OVERDUE120%</LABEL><LABEL X="170" Y="270" WIDTH="30" HEIGHT="5" FONT-BOLD="TRUE">%TOTALDUE%</LABEL><LABEL X="10" Y="282" WIDTH="190" HEIGHT="5" ALIGN="CENTER">Page %PageNo% of %NumPages%</LABEL></FOOTER></REPORT>', 35, 0, GETDATE())
 GO
 -- ==== Manufacturing (MFG, FML, QA): tables, functions, procedures and stored statements ====
--- (issue 16 writes here)
 -- Employees (clsEmployee) and their names by language; time cards and shift notes point at them.
 CREATE TABLE [Employee] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
@@ -10846,7 +10842,7 @@ GO
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [TextField1], [LastUpdated])
     SELECT 'CLIENT_PREFERENCES_FIELDS', 'DEFAULT_METHOD', 'The costs a cost update takes by default', [ID], 'MFG_COST_UPDATE_GROUPS', GETDATE() FROM [Param] WHERE [Param] = 'CLIENT_PREFERENCES_GROUPNAME' AND [Code] = 'MFG_COST_UPDATE'
 GO
--- ---- (slips-a) the grid of products a cost update offers (frmCostUpdatePromptProd, grdCostUpdateProducts): a
+-- ---- The grid of products a cost update offers (frmCostUpdatePromptProd, grdCostUpdateProducts): a
 -- tick per product (Selected, 1 or 0), then the product and its customer ----
 INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWidth]) VALUES
     ('grdCostUpdateProducts', 'Selected', 'Update', 0, 50), ('grdCostUpdateProducts', 'ProductCode', 'Product', 1, 100),
@@ -11707,7 +11703,6 @@ VALUES ('grdPlanBatchCards', 'ID', '', '', 0, 0),
        ('grdPlanBatchCards', 'UOMCode', 'Unit', '', 9, 50)
 GO
 -- ==== Orders and POS: tables, functions, procedures and stored statements ====
--- (issue 17 writes here)
 -- Senders and receivers' names, contacts and notes by language (shared with transport).
 CREATE TABLE [SenderReceiver_ML] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
@@ -13536,7 +13531,6 @@ VALUES ('frmDeliveryChargeAccountListbox', 'ChargeAccount', 'Charge account', ''
        ('frmDeliveryChargeAccountListbox', 'Default', 'Default', '', 3, 60)
 GO
 -- ==== Services and the rest: tables, functions, procedures and stored statements ====
--- (issue 18 writes here)
 -- Sync post-processing (clsSyncConfig.PostProcessSalesOrderLines): a warehouse's sales order commitments
 -- (WMS_ProdWH rows of principal -1, as clsSalesOrderLine commits them) set back to the sum of the SOHQuantity of
 -- its lines of open orders (entered to picked: CommittedQty) and of forecast orders (FcstCommittedQty).
@@ -14605,7 +14599,7 @@ INSERT INTO [GridInfo] ([Name], [DBFieldName], [HeaderText], [Position], [ColWid
     ('frmClientPreferencesListing', 'Description', 'Description', 2, 250, 0),
     ('frmClientPreferencesListing', 'Fields', 'Fields', 3, 60, 0)
 GO
--- ---- (slips-a) the listings as list boxes: frmClientPreferencesListing in select mode (frmClientPreferencesListbox)
+-- ---- The listings as list boxes: frmClientPreferencesListing in select mode (frmClientPreferencesListbox)
 -- and frmClientPrefValuesListing in list box mode (frmClientPrefValuesListbox) list the same rows as their listings ----
 INSERT INTO [SQL_Statements] ([Name], [SQL_Statement], [Order_By], [Title])
     SELECT REPLACE([Name], 'Listing', 'Listbox'), [SQL_Statement], [Order_By], [Title] FROM [SQL_Statements] WHERE [Name] IN ('frmClientPreferencesListing', 'frmClientPrefValuesListing')
@@ -15379,7 +15373,7 @@ INSERT INTO [PrintingFormat] ([Name], [Report], [SQL_Statement], [LastUpdated]) 
     ('prod_receiptlabels_alt', '<REPORT WIDTH="100" HEIGHT="50"><HEADER><LABEL X="5" Y="4">P/Ord:</LABEL><LABEL X="22" Y="4">%PurchaseOrderNo%</LABEL><LABEL X="60" Y="4">%LineNo% %ReceiptDate%</LABEL><LABEL X="5" Y="10">%ProductCode%</LABEL><LABEL X="35" Y="10">%ProductDesc%</LABEL><LABEL X="5" Y="16">%Batch%</LABEL><LABEL X="5" Y="22" FONT-SIZE="7">%UseByDate% %MfgDate%</LABEL><LABEL X="5" Y="27" FONT-SIZE="7">%SupplierName% %Allergens%</LABEL><PICTURE X="5" Y="32" WIDTH="44" HEIGHT="14">BARCODE%LineNo%_%ProductCode%</PICTURE><PICTURE X="52" Y="32" WIDTH="44" HEIGHT="14">BATCH_BARCODE_%BatchID%</PICTURE></HEADER></REPORT>', '', GETDATE())
 GO
 
--- ---- Production report: stored statements and layout (prodreport) ----
+-- ---- Production report: stored statements and layout ----
 -- The production report (clsProductionPrint): a batch card's completions in one shift of one work centre, a row each
 -- (as clsTimeCard groups them), dated by dbo.GetCompletionShiftDetails and valued from what the suite stores:
 -- quantity in the card product's stock unit (dbo.ConvertToProductUOM); selling and freight value at the net price
@@ -15629,7 +15623,7 @@ CREATE TABLE [Employee_Types] (
 GO
 
 -- ==== Numbering: the AUTO_NUMBER row of each number src/ draws ====
--- ---- The AUTO_NUMBER rows (numbering) ----
+-- ---- The AUTO_NUMBER rows ----
 -- One row for each number src/ draws through clsCommonFunctions.GenerateNumber: TextField1 and TextField2 the table
 -- and column of the INSERT that stores the number, TextField3 the prefix (some callers pass their own: a depot,
 -- warehouse, VIN prefix or parent number), TextField4 the suffix, NumField1 the digits and NumField2 the first number;
@@ -16134,7 +16128,7 @@ INSERT INTO [Param] ([Param], [Code], [Description], [NumField1]) VALUES ('WORK_
 GO
 
 -- ==== Code lists read by an enum value: finance, orders, services and the shared classes ====
--- ---- One row per member of the enum each list is read by (codes-b): Code and Description from the member,
+-- ---- One row per member of the enum each list is read by: Code and Description from the member,
 -- ---- NumField1 and Value its number, and the further field a reader names ----
 -- BANK_RECONCILIATION_STATUS (eBankReconciliationStatus): clsBankRecVariables keeps the ID of each status by its NumField1.
 INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Value], [FlagField1]) VALUES
