@@ -191,7 +191,7 @@ Public Class BankingTests
         Next
         Dim typAccount As cls_FMS_BankAccount = AddBankAccount(typConnection, "OPS", lLocationID)
         ' The tax matrices' names are read from this database, whichever test loaded the lookups first.
-        FinanceRoundSixTests.ForgetBankRecLookups()
+        FinanceTaxAndPostingTests.ForgetBankRecLookups()
         clsBankRecVariables.Initialise(typConnection)
         ' Interest of 11.00, 1.00 of it GST, that the bank paid this month.
         Dim typExtra As New cls_FMS_ReconciliationExtra With {.BankAccountID = typAccount.ID, .TypeID = lIncomeID, .TranDate = Today, .GLAccountID = lInterestID, .GLLocationID = lLocationID,

@@ -1,4 +1,4 @@
-''' <summary>Finance jobs (continued): GL accounts, names kept per language, and the yearly movements of the ledgers carried from year to year; on the stand-in database.</summary>
+''' <summary>Finance jobs: GL accounts, names kept per language, and the yearly movements of the ledgers carried from year to year; on the stand-in database.</summary>
 Partial Public Class FinanceJobsTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>Finance, the remaining jobs of the area's classes: invoice sub-lines and distributions, supplier payment lines, the finance parameter lists, prompt payments reversed, purchase credits and sales orders invoiced, bin receipts, receipt labels; on the stand-in database.</summary>
+''' <summary>Finance, jobs of the area's classes: invoice sub-lines and distributions, supplier payment lines, the finance parameter lists, prompt payments reversed, purchase credits and sales orders invoiced, bin receipts, receipt labels; on the stand-in database.</summary>
 Partial Public Class FinanceJobsTests
 
     <Fact>

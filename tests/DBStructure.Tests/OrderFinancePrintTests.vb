@@ -250,7 +250,7 @@ Public Class OrderFinancePrintTests
                 lstPages.AddRange(PrintLayoutsWarehouseManufacturingTests.PreviewPages(typConnection, Sub() clsBankReconciliation.PrintBankReconciliation(lRecID, typConnection), Nothing))
             Next
         Finally
-            FinanceRoundSixTests.ForgetBankRecLookups()
+            FinanceTaxAndPostingTests.ForgetBankRecLookups()
         End Try
 
         ' Each is previewed with its statement number; under it the bank's report names the bank account and the GL

@@ -51,7 +51,7 @@ Public Class PayablesTests
     <Fact>
     Public Sub CommittedPaymentIsNumberedAndSettlesTheInvoiceInTheCreditorsLedger()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        FinanceRoundSixTests.ClearPaymentTypes()
+        FinanceTaxAndPostingTests.ClearPaymentTypes()
         Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lPaymentDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Payment, ManageParameters.ReturnTypes.NumField1)
         Dim lPaymentTxnTypeID As Long = clsParamVar.GetID(typConnection, "CREDITOR_TXN_RECORD_TYPE", eCreditorTransactionRecordType.Payment, ManageParameters.ReturnTypes.NumField1)

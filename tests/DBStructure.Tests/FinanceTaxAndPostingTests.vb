@@ -1,5 +1,5 @@
-''' <summary>Finance, round 6: invoice run types, a statement's distributed extras, Thai tax of statement extras, cancelled and replaced invoices; on the stand-in database.</summary>
-Public Class FinanceRoundSixTests
+''' <summary>Finance, tax and postings: invoice run types, a statement's distributed extras, Thai tax of statement extras, cancelled and replaced invoices; on the stand-in database.</summary>
+Public Class FinanceTaxAndPostingTests
 
     ''' <summary>clsBankRecVariables and clsBankReconciliation keep their lookups for the process: forgotten before and after a test whose parameters are added in another order.</summary>
     Friend Shared Sub ForgetBankRecLookups()

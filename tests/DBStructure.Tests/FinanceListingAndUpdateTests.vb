@@ -1,5 +1,5 @@
-''' <summary>Finance, round 5: the jobs of the area's classes still untried: prompt payments edited, bulk payment summaries, receipts' open documents, reconciliation grids and more; on the stand-in database.</summary>
-Public Class FinanceLaterJobsTests
+''' <summary>Finance, jobs of the area's classes that list and update: prompt payments edited, bulk payment summaries, receipts' open documents, reconciliation grids and more; on the stand-in database.</summary>
+Public Class FinanceListingAndUpdateTests
 
     ''' <summary>Clears the process-wide list of installed modules, as the other tests that install one do.</summary>
     Private Shared Sub ClearModules()

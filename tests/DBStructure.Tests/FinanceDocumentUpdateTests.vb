@@ -1,5 +1,5 @@
-''' <summary>Finance, round 5 (second list): Thai tax from debtor invoices and the other documents, deposits allocated to invoices, journal exports; on the stand-in database.</summary>
-Public Class FinanceLastJobsTests
+''' <summary>Finance, documents updated, committed or cancelled: Thai tax from debtor invoices and the other documents, deposits allocated to invoices; on the stand-in database.</summary>
+Public Class FinanceDocumentUpdateTests
 
     ''' <summary>Clears the process-wide list of installed modules, as the other tests that install one do.</summary>
     Private Shared Sub ClearModules()
@@ -154,7 +154,7 @@ Public Class FinanceLastJobsTests
     <Fact>
     Public Sub CommittedReceiptWithWithholdingTaxEntersItInTheThaiTaxDetail()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        FinanceRoundSixTests.ClearReceiptTypes()
+        FinanceTaxAndPostingTests.ClearReceiptTypes()
         ' The parameters in the order ReceivablesTests adds them: clsCashReceipt keeps their IDs for the process.
         Dim lInvoiceDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Invoice, ManageParameters.ReturnTypes.NumField1)
         Dim lReceiptDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Debtor_Receipt, ManageParameters.ReturnTypes.NumField1)

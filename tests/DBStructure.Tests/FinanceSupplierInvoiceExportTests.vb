@@ -1,5 +1,5 @@
-''' <summary>Finance, round 5 (last small look-ups): the supplier invoice export written to its file; on the stand-in database.</summary>
-Public Class FinanceFinalJobsTests
+''' <summary>Finance, the supplier invoice export written to its file; on the stand-in database.</summary>
+Public Class FinanceSupplierInvoiceExportTests
 
     <Fact>
     Public Sub LinehaulExportIsWrittenToTheExportFolderUnderItsLinehaulPrefixAndSuffix()

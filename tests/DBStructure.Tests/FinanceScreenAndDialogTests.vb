@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
-''' <summary>Finance, round 7: adjustments ticked as additional on the payment screens, payments' remittance advice exported through the save and folder dialogs; on the stand-in database.</summary>
-Public Class FinanceRoundSevenTests
+''' <summary>Finance, screens and dialogs: adjustments ticked as additional on the payment screens, payments' remittance advice exported through the save and folder dialogs; on the stand-in database.</summary>
+Public Class FinanceScreenAndDialogTests
 
     <Fact>
     Public Sub AdjustmentTickedAsAdditionalIsTotalledAsAdditionalOnTheScreen()

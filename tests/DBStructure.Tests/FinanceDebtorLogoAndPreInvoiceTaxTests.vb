@@ -1,5 +1,5 @@
-''' <summary>Finance, round 8: slips that the comments of the finance files told of; on the stand-in database.</summary>
-Public Class FinanceRoundEightTests
+''' <summary>Finance, a debtor's logo cleared while working in another language, and a pre-invoice's tax recalculated on its total; on the stand-in database.</summary>
+Public Class FinanceDebtorLogoAndPreInvoiceTaxTests
 
     <Fact>
     Public Sub DebtorLogoClearedWhileWorkingInAnotherLanguageIsRemoved()

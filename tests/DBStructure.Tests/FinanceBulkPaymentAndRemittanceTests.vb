@@ -1,5 +1,5 @@
-''' <summary>Finance, round 7b: the todo calls the area's tests did not run under a trace (a bulk payment committed, a remittance advice e-mail's PDF); on the stand-in database.</summary>
-Public Class FinanceTraceTests
+''' <summary>Finance, a bulk payment committed and a remittance advice e-mail's PDF; on the stand-in database.</summary>
+Public Class FinanceBulkPaymentAndRemittanceTests
 
     <Fact>
     Public Sub BulkPaymentSavedAsADraftAndThenCommittedTakesAPaymentNumberInPlaceOfItsFolio()
@@ -28,7 +28,7 @@ Public Class FinanceTraceTests
         For Each lHeaderID In {lPaymentID, lPaymentID, lPaymentID + 1}
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorPaymentsLines] ([CreditorPaymentsHeaderID], [PaymentReference]) VALUES (@ID, 'INV')", New Hashtable From {{"@ID", lHeaderID}}))
         Next
-        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "FinanceTraceTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "FinanceBulkPaymentAndRemittanceTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(sFolder)
         Try
             Dim lstAttachments As List(Of Net.Mail.Attachment) = clsEmail_RemittanceAdvice.GetMailAttachment(sFolder, New cls_EmailLogLines With {.RefID = lPaymentID, .TextField3 = "RA_P55.pdf"}, typConnection)
