@@ -1,7 +1,7 @@
 Imports DBConnector
 
 ''' <summary>
-''' DBStructure's own classes written for issue 9: the data transfer job's zip and mail-decoding
+''' DBStructure's own classes: the data transfer job's zip and mail-decoding
 ''' steps, and the purchase credit's printed flags on a fresh stand-in database.
 ''' </summary>
 Public Class OwnTypesTests

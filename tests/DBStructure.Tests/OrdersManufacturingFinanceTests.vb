@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Slips seen by use in orders, manufacturing and finance (issue 31), each from its public call on the stand-in database.</summary>
-Public Class SlipsOrdersManufacturingFinanceTests
+''' <summary>Orders, manufacturing and finance, each from its public call on the stand-in database.</summary>
+Public Class OrdersManufacturingFinanceTests
 
 #Region "Orders"
 

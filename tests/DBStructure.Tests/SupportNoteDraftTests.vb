@@ -1,5 +1,5 @@
-''' <summary>Slips seen by use in the support notes' drafts (issue 36), each from its public call on the stand-in database.</summary>
-Public Class SlipsSupportMailTests
+''' <summary>The support notes' drafts, each from its public call on the stand-in database.</summary>
+Public Class SupportNoteDraftTests
 
     ''' <summary>The site's SUPPORT_TASK_LINKS rows name each tool by its key (the Code) and hold its address in TextField1.</summary>
     <Fact>

@@ -2,7 +2,7 @@
 ''' The T-SQL that src/ sends and SQL Server runs, each construct through the call that sends it, on a fresh
 ''' stand-in database: temporary tables, DATEPART, FOR XML PATH('') with STUFF, CONVERT's styles.
 ''' </summary>
-Public Class StandInTests2
+Public Class StandInTempTableAndDateTests
 
     ''' <summary>A product stored in cartons of 40 (0.5 m³ a carton), 170 on hand in a bin of warehouse 2 for principal 4; the product and bin IDs.</summary>
     Private Shared Function SeedStoredProduct(ByVal typConnection As clsConnectionVars) As Hashtable

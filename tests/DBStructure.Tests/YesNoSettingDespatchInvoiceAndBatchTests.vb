@@ -1,5 +1,5 @@
-''' <summary>More Yes/No client preferences (DefaultID = the chosen YESNO row's ID) set to Yes, as the jobs that read them run.</summary>
-Public Class YesNoSettingMoreRoundEightTests
+''' <summary>Yes/No client preferences (DefaultID = the chosen YESNO row's ID) set to Yes, as the jobs that read them run: a pallet load despatched, a stock order receipt, a creditor invoice imported, a batch completed.</summary>
+Public Class YesNoSettingDespatchInvoiceAndBatchTests
 
     <Fact>
     Public Sub PalletLoadDespatchedWithTheSettingsYesGoesBelowZeroTaxesTheInclusivePriceAndPrintsItsDocket()

@@ -1,5 +1,5 @@
-''' <summary>Lookups, round 7: records looked up from the ID a job holds (loaded consignments' depots, a printed credit note's invoice and a line's debtor); on the stand-in database.</summary>
-Public Class LookupRoundSevenTests
+''' <summary>Lookups, records looked up from the ID a job holds (loaded consignments' depots, a printed credit note's invoice and a line's debtor); on the stand-in database.</summary>
+Public Class LookupRecordNamesTests
 
     <Fact>
     Public Sub ALoadedConsignmentNamesItsStoredDepots()

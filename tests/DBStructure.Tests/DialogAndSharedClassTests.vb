@@ -1,10 +1,10 @@
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Issue 31's slips in the dialogs and their libraries and in the shared classes, each run from its public call
+''' The dialogs and their libraries and the shared classes, each run from its public call
 ''' (the dialogs under Xvfb, driven as a user would) on the stand-in database.
 ''' </summary>
-Public Class SlipsDialogsSharedTests
+Public Class DialogAndSharedClassTests
 
     ''' <summary>The calling program, as far as a box's browse asks it for the list of a menu: the list hands back PickedID.</summary>
     Public Class ListHandsBack

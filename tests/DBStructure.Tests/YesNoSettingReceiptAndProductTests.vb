@@ -1,5 +1,5 @@
 ''' <summary>Yes/No client preferences (DefaultID = the chosen YESNO row's ID) set to Yes, as the jobs that read them run.</summary>
-Public Class YesNoSettingRoundEightTests
+Public Class YesNoSettingReceiptAndProductTests
 
     <Fact>
     Public Sub ReducedReceiptMayTakeABinBelowZeroWhenNegativeStockIsAllowed()
