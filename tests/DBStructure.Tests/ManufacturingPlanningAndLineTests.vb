@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Manufacturing jobs of round 6: pick parts without consumables, cost lists, work centres of master batches and more, on the stand-in database.</summary>
-Public Class ManufacturingRoundSixTests
+''' <summary>Manufacturing's planning and record lines: pick parts without consumables, cost lists, work centres of master batches and more, on the stand-in database.</summary>
+Public Class ManufacturingPlanningAndLineTests
 
     <Fact>
     Public Sub PickPartsOfABatchCardLeaveOutItsConsumablePackaging()

@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Manufacturing slips of round 8 (comments that told of a fault) on the stand-in database.</summary>
-Public Class ManufacturingRoundEightTests
+''' <summary>Manufacturing: a forecast job's commitment moved by a colour change, on the stand-in database.</summary>
+Public Class ManufacturingForecastCommitmentTests
 
     <Fact>
     Public Sub ColourChangeOfAForecastJobMovesItsForecastCommitment()

@@ -1,14 +1,14 @@
 Imports DBConnector
 
-''' <summary>Manufacturing jobs of round 7 on the stand-in database.</summary>
-Public Class ManufacturingRoundSevenTests
+''' <summary>Manufacturing's rules: work centre minimums, formula and procedure versions, chassis, property sets, calendar periods, completions, questions, time card locks and more, on the stand-in database.</summary>
+Public Class ManufacturingRuleTests
 
     <Fact>
     Public Sub SubBatchBelowItsWorkCentresMinimumIsFoundWhenItsParentIsAboveIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lBase As Long
         ' 200 of paint takes 100 of base; the paint itself is above MIX2's 150.
-        Dim lstForced As List(Of clsBatchCard.clsForceBatchQty) = ManufacturingRoundSixTests.CheckNewPaintMasterCapacity(typConnection, 200, lBase)
+        Dim lstForced As List(Of clsBatchCard.clsForceBatchQty) = ManufacturingPlanningAndLineTests.CheckNewPaintMasterCapacity(typConnection, 200, lBase)
 
         ' The base card of 100 is found below MIX2's 150 and forced up to it.
         Assert.NotNull(lstForced)

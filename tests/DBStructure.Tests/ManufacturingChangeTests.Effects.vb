@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Manufacturing's later jobs, continued: a raw material replaced in the formulas that use it, on the stand-in database.</summary>
-Partial Public Class ManufacturingLaterJobsTests
+''' <summary>Manufacturing records changed, and what follows from the change: a raw material replaced in the formulas that use it, routings, shifts, master batches, pick jobs, batch cards and wastage, on the stand-in database.</summary>
+Partial Public Class ManufacturingChangeTests
 
     <Fact>
     Public Sub RawMaterialIsReplacedInTheFormulaThatUsesItAndItsNeedsFollow()

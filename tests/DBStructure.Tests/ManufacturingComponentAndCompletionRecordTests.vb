@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Manufacturing's final jobs reached from their own public calls: a component replaced on a new BOM version carried up to the BOMs linking it, and more, on the stand-in database.</summary>
-Public Class ManufacturingFinalJobsTests
+''' <summary>Manufacturing reached from its own public calls: a component replaced on a new BOM version carried up to the BOMs linking it, and a batch card's completion parts and over-completion log, on the stand-in database.</summary>
+Public Class ManufacturingComponentAndCompletionRecordTests
 
     <Fact>
     Public Sub ComponentReplacedOnANewVersionIsCarriedUpToTheBOMsLinkingIt()

@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Manufacturing's remaining jobs reached from their own public calls: shifts changed and placed in time, on the stand-in database.</summary>
-Public Class ManufacturingMoreJobsTests
+''' <summary>Manufacturing's set-up and schedules reached from their own public calls: shifts changed and placed in time, procedure and BOM versions, production units, question sets, master batches and calendar years, on the stand-in database.</summary>
+Public Class ManufacturingSetupAndScheduleTests
 
     ''' <summary>Saves a Monday to Friday shift and returns it as read back.</summary>
     Private Shared Function SaveWeekdayShift(typConnection As clsConnectionVars, sCode As String, dtStart As Date, dtEnd As Date) As cls_Shift

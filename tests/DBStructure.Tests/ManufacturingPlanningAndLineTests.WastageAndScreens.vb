@@ -1,8 +1,8 @@
 Imports DBConnector
 Imports System.Windows.Forms
 
-''' <summary>Manufacturing jobs of round 6, continued: a formula's wastage and tree, on the stand-in database.</summary>
-Partial Public Class ManufacturingRoundSixTests
+''' <summary>Manufacturing's planning and record lines: a formula's wastage and tree, the screens' trees and grids, and a master batch's capacity check, on the stand-in database.</summary>
+Partial Public Class ManufacturingPlanningAndLineTests
 
     ''' <summary>The lines of a saved formula as the formula screen reads them, keyed by their IDs as its tree keeps them.</summary>
     Private Shared Function FormulaLinesByID(typConnection As clsConnectionVars, lFormulaID As Long) As Hashtable

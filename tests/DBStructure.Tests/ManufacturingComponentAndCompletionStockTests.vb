@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Manufacturing's last jobs reached from their own public calls: a batch card's full completion and more, on the stand-in database.</summary>
-Public Class ManufacturingLastJobsTests
+''' <summary>Manufacturing reached from its own public calls: a batch card's full completion, a component replaced in its bill of materials, and consumables auto-issued from their bins, on the stand-in database.</summary>
+Public Class ManufacturingComponentAndCompletionStockTests
 
     <Fact>
     Public Sub FullCompletionSharesEachUsedBatchOutOverTheCompletions()

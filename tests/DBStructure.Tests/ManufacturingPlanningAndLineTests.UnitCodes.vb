@@ -1,4 +1,4 @@
-Partial Class ManufacturingRoundSixTests
+Partial Class ManufacturingPlanningAndLineTests
 
     <Fact>
     Public Sub ReadBatchCardShowsTheCodesOfItsUnits()

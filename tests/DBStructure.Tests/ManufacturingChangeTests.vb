@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Manufacturing's later jobs reached from their own public calls: formula versions, production line groups and cycles, batch card staff and more, on the stand-in database.</summary>
-Partial Public Class ManufacturingLaterJobsTests
+''' <summary>Manufacturing records changed through their own public calls: formula versions, production line groups and cycles, batch card staff and more, on the stand-in database.</summary>
+Partial Public Class ManufacturingChangeTests
 
     <Fact>
     Public Sub FormulaVersionIsMadeDefaultSwitchedOffAndItsPrototypeCleared()
