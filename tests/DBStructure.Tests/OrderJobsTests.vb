@@ -1,4 +1,4 @@
-''' <summary>Orders and purchasing jobs of round 4: purchase order and purchase credit details (extra charges, batches), cost updates, sales order lines and pick bins, customer order shipments, the order status lookups and the POS screen items, on the stand-in database.</summary>
+''' <summary>Orders and purchasing jobs: purchase order and purchase credit details (extra charges, batches), cost updates, sales order lines and pick bins, customer order shipments, the order status lookups and the POS screen items, on the stand-in database.</summary>
 Public Class OrderJobsTests
 
     ''' <summary>Runs an INSERT with its parameters and returns the new row's ID.</summary>

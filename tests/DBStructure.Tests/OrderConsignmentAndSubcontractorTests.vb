@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Orders of round 7: a bulk slip's consignment labels sent to its printer, and an order's default subcontractor found through its customer's and destination's delivery charge accounts, on the stand-in database.</summary>
-Public Class OrderRoundSevenTests
+''' <summary>Orders: a bulk slip's consignment labels sent to its printer, and an order's default subcontractor found through its customer's and destination's delivery charge accounts, on the stand-in database.</summary>
+Public Class OrderConsignmentAndSubcontractorTests
 
     ''' <summary>The messages kept by the handler, without their time stamps.</summary>
     Private Shared Function Messages(ByVal typConnection As clsConnectionVars) As String()

@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>The last orders jobs of round 5: a removed made product, recently ordered products and bulk slips, on the stand-in database.</summary>
-Public Class OrderLastJobsTests
+''' <summary>Orders jobs: a removed made product, recently ordered products and bulk slips, on the stand-in database.</summary>
+Public Class OrderRemovalAndRecentProductTests
 
     ''' <summary>The messages kept by the handler, without their time stamps.</summary>
     Private Shared Function Messages(ByVal typConnection As clsConnectionVars) As String()

@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Transport's fleet family, the jobs reached from their own public calls: vehicles and drivers kept unique, a report designer's reports and builders removed, on the stand-in database.</summary>
-Public Class FleetMoreJobsTests
+''' <summary>Transport's fleet family, the jobs reached from their own public calls: vehicles and drivers kept unique, a report designer's reports and builders removed, odometer readings, fuel fills, trip plans, GPS jobs and delivery days, on the stand-in database.</summary>
+Public Class FleetVehicleAndTripTests
 
     <Fact>
     Public Sub VehiclesAreKeptUniqueAndTakeTheirTypesAverageDistance()

@@ -1,5 +1,5 @@
-''' <summary>Orders and point of sale, later jobs (round 5): till, voucher, loyalty, POS set-up, postcode and gathered-request records edited, on the stand-in database.</summary>
-Public Class OrderLaterJobsTests
+''' <summary>Orders and point of sale records edited: till, voucher, loyalty, POS set-up, postcode and gathered-request records edited, on the stand-in database.</summary>
+Public Class OrderEditedRecordsTests
 
     <Fact>
     Public Sub TillVoucherLoyaltyAndParkedSaleRecordsEditedAreReadBackChanged()

@@ -1,5 +1,5 @@
-''' <summary>Orders and POS calls that the area's tests did not run when traced in round 7b: a POS group deleted from its screen, and a purchase order's charges listed in their grid, on the stand-in database.</summary>
-Public Class OrderTraceTests
+''' <summary>Orders and POS calls: a POS group deleted from its screen, and a purchase order's charges listed in their grid, on the stand-in database.</summary>
+Public Class OrderPOSGroupAndChargeTests
 
     <Fact>
     Public Sub DeletedGroupLeavesItsScreen()

@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Orders of round 6: a service code found through its pricing code, a sales order auto-picked onto a bulk slip, made products' batches cancelled with their order and sorted by the date wanted, on the stand-in database.</summary>
-Public Class OrderRoundSixTests
+''' <summary>Orders: a service code found through its pricing code, a sales order auto-picked onto a bulk slip, made products' batches cancelled with their order and sorted by the date wanted, on the stand-in database.</summary>
+Public Class OrderAutoPickAndDetailTests
 
     ''' <summary>The messages kept by the handler, without their time stamps.</summary>
     Private Shared Function Messages(ByVal typConnection As clsConnectionVars) As String()

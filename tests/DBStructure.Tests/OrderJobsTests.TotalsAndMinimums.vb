@@ -1,4 +1,4 @@
-''' <summary>More orders jobs of round 4: a quote accepted into a sales order, customer and stock order totals, last-cost receipts, minimum sales orders, supplier rankings, non-inventory order types, purchase cost details, delivery areas, bulk slips, till settings and purchase request lookups, on the stand-in database.</summary>
+''' <summary>Orders jobs: a quote accepted into a sales order, customer and stock order totals, last-cost receipts, minimum sales orders, supplier rankings, non-inventory order types, purchase cost details, delivery areas, bulk slips, till settings and purchase request lookups, on the stand-in database.</summary>
 Partial Public Class OrderJobsTests
 
     <Fact>

@@ -1,4 +1,4 @@
-''' <summary>The rest of the orders jobs of round 4: the point-of-sale name checks, a receipt paid with a voucher, graded reserved quantities, recently ordered products and a purchase order for an outside movement of a job, on the stand-in database.</summary>
+''' <summary>Orders jobs: the point-of-sale name checks, a receipt paid with a voucher, graded reserved quantities, recently ordered products and a purchase order for an outside movement of a job, on the stand-in database.</summary>
 Partial Public Class OrderJobsTests
 
     <Fact>

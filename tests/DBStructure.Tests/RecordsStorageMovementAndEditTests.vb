@@ -1,5 +1,5 @@
-''' <summary>Records storage (RMS) jobs of round 5: a record's grid lines, putaway, look-ups, storage units and transfers.</summary>
-Public Class RecordsStorageLaterJobsTests
+''' <summary>Records storage (RMS) jobs: a record's grid lines, putaway, look-ups, storage units and transfers.</summary>
+Public Class RecordsStorageMovementAndEditTests
 
     Private Shared Function AddRecord(typConnection As clsConnectionVars, sTitle As String, lParentID As Long, eStatus As eRMS_RecordCurStatus) As cls_RMS_Records
         Dim typRecord As New cls_RMS_Records With {.Title = sTitle, .ParentID = lParentID, .WarehouseID = 2, .LocationID = 5,

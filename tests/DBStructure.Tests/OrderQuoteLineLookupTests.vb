@@ -1,5 +1,5 @@
-''' <summary>Orders of round 8: slips that a comment told of, mended, on the stand-in database.</summary>
-Public Class OrderRoundEightTests
+''' <summary>Orders: a quote line looked up by its description, on the stand-in database.</summary>
+Public Class OrderQuoteLineLookupTests
 
     <Fact>
     Public Sub QuoteLineLookupByDescriptionFindsNoLineAsTheOrderAndTemplateLookupsDo()
