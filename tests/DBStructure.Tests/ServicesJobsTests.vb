@@ -1,5 +1,5 @@
 ''' <summary>
-''' More of the services' jobs on the stand-in database: consignment import exceptions, the task scheduler's
+''' The services' jobs on the stand-in database: consignment import exceptions, the task scheduler's
 ''' automated test settings and forecast exchange rates.
 ''' </summary>
 Public Class ServicesJobsTests

@@ -1,7 +1,7 @@
 Imports System.Windows.Forms
 
 ''' <summary>
-''' The shared classes' dialogs (issue 18, other.tsv): the date, number and text prompts and the question box,
+''' The shared classes' dialogs: the date, number and text prompts and the question box,
 ''' opened as their callers open them, under Xvfb.
 ''' </summary>
 Public Class SharedClassDialogTests

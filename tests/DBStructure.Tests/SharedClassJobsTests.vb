@@ -1,5 +1,5 @@
 ''' <summary>
-''' The shared classes (issue 18, other.tsv): employees, code lists, client and system preferences, time card
+''' The shared classes: employees, code lists, client and system preferences, time card
 ''' details, driver questions, numbers in words, ... each run from its public calls on the stand-in.
 ''' </summary>
 Public Class SharedClassJobsTests

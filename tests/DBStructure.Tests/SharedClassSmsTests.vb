@@ -1,5 +1,5 @@
 ''' <summary>
-''' The shared classes' SMS sending (issue 18, other.tsv): a queued SMS run through clsSendSMS.ProcessSMSLog and
+''' The shared classes' SMS sending: a queued SMS run through clsSendSMS.ProcessSMSLog and
 ''' clsSendSMS_MessageMedia to the provider's web service, which SmsServerStandIn stands in for on this machine.
 ''' </summary>
 Public Class SharedClassSmsTests

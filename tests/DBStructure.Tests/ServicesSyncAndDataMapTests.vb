@@ -1,8 +1,8 @@
 ''' <summary>
-''' Services, round 6: what the server does with synced debtor invoices, cash receipts and debtor journals
-''' (clsSyncConfig.PostProcess*), and the sync and data-map jobs left from the last rounds.
+''' Services: what the server does with synced debtor invoices, cash receipts and debtor journals
+''' (clsSyncConfig.PostProcess*), and the sync and data-map jobs.
 ''' </summary>
-Public Class ServicesSyncRoundSixTests
+Public Class ServicesSyncAndDataMapTests
 
     Private Shared Function GuidOf(typConnection As clsConnectionVars, sTable As String, lID As Long) As Guid
         Return New Guid(typConnection.dbcConnector.GetDataTable("SELECT [GUID] FROM [" & sTable & "] WHERE [ID] = @ID", New Hashtable From {{"@ID", lID}}).Rows(0)(0).ToString)

@@ -1,14 +1,13 @@
 ''' <summary>
-''' The services' jobs (second half of the todo list) that the round 7b trace showed no earlier test running: support task
-''' edits and reminders, and debtor document mail options from their templates.
+''' The services' jobs: support task edits and reminders, and debtor document mail options from their templates.
 ''' </summary>
-Public Class ServicesTraceMoreTests
+Public Class ServicesMailOptionsAndRemindersTests
 
     ''' <summary>The template folder, the Invoice mailing type every debtor template lookup checks, and one active template of a type; returns the folder.</summary>
     Private Shared Function AddDebtorTemplate(typConnection As clsConnectionVars, eType As EnumEmailAndExportType, sStatementName As String, sSubject As String, sFilename As String, Optional sFolder As String = "") As String
         Dim db = typConnection.dbcConnector
         If sFolder = "" Then
-            sFolder = Path.Combine(Path.GetTempPath(), "ServicesTraceMoreTests-" & Guid.NewGuid().ToString("N"))
+            sFolder = Path.Combine(Path.GetTempPath(), "ServicesMailOptionsAndRemindersTests-" & Guid.NewGuid().ToString("N"))
             Directory.CreateDirectory(sFolder)
             Dim lDirectoryTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
             Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = sFolder}, typConnection))
@@ -181,7 +180,7 @@ Public Class ServicesTraceMoreTests
     ''' <summary>A mapped dataset saved in the XSD format writes its schema beside the name given (a path as the product's folder settings join it, with "\").</summary>
     <Fact>
     Public Sub AMappedDatasetSavedAsXsdWritesItsSchemaBesideTheNameGiven()
-        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "ServicesTraceMoreTests-" & Guid.NewGuid().ToString("N"))
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "ServicesMailOptionsAndRemindersTests-" & Guid.NewGuid().ToString("N"))
         Dim dsOrders As New DataSet("DestinationDataSet")
         Dim tblOrder = dsOrders.Tables.Add("Order")
         tblOrder.Columns.Add("OrderNo")

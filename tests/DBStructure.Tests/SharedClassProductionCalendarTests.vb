@@ -1,8 +1,7 @@
 ''' <summary>
-''' The shared classes (issue 18, other.tsv), round 8: comments that tell of a fault, read; the one mended is the
-''' production calendar's quantity cleared for the unavailable day alone.
+''' The shared classes: the production calendar's quantity cleared for the unavailable day alone.
 ''' </summary>
-Public Class SharedClassRoundEightTests
+Public Class SharedClassProductionCalendarTests
 
     <Fact>
     Public Sub AnUnavailableDayClearsThatDaysQuantityOnTheProductionCalendarOnly()

@@ -2,7 +2,7 @@
 ''' The e-mail builders of the queue run that EmailJobsTests leaves: the transport documents and
 ''' alerts, the data wizard and a sales quote's pro forma invoice.
 ''' </summary>
-Public Class EmailJobsMoreTests
+Public Class EmailTransportAndReportJobsTests
 
     ''' <summary>A consignment for the debtor (and its sender or receiver), saved and numbered through the class's own call; returns it.</summary>
     Private Shared Function AddConsignment(typConnection As clsConnectionVars, lDebtorID As Long, Optional lSenderID As Long = 0, Optional lReceiverID As Long = 0) As cls_TMS_Consignment

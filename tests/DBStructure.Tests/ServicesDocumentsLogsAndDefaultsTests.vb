@@ -1,8 +1,8 @@
 ''' <summary>
-''' The rest of the services' jobs on the stand-in database: a warehouse's aisles, documents kept against
+''' The services' jobs on the stand-in database: a warehouse's aisles, documents kept against
 ''' CRM notes and other records, the trigger queue, support incident details and activity, and the sync logs.
 ''' </summary>
-Public Class ServicesRestTests
+Public Class ServicesDocumentsLogsAndDefaultsTests
 
     Private Shared Sub AddBin(lWarehouseID As Long, sCode As String, iAisle As Integer, typConnection As clsConnectionVars)
         Dim colParameters As New Hashtable From {{"@WarehouseID", lWarehouseID}, {"@Code", sCode}, {"@Aisle", iAisle}}

@@ -1,10 +1,10 @@
-''' <summary>More of the services' later jobs: a master document kept on the server, customer orders queued together, a remittance advice's attachment, and a widget line's code checked.</summary>
-Partial Public Class ServicesLaterJobsTests
+''' <summary>The services' documents and mails: a master document kept on the server, customer orders queued together, a remittance advice's attachment, and a widget line's code checked.</summary>
+Partial Public Class ServicesTemplatesAndMailRunsTests
 
     <Fact>
     Public Sub AMasterDocumentIsCopiedFromDiskToTheServerAndLoadedBack()
         Dim typConnection As clsConnectionVars = ConnectWithFileServer("DOCUMENT_MASTER")
-        Dim sLocal As String = Path.Combine(Path.GetTempPath(), "ServicesLaterJobsTests-" & Guid.NewGuid().ToString("N"))
+        Dim sLocal As String = Path.Combine(Path.GetTempPath(), "ServicesTemplatesAndMailRunsTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sLocal)
         File.WriteAllText(Path.Combine(sLocal, "letter.rtf"), "{\rtf1\ansi Dear customer,}")
 

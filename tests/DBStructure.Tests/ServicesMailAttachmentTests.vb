@@ -1,8 +1,8 @@
 ''' <summary>
-''' Round 6 of the services: the queued mails' attachments built as the mail is sent (clsEmailLog.GetEmailAttachment),
+''' The services' queued mails' attachments built as the mail is sent (clsEmailLog.GetEmailAttachment),
 ''' on the stand-in database.
 ''' </summary>
-Public Class ServicesRoundSixTests
+Public Class ServicesMailAttachmentTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

@@ -1,9 +1,9 @@
 ''' <summary>
-''' The shared classes (issue 18, other.tsv), round 5, second part: tyres, downtime, UN numbers, cycle count
+''' The shared classes: tyres, downtime, UN numbers, cycle count
 ''' categories, departments, principal defaults, installed modules, opening hours, interval records, signatures,
 ''' cost centre mappings, put-aways, stored triggers and grid drop-downs.
 ''' </summary>
-Partial Public Class SharedClassLaterJobsTests
+Partial Public Class SharedClassRecordChangesTests
 
     <Fact>
     Public Sub AFittedTyresInspectionIsSavedWithTheKilometresItHasRun()

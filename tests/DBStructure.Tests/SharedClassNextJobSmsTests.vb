@@ -1,8 +1,7 @@
 ''' <summary>
-''' The shared classes (issue 18, other.tsv), round 7: the left findings of round 6 decided again; the one mended is the
-''' manifest line's SMS status set once a next-job text message is sent.
+''' The shared classes: the manifest line's SMS status set once a next-job text message is sent.
 ''' </summary>
-Public Class SharedClassRoundSevenTests
+Public Class SharedClassNextJobSmsTests
 
     <Fact>
     Public Sub ASentNextJobSmsMarksItsConsignmentsLineOnTheManifest()

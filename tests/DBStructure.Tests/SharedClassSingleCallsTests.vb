@@ -1,12 +1,12 @@
 Imports System.Windows.Forms
 
 ''' <summary>
-''' The shared classes (issue 18, other.tsv), round 6: the public calls that no tested job ran yet, each run from its
-''' own call as its callers make it: service charge and equipment property lines edited singly, exchange rates read
-''' back, company information written directly, stored statements' notes, record locks of a client session, the saved
-''' message, cycle count runs stopped part-way, the telephone and opening-hours grids and clearing planned batches.
+''' The shared classes' public calls, each run from its own call as its callers make it: service charge and equipment
+''' property lines edited singly, exchange rates read back, company information written directly, stored statements' notes,
+''' record locks of a client session, the saved message, cycle count runs stopped part-way, the telephone and opening-hours
+''' grids and clearing planned batches.
 ''' </summary>
-Public Class SharedClassRoundSixTests
+Public Class SharedClassSingleCallsTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

@@ -1,8 +1,8 @@
 ''' <summary>
-''' The shared classes (issue 18, other.tsv), round 7b: the todo calls that a trace showed no test running, each run
-''' from the job it belongs to: a planned batch's move window, and a purchase request line's required date.
+''' The shared classes' calls, each run from the job it belongs to: a planned batch's move window, and a purchase request
+''' line's required date.
 ''' </summary>
-Public Class SharedClassTraceTests
+Public Class SharedClassBatchMoveAndDateFormatTests
 
     ''' <summary>
     ''' The planner selects the paint stage of a master batch: it may move from its predecessor's start up to the earliest

@@ -1,9 +1,9 @@
 ''' <summary>
-''' The shared classes (issue 18, other.tsv), second part: a device's events written into a driver's work diary,
+''' The shared classes: a device's events written into a driver's work diary,
 ''' planned batches moved to another shift, a group's preferences, principals and their products, each run from
 ''' its public calls on the stand-in.
 ''' </summary>
-Public Class SharedClassJobsTests2
+Public Class SharedClassPlanningAndPrincipalsTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

@@ -1,8 +1,8 @@
 ''' <summary>
-''' The services' jobs of round 7 (second half of the todo list) on the stand-in database: grid printing's result,
+''' The services' jobs on the stand-in database: grid printing's result,
 ''' document mail options and the records their screens save.
 ''' </summary>
-Public Class ServicesRoundSevenMoreTests
+Public Class ServicesGridPrintAndMailOptionsTests
 
     ''' <summary>A grid of one visible column, Code, holding one product code.</summary>
     Private Shared Function ProductCodeGrid() As ICSGrid.XtraDBGrid
@@ -54,7 +54,7 @@ Public Class ServicesRoundSevenMoreTests
     Public Sub APurchaseOrdersPreviewOffersItsMailToTheSuppliersDefaultAddress()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
-        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "ServicesRoundSevenMoreTests-" & Guid.NewGuid().ToString("N"))
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "ServicesGridPrintAndMailOptionsTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sFolder)
         Dim lDirectoryTypeID As Long = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "EMAIL_TEMPLATE").ID
         Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = lDirectoryTypeID, .DirectoryPath = sFolder}, typConnection))

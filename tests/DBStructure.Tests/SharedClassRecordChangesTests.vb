@@ -1,10 +1,10 @@
 ''' <summary>
-''' The shared classes (issue 18, other.tsv), round 5: branches, child companies, stored statements and their
+''' The shared classes: branches, child companies, stored statements and their
 ''' release script, the dangerous goods matrix, extra costs, the trigger queue, equipment, delivery cycles,
 ''' selections, unavailable days, receivers, cycle counts and standing journals, each run from its public calls on
-''' the stand-in. The rest of the class is in SharedClassLaterJobsTests.More.vb.
+''' the stand-in. The rest of the class is in SharedClassRecordChangesTests.OperationsAndCosting.vb.
 ''' </summary>
-Partial Public Class SharedClassLaterJobsTests
+Partial Public Class SharedClassRecordChangesTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

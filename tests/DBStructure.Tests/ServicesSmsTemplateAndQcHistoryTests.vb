@@ -1,7 +1,8 @@
 ''' <summary>
-''' Round 8 of the services (issue #18): slips that a comment told of, mended, on the stand-in database.
+''' The services on the stand-in database: an SMS template box's lookup, and a QC interval record's history with its lines'
+''' updates.
 ''' </summary>
-Public Class ServicesRoundEightTests
+Public Class ServicesSmsTemplateAndQcHistoryTests
 
     <Fact>
     Public Sub AnSmsTemplateBoxKeepsTheTemplateItsLookupFound()

@@ -1,8 +1,8 @@
 ''' <summary>
-''' The services' last jobs of round 5 on the stand-in database: mails prepared from their debtor templates, merged with
+''' The services' jobs on the stand-in database: mails prepared from their debtor templates, merged with
 ''' the document's stored statement.
 ''' </summary>
-Public Class ServicesLastJobsTests
+Public Class ServicesMailMergeTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

@@ -1,8 +1,8 @@
 ''' <summary>
-''' More of the services' jobs on the stand-in database: the task scheduler's end request, SMS templates kept one active
+''' The services' jobs on the stand-in database: the task scheduler's end request, SMS templates kept one active
 ''' a purpose, standard audit messages, and parameter groups looked up by name and ID.
 ''' </summary>
-Public Class ServicesMoreJobsTests
+Public Class ServicesSchedulerAndLookupsTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

@@ -1,9 +1,9 @@
 ''' <summary>
-''' The rest of ServicesFurtherJobsTests: what the server does with the records a sync brought in (clsSyncConfig's
-''' post-processing of stock transactions and sales orders), a sync run's stamps, the sync set-up and a site's
+''' The sync jobs of ServicesSupportAndSchedulerTests: what the server does with the records a sync brought in
+''' (clsSyncConfig's post-processing of stock transactions and sales orders), a sync run's stamps, the sync set-up and a site's
 ''' sync configs.
 ''' </summary>
-Partial Public Class ServicesFurtherJobsTests
+Partial Public Class ServicesSupportAndSchedulerTests
 
     <Fact>
     Public Sub ASyncRunStampsItsTimesAndLastPostOnTheClasssConfigAndStatus()

@@ -1,8 +1,8 @@
 ''' <summary>
-''' Round 7 of the services (issue #18): the decisions on last round's open items, and the todo calls no test named yet,
-''' on the stand-in database.
+''' The services' mail jobs on the stand-in database: a pickup in-transit alert's attachment, the accounts e-mail list and
+''' its grid, a data transfer job's mail steps and a references document list.
 ''' </summary>
-Public Class ServicesRoundSevenTests
+Public Class ServicesEmailListsAndMailStepsTests
 
     <Fact>
     Public Sub APickupInTransitAlertIsSentWithTheConsignmentPrintedIntoItsAttachment()
@@ -67,7 +67,7 @@ Public Class ServicesRoundSevenTests
     <Fact>
     Public Sub ADataTransferJobsExtractStepSavesTheAttachmentsOfTheMailsItFinds()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim sWork As String = Path.Combine(Path.GetTempPath(), "ServicesRoundSevenTests-" & Guid.NewGuid().ToString("N"))
+        Dim sWork As String = Path.Combine(Path.GetTempPath(), "ServicesEmailListsAndMailStepsTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(sWork, "in"))
         File.WriteAllText(Path.Combine(sWork, "in", "000000000001.eml"), String.Join(vbCrLf, {
             "From: orders@acme.test", "Subject: Orders", "Content-Type: multipart/mixed; boundary=""XX""", "",
@@ -91,7 +91,7 @@ Public Class ServicesRoundSevenTests
     <Fact>
     Public Sub ADataTransferJobsGetMailStepSavesEachMailOfTheMailboxAndEmptiesIt()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim sWork As String = Path.Combine(Path.GetTempPath(), "ServicesRoundSevenTests-" & Guid.NewGuid().ToString("N"))
+        Dim sWork As String = Path.Combine(Path.GetTempPath(), "ServicesEmailListsAndMailStepsTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(sWork, "mailbox"))
         File.WriteAllText(Path.Combine(sWork, "mailbox", "1"), "Subject: Orders" & vbCrLf & vbCrLf & "CO-7,12" & vbCrLf)
         File.WriteAllText(Path.Combine(sWork, "mailbox", "2"), "Subject: Stock" & vbCrLf & vbCrLf & ".WIDGET,4" & vbCrLf)

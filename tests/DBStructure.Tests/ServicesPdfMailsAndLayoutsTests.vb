@@ -1,15 +1,15 @@
 ''' <summary>
-''' Round 7b of the services (issue #18): the todo calls that a trace of the area's tests showed were not run by the
-''' parents earlier rounds named, run from their public calls on the stand-in database.
+''' The services' jobs run from their public calls on the stand-in database: creditor invoice and sales order pro forma
+''' mails printed to PDF, a user's printer for a report and a data map's design layout.
 ''' </summary>
-Public Class ServicesTraceTests
+Public Class ServicesPdfMailsAndLayoutsTests
 
-    ''' <summary>Signs in under the company whose details head the printouts, then runs the queue and builds the attachments as ServicesRoundSixTests.SendAndAttach does.</summary>
+    ''' <summary>Signs in under the company whose details head the printouts, then runs the queue and builds the attachments as ServicesMailAttachmentTests.SendAndAttach does.</summary>
     Private Shared Function SendAndAttach(typConnection As clsConnectionVars, sFolder As String) As String()
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
-        Return ServicesRoundSixTests.SendAndAttach(typConnection, sFolder)
+        Return ServicesMailAttachmentTests.SendAndAttach(typConnection, sFolder)
     End Function
 
     <Fact>

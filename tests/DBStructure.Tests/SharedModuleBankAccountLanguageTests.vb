@@ -1,8 +1,8 @@
 ''' <summary>
-''' The rest of src/ (data classes, forms, shared modules), round 8: comments that tell of a fault, read; the one mended is
-''' a bank account's text in a second language saved onto its own language row.
+''' The data classes, forms and shared modules of src/: a bank account's text in a second language saved onto its own
+''' language row.
 ''' </summary>
-Public Class SharedModuleRoundEightTests
+Public Class SharedModuleBankAccountLanguageTests
 
     <Fact>
     Public Sub ABankAccountsTextIsEditedInItsOwnLanguageRowOnly()

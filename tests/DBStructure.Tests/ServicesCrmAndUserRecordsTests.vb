@@ -1,8 +1,8 @@
 ''' <summary>
-''' More of the services' records on the stand-in database: CRM categories with the function groups that
+''' The services' records on the stand-in database: CRM categories with the function groups that
 ''' may use them, release notes and the work centres a user may work in.
 ''' </summary>
-Public Class ServicesMoreRecordsTests
+Public Class ServicesCrmAndUserRecordsTests
 
     ''' <summary>A category's function groups, as their callers read them.</summary>
     Private Shared Function ReadGroups(lCategoryID As Long, typConnection As clsConnectionVars) As Long()

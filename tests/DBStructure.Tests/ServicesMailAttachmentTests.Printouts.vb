@@ -1,8 +1,8 @@
 ''' <summary>
-''' Round 6b of the services: the support and document printouts on their preview and printer paths, and the generic
+''' The services' support and document printouts on their preview and printer paths, and the generic
 ''' mail builder's attachment.
 ''' </summary>
-Partial Public Class ServicesRoundSixTests
+Partial Public Class ServicesMailAttachmentTests
 
     ''' <summary>
     ''' The number of pages a print document sends. This machine has no printer, and PrintDocument.Print asks the device
@@ -109,7 +109,7 @@ Partial Public Class ServicesRoundSixTests
     <Fact>
     Public Sub AProductsStoredDocumentsAreCopiedFromTheStoreForThePrinterAndTheCopiesRemoved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim sStore As String = Path.Combine(Path.GetTempPath(), "ServicesRoundSixTests-" & Guid.NewGuid().ToString("N"))
+        Dim sStore As String = Path.Combine(Path.GetTempPath(), "ServicesMailAttachmentTests-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(sStore)
         Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = clsParamVar.GetClass(typConnection, "DIRECTORY_TYPE", ManageParameters.ReturnTypes.Code, "DOCUMENT_STORAGE").ID, .DirectoryPath = sStore}, typConnection))
         Dim lProductRefID As Long = clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", e_DocumentStorage_RefType.Product, ManageParameters.ReturnTypes.NumField1)

@@ -1,8 +1,8 @@
 ''' <summary>
-''' The last of the services sync jobs: a Param group sent from one database to another through
+''' Services sync jobs: a Param group sent from one database to another through
 ''' cls_ParamSync, and what the server does with synced sales order lines.
 ''' </summary>
-Public Class ServicesLastSyncTests
+Public Class ServicesSiteSyncTests
 
     Private Shared Sub Exec(typConnection As clsConnectionVars, sSQL As String, ParamArray values As Object())
         Dim hshParameters As New Hashtable

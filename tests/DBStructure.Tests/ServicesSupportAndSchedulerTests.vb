@@ -1,9 +1,9 @@
 ''' <summary>
-''' Further services jobs on the stand-in database (round 5, services-b): a prospect converted to a customer, web users
+''' Services jobs on the stand-in database: a prospect converted to a customer, web users
 ''' and their password requests, the SMS log, the task scheduler's own rows and times, support notes' incidents, activity and
 ''' reminders, parameter lookups, update histories, a data-mapped file and an order's stock reallocation.
 ''' </summary>
-Public Class ServicesFurtherJobsTests
+Public Class ServicesSupportAndSchedulerTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

@@ -1,9 +1,9 @@
 ''' <summary>
-''' The services' later jobs on the stand-in database: records edited and saved again (data transfer jobs, shift notes,
+''' The services' jobs on the stand-in database: records edited and saved again (data transfer jobs, shift notes,
 ''' document and e-mail templates), a mail run sent again, a purchase forecast queued by e-mail, and an address found by
 ''' its fields.
 ''' </summary>
-Public Class ServicesLaterJobsTests
+Public Class ServicesTemplatesAndMailRunsTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable
@@ -111,7 +111,7 @@ Public Class ServicesLaterJobsTests
         ' The support location that lists a note's documents is the issue documents' folder.
         Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('SUPPORT_LOCATION', 'DocumentSupportNotePathway', 'Support note documents', @p0)",
             clsDirectoryConfig.GetDirectoryPath(eDirectoryType.IssueDocument, typConnection))
-        Dim sLocal As String = Path.Combine(Path.GetTempPath(), "ServicesLaterJobsTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
+        Dim sLocal As String = Path.Combine(Path.GetTempPath(), "ServicesTemplatesAndMailRunsTests-" & Guid.NewGuid().ToString("N")) & Path.DirectorySeparatorChar
         Directory.CreateDirectory(sLocal)
         File.WriteAllText(sLocal & "notes.rtf", "{\rtf1\ansi Call back on Monday.}")
 

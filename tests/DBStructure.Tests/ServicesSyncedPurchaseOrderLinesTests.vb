@@ -1,7 +1,7 @@
 ''' <summary>
-''' The last of the sync post-processing jobs of clsSyncConfig: what the server does with synced purchase order lines.
+''' A sync post-processing job of clsSyncConfig: what the server does with synced purchase order lines.
 ''' </summary>
-Public Class ServicesFinalSyncTests
+Public Class ServicesSyncedPurchaseOrderLinesTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray values As Object()) As Long
         Dim hshParameters As New Hashtable
