@@ -1,5 +1,5 @@
 ''' <summary>More transport jobs on the stand-in database: consignments grouped by receiver under a consolidated parent, the commodities offered to a customer.</summary>
-Public Class TransportJobsMoreTests
+Public Class TransportConsignmentJobsTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable
@@ -137,7 +137,7 @@ Public Class TransportJobsMoreTests
     <Fact>
     Public Sub SuppliersInvoicePdfIsRewrittenWithItsPagesForMerging()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim sFile As String = Path.Combine(Path.GetTempPath(), "TransportJobsMoreTests-" & Guid.NewGuid().ToString("N") & ".pdf")
+        Dim sFile As String = Path.Combine(Path.GetTempPath(), "TransportConsignmentJobsTests-" & Guid.NewGuid().ToString("N") & ".pdf")
         Using pdfInvoice As New PdfSharp.Pdf.PdfDocument
             pdfInvoice.AddPage()
             pdfInvoice.AddPage().Orientation = PdfSharp.PageOrientation.Landscape

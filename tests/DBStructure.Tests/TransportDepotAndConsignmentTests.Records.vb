@@ -1,5 +1,5 @@
-''' <summary>Transport jobs of round four, second pass (continued): subcontractor payments and zones, pallet loads, credits, pre-deliveries, containers, planning rows, item lines and the records corrected after they are saved.</summary>
-Partial Public Class TransportMoreJobsTests
+''' <summary>Transport jobs on the stand-in database: subcontractor payments and zones, pallet loads, credits, pre-deliveries, containers, planning rows, item lines and the records corrected after they are saved.</summary>
+Partial Public Class TransportDepotAndConsignmentTests
 
     <Fact>
     Public Sub SubcontractorPaymentHeaderAndLineAreSavedAndEditedOnTheirOwn()

@@ -1,5 +1,5 @@
-''' <summary>Transport jobs of round four, second pass: depots, pickup requests, areas, item locations and the other calls no earlier test runs.</summary>
-Partial Public Class TransportMoreJobsTests
+''' <summary>Transport jobs on the stand-in database: depots, pickup requests, areas, item locations, consignments' items and totals, manifest activities and templates.</summary>
+Partial Public Class TransportDepotAndConsignmentTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

@@ -1,7 +1,7 @@
 Imports DBConnector
 
-''' <summary>Transport jobs of round seven: the designer's aliases after fields and views are removed and added again, and a manifest's load plan.</summary>
-Public Class TransportRoundSevenTests
+''' <summary>Transport jobs on the stand-in database: the designer's aliases after fields and views are removed and added again, a manifest's load plan, and consignments and web quotes printed to PDF.</summary>
+Public Class TransportDesignerAndPrintTests
 
     ''' <summary>
     ''' The designer renames a field or view whose alias is taken (CheckFieldAliasIsValid, CheckViewAliasIsValid). After the first of
@@ -56,15 +56,15 @@ Public Class TransportRoundSevenTests
         Try
             TestDatabase.AddParam(typConnection, "BAS_DEFAULT_TAX", "BAS_GST", TestDatabase.AddParam(typConnection, "TAX", "GST", 10), enumParameterStatus.psACTIVE)
             Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "MANIFEST", 0)
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'PRINT_LOAD_PLAN', 'Print load plan', @p0, 1)", lGroupID)
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'PRINT_LOAD_PLAN', @p1)", lGroupID, clsYesNoVar.Yes(typConnection))
-            Dim lFrom As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
-            Dim lTo As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')")
-            Dim lManifestID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered], [EstStartDateTime], [EstFinishDateTime], [FromDepotID], [ToDepotID], [StatusID]) VALUES ('M100', '2026-08-03', '2026-08-03T06:00:00', '2026-08-03T18:00:00', @p0, @p1, @p2)",
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', 'PRINT_LOAD_PLAN', 'Print load plan', @p0, 1)", lGroupID)
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'PRINT_LOAD_PLAN', @p1)", lGroupID, clsYesNoVar.Yes(typConnection))
+            Dim lFrom As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
+            Dim lTo As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')")
+            Dim lManifestID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([ManifestNumber], [DateEntered], [EstStartDateTime], [EstFinishDateTime], [FromDepotID], [ToDepotID], [StatusID]) VALUES ('M100', '2026-08-03', '2026-08-03T06:00:00', '2026-08-03T18:00:00', @p0, @p1, @p2)",
                                                                  lFrom, lTo, clsParamVar.GetID(typConnection, "MANIFEST_STATUS", e_ManifestStatus.Unloaded, ManageParameters.ReturnTypes.NumField1))
-            Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [SenderName], [ReceiverName], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN100', '', 'Acme Foods', 'Corner Store', '', '', '', '', '')")
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (@p0, @p1)", lManifestID, lConsignmentID)
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Description], [Items], [Weight]) VALUES (@p0, 'Cartons', 3, 40)", lConsignmentID)
+            Dim lConsignmentID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [SenderName], [ReceiverName], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN100', '', 'Acme Foods', 'Corner Store', '', '', '', '', '')")
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID]) VALUES (@p0, @p1)", lManifestID, lConsignmentID)
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [Description], [Items], [Weight]) VALUES (@p0, 'Cartons', 3, 40)", lConsignmentID)
 
             Dim iPreviews As Integer
             Dim sPage As String = Assert.Single(ServicesPrintTests.PreviewMarkups(Sub() clsPrintManifest.PrintManifest(lManifestID, typConnection, "M100", e_ManifestJobType.Line_Haul), iPreviews))
@@ -89,7 +89,7 @@ Public Class TransportRoundSevenTests
         Assert.Equal(7L, typRun.DeliveryRunID)
         typRun.DeliveryRunID = 9
         Assert.True(clsTMS_ManifestDeliveryRunTemplate.UpdateTMS_ManifestDeliveryRunTemplate(typRun, typConnection))
-        Assert.Equal("4|9", TransportLastJobsTests.Rows(typConnection, "SELECT [ManifestID], [DeliveryRunID] FROM [TMS_ManifestDeliveryRunTemplate]"))
+        Assert.Equal("4|9", TransportManifestJobsTests.Rows(typConnection, "SELECT [ManifestID], [DeliveryRunID] FROM [TMS_ManifestDeliveryRunTemplate]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -110,9 +110,9 @@ Public Class TransportRoundSevenTests
     <Fact>
     Public Sub ManifestLineIsMovedToAnotherConsignmentAndPosition()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lLineID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [OrderPosition]) VALUES (4, 11, 1)")
+        Dim lLineID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ConsignmentID], [OrderPosition]) VALUES (4, 11, 1)")
         Assert.True(clsManifestLine.UpdateTMS_ManifestLine(New cls_TMS_ManifestLine With {.ID = lLineID, .ManifestID = 4, .ConsignmentID = 12, .OrderPosition = 3}, typConnection))
-        Assert.Equal("4|12|3", TransportLastJobsTests.Rows(typConnection, "SELECT [ManifestID], [ConsignmentID], [OrderPosition] FROM [TMS_ManifestLine]"))
+        Assert.Equal("4|12|3", TransportManifestJobsTests.Rows(typConnection, "SELECT [ManifestID], [ConsignmentID], [OrderPosition] FROM [TMS_ManifestLine]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -121,15 +121,15 @@ Public Class TransportRoundSevenTests
     Public Sub ConsignmentPrintsToAPdfFileAndIsMarkedPrinted()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' A signed-in clerk (not a super user, so no page markup is offered first).
-        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('BEN', 'Ben Ho', 0)"))
-        Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN0001', 'PO77', '', '', '', '')")
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, TransportManifestJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('BEN', 'Ben Ho', 0)"))
+        Dim lConsignmentID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo]) VALUES ('CN0001', 'PO77', '', '', '', '')")
         Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "TransportRoundSeven-" & Guid.NewGuid().ToString("N") & ".pdf")
         Try
             Assert.True(clsConsignmentPrint.PrintConsignmentToPdf(lConsignmentID, sFile, typConnection))
 
             ' The shipped layout puts the consignment's number alone at the top right.
             Assert.True(PrintedPage.HasInk(PrintedPage.PdfPages(sFile)(0), 150, 10, 55, 6))
-            Assert.Equal("1|1", TransportLastJobsTests.Rows(typConnection, "SELECT [PrintedFlag], [PrintCount] FROM [TMS_Consignment]"))
+            Assert.Equal("1|1", TransportManifestJobsTests.Rows(typConnection, "SELECT [PrintedFlag], [PrintCount] FROM [TMS_Consignment]"))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             IO.File.Delete(sFile)
@@ -140,7 +140,7 @@ Public Class TransportRoundSevenTests
     <Fact>
     Public Sub WebQuotePrintsToAPdfFileForItsMail()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN0001', 'PO77', '2027-01-06')")
+        Dim lConsignmentID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Consignment_Date]) VALUES ('CN0001', 'PO77', '2027-01-06')")
         Dim sFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "TransportRoundSeven-" & Guid.NewGuid().ToString("N")) & IO.Path.DirectorySeparatorChar
         IO.Directory.CreateDirectory(sFolder)
         Try

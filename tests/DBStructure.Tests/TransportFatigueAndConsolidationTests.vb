@@ -1,5 +1,5 @@
-''' <summary>Transport jobs of round six: the fatigue processor's trip plan, long hours and driver rankings, and a pre-delivery confirmation refused on a locked manifest.</summary>
-Public Class TransportRoundSixTests
+''' <summary>Transport jobs on the stand-in database: the fatigue processor's trip plan, long hours and driver rankings, and a pre-delivery confirmation refused on a locked manifest.</summary>
+Public Class TransportFatigueAndConsolidationTests
 
     ''' <summary>
     ''' The fatigue processor keeps its rules and scheme IDs, and the break types their rows, in
@@ -108,7 +108,7 @@ Public Class TransportRoundSixTests
         Try
             Dim lWorkedID As Long
             Dim lTimeZoneID As Long = SeedFatigue(typConnection, lWorkedID, eFatigueScheme.BFM, New cls_TMS_FatigueRule With {.TimePeriod = 24, .MaxWork = 12, .MinTotalRest = 7, .MinRestBlockLength = 7})
-            Dim lRestedID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Driver] ([EmployeeNo], [Name]) VALUES ('E043', 'Kim Lee')")
+            Dim lRestedID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Driver] ([EmployeeNo], [Name]) VALUES ('E043', 'Kim Lee')")
             AddWorkedDiary(typConnection, lWorkedID, lTimeZoneID, #3/1/2026 2:00:00 PM#, 8)
             Dim typResults As clsFatigueProcessor.DriverRankingResults = Nothing
             Dim objProcessor As New clsFatigueProcessor
@@ -131,23 +131,23 @@ Public Class TransportRoundSixTests
     Public Sub ConfirmationOutsideALockedManifestIsRefusedNamingItsHolderAndLeavesTheManifest()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lConfirmedID As Long = clsParamVar.GetID(typConnection, "PREDELIVERY_CONFIRM_RESULT", CInt(clsPreDeliveryConfirmation.enumResult.DateConfirmed), ManageParameters.ReturnTypes.NumField1)
-        Dim lManifestID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([BulkSlipPrintNeededFlag]) VALUES (0)")
-        Dim lConsignmentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Instructions], [DeliveryDate]) VALUES ('CN000001', '', @p0)", #3/9/2026#)
-        Dim lOrderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [ConsignmentID], [DeliveryDate]) VALUES ('SO1', '00', @p0, @p1)", lConsignmentID, #3/9/2026#)
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ManifestFleetID], [ConsignmentID], [ManifestType]) VALUES (@p0, 2, @p1, @p2)", lManifestID, lConsignmentID, CInt(e_ManifestType.Pickup))
+        Dim lManifestID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Manifest] ([BulkSlipPrintNeededFlag]) VALUES (0)")
+        Dim lConsignmentID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [Instructions], [DeliveryDate]) VALUES ('CN000001', '', @p0)", #3/9/2026#)
+        Dim lOrderID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo], [ConsignmentID], [DeliveryDate]) VALUES ('SO1', '00', @p0, @p1)", lConsignmentID, #3/9/2026#)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_ManifestLine] ([ManifestID], [ManifestFleetID], [ConsignmentID], [ManifestType]) VALUES (@p0, 2, @p1, @p2)", lManifestID, lConsignmentID, CInt(e_ManifestType.Pickup))
         ' Anna has the manifest open; Ben confirms a date after its run.
-        typConnection.chlHandler.UserID = TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')")
+        typConnection.chlHandler.UserID = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('anna', 'Anna')")
         Assert.True(clsRecordLock.LockRecord(eRecordLockType.Manifest, lManifestID, typConnection))
-        typConnection.chlHandler.UserID = TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ben', 'Ben')")
+        typConnection.chlHandler.UserID = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ben', 'Ben')")
         Dim typConfirmation As New cls_TMS_PreDeliveryConfirmation With {.SenderReceiverID = 3, .ManifestID = lManifestID, ._ManifestNumber = "M1", .ManifestStartDate = #3/10/2026#, .ManifestFinishDate = #3/14/2026#, .BookedWith = "Jo", .Lines = New List(Of cls_TMS_PreDeliveryConfirmationLine)}
         typConfirmation.Lines.Add(New cls_TMS_PreDeliveryConfirmationLine With {.ReferenceTableTypeID = clsPreDeliveryConfirmation.enumDocumentType.CustomerOrder, .ReferenceTableID = lOrderID, ._ConsignmentNumber = "CN000001",
                                                                                 ._ConsignmentID = lConsignmentID, .ConfirmResultID = lConfirmedID, .ConfirmedDeliveryDate = #3/20/2026#, .Notes = "", .AttemptNumber = 1})
 
         Assert.False(clsPreDeliveryConfirmation.InsertOrUpdate_PreDeliveryConfirmation(typConfirmation, typConnection))
 
-        Assert.Equal("1", TransportLastJobsTests.Rows(typConnection, "SELECT COUNT(*) FROM [TMS_ManifestLine]"))
-        Assert.Equal("0", TransportLastJobsTests.Rows(typConnection, "SELECT COUNT(*) FROM [TMS_PreDeliveryConfirmation]"))
-        Assert.Equal("2026-03-09", TransportLastJobsTests.Rows(typConnection, "SELECT strftime('%Y-%m-%d', [DeliveryDate]) FROM [CustomerOrder]"))
+        Assert.Equal("1", TransportManifestJobsTests.Rows(typConnection, "SELECT COUNT(*) FROM [TMS_ManifestLine]"))
+        Assert.Equal("0", TransportManifestJobsTests.Rows(typConnection, "SELECT COUNT(*) FROM [TMS_PreDeliveryConfirmation]"))
+        Assert.Equal("2026-03-09", TransportManifestJobsTests.Rows(typConnection, "SELECT strftime('%Y-%m-%d', [DeliveryDate]) FROM [CustomerOrder]"))
         ' The refusal, naming the manifest and its holder, is all the handler kept: no question is asked.
         Dim sHistory As String = typConnection.chlHandler.GetMessageHistory().Trim()
         Assert.Single(sHistory.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
@@ -161,7 +161,7 @@ Public Class TransportRoundSixTests
         typChild = New cls_TMS_Consignment With {.Consignment_Number = "CN000001", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#, .Consignment_Reference = "PO77", .SenderName = "Acme", .ReceiverID = 21}
         typChild.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 2, .Weight = 40}}
         Assert.True(clsConsignment.InsertConsignment(typChild, typConnection))
-        Dim lSecondItemID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items], [Weight], [Barcode]) VALUES (@p0, 1, 1, 20, 'CN000001-1'), (@p0, 2, 1, 20, 'CN000001-2')", typChild.ConsignmentLines(0).ID)
+        Dim lSecondItemID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items], [Weight], [Barcode]) VALUES (@p0, 1, 1, 20, 'CN000001-1'), (@p0, 2, 1, 20, 'CN000001-2')", typChild.ConsignmentLines(0).ID)
         Dim typReceiver As New clsConsolidatedConsignmentFunction.ReceiverInfo With {.ReceiverID = 21, .ReceiverName = "Bolt", .ConsolidatedParentID = typParent.ID}
         typReceiver.ChildIDs.Add(typChild.ID)
         Assert.True(clsConsolidatedConsignmentFunction.CreateConsolidatedConsignments(New Dictionary(Of Long, clsConsolidatedConsignmentFunction.ReceiverInfo) From {{21, typReceiver}}, typConnection, lstParents), typConnection.chlHandler.GetMessageHistory())
@@ -181,11 +181,11 @@ Public Class TransportRoundSixTests
             Dim lSecondItemID As Long = ConsolidateOntoOpenParent(typConnection, typParent, typChild, lstParents)
 
             Assert.Equal("CN-P", Assert.Single(lstParents).Number)
-            Assert.Equal("1|" & typParent.ID, TransportLastJobsTests.Rows(typConnection, "SELECT [IsConsolidatedChild], [ConsolidatedParentID] FROM [TMS_Consignment] WHERE [ID] = " & typChild.ID))
-            Assert.Equal(String.Join("|", lFinEnteredID, lConfirmedID, 1), TransportLastJobsTests.Rows(typConnection, "SELECT [FinancialStatusID], [PhysicalStatusID], [ZeroCostConsignment] FROM [TMS_Consignment] WHERE [ID] = " & typParent.ID))
-            Assert.Equal("PO77 - 1|Cartons-Acme|" & typChild.ID, TransportLastJobsTests.Rows(typConnection, "SELECT [Reference], [Description], [ConsignmentChildID] FROM [TMS_ConsignmentLine] WHERE [ConsignmentID] = " & typParent.ID))
+            Assert.Equal("1|" & typParent.ID, TransportManifestJobsTests.Rows(typConnection, "SELECT [IsConsolidatedChild], [ConsolidatedParentID] FROM [TMS_Consignment] WHERE [ID] = " & typChild.ID))
+            Assert.Equal(String.Join("|", lFinEnteredID, lConfirmedID, 1), TransportManifestJobsTests.Rows(typConnection, "SELECT [FinancialStatusID], [PhysicalStatusID], [ZeroCostConsignment] FROM [TMS_Consignment] WHERE [ID] = " & typParent.ID))
+            Assert.Equal("PO77 - 1|Cartons-Acme|" & typChild.ID, TransportManifestJobsTests.Rows(typConnection, "SELECT [Reference], [Description], [ConsignmentChildID] FROM [TMS_ConsignmentLine] WHERE [ConsignmentID] = " & typParent.ID))
             ' The parent's items point at the child's.
-            Assert.Equal("1|" & (lSecondItemID - 1) & ";2|" & lSecondItemID, TransportLastJobsTests.Rows(typConnection, "SELECT I.[ItemNo], I.[ChildCNItemLineID] FROM [TMS_CNItemLine] I JOIN [TMS_ConsignmentLine] L ON L.[ID] = I.[ConsignmentLineID] WHERE L.[ConsignmentID] = " & typParent.ID & " ORDER BY I.[ItemNo]"))
+            Assert.Equal("1|" & (lSecondItemID - 1) & ";2|" & lSecondItemID, TransportManifestJobsTests.Rows(typConnection, "SELECT I.[ItemNo], I.[ChildCNItemLineID] FROM [TMS_CNItemLine] I JOIN [TMS_ConsignmentLine] L ON L.[ID] = I.[ConsignmentLineID] WHERE L.[ConsignmentID] = " & typParent.ID & " ORDER BY I.[ItemNo]"))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             TransportJobsTests.ClearStatusLists()
@@ -206,7 +206,7 @@ Public Class TransportRoundSixTests
             typEdited.ConsignmentLines(0).Description = "Crates"
             Assert.True(clsConsignment.UpdateConsignment(typEdited, typConnection), typConnection.chlHandler.GetMessageHistory())
 
-            Assert.Equal("Crates-Acme|55|2", TransportLastJobsTests.Rows(typConnection, "SELECT L.[Description], L.[Weight], (SELECT COUNT(*) FROM [TMS_CNItemLine] I WHERE I.[ConsignmentLineID] = L.[ID]) FROM [TMS_ConsignmentLine] L WHERE L.[ConsignmentID] = " & typParent.ID))
+            Assert.Equal("Crates-Acme|55|2", TransportManifestJobsTests.Rows(typConnection, "SELECT L.[Description], L.[Weight], (SELECT COUNT(*) FROM [TMS_CNItemLine] I WHERE I.[ConsignmentLineID] = L.[ID]) FROM [TMS_ConsignmentLine] L WHERE L.[ConsignmentID] = " & typParent.ID))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             TransportJobsTests.ClearStatusLists()
@@ -223,14 +223,14 @@ Public Class TransportRoundSixTests
             Dim typSecond As New cls_TMS_Consignment With {.Consignment_Number = "CN000002", ._UseSuppliedConsignmentNo = True, .Consignment_Date = #3/2/2026#, .Consignment_Reference = "PO78", .SenderName = "Acme", .ReceiverID = 21}
             typSecond.ConsignmentLines = {New cls_TMS_ConsignmentLine With {.Description = "Cartons", .Items = 2, .Weight = 40}}
             Assert.True(clsConsignment.InsertConsignment(typSecond, typConnection))
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items], [Weight], [Barcode]) VALUES (@p0, 1, 1, 20, 'CN000002-1'), (@p0, 2, 1, 20, 'CN000002-2')", typSecond.ConsignmentLines(0).ID)
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo], [Items], [Weight], [Barcode]) VALUES (@p0, 1, 1, 20, 'CN000002-1'), (@p0, 2, 1, 20, 'CN000002-2')", typSecond.ConsignmentLines(0).ID)
             Dim typReceiver As New clsConsolidatedConsignmentFunction.ReceiverInfo With {.ReceiverID = 21, .ReceiverName = "Bolt", .ConsolidatedParentID = typParent.ID}
             typReceiver.ChildIDs.Add(typSecond.ID)
 
             Assert.True(clsConsolidatedConsignmentFunction.CreateConsolidatedConsignments(New Dictionary(Of Long, clsConsolidatedConsignmentFunction.ReceiverInfo) From {{21, typReceiver}}, typConnection, Nothing), typConnection.chlHandler.GetMessageHistory())
 
             ' The parent's items 1 and 2 are the first child's; the second child's follow as 3 and 4.
-            Assert.Equal("1;2;3;4", TransportLastJobsTests.Rows(typConnection, "SELECT I.[ItemNo] FROM [TMS_CNItemLine] I JOIN [TMS_ConsignmentLine] L ON L.[ID] = I.[ConsignmentLineID] WHERE L.[ConsignmentID] = " & typParent.ID & " ORDER BY I.[ItemNo]"))
+            Assert.Equal("1;2;3;4", TransportManifestJobsTests.Rows(typConnection, "SELECT I.[ItemNo] FROM [TMS_CNItemLine] I JOIN [TMS_ConsignmentLine] L ON L.[ID] = I.[ConsignmentLineID] WHERE L.[ConsignmentID] = " & typParent.ID & " ORDER BY I.[ItemNo]"))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             TransportJobsTests.ClearStatusLists()
@@ -252,7 +252,7 @@ Public Class TransportRoundSixTests
             typAdded.CNItemLines.Add(New cls_TMS_CNItemLine With {.ItemNo = 3, .Items = 1, .Weight = 10, .Barcode = "CN000001-3"})
             typEdited.ConsignmentLines = typEdited.ConsignmentLines.Concat({typAdded}).ToArray()
             Assert.True(clsConsignment.UpdateConsignment(typEdited, typConnection), typConnection.chlHandler.GetMessageHistory())
-            Assert.Equal("1|Cartons-Acme|1,2;2|Drum-Acme|3", TransportLastJobsTests.Rows(typConnection, sParentLines))
+            Assert.Equal("1|Cartons-Acme|1,2;2|Drum-Acme|3", TransportManifestJobsTests.Rows(typConnection, sParentLines))
 
             ' The line is taken off the child again: the parent loses it too.
             typEdited = clsConsignment.GetConsignment(typChild.ID, typConnection)
@@ -260,7 +260,7 @@ Public Class TransportRoundSixTests
             typEdited.DeletedLines = {typEdited.ConsignmentLines(1).ID}
             typEdited.ConsignmentLines = {typEdited.ConsignmentLines(0)}
             Assert.True(clsConsignment.UpdateConsignment(typEdited, typConnection), typConnection.chlHandler.GetMessageHistory())
-            Assert.Equal("1|Cartons-Acme|1,2", TransportLastJobsTests.Rows(typConnection, sParentLines))
+            Assert.Equal("1|Cartons-Acme|1,2", TransportManifestJobsTests.Rows(typConnection, sParentLines))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             TransportJobsTests.ClearStatusLists()
@@ -271,7 +271,7 @@ Public Class TransportRoundSixTests
     Public Sub ReportCountsTheRowsItsMainCriteriaLeaves()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         For Each sOrderNo As String In {"SO1", "SO2", "PO3"}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo]) VALUES (@p0, '00')", sOrderNo)
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [CustomerOrder] ([OrderNo], [BackOrderNo]) VALUES (@p0, '00')", sOrderNo)
         Next
         Dim typBuilder As New cls_DWZ_Builder With {.Name = "Orders", .Description = "Customer orders"}
         typBuilder.Views.Add(New cls_DWZ_Builder_View With {.Name = "CustomerOrder", .ViewAlias = "O", .ViewOrder = 1, .JoinType = cls_DWZ_Builder_View.eJoinType.None})
@@ -336,7 +336,7 @@ Public Class TransportRoundSixTests
         typRead.Weight = 25
         Assert.True(clsCNItemLine.UpdateTMS_CNItemLine(typRead, typConnection))
 
-        Assert.Equal("4|25", TransportLastJobsTests.Rows(typConnection, "SELECT [ConsignmentLineID], [Weight] FROM [TMS_CNItemLine]"))
+        Assert.Equal("4|25", TransportManifestJobsTests.Rows(typConnection, "SELECT [ConsignmentLineID], [Weight] FROM [TMS_CNItemLine]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -349,7 +349,7 @@ Public Class TransportRoundSixTests
         typRead.ConsignmentID = 8
         Assert.True(clsCNWebBatchLine.UpdateTMS_CNWebBatchLine(typRead, typConnection))
 
-        Assert.Equal("3|8", TransportLastJobsTests.Rows(typConnection, "SELECT [TMS_CNWebBatchID], [ConsignmentID] FROM [TMS_CNWebBatchLine]"))
+        Assert.Equal("3|8", TransportManifestJobsTests.Rows(typConnection, "SELECT [TMS_CNWebBatchID], [ConsignmentID] FROM [TMS_CNWebBatchLine]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -362,14 +362,14 @@ Public Class TransportRoundSixTests
         typRead.FleetID = 6
         Assert.True(clsFleetLinkLine.UpdateFleetLinkLine(typRead, typConnection))
 
-        Assert.Equal("2|6", TransportLastJobsTests.Rows(typConnection, "SELECT [FleetLinkID], [FleetID] FROM [FleetLinkLine]"))
+        Assert.Equal("2|6", TransportManifestJobsTests.Rows(typConnection, "SELECT [FleetLinkID], [FleetID] FROM [FleetLinkLine]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
     <Fact>
     Public Sub PalletLoadLineIsSavedAndMovedToAnotherPackage()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lOrderLineID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SalesOrderLine] ([SalesOrderID]) VALUES (31)")
+        Dim lOrderLineID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [SalesOrderLine] ([SalesOrderID]) VALUES (31)")
         Assert.True(clsPalletLoadLine.InsertWMS_PalletLoadLine(New cls_WMS_PalletLoadLine With {.PalletLoadID = 2, .PackageID = 5, .SalesOrderLineID = lOrderLineID}, typConnection))
         Dim typRead As cls_WMS_PalletLoadLine = clsPalletLoadLine.GetWMS_PalletLoadLine(" WHERE [PalletLoadID] = 2", typConnection)
         Assert.Equal(31L, typRead._SalesOrderID)
@@ -377,7 +377,7 @@ Public Class TransportRoundSixTests
         typRead.PackageID = 6
         Assert.True(clsPalletLoadLine.UpdateWMS_PalletLoadLine(typRead, typConnection))
 
-        Assert.Equal("2|6|" & lOrderLineID, TransportLastJobsTests.Rows(typConnection, "SELECT [PalletLoadID], [PackageID], [SalesOrderLineID] FROM [WMS_PalletLoadLine]"))
+        Assert.Equal("2|6|" & lOrderLineID, TransportManifestJobsTests.Rows(typConnection, "SELECT [PalletLoadID], [PackageID], [SalesOrderLineID] FROM [WMS_PalletLoadLine]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -392,7 +392,7 @@ Public Class TransportRoundSixTests
         typRead.Total = 40
         Assert.True(clsTMS_ManifestExtraCost.UpdateTMS_ManifestExtraCost(typRead, typConnection))
 
-        Assert.Equal("Tolls|20|40", TransportLastJobsTests.Rows(typConnection, "SELECT [Description], [Rate], [Total] FROM [TMS_ManifestExtraCost]"))
+        Assert.Equal("Tolls|20|40", TransportManifestJobsTests.Rows(typConnection, "SELECT [Description], [Rate], [Total] FROM [TMS_ManifestExtraCost]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -410,8 +410,8 @@ Public Class TransportRoundSixTests
         typLine.InvoiceID = 12
         Assert.True(clsWELNEVIKRegisterDetail.UpdateWELNEVIKRegisterDetail(typLine, typConnection))
 
-        Assert.Equal("R0001|March|3", TransportLastJobsTests.Rows(typConnection, "SELECT [RegisterNo], [Notes], [DebtorID] FROM [WELNEVIKRegisterHeader]"))
-        Assert.Equal(typRead.ID & "|12", TransportLastJobsTests.Rows(typConnection, "SELECT [WELNEVIKRegisterHeaderID], [InvoiceID] FROM [WELNEVIKRegisterDetail]"))
+        Assert.Equal("R0001|March|3", TransportManifestJobsTests.Rows(typConnection, "SELECT [RegisterNo], [Notes], [DebtorID] FROM [WELNEVIKRegisterHeader]"))
+        Assert.Equal(typRead.ID & "|12", TransportManifestJobsTests.Rows(typConnection, "SELECT [WELNEVIKRegisterHeaderID], [InvoiceID] FROM [WELNEVIKRegisterDetail]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -425,16 +425,16 @@ Public Class TransportRoundSixTests
         typRead.DebtorID = 10
         Assert.True(clsTMS_DefaultDebtor.UpdateTMS_DefaultDebtor(typRead, typConnection))
 
-        Assert.Equal("3|4|10", TransportLastJobsTests.Rows(typConnection, "SELECT [SenderID], [ReceiverID], [DebtorID] FROM [TMS_DefaultDebtor]"))
+        Assert.Equal("3|4|10", TransportManifestJobsTests.Rows(typConnection, "SELECT [SenderID], [ReceiverID], [DebtorID] FROM [TMS_DefaultDebtor]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
     <Fact>
     Public Sub CustomersRouteIsFoundWithItsCustomerAndACustomerIsAddedAndMoved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lNorthID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [PickupDeliveryArea] ([Code], [Description]) VALUES ('NTH', 'North')")
-        Dim lSouthID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [PickupDeliveryArea] ([Code], [Description]) VALUES ('STH', 'South')")
-        Dim lZoneID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [ChargeZone] ([Code], [Description]) VALUES ('Z1', 'Zone one')")
+        Dim lNorthID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [PickupDeliveryArea] ([Code], [Description]) VALUES ('NTH', 'North')")
+        Dim lSouthID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [PickupDeliveryArea] ([Code], [Description]) VALUES ('STH', 'South')")
+        Dim lZoneID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [ChargeZone] ([Code], [Description]) VALUES ('Z1', 'Zone one')")
         Dim typRoute As New cls_AreaToArea With {.SenderAreaID = lNorthID, .ReceiverAreaID = lSouthID, .ChargeZoneID = lZoneID, .NumberKMs = 120, .NumberHours = 3, .Customers = New List(Of cls_AreaToAreaCustomer) From {New cls_AreaToAreaCustomer With {.DebtorID = 57}}}
         Assert.True(clsAreaToArea.InsertAreaToArea(typRoute, typConnection))
 
@@ -444,9 +444,9 @@ Public Class TransportRoundSixTests
         Assert.Equal(57L, Assert.Single(typFound.Customers).DebtorID)
 
         Assert.True(clsAreaToAreaCustomer.InsertAreaToAreaCustomer(New cls_AreaToAreaCustomer With {.AreaToAreaID = typRoute.ID, .DebtorID = 58}, typConnection))
-        Dim lCustomerID As Long = CLng(TransportLastJobsTests.Rows(typConnection, "SELECT [ID] FROM [AreaToAreaCustomer] WHERE [DebtorID] = 58"))
+        Dim lCustomerID As Long = CLng(TransportManifestJobsTests.Rows(typConnection, "SELECT [ID] FROM [AreaToAreaCustomer] WHERE [DebtorID] = 58"))
         Assert.True(clsAreaToAreaCustomer.UpdateAreaToAreaCustomer(New cls_AreaToAreaCustomer With {.ID = lCustomerID, .AreaToAreaID = typRoute.ID, .DebtorID = 59}, typConnection))
-        Assert.Equal("57;59", TransportLastJobsTests.Rows(typConnection, "SELECT [DebtorID] FROM [AreaToAreaCustomer] WHERE [AreaToAreaID] = " & typRoute.ID & " ORDER BY [DebtorID]"))
+        Assert.Equal("57;59", TransportManifestJobsTests.Rows(typConnection, "SELECT [DebtorID] FROM [AreaToAreaCustomer] WHERE [AreaToAreaID] = " & typRoute.ID & " ORDER BY [DebtorID]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -461,7 +461,7 @@ Public Class TransportRoundSixTests
         ' A local leg added: the plain update keeps the total on the object, the other sums the stored costs.
         typCost.LocalCost = 25
         Assert.True(clsConsignmentCost.UpdateTMS_ConsignmentCost(typCost, False, typConnection))
-        Assert.Equal("25|150", TransportLastJobsTests.Rows(typConnection, "SELECT [LocalCost], [TotalCost] FROM [TMS_ConsignmentCost]"))
+        Assert.Equal("25|150", TransportManifestJobsTests.Rows(typConnection, "SELECT [LocalCost], [TotalCost] FROM [TMS_ConsignmentCost]"))
         Assert.True(clsConsignmentCost.UpdateTMS_ConsignmentCost_WithTotal(typCost, False, typConnection))
         Assert.Equal(175.0, clsConsignmentCost.GetTMS_ConsignmentCost(5, False, typConnection).TotalCost)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
@@ -478,7 +478,7 @@ Public Class TransportRoundSixTests
         typRead.Items = 3
         Assert.True(objLines.UpdateTMS_CNPickupRequestLine(typRead))
 
-        Assert.Equal("3|Cartons|3", TransportLastJobsTests.Rows(typConnection, "SELECT [ConsignmentID], [Description], [Items] FROM [TMS_CNPickupRequestLine]"))
+        Assert.Equal("3|Cartons|3", TransportManifestJobsTests.Rows(typConnection, "SELECT [ConsignmentID], [Description], [Items] FROM [TMS_CNPickupRequestLine]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -486,18 +486,18 @@ Public Class TransportRoundSixTests
     Public Sub RunsPostcodeManifestRunAndPreTripAnswerAreSavedAndEdited()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(clsDeliveryRunPostCode.InsertDeliveryRunPostCode(New cls_DeliveryRunPostCode With {.DeliveryRunID = 2, .PostCode = "4000", .Suburb = "Brisbane"}, typConnection))
-        Dim lPostCodeID As Long = CLng(TransportLastJobsTests.Rows(typConnection, "SELECT [ID] FROM [DeliveryRunPostCode]"))
+        Dim lPostCodeID As Long = CLng(TransportManifestJobsTests.Rows(typConnection, "SELECT [ID] FROM [DeliveryRunPostCode]"))
         Assert.True(clsDeliveryRunPostCode.UpdateDeliveryRunPostCode(New cls_DeliveryRunPostCode With {.ID = lPostCodeID, .DeliveryRunID = 2, .PostCode = "4006", .Suburb = "Fortitude Valley"}, typConnection))
         Assert.True(clsTMS_ManifestDeliveryRun.InsertTMS_ManifestDeliveryRun(New cls_TMS_ManifestDeliveryRun With {.ManifestID = 4, .DeliveryRunID = 2}, typConnection))
-        Dim lRunID As Long = CLng(TransportLastJobsTests.Rows(typConnection, "SELECT [ID] FROM [TMS_ManifestDeliveryRun]"))
+        Dim lRunID As Long = CLng(TransportManifestJobsTests.Rows(typConnection, "SELECT [ID] FROM [TMS_ManifestDeliveryRun]"))
         Assert.True(clsTMS_ManifestDeliveryRun.UpdateTMS_ManifestDeliveryRun(New cls_TMS_ManifestDeliveryRun With {.ID = lRunID, .ManifestID = 4, .DeliveryRunID = 3}, typConnection))
         Assert.True(clsPreTripAnswerLine.InsertTMS_PreTripAnswerLine(New cls_TMS_PreTripAnswerLine With {.PreTripAnswerID = 6, .LineNo = 1, .QuestionID = 7, .AnswerValue = 1}, typConnection))
-        Dim lAnswerID As Long = CLng(TransportLastJobsTests.Rows(typConnection, "SELECT [ID] FROM [TMS_PreTripAnswerLine]"))
+        Dim lAnswerID As Long = CLng(TransportManifestJobsTests.Rows(typConnection, "SELECT [ID] FROM [TMS_PreTripAnswerLine]"))
         Assert.True(clsPreTripAnswerLine.UpdateTMS_PreTripAnswerLine(New cls_TMS_PreTripAnswerLine With {.ID = lAnswerID, .PreTripAnswerID = 6, .LineNo = 1, .QuestionID = 7, .AnswerValue = 0}, typConnection))
 
-        Assert.Equal("2|4006|Fortitude Valley", TransportLastJobsTests.Rows(typConnection, "SELECT [DeliveryRunID], [PostCode], [Suburb] FROM [DeliveryRunPostCode]"))
-        Assert.Equal("4|3", TransportLastJobsTests.Rows(typConnection, "SELECT [ManifestID], [DeliveryRunID] FROM [TMS_ManifestDeliveryRun]"))
-        Assert.Equal("6|7|0", TransportLastJobsTests.Rows(typConnection, "SELECT [PreTripAnswerID], [QuestionID], [AnswerValue] FROM [TMS_PreTripAnswerLine]"))
+        Assert.Equal("2|4006|Fortitude Valley", TransportManifestJobsTests.Rows(typConnection, "SELECT [DeliveryRunID], [PostCode], [Suburb] FROM [DeliveryRunPostCode]"))
+        Assert.Equal("4|3", TransportManifestJobsTests.Rows(typConnection, "SELECT [ManifestID], [DeliveryRunID] FROM [TMS_ManifestDeliveryRun]"))
+        Assert.Equal("6|7|0", TransportManifestJobsTests.Rows(typConnection, "SELECT [PreTripAnswerID], [QuestionID], [AnswerValue] FROM [TMS_PreTripAnswerLine]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -510,7 +510,7 @@ Public Class TransportRoundSixTests
         typRead.DepotCode = "ROK"
         Assert.True(clsTMS_SubcontractorZoneLine.UpdateTMS_SubcontractorZoneLine(typRead, typConnection))
 
-        Assert.Equal("2|40|ROK", TransportLastJobsTests.Rows(typConnection, "SELECT [SubcontractorZoneID], [PostCodeID], [DepotCode] FROM [TMS_SubcontractorZoneLine]"))
+        Assert.Equal("2|40|ROK", TransportManifestJobsTests.Rows(typConnection, "SELECT [SubcontractorZoneID], [PostCodeID], [DepotCode] FROM [TMS_SubcontractorZoneLine]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -518,9 +518,9 @@ Public Class TransportRoundSixTests
     Public Sub RegistersFileHasALineForEachConsignmentOfItsInvoices()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim sConsignment As String = "INSERT INTO [TMS_Consignment] ([Consignment_Number], [InvoiceID], [SubTotal], [ExtraCharges], [Tax], [Total]) VALUES (@p0, @p1, @p2, @p3, @p4, @p5)"
-        TransportLastJobsTests.Add(typConnection, sConsignment, "CN000001", 11, 100D, 15D, 11.5D, 126.5D)
-        TransportLastJobsTests.Add(typConnection, sConsignment, "CN000002", 11, 50D, 0D, 0D, 50D)
-        TransportLastJobsTests.Add(typConnection, sConsignment, "CN000003", 12, 70D, 0D, 7D, 77D)
+        TransportManifestJobsTests.Add(typConnection, sConsignment, "CN000001", 11, 100D, 15D, 11.5D, 126.5D)
+        TransportManifestJobsTests.Add(typConnection, sConsignment, "CN000002", 11, 50D, 0D, 0D, 50D)
+        TransportManifestJobsTests.Add(typConnection, sConsignment, "CN000003", 12, 70D, 0D, 7D, 77D)
         Dim typHeader As New cls_WELNEVIKRegisterHeader With {.Detail = {New cls_WELNEVIKRegisterDetail With {.InvoiceID = 11}}, .WELNEVIK = New cls_WELNEVIK_File}
         typHeader.WELNEVIK.Header = {New cls_WELNEVIK_Header With {.InvoiceNo = "INV11", .InvoiceDate = #3/9/2026#, .TotalNetAmount = 165D, .TotalTaxAmount = 11.5D, .TotalGrossAmount = 176.5D, ._InvoiceID = 11}}
 
@@ -545,7 +545,7 @@ Public Class TransportRoundSixTests
         Dim typReport As New cls_DWZ_Report(typConnection) With {.Name = "Sales orders", .Description = "Open", .DWZBuilderID = typBuilder.ID, ._TaskSchedule = New cls_TaskSchedule(typConnection, eTaskType.DataWizardReport)}
         Assert.True(clsDWZ_Report.InsertDWZReport(typReport, typConnection))
         ' The form's layout is kept through OleDb, which the stand-in has not; its row is seeded.
-        Dim lFormID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [DWZ_Form] ([Name], [Description], [Code], [DWZReportID], [TypeID], [ReportItemID], [Active], [DesignFilterString]) VALUES ('Docket', 'Delivery docket', 'DOCKET', @p0, 1, 9, 1, '')", typReport.ID)
+        Dim lFormID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [DWZ_Form] ([Name], [Description], [Code], [DWZReportID], [TypeID], [ReportItemID], [Active], [DesignFilterString]) VALUES ('Docket', 'Delivery docket', 'DOCKET', @p0, 1, 9, 1, '')", typReport.ID)
         Dim objCommon As New clsDWZ_Common(typConnection)
 
         ' Each warning names what may break and is answered with its default, Yes.
@@ -553,7 +553,7 @@ Public Class TransportRoundSixTests
         Assert.True(objCommon.WarnReportChanges(typReport.ID))
         Assert.True(objCommon.DeleteDWZForm(lFormID))
 
-        Assert.Equal("0", TransportLastJobsTests.Rows(typConnection, "SELECT COUNT(*) FROM [DWZ_Form]"))
+        Assert.Equal("0", TransportManifestJobsTests.Rows(typConnection, "SELECT COUNT(*) FROM [DWZ_Form]"))
         Dim sHistory() As String = typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
         Assert.Equal(3, sHistory.Length)
         Assert.EndsWith("clsDWZ_Builder_1: Name: Sales orders, Desc: Open, Name: Docket, Desc: Delivery docket", sHistory(0))
@@ -564,7 +564,7 @@ Public Class TransportRoundSixTests
     <Fact>
     Public Sub PalletLoadSavedWithItsLinesCountsItsPallets()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lLoadID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate], [NumPallets]) VALUES ('PL00001', @p0, 0)", #3/2/2026#)
+        Dim lLoadID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate], [NumPallets]) VALUES ('PL00001', @p0, 0)", #3/2/2026#)
         Dim typLoad As cls_WMS_PalletLoad = clsPalletLoad.GetWMS_PalletLoad(lLoadID, typConnection)
         typLoad.CustomerID = 8
         For Each lPackageID As Long In {5, 6}
@@ -573,8 +573,8 @@ Public Class TransportRoundSixTests
 
         Assert.True(clsPalletLoad.UpdateWMS_PalletLoad(typLoad, Nothing, Nothing, typConnection), typConnection.chlHandler.GetMessageHistory())
 
-        Assert.Equal("PL00001|8|2", TransportLastJobsTests.Rows(typConnection, "SELECT [LoadNo], [CustomerID], [NumPallets] FROM [WMS_PalletLoad]"))
-        Assert.Equal("5;6", TransportLastJobsTests.Rows(typConnection, "SELECT [PackageID] FROM [WMS_PalletLoadLine] WHERE [PalletLoadID] = " & lLoadID & " ORDER BY [PackageID]"))
+        Assert.Equal("PL00001|8|2", TransportManifestJobsTests.Rows(typConnection, "SELECT [LoadNo], [CustomerID], [NumPallets] FROM [WMS_PalletLoad]"))
+        Assert.Equal("5;6", TransportManifestJobsTests.Rows(typConnection, "SELECT [PackageID] FROM [WMS_PalletLoadLine] WHERE [PalletLoadID] = " & lLoadID & " ORDER BY [PackageID]"))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

@@ -1,4 +1,4 @@
-''' <summary>Transport jobs of round four on the stand-in database: pickups reported by the drivers' devices (POPs).</summary>
+''' <summary>Transport jobs on the stand-in database: pickups reported by the drivers' devices (POPs).</summary>
 Public Class TransportJobsTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long

@@ -1,10 +1,10 @@
 Imports DBConnector
 
-''' <summary>Transport jobs whose calls no area test ran (round 7b trace): a manifest's document delivery dates, a template's delivery runs, a consignment on its container, a returning manifest's container tracking, a designer report's criteria saved again, and item labels.</summary>
-Public Class TransportTraceTests
+''' <summary>Transport jobs on the stand-in database: a manifest's document delivery dates, a template's delivery runs, a consignment on its container, a returning manifest's container tracking, a designer report's criteria saved again, and item labels.</summary>
+Public Class TransportManifestDatesAndContainersTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
-        Return TransportLastJobsTests.Add(typConnection, sSQL, oValues)
+        Return TransportManifestJobsTests.Add(typConnection, sSQL, oValues)
     End Function
 
     Private Shared Function DateOf(typConnection As clsConnectionVars, sSQL As String) As Date
@@ -73,7 +73,7 @@ Public Class TransportTraceTests
             Dim lManifestID As Long
             Assert.True(clsTMS_ManifestTemplate.CreateManifest(typTemplate.ID, #3/4/2026#, typConnection, lManifestID), typConnection.chlHandler.GetMessageHistory())
 
-            Assert.Equal(lManifestID & "|" & lDepotID, TransportLastJobsTests.Rows(typConnection, "SELECT [ID], [FromDepotID] FROM [TMS_Manifest]"))
+            Assert.Equal(lManifestID & "|" & lDepotID, TransportManifestJobsTests.Rows(typConnection, "SELECT [ID], [FromDepotID] FROM [TMS_Manifest]"))
             Assert.Equal(#3/4/2026 8:00:00 AM#, DateOf(typConnection, "SELECT [EstStartDateTime] FROM [TMS_Manifest]"))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
@@ -129,7 +129,7 @@ Public Class TransportTraceTests
 
             Assert.True(clsTMS_Manifest.UpdateTMS_Manifest(typManifest, typConnection), typConnection.chlHandler.GetMessageHistory())
 
-            Assert.Equal(lContainerID & "|" & sArrivedID, TransportLastJobsTests.Rows(typConnection, "SELECT [ContainerID], [StatusID] FROM [TMS_ContainerTracking] WHERE [ManifestID] = " & lManifestID))
+            Assert.Equal(lContainerID & "|" & sArrivedID, TransportManifestJobsTests.Rows(typConnection, "SELECT [ContainerID], [StatusID] FROM [TMS_ContainerTracking] WHERE [ManifestID] = " & lManifestID))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Finally
             ForgetManifestCaches(typConnection)

@@ -1,5 +1,5 @@
-''' <summary>Transport jobs of round five's last pass: a consignment's open depot planning rows for a manifest, and a pre-delivery confirmation on a manifest that moves the dates and is then deleted.</summary>
-Public Class TransportLastJobsTests
+''' <summary>Transport jobs on the stand-in database: a consignment's open depot planning rows for a manifest, and a pre-delivery confirmation on a manifest that moves the dates and is then deleted.</summary>
+Public Class TransportManifestJobsTests
 
     Friend Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

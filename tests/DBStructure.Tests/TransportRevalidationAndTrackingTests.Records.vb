@@ -1,5 +1,5 @@
-''' <summary>Transport jobs of round five, continued: records corrected on their own (scan files, driver payments, fleet links, rules and answers, a manifest's crew rows, sender/receiver depot links).</summary>
-Partial Public Class TransportLaterJobsTests
+''' <summary>Transport records corrected on their own (scan files, driver payments, fleet links, rules and answers, a manifest's crew rows, sender/receiver depot links).</summary>
+Partial Public Class TransportRevalidationAndTrackingTests
 
     <Fact>
     Public Sub ScanFileIsRenamedAndItsLinesAreTickedOffAndAddedTo()

@@ -1,5 +1,5 @@
-''' <summary>Transport jobs of round five: devices' pallet counts, revalidated diaries and trip plans, odometer corrections, manifest lines and fleet totals, GPS matching, SMS requests, trip plans sharing a manifest and the report designer's query.</summary>
-Partial Public Class TransportLaterJobsTests
+''' <summary>Transport jobs on the stand-in database: devices' pallet counts, revalidated diaries and trip plans, odometer corrections, manifest lines and fleet totals, GPS matching, SMS requests, trip plans sharing a manifest and the report designer's query.</summary>
+Partial Public Class TransportRevalidationAndTrackingTests
 
     Private Shared Function Add(typConnection As clsConnectionVars, sSQL As String, ParamArray oValues() As Object) As Long
         Dim colParameters As New Hashtable

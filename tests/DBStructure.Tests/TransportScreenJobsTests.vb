@@ -22,11 +22,11 @@ Public Class TransportScreenJobsTests
         ' The consignment run type (a list of the schema) the job filters on, as the process has it cached.
         clsDebtorBAS_Variables.LoadData(typConnection)
         Dim lRunTypeID As Long = clsDebtorBAS_Variables.lInvoiceTypeID_Consignment
-        Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D1', 'Acme')")
+        Dim lDebtorID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D1', 'Acme')")
         Dim lEnteredID As Long = clsInvoiceStatus.InvoiceStatusID(eInvoiceStatus.Entered, typConnection)
         For Each oInvoice As Object() In {New Object() {"INV002", #3/20/2026#, 0, 9999}, New Object() {"INV001", #3/5/2026#, 0, 9999}, New Object() {"INV003", #3/6/2026#, 1, 9999},
                                           New Object() {"INV004", #4/2/2026#, 0, 9999}, New Object() {"INV005", #3/7/2026#, 0, lEnteredID}}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [DateField1], [SubTotal], [TotalExtras], [TotalTax], [TotalAmount], [Type_InvCred], [Numfield10], [FlagField3], [StatusID]) " &
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [CustID], [DateField1], [SubTotal], [TotalExtras], [TotalTax], [TotalAmount], [Type_InvCred], [Numfield10], [FlagField3], [StatusID]) " &
                                        "VALUES (@p0, @p1, @p2, 100, 15, 11.5, 126.5, @p3, @p4, @p5, @p6)", oInvoice(0), lDebtorID, oInvoice(1), lInvoiceTypeID, lRunTypeID, oInvoice(2), oInvoice(3))
         Next
         Dim grdInvoices As New ICSGrid.StdGrid
@@ -44,7 +44,7 @@ Public Class TransportScreenJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lTypeID As Long = TestDatabase.AddParam(typConnection, "SUBCONTRACTOR_PAYMENT_TYPE", "PICKUP", 1)
         For Each oLine As Object() In {New Object() {5, "Pickups", 2}, New Object() {5, "Returns", 1.5}, New Object() {6, "Other payment", 8}}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [SubcontractorPaymentDetail] ([SubcontractorPaymentHeaderID], [WorkingDate], [HourlyRate], [WorkingHours], [TypeID], [LineNotes], [LineTotalCost], [Override]) " &
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [SubcontractorPaymentDetail] ([SubcontractorPaymentHeaderID], [WorkingDate], [HourlyRate], [WorkingHours], [TypeID], [LineNotes], [LineTotalCost], [Override]) " &
                                        "VALUES (@p0, @p1, 45, @p2, @p3, @p4, 0, 0)", oLine(0), #3/2/2026#, oLine(2), lTypeID, oLine(1))
         Next
         Dim grdLines As New ICSGrid.StdGrid
@@ -60,7 +60,7 @@ Public Class TransportScreenJobsTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lTypeID As Long = TestDatabase.AddParam(typConnection, "DRIVER_PAYMT_TYPE", "DELIVERY", 1)
         For Each oLine As Object() In {New Object() {7, "Monday", 5}, New Object() {7, "Tuesday", 3}, New Object() {8, "Other driver", 8}}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_DriverPaymtDetail] ([DriverPaymtHeaderID], [WorkingDate], [HourlyRate], [WorkingHours], [TypeID], [LineNotes], [LineTotalCost], [Override]) " &
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_DriverPaymtDetail] ([DriverPaymtHeaderID], [WorkingDate], [HourlyRate], [WorkingHours], [TypeID], [LineNotes], [LineTotalCost], [Override]) " &
                                        "VALUES (@p0, @p1, 30, @p2, @p3, @p4, 0, 0)", oLine(0), #3/2/2026#, oLine(2), lTypeID, oLine(1))
         Next
         Dim grdLines As New ICSGrid.StdGrid
@@ -108,8 +108,8 @@ Public Class TransportScreenJobsTests
     <Fact>
     Public Sub RegistersFileIsSavedWhereTheUserChoosesInTheDialog()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lInvoiceID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [FlagField3]) VALUES ('INV001', 0)")
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [InvoiceID], [SubTotal], [ExtraCharges], [Tax], [Total]) VALUES ('CN000001', @p0, 100, 15, 11.5, 126.5)", lInvoiceID)
+        Dim lInvoiceID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_InvoiceHeader] ([InvoiceNo], [FlagField3]) VALUES ('INV001', 0)")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [InvoiceID], [SubTotal], [ExtraCharges], [Tax], [Total]) VALUES ('CN000001', @p0, 100, 15, 11.5, 126.5)", lInvoiceID)
         Dim typRegister As New cls_WELNEVIKRegisterHeader With {.DebtorID = 3, .DateFrom = #3/1/2026#, .DateTo = #3/31/2026#, .TotalAmount = 126.5}
         typRegister.Detail = {New cls_WELNEVIKRegisterDetail With {.InvoiceID = lInvoiceID}}
         typRegister.WELNEVIK.Header = {New cls_WELNEVIK_Header With {.InvoiceNo = "INV001", .InvoiceDate = #3/5/2026#, .TotalNetAmount = 115, .TotalTaxAmount = 11.5, .TotalGrossAmount = 126.5, ._InvoiceID = lInvoiceID}}
@@ -130,7 +130,7 @@ Public Class TransportScreenJobsTests
     <Fact>
     Public Sub RegistersStoredFileIsExportedWhereTheUserChoosesInTheDialog()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lRegisterID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [WELNEVIKRegisterHeader] ([RegisterNo], [WELNEVIK_File], [WELNEVIK_Filename]) VALUES ('W0001', @p0, 'WELNEVIK_W0001.txt')",
+        Dim lRegisterID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [WELNEVIKRegisterHeader] ([RegisterNo], [WELNEVIK_File], [WELNEVIK_Filename]) VALUES ('W0001', @p0, 'WELNEVIK_W0001.txt')",
                                                              "NTAU01INV001    20260305" & vbCrLf & "NPAU01INV001    20260305CN000001" & vbCrLf)
         Dim sFolder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "welnevik-" & Guid.NewGuid().ToString("N"))).FullName
         Try
