@@ -1,5 +1,5 @@
-''' <summary>Warehouse jobs of round 7 on the stand-in database: barcode images and the calls no earlier test reached.</summary>
-Public Class WarehouseRoundSevenTests
+''' <summary>Warehouse jobs on the stand-in database: barcode images, and the records of kits, alternatives, adjustments, stocktakes, packages and stock orders.</summary>
+Public Class WarehouseBarcodeImageAndRecordTests
 
     ''' <summary>The text a barcode image carries, read back by ZXing.Net (the library the DevExpress stand-in draws with).</summary>
     Friend Shared Function ReadBarcode(imgBarcode As Drawing.Image) As String

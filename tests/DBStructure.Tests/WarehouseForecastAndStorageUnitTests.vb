@@ -1,5 +1,5 @@
-''' <summary>Warehouse calls that a trace of the area's tests showed no test running, on the stand-in database.</summary>
-Public Class WarehouseTraceTests
+''' <summary>Warehouse jobs on the stand-in database: a product's custom field, a forecast with components, a stocktake's status, the stock warning cache and a storage unit's carriage.</summary>
+Public Class WarehouseForecastAndStorageUnitTests
 
     <Fact>
     Public Sub AProductsCustomFieldEditedAndSavedChangesItsOwnRow()
@@ -81,7 +81,7 @@ Public Class WarehouseTraceTests
     <Fact>
     Public Sub AStorageUnitsCarriageCommandIsSentWithItsAddressAndACarriageOutOfRangeIsRefused()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lUnitID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [RMS_StorageUnit] ([Code], [Description], [LocalPort], [RemoteIPAddress], [RemotePort], [ConnectionMessage]) VALUES ('SU1', 'Archive shelving', '', '10.0.0.9', 4001, 0)")
+        Dim lUnitID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [RMS_StorageUnit] ([Code], [Description], [LocalPort], [RemoteIPAddress], [RemotePort], [ConnectionMessage]) VALUES ('SU1', 'Archive shelving', '', '10.0.0.9', 4001, 0)")
         clsSpaceTek.SentCommands.Clear()
 
         clsRMS_StorageUnitLines.ProcessCommand(lUnitID, 10, "O", typConnection)

@@ -1,4 +1,4 @@
-''' <summary>Warehouse jobs of round 4 on the stand-in database: the status and unit lists, a product's units by role,
+''' <summary>Warehouse jobs on the stand-in database: the status and unit lists, a product's units by role,
 ''' texts saved in another language, traceability rules, the cached look-ups and the batch records of a warehouse.</summary>
 Public Class WarehouseJobsTests
 

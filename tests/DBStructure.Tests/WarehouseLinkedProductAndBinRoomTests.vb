@@ -1,5 +1,5 @@
-''' <summary>Warehouse slips of round 8 that a comment told of, each seen giving a wrong result before its mend, on the stand-in database.</summary>
-Public Class WarehouseRoundEightTests
+''' <summary>Warehouse jobs on the stand-in database: a product saved with its WMS link passes on its alternates and unit, and the lines for one bin are checked against its room together.</summary>
+Public Class WarehouseLinkedProductAndBinRoomTests
 
     <Fact>
     Public Sub AnImsProductSavedWithItsWmsLinkGivesTheWmsCopyItsOwnAlternates()

@@ -1,6 +1,6 @@
-''' <summary>Warehouse look-ups of round 5 (second pass) on the stand-in database: a stocktake read with its codes,
+''' <summary>Warehouse look-ups on the stand-in database: a stocktake read with its codes,
 ''' a substitute product with the stock to cover an order, and a kit's active components.</summary>
-Public Class WarehouseLastJobsTests
+Public Class WarehouseLookupTests
 
     <Fact>
     Public Sub AStocktakeReadWithItsReferenceDetailNamesItsWarehouseAreaBinsProductAndGroup()

@@ -1,6 +1,6 @@
-''' <summary>Warehouse jobs of round 4's second pass on the stand-in database: a stock order cancelled, a receipt reverted,
-''' and the other public calls no earlier test reached.</summary>
-Public Class WarehouseMoreJobsTests
+''' <summary>Warehouse jobs on the stand-in database: a stock order cancelled, a receipt reverted,
+''' products' stock, units and dates, barcodes, bins, assets and re-orders.</summary>
+Public Class WarehouseOrdersProductsAndBinsTests
 
     ''' <summary>An entered stock order of 6, its statuses set as the order screen sets them, of the seeded product (WarehouseTests.SeedTenInBinA). Returns its ID.</summary>
     Friend Shared Function OrderSix(typConnection As clsConnectionVars, lIDs() As Long) As Long

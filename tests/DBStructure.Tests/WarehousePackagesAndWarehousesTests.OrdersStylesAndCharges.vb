@@ -1,5 +1,5 @@
-''' <summary>More warehouse jobs of round 5: a bin's room for a product, a stock order made from a customer order, a reservation edited and a receipt reverted to part received, on the stand-in database.</summary>
-Partial Public Class WarehouseLaterJobsTests
+''' <summary>Warehouse jobs: a bin's room for a product, a stock order made from a customer order, a reservation edited and a receipt reverted to part received, on the stand-in database.</summary>
+Partial Public Class WarehousePackagesAndWarehousesTests
 
     <Fact>
     Public Sub ABinsRoomForAProductIsWhatItsVolumeLeavesAfterTheStockInIt()
@@ -77,7 +77,7 @@ Partial Public Class WarehouseLaterJobsTests
     Public Sub AReceiptRevertedToPartReceivedTakesItsStockBackButKeepsWhatWasReceived()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
-        Dim lOrderID As Long = WarehouseMoreJobsTests.OrderSix(typConnection, lIDs)
+        Dim lOrderID As Long = WarehouseOrdersProductsAndBinsTests.OrderSix(typConnection, lIDs)
         Dim typReceipt As cls_StockOrder = clsStockOrder.GetStockOrder(lOrderID, typConnection)
         typReceipt._IsReceipt = True
         typReceipt.ReceiptDate = Today

@@ -1,6 +1,6 @@
-''' <summary>Warehouse jobs of round 5 on the stand-in database: packages split, broken up and brought back, warehouses
-''' edited and synced, and the other public calls no earlier test reached.</summary>
-Partial Public Class WarehouseLaterJobsTests
+''' <summary>Warehouse jobs on the stand-in database: packages split, broken up and brought back, warehouses
+''' edited and synced, stocktakes regenerated, receipts' pallet numbers, charges, valuations and containers.</summary>
+Partial Public Class WarehousePackagesAndWarehousesTests
 
     Private Shared Function BinStock(typConnection As clsConnectionVars, lBinID As Long) As Decimal
         Return CDec(typConnection.dbcConnector.GetDataSet("SELECT ISNULL(SUM([SOHQty]), 0) FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lBinID).Tables(0).Rows(0)(0))

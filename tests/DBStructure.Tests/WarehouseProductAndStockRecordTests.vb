@@ -1,5 +1,5 @@
-''' <summary>Warehouse jobs of round 6 on the stand-in database: a stocktake's lines for count entry folded by package.</summary>
-Public Class WarehouseRoundSixTests
+''' <summary>Warehouse jobs on the stand-in database: a stocktake's lines for count entry folded by package, products' saves, rules and texts, and the stock records.</summary>
+Public Class WarehouseProductAndStockRecordTests
 
     <Fact>
     Public Sub AStocktakesLinesLoadedByPackageShowOneRowAPalletWithItsLinesBeneath()

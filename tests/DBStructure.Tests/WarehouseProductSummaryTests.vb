@@ -1,6 +1,6 @@
-''' <summary>Warehouse look-ups of round 5 (third pass) on the stand-in database: a product's stock summed over its
+''' <summary>Warehouse look-ups on the stand-in database: a product's stock summed over its
 ''' warehouses, whether a product's receipt test is still in date, a product's default target amount, and a list of products.</summary>
-Public Class WarehouseFinalJobsTests
+Public Class WarehouseProductSummaryTests
 
     <Fact>
     Public Sub AProductsSummarisedStockAddsItsWarehousesAndAvailableIsOnHandLessBothCommittedQuantities()

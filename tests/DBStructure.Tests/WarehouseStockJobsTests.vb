@@ -1,4 +1,4 @@
-''' <summary>Warehouse stock jobs of round 4 on the stand-in database: a bin's stock records, its reservations and stocktake,
+''' <summary>Warehouse stock jobs on the stand-in database: a bin's stock records, its reservations and stocktake,
 ''' a batch detail scanned onto a pending movement, and an order line picked from the bins holding its stock.</summary>
 Public Class WarehouseStockJobsTests
 

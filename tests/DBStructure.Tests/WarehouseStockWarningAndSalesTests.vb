@@ -1,6 +1,6 @@
-''' <summary>Warehouse jobs left open by earlier rounds, on the stand-in database: the stock warning cache over the forecast,
+''' <summary>Warehouse jobs on the stand-in database: the stock warning cache over the forecast,
 ''' a records transfer to another warehouse, the stocktake count sheet and a product's sales to date.</summary>
-Public Class WarehouseFollowUpTests
+Public Class WarehouseStockWarningAndSalesTests
 
     <Fact>
     Public Sub TheStockWarningCacheFindsTheDayASalesOrderTakesTheForecastStockBelowZero()
