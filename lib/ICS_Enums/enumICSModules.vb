@@ -26,7 +26,7 @@ Public Enum enumICSModules
     Support = 11
     MobileInterface = 12
     Fatigue = 13
-    ''' <summary>Electronic transmission: invoices sent by e-mail (clsSalesOrder.11 asks for 14).</summary>
+    ''' <summary>Electronic transmission: invoices sent by e-mail (clsSalesOrder.BulkInvoicingAndFreight asks for 14).</summary>
     ET = 14
     BulkEmailing = 15
     ThaiFinance = 16

@@ -19,7 +19,7 @@ Public Class DialogAndSharedClassTests
     ''' <summary>A preference group with one field whose default comes from sList (a parameter list), as a site sets it up.</summary>
     Private Shared Function AddField(typConnection As clsConnectionVars, sField As String, sList As String, Optional lReferenceTableID As Long = 0) As Long
         Dim lGroupID As Long = TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_GROUPNAME", "DELIVERY", 0)
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [TextField1], [Active], [LastUpdated]) VALUES ('CLIENT_PREFERENCES_FIELDS', @p0, @p0, @p1, @p2, @p3, 1, @p4)", sField, lGroupID, lReferenceTableID, sList, Now)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2], [TextField1], [Active], [LastUpdated]) VALUES ('CLIENT_PREFERENCES_FIELDS', @p0, @p0, @p1, @p2, @p3, 1, @p4)", sField, lGroupID, lReferenceTableID, sList, Now)
         Return lGroupID
     End Function
 
@@ -45,11 +45,11 @@ Public Class DialogAndSharedClassTests
     <Fact>
     Public Sub AReferenceTableDefaultShowsItsCustomerAndTakesTheOneTheProgramsListHandsBack()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lAcmeID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Bakeries')")
-        Dim lBoltID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('BOLT', 'Bolt Freight')")
-        Dim lTableID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField3], [TextField4], [TextField5]) VALUES ('REFERENCE_TABLE', 'CUSTOMER', 'Debtor', 'DebtorNo', 'DebtorName', 'mnuDebtor_Listbox')")
+        Dim lAcmeID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Bakeries')")
+        Dim lBoltID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('BOLT', 'Bolt Freight')")
+        Dim lTableID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField3], [TextField4], [TextField5]) VALUES ('REFERENCE_TABLE', 'CUSTOMER', 'Debtor', 'DebtorNo', 'DebtorName', 'mnuDebtor_Listbox')")
         Dim lGroupID As Long = AddField(typConnection, "DEFAULT_CUSTOMER", "", lTableID)
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'DEFAULT_CUSTOMER', @p1)", lGroupID, lAcmeID)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'DEFAULT_CUSTOMER', @p1)", lGroupID, lAcmeID)
         Dim objProgram As New ListHandsBack With {.PickedID = lBoltID}
         typConnection.chlHandler.ApplicationObject = objProgram
 
@@ -73,7 +73,7 @@ Public Class DialogAndSharedClassTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGoneID As Long = TestDatabase.AddParam(typConnection, "STATE", "TAS", 0) + 100
         Dim lGroupID As Long = AddField(typConnection, "DEFAULT_STATE", "STATE")
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID], [Hide]) VALUES (@p0, 'DEFAULT_STATE', @p1, 0)", lGroupID, lGoneID)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID], [Hide]) VALUES (@p0, 'DEFAULT_STATE', @p1, 0)", lGroupID, lGoneID)
 
         Using frmPreferences As frmClientPreferences = OpenPreferences(typConnection, lGroupID)
             Dim txtDefault As AdvancedTextBox.AdvancedTextBox = Find(Of AdvancedTextBox.AdvancedTextBox)(frmPreferences, "txtDefault_DEFAULT_STATE")
@@ -124,7 +124,7 @@ Public Class DialogAndSharedClassTests
     Public Sub TheSchemasOwnPreferenceGroupsListTheirFieldsAndOpenAsListBoxes()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "MFG_COST_UPDATE").ID
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'DEFAULT_METHOD', @p1)", lGroupID,
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@p0, 'DEFAULT_METHOD', @p1)", lGroupID,
                                    clsParamVar.GetClass(typConnection, "MFG_COST_UPDATE_GROUPS", ManageParameters.ReturnTypes.Code, "ACTUAL").ID)
 
         Using frmPreferences As frmClientPreferences = OpenPreferences(typConnection, lGroupID)
@@ -149,16 +149,16 @@ Public Class DialogAndSharedClassTests
     Public Sub ACostChangeOfAnUnusedRawMaterialOffersItToNoCustomer()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs As New Dictionary(Of String, Long)
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name], [SuperUser]) VALUES ('ANNA', 'Anna Lee', 1)")
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, typConnection.dbcConnector.Identity)
-        Dim lCakeCoID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('CAKECO', 'Cake Co')")
+        Dim lCakeCoID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('CAKECO', 'Cake Co')")
         For Each sCode As String In {"FLOUR", "SALT", "CAKE"}
-            lIDs(sCode) = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID], [CustomerID]) VALUES (@p0, @p0, 4, @p1)", sCode, If(sCode = "CAKE", lCakeCoID, 0))
+            lIDs(sCode) = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Product] ([Code], [LongDescription], [PrincipalID], [CustomerID]) VALUES (@p0, @p0, 4, @p1)", sCode, If(sCode = "CAKE", lCakeCoID, 0))
         Next
         ' Flour makes Cake Co's cake; salt goes into nothing.
-        Dim lFormulaID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FML_Formula] ([Code], [Active], [ProductID]) VALUES ('CAKE', 1, @p0)", lIDs("CAKE"))
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FML_FormulaLine] ([FormulaID], [ProductID], [Quantity]) VALUES (@p0, @p1, 1)", lFormulaID, lIDs("FLOUR"))
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FML_FormulaProduct] ([ProductID], [FormulaID], [IsDefault]) VALUES (@p0, @p1, 1)", lIDs("CAKE"), lFormulaID)
+        Dim lFormulaID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FML_Formula] ([Code], [Active], [ProductID]) VALUES ('CAKE', 1, @p0)", lIDs("CAKE"))
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FML_FormulaLine] ([FormulaID], [ProductID], [Quantity]) VALUES (@p0, @p1, 1)", lFormulaID, lIDs("FLOUR"))
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FML_FormulaProduct] ([ProductID], [FormulaID], [IsDefault]) VALUES (@p0, @p1, 1)", lIDs("CAKE"), lFormulaID)
         ' The lists the cost update prompt starts with (frmCostUpdatePrompt.GetEmptyProductTable's columns).
         Dim fnList = Function()
                          Dim dtbProducts As New DataTable("Table")
@@ -256,7 +256,7 @@ Public Class DialogAndSharedClassTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         sysInfo.SystemCurrentVersion = "1.65"
         For Each sSetting In {({"MENU_HOVER_DELAY", "", "600"}), ({"ALTNUMBERTRANSLATION", "YY", "1"}), ({"LIVE_MODE", "", "0"})}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('SYS_PREFERENCES', @p0, @p1, @p2)", sSetting(0), sSetting(1), sSetting(2))
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [Value]) VALUES ('SYS_PREFERENCES', @p0, @p1, @p2)", sSetting(0), sSetting(1), sSetting(2))
         Next
         ' A user whose own delay is 0 takes the system's.
         Assert.True(clsUserPreferences.InsertUserPreferences(New cls_UserPreferences With {.UserID = 7, .UseMenuHoverDelay = DBConnector.YesNoType.Yes}, typConnection))
@@ -289,7 +289,7 @@ Public Class DialogAndSharedClassTests
     <Fact>
     Public Sub TheShippedImportWorkCentrePreferenceIsPickedFromTheWorkCentres()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lLineID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [MFG_WorkCentre] ([Code], [Description]) VALUES ('LINE2', 'Packing line 2')")
+        Dim lLineID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [MFG_WorkCentre] ([Code], [Description]) VALUES ('LINE2', 'Packing line 2')")
         Dim lGroupID As Long = clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "BATCH_CARD").ID
         Dim objProgram As New ListHandsBack With {.PickedID = lLineID}
         typConnection.chlHandler.ApplicationObject = objProgram

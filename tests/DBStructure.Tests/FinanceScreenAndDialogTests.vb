@@ -43,15 +43,15 @@ Public Class FinanceScreenAndDialogTests
     Public Sub PaymentsRemittanceIsExportedToTheFileTheUserChoosesWithItsSupplierAndTheInvoicePaid()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetRemittanceFormats()
-        Dim lCreditorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('S001', 'Pallet Co', 1)")
+        Dim lCreditorID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('S001', 'Pallet Co', 1)")
         Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [CompanyInfo] ([Name]) VALUES ('Acme Freight')")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [CompanyInfo] ([Name]) VALUES ('Acme Freight')")
         For Each sFormat As String() In {New String() {"CHEQUE_HEADER", "%CompanyName%,%CreditorCode%,%CreditorName%,%PaymentDate%,%ChequeNo%"}, New String() {"DETAIL", "%TypeDesc%,%DocumentNo%,%ReferenceNo%,%Amount%"}}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4]) VALUES ('REMITTANCE_EXPORT_FORMAT', @p0, @p0, @p1)", sFormat(0), sFormat(1))
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4]) VALUES ('REMITTANCE_EXPORT_FORMAT', @p0, @p0, @p1)", sFormat(0), sFormat(1))
         Next
-        Dim lPaymentID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [PaymentDate], [CreditorID], [TotalAmount], [BatchReferenceNo]) VALUES ('CP0001', '2026-03-20', @p0, 60, '')", lCreditorID)
-        Dim lInvoiceID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [Reference], [InvoiceDate], [CreditorID]) VALUES ('CI0001', 'SUP-881', '2026-03-02', @p0)", lCreditorID)
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsLines] ([CreditorPaymentsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@p0, @p1, @p2, 60)", lPaymentID, lInvoiceTypeID, lInvoiceID)
+        Dim lPaymentID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [PaymentDate], [CreditorID], [TotalAmount], [BatchReferenceNo]) VALUES ('CP0001', '2026-03-20', @p0, 60, '')", lCreditorID)
+        Dim lInvoiceID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [Reference], [InvoiceDate], [CreditorID]) VALUES ('CI0001', 'SUP-881', '2026-03-02', @p0)", lCreditorID)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsLines] ([CreditorPaymentsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@p0, @p1, @p2, 60)", lPaymentID, lInvoiceTypeID, lInvoiceID)
         Dim sFile As String = IO.Path.Combine(IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "remittance-" & Guid.NewGuid().ToString("N"))).FullName, "REMITT_S001.csv")
         Try
             TransportScreenJobsTests.RunAnsweringSaveDialog(Function() As Boolean
@@ -96,17 +96,17 @@ Public Class FinanceScreenAndDialogTests
     Public Sub PaymentsRemittancesAreExportedIntoTheFolderTheUserChoosesASecondOfTheSameDayNumbered()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ForgetRemittanceFormats()
-        Dim lCreditorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('S001', 'Pallet Co', 1)")
+        Dim lCreditorID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name], [Active]) VALUES ('S001', 'Pallet Co', 1)")
         Dim lInvoiceTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", eDocumentReferenceType.Creditor_Invoice, ManageParameters.ReturnTypes.NumField1)
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [CompanyInfo] ([Name]) VALUES ('Acme Freight')")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [CompanyInfo] ([Name]) VALUES ('Acme Freight')")
         For Each sFormat As String() In {New String() {"CHEQUE_HEADER", "%CreditorCode%,%ChequeNo%"}, New String() {"DETAIL", "%DocumentNo%,%Amount%"}}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4]) VALUES ('REMITTANCE_EXPORT_FORMAT', @p0, @p0, @p1)", sFormat(0), sFormat(1))
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField4]) VALUES ('REMITTANCE_EXPORT_FORMAT', @p0, @p0, @p1)", sFormat(0), sFormat(1))
         Next
         Dim lPaymentIDs As New List(Of Long)
         For Each sInvoiceNo As String In {"CI0001", "CI0002"}
-            lPaymentIDs.Add(TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [PaymentDate], [CreditorID], [TotalAmount], [BatchReferenceNo]) VALUES (@p0, '2026-03-20', @p1, 60, '')", sInvoiceNo, lCreditorID))
-            Dim lInvoiceID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [Reference], [InvoiceDate], [CreditorID]) VALUES (@p0, '', '2026-03-02', @p1)", sInvoiceNo, lCreditorID)
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsLines] ([CreditorPaymentsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@p0, @p1, @p2, 60)", lPaymentIDs.Last(), lInvoiceTypeID, lInvoiceID)
+            lPaymentIDs.Add(TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsHeader] ([PaymentNo], [PaymentDate], [CreditorID], [TotalAmount], [BatchReferenceNo]) VALUES (@p0, '2026-03-20', @p1, 60, '')", sInvoiceNo, lCreditorID))
+            Dim lInvoiceID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [Reference], [InvoiceDate], [CreditorID]) VALUES (@p0, '', '2026-03-02', @p1)", sInvoiceNo, lCreditorID)
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorPaymentsLines] ([CreditorPaymentsHeaderID], [DocRefTypeID], [DocRefID], [AmountPaid]) VALUES (@p0, @p1, @p2, 60)", lPaymentIDs.Last(), lInvoiceTypeID, lInvoiceID)
         Next
         Dim sFolder As String = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), "remittances-" & Guid.NewGuid().ToString("N"))).FullName
         Try
@@ -159,7 +159,7 @@ Public Class FinanceScreenAndDialogTests
     Public Sub StatementBatchStoppedByItsCallerEndsAfterTheDebtorInHand()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lPeriodID As Long = LedgerTests.AddOpenMarch(typConnection)
-        Dim lDebtorIDs As Long() = {"D007", "D008"}.Select(Function(s) TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES (@p0, 'Store', 60)", s)).ToArray()
+        Dim lDebtorIDs As Long() = {"D007", "D008"}.Select(Function(s) TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName], [CurrentBalance]) VALUES (@p0, 'Store', 60)", s)).ToArray()
         Dim prtBatch As New clsDebtorAccountPrint(typConnection)
         Dim lstDone As New List(Of Integer)
         Dim iJobs As Integer = 0

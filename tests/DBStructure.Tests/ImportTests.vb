@@ -79,10 +79,10 @@ Public Class ImportTests
 
     ''' <summary>A creditor with a freight account at head office, and a creditor invoice file of one line loaded for import.</summary>
     Private Shared Function LoadCreditorInvoiceFile(typConnection As clsConnectionVars, sLine As String) As clsImport
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name]) VALUES ('ACME', 'Acme')")
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Location] ([Code], [Description]) VALUES ('HO', 'Head office')")
-        Dim lAccountID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_Account] ([AccountName]) VALUES ('Freight')")
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Account] ([GL_AccountNo], [AccountID]) VALUES ('6100', @p0)", lAccountID)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name]) VALUES ('ACME', 'Acme')")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Location] ([Code], [Description]) VALUES ('HO', 'Head office')")
+        Dim lAccountID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_Account] ([AccountName]) VALUES ('Freight')")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Account] ([GL_AccountNo], [AccountID]) VALUES ('6100', @p0)", lAccountID)
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, 1)
         Dim sFile As String = Path.Combine(Path.GetTempPath(), "ImportTests-" & Guid.NewGuid().ToString("N") & ".csv")
         File.WriteAllText(sFile, "CR Code,Creditor,Invoice No,Invoice Date,Due Date,Gross,Nett,Tax,Location,Account No,Account Name,Description,Line Amount" & vbCrLf & sLine & vbCrLf)

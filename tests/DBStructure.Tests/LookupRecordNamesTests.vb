@@ -4,8 +4,8 @@ Public Class LookupRecordNamesTests
     <Fact>
     Public Sub ALoadedConsignmentNamesItsStoredDepots()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lSydneyID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
-        Dim lMelbourneID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')")
+        Dim lSydneyID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('SYD', 'Sydney')")
+        Dim lMelbourneID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [TMS_Depot] ([Code], [Name]) VALUES ('MEL', 'Melbourne')")
         Dim typStored As New cls_TMS_Consignment With {.Consignment_Number = "CN000001", ._UseSuppliedConsignmentNo = True, .SenderAreaID = 3, .ReceiverAreaID = 4, .PickupDepotID = lSydneyID, .DeliveryDepotID = lMelbourneID}
         Assert.True(clsConsignment.InsertConsignment(typStored, typConnection))
 
@@ -20,7 +20,7 @@ Public Class LookupRecordNamesTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         ' A line raised against a parent names the debtor it was raised for.
         ProductTests.AddPreference(typConnection, "CONSIGNMENT_INVOICING", "CN_INV_RAISE_AGAINST_PARENT", clsYesNoVar.Yes(typConnection))
-        Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D009', 'Bolt Traders')")
+        Dim lDebtorID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D009', 'Bolt Traders')")
         Dim typInvoice As New cls_FMS_InvoiceHeader With {.CustID = 7, .DateField1 = #3/10/2026#, .InvoiceDistributions = {}, .InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = 100, .LineID = 1}}}
         Assert.True(clsInvoice.SaveInvoice(typInvoice, typConnection))
         Dim typCredit As New cls_FMS_InvoiceHeader With {.CustID = 7, .DateField1 = #3/11/2026#, .CreditNotesInvoiceID = typInvoice.ID, .InvoiceDistributions = {}, .InvoiceLines = {New cls_FMS_InvoiceLines With {.Qty = 1, .Amount = -100, .LineID = 1, .NumField8 = lDebtorID}}}
@@ -44,7 +44,7 @@ Public Class LookupRecordNamesTests
         Dim lProductID As Long = SalesDespatchTests.SeedStockInBin(typConnection, 100, lCartonID, lBatchBinID)
         Dim lPricedID As Long = clsParamVar.GetID(typConnection, "SALES_ORDER_FINANCIAL_STATUS", eSalesOrdFinancialStatus.Priced, ManageParameters.ReturnTypes.NumField1)
         ' Destination 77 is the sender and receiver of warehouse NORTH, which the despatch replenishes on a purchase order.
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_Warehouse] ([Code], [Description], [SenderReceiverID]) VALUES ('NORTH', 'North store', 77)")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [WMS_Warehouse] ([Code], [Description], [SenderReceiverID]) VALUES ('NORTH', 'North store', 77)")
         Dim typOrder As cls_SalesOrder = SalesDespatchTests.SaveOrder(typConnection, lProductID, lCartonID, 5, lPricedID)
         Dim bPicked As Boolean
         Assert.True(clsSalesOrderAutoDespatch.DespatchSalesOrder(typOrder.ID, True, typConnection, bPicked), typConnection.chlHandler.GetMessageHistory())
@@ -54,7 +54,7 @@ Public Class LookupRecordNamesTests
         clsParamVar.Reset(typConnection, "PURCHASE_ORDER_STATUS")
         ' NORTH received all 60 and holds 20 of them now.
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [PurchaseOrderLine] SET [SOHQtyReceived] = 60"))
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) SELECT [PrincipalID], @p0, [WarehouseID], 20 FROM [PurchaseOrder]", lProductID)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [SOHQty]) SELECT [PrincipalID], @p0, [WarehouseID], 20 FROM [PurchaseOrder]", lProductID)
 
         Assert.False(clsSalesOrder.ReverseSalesOrder(typOrder.ID, lPricedID, False, 0, False, typConnection))
 

@@ -100,7 +100,7 @@ Partial Public Class ManufacturingPlanningAndLineTests
         ' The drawing is hidden in favour of document storage.
         For Each oPreference In {New With {.Field = "DESCRIPTION_IN_TREE", .ID = lDescID, .Hide = YesNoType.No}, New With {.Field = "DESCRIPTION_IN_TREE_MANUFACTURING", .ID = lBothID, .Hide = YesNoType.No},
                                  New With {.Field = "HIDE_BOM_DRAWING", .ID = 0L, .Hide = YesNoType.Yes}}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', @p0, @p0, @p1, 1)", oPreference.Field, lGroupID)
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [Active]) VALUES ('CLIENT_PREFERENCES_FIELDS', @p0, @p0, @p1, 1)", oPreference.Field, lGroupID)
             Assert.True(clsClientPreferences.InsertClientPreferences(New cls_ClientPreferences With {.GroupNameID = lGroupID, .FieldName = oPreference.Field, .DefaultID = oPreference.ID, .Hide = oPreference.Hide}, typConnection))
         Next
         Dim typPreferences As New clsDefaultValueVar(typConnection, "BOM")

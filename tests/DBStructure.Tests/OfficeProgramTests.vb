@@ -21,9 +21,9 @@ Public Class OfficeProgramTests
     ''' row's ID) whose code names the board's code ABC, with the priority and status given.
     ''' </summary>
     Friend Shared Function AddNote(ByVal typConnection As clsConnectionVars, Optional ByVal lPriorityID As Long = 0, Optional ByVal lStatusID As Long = 0) As Long
-        Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D01', 'Acme')")
-        Dim lCategoryID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('SUPPORT_CATEGORY', @p0, 'Extras')", "Support " & ChrW(&H2013) & " ABC Extra")
-        Return TransportLastJobsTests.Add(typConnection, "INSERT INTO [Support_Notes] ([TxnNo], [DebtorID], [NoteDescription], [ReportedBy], [CategoryID], [PriorityID], [StatusID], [ChargeHrs]) VALUES ('000042', @p0, 'Fix report', 'Jo', @p3, @p1, @p2, 2.5)",
+        Dim lDebtorID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('D01', 'Acme')")
+        Dim lCategoryID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description]) VALUES ('SUPPORT_CATEGORY', @p0, 'Extras')", "Support " & ChrW(&H2013) & " ABC Extra")
+        Return TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Support_Notes] ([TxnNo], [DebtorID], [NoteDescription], [ReportedBy], [CategoryID], [PriorityID], [StatusID], [ChargeHrs]) VALUES ('000042', @p0, 'Fix report', 'Jo', @p3, @p1, @p2, 2.5)",
                                           lDebtorID, lPriorityID, lStatusID, lCategoryID)
     End Function
 
@@ -64,7 +64,7 @@ Public Class OfficeProgramTests
         ' The note holds its status as the row's ID.
         Dim lNoteID As Long = AddNote(typConnection, lStatusID:=clsParamVar.GetID(typConnection, "SUPPORT_STATUS", ICS_Enums.eSupportStatus.Specification, ManageParameters.ReturnTypes.NumField1))
         ' The estimated hours are those of the lines of type 0.
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [SupportLine] ([SupportNoteID], [LineType], [Hours]) VALUES (@p0, 0, 1), (@p0, 0, 2), (@p0, 1, 5)", lNoteID)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [SupportLine] ([SupportNoteID], [LineType], [Hours]) VALUES (@p0, 0, 1), (@p0, 0, 2), (@p0, 1, 5)", lNoteID)
 
         Dim sDraft As String = DraftOf(Sub() clsSupport_Notes.GenerateTrelloTask(lNoteID, typConnection))
 

@@ -341,7 +341,7 @@ Public Class PrintJobsTests
         For Each sData As String In {"(F1)0193", "12345A", "1.5", "AB1.25"}
             imgBarcode = clsBarCode.GetAusPostBarcodeImage(sData, typConnection)
             imgBarcode.RotateFlip(Drawing.RotateFlipType.Rotate90FlipNone)
-            Assert.Equal(sData.Replace("(F1)", ""), WarehouseRoundSevenTests.ReadBarcode(imgBarcode))
+            Assert.Equal(sData.Replace("(F1)", ""), WarehouseBarcodeImageAndRecordTests.ReadBarcode(imgBarcode))
         Next
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub

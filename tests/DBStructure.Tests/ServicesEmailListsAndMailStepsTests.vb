@@ -41,7 +41,7 @@ Public Class ServicesEmailListsAndMailStepsTests
     Public Sub AnAddressRemovedFromTheEmailGridIsDeletedWhenTheListIsSaved()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lTypeID As Long = EmailJobsTests.AddEnumParam(typConnection, "EMAIL_TYPE", "ACCOUNTS", 1)
-        Dim lDebtorID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')")
+        Dim lDebtorID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Debtor] ([DebtorNo], [DebtorName]) VALUES ('ACME', 'Acme Pty Ltd')")
         For Each sAddress In {"accounts@acme.test", "old@acme.test"}
             Assert.True(typConnection.dbcConnector.ExecSQL(clsEmail.GetSQL_SaveEmail(New cls_Email With {.EmailTypeID = lTypeID, .ReferenceID = lDebtorID, .ReferenceType = ReferenceType.DEBTOR,
                                                                                                         .EmailAddress = sAddress, .IsDefault = If(sAddress = "old@acme.test", 0, 1)}, typConnection)))

@@ -8,7 +8,7 @@ Public Class ServicesPdfMailsAndLayoutsTests
     Private Shared Function SendAndAttach(typConnection As clsConnectionVars, sFolder As String) As String()
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         Assert.True(clsCompanyInfo.SaveCompanyInfo(New cls_CompanyInfo With {.Name = "Acme Logistics Pty Ltd", .PostalAddress = New cls_Address With {.Address = "PO Box 7", .Suburb = "Parramatta", .Postcode = "2150"}}, typConnection))
-        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, TransportLastJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
+        typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, TransportManifestJobsTests.Add(typConnection, "INSERT INTO [User] ([Username], [Name]) VALUES ('ANNA', 'Anna Lee')"))
         Return ServicesMailAttachmentTests.SendAndAttach(typConnection, sFolder)
     End Function
 
@@ -18,7 +18,7 @@ Public Class ServicesPdfMailsAndLayoutsTests
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.CreditorInvoice, EnumEmailLogDetailRunType.CreditorInvoice)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.CreditorInvoice, "MAILMERGE_CREDITOR_INVOICE", "Invoice <<INVOICENO>>", "<<CREDITORCODE>>_<<INVOICENO>>")
         Dim lCreditorID As Long = EmailJobsTests.AddAccount(typConnection, ReferenceType.CREDITOR, "accounts@supplies.test")
-        Dim lInvoiceID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [CreditorID], [PurchaseOrderNo_FreeText]) VALUES ('CI-3', @p0, '')", lCreditorID)
+        Dim lInvoiceID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_CreditorInvoice] ([InvoiceNo], [CreditorID], [PurchaseOrderNo_FreeText]) VALUES ('CI-3', @p0, '')", lCreditorID)
         Assert.True(New clsEmailLog.CreditorInvoices(typConnection).EmailCreditorInvoice(lInvoiceID, "CI-3"))
 
         Assert.Equal({"SUPP_CI-3.pdf %PDF"}, SendAndAttach(typConnection, sFolder))
@@ -33,7 +33,7 @@ Public Class ServicesPdfMailsAndLayoutsTests
         Dim typConnection As clsConnectionVars = ServicesTests.ConnectWithoutGeocoding()
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.ProFormaInvoice_SalesOrder, EnumEmailLogDetailRunType.ProFormaInvoice_SalesOrder)
         EmailJobsTests.AddMailing(typConnection, sFolder, EnumEmailAndExportType.ProFormaInvoice_SalesOrder, "MAILMERGE_SALES_ORDER", "Pro forma invoice <<ORDERNO>>", "PF_<<ORDERNO>>")
-        Dim lOrderID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('SO-5', '1', @p0)", EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test"))
+        Dim lOrderID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [SalesOrder] ([OrderNo], [BackOrderNo], [CustomerID]) VALUES ('SO-5', '1', @p0)", EmailJobsTests.AddAccount(typConnection, ReferenceType.DEBTOR, "accounts@acme.test"))
         Assert.True(New clsEmailLog.ProFormaInvoice_SalesOrder(typConnection).EmailProFormaInvoice_SalesOrder(lOrderID, "SO-5"))
 
         Assert.Equal({"PF_SO-5-1.pdf %PDF"}, SendAndAttach(typConnection, sFolder))

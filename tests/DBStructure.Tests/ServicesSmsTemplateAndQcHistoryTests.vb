@@ -8,7 +8,7 @@ Public Class ServicesSmsTemplateAndQcHistoryTests
     Public Sub AnSmsTemplateBoxKeepsTheTemplateItsLookupFound()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         clsParamVar.Reset(typConnection, "SYS_PREFERENCES")
-        Dim lID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [SMSTemplate] ([TemplateName], [Message]) VALUES ('Shipped', 'Order shipped')")
+        Dim lID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [SMSTemplate] ([TemplateName], [Message]) VALUES ('Shipped', 'Order shipped')")
         Using box As New AdvancedTextBox.AdvancedTextBox With {.CentralHandler = typConnection.chlHandler, .DetailsObject = New clsSMSTemplate}
             box.Text = "Shipped"
             Assert.True(box.LookupCode())

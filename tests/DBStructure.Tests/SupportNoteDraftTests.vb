@@ -5,9 +5,9 @@ Public Class SupportNoteDraftTests
     <Fact>
     Public Sub TheTaskDraftsGoToTheAddressesTheSiteKeysByTool()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('SUPPORT_TASK_LINKS', 'LIQPLN', 'Planner', 'planner@example.test'), ('SUPPORT_TASK_LINKS', 'TRELLO', 'Board', 'board@example.test')")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [TextField1]) VALUES ('SUPPORT_TASK_LINKS', 'LIQPLN', 'Planner', 'planner@example.test'), ('SUPPORT_TASK_LINKS', 'TRELLO', 'Board', 'board@example.test')")
         Dim lNoteID As Long = OfficeProgramTests.AddNote(typConnection)
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [SupportLine] ([SupportNoteID], [LineType], [Hours]) VALUES (@p0, 0, 1)", lNoteID)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [SupportLine] ([SupportNoteID], [LineType], [Hours]) VALUES (@p0, 0, 1)", lNoteID)
 
         Assert.StartsWith("To: planner@example.test" & vbCrLf, OfficeProgramTests.DraftOf(Sub() clsSupport_Notes.GenerateLiquidPlannerTask(lNoteID, typConnection)))
         Assert.StartsWith("To: board@example.test" & vbCrLf, OfficeProgramTests.DraftOf(Sub() clsSupport_Notes.GenerateTrelloTask(lNoteID, typConnection)))

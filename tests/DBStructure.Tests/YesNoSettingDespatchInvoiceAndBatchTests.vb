@@ -21,15 +21,15 @@ Public Class YesNoSettingDespatchInvoiceAndBatchTests
             .SQL_Statement = "<|START|=Table>SELECT [OrderNo] FROM [SalesOrder] WHERE [ID] = %SalesOrderID%<|END|>"}, typConnection))
         Print_Preview.PrintPreview.SuppressErrors = True
         Print_Preview.PrintPreview.ErrorException = Nothing
-        Dim lLoadID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate], [NumPallets]) VALUES ('PL00001', @p0, 0)", #7/2/2026#)
+        Dim lLoadID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [WMS_PalletLoad] ([LoadNo], [EnteredDate], [NumPallets]) VALUES ('PL00001', @p0, 0)", #7/2/2026#)
         Dim typLoad As cls_WMS_PalletLoad = clsPalletLoad.GetWMS_PalletLoad(lLoadID, typConnection)
         typLoad.PalletLines.Add(New cls_WMS_PalletLoadLine With {.PalletLoadID = lLoadID, .PackageID = lPackageID, .SalesOrderLineID = typOrder.SalesOrderLines(0).ID, ._SalesOrderID = typOrder.ID})
         typLoad._IsDespatch = True
 
         Assert.True(clsPalletLoad.UpdateWMS_PalletLoad(typLoad, New Windows.Forms.ProgressBar, New Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
 
-        Assert.Equal("-36", TransportLastJobsTests.Rows(typConnection, "SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID))
-        Assert.Equal("12.5|1.25|13.75|1", TransportLastJobsTests.Rows(typConnection, "SELECT [SubTotal], [Tax], [TotalAmount], [DespatchDockedPrinted] FROM [SalesOrder]"))
+        Assert.Equal("-36", TransportManifestJobsTests.Rows(typConnection, "SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [ID] = " & lBatchBinID))
+        Assert.Equal("12.5|1.25|13.75|1", TransportManifestJobsTests.Rows(typConnection, "SELECT [SubTotal], [Tax], [TotalAmount], [DespatchDockedPrinted] FROM [SalesOrder]"))
         Print_Preview.PrintPreview.ErrorException = Nothing
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
@@ -40,7 +40,7 @@ Public Class YesNoSettingDespatchInvoiceAndBatchTests
         ProductTests.AddPreference(typConnection, "WMS_GEN_DEFAULTS", "ALLOW_NEGATIVE", clsYesNoVar.Yes(typConnection))
         Dim lProductID As Long
         Dim lUOMID As Long = PurchasingTests.SeedProductUOM(typConnection, lProductID, 12)
-        Dim lBinID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'A-01', 'Aisle A')")
+        Dim lBinID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (1, 'A-01', 'Aisle A')")
         ' A receipt of 3 cartons (36) edited down to 1 (12) after the bin was emptied: -24 is posted.
         Dim typOrig As New cls_StockOrderBatchDetail With {.SerialBatch = "B1", .BinLocationID = lBinID, .QtyReceived = 3, .SOHQtyReceived = 36}
         Dim typLine As New cls_StockOrderLine With {.ProductID = lProductID, .ProductUOMID = lUOMID}
@@ -49,7 +49,7 @@ Public Class YesNoSettingDespatchInvoiceAndBatchTests
 
         Assert.True(clsStockOrderBatchDetail.CreateTransactions(typOrder, 0, True, typConnection))
 
-        Assert.Equal("-24", TransportLastJobsTests.Rows(typConnection, "SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lBinID))
+        Assert.Equal("-24", TransportManifestJobsTests.Rows(typConnection, "SELECT [SOHQty] FROM [WMS_ProdWHBatchBin] WHERE [BinLocationID] = " & lBinID))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
@@ -60,10 +60,10 @@ Public Class YesNoSettingDespatchInvoiceAndBatchTests
         ' A second preference of the same group (AddPreference would add the group again).
         TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_FIELDS", "AUTO_CREDITORINVOICENO", 0)
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) SELECT [ID], 'AUTO_CREDITORINVOICENO', @Yes FROM [Param] WHERE [Param] = 'CLIENT_PREFERENCES_GROUPNAME' AND [Code] = 'CREDITOR_INVOICE'", New Hashtable From {{"@Yes", clsYesNoVar.Yes(typConnection)}}))
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name]) VALUES ('ACME', 'Acme')")
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Location] ([Code], [Description]) VALUES ('HO', 'Head office')")
-        Dim lAccountID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_Account] ([AccountName]) VALUES ('Freight')")
-        TransportLastJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Account] ([GL_AccountNo], [AccountID]) VALUES ('6100', @p0)", lAccountID)
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [Creditor] ([Code], [Name]) VALUES ('ACME', 'Acme')")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Location] ([Code], [Description]) VALUES ('HO', 'Head office')")
+        Dim lAccountID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_Account] ([AccountName]) VALUES ('Freight')")
+        TransportManifestJobsTests.Add(typConnection, "INSERT INTO [FMS_GL_Account] ([GL_AccountNo], [AccountID]) VALUES ('6100', @p0)", lAccountID)
         TestDatabase.AddParam(typConnection, "TAX", "GST", 10)
         typConnection.chlHandler.SecurityObject = New ICS_Security.clsSecurity(typConnection.chlHandler, 1)
         Dim sFile As String = IO.Path.Combine(IO.Path.GetTempPath(), "YesNoSettingMore-" & Guid.NewGuid().ToString("N") & ".csv")
@@ -98,9 +98,9 @@ Public Class YesNoSettingDespatchInvoiceAndBatchTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([ID], [Param], [Code], [Description], [NumField3]) VALUES (960031, 'PROD_TRACEABILITY', 'MADE', 'Made date', @Yes)", New Hashtable From {{"@Yes", clsYesNoVar.Yes(typConnection)}}))
         Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [TraceabilityID] = 960031 WHERE [ID] = " & lPaint))
-        Dim lBinID As Long = TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (3, 'A-01', 'Aisle A')")
+        Dim lBinID As Long = TransportManifestJobsTests.Add(typConnection, "INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description]) VALUES (3, 'A-01', 'Aisle A')")
         For Each lProductID As Long In {lPaint, lResin}
-            TransportLastJobsTests.Add(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (-1, @p0, 3, @p1, 500)", lProductID, lBinID)
+            TransportManifestJobsTests.Add(typConnection, "INSERT INTO [WMS_ProdWH] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (-1, @p0, 3, @p1, 500)", lProductID, lBinID)
         Next
         Dim typCard As New cls_FML_BatchCard With {.ProductID = lPaint, .Quantity = 60, .StatusID = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Entered, typConnection)), .WarehouseID = 3,
                                                    .ScheduledDate = #1/6/2027#, .EnteredDate = #1/5/2027#, .BatchProcLines = {}, ._IsCompletion = True}
