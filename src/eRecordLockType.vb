@@ -1,5 +1,5 @@
 ''' <summary>
-''' The RECORD_LOCK_TYPE parameter each lock belongs to: the value is the parameter's NumField1, as the files look them up by number (Consignment 1, Manifest 7, CustomerOrder 33, CreditorInvoice 40, PurchaseOrder 87, SalesOrder 91, Job_MFG 94, WorkCentreEdit 95, FML_BatchCard 105, FML_MasterBatch 155, WorkCentreBusyScheduling 177, TimeCard 189, MOVEMENTORDER 199). The ones with no number in the files take free numbers.
+''' The RECORD_LOCK_TYPE parameter each lock belongs to: the value is the parameter's NumField1, as DBStructure looks them up by number (Consignment 1, Manifest 7, CustomerOrder 33, CreditorInvoice 40, PurchaseOrder 87, SalesOrder 91, Job_MFG 94, WorkCentreEdit 95, FML_BatchCard 105, FML_MasterBatch 155, WorkCentreBusyScheduling 177, TimeCard 189, MOVEMENTORDER 199). The others take unused numbers.
 ''' </summary>
 Public Enum eRecordLockType
     Consignment = 1

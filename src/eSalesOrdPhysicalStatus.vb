@@ -1,6 +1,6 @@
 ''' <summary>
-''' Physical status of a sales order (the NumField1 of its SALES_ORDER_PHYSICAL_STATUS row), numbered as the
-''' files' own codes read them: 1 and 2 before picking, 1 to 4 open, 6 despatched, 6, 7 and 10 gone, 9 forecast.
+''' Physical status of a sales order (the NumField1 of its SALES_ORDER_PHYSICAL_STATUS row), numbered as
+''' DBStructure's code reads them: 1 and 2 before picking, 1 to 4 open, 6 despatched, 6, 7 and 10 gone, 9 forecast.
 ''' </summary>
 Public Enum eSalesOrdPhysicalStatus
     Entered = 1

@@ -1,9 +1,9 @@
 ''' <summary>
 ''' Stock movement a distribution is made for: WMS_StockDistribution.DocumentType, the
-''' STOCK_DISTRIBUTION_DOC_TYPE parameter's NumField1. Numbered as the files store and compare
+''' STOCK_DISTRIBUTION_DOC_TYPE parameter's NumField1. Numbered as DBStructure stores and compares
 ''' them: a sales order's rows are 1 and 2 (SalesOrderTransfer 2), a purchase order receipt's 3, 4
 ''' and 10 (PurchaseOrderReceived 3, PurchaseOrderTransfer 4, PurchaseOrderInvoiced 10, the type
-''' an invoice's rows carry); 1 and 7 are also read by CancelJournal. The others take free numbers.
+''' an invoice's rows carry); 1 and 7 are also read by CancelJournal. The others take unused numbers.
 ''' </summary>
 Public Enum eStockDistributionType
     SalesOrderTransfer = 2
