@@ -69,10 +69,10 @@ Public Class SmtpStandIn
                             Case "EHLO", "HELO"
                                 wrtOut.WriteLine("250 localhost")
                             Case "MAIL"
-                                MailFrom = AddressOf_(sLine)
+                                MailFrom = AddressInLine(sLine)
                                 wrtOut.WriteLine("250 OK")
                             Case "RCPT"
-                                Recipients.Add(AddressOf_(sLine))
+                                Recipients.Add(AddressInLine(sLine))
                                 wrtOut.WriteLine("250 OK")
                             Case "DATA"
                                 wrtOut.WriteLine("354 End data with <CR><LF>.<CR><LF>")
@@ -103,7 +103,7 @@ Public Class SmtpStandIn
     End Sub
 
     ''' <summary>The address between the angle brackets of MAIL FROM:&lt;a&gt; or RCPT TO:&lt;a&gt;.</summary>
-    Private Shared Function AddressOf_(ByVal sLine As String) As String
+    Private Shared Function AddressInLine(ByVal sLine As String) As String
         Dim iStart As Integer = sLine.IndexOf("<"c)
         Dim iEnd As Integer = sLine.IndexOf(">"c, iStart + 1)
         If iStart < 0 OrElse iEnd < 0 Then Return sLine.Substring(sLine.IndexOf(":"c) + 1).Trim
