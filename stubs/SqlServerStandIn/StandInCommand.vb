@@ -91,8 +91,8 @@ Public Class StandInCommand
         Get
             If _dbDirect IsNot Nothing Then Return _dbDirect
             If _cnnConnection Is Nothing Then Throw New InvalidOperationException("The command has no connection.")
-            If _cnnConnection.Shared_ Is Nothing Then Throw New InvalidOperationException("The connection is not open.")
-            Return _cnnConnection.Shared_
+            If _cnnConnection.SharedDatabase Is Nothing Then Throw New InvalidOperationException("The connection is not open.")
+            Return _cnnConnection.SharedDatabase
         End Get
     End Property
 

@@ -24,7 +24,7 @@ Public Class StandInConnection
     End Sub
 
     ''' <summary>The shared SQLite connection to the file, while this connection is open.</summary>
-    Friend ReadOnly Property Shared_ As StandInDatabase
+    Friend ReadOnly Property SharedDatabase As StandInDatabase
         Get
             Return _dbShared
         End Get
@@ -243,19 +243,19 @@ Friend Class StandInDatabase
                         While rdr.Read()
                             ' Declared as TSqlBatch.RewriteColumns writes it: DECIMAL REAL(18,4).
                             Dim sType As String = If(rdr.IsDBNull(2), "", rdr.GetString(2)).ToUpperInvariant()
-                            Dim sName0 As String = sType.Split({"("c, " "c}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
+                            Dim sTypeName As String = sType.Split({"("c, " "c}, StringSplitOptions.RemoveEmptyEntries).FirstOrDefault()
                             Dim asSize = If(sType.Contains("("), sType.Substring(sType.IndexOf("("c) + 1).TrimEnd(")"c, " "c).Split(","c), New String() {})
                             Dim iPlaces As Integer = -1
-                            If sName0 = "MONEY" OrElse sName0 = "SMALLMONEY" Then
+                            If sTypeName = "MONEY" OrElse sTypeName = "SMALLMONEY" Then
                                 iPlaces = 2
-                            ElseIf sName0 = "DECIMAL" OrElse sName0 = "NUMERIC" Then
+                            ElseIf sTypeName = "DECIMAL" OrElse sTypeName = "NUMERIC" Then
                                 iPlaces = If(asSize.Length > 1 AndAlso IsNumeric(asSize(1)), CInt(asSize(1)), 0)
                             End If
                             Dim iKept As Integer
                             Dim sName As String = rdr.GetString(1)
                             If dicPlaces.TryGetValue(sName, iKept) AndAlso iKept <> iPlaces Then iPlaces = -1
                             dicPlaces(sName) = iPlaces
-                            Dim bDateTime As Boolean = sName0 = "DATETIME" OrElse sName0 = "DATETIME2" OrElse sName0 = "SMALLDATETIME"
+                            Dim bDateTime As Boolean = sTypeName = "DATETIME" OrElse sTypeName = "DATETIME2" OrElse sTypeName = "SMALLDATETIME"
                             Dim bKept As Boolean
                             If dicDateTimes.TryGetValue(sName, bKept) Then bDateTime = bDateTime AndAlso bKept
                             dicDateTimes(sName) = bDateTime

@@ -14,7 +14,7 @@ Public Class StandInTransaction
 
     Friend Sub New(cnnConnection As StandInConnection)
         _cnnConnection = cnnConnection
-        _dbShared = cnnConnection.Shared_
+        _dbShared = cnnConnection.SharedDatabase
         If _dbShared.Transactions.Count = 0 Then
             Inner = _dbShared.Sqlite.BeginTransaction()
         Else
