@@ -131,9 +131,9 @@ Public Class clsBarCode
             Dim b As Bitmap = New Bitmap(1, 1)
             Dim g As Graphics = Graphics.FromImage(b)
             g.Dispose()
-            Dim bSeed As Bitmap = b
-            b = New Bitmap(bSeed, iWidth, iHeight)
-            bSeed.Dispose()
+            Dim bmpSeed As Bitmap = b
+            b = New Bitmap(bmpSeed, iWidth, iHeight)
+            bmpSeed.Dispose()
             ' This changes only the DPI metadata. The pixel size stays iWidth by iHeight.
             b.SetResolution(300, 300)
             g = Graphics.FromImage(b)
