@@ -91,7 +91,7 @@ Public Class clsSQL_Triggers
 
         Try
             ' The stored name is read first so a trigger created under a previous name can be dropped.
-            sOldName = GetSQL_Triggers(CLng(typSQL_Triggers.ID), typConnection).Name
+            sOldName = GetSQL_Triggers(typSQL_Triggers.ID, typConnection).Name
 
             typConnection.dbcConnector.BeginTransaction()
 
