@@ -1296,14 +1296,14 @@ Public Class clsBatchPlanning
             Dim sUser As String = ""
             Dim sReference As String = ""
             If Not _glLeaveLockedBatchCardIDs.Contains(typBatchCard.ID) Then
-                Dim lLockType As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 105, CType(4, ManageParameters.ReturnTypes), False)
+                Dim lLockType As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.FML_BatchCard, ManageParameters.ReturnTypes.NumField1, False)
                 If clsRecordLock.CheckLock(lLockType, typBatchCard.ID, False, typConnection, sUser, sReference, 0) = TrueFalseErrorType.True Then
                     _alErrorMessages.Add(String.Format("ERROR: Batch Card {0} is locked by {1}", typBatchCard.BatchNumber, sUser) & vbCrLf)
                     Return False
                 End If
             End If
             If typBatchCard.MasterBatchID > 0 AndAlso Not _glLeaveLockedMasterBatchIDs.Contains(typBatchCard.MasterBatchID) AndAlso Not _glLeaveLockedMasterBatchIDs.Contains(typBatchCard._TopMostMasterBatchID) Then
-                Dim lLockType As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", 155, CType(4, ManageParameters.ReturnTypes), False)
+                Dim lLockType As Long = clsParamVar.GetID(typConnection, "RECORD_LOCK_TYPE", eRecordLockType.FML_MasterBatch, ManageParameters.ReturnTypes.NumField1, False)
                 If clsRecordLock.CheckLock(lLockType, typBatchCard.MasterBatchID, False, typConnection, sUser, sReference, 0) = TrueFalseErrorType.True Then
                     _alErrorMessages.Add(String.Format("ERROR: Master Batch {0} of Batch Card {1} is locked by {2}", sReference, typBatchCard.BatchNumber, sUser) & vbCrLf)
                     Return False
