@@ -51,7 +51,7 @@ Public Class clsDistributions_CreditorInvoice
 
             lJournalHeaderID = 0
             lDocumentTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                    ManageParameters.SearchParam_Types.NumField1, CType(8, eDocumentReferenceType),
+                                    ManageParameters.SearchParam_Types.NumField1, eDocumentReferenceType.Creditor_Invoice,
                                     ManageParameters.SearchParam_SortByTypes.ID)
 
             GenerateDistributions = typConnection.dbcConnector.BeginTransaction()
@@ -209,7 +209,7 @@ Public Class clsDistributions_CreditorInvoice
             If lJournlDocTypeID < 1 Then Return typJournal
 
             lJournalReviewProcessStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS",
-                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(1, eJournalReviewProcessStatus),
+                                                                                    ManageParameters.SearchParam_Types.NumField1, eJournalReviewProcessStatus.Entered,
                                                                                     ManageParameters.SearchParam_SortByTypes.ID)
             If lJournalReviewProcessStatusID < 1 Then Return typJournal
 
@@ -412,7 +412,7 @@ Public Class clsDistributions_CreditorJournal
             ' The document type is looked up before the transaction. Each detail line carries
             ' it so that CancelJournal can find the source journals again.
             lDocumentTypeID = typConnection.prmParameters.GetParamID("DOCUMENT_REF_TYPE",
-                                    ManageParameters.SearchParam_Types.NumField1, CType(11, eDocumentReferenceType),
+                                    ManageParameters.SearchParam_Types.NumField1, eDocumentReferenceType.Creditor_Journal,
                                     ManageParameters.SearchParam_SortByTypes.ID)
 
             ' The header is built after BeginTransaction, but its result is checked only when
@@ -551,7 +551,7 @@ Public Class clsDistributions_CreditorJournal
             If lJournlTypeID < 1 Then Return typHeader
 
             lJournalReviewProcessStatusID = typConnection.prmParameters.GetParamID("JOURNAL_REVIEW_PROCESS_STATUS",
-                                                                                    ManageParameters.SearchParam_Types.NumField1, CType(1, eJournalReviewProcessStatus),
+                                                                                    ManageParameters.SearchParam_Types.NumField1, eJournalReviewProcessStatus.Entered,
                                                                                     ManageParameters.SearchParam_SortByTypes.ID)
             If lJournalReviewProcessStatusID < 1 Then Return typHeader
 
