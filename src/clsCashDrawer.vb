@@ -200,15 +200,15 @@ Public Class clsCashDrawer
                         ' A numeric line becomes the single character with that code, so "65"
                         ' becomes "A"; other lines are sent as typed and blank lines are skipped.
                         If IsNumeric(sLine) Then
-                            sStream &= Chr(CInt(Val(sLine)))
+                            sStream &= ChrW(CInt(Val(sLine)))
                         Else
                             sStream &= sLine
                         End If
                     End If
                 Next
-                ' ASCII encoding turns any character above code 127 into "?", so only codes 0 to
-                ' 127 arrive unchanged.
-                m_CommPort.Write(Encoding.ASCII.GetBytes(sStream))
+                ' Latin-1 encoding sends each character as the byte of its code, so codes 0 to
+                ' 255 arrive unchanged.
+                m_CommPort.Write(Encoding.GetEncoding(28591).GetBytes(sStream))
             End With
 
             m_CommPort.Close()
