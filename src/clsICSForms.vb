@@ -2370,13 +2370,15 @@ Public Class clsICSForms
                         Dim aryKeyFields() As String = sKeyFields.Split(","c)
                         lstKeyValues = aryKeyFields.Select(Function(x) x.Trim).ToList
                         ' A key field that is itself a criteria entry is compared with ReferenceID
-                        ' directly and turns off the row scan below. That entry goes through CLng,
-                        ' so it must hold a single number.
+                        ' directly and turns off the row scan below; a match sends the whole copy to
+                        ' the override form. That entry goes through CLng, so it must hold a single
+                        ' number.
                         For Each sKeyValue As String In lstKeyValues
                             If Criteria.ContainsKey(sKeyValue) Then
                                 Dim lValueLookingFor As Long = CLng(Criteria.Item(sKeyValue))
                                 If typDWZFormOverride.ReferenceID = lValueLookingFor Then
                                     bRetVal = True ' Use a report override
+                                    hstOverrides = hstFilterCriteria
                                 End If
                                 bMatchedOverride = False
                             End If
@@ -2449,7 +2451,7 @@ Public Class clsICSForms
                 bRetVal = CBool(PrintICSFormsReport(hstOverrides, typCopy, Replacements))
                 ' hstFilterCriteria is ByRef back to Print, so both the removal and a possible
                 ' Nothing reach the caller's per-copy table.
-                RemoveHastTableValues(hstFilterCriteria, hstOverrides)
+                If hstOverrides Is hstFilterCriteria Then hstFilterCriteria = Nothing Else RemoveHastTableValues(hstFilterCriteria, hstOverrides)
                 'restore the default ID for the current report
                 _typReportFormat.DWZFormID = lDefaultDWZFormID
             End If
