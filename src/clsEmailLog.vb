@@ -1127,7 +1127,7 @@ Public Class clsEmailLog
             EmailConsignmentNonScannedAlert = False
 
             Try
-                EmailConsignmentNonScannedAlert = CreateEmailLog(EnumEmailLogRunType.ManifestConsignmentNonScannedAlert, typConsignmentID, _typConnection, EnumEmailLogDetailRunType.ManifestConsignmentNonScannedAlert, 32)
+                EmailConsignmentNonScannedAlert = CreateEmailLog(EnumEmailLogRunType.ManifestConsignmentNonScannedAlert, typConsignmentID, _typConnection, EnumEmailLogDetailRunType.ManifestConsignmentNonScannedAlert, lNumfield1:=32)
             Catch ex As Exception
                 _typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
             End Try

@@ -142,6 +142,17 @@ Public Class EmailTransportAndReportJobsTests
     End Sub
 
     <Fact>
+    Public Sub NonScannedAlertsQueuedForAListOfConsignmentsCarryTheAlertsValueAsTheSingleAlertDoes()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+
+        Assert.True(New clsEmailLog.ManifestNonScannedAlert(typConnection).EmailConsignmentNonScannedAlert(New List(Of Long) From {7, 8}))
+
+        Dim tblLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [RefID], [RefNo], [NumField1] FROM [EmailLogLines] ORDER BY [ID]")
+        Assert.Equal({"7||32", "8||32"}, tblLines.Rows.Cast(Of DataRow).Select(Function(r) r(0).ToString & "|" & r(1).ToString & "|" & r(2).ToString).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AConsignmentAuditLogIsMailedToTheDepotThatScannedIt()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_AuditLog, EnumEmailLogDetailRunType.Consignment_AuditLog)
