@@ -70,14 +70,13 @@ Public Class clsIssuesEmail
                         If Not (lstNoteIDsAlreadyLoaded.Contains(drw_Notes("SupportNotesID"))) AndAlso drw_Notes("SupportNoteEstCompleteOverDueDays") > 0 Then
                             ' add data to the structure
                             Dim objIssue As New clsNoteTasks
-                            ' These columns must be non-null: a DBNull here, such as an issue with
-                            ' no allocated user or no incident row, cannot convert to String and
-                            ' ends the run in the Catch.
+                            ' An issue with no allocated user or no incident row gets an empty name
+                            ' or incident number from the outer joins.
                             objIssue.TxnNo = drw_Notes("TxnNo")
                             objIssue.NoteID = drw_Notes("SupportNotesID")
                             objIssue.NoteDesc = drw_Notes("NoteDescription")
-                            objIssue.OwnerOfIssueOrTask = drw_Notes("AllocatedToIssueName")
-                            objIssue.IncidentNumber = drw_Notes("IncidentNumber")
+                            objIssue.OwnerOfIssueOrTask = drw_Notes("AllocatedToIssueName").ToString
+                            objIssue.IncidentNumber = drw_Notes("IncidentNumber").ToString
                             lstOverdueIssueNotes.Add(objIssue)
                             lstNoteIDsAlreadyLoaded.Add(objIssue.NoteID)
                         End If
@@ -105,11 +104,11 @@ Public Class clsIssuesEmail
                             objIssue.TxnNo = drw_Task("TxnNo")
                             objIssue.NoteID = drw_Task("SupportNotesID")
                             objIssue.TaskID = iSupportTaskID
-                            ' The same non-null requirement applies to the task columns.
+                            ' The same holds for a task with no assignee, code or incident row.
                             objIssue.TaskDetail = drw_Task("SupportTaskDetail")
-                            objIssue.OwnerOfIssueOrTask = drw_Task("AssignedToTaskName")
-                            objIssue.TaskCode = drw_Task("TaskCode")
-                            objIssue.IncidentNumber = drw_Task("IncidentNumber")
+                            objIssue.OwnerOfIssueOrTask = drw_Task("AssignedToTaskName").ToString
+                            objIssue.TaskCode = drw_Task("TaskCode").ToString
+                            objIssue.IncidentNumber = drw_Task("IncidentNumber").ToString
                             lstOverdueIssueTasks.Add(objIssue)
                             lstTaskIDsAlreadyLoaded.Add(objIssue.TaskID)
                         End If

@@ -226,6 +226,22 @@ Public Class EmailJobsTests
     End Sub
 
     <Fact>
+    Public Sub AnOverdueIssueWithNoAllocatedUserIsStillReminded()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        clsSupport_StatusVariables.LoadData(typConnection)
+        Dim typNote As New cls_Support_Notes With {.NoteDescription = "Printer offline", .TxnDate = Today.AddDays(-10), .TxnTime = Today.AddDays(-10), .SupportLines = {},
+                                                   .StatusID = clsSupport_StatusVariables.lStatusID_Open, .EstCompDate = Today.AddDays(-2)}
+        Assert.True(clsSupport_Notes.InsertSupport_Notes(typNote, False, typConnection))
+        Dim sIssues As String = ""
+
+        Assert.True(clsIssuesEmail.FindIssuesAndTasksThatAreOverdue(sIssues, typConnection))
+
+        Assert.Equal("Issue Note: " & typNote.TxnNo & " Issue Description: Printer offline", sIssues)
+        Assert.Contains("Allocated To: <br>", typConnection.dbcConnector.GetDataTable("SELECT [Emailbody] FROM [EmailLogLines]").Rows(0)(0).ToString)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ACancelledCustomerOrderIsMailedToItsCustomer()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim db = typConnection.dbcConnector
