@@ -1416,7 +1416,8 @@ Public Class clsSupport_Notes
             End Select
             objOutlookMsg.Body = sNoteDesc & vbNewLine & sDescription
 
-            NetworkCred = New NetworkCredential("jira@helpdesk.example", "SMTP_PASSWORD_PLACEHOLDER")
+            ' The mailbox's password is the JIRA_EMAIL_PASSWORD setting of the program's configuration.
+            NetworkCred = New NetworkCredential("jira@helpdesk.example", clsEmailServer.GetConfig("JIRA_EMAIL_PASSWORD", typConnection))
             Using smtp As SmtpClient = New SmtpClient() With {.UseDefaultCredentials = False, .Credentials = NetworkCred, .Host = "smtp.office365.com", .Port = 587, .EnableSsl = True}
                 ' A failed send throws into the Catch, so the note is flagged only after a successful
                 ' send.
