@@ -112,11 +112,11 @@ Public Class clsBatchCardPlan
     End Function
   ''' <summary>
   ''' Saves a plan keyed on warehouse, batch card, work centre, shift and the calendar day of
-  ''' BatchDateTime. When that key already has a row, Quantity and DurationHours are added to the
+  ''' BatchDateTime. When that key already has another row, Quantity and DurationHours are added to the
   ''' stored ones and the row is overwritten with the passed object's other fields. Example: stored
   ''' 40 units and 2.5 h, passed 60 units and 1.5 h, gives 100 units and 4.0 h. The passed object is
-  ''' changed in place: it ends up holding the totals and the stored ID. Passing the same object in
-  ''' again would add the stored amounts a second time.
+  ''' changed in place: it ends up holding the totals and the stored ID. When the row found is the
+  ''' plan's own, it is updated with the passed values and nothing is added.
   ''' </summary>
   Public Shared Function InsertOrMergeFML_BatchCardPlan(typFML_BatchCardPlan As cls_FML_BatchCardPlan, _
                                                         typConnection As clsConnectionVars, _
@@ -129,7 +129,7 @@ Public Class clsBatchCardPlan
       Dim bMerge As Boolean = True 'Merge is the default
       'Check BatchCardPlan Exists on given DateShift
       If ExistFML_BatchCardPlan(typFML_BatchCardPlan, typConnection, lFoundID) Then
-        If bMerge Then
+        If bMerge AndAlso lFoundID <> typFML_BatchCardPlan.ID Then
           'Merge with existing Record
           Dim typExistingRecord As cls_FML_BatchCardPlan = GetFML_BatchCardPlan(lFoundID, typConnection)
           typFML_BatchCardPlan.Quantity += typExistingRecord.Quantity
