@@ -626,7 +626,7 @@ Public Class clsAddressCorrection
             ' and more specific rules later overwrite them. For example, a rule with Name '' and
             ' SuburbFix 'A' comes before a rule with Name 'Smith' and SuburbFix 'B', so 'B' is the
             ' result.
-            sOrder &= " ORDER BY Name, Address, Suburb"
+            sOrder &= " ORDER BY Name, Address, Suburb, PostCode, StateCode, CountryCode"
             sSQL = GetSQL_AddressCorrection(typConnection, sOrder)
 
             dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)

@@ -50,6 +50,20 @@ Public Class ServicesDocumentsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnAddressCorrectionRuleForAPostcodeOverridesTheRuleForAnyPostcode()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' The rule for postcode 2000 is saved first, the broader rule for any postcode after it.
+        Assert.True(clsAddressCorrection.QuickSaveAddressCorrectionRule(New cls_AddressCorrection With {.Name = "Acme", .Address = "1 Main St", .Suburb = "Sprngfield", .PostCode = "2000",
+                                                                                                      .NameFix = "Acme", .AddressFix = "1 Main St", .SuburbFix = "Springfield"}, typConnection))
+        Assert.True(clsAddressCorrection.QuickSaveAddressCorrectionRule(New cls_AddressCorrection With {.Name = "Acme", .Address = "1 Main St", .Suburb = "Sprngfield",
+                                                                                                      .NameFix = "Acme", .AddressFix = "1 Main St", .SuburbFix = "Springvale"}, typConnection))
+
+        Assert.Equal("Springfield", clsAddressCorrection.Apply_AddressCorrection(New cls_AddressCorrection With {.Name = "Acme", .Address = "1 Main St", .Suburb = "Sprngfield", .PostCode = "2000"}, typConnection).SuburbFix)
+        Assert.Equal("Springvale", clsAddressCorrection.Apply_AddressCorrection(New cls_AddressCorrection With {.Name = "Acme", .Address = "1 Main St", .Suburb = "Sprngfield", .PostCode = "3000"}, typConnection).SuburbFix)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>A third-party document's lines, as their callers read them.</summary>
     Private Shared Function ReadLines(lDocumentID As Long, typConnection As clsConnectionVars) As String()
         Dim dtsLines As DataSet = typConnection.dbcConnector.GetDataSet(clsThirdPartyDocumentLine.GetSQL_ThirdPartyDocumentLine(typConnection, " WHERE [ThirdPartyDocumentID] = " & lDocumentID & " ORDER BY [ID]"))
