@@ -499,15 +499,14 @@ Public Class clsFormulaPrint
 			' fetch writes into the row itself.
 			If Val(dvrPart("SOH_UOMID").ToString) = 0 Then Call PopulateLineStorageFields(typConnection)
 
-			' Storage breakdown. With the same storage and stock UOM, the whole stock quantity
-			' shows as extra. Otherwise it splits into whole storage units and a remainder,
-			' e.g. SOHQuantity 25 with StorageConversionQty 10 gives 2 whole and 5 extra.
-			If dvrPart("Storage_UOMID") = dvrPart("SOH_UOMID") Then
+			' Storage breakdown. With the same storage and stock UOM, or no conversion to the
+			' storage UOM, the whole stock quantity shows as extra. Otherwise it splits into
+			' whole storage units and a remainder, e.g. SOHQuantity 25 with StorageConversionQty
+			' 10 gives 2 whole and 5 extra.
+			If dvrPart("Storage_UOMID") = dvrPart("SOH_UOMID") OrElse dvrPart("StorageConversionQty") = 0 Then
 				decStorageWholeQty = 0
 				decStorageExtraQty = CDec(dvrPart("SOHQuantity"))
 			Else
-				' A zero conversion makes Mod raise DivideByZeroException. The handler reports
-				' it, and the rest of this line, including its height, is skipped.
 				decStorageExtraQty = CDec(dvrPart("SOHQuantity")) Mod dvrPart("StorageConversionQty")
 				decStorageWholeQty = (CDec(dvrPart("SOHQuantity")) - (decStorageExtraQty)) / dvrPart("StorageConversionQty")
 			End If
@@ -648,7 +647,7 @@ Public Class clsFormulaPrint
 			sSQLQuery += " LEFT JOIN ProdAltUOM ON ProdAltUOM.ProductID = Product.ID "
 			sSQLQuery += " AND ProdAltUOM.UOMID = Product.Storage_UOMID "
 
-			sSQLQuery += " WHERE ProductID = " & dvrPart("ProductID")
+			sSQLQuery += " WHERE Product.ID = " & dvrPart("ProductID")
 
 			dstValues = typConnection.dbcConnector.GetDataSet(sSQLQuery)
 

@@ -407,6 +407,25 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A formula line prints its product's storage unit when the product has no alternate unit row for it.</summary>
+    <Fact>
+    Public Sub AFormulaLinePrintsItsStorageUnitThatHasNoAlternateUnitRow()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim lDrum As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "DRUM", 0)
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN"), lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT")
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [Storage_UOMID] = @Drum WHERE [ID] = @ID", New Hashtable From {{"@Drum", lDrum}, {"@ID", lResin}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [TextField4] = REPLACE([TextField4], '%FML_Percent%</LABEL>', '%FML_Percent%</LABEL><LABEL X=""190"" Y=""%LineY1%"">%STORAGE_UOM%</LABEL>') WHERE [Param] = 'FORMULA_PRINT_FORMAT' AND [Code] = 'ProductLine'"))
+        Dim typFormula As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 0)
+        Dim lPaintKG As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [ProdAltUOM] WHERE [ProductID] = " & lPaint).Rows(0)(0))
+
+        Dim iPreviews As Integer
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() clsFormulaPrint.PrintFormula(New cls_FormulaPrintCriteria With {.ProductID = lPaint, .FormulaID = typFormula.ID, .Quantity = 200, .UOMID = lPaintKG}, typConnection), iPreviews)
+
+        Dim sPage As String = Assert.Single(lstMarkup)
+        Assert.Matches(">RESIN</LABEL>(<LABEL [^>]*>[^<]*</LABEL>){3}<LABEL [^>]*>DRUM</LABEL>", sPage)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>
     ''' A proof of delivery: its consignments under the driver and receiver, each with its pallets (commodity flagged as
     ''' pallet) and cartons counted, laid out from the sections of the TMS_POD layout.
