@@ -334,7 +334,7 @@ Partial Public Class clsCustomerOrder
                     clsCommonFunctions.GenericPrintICSForm(typConnection, enumICSFormsReportItem.WMS_DespatchDocket, "CustomerOrderID", .ID, Nothing, enumICSFormsOutputDestination.Unknown, 1, .Principal.DespatchDocketFormatID)
 
                     ' The pallet despatch document prints only when the client preference equals
-                    ' the Yes code and the order has at least one package.
+                    ' the Yes ID and the order has at least one package.
                     If clsClientPreferences.GetClientPrefDefaultID("PRINT_PALLET_DESPATCH_DOC", typConnection) = clsYesNoVar.GetValue(typConnection, DBConnector.YesNoType.Yes, ManageParameters.ReturnTypes.ID) Then
                         Dim lstPackages As List(Of cls_CustomerOrderPackage) = clsCustomerOrderPackage.GetCustomerOrderPackage(.ID, typConnection)
                         If lstPackages.Count > 0 Then
