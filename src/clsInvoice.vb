@@ -366,8 +366,8 @@ Partial Public Class clsInvoice
             'Clear reference to invoice
             sSQL &= ", [Consign].[InvoiceID] = 0 " & ControlChars.NewLine
 
-            ' Unlike the invoicing update, no NumField7 filter is applied. Each invoice line's
-            ' NumField1 is matched against both consignments and credit notes.
+            ' As in the invoicing update, NumField7 = 2 marks a credit-note line: its NumField1 is
+            ' matched against credit notes only, and every other line's against consignments.
             sSQL &= " FROM " & ControlChars.NewLine
             sSQL &= " ( " & ControlChars.NewLine
             sSQL &= "   SELECT " & ControlChars.NewLine
@@ -377,6 +377,7 @@ Partial Public Class clsInvoice
                     "       [FMS_InvoiceLines] " & ControlChars.NewLine & _
                     "   WHERE " & ControlChars.NewLine & _
                     "   [InvoiceHeaderID] = " & lInvoiceID & ControlChars.NewLine
+            sSQL &= "   AND NumField7 <> 2 " & ControlChars.NewLine
             sSQL &= " ) AS [Invoice] " & ControlChars.NewLine
             sSQL &= " INNER JOIN [TMS_Consignment] AS [Consign] ON [Invoice].NumField1 = Consign.[ID] " & ControlChars.NewLine
 
@@ -399,6 +400,7 @@ Partial Public Class clsInvoice
                     "       [FMS_InvoiceLines] " & ControlChars.NewLine & _
                     "   WHERE " & ControlChars.NewLine & _
                     "   [InvoiceHeaderID] = " & lInvoiceID & ControlChars.NewLine
+            sSQL &= "   AND NumField7 = 2 " & ControlChars.NewLine
             sSQL &= " ) AS [Invoice] " & ControlChars.NewLine
             sSQL &= " INNER JOIN [TMS_CNCredit] ON [Invoice].NumField1 = TMS_CNCredit.[ID] " & ControlChars.NewLine
 

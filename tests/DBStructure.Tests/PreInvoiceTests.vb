@@ -150,6 +150,25 @@ Public Class PreInvoiceTests
     End Sub
 
     <Fact>
+    Public Sub RollingBackAConsignmentInvoiceReopensItsCreditNoteAndLeavesTheConsignmentOfTheSameID()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lInvoicedID As Long = clsParamVar.GetID(typConnection, "CONSIGN_FIN_STATUS", 5, ManageParameters.ReturnTypes.NumField1)
+        Dim lCreditReadyID As Long = clsParamVar.GetID(typConnection, "CONSIGNMENT_CREDIT_STATUS", e_ConsignCreditStatus.ReadyToInvoice, ManageParameters.ReturnTypes.NumField1)
+        ' Consignment 1 sits on invoice 8; credit note 1 was billed on invoice 9, whose one line (NumField7 2) names it.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [FinancialStatusID], [InvoiceID]) VALUES ('CN0001', " & lInvoicedID & ", 8)"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [TMS_CNCredit] ([ConsignCreditNo], [StatusID], [InvoiceID]) VALUES ('CR0001', 0, 9)"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_InvoiceLines] ([InvoiceHeaderID], [LineID], [NumField1], [NumField7]) VALUES (9, 1, 1, 2)"))
+
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsInvoice.GetSQL_RollbackTMSDocumentStatus(9, typConnection)), typConnection.chlHandler.GetMessageHistory())
+
+        Dim rowCredit As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [StatusID], [InvoiceID] FROM [TMS_CNCredit]").Rows(0)
+        Assert.Equal({lCreditReadyID, 0L}, {CLng(rowCredit("StatusID")), CLng(rowCredit("InvoiceID"))})
+        Dim rowConsignment As DataRow = typConnection.dbcConnector.GetDataTable("SELECT [FinancialStatusID], [InvoiceID] FROM [TMS_Consignment]").Rows(0)
+        Assert.Equal({lInvoicedID, 8L}, {CLng(rowConsignment("FinancialStatusID")), CLng(rowConsignment("InvoiceID"))})
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub AssetDepreciationIsRecordedWithItsTransactionAndSummedOverTheYears()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typAsset As New cls_AMS_Asset With {.ProductID = 1, .LocationID = 3, .PurchaseDate = #7/1/2025#, .PurchaseCost = 1200}
