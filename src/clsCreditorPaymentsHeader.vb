@@ -383,11 +383,11 @@ ByVal typConnection As clsConnectionVars) As String
 
                Else
 
-                   ' Updating a regular payment always takes a freshly generated payment number
-                   ' and clears FolioNo. Saving the same record twice gives it a new number each
-                   ' time.
-                   GetSQL_Update_FMS_CreditorPaymentsHeader &= "  [PaymentNo] =  @CreditorPaymentNo "
-                   GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [FolioNo] = '' "
+                   ' A regular payment keeps the payment number and FolioNo it has stored. One
+                   ' stored without a payment number (a draft being committed) takes the freshly
+                   ' generated number, and its FolioNo is cleared.
+                   GetSQL_Update_FMS_CreditorPaymentsHeader &= "  [PaymentNo] = CASE WHEN ISNULL([PaymentNo], '') = '' THEN @CreditorPaymentNo ELSE [PaymentNo] END "
+                   GetSQL_Update_FMS_CreditorPaymentsHeader &= ", [FolioNo] = CASE WHEN ISNULL([PaymentNo], '') = '' THEN '' ELSE [FolioNo] END "
 
                End If
 

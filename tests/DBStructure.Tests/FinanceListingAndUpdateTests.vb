@@ -446,6 +446,24 @@ Public Class FinanceListingAndUpdateTests
     End Sub
 
     <Fact>
+    Public Sub SavingAnEditToAStoredSupplierPaymentKeepsItsPaymentNumber()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lCreditorID As Long = AddRow(typConnection, "Creditor", "[Code], [Name]", "C001", "Bolt Supplies")
+        Dim typNew As New cls_FMS_CreditorPaymentsHeader With {.PaymentDate = #3/12/2026#, .CreditorID = lCreditorID, .TotalAmount = 40, .BatchReferenceNo = ""}
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPaymentsHeader.GetSQL_Insert_FMS_CreditorPaymentsHeader(typNew, False, False, typConnection)))
+        Dim lPaymentID As Long = CLng(typConnection.dbcConnector.GetDataTable("SELECT MAX([ID]) FROM [FMS_CreditorPaymentsHeader]").Rows(0)(0))
+        Dim typPayment As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
+        Assert.Equal("CP0001", typPayment.PaymentNo)
+        typPayment.PaymentReference = "EFT 14"
+
+        Assert.True(clsCreditorPaymentsHeader.Update_FMS_CreditorPaymentsHeader(typPayment, False, typConnection))
+        Dim typSaved As cls_FMS_CreditorPaymentsHeader = clsCreditorPaymentsHeader.GetFMS_CreditorPaymentsHeader(lPaymentID, typConnection)
+        Assert.Equal("CP0001", typSaved.PaymentNo)
+        Assert.Equal("EFT 14", typSaved.PaymentReference)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub GLMappingOfAnExportTypeIsSavedChangedAndItsTypeFoundByItsCode()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lTypeID As Long = AddParam(typConnection, "GL_MAPPING_TYPE", "OUTSIDE", 1)
