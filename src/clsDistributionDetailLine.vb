@@ -105,8 +105,8 @@ Public Class clsDistributionDetailLine
             '*** Create the insert SQL statement.
             strSQL = GetSQL_Insert_FMS_DistributionDetailLine(typFMS_DistributionDetailLine, typConnection)
 
-            '*** Execute the SQL statement.
-            bolSuccess_flag = typConnection.dbcConnector.ExecTransaction(strSQL)
+            '*** Execute the SQL statement. A zero-amount line gives no statement and has nothing to write.
+            bolSuccess_flag = (strSQL = "") OrElse typConnection.dbcConnector.ExecTransaction(strSQL)
 
             If bolSuccess_flag Then bolSuccess_flag = typConnection.dbcConnector.CommitTransaction()
 

@@ -112,6 +112,14 @@ Public Class FinanceDocumentTests
     End Sub
 
     <Fact>
+    Public Sub ADistributionDetailLineOfNoAmountIsNotWrittenAndReportsNoFailure()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsDistributionDetailLine.InsertFMS_DistributionDetailLine(New cls_FMS_DistributionDetailLine With {.DistributionDetailID = 7, .Amount = 0, .DocumentDetailID = 40}, typConnection), typConnection.chlHandler.GetMessageHistory())
+        Assert.Empty(clsDistributionDetailLine.GetFMS_DistributionDetailLineList(" WHERE [DistributionDetailID] = 7", typConnection))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ExportedSupplierInvoiceLinesAreWrittenInTheOutsideLedgersAccounts()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Mod_GlobalVariables.Initialise(New ClientSpecificInterface.Library With {.GeneralLedger = New PayablesTests.ClientLedger}, typConnection)
