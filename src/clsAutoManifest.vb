@@ -184,7 +184,7 @@ Public Class clsAutoManifest
 			Else
 				sSQL &= " >= " & typConnection.dbcConnector.Date2SQL(Today)
 			End If
-			sSQL &= "))" & vbCrLf
+			sSQL &= ")" & vbCrLf
 
 			' Auto-delivery consignments are judged on pickup date and the pickup advance setting
 			' instead of delivery date.
@@ -196,7 +196,7 @@ Public Class clsAutoManifest
 			ElseIf iDaysBeforeDelivery > 0 Then
 				sSQL &= " AND CAST(CN.PickupDate AS Date) = " & typConnection.dbcConnector.Date2SQL(Today.AddDays(iDaysBeforeDelivery))
 			End If
-			sSQL &= ")" & vbCrLf
+			sSQL &= "))" & vbCrLf
 
 			sSQL &= " ) AS Lines " & vbCrLf
 			sSQL &= " LEFT JOIN DeliveryRun DR ON DR.ID = Lines.DeliveryRunID " & vbCrLf
