@@ -5820,7 +5820,7 @@ CREATE TABLE [TMS_CNReattempts] (
     [ID] INT IDENTITY(1,1) PRIMARY KEY,
     [ConsignmentID] INT NOT NULL DEFAULT 0,
     [ReattemptOption] INT NOT NULL DEFAULT 0,
-    [ReattemptDate] NVARCHAR(255) NULL,
+    [ReattemptDate] DATETIME NULL,
     [ReasonID] INT NOT NULL DEFAULT 0,
     [ChargeAmount] FLOAT NOT NULL DEFAULT 0,
     [UserID] INT NOT NULL DEFAULT 0

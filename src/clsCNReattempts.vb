@@ -19,8 +19,8 @@ Public Class clsCNReattempts
                     typTemp.ConsignmentID = CLng(.Item("ConsignmentID"))
                     typTemp.ReattemptOption = CType(.Item("ReattemptOption"), eCNReattemptOption)
                     ' ToString turns a NULL date into an empty string instead of throwing, and a
-                    ' date value into text in the client's format. This text is what the update
-                    ' writes back.
+                    ' date value into text in the client's format. The update reads this text back
+                    ' as a date.
                     typTemp.ReattemptDate = .Item("ReattemptDate").ToString
                     typTemp.ReasonID = CLng(.Item("ReasonID"))
                     typTemp.ChargeAmount = CDbl(.Item("ChargeAmount"))
@@ -130,9 +130,9 @@ Public Class clsCNReattempts
                 GetSQL_Update_TMS_CNReattempts &= " SET "
                 GetSQL_Update_TMS_CNReattempts &= "  [ConsignmentID] = " & .ConsignmentID
                 GetSQL_Update_TMS_CNReattempts &= ", [ReattemptOption] = " & .ReattemptOption
-                ' ReattemptDate is sent back as quoted text, so whatever text the field holds must
-                ' be one the server can read as a date.
-                GetSQL_Update_TMS_CNReattempts &= ", [ReattemptDate] = " & typConnection.dbcConnector.Str2SQL(.ReattemptDate)
+                ' ReattemptDate holds text in the client's date format, so it is read as a date
+                ' here and sent in a form the server reads the same whatever its language.
+                GetSQL_Update_TMS_CNReattempts &= ", [ReattemptDate] = " & typConnection.dbcConnector.Date2SQL(.ReattemptDate)
                 GetSQL_Update_TMS_CNReattempts &= ", [ReasonID] = " & .ReasonID
                 GetSQL_Update_TMS_CNReattempts &= ", [ChargeAmount] = " & .ChargeAmount
                 GetSQL_Update_TMS_CNReattempts &= ", [UserID] = " & .UserID

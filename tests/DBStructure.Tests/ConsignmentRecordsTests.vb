@@ -95,6 +95,25 @@ Public Class ConsignmentRecordsTests
     End Sub
 
     <Fact>
+    Public Sub ReattemptKeepsItsDateWhenSavedWhereDatesAreWrittenDayFirst()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(clsCNReattempts.InsertTMS_CNReattempts(New cls_TMS_CNReattempts With {.ConsignmentID = 21, .ReattemptOption = eCNReattemptOption.Reattempt_NoFutileCharge}, typConnection))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [TMS_CNReattempts] SET [ReattemptDate] = @Date", New Hashtable From {{"@Date", #3/11/2026 10:00:00 AM#}}))
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-AU")
+        Try
+            Dim typRead As cls_TMS_CNReattempts = clsCNReattempts.GetTMS_CNReattempts(" WHERE [ConsignmentID] = 21", typConnection)
+            typRead.ChargeAmount = 45
+            Assert.True(clsCNReattempts.UpdateTMS_CNReattempts(typRead, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Assert.Equal(#3/11/2026 10:00:00 AM#, CDate(typConnection.dbcConnector.GetDataSet("SELECT [ReattemptDate] FROM [TMS_CNReattempts]").Tables(0).Rows(0)(0)))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub WebUsersConsignmentFieldsAreKeptAndCleared()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         For Each lFieldID As Long In {3, 8}
