@@ -527,9 +527,9 @@ Public Class clsConsignmentLine
                                 End If
                             Else
                                 If typConsignment.AutoPickup Then
-                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Pickup)
-                                Else
                                     typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Entered)
+                                Else
+                                    typPlanning.LocationReferenceTypeID = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Pickup)
                                 End If
                             End If
 

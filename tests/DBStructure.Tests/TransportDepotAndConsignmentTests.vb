@@ -329,4 +329,21 @@ Partial Public Class TransportDepotAndConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub ContainerTrackingOfAConsignmentToBePickedUpStaysAtPickup()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTracking As New clsTrackingParams(typConnection)
+        Dim lConsignmentID As Long = Add(typConnection, "INSERT INTO [TMS_Consignment] ([Consignment_Number], [PickupDepotID]) VALUES ('CN000001', 2)")
+        Add(typConnection, "INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [CNItemLineID], [LocationReferenceTypeID], [LocationReferenceID], [StatusID]) VALUES (@p0, 5, @p1, 2, @p2)", lConsignmentID, typTracking.PickupLocationID, typTracking.PickupStatusID)
+        ' A container consignment that is not picked up automatically: its first tracking row waits for pickup.
+        Dim typConsignment As New cls_TMS_Consignment With {.ID = lConsignmentID, .PickupDepotID = 2, .AutoPickup = 0}
+        typConsignment.ContainerLines.Add(New cls_TMS_ConsignmentContainer With {.CNItemLineID = 5})
+
+        Dim sSQL As String = clsConsignmentLine.GetSQL_InsertInitialPlanning(typConsignment, New cls_TMS_ConsignmentLine With {.ConsignmentID = lConsignmentID}, typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL(sSQL))
+
+        Assert.Equal(String.Join("|", 5, typTracking.PickupLocationID, 2), Rows(typConnection, "SELECT [CNItemLineID], [LocationReferenceTypeID], [LocationReferenceID] FROM [TMS_ConsignmentPlanning]"))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
