@@ -390,6 +390,8 @@ Public Class clsCustomerOrderShipmentDetail
                     End With
                     sSQL = GetSQL_Insert_OrderShipmentDetail(typOrderShipmentDetail, typConnection)
                     SaveOrderShipmentDetails = typConnection.dbcConnector.ExecTransaction(sSQL)
+                    ' The detail takes its new ID, which its labels are saved under.
+                    If SaveOrderShipmentDetails Then typOrderShipmentDetail.ID = typConnection.dbcConnector.Identity
                     ' The loop stops at the first failed insert and returns False. The delete and
                     ' earlier inserts stay in whatever transaction the caller holds.
                     If SaveOrderShipmentDetails = False Then Exit For

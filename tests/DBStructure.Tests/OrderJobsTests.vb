@@ -150,6 +150,32 @@ Public Class OrderJobsTests
     End Sub
 
     <Fact>
+    Public Sub ShipmentLabelsSavedAfterTheirDetailsStayWithThem()
+        Dim typConnection As clsConnectionVars = CustomerOrderTests.ConnectWithoutGeocoding()
+        CustomerOrderTests.AddStockRow(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'SHOW_CARRIER_TAB', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
+        Dim lPalletID As Long = Insert(typConnection, "INSERT INTO [Param] ([Param], [Code], [Description], [NumField8]) VALUES ('PACKAGE_TYPE', 'PLT', 'Pallet', 0)", Nothing)
+        Dim typOrder As cls_CustomerOrder = CustomerOrderTests.NewCustomerOrder(CustomerOrderTests.OrderStatus(typConnection, eCustOrdPhysicalStatus.Entered), CustomerOrderTests.AddCartonUOM(typConnection))
+        typOrder.CustomerOrderShipmentDetails.Add(New cls_CustomerOrderShipmentDetail With {.Qty = 1, .PackageTypeID = lPalletID, .PackageWeight = 30D, .TotalWeight = 30D, .Volume = 0.4D})
+        Assert.NotEqual("", clsCustomerOrder.InsertCustomerOrder(typOrder, False, WMS_CommonFunction.e_SystemType.WMS, typConnection))
+        Dim typRead As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrder(typOrder.ID, typConnection, True)
+        Assert.True(clsCustomerOrder.GetOrderShipmentDetails(typRead, typConnection))
+        Dim typDetail As cls_CustomerOrderShipmentDetail = typRead.CustomerOrderShipmentDetails(0)
+        typDetail._CustomerOrderShipmentDetailLabels.Add(New cls_CustomerOrderShipmentDetailLabel With {.ItemNo = 1, .Barcode = "SSCC0001", ._CustomerOrderShipmentDetail = typDetail})
+
+        ' The order's details are saved, then their labels.
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsCustomerOrderShipmentDetail.SaveOrderShipmentDetails(typRead, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+        Assert.True(clsCustomerOrderShipmentDetail.SaveOrderShipmentDetailLabels(typRead, typConnection))
+
+        Dim typAgain As cls_CustomerOrder = clsCustomerOrder.GetCustomerOrder(typOrder.ID, typConnection, True)
+        Assert.True(clsCustomerOrder.GetOrderShipmentDetails(typAgain, typConnection))
+        Assert.Equal("SSCC0001", Assert.Single(Assert.Single(typAgain.CustomerOrderShipmentDetails)._CustomerOrderShipmentDetailLabels).Barcode)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub KitIsPickedAsItsComponentsFromTheirBinsOrNotAtAllWhenOneIsShort()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs As New Dictionary(Of String, Long)
