@@ -73,6 +73,10 @@ Public Class AutoManifestTests
             Dim colPlanning As New Hashtable From {{"@ConsignmentID", dbc.Identity}, {"@StatusID", lPickupID}, {"@LocationID", lSenderLocationID}}
             Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [StatusID], [LocationReferenceTypeID]) VALUES (@ConsignmentID, @StatusID, @LocationID)", colPlanning))
         Next
+        ' An auto-delivery consignment sent by the first receiver waits for pickup too, but is left off the listing.
+        Dim colAutoDelivery As New Hashtable From {{"@SenderID", dbc.GetDataTable("SELECT MAX([ID]) FROM [SenderReceiver]").Rows(0)(0)}, {"@StatusID", lEnteredID}, {"@DepotID", lDepotID}, {"@Date", Today}}
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [SenderID], [AutoDelivery], [PhysicalStatusID], [PickupDepotID], [DeliveryDepotID], [DeliveryDate], [PickupDate]) VALUES ('CN3', @SenderID, 1, @StatusID, @DepotID, @DepotID, @Date, @Date)", colAutoDelivery))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [StatusID], [LocationReferenceTypeID]) VALUES (@ConsignmentID, @StatusID, @LocationID)", New Hashtable From {{"@ConsignmentID", dbc.Identity}, {"@StatusID", lPickupID}, {"@LocationID", lSenderLocationID}}))
         ' The listing a caller passes: each consignment's ID, status value and delivery run.
         Dim tblList As New DataTable
         tblList.Columns.Add("ID", GetType(Long))
@@ -91,42 +95,6 @@ Public Class AutoManifestTests
         Assert.Equal({lstIDs(1), lstIDs(0)}, dsLines.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CLng(r("ConsignmentID"))).ToArray())
         Assert.Equal(CInt(e_ManifestType.Pickup), CInt(dsLines.Tables(0).Rows(0)("ManifestType")))
         Assert.Equal(typRun.ID, CLng(dbc.GetDataSet("SELECT [DeliveryRunID] FROM [TMS_Manifest] WHERE [ID] = @ID", New Hashtable From {{"@ID", lManifestID}}).Tables(0).Rows(0)(0)))
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
-
-    <Fact>
-    Public Sub AnAutoDeliveryConsignmentLeftOffTheListIsNotManifested()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        Dim lEnteredID As Long = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", CInt(eConsignOperStatus.Entered), ManageParameters.ReturnTypes.NumField1)
-        Dim lPickupID As Long = clsParamVar.GetID(typConnection, "TRACKING_STATUS", CInt(e_TrackingStatus.Pickup), ManageParameters.ReturnTypes.NumField1)
-        Dim lSenderLocationID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", 1, ManageParameters.ReturnTypes.NumField1)
-        Dim lDepotID As Long = SeedDepot(typConnection, "SYD")
-        Dim typRun As New cls_DeliveryRun With {.Code = "NTH", .Description = "North side", .DepotID = lDepotID}
-        Assert.True(clsDeliveryRun.InsertDeliveryRun(typRun, typConnection))
-        Assert.True(clsTMS_ManifestTemplate.InsertTMS_Manifest(NewTemplate(lDepotID, typRun.ID), typConnection), typConnection.chlHandler.GetMessageHistory())
-        Assert.True(dbc.ExecSQL("INSERT INTO [SenderReceiver] ([Code], [Name], [DeliveryRunID], [DropSequence]) VALUES ('R1', 'R1', @RunID, 1)", New Hashtable From {{"@RunID", typRun.ID}}))
-        Dim lCustomerID As Long = dbc.Identity
-        ' The listed consignment goes to the customer; an auto-delivery one from the same customer waits too, but is not listed.
-        Dim lstIDs As New List(Of Long)
-        For Each sColumn As String In {"ReceiverID", "SenderID"}
-            Dim colConsignment As New Hashtable From {{"@Number", "CN" & sColumn}, {"@CustomerID", lCustomerID}, {"@Auto", If(sColumn = "SenderID", 1, 0)}, {"@StatusID", lEnteredID}, {"@DepotID", lDepotID}, {"@Date", Today}}
-            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [" & sColumn & "], [AutoDelivery], [PhysicalStatusID], [PickupDepotID], [DeliveryDepotID], [DeliveryDate], [PickupDate]) VALUES (@Number, @CustomerID, @Auto, @StatusID, @DepotID, @DepotID, @Date, @Date)", colConsignment))
-            lstIDs.Add(dbc.Identity)
-            Dim colPlanning As New Hashtable From {{"@ConsignmentID", dbc.Identity}, {"@StatusID", lPickupID}, {"@LocationID", lSenderLocationID}}
-            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [StatusID], [LocationReferenceTypeID]) VALUES (@ConsignmentID, @StatusID, @LocationID)", colPlanning))
-        Next
-        Dim tblList As New DataTable
-        tblList.Columns.Add("ID", GetType(Long))
-        tblList.Columns.Add("StatusValue", GetType(Decimal))
-        tblList.Columns.Add("DeliveryRunID", GetType(Long))
-        tblList.Rows.Add(lstIDs(0), CDec(eConsignOperStatus.Entered), typRun.ID)
-        Dim typResults As clsAutoManifest.AutoManifestResults = Nothing
-
-        Assert.True(clsAutoManifest.AutoManifestConsignmentListing(tblList.DefaultView, typConnection, New cls_TaskHeader, typResults))
-
-        Assert.Equal(1, typResults.iConsignmentsProcessed)
-        Assert.Equal(lstIDs(0), CLng(Assert.Single(dbc.GetDataSet("SELECT [ConsignmentID] FROM [TMS_ManifestLine]").Tables(0).Rows.Cast(Of DataRow)())(0)))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 

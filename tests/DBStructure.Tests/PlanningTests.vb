@@ -122,7 +122,7 @@ Public Class PlanningTests
     End Sub
 
     <Fact>
-    Public Sub PlanOnTheSameShiftDayIsMergedAndReadWithItsShiftStart()
+    Public Sub PlanOnTheSameShiftDayIsMergedAndReadWithItsShiftStartButNotMergedWithItself()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lWorkCentreID, lShiftID As Long
         Dim lCardID As Long = SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
@@ -143,27 +143,14 @@ Public Class PlanningTests
         Assert.True(clsBatchCardPlan.ExistFML_BatchCardPlan(typPlan, typConnection))
         ' The card cut from 1000 to the 300 planned needs no change to its plans.
         Assert.True(clsBatchCard.CheckScheduledQuantities(New cls_FML_BatchCard With {.ID = lCardID, .Quantity = 300, ._OldQuantity = 1000}, typConnection))
-        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
-    End Sub
 
-    <Fact>
-    Public Sub AStoredPlanEditedOnItsOwnDayAndShiftKeepsTheNewAmounts()
-        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Dim lWorkCentreID, lShiftID As Long
-        Dim lCardID As Long = SeedCardOnWorkCentre(typConnection, 1000D, lWorkCentreID, lShiftID)
-        Dim typPlan As New cls_FML_BatchCardPlan With {.BatchCardID = lCardID, .WarehouseID = 3, .WorkCentreID = lWorkCentreID, .ShiftID = lShiftID,
-                                                      .BatchDateTime = #1/4/2027 8:00:00 AM#, .ShiftStartDate = #1/4/2027#, .DurationHours = 2, .Quantity = 200}
-        Assert.True(clsBatchCardPlan.InsertOrMergeFML_BatchCardPlan(typPlan, typConnection))
-
-        ' The stored plan cut to 150 over 1.5 hours, same day, shift and work centre, is saved as that.
-        Dim typEdited As cls_FML_BatchCardPlan = clsBatchCardPlan.GetFML_BatchCardPlan(typPlan.ID, typConnection)
+        ' The stored plan cut to 150 over 1.5 hours on its own day and shift is saved as that, not added to itself.
+        Dim typEdited As cls_FML_BatchCardPlan = clsBatchCardPlan.GetFML_BatchCardPlan(lstPlans(0).ID, typConnection)
         typEdited.Quantity = 150
         typEdited.DurationHours = 1.5
         Assert.True(clsBatchCardPlan.InsertOrMergeFML_BatchCardPlan(typEdited, typConnection))
-
-        Dim lstPlans As List(Of cls_FML_BatchCardPlan) = clsBatchCardPlan.GetFML_BatchCardPlans(lCardID, typConnection)
-        Assert.Equal(1, lstPlans.Count)
-        Assert.Equal(150.0, lstPlans(0).Quantity)
+        lstPlans = clsBatchCardPlan.GetFML_BatchCardPlans(lCardID, typConnection)
+        Assert.Equal(150.0, Assert.Single(lstPlans).Quantity)
         Assert.Equal(1.5, lstPlans(0).DurationHours)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
