@@ -452,11 +452,11 @@ Public Class clsJournalHeader
             sSQL &= "   WHERE JournalHeaderID = [FMS_JournalHeader].ID) " & vbNewLine
             sSQL &= " WHERE ID = " & lJournalHeaderID & vbNewLine
 
-            ' Sets DocumentPeriodID to 1 when any distribution line has a GL_PeriodID different
+            ' Sets ForwardDatedDocsFlag to 1 when any distribution line has a GL_PeriodID different
             ' from its DocumentPeriodID, else 0. A line with NULL in either column counts as
             ' different. With no lines SUM is NULL, so the result is 0.
             sSQL &= " UPDATE [FMS_JournalHeader] " & vbNewLine
-            sSQL &= " SET DocumentPeriodID = " & vbNewLine
+            sSQL &= " SET ForwardDatedDocsFlag = " & vbNewLine
             sSQL &= "   CASE WHEN " & vbNewLine
             sSQL &= "     (SELECT SUM(CASE WHEN GL_PeriodID = DocumentPeriodID THEN 0 ELSE 1 END) AS DiffCount " & vbNewLine
             sSQL &= "     FROM FMS_DistributionDetail " & vbNewLine

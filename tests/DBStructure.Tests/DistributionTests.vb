@@ -111,6 +111,9 @@ Public Class DistributionTests
 
         Dim lJournalID As Long = Assert.Single(lstJournalIDs)
         Assert.Equal(15.0, clsJournalHeader.GetFMS_JournalHeader(lJournalID, typConnection).Amount)
+        ' Its lines' one document period is kept, and no line is forward dated.
+        Dim dtaHeader As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [DocumentPeriodID], [ForwardDatedDocsFlag] FROM [FMS_JournalHeader] WHERE [ID] = " & lJournalID)
+        Assert.Equal({lPeriodID, 0L}, {CLng(dtaHeader.Rows(0)(0)), CLng(dtaHeader.Rows(0)(1))})
         Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_JournalDetail] WHERE [JournalHeaderID] = " & lJournalID & " ORDER BY [Amount]")
         Assert.Equal({lFeesID, lDebtorsID}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
         Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
