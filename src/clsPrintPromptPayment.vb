@@ -942,7 +942,7 @@ GetReturn:
                     'Extract current line
                     sbReturn.Append(sLineDetail)
                     clsCommonFunctions.SetXMLPosition(sbReturn, "LineYPlus", iY, _typConnection)
-                    sbReturn.Replace("%LineY1%", CStr(iDetailHeight))
+                    sbReturn.Replace("%LineY1%", CStr(iY))
 
                     sbReturn.Replace("%AdjCode%", System.Web.HttpUtility.HtmlEncode(._AdjustmentTypeCode))
                     sbReturn.Replace("%AdjDesc%", System.Web.HttpUtility.HtmlEncode(._AdjustmentTypeDesc))
@@ -1042,7 +1042,7 @@ GetReturn:
                     'Extract current line
                     sbReturn.Append(sLineDetail)
                     clsCommonFunctions.SetXMLPosition(sbReturn, "LineYPlus", iY, _typConnection)
-                    sbReturn.Replace("%LineY1%", CStr(iDetailHeight))
+                    sbReturn.Replace("%LineY1%", CStr(iY))
 
                     sbReturn.Replace("%TaxCode%", System.Web.HttpUtility.HtmlEncode(._TaxCode))
                     sbReturn.Replace("%TaxDesc%", System.Web.HttpUtility.HtmlEncode(._TaxDesc))

@@ -223,6 +223,16 @@ Public Class PrintJobsTests
         Assert.Contains(">Quick Plumbing<", sPages(0))
         Assert.Contains(">INV 55<", sPages(0))
         Assert.Contains(">Washer<", sPages(0))
+        ' With adjustments printed, each adjustment row stands a row below the one before it.
+        TestDatabase.AddParam(typConnection, "CLIENT_PREFERENCES_FIELDS", "CRPAY_ADJUSTMENTS", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (0, 'CRPAY_ADJUSTMENTS', @YesID)", New Hashtable From {{"@YesID", clsYesNoVar.Yes(typConnection)}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [TextField4], [NumField1], [LastUpdated]) VALUES ('PROMPT_PAYMENT_PRINT_FORMAT', 'AdjustmentsDetail', 'Adjustment', '<BODY><LABEL X=""10"" Y=""%LineY1%"">%AdjCode%</LABEL></BODY>', 6, GETDATE())"))
+        Dim typPayment As cls_FMS_PromptPayment = clsPromptPayment.GetFMS_PromptPayment(lPaymentID, typConnection, True)
+        typPayment.Adjustments.AddRange({New cls_PaymentAdjustments With {._AdjustmentTypeCode = "ADJ1"}, New cls_PaymentAdjustments With {._AdjustmentTypeCode = "ADJ2"}})
+        sPages = New clsPrintPromptPayment(typPayment, typConnection).PrintDocument(False)
+        Dim iRowY() As Integer = Regex.Matches(sPages(0), "Y=""(\d+)"">ADJ\d<").Cast(Of Match).Select(Function(m) CInt(m.Groups(1).Value)).ToArray()
+        Assert.Equal(2, iRowY.Length)
+        Assert.Equal(iRowY(0) + 6, iRowY(1))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sFolder, True)
     End Sub
