@@ -45,10 +45,10 @@ Public Class clsReportHeaderFunctions
             If dtpDateFrom?.Checked Or dtpDateTo?.Checked Then
                 sString = sComboText
                 If dtpDateFrom.Checked Then
-                    sString &= " " & sFromWord & " " & String.Format(dtpDateFrom.Value.Date, dtpDateFrom.Tag)
+                    sString &= " " & sFromWord & " " & Format(dtpDateFrom.Value.Date, dtpDateFrom.Tag)
                 End If
                 If dtpDateTo.Checked Then
-                    sString &= " " & sToWord & " " & String.Format(dtpDateTo.Value.Date, dtpDateTo.Tag)
+                    sString &= " " & sToWord & " " & Format(dtpDateTo.Value.Date, dtpDateTo.Tag)
                 End If
                 sString = sString.Trim
             End If

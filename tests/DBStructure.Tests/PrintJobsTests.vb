@@ -103,6 +103,10 @@ Public Class PrintJobsTests
         Assert.Equal("From:A1 - Alpha", clsReportHeaderFunctions.FromToHeaderString(typConnection, "A1", "A1", "Alpha", "Alpha", "From", "To"))
         Assert.Equal("To:B2 -", clsReportHeaderFunctions.FromToHeaderString(typConnection, "", "B2", "", "", "From", "To"))
         Assert.Equal("Invoice date from " & #3/1/2026#.ToString("d"), clsReportHeaderFunctions.GenerateDateStringFromToPlusDateTypeCombo(dtpFrom, dtpTo, "Invoice date", "from", "to", typConnection))
+        ' Each date takes its own picker's pattern.
+        dtpTo.Checked = True
+        dtpTo.Tag = "yyyy-MM-dd"
+        Assert.Equal("Invoice date from " & #3/1/2026#.ToString("d") & " to 2026-03-31", clsReportHeaderFunctions.GenerateDateStringFromToPlusDateTypeCombo(dtpFrom, dtpTo, "Invoice date", "from", "to", typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
