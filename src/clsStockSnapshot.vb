@@ -2180,8 +2180,9 @@ Public Class clsStockSnapshot
                 sSQL.Clear()
 
                 ' Receiver quantities are subtracted from the principal's own rows (ReceiverID 0)
-                ' with the same product group, DG flag and UOM. This keeps the same stock from
-                ' being charged to both the principal and the receiver.
+                ' of this snapshot and charge date with the same product group, DG flag and UOM.
+                ' This keeps the same stock from being charged to both the principal and the
+                ' receiver.
                 sSQL.AppendLine("UPDATE WMS_StockSnapshotSummary SET SOHQuantity = WMS_StockSnapshotSummary.SOHQuantity - ReceiverLines.SOHQuantity")
                 sSQL.AppendLine(" , TotalCubic = WMS_StockSnapshotSummary.TotalCubic - ReceiverLines.TotalCubic ")
                 sSQL.AppendLine(" FROM WMS_StockSnapshotSummary ")
@@ -2209,6 +2210,10 @@ Public Class clsStockSnapshot
                 sSQL.AppendLine(" AND ReceiverLines.PrincipalID = WMS_StockSnapshotSummary.PrincipalID ")
                 sSQL.AppendLine(" AND ReceiverLines.UOMID = WMS_StockSnapshotSummary.UOMID ")
                 sSQL.AppendLine(" WHERE WMS_StockSnapshotSummary.ReceiverID = 0")
+                sSQL.AppendLine(" AND WMS_StockSnapshotSummary.StockSnapshotID = " & CStr(lStockSnapshotID))
+                If dteChargeDate.Year > 1 Then
+                    sSQL.AppendLine(" AND WMS_StockSnapshotSummary.ChargeDate = " & typConnection.dbcConnector.Date2SQL(dteChargeDate))
+                End If
                 sSQL.AppendLine()
                 ' Rows left at zero quantity and zero cubic after the subtraction are removed so
                 ' they are not charged or listed.

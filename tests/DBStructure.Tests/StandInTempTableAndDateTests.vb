@@ -25,10 +25,10 @@ Public Class StandInTempTableAndDateTests
     End Function
 
     ''' <summary>A snapshot header for principal 4's warehouse 2 on 3 March 2024 and a job building its lines by the given method (cubic unless told).</summary>
-    Private Shared Function CreateSnapshot(ByVal typConnection As clsConnectionVars, Optional ByVal eMethod As eStorageCalcType = eStorageCalcType.Cubic) As Long
+    Private Shared Function CreateSnapshot(ByVal typConnection As clsConnectionVars, Optional ByVal eMethod As eStorageCalcType = eStorageCalcType.Cubic, Optional ByVal eChargeReceiver As DBConnector.YesNoType = DBConnector.YesNoType.No) As Long
         Dim typSnapshot As New cls_WMS_StockSnapshot With {.PrincipalID = 4, .WarehouseID = 2, .EffectiveDate = #3/3/2024#}
         Assert.True(clsStockSnapshot.InsertSnapshot(typSnapshot, typConnection), typConnection.chlHandler.GetMessageHistory())
-        Dim typPrincipal As New cls_WMS_Principal With {.ID = 4, .StorageCalcMethodID = clsParamVar.GetID(typConnection, "STORAGE_CALC_TYPE", eMethod, ManageParameters.ReturnTypes.NumField1)}
+        Dim typPrincipal As New cls_WMS_Principal With {.ID = 4, .StorageCalcMethodID = clsParamVar.GetID(typConnection, "STORAGE_CALC_TYPE", eMethod, ManageParameters.ReturnTypes.NumField1), .ChargeReceiverForStorage = eChargeReceiver}
 
         Assert.True(New clsStockSnapshot().CreateSnapshotDetailsByReceiptDate(typSnapshot.ID, typPrincipal, 2, #3/3/2024#, False, False, typConnection, False, False, New clsDefaultValueVar(typConnection, "STORAGE")), typConnection.chlHandler.GetMessageHistory() & typConnection.dbcConnector.GetErrorException?.ToString())
         Return typSnapshot.ID
@@ -51,6 +51,26 @@ Public Class StandInTempTableAndDateTests
 
         ' 170 - 20 received after the date + 30 despatched in the week = 180, in cartons 4.5 (decimal division), 2.25 m³.
         Assert.Equal("4.5|2.25|6", SnapshotSummary(typConnection, lSnapshotID))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
+    Public Sub AReceiversStorageComesOffOnlyThisSnapshotsPrincipalRows()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colStock As Hashtable = SeedStoredProduct(typConnection)
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        ' An earlier snapshot's 3 cartons charged to principal 4, and a carton confirmed on an order for receiver 7.
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_StockSnapshotSummary] ([StockSnapshotID], [PrincipalID], [UOMID], [SOHQuantity], [TotalCubic]) VALUES (99, 4, 6, 3, 1.5)"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrder] ([PrincipalID], [WarehouseID], [DestinationID], [OperationalStatusID]) VALUES (4, 2, 7, @StatusID)", New Hashtable From {{"@StatusID", clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.NumField1)}}))
+        colStock("@OrderID") = dbc.Identity
+        Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrderLine] ([CustomerOrderID], [ProductID], [ProductUOMID], [QtyOrdered]) SELECT @OrderID, @ProductID, [ID], 1 FROM [ProdAltUOM]", colStock))
+        AddStockTransaction(typConnection, colStock, 20, #3/5/2024#, StockTransType.STOCKRECEIPT)
+
+        Dim lSnapshotID As Long = CreateSnapshot(typConnection, eChargeReceiver:=DBConnector.YesNoType.Yes)
+
+        ' 170 less the 20 received after the date, 3.75 cartons: the receiver's carton moves off the principal's row; the earlier snapshot keeps its 3.
+        Assert.Equal("2.75|1.375|6;1|0.5|6", SnapshotSummary(typConnection, lSnapshotID))
+        Assert.Equal("3|1.5|6", SnapshotSummary(typConnection, 99))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
