@@ -204,7 +204,7 @@ Public Class clsProductWebsite
 #Region "Product Websites"
     ''' <summary>
     ''' Replaces every website link for a product with the given list. The delete and all the
-    ''' inserts go to the database as one batch.
+    ''' inserts go to the database as one batch, in one transaction.
     ''' </summary>
     Public Shared Function SaveProductWebsitesForProduct(ByVal lProductID As Long,
         ByVal lstProductWebsites As List(Of cls_ProductWebsite), ByVal typConnection As clsConnectionVars) As Boolean
@@ -229,10 +229,21 @@ Public Class clsProductWebsite
                 strSQL &= vbNewLine & GetSQL_Insert_ProductWebsite(typProductWebsite, typConnection)
             Next
 
-            ' This method does not call BeginTransaction, CommitTransaction or RollbackTransaction
-            ' itself. The result is exactly what ExecTransaction returns.
+            ' The delete and the inserts are committed together, or rolled back and reported.
+            typConnection.dbcConnector.BeginTransaction()
             blnStatus = typConnection.dbcConnector.ExecTransaction(strSQL)
+            If blnStatus Then
+                blnStatus = typConnection.dbcConnector.CommitTransaction()
+            End If
+            If blnStatus = False Then
+                typConnection.dbcConnector.RollbackTransaction()
+                typConnection.chlHandler.Err_Handler _
+                    (System.Reflection.MethodBase.GetCurrentMethod().Name, _
+                    typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
+                typConnection.dbcConnector.ClearErrorException()
+            End If
         Catch Exp As Exception
+            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler _
             (System.Reflection.MethodBase.GetCurrentMethod().Name, Exp, MsgBoxStyle.Critical)
         End Try

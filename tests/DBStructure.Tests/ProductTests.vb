@@ -166,6 +166,9 @@ Public Class ProductTests
         Dim lstRead As List(Of cls_ProductWebsite) = clsProductWebsite.GetProductWebsiteList(" WHERE [ProductID] = 9", typConnection)
         Assert.Equal(3, lstRead.Single().WebsiteID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        ' A list that can't be written leaves the product's websites as they were.
+        Assert.False(clsProductWebsite.SaveProductWebsitesForProduct(9, New List(Of cls_ProductWebsite) From {Nothing}, typConnection))
+        Assert.Equal(3, clsProductWebsite.GetProductWebsiteList(" WHERE [ProductID] = 9", typConnection).Single().WebsiteID)
     End Sub
 
     <Fact>
