@@ -136,10 +136,10 @@ Public Class clsSalesOrderPickBin
             'Check if we need to pick from the negative bins....
             '   bPickNegative = Pick from the negative bins
             '   TrueFalseErrorType.False = Ignore positive bins
-            '   decRemainingSOHQty <> 0 = Re-check bins if full quantity could not be allocated from positives
+            '   decRemainingSOHQty > 0 = Re-check bins if full quantity could not be allocated from positives
             If bPickNegative = True _
             And typConnection.dbcConnector.DatasetIsEmpty(dstResults) = DBConnector.TrueFalseErrorType.False _
-            And decRemainingSOHQty <> 0 Then
+            And decRemainingSOHQty > 0 Then
 
                 'Loop through each record in the result table....
                 For Each rowResult As DataRow In dstResults.Tables(0).Rows

@@ -204,6 +204,8 @@ Public Class OrderJobsTests
         Assert.Empty(clsSalesOrderPickBin.GetPickBins_Kit(Today, New List(Of Long), lIDs("KIT"), 5, 1, clsSalesOrderPickBin.InitialiseReservationsView(typConnection), typConnection, bShowErrors:=False).Tables(0).Rows)
         ' The nuts in the blocked bin can't be picked.
         Assert.Equal(5D, clsSalesOrderPickBin.GetTotalPickableSOH(lIDs("NUT"), 1, typConnection, -1))
+        ' Picking below zero allowed, 3 bolts come from one bin that holds them; no other bin is added.
+        Assert.Single(clsSalesOrderPickBin.GetPickBins(Today, New List(Of Long), lIDs("BOLT"), 3, 1, clsSalesOrderPickBin.InitialiseReservationsView(typConnection), typConnection, bPickNegative:=True).Tables(0).Rows)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
