@@ -284,8 +284,8 @@ Public Class clsStockOrderReceiptLabels
                     typLabelDetails.Reference = .Item("Reference").ToString
                     typLabelDetails.CustomerReference = .Item("CustomerReference").ToString
                     typLabelDetails.ReceiptDate = dteReceiptDate
-                    typLabelDetails.ProductCode = .Item("ProductCode")
-                    typLabelDetails.ProductDesc = .Item("ProductDesc")
+                    typLabelDetails.ProductCode = .Item("ProductCode").ToString
+                    typLabelDetails.ProductDesc = .Item("ProductDesc").ToString
                     typLabelDetails.NoLabels = Val(.Item("NoLabels").ToString)
                     typLabelDetails.PrincipalCode = .Item("PrincipalCode").ToString
                     typLabelDetails.PrincipalName = .Item("PrincipalName").ToString

@@ -84,7 +84,8 @@ Public Class PrintLayoutsWarehouseManufacturingTests
         typConnection.chlHandler.MultiLingualObject = typConnection.mlpProcessor
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
         Dim typOrder As New cls_StockOrder With {.WarehouseID = lIDs(0), .OrderDate = Today}
-        typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 2}}
+        ' A second line with no product, only its own description.
+        typOrder.StockOrderLines = {New cls_StockOrderLine With {.LineNumber = "1", .ProductID = lIDs(3), .ProductUOMID = lIDs(4), .QtyOrdered = 2}, New cls_StockOrderLine With {.LineNumber = "2", .ProductDesc = "Pallet hire", .QtyOrdered = 1}}
         Assert.Equal("SO0001", clsStockOrder.InsertStockOrder(typOrder, typConnection))
         Dim lReceiptedID As Long = clsParamVar.GetID(typConnection, "STOCK_ORDER_STATUS", StockOrderStatus.Receipted, ManageParameters.ReturnTypes.NumField1, False)
         Dim dtsLabels As DataSet = clsStockOrderReceiptLabels.GetReceiptLabelCountData(typOrder.ID, 0, lReceiptedID, 1, 0, typConnection)
