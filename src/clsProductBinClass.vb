@@ -294,6 +294,6 @@ Public Class cls_ProductBinClass
     <Field(Sync:=False)> Public ID As Long
     <Field(Sync:=True, DependantClass:="DBStructure.cls_Product", GUIDLookup:=True, GUIDLookupTable:="Product")> Public ProductID As Long
     <Field(Sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.UNIT_OF_MEASURE")> Public UOMID As Long
-    <Field(Sync:=True, DependantClass:="DBStructure.cls_ProductBinClass", GUIDLookup:=True, GUIDLookupTable:="ProductBinClass")> Public BinClassID As Long
+    <Field(Sync:=True, DependantClass:="DBStructure.cls_WMS_BinClass", GUIDLookup:=True, GUIDLookupTable:="WMS_BinClass")> Public BinClassID As Long
     <Field(Sync:=True)> Public Qty As Decimal
 End Class
