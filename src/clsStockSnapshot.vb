@@ -2217,7 +2217,7 @@ Public Class clsStockSnapshot
                 sSQL.AppendLine()
                 ' Rows left at zero quantity and zero cubic after the subtraction are removed so
                 ' they are not charged or listed.
-                sSQL.AppendLine(" DELETE FROM WMS_Stocksnapshotsummary WHERE PrincipalID = " & CStr(typPrincipal.ID) & " AND SOHQuantity = 0 AND TotalCubic = 0 ")
+                sSQL.AppendLine(" DELETE FROM WMS_Stocksnapshotsummary WHERE PrincipalID = " & CStr(typPrincipal.ID) & " AND StockSnapshotID = " & CStr(lStockSnapshotID) & " AND SOHQuantity = 0 AND TotalCubic = 0 ")
                 bOK = typConnection.dbcConnector.ExecSQL(sSQL.ToString)
             End If
 

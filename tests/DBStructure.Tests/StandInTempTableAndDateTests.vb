@@ -59,8 +59,8 @@ Public Class StandInTempTableAndDateTests
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim colStock As Hashtable = SeedStoredProduct(typConnection)
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
-        ' An earlier snapshot's 3 cartons charged to principal 4, and a carton confirmed on an order for receiver 7.
-        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_StockSnapshotSummary] ([StockSnapshotID], [PrincipalID], [UOMID], [SOHQuantity], [TotalCubic]) VALUES (99, 4, 6, 3, 1.5)"))
+        ' Earlier snapshots' charges to principal 4, 3 cartons and 2 pallets, and a carton confirmed on an order for receiver 7.
+        Assert.True(dbc.ExecSQL("INSERT INTO [WMS_StockSnapshotSummary] ([StockSnapshotID], [PrincipalID], [UOMID], [SOHQuantity], [TotalCubic], [ChargePallets]) VALUES (99, 4, 6, 3, 1.5, 0), (98, 4, 0, 0, 0, 2)"))
         Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrder] ([PrincipalID], [WarehouseID], [DestinationID], [OperationalStatusID]) VALUES (4, 2, 7, @StatusID)", New Hashtable From {{"@StatusID", clsParamVar.GetID(typConnection, "CUSTOMER_ORDER_PHYSICAL_STATUS", 2, ManageParameters.ReturnTypes.NumField1)}}))
         colStock("@OrderID") = dbc.Identity
         Assert.True(dbc.ExecSQL("INSERT INTO [CustomerOrderLine] ([CustomerOrderID], [ProductID], [ProductUOMID], [QtyOrdered]) SELECT @OrderID, @ProductID, [ID], 1 FROM [ProdAltUOM]", colStock))
@@ -68,9 +68,10 @@ Public Class StandInTempTableAndDateTests
 
         Dim lSnapshotID As Long = CreateSnapshot(typConnection, eChargeReceiver:=DBConnector.YesNoType.Yes)
 
-        ' 170 less the 20 received after the date, 3.75 cartons: the receiver's carton moves off the principal's row; the earlier snapshot keeps its 3.
+        ' 170 less the 20 received after the date, 3.75 cartons: the receiver's carton moves off the principal's row; the earlier snapshots keep theirs.
         Assert.Equal("2.75|1.375|6;1|0.5|6", SnapshotSummary(typConnection, lSnapshotID))
         Assert.Equal("3|1.5|6", SnapshotSummary(typConnection, 99))
+        Assert.Equal("0|0|0", SnapshotSummary(typConnection, 98))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
