@@ -737,6 +737,7 @@ Public Class clsSalesOrder_Quote
 				sSQL &= ", [BackOrderNo] = " & typConnection.dbcConnector.Str2SQL(.BackOrderNo)
 				sSQL &= ", [OrderDate] = " & typConnection.dbcConnector.Date2SQL(.OrderDate)
 				sSQL &= ", [CustomerID] = " & .CustomerID
+				sSQL &= ", [ProspectID] = " & .ProspectID
 				sSQL &= ", [EmployeeID] = " & .EmployeeID
 				sSQL &= ", [CustomerReference] = " & typConnection.dbcConnector.Str2SQL(.CustomerReference)
 				sSQL &= ", [Reference] = " & typConnection.dbcConnector.Str2SQL(.Reference)

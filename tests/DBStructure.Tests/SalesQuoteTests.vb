@@ -40,10 +40,12 @@ Public Class SalesQuoteTests
         Assert.Equal(9, typRead.SalesOrderExtraCharges.Single().ChargeTotal, 2)
 
         typRead.CustomerReference = "RFQ-12B"
+        typRead.ProspectID = 7
         typRead.SalesOrderLines(0).QtyOrdered = 6
         Assert.True(clsSalesOrder_Quote.UpdateSalesOrder(typRead, False, typConnection))
         Dim typUpdated As cls_SalesOrder = clsSalesOrder_Quote.GetSalesOrderDetail(typQuote.ID, typConnection)
         Assert.Equal("RFQ-12B", typUpdated.CustomerReference)
+        Assert.Equal(7L, typUpdated.ProspectID)
         Assert.Equal(6, typUpdated.SalesOrderLines.Single().QtyOrdered, 2)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
