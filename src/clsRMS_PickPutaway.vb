@@ -403,7 +403,7 @@ Public Class clsRMS_PickPutaway
      Try
        ' The status update and the storage unit lock are joined into one string and passed in a
        ' single call.
-       sSQL += GetSQL_UpdateStatus(lPickPutawayID, eRMS_PickPutawayStatus.Open, typConnection)
+       sSQL += GetSQL_UpdateStatus(lPickPutawayID, eRMS_PickPutawayStatus.Processing, typConnection)
        sSQL += GetSQL_LockStorageUnit(lStorageUnitID, iAisleNo, iCarriageNo, typConnection)
 
        ' On a False result the connector's error is passed to the handler and False is returned.
@@ -458,9 +458,9 @@ Public Class clsRMS_PickPutaway
        If iPickPutawayType = eRMS_PickPutawayType.Transfer Then
          sSQL += GetSQL_CancelTransfer(lPickPutawayID, typConnection)
        End If
-       ' The unit is unlocked only when a storage unit is given and the task was still Open when
-       ' cancelled. Otherwise the lock count is left untouched.
-       If lStorageUnitID > 0 And iStatus = eRMS_PickPutawayStatus.Open Then sSQL += GetSQL_UnlockStorageUnit(lStorageUnitID, bClose, typConnection)
+       ' The unit is unlocked only when a storage unit is given and the task was being processed
+       ' (its unit locked) when cancelled. Otherwise the lock count is left untouched.
+       If lStorageUnitID > 0 And iStatus = eRMS_PickPutawayStatus.Processing Then sSQL += GetSQL_UnlockStorageUnit(lStorageUnitID, bClose, typConnection)
 
        bRVal = clsCommonFunctions.CompleteTransaction(typConnection, sSQL)
        If bRVal = False Then

@@ -5,4 +5,5 @@ Public Enum eRMS_PickPutawayStatus
     Open = 1
     Complete = 2
     Cancelled = 3
+    Processing = 4
 End Enum

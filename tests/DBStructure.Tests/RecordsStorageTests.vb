@@ -151,8 +151,9 @@ Public Class RecordsStorageTests
         Assert.Equal(lInStorageID, typFilePick.RecStatusID)
         Assert.True(clsRMS_PickPutaway.PickPutawayProcess(typBoxPick.ID, typUnit.ID, 1, typConnection))
         Assert.Equal(1, clsRMS_StorageUnit.GetRMS_StorageUnit(typUnit.ID, typConnection).LockedCount)
+        Assert.Equal(eRMS_PickPutawayStatus.Processing, clsRMS_PickPutaway.GetRMS_PickPutaway(typBoxPick.ID, typConnection).Status)
         Assert.True(clsRMS_PickPutaway.PickPutawayComplete(typBoxPick.ID, eRMS_PickPutawayType.Reservation, typUnit.ID, True, typConnection))
-        Assert.True(clsRMS_PickPutaway.PickPutawayCancel(typFilePick.ID, eRMS_PickPutawayType.Reservation, eRMS_PickPutawayStatus.Open, 0, False, typConnection))
+        Assert.True(clsRMS_PickPutaway.PickPutawayCancel(typFilePick.ID, eRMS_PickPutawayType.Reservation, typFilePick.Status, typUnit.ID, False, typConnection))
 
         Assert.Equal(clsRMS_RecordStatusVar.GetCurStatusID(eRMS_RecordCurStatus.Picked, typConnection), clsRMS_Records.GetRMS_Records(typBox.ID, typConnection).CurStatusID)
         Assert.Equal(lInStorageID, clsRMS_Records.GetRMS_Records(typFile.ID, typConnection).CurStatusID)
