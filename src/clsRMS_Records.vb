@@ -1133,14 +1133,15 @@ Public Class clsRMS_Records
 				Dim sReport As New Text.StringBuilder
 				'Please note that the text should match exactly with the DB Printing format
 				typPrintingFormat = clsPrintingFormat.GetPrintingFormat(" WHERE Name = 'RMS_Barcode_Label'", typConnection)
-				sReport.Append(typPrintingFormat.Report)
+				' Each record's page names its own barcode image, BARCODE and its first page's index, as
+				' the images are drawn only once all pages are built.
+				sReport.Append(Replace(typPrintingFormat.Report, ">BARCODE<", ">BARCODE" & iCounter & "<", 1, -1, CompareMethod.Text))
 				' The token must match the %BarCode% text stored in the printing format exactly,
 				' or the label prints without the code.
 				sReport.Replace("%BarCode%", sRecordsBarCode)
 
 				clsPrinting.GetPrintingImages(sReport.ToString(), hstImages, typConnection)
-				' The same "BARCODE" key is assigned on every pass through the loop.
-				hstImages("BARCODE") = clsBarCodeInfo.GetBarCodeImage("RMS_RECORDLABEL", sRecordsBarCode, typConnection, False)
+				hstImages("BARCODE" & iCounter) = clsBarCodeInfo.GetBarCodeImage("RMS_RECORDLABEL", sRecordsBarCode, typConnection, False)
 
 				For i As Integer = 1 To iPrintLabelQty
 					sFinalReport(iCounter) = sReport.ToString

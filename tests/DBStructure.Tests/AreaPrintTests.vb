@@ -220,13 +220,17 @@ Public Class AreaPrintTests
     <Fact>
     Public Sub RecordLabelsSentToAPrinterAreLaidOutAndMeetOnlyTheMissingPrinter()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        AddFormat(typConnection, "RMS_Barcode_Label", "Record %BarCode%", "SELECT 1 AS One")
+        AddFormat(typConnection, "RMS_Barcode_Label", "Record %BarCode%</LABEL><PICTURE X=""10"" Y=""12"" WIDTH=""60"" HEIGHT=""20"">BARCODE</PICTURE><LABEL>", "SELECT 1 AS One")
+        Assert.True(clsBarCodeInfo.InsertBarCodeInfo(New cls_BarCodeInfo With {.Code = "RMS_RECORDLABEL", .Name = "Record", .Symbology = 2, .CharSet = 2, .ModuleWidth = 0.3D, .Width = 60, .Height = 20, .Font = "Arial", .FontSize = 8}, typConnection))
+        Dim hstImages As New Hashtable
         ' The suite's callers keep printing failures from message boxes while messages are suppressed.
         Print_Preview.PrintPreview.SuppressErrors = True
         Print_Preview.PrintPreview.ErrorException = Nothing
 
         ' The default printer: under Mono, naming a printer on a machine that has none already fails in PrinterSettings.
-        clsRMS_Records.PrintLabels(New Dictionary(Of Long, String) From {{1, "R0001"}, {2, "R0002"}}, 2, "", New Hashtable, Nothing, typConnection)
+        clsRMS_Records.PrintLabels(New Dictionary(Of Long, String) From {{1, "R0001"}, {2, "R0002"}}, 2, "", hstImages, Nothing, typConnection)
+        ' Each record's label has its own barcode image.
+        Assert.Equal({"R0001", "R0002"}, hstImages.Values.OfType(Of Drawing.Image)().Select(AddressOf WarehouseBarcodeImageAndRecordTests.ReadBarcode).OrderBy(Function(s) s))
 
         ' The job hands the device's failure to no one: it stays in PrintPreview.ErrorException.
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
