@@ -775,10 +775,11 @@ Public Class clsSalesOrderMakeProduct
                             'Cancel the batch without generating any stock as well
                             'thus, the lSiteID id 0
                             lngBatchID = typDataRow(0)
-                            CancelAssocMasterBatches = clsMasterBatch.CancelMasterBatch(lngBatchID, _
-                                                                                        0, _
-                                                                                        typConnection, _
-                                                                                        False, Nothing, Nothing)
+                            ' A failed cancel is kept; the later batches are still cancelled.
+                            If Not clsMasterBatch.CancelMasterBatch(lngBatchID, _
+                                                                    0, _
+                                                                    typConnection, _
+                                                                    False, Nothing, Nothing) Then CancelAssocMasterBatches = False
                         Next
 
                     Case DBConnector.TrueFalseErrorType.Error

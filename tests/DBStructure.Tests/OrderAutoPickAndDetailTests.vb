@@ -3,11 +3,6 @@ Imports DBConnector
 ''' <summary>Orders: a service code found through its pricing code, a sales order auto-picked onto a bulk slip, made products' batches cancelled with their order and sorted by the date wanted, on the stand-in database.</summary>
 Public Class OrderAutoPickAndDetailTests
 
-    ''' <summary>The messages kept by the handler, without their time stamps.</summary>
-    Private Shared Function Messages(ByVal typConnection As clsConnectionVars) As String()
-        Return typConnection.chlHandler.GetMessageHistory().Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(s) s.Substring(20)).ToArray
-    End Function
-
     ''' <summary>A Param row with its number fields; returns its ID.</summary>
     Private Shared Function AddParamRow(ByVal typConnection As clsConnectionVars, ByVal sParam As String, ByVal sCode As String, ByVal sNumFields As String, ByVal sValues As String) As Long
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [Active]" & sNumFields & ") VALUES (@Param, @Code, @Code, 1" & sValues & ")",
@@ -100,15 +95,20 @@ Public Class OrderAutoPickAndDetailTests
         Dim lResin As Long
         Dim typMaster As cls_FML_MasterBatch = MasterBatchTests.NewMasterBatch(typConnection, lResin)
         typMaster.SalesOrderLineID = 77
+        ' An earlier batch for the line, open elsewhere, so its cancel fails.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_MasterBatch] ([BatchNumber], [SalesOrderLineID], [ProductID], [StatusID]) VALUES ('MX', 77, @ProductID, @StatusID)",
+                                                       New Hashtable From {{"@ProductID", typMaster.ProductID}, {"@StatusID", typMaster.StatusID}}))
+        Assert.True(clsRecordLock.LockRecord(eRecordLockType.FML_MasterBatch, typConnection.dbcConnector.Identity, typConnection, "MX"))
         Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [MakeItem] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", typMaster.ProductID}}))
         Dim typOrder As New cls_SalesOrder With {.SalesOrderLines = {New cls_SalesOrderLine With {.ID = 77, .ProductID = typMaster.ProductID, .QtyOrdered = 300},
                                                                     New cls_SalesOrderLine With {.ID = 78, .ProductID = lResin, .QtyOrdered = 5}}}
 
-        Assert.True(clsSalesOrderMakeProduct.CancelAssocMasterBatches(typOrder, typConnection))
+        Assert.False(clsSalesOrderMakeProduct.CancelAssocMasterBatches(typOrder, typConnection))
 
-        ' The user is asked about the batch by its number and answers Yes.
-        Assert.Equal({"frmSalesOrder_97: " & typMaster.BatchNumber}, Messages(typConnection))
+        ' The user is asked about both batches by their numbers and answers Yes; the later one is cancelled all the same.
+        Assert.Contains("frmSalesOrder_97: MX" & vbCrLf & typMaster.BatchNumber & vbCrLf, typConnection.chlHandler.GetMessageHistory())
+        Assert.EndsWith("clsMasterBatch_3: ", typConnection.chlHandler.GetMessageHistory())
         Assert.Equal(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Cancelled, ManageParameters.ReturnTypes.NumField1), clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection, False).StatusID)
     End Sub
 
