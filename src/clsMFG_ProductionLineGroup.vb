@@ -82,19 +82,20 @@ Public Class clsMFG_ProductionLineGroup
             bTN = typConnection.dbcConnector.ExecTransaction(sSQLDelete)
 
             For Each RCproductGroup As cls_MFG_ProductionLineGroup In typMFG_ProductionLineGroup
+                If bTN = False Then Exit For
                 sSQL = GetSQL_Insert_MFG_ProductionLineGroup(RCproductGroup, typConnection)
 
                 bTN = typConnection.dbcConnector.ExecTransaction(sSQL)
-
-                If bTN = False Then typConnection.dbcConnector.RollbackTransaction() : typConnection.chlHandler.Err_Handler(
-                                Reflection.MethodBase.GetCurrentMethod.Name,
-                                typConnection.dbcConnector.GetErrorException,
-                                MsgBoxStyle.Critical)
             Next
 
-            ' bTN holds the result of the last statement executed, so the commit depends on the
-            ' final insert, or on the delete when the list is empty.
+            ' The first failed statement ends the loop, so the set is committed only when every
+            ' statement worked; otherwise all of it is rolled back.
             If bTN = True Then bTN = typConnection.dbcConnector.CommitTransaction()
+
+            If bTN = False Then typConnection.dbcConnector.RollbackTransaction() : typConnection.chlHandler.Err_Handler(
+                            Reflection.MethodBase.GetCurrentMethod.Name,
+                            typConnection.dbcConnector.GetErrorException,
+                            MsgBoxStyle.Critical)
 
         Catch ex As Exception
             typConnection.dbcConnector.RollbackTransaction()

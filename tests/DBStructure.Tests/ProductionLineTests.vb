@@ -56,6 +56,14 @@ Public Class ProductionLineTests
         Dim lstGroups As List(Of cls_MFG_ProductionLineGroup) = clsMFG_ProductionLineGroup.GetMFG_ProductionLineGroupList(" WHERE [ProductionLineID] = " & lLineID, typConnection)
         Assert.Equal({CInt(lCampersID)}, lstGroups.Select(Function(g) g.ProductGroupID).ToArray)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' With a group allowed once a line, a list naming CAMPERS twice fails at its second row and the line keeps the groups it had.
+        Assert.True(typConnection.dbcConnector.ExecSQL("CREATE UNIQUE INDEX [IX_LineGroup] ON [MFG_ProductionLineGroup] ([ProductionLineID], [ProductGroupID])"))
+        Assert.False(clsMFG_ProductionLineGroup.SaveMFG_ProductionLineGroup(lLineID, New List(Of cls_MFG_ProductionLineGroup) From {
+            New cls_MFG_ProductionLineGroup With {.ProductionLineID = lLineID, .ProductGroupID = lCampersID}, New cls_MFG_ProductionLineGroup With {.ProductionLineID = lLineID, .ProductGroupID = lCampersID},
+            New cls_MFG_ProductionLineGroup With {.ProductionLineID = lLineID, .ProductGroupID = lVansID}}, typConnection))
+        lstGroups = clsMFG_ProductionLineGroup.GetMFG_ProductionLineGroupList(" WHERE [ProductionLineID] = " & lLineID, typConnection)
+        Assert.Equal({CInt(lCampersID)}, lstGroups.Select(Function(g) g.ProductGroupID).ToArray)
     End Sub
 
     <Fact>
