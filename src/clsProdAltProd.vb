@@ -340,10 +340,11 @@ Public Class clsProdAltProd
 			End If
 			sSQL &= " AND PWH.WarehouseID = " & lWarehouseID
 			sSQL &= " AND (PWH.SOHQty - PWH.CommittedQty) >= " & decQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
-			' The lowest Rank wins. Among equal ranks, the smallest free quantity that still
-			' covers decQty comes first. For example, needing 10 with free stock of 12 and 50
+			' The lowest Rank wins. Rank is held as text, so it is ordered by its length first,
+			' which puts rank 2 before rank 10. Among equal ranks, the smallest free quantity that
+			' still covers decQty comes first. For example, needing 10 with free stock of 12 and 50
 			' at the same rank picks the 12, leaving the larger stock untouched.
-			sSQL &= " Order by ALT.Rank, (PWH.SOHQty - PWH.CommittedQty) "
+			sSQL &= " Order by LEN(ALT.Rank), ALT.Rank, (PWH.SOHQty - PWH.CommittedQty) "
 			dtsDataset = typConnection.dbcConnector.GetDataSet(sSQL)
 
 			If typConnection.dbcConnector.DatasetIsEmpty(dtsDataset) = DBConnector.TrueFalseErrorType.Error Then

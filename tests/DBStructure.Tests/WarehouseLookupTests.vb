@@ -37,7 +37,7 @@ Public Class WarehouseLookupTests
             dicIDs("WH") = .Identity
             Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES ('ORDERED', 'Ordered')"))
             dicIDs("ORDERED") = .Identity
-            For Each oAlt As Object() In {New Object() {"BIG", "1", 60D, 10D, 0}, New Object() {"SMALL", "1", 15D, 3D, 0}, New Object() {"SHORT", "0", 5D, 0D, 0}, New Object() {"AUTO", "2", 100D, 0D, 1}}
+            For Each oAlt As Object() In {New Object() {"BIG", "1", 60D, 10D, 0}, New Object() {"SMALL", "1", 15D, 3D, 0}, New Object() {"SHORT", "0", 5D, 0D, 0}, New Object() {"AUTO", "2", 100D, 0D, 1}, New Object() {"TENTH", "10", 100D, 0D, 0}}
                 Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription]) VALUES (@Code, @Code)", New Hashtable From {{"@Code", oAlt(0)}}))
                 dicIDs(CStr(oAlt(0))) = .Identity
                 Assert.True(.ExecSQL("INSERT INTO [ProdAltProd] ([ProductID], [AltProdID], [Rank], [IsAutoSubstitute]) VALUES (@ProductID, @AltID, @Rank, @Auto)",
@@ -59,6 +59,8 @@ Public Class WarehouseLookupTests
         Assert.Equal(dicIDs("BIG"), clsProdAltProd.GetSubstituteProductSOH(typConnection, dicIDs("ORDERED"), dicIDs("WH"), 13D, False))
         Assert.Equal(dicIDs("AUTO"), clsProdAltProd.GetSubstituteProductSOH(typConnection, dicIDs("ORDERED"), dicIDs("WH"), 10D, True))
         Assert.Equal(0L, clsProdAltProd.GetSubstituteProductSOH(typConnection, dicIDs("ORDERED"), dicIDs("WH"), 200D, False))
+        ' AUTO (rank 2) and TENTH (rank 10) both cover 60; rank 2 comes first.
+        Assert.Equal(dicIDs("AUTO"), clsProdAltProd.GetSubstituteProductSOH(typConnection, dicIDs("ORDERED"), dicIDs("WH"), 60D, False))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
