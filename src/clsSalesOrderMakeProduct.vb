@@ -868,8 +868,9 @@ Public Class clsSalesOrderMakeProduct
                         'change back:
                         For Each typDataRow In dtsBatches.Tables(0).DefaultView
                             ' Every batch linked to these lines is confirmed. The query does not
-                            ' filter on status.
-                            ChangeStatusOfAssocMasterBatches = clsMasterBatch.ConfirmMasterBatch(typDataRow(0), typConnection, False)
+                            ' filter on status. A failed confirm is kept; the later batches are
+                            ' still confirmed.
+                            If Not clsMasterBatch.ConfirmMasterBatch(typDataRow(0), typConnection, False) Then ChangeStatusOfAssocMasterBatches = False
                         Next
 
                     Case DBConnector.TrueFalseErrorType.Error

@@ -139,6 +139,14 @@ Public Class SalesOrderTests
 
         Assert.Equal(CLng(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Scheduled, ManageParameters.ReturnTypes.NumField1)), clsMasterBatch.GetFML_MasterBatch(lBatchID, typConnection, False).StatusID)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        ' A later forecast batch for the line: it is confirmed, but the scheduled one's confirm fails, and so does the whole.
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_MasterBatch] ([BatchNumber], [SalesOrderLineID], [ProductID], [StatusID], [Quantity]) VALUES ('MB0002', 41, @ProductID, @StatusID, 8)",
+                                                       New Hashtable From {{"@ProductID", lMadeID}, {"@StatusID", clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Forecast, ManageParameters.ReturnTypes.NumField1)}}))
+        lBatchID = typConnection.dbcConnector.Identity
+        Assert.False(clsSalesOrderMakeProduct.ChangeStatusOfAssocMasterBatches(typOrder, True, typConnection))
+        Assert.Equal(CLng(clsParamVar.GetID(typConnection, "MASTER_BATCH_STATUS", eMasterBatchStatus.Scheduled, ManageParameters.ReturnTypes.NumField1)), clsMasterBatch.GetFML_MasterBatch(lBatchID, typConnection, False).StatusID)
+        Assert.Contains("clsMasterBatch_5", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
 End Class
