@@ -230,20 +230,8 @@ Public Class clsProductWebsite
             Next
 
             ' The delete and the inserts are committed together, or rolled back and reported.
-            typConnection.dbcConnector.BeginTransaction()
-            blnStatus = typConnection.dbcConnector.ExecTransaction(strSQL)
-            If blnStatus Then
-                blnStatus = typConnection.dbcConnector.CommitTransaction()
-            End If
-            If blnStatus = False Then
-                typConnection.dbcConnector.RollbackTransaction()
-                typConnection.chlHandler.Err_Handler _
-                    (System.Reflection.MethodBase.GetCurrentMethod().Name, _
-                    typConnection.dbcConnector.GetErrorException, MsgBoxStyle.Critical)
-                typConnection.dbcConnector.ClearErrorException()
-            End If
+            blnStatus = clsCommonFunctions.CompleteTransaction(typConnection, strSQL)
         Catch Exp As Exception
-            typConnection.dbcConnector.RollbackTransaction()
             typConnection.chlHandler.Err_Handler _
             (System.Reflection.MethodBase.GetCurrentMethod().Name, Exp, MsgBoxStyle.Critical)
         End Try
