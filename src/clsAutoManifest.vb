@@ -555,6 +555,13 @@ Public Class clsAutoManifest
 				' Cleared so a chunk never reuses the previous chunk's manifest.
 				lOnManifestID = 0
 
+				' e.g. a delivery on Thursday with an offset of 1 gives Wednesday.
+				If iDaysInAdvanceDelivery = 0 Then ' Use todays date
+					dtmDateEntered = Today()
+				Else ' go back X number of days, from the Delivery Date
+					dtmDateEntered = deliveryRunChunkTracking.DeliveryDate.AddDays(-1 * iDaysBeforeDelivery)
+				End If
+
 				' An existing manifest is reused only when four things hold. It must be for the
 				' same run with the run's depot at both ends, have been entered on the target day,
 				' carry the status whose enum value is 0, and have no printed pick list. The
@@ -563,13 +570,6 @@ Public Class clsAutoManifest
 					Dim sWhere = " WHERE DeliveryRunID = " & deliveryRunChunkTracking.DeliveryRunID _
 																	& " AND FromDepotID = " & deliveryRunChunkTracking.DeliveryRunDepotID _
 																	& " AND ToDepotID = " & deliveryRunChunkTracking.DeliveryRunDepotID
-
-					' e.g. a delivery on Thursday with an offset of 1 gives Wednesday.
-					If iDaysInAdvanceDelivery = 0 Then ' Use todays date
-						dtmDateEntered = Today()
-					Else ' go back X number of days, from the Delivery Date
-						dtmDateEntered = deliveryRunChunkTracking.DeliveryDate.AddDays(-1 * iDaysBeforeDelivery)
-					End If
 
 					typMan = clsTMS_Manifest.GetTMS_Manifest(sWhere _
 																							& " AND DateEntered > " & typConnection.dbcConnector.Date2SQL(dtmDateEntered) _

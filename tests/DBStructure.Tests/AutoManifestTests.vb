@@ -94,7 +94,10 @@ Public Class AutoManifestTests
         Dim dsLines As DataSet = dbc.GetDataSet("SELECT [ConsignmentID], [ManifestType] FROM [TMS_ManifestLine] WHERE [ManifestID] = @ID ORDER BY [OrderPosition]", New Hashtable From {{"@ID", lManifestID}})
         Assert.Equal({lstIDs(1), lstIDs(0)}, dsLines.Tables(0).Rows.Cast(Of DataRow)().Select(Function(r) CLng(r("ConsignmentID"))).ToArray())
         Assert.Equal(CInt(e_ManifestType.Pickup), CInt(dsLines.Tables(0).Rows(0)("ManifestType")))
-        Assert.Equal(typRun.ID, CLng(dbc.GetDataSet("SELECT [DeliveryRunID] FROM [TMS_Manifest] WHERE [ID] = @ID", New Hashtable From {{"@ID", lManifestID}}).Tables(0).Rows(0)(0)))
+        Dim rManifest As DataRow = dbc.GetDataSet("SELECT [DeliveryRunID], [DateEntered] FROM [TMS_Manifest] WHERE [ID] = @ID", New Hashtable From {{"@ID", lManifestID}}).Tables(0).Rows(0)
+        Assert.Equal(typRun.ID, CLng(rManifest("DeliveryRunID")))
+        ' Adding to an existing manifest is off, so the new manifest is entered today.
+        Assert.Equal(Today, CDate(rManifest("DateEntered")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
