@@ -71,7 +71,7 @@ Public Class clsConsignmentLine
             blnRetain = clsClientPreferences.GetClientPrefDefaultID("CN_RETAIN_CHILDREN_TRACKING", typConnection) = clsYesNoVar.GetValue(typConnection, YesNoType.Yes)
 
             ' Run before any line is saved, so it reflects item lines that existed before this
-            ' call. Its result also supplies the item line ID for the destination record.
+            ' call.
             sCheckSQL = "SELECT TOP 1 ID FROM TMS_CNItemLine WHERE ConsignmentLineID IN(SELECT ID FROM TMS_ConsignmentLine WHERE ConsignmentID = " & typConsignment.ID & ")"
 
             dsExists = typConnection.dbcConnector.GetDataSet(sCheckSQL)
@@ -318,9 +318,9 @@ Public Class clsConsignmentLine
                                     Return False
                                 End If
 
-                                ' dsExists comes from the TOP 1 check run before any line was
-                                ' saved. This list therefore gets at most one item line ID, and no
-                                ' ID when that check found nothing.
+                                ' Every item line of the consignment, as saved above, gets its
+                                ' destination row.
+                                dsExists = typConnection.dbcConnector.GetDataSet("SELECT ID FROM TMS_CNItemLine WHERE ConsignmentLineID IN(SELECT ID FROM TMS_ConsignmentLine WHERE ConsignmentID = @ConsignmentID)", New Hashtable From {{"@ConsignmentID", typConsignment.ID}})
                                 For Each drrItemLine As DataRow In dsExists.Tables(0).Rows
                                     lstDestinationLineID.Add(drrItemLine("ID"))
                                 Next

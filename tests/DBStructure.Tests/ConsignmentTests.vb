@@ -350,4 +350,31 @@ Public Class ConsignmentTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub SplitConsignmentGoingInTransitClosesEachItemLineAtItsDestination()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
+        Dim lWarehouseID As Long = clsParamVar.GetID(typConnection, "TRACKING_LOCATION", e_LocationReferenceType.Warehouse_Depot)
+        Dim lConsignmentID As Long = SeedConsignment(typConnection, "CN000001")
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID]) VALUES (@ID)", New Hashtable From {{"@ID", lConsignmentID}}))
+        Dim lLineID As Long = dbc.Identity
+        ' Two items of the line, both arrived at the delivery depot (5).
+        Dim lstItemIDs As New List(Of Long)
+        For iItem As Integer = 1 To 2
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_CNItemLine] ([ConsignmentLineID], [ItemNo]) VALUES (@LineID, @ItemNo)", New Hashtable From {{"@LineID", lLineID}, {"@ItemNo", iItem}}))
+            lstItemIDs.Add(dbc.Identity)
+            Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentPlanning] ([ConsignmentID], [CNItemLineID], [LocationReferenceTypeID], [LocationReferenceID], [InActualFlag]) VALUES (@ID, @ItemID, @TypeID, 5, 1)",
+                                    New Hashtable From {{"@ID", lConsignmentID}, {"@ItemID", dbc.Identity}, {"@TypeID", lWarehouseID}}))
+        Next
+        Dim typConsignment As New cls_TMS_Consignment With {.ID = lConsignmentID, .DeliveryDepotID = 5, ._PhysicalStatusValue = eConsignOperStatus.InTransitFull,
+            .PhysicalStatusID = clsParamVar.GetID(typConnection, "CONSIGN_OPER_STATUS", eConsignOperStatus.InTransitFull), .ConsignmentLines = {New cls_TMS_ConsignmentLine With {.ID = lLineID}}}
+
+        Assert.True(clsConsignmentLine.SaveConsignmentLines(typConsignment, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Dim tblDestinations As DataTable = dbc.GetDataTable("SELECT [CNItemLineID] FROM [TMS_ConsignmentPlanning] WHERE [LocationReferenceTypeID] = @TypeID ORDER BY [CNItemLineID]",
+                                                            New Hashtable From {{"@TypeID", New clsTrackingParams(typConnection).DestinationLocationID}})
+        Assert.Equal(lstItemIDs, tblDestinations.Rows.Cast(Of DataRow)().Select(Function(r) CLng(r("CNItemLineID"))).ToList())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
