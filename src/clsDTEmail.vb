@@ -459,6 +459,7 @@ Public Class clsDTEmail
                 str = msg.GetStream()
                 str.Type = ADODB.StreamTypeEnum.adTypeText
                 str.LoadFromFile(sFilePath)
+                str.Flush()
 
                 For Each att In msg.Attachments
                     ' Any path in the attachment's stated name is dropped. Names that are empty or

@@ -7,8 +7,8 @@ Namespace ADODB
     End Enum
 
     ''' <summary>
-    ''' A stream of bytes. One got from CDO.Message.GetStream is the message's source: what is loaded
-    ''' into it becomes the message.
+    ''' A stream of bytes. One got from CDO.Message.GetStream is a copy of the message's source: what is
+    ''' loaded into it becomes the message when the stream is flushed.
     ''' </summary>
     Public Class Stream
         Private _abData As Byte() = New Byte() {}
@@ -21,9 +21,13 @@ Namespace ADODB
             _abData = abData
         End Sub
 
-        ''' <summary>Replaces the stream's contents, and so the message's, with the bytes of the file.</summary>
+        ''' <summary>Replaces the stream's contents with the bytes of the file.</summary>
         Public Sub LoadFromFile(sFileName As String)
             _abData = IO.File.ReadAllBytes(sFileName)
+        End Sub
+
+        ''' <summary>Writes the stream's contents back to the message it came from.</summary>
+        Public Sub Flush()
             If _msgOwner IsNot Nothing Then _msgOwner.Load(_abData)
         End Sub
     End Class

@@ -15,7 +15,7 @@ Namespace CDO
     Public Class Message
         Private _mmsMessage As New MimeMessage
 
-        ''' <summary>A copy of the whole message in wire format; loading a file into it loads that file into this message.</summary>
+        ''' <summary>A copy of the whole message in wire format; what is loaded into it becomes this message when it is flushed.</summary>
         Public Function GetStream() As ADODB.Stream
             Using mstOut As New System.IO.MemoryStream
                 _mmsMessage.WriteTo(mstOut)

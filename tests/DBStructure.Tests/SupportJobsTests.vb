@@ -77,6 +77,10 @@ Public Class SupportJobsTests
         Assert.True(clsDTEmail.ExtractAttachment(typConnection, New cls_DT_Action With {.SourceDirectory = Path.Combine(sWork, "in"), .TargetDirectory = Path.Combine(sWork, "out")}))
 
         Assert.Equal(sCsv, File.ReadAllText(Path.Combine(sWork, "out", "orders.csv")))
+        ' A data transfer job's extract step reads the mail through its message object.
+        Directory.CreateDirectory(Path.Combine(sWork, "job"))
+        Assert.True(clsDTEmail.ExtractAttachment2(typConnection, New cls_DT_Action With {.SourceDirectory = Path.Combine(sWork, "in"), .SourceFile = "*.eml", .TargetDirectory = Path.Combine(sWork, "job")}))
+        Assert.Equal(sCsv, File.ReadAllText(Path.Combine(sWork, "job", "orders.csv")))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
         Directory.Delete(sWork, True)
     End Sub
