@@ -1247,7 +1247,7 @@ Public Class clsEmailLog
 
                                 EmailConsignmentInTransitAlert(lConsignmentID)
                             Next
-                            Exit Function
+                            Exit Select
 
                         Case Else
                     End Select
@@ -1403,7 +1403,7 @@ Public Class clsEmailLog
                                 Dim lConsignmentID As Long = dRow.Item("ConsignmentID")
                                 EmailConsignmentPickupInTransitAlert(lConsignmentID)
                             Next
-                            Exit Function
+                            Exit Select
 
                         Case Else
                     End Select

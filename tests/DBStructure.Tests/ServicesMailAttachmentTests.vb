@@ -132,7 +132,7 @@ Public Class ServicesMailAttachmentTests
         Add(typConnection, sAddLine, lstConsignmentIDs(1), CInt(e_ManifestType.Delivery))
 
         Using objAlert As New clsEmailLog.ConsignmentPickupInTransitAlert(typConnection)
-            objAlert.EmailManifestConsignmentPickupsInTransitAlert(7)
+            Assert.True(objAlert.EmailManifestConsignmentPickupsInTransitAlert(7))
         End Using
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 is picked up", "CN_CN000001", "dock@sender.test")

@@ -251,7 +251,7 @@ Public Class ServicesMailMergeTests
         Add(typConnection, sAddLine, lstConsignmentIDs(1), CInt(e_ManifestType.Pickup))
 
         Using objAlert As New clsEmailLog.ConsignmentInTransitAlert(typConnection)
-            objAlert.EmailManifestConsignmentsInTransitAlert(7)
+            Assert.True(objAlert.EmailManifestConsignmentsInTransitAlert(7))
         End Using
 
         EmailJobsTests.AssertQueued(typConnection, sFolder, "CN000001 is on its way", "CN_CN000001", "goods-in@receiver.test")
