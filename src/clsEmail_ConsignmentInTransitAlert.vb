@@ -261,9 +261,9 @@ Public Class clsEmail_ConsignmentInTransitAlert
             strSQL &= vbTab & ", DOC.Filename "
             strSQL &= " FROM TMS_Consignment " & vbNewLine
             strSQL &= " INNER JOIN CustomerOrder ON CustomerOrder.ID = TMS_Consignment.CustomerOrderID " & vbNewLine
-            strSQL &= " LEFT JOIN DocumentStorage DOC ON DOC.ReferenceID = CustomerOrder.ID " & vbNewLine
-            strSQL &= " LEFT JOIN Param P_RefType on P_RefType.Param = 'DOC_STORAGE_REF_TYPE' AND P_RefType.ID = DOC.ReferenceTypeID AND P_RefType.Code = 'CUSTOMER_ORDER' " & vbNewLine
-            strSQL &= " LEFT JOIN Param P_Category on P_Category.Param = 'DOCUMENT_STORAGE_CATEGORY' AND P_Category.ID = DOC.CategoryID AND P_Category.Code = 'CO_TPI' " & vbNewLine
+            strSQL &= " INNER JOIN DocumentStorage DOC ON DOC.ReferenceID = CustomerOrder.ID " & vbNewLine
+            strSQL &= " INNER JOIN Param P_RefType on P_RefType.Param = 'DOC_STORAGE_REF_TYPE' AND P_RefType.ID = DOC.ReferenceTypeID AND P_RefType.Code = 'CUSTOMER_ORDER' " & vbNewLine
+            strSQL &= " INNER JOIN Param P_Category on P_Category.Param = 'DOCUMENT_STORAGE_CATEGORY' AND P_Category.ID = DOC.CategoryID AND P_Category.Code = 'CO_TPI' " & vbNewLine
             strSQL &= " WHERE TMS_Consignment.ID = " & lConsignmentID
             datadsFiles = typConnection.dbcConnector.GetDataSet(strSQL)
             ' The check has three states. The empty case matches neither branch and ends at Return

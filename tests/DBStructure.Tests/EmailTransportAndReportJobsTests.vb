@@ -95,6 +95,36 @@ Public Class EmailTransportAndReportJobsTests
     End Sub
 
     <Fact>
+    Public Sub AnInTransitAlertAttachesOnlyTheOrdersThirdPartyInvoice()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim db = typConnection.dbcConnector
+        SwitchOn(typConnection, "ATTACH_TPI_TO_IN_TRANSIT_EMAIL")
+        Dim sFolder As String = Path.Combine(Path.GetTempPath(), "DBStructure.Tests-" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(sFolder)
+        Assert.True(clsDirectoryConfig.SaveDirectoryConfig(New cls_DirectoryConfig With {.DirectoryTypeID = clsParamVar.GetID(typConnection, "DIRECTORY_TYPE", eDirectoryType.DocumentStorage, ManageParameters.ReturnTypes.NumField1), .DirectoryPath = sFolder}, typConnection))
+        Assert.True(db.ExecSQL("INSERT INTO [CustomerOrder] ([OrderNo]) VALUES ('CO0001')"))
+        Dim lOrderID As Long = db.Identity
+        Assert.True(db.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [CustomerOrderID]) VALUES ('CN000001', @OrderID)", New Hashtable From {{"@OrderID", lOrderID}}))
+        Dim typLine As New cls_EmailLogLines With {.RefID = db.Identity}
+        ' An order with no stored documents has no invoice to attach.
+        Assert.Empty(New clsEmail_ConsignmentInTransitAlert().GetMailAttachments(typLine, typConnection))
+        ' The order's delivery photo is stored before its third party invoice; each file is named by its storage ID.
+        For Each sCategory In {"CO_PHOTO", "CO_TPI"}
+            Dim colDocument As New Hashtable From {{"@RefTypeID", clsParamVar.GetID(typConnection, "DOC_STORAGE_REF_TYPE", e_DocumentStorage_RefType.Customer_Order, ManageParameters.ReturnTypes.NumField1)},
+                {"@OrderID", lOrderID}, {"@CategoryID", TestDatabase.AddParam(typConnection, "DOCUMENT_STORAGE_CATEGORY", sCategory, 0)}, {"@Name", sCategory & ".pdf"}}
+            Assert.True(db.ExecSQL("INSERT INTO [DocumentStorage] ([ReferenceTypeID], [ReferenceID], [CategoryID], [Filename]) VALUES (@RefTypeID, @OrderID, @CategoryID, @Name)", colDocument))
+            File.WriteAllText(Path.Combine(sFolder, CStr(db.Identity)), sCategory)
+        Next
+
+        Dim typAttachment As System.Net.Mail.Attachment = New clsEmail_ConsignmentInTransitAlert().GetMailAttachments(typLine, typConnection).Single()
+
+        Assert.Equal("CO_TPI.pdf CO_TPI", typAttachment.Name & " " & New StreamReader(typAttachment.ContentStream).ReadToEnd())
+        typAttachment.Dispose()
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+        Directory.Delete(sFolder, True)
+    End Sub
+
+    <Fact>
     Public Sub APickupInTransitAlertIsMailedToTheConsignmentsSenderWhenSwitchedOn()
         Dim typConnection As clsConnectionVars = TransportTests.ConnectWithoutGeocoding()
         Dim sFolder As String = EmailJobsTests.PrepareQueue(typConnection, EnumEmailLogRunType.Consignment_Pickup_InTransit_Alert, EnumEmailLogDetailRunType.Consignment_Pickup_InTransit_Alert)
