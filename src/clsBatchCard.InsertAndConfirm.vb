@@ -291,6 +291,7 @@ Partial Public Class clsBatchCard
             End Select
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+            bResult = False
         End Try
         Return bResult
     End Function

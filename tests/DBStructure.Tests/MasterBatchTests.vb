@@ -145,6 +145,24 @@ Public Class MasterBatchTests
         Assert.EndsWith("clsMasterBatch_5", typConnection.chlHandler.GetMessageHistory().Trim)
     End Sub
 
+    <Fact>
+    Public Sub ForecastCardConfirmedBesideACardThatFailsLeavesTheWholeMasterBatchAForecast()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lResin As Long
+        Dim typMaster As cls_FML_MasterBatch = NewMasterBatch(typConnection, lResin, bForecast:=True)
+        Assert.True(clsMasterBatch.InsertFML_MasterBatch(typMaster, Nothing, typConnection, bThisIsTheTopMostMB:=True))
+        ' The 100 card has no multiple-product flag (NULL, as the column allows), so confirming it with the 200 card fails.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FML_BatchCard] SET [MultipleProdFlag] = NULL WHERE [Quantity] = 100"))
+        Dim lCardID As Long = CLng(typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [FML_BatchCard] WHERE [Quantity] = 200").Tables(0).Rows(0)(0))
+
+        Assert.False(clsBatchCard.ConfirmForecast(lCardID, typConnection))
+
+        ' Nothing is kept: the master batch is still a forecast and the resin is still committed as forecast only.
+        Assert.Equal(typMaster.StatusID, clsMasterBatch.GetFML_MasterBatch(typMaster.ID, typConnection).StatusID)
+        Dim rowStock As DataRow = typConnection.dbcConnector.GetDataSet("SELECT [FcstMFGCommittedQty], [MFGCommittedQty] FROM [WMS_ProdWH] WHERE [ProductID] = " & lResin).Tables(0).Rows(0)
+        Assert.Equal("150 0", CDec(rowStock(0)) & " " & CDec(rowStock(1)))
+    End Sub
+
     ''' <summary>A master batch (NewMasterBatch) whose work centre works a day shift DAY, 8:00-16:30 Monday to Friday, scheduled from Monday 1 February 2027.</summary>
     Private Shared Function ScheduledMasterBatch(typConnection As clsConnectionVars) As cls_FML_MasterBatch
         Dim typShift As New cls_Shift With {.Code = "DAY", .Name = "DAY", .StartTime = #1/1/1900 8:00:00 AM#, .EndTime = #1/1/1900 4:30:00 PM#, .BreakMinutes = 30, .Active = YesNoType.Yes,
