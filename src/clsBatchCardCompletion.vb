@@ -1114,6 +1114,7 @@ EarlyExit:
             'go through each changed shift and backdate
             For Each changedWCShift As WCShift In lstChangedWCShifts
                 bResult = clsTimeCard.ReconcileShiftBatchTimeCards(changedWCShift.dtDateShiftStart.Date, changedWCShift.lWorkCentreID, changedWCShift.lShiftID, bIsInTransaction, typConnection, False)
+                If bResult = False Then Exit For
             Next
         Catch ex As Exception
             typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
