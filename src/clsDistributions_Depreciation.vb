@@ -124,6 +124,10 @@ Public Class clsDistributions_Depreciation
                             ' its lines.
                             sSQL = sSQL & clsAssetDepreciation.GetSQL_UpdateDepreciationDistributedFlag(lAssetDeprID, DBConnector.YesNoType.Yes, typConnection) & ControlChars.NewLine & ControlChars.NewLine
                             bolRetValue = typConnection.dbcConnector.ExecTransaction(sSQL)
+                            ' A failed row stops the run, so the journal is rolled back below.
+                            If Not bolRetValue Then
+                                Exit For
+                            End If
                             lUpdatedRowCount = lUpdatedRowCount + 1
 
                             prgProgress.Increment(1)
