@@ -462,6 +462,7 @@ Public Class clsPreInvoice_SalesOrder
 			Return bok
 		Catch ex As Exception
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+			If bFromTransaction = False Then typConnection.dbcConnector.RollbackTransaction()
 			Return False
 		End Try
 	End Function
