@@ -535,6 +535,7 @@ Public Class clsPreInvoice_SalesOrder
 			Return bok
 		Catch ex As Exception
 			typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod.Name, ex, MsgBoxStyle.Critical)
+			If bWithinTxn = False Then typConnection.dbcConnector.RollbackTransaction()
 			Return False
 		End Try
 	End Function
