@@ -452,6 +452,7 @@ Public Class clsGL_CalendarFunction
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
+                    Return False
             End Select
 
 
@@ -472,6 +473,7 @@ Public Class clsGL_CalendarFunction
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
+                    Return False
             End Select
 
             'CHECK FOR ANY UNDISTRIBUTED UPDATED JOURNAL TRANS
@@ -490,6 +492,7 @@ Public Class clsGL_CalendarFunction
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
+                    Return False
             End Select
             Return True
         Catch ex As Exception
@@ -526,6 +529,7 @@ Public Class clsGL_CalendarFunction
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
+                    Return False
             End Select
 
 
@@ -544,6 +548,7 @@ Public Class clsGL_CalendarFunction
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
+                    Return False
             End Select
 
             'CHECK FOR ANY UNDISTRIBUTED UPDATED JOURNAL TRANS
@@ -561,6 +566,7 @@ Public Class clsGL_CalendarFunction
                 Case DBConnector.TrueFalseErrorType.True
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
+                    Return False
             End Select
             Return True
         Catch ex As Exception
@@ -605,6 +611,7 @@ Public Class clsGL_CalendarFunction
                     Return False
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
+                    Return False
             End Select
 
             'CHECK FOR ANY UNPOSTED AND UNREVIEWED JOURNAL TRANSACTIONS
@@ -625,6 +632,7 @@ Public Class clsGL_CalendarFunction
                     Return False
                 Case DBConnector.TrueFalseErrorType.Error
                     typConnection.chlHandler.Err_Handler(System.Reflection.MethodInfo.GetCurrentMethod.Name, typConnection.dbcConnector.GetErrorException)
+                    Return False
             End Select
 
             If IsChildCompaniesClosed(typGLPeriod, typConnection) = False Then Return False

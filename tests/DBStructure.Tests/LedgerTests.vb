@@ -207,6 +207,9 @@ Public Class LedgerTests
         Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FMS_CreditorJournal] ([JournalNo], [GLPeriodID], [JournalUpdated], [IsDistributed]) VALUES ('CJ0001', @PeriodID, 1, 0)", colParameters))
         Assert.False(clsGL_CalendarFunction.IsOKToCloseGLPeriod(typPeriod, typConnection))
         Assert.Contains("frmGLPeriodClose_13", typConnection.chlHandler.GetMessageHistory())
+        ' A payables check that cannot read the database does not let the period close.
+        typConnection.dbcConnector.CloseDatabase()
+        Assert.False(clsGL_CalendarFunction.IsCreditorsOKToClose(typPeriod, typConnection))
     End Sub
 
     <Fact>
