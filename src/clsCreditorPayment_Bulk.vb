@@ -306,16 +306,12 @@ Public Class clsCreditorPayment_Bulk
             With typFMS_CreditorPayment_Bulk
 
                 ' Each required text must be non-empty, and Nothing also counts as empty in a VB
-                ' string comparison. On failure the error is reported and '' is returned, so the
-                ' caller has no statement to run.
-                If Not (.FolioNo <> "") Then
-                    typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, "[FolioNo] cannot be empty." , MsgBoxStyle.Critical)
+                ' string comparison. A draft holds only its FolioNo and a committed row only its
+                ' PaymentNo, so one of the two is required. On failure the error is reported and
+                ' '' is returned, so the caller has no statement to run.
+                If Not (.FolioNo <> "" OrElse .PaymentNo <> "") Then
+                    typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, "[FolioNo] and [PaymentNo] cannot both be empty." , MsgBoxStyle.Critical)
                     Return strUpdateString
-                End If
-
-                If Not (.PaymentNo <> "") Then
-                    typConnection.chlHandler.Err_Handler(System.Reflection.MethodBase.GetCurrentMethod().Name, "[PaymentNo] cannot be empty.", MsgBoxStyle.Critical)
-                     Return strUpdateString
                 End If
 				
 				If Not (.PaymentReference <> "") Then

@@ -17,6 +17,10 @@ Public Class FinanceBulkPaymentAndRemittanceTests
         Assert.Equal(typConnection.chlHandler.UserID, typCommitted.ApprovedBy)
         Assert.Equal(#3/26/2026#, typCommitted.ApprovedDate)
         Assert.Equal(350.0, typCommitted.TotalAmount)
+        ' The committed payment (a payment number, no folio) takes a corrected amount through the plain update.
+        typCommitted.TotalAmount = 360
+        Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsCreditorPayment_Bulk.GetSQL_Update_FMS_CreditorPayment_Bulk_NonML(typCommitted, typConnection)))
+        Assert.Equal(360.0, clsCreditorPayment_Bulk.GetFMS_CreditorPayment_Bulk(typDraft.ID, typConnection).TotalAmount)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
