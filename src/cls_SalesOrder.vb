@@ -198,7 +198,7 @@ Public Class cls_SalesOrder
     Public MaxNumberUsed As Integer = 0
     <icsSync.cls_Sync.Field(sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.SALES_ORDER_SOURCE")>
     Public OrderSourceID As Long = 0
-    <icsSync.cls_Sync.Field(sync:=True)>
+    <icsSync.cls_Sync.Field(sync:=True, GUIDLookup:=True, GUIDLookupTable:="PARAM", DependantClass:="Param.INCOTERMS")>
     Public IncotermID As Long = 0
     <icsSync.cls_Sync.Field(sync:=True)>
     Public ReceiverPort As String = ""
