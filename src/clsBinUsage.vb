@@ -1054,7 +1054,7 @@ Public Class clsBinUsage
             'ok have we a count toc onsider?
             If decBinCapacityByMaximumProductCount > 0 Then
                 'Yes, so make sure the other products is not higher than this 
-                If decQty > (decBinCapacityByMaximumProductCount - decQuantitySameProduct) Then
+                If decQty = 0 Or decQty > (decBinCapacityByMaximumProductCount - decQuantitySameProduct) Then
                     ' The range's MaxStockLevel caps the total of this product in the bin, so the
                     ' quantity already there is taken off. Example: MaxStockLevel 20 with 15 on
                     ' hand allows at most 5 more.

@@ -16,6 +16,10 @@ Partial Public Class WarehousePackagesAndWarehousesTests
         Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWHBatchBin] SET [SOHQty] = 15 WHERE [BinLocationID] = @BinID", New Hashtable From {{"@BinID", lIDs(1)}}))
         Assert.Equal(-1D, clsBinUsage.BinCapacityAvailableAsQty(lIDs(1), lIDs(3), typConnection))
         Assert.Equal(0D, clsBinUsage.BinCapacityAvailableAsQty(lIDs(2), lIDs(3), typConnection))
+        ' A range's MaxStockLevel alone limits bin B, which has no volume or weight.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_ProdWH] SET [PrincipalID] = -1"))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBinRange] ([ProductWarehouseID], [BinLocationFromID], [BinLocationToID], [MaxStockLevel]) SELECT [ID], @BinID, @BinID, 8 FROM [WMS_ProdWH]", New Hashtable From {{"@BinID", lIDs(2)}}))
+        Assert.Equal(8D, clsBinUsage.BinCapacityAvailableAsQty(lIDs(2), lIDs(3), typConnection))
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
