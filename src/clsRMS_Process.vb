@@ -375,8 +375,8 @@ Public Class clsRMS_Process
             End With
         Catch ex As Exception
             ' On failure the caller receives a call to LogCriticalError instead of the update.
-            ' Callers append it to their batch unchanged, so the batch still runs, without this
-            ' update.
+            ' Callers append it to their batch unchanged; LogCriticalError raises an error, so
+            ' the batch fails and the caller rolls it back and returns False.
             strSQLCmd = "EXEC LogCriticalError '" & MethodBase.GetCurrentMethod.Name & "'"
             typConnection.chlHandler.Err_Handler(MethodBase.GetCurrentMethod.Name, ex, vbCritical)
         End Try
