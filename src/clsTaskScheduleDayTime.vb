@@ -218,7 +218,7 @@ Public Class clsTaskScheduleDayTime
 
             GetSQL_Delete_TaskScheduleDayTime = GetSQL_Delete_TaskScheduleDayTime & " WHERE "
 
-            GetSQL_Delete_TaskScheduleDayTime = GetSQL_Delete_TaskScheduleDayTime & " [TaskScheduleID] = " & typTaskScheduleDayTime.ID
+            GetSQL_Delete_TaskScheduleDayTime = GetSQL_Delete_TaskScheduleDayTime & " [ID] = " & typTaskScheduleDayTime.ID
 
         Catch ex As Exception
             GetSQL_Delete_TaskScheduleDayTime = "EXEC LogCriticalError '" & Reflection.MethodBase.GetCurrentMethod().Name & "'"

@@ -128,6 +128,21 @@ Public Class ServicesGridPrintAndMailOptionsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>A schedule's day and time line deleted alone goes, and the schedule's other line stays.</summary>
+    <Fact>
+    Public Sub AScheduleDayTimeLineDeletedAloneLeavesTheOtherLines()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        For Each iDay As Integer In {15, 28}
+            Assert.True(clsTaskScheduleDayTime.InsertTaskScheduleDayTime(New cls_TaskScheduleDayTime With {.TaskScheduleID = 4, .SchedDay = iDay, .TimeFrom = "08:00"}, typConnection))
+        Next
+
+        Dim typDayTime As cls_TaskScheduleDayTime = clsTaskScheduleDayTime.GetTaskScheduleDayTime(" WHERE [SchedDay] = 15", typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL(clsTaskScheduleDayTime.GetSQL_Delete_TaskScheduleDayTime(typDayTime, typConnection)))
+
+        Assert.Equal({28}, clsTaskScheduleDayTime.GetTaskScheduleDayTime_Lines(4, typConnection).Select(Function(x) CInt(x.SchedDay)).ToArray)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>A product's reporting group link added alone is read, moved to another group and removed.</summary>
     <Fact>
     Public Sub AProductsReportingGroupLinkAddedAloneIsMovedAndRemoved()
