@@ -216,7 +216,7 @@ Public Class clsTimeZone
                 strSQL &= "  " & typConnection.dbcConnector.Str2SQL(.Code)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Description)
                 strSQL &= ", " & typConnection.dbcConnector.Str2SQL(.TimeZoneID)
-                strSQL &= ", " & CStr(.Offset)
+                strSQL &= ", " & .Offset.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", " & CStr(.DSTUsedFlag)
                 ' LastUpdated always comes from the database server clock, not from typTimeZone.
                 strSQL &= ", getdate() "
@@ -255,7 +255,7 @@ Public Class clsTimeZone
                 strSQL &= "  [Code] = " & typConnection.dbcConnector.Str2SQL(.Code)
                 strSQL &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(.Description)
                 strSQL &= ", [TimeZoneID] = " & typConnection.dbcConnector.Str2SQL(.TimeZoneID)
-                strSQL &= ", [Offset] = " & CStr(.Offset)
+                strSQL &= ", [Offset] = " & .Offset.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 strSQL &= ", [DSTUsedFlag] = " & CStr(.DSTUsedFlag)
                 strSQL &= ", [LastUpdated] = getdate() "
                 strSQL &= " WHERE "

@@ -476,4 +476,22 @@ Public Class FleetJobsTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub TimeZonesFractionalOffsetIsSavedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typAdelaide As New cls_TimeZone With {.Code = "SA", .Description = "Adelaide", .TimeZoneID = "Cen. Australia Standard Time", .Offset = 9.5}
+        Dim ciCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(clsTimeZone.InsertTimeZone(typAdelaide, typConnection))
+            typAdelaide.Offset = 10.5
+            Assert.True(clsTimeZone.UpdateTimeZone(typAdelaide, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = ciCulture
+        End Try
+
+        Assert.Equal(10.5, clsTimeZone.GetTimeZone(" WHERE [ID] = " & typAdelaide.ID, True, typConnection).Offset)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
