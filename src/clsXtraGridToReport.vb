@@ -79,7 +79,7 @@ Public Class clsXtraGridToReport
         TableHeaderFontStyle = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("TABLE_HEADER_FONTSTYLE"), ReturnTypes.ID, False, False)
 
 
-        ContentFontName = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("CONTENT_FONTSTYLE"), ReturnTypes.ID, False, False)
+        ContentFontName = clsParamVar.GetValue(typConnection, "FONT", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("CONTENT_FONTNAME"), ReturnTypes.ID, False, False)
         ContentFontSize = Grid_Param.GetValue_DefaultValue("CONTENT_FONTSIZE")
         ContentFontStyle = clsParamVar.GetValue(typConnection, "FONT_STYLE", ReturnTypes.ID, Grid_Param.GetValue_DefaultValue("CONTENT_FONTSTYLE"), ReturnTypes.ID, False, False)
 
