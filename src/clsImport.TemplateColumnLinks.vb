@@ -39,11 +39,13 @@ Partial Public Class clsImport
             Dim oXLApp As Object
             Dim oXLBooks As Object
             Dim oXLSheets As Object
+            Dim oXLBook As Object = Nothing
 
             oXLApp = CreateObject("Excel.Application")
+            Try
             oXLApp.Visible = False
             oXLBooks = oXLApp.Workbooks
-            Dim oXLBook As Object = oXLBooks.Add(oMissing)
+            oXLBook = oXLBooks.Add(oMissing)
             oXLSheets = oXLBook.Worksheets
             ' Adds two new sheets, which become sheets 1 and 2, so the names set below land on
             ' them.
@@ -92,8 +94,10 @@ Partial Public Class clsImport
 
             'Save sheet
             oXLBook.SaveAs(sTemplateFilename, 56)
-            oXLBook.Close()
-            oXLApp.Quit()
+            Finally
+                If oXLBook IsNot Nothing Then oXLBook.Close(False)
+                oXLApp.Quit()
+            End Try
 
             ' Forces a collection after Quit so the late-bound COM references can be released;
             ' until they are, the Excel process can stay alive.

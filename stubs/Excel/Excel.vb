@@ -115,7 +115,7 @@ Namespace Excel
             End Using
         End Sub
 
-        Public Sub Close()
+        Public Sub Close(Optional ByVal SaveChanges As Object = Nothing)
             _wbsOwner.OpenBooks.Remove(Me)
             Book.Close()
         End Sub
