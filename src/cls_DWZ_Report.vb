@@ -415,6 +415,7 @@ Public Class cls_DWZ_Report
             Dim cn As iDatabaseInterface = _typConnection.dbcConnector.Clone
             cn.OpenConnection()
             dsData = cn.GetDataSet(sSQL)
+            cn.CloseDatabase()
 
             If cn.DatasetIsEmpty(dsData) = TrueFalseErrorType.False Then
                 Return dsData.Tables(0).Rows(0)(0)
