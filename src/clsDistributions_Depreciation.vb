@@ -82,7 +82,7 @@ Public Class clsDistributions_Depreciation
                 If bolRetValue Then
                     For i = 0 To dtvDataView.Count - 1
                         If Not IsDBNull(dtvDataView.Item(i).Item("ID")) Then
-                            With dtvDataView.Table.Rows(i)
+                            With dtvDataView.Item(i).Row
                                 typAMSDistribution.AssetDeprID = CLng(.Item("ID"))
                                 typAMSDistribution.AssetID = CLng(.Item("AssetID"))
                                 typAMSDistribution.Amount = CDbl(.Item("BookDepr"))
@@ -119,7 +119,7 @@ Public Class clsDistributions_Depreciation
                                 End If
                                 sSQL = sSQL & clsDistributionDetailFunction.GetSQL_Insert_FMS_DistributionDetail(lstDistributionDetail.Item(j), typConnection) & ControlChars.NewLine
                             Next
-                            lAssetDeprID = CLng(dtvDataView.Table.Rows(i).Item("ID"))
+                            lAssetDeprID = CLng(dtvDataView.Item(i).Item("ID"))
                             ' Each row is flagged distributed in the same batch that inserts
                             ' its lines.
                             sSQL = sSQL & clsAssetDepreciation.GetSQL_UpdateDepreciationDistributedFlag(lAssetDeprID, DBConnector.YesNoType.Yes, typConnection) & ControlChars.NewLine & ControlChars.NewLine

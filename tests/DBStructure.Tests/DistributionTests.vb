@@ -230,10 +230,13 @@ Public Class DistributionTests
         Try
             Dim lPeriodID As Long = AddDistributionSetUp(typConnection)
             Dim lDocTypeID As Long = clsParamVar.GetID(typConnection, "DOCUMENT_REF_TYPE", 17, ManageParameters.ReturnTypes.NumField1)
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (6, @Date, @PeriodID, 40, 40)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
+            Dim lHiddenDeprID As Long = typConnection.dbcConnector.Identity()
             Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [AMS_Depreciation] ([AssetID], [DeprDate], [GLPeriodID], [BookDepr], [TaxDepr]) VALUES (5, @Date, @PeriodID, 31, 31)", New Hashtable From {{"@Date", Today}, {"@PeriodID", lPeriodID}}))
             Dim lDeprID As Long = typConnection.dbcConnector.Identity()
             ' The depreciation screen's rows: each with its asset's category and expense account 70.
-            Dim dtvDepreciation As New DataView(typConnection.dbcConnector.GetDataTable("SELECT [ID], [AssetID], [BookDepr], 2 AS [CategoryID], 70 AS [GLAccountID], 0 AS [GLLocationID], [DeprDate] FROM [AMS_Depreciation]"))
+            ' The screen's filter hides the first row, so only the row it shows is distributed.
+            Dim dtvDepreciation As New DataView(typConnection.dbcConnector.GetDataTable("SELECT [ID], [AssetID], [BookDepr], 2 AS [CategoryID], 70 AS [GLAccountID], 0 AS [GLLocationID], [DeprDate] FROM [AMS_Depreciation]")) With {.RowFilter = "ID = " & lDeprID}
             Dim lJournalID As Long
 
             Assert.True(clsDistributions_Depreciation.GenerateDistributions(dtvDepreciation, lJournalID, lPeriodID, New System.Windows.Forms.ProgressBar, New System.Windows.Forms.Label, typConnection), typConnection.chlHandler.GetMessageHistory())
@@ -244,6 +247,7 @@ Public Class DistributionTests
             Assert.Equal({15L, 70L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
             Assert.Equal(lDocTypeID, CLng(typConnection.dbcConnector.GetDataTable("SELECT [DocumentTypeID] FROM [FMS_DistributionDetail]").Rows(0)(0)))
             Assert.Equal(1L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsDistributed] FROM [AMS_Depreciation] WHERE [ID] = " & lDeprID).Rows(0)(0)))
+            Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsDistributed] FROM [AMS_Depreciation] WHERE [ID] = " & lHiddenDeprID).Rows(0)(0)))
             Assert.True(clsDistributions_Depreciation.CancelJournal(typJournal, typConnection))
             Assert.Equal(0L, CLng(typConnection.dbcConnector.GetDataTable("SELECT [IsDistributed] FROM [AMS_Depreciation] WHERE [ID] = " & lDeprID).Rows(0)(0)))
             Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
