@@ -385,7 +385,7 @@ Friend Module TSqlBatch
                         If sFirst = "WITH" AndAlso Not bSeenSelect Then bNew = False
                         If tokPrev IsNot Nothing AndAlso tokPrev.IsWord("ON") AndAlso sFirst <> "SET" Then bNew = False
                     Case "EXEC", "EXECUTE"
-                        If sFirst = "INSERT" Then bNew = False
+                        If sFirst = "INSERT" AndAlso Not bSeenSelect AndAlso Not bSeenValues Then bNew = False
                     Case "WITH"
                         bNew = IsCommonTableExpression(lstTokens, i)
                 End Select
