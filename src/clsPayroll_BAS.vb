@@ -229,9 +229,6 @@ Public Class clsPayroll_BAS
 
             strSelect &= " WHERE DocTypeID = " & Val(_typDocumentType.GetValue(eBasDocumentType.ManualBAS, ReturnTypes.ID, typConnection))
             strSelect &= " AND   DocNo = " & typConnection.dbcConnector.Str2SQL("Payroll Journal No. " & typJournal.JournalNo)
-            ' Entries are also matched on description, so a journal whose description changed
-            ' after saving matches none and returns True.
-            strSelect &= " AND   Description = " & typConnection.dbcConnector.Str2SQL(typJournal.JournalDescription)
 
             strSQL = clsManualBAS.GetSQL_FMS_BAS_ManualEntry(typConnection, strSelect)
             Dim dstBas As DataSet = typConnection.dbcConnector.GetDataSet(strSQL)

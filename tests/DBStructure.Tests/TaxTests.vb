@@ -133,4 +133,26 @@ Public Class TaxTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub PayrollJournalWhoseDescriptionWasEditedAfterSavingStillTakesItsBASEntriesOut()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        AddBASQuarter(typConnection)
+        Dim lWagesID As Long = LedgerTests.AddGLAccount(typConnection, "6500", AddParam(typConnection, "ACCOUNT_TYPE", "PL", 2))
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [Param] ([Param], [Code], [Description], [NumField1], [NumField2]) VALUES ('PAYROLL_BAS', 'WAGES', 'Wages', @AccountID, @CategoryID)",
+                                                       New Hashtable From {{"@AccountID", lWagesID}, {"@CategoryID", clsBASCategory.GetBASCategoryID(eBASCategories.G11, typConnection)}}))
+        Dim typJournal As New cls_FMS_JournalHeader With {.JournalNo = "GJ0008", .JournalDescription = "March payroll", .JournalDate = #3/31/2026#, .JournalReference = "", .CreatedByID = 3}
+        typJournal.JournalDetail = {New cls_FMS_JournalDetail With {.GL_AccountID = lWagesID, .Amount = 5000, .Description = "Wages"}}
+        Dim excError As Exception = Nothing
+        Assert.True(typConnection.dbcConnector.BeginTransaction())
+        Assert.True(clsPayroll_BAS.SaveManualBAS(typJournal, excError, typConnection))
+        Assert.True(typConnection.dbcConnector.CommitTransaction())
+        Assert.Equal(1, typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_ManualEntry]").Rows.Count)
+
+        typJournal.JournalDescription = "March payroll, corrected"
+        Assert.True(clsPayroll_BAS.CancelManualBAS(typJournal, typConnection))
+
+        Assert.Empty(typConnection.dbcConnector.GetDataTable("SELECT [ID] FROM [FMS_BAS_ManualEntry]").Rows)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
