@@ -169,13 +169,14 @@ Public Class clsTMS_ManifestTemplate
                 .ID = 0
                 .ManifestNumber = ""
                 If bPresetEstimateStartDate = True Then
-                    ' The finish keeps the template's gap from start to finish, counted in whole
-                    ' 24-hour periods, and then takes the finish's own hour and minute. For
+                    ' The finish keeps the template's gap from start to finish, counted in
+                    ' calendar days, and then takes the finish's own hour and minute. For
                     ' example, a start of day 1 at 08:00 and a finish of day 3 at 17:00 give Days
-                    ' = 2, so the finish becomes the manifest date plus 2 days at 17:00. This line
+                    ' = 2, so the finish becomes the manifest date plus 2 days at 17:00; a start
+                    ' at 22:00 and a finish at 06:00 the next day give 1. This line
                     ' must run before the next one, because it reads EstStartDateTime before that
                     ' line overwrites it.
-                    .EstFinishDateTime = dteManifestDate.AddDays((.EstFinishDateTime - .EstStartDateTime).Days).AddHours(.EstFinishDateTime.Hour).AddMinutes(.EstFinishDateTime.Minute)
+                    .EstFinishDateTime = dteManifestDate.AddDays((.EstFinishDateTime.Date - .EstStartDateTime.Date).Days).AddHours(.EstFinishDateTime.Hour).AddMinutes(.EstFinishDateTime.Minute)
                     .EstStartDateTime = dteManifestDate.AddHours(.EstStartDateTime.Hour).AddMinutes(.EstStartDateTime.Minute)
                     .DateEntered = dteManifestDate
                 Else

@@ -53,6 +53,22 @@ Public Class AutoManifestTests
     End Sub
 
     <Fact>
+    Public Sub ManifestFromAnOvernightTemplateWithItsStartPresetFinishesOnTheNextMorning()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim typTemplate As cls_TMS_ManifestTemplate = NewTemplate(SeedDepot(typConnection, "SYD"), 0)
+        typTemplate.EstStartDateTime = #1/5/2026 10:00:00 PM#
+        typTemplate.EstFinishDateTime = #1/6/2026 6:00:00 AM#
+        Assert.True(clsTMS_ManifestTemplate.InsertTMS_Manifest(typTemplate, typConnection), typConnection.chlHandler.GetMessageHistory())
+
+        Assert.True(clsTMS_ManifestTemplate.CreateManifest(typTemplate.ID, #3/9/2026#, typConnection, bPresetEstimateStartDate:=True), typConnection.chlHandler.GetMessageHistory())
+
+        Dim rManifest As DataRow = Assert.Single(typConnection.dbcConnector.GetDataSet("SELECT [EstStartDateTime], [EstFinishDateTime] FROM [TMS_Manifest]").Tables(0).Rows.Cast(Of DataRow)())
+        Assert.Equal(#3/9/2026 10:00:00 PM#, CDate(rManifest("EstStartDateTime")))
+        Assert.Equal(#3/10/2026 6:00:00 AM#, CDate(rManifest("EstFinishDateTime")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ConsignmentsGoOntoTheirDeliveryRunsManifestInDropOrder()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim dbc As DBConnector.iDatabaseInterface = typConnection.dbcConnector
