@@ -144,7 +144,7 @@ Partial Public Class clsImport
         End Try
         Return bSuccess
     End Function
-    Private Sub GenerateAddWorkingColumns(ByVal typMapping As TemplateMap, ByRef lstWorkingColsToAdd As Collections.Generic.List(Of WorkingField))
+    Private Sub GenerateAddWorkingColumns(ByVal typMapping As TemplateMap, ByVal lstWorkingColsToAdd As Collections.Generic.List(Of WorkingField))
         Try
             If typMapping.ColumnType Is Nothing Then Exit Sub
             With typMapping.ColumnType
@@ -154,8 +154,9 @@ Partial Public Class clsImport
                     If _lstWorkingColumns.Contains(.WorkingFieldName) = False Then
                         _lstWorkingColumns.Add(.WorkingFieldName)
                     End If
-                    ' A column that already exists in the imported table is not queued again.
-                    If _dtImportedData.Columns.Contains(.WorkingFieldName) = False Then
+                    ' A column that already exists in the imported table, or that another map
+                    ' has already queued, is not queued again.
+                    If _dtImportedData.Columns.Contains(.WorkingFieldName) = False AndAlso lstWorkingColsToAdd.Exists(Function(x) String.Compare(x.ColumnName, typMapping.ColumnType.WorkingFieldName, True) = 0) = False Then
                         Dim nFld As New WorkingField
                         nFld.ColumnName = .WorkingFieldName
                         nFld.Type = .WorkingFieldType
