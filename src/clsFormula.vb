@@ -1899,6 +1899,8 @@ Public Class clsFormula
                 Else
                     bReturn = UpdateFML_Formula(typFormula, True, typConnection)
                 End If
+                ' A formula that cannot be saved ends the run, so the whole run is rolled back.
+                If bReturn = False Then Exit While
 
                 'Any subsequent rows in the selected batch must also have IsProcessed set to Yes(1). Here we will se whether there are any and if, so set them.
                 typTmpDataView.RowFilter = "FormulaID = " & dtvLines(0)("FormulaID")

@@ -30,6 +30,29 @@ Partial Public Class ManufacturingChangeTests
     End Sub
 
     <Fact>
+    Public Sub RawMaterialReplaceThatCannotSaveOneFormulaSavesNoneOfThem()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lPaint As Long = FormulaTests.SeedProduct(typConnection, "PAINT"), lResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN")
+        Dim lSolvent As Long = FormulaTests.SeedProduct(typConnection, "SOLVENT"), lNewResin As Long = FormulaTests.SeedProduct(typConnection, "RESIN2")
+        Dim typOld As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 5D)
+        Dim typNew As cls_FML_Formula = FormulaTests.SavePaintFormula(typConnection, lPaint, lResin, lSolvent, 5D)
+        ' The older version is the default but switched off while the newer one is active, so it cannot be saved.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [FML_Formula] SET [DefaultEntry] = 1, [Active] = 0 WHERE [ID] = " & typOld.ID))
+        Dim dtLines As New DataTable
+        For Each sColumn As String In {"FormulaID", "ShouldReplace", "LineProductID", "ChildFormulaID"}
+            dtLines.Columns.Add(sColumn, GetType(Long))
+        Next
+        dtLines.Rows.Add(typOld.ID, 1, lResin, 0)
+        dtLines.Rows.Add(typNew.ID, 1, lResin, 0)
+
+        Assert.False(New clsFormula().ReplaceFormulaProducts(lResin, 0, lNewResin, 0, dtLines.DefaultView, False, False, False, typConnection))
+
+        ' The run is rolled back as a whole: the newer formula keeps its resin too.
+        Assert.Contains(lResin, clsFormula.GetFML_Formula(typNew.ID, typConnection).FormulaLines.Select(Function(l) l.ProductID))
+        Assert.DoesNotContain(lNewResin, clsFormula.GetFML_Formula(typNew.ID, typConnection).FormulaLines.Select(Function(l) l.ProductID))
+    End Sub
+
+    <Fact>
     Public Sub RoutingIsSeenChangedAndSavedWithItsNewHours()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lTable As Long = FormulaTests.SeedProduct(typConnection, "TABLE"), lLeg As Long = FormulaTests.SeedProduct(typConnection, "LEG")
