@@ -305,6 +305,7 @@ Partial Public Class clsMFGJob
                                             If .VariationType = 2 And .Quantity > 0 Then
                                                 dtrVarAllocate.Item("ThisAllocation") = .Quantity - .AmountAllocated
                                             Else
+                                                dtvWorkDV = GetBOMParts(typMFGJob, decThisCompleted) ' the standard parts for the quantity completed now
                                                 dtvWorkDV.RowFilter = "ProductID = " & .ProductID
                                                 If dtvWorkDV.Count > 0 Then
                                                     decWorkQtyFrac = dtvWorkDV.Item(0).Item("Quantity") / decThisCompleted

@@ -139,6 +139,22 @@ Public Class ManufacturingRuleTests
     End Sub
 
     <Fact>
+    Public Sub PartCompletionOfAJobAllocatesItsShareOfASubstitutionOfTheWholeLine()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Of a job of 10 frames needing 4 tubes each, a substitution (type 1) of the whole 40 tubes; 5 frames are completed.
+        Dim lFrame, lTube As Long
+        Dim typJob As cls_MFG_Job = MfgJobTests.NewReleasedJob(typConnection, lFrame, lTube)
+        typJob.VarianceLines = {New cls_MFG_JobVariance With {.ID = 1, .VariationType = 1, .ProductID = lTube, .Quantity = 40}}
+
+        Dim dtbAllocation As DataTable = New clsMFGJob(typConnection).PopulateDtsVarAllocate(typJob, 5, 5).Tables(0)
+
+        Dim drwLine As DataRow = Assert.Single(dtbAllocation.Rows.Cast(Of DataRow))
+        Assert.Equal("20", If(IsDBNull(drwLine("ThisAllocation")), "", CDec(drwLine("ThisAllocation")).ToString("0")))
+        Assert.Equal(20.0, typJob.VarianceLines(0).AmountAllocated)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub QuestionOfASetLineIsFoundByItsSetAndLineNumber()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim typLids As cls_QA_Question = QATests.SaveQuestion(typConnection, "LIDS")
