@@ -858,7 +858,7 @@ Public Class clsMFG_CostUpdate
             If dteOldDate.Year > 1 Then
                 sSQL &= " AND FML_BatchCard.CompletionDate >= " & typConnection.dbcConnector.Date2SQL(dteOldDate.Date)
             End If
-            sSQL &= " GROUP BY UOMID "
+            sSQL &= " GROUP BY FML_BatchCard.ProductID "
 
         Catch ex As Exception
             sSQL = "EXEC LogCriticalError '" & System.Reflection.MethodBase.GetCurrentMethod.Name & "'"

@@ -129,6 +129,30 @@ Public Class CostUpdateTests
     End Sub
 
     <Fact>
+    Public Sub AverageCostOfAFormulaProductTakesItsBatchesInEveryUnit()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim colDefault As New Hashtable From {{"@GroupID", clsParamVar.GetClass(typConnection, "CLIENT_PREFERENCES_GROUPNAME", ManageParameters.ReturnTypes.Code, "MFG_COST_UPDATE").ID},
+                                              {"@MethodID", clsParamVar.GetID(typConnection, "MFG_COST_UPDATE_GROUPS", eMFGCostUpdateGroup.Average, ManageParameters.ReturnTypes.NumField1)}}
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ClientPreferences] ([GroupNameID], [FieldName], [DefaultID]) VALUES (@GroupID, 'DEFAULT_METHOD', @MethodID)", colDefault))
+        Dim lPaint As Long = SeedCostedProduct(typConnection, "PAINT", 0)
+        Dim lLitre As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "L", 0)
+        Dim lDrum As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "DRUM", 0)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @UOMID, 100)", New Hashtable From {{"@ProductID", lPaint}, {"@UOMID", lDrum}}))
+        ' Updated batches: 100 litres at 1.10 a litre, and 3 drums of 100 litres at 130 a drum.
+        Dim lUpdatedID As Long = CLng(clsBatchCardStatusVar.GetValue(eBatchCardStatus.Updated, typConnection, CType(6, ManageParameters.ReturnTypes)))
+        For Each objBatch As Object() In {New Object() {"B1", lLitre, 100, 1.1D}, New Object() {"B2", lDrum, 3, 130D}}
+            Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [FML_BatchCard] ([BatchNumber], [ProductID], [UOMID], [QtyCompleted], [TotalMaterialCost], [StatusID], [CompletionDate]) VALUES (@Batch, @ProductID, @UOMID, @Qty, @Cost, @StatusID, '2027-02-01T00:00:00')",
+                                                           New Hashtable From {{"@Batch", objBatch(0)}, {"@ProductID", lPaint}, {"@UOMID", objBatch(1)}, {"@Qty", objBatch(2)}, {"@Cost", objBatch(3)}, {"@StatusID", lUpdatedID}}))
+        Next
+
+        Assert.True(clsMFG_CostUpdate.UpdateProductCosts(New List(Of Long) From {lPaint}, #3/1/2027#, True, typConnection))
+
+        ' (100 x 1.10 + 3 x 130) over 400 litres.
+        Assert.Equal(1.25D, CDec(CostOn(typConnection, lPaint)("MaterialCost")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub CostUpdateWithFractionalCostsIsSavedWhereTheDecimalSeparatorIsAComma()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lProductID As Long
