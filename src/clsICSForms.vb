@@ -514,7 +514,7 @@ Public Class clsICSForms
             _lNextReportItemID = CLng(typParam.NumField4)
             _bNextReportMustHaveData = typParam.FlagField5 = 1
 
-            If _lNextReportItemID = _typReportFormat.ID And _lNextReportItemID > 0 Then
+            If _lNextReportItemID = typParam.ID And _lNextReportItemID > 0 Then
                 _lNextReportItemID = 0
                 Throw New Exception("The next report item cannot be the same as this report item")
             End If

@@ -93,4 +93,17 @@ Public Class BatchPrintTests
         Directory.Delete(sFolder, True)
     End Sub
 
+    ''' <summary>A forms report item set up to be followed by itself is refused when its printout is set up, so it is not appended to itself without end.</summary>
+    <Fact>
+    Public Sub AFormsReportItemFollowedByItselfIsRefused()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Param] SET [NumField4] = [ID] WHERE [Param] = 'ICS_FORMS_REPORT_ITEM' AND [NumField1] = @Item", New Hashtable From {{"@Item", CInt(enumICSFormsReportItem.Fin_DebtorManualInvoice)}}))
+
+        Using frmInvoice As New clsICSForms(typConnection, enumICSFormsReportItem.Fin_DebtorManualInvoice)
+            Assert.Equal(enumICSFormsReportFormat.Legacy, frmInvoice.ReportFormat)
+        End Using
+
+        Assert.Contains("The next report item cannot be the same as this report item", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
 End Class
