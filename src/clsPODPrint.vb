@@ -320,9 +320,9 @@ Public Class clsPODPrint
             AddtoCurrPage("<FOOTER>", False, True)
 
             ' Earlier PODs of a batch leave their pages in _sPages; only the last one opens
-            ' the preview.
+            ' the preview, or goes to the given printer.
             If _bLastDoc = True Then
-                PrintDocument(True)
+                PrintDocument(pstSettings Is Nothing, pstSettings)
                 'Reset the page number counter
                 _iPageNumber = 0
             End If
@@ -619,8 +619,9 @@ Public Class clsPODPrint
     End Sub
 
     ''' <param name="bPreview">True or False, opens the print preview form if True</param>
+    ''' <param name="pstSettings">Without the preview, the pages go to this printer when given</param>
     ''' <remarks>Affects the _sPages() & _sCurrPage global variables</remarks>
-    Private Shared Function PrintDocument(ByVal bPreview As Boolean) As String()
+    Private Shared Function PrintDocument(ByVal bPreview As Boolean, Optional ByVal pstSettings As PrinterSettings = Nothing) As String()
 
         Try
             'Sets up the page number details at the end of the report (ie Page 1 of 4)
@@ -649,6 +650,8 @@ Public Class clsPODPrint
                     objPrintPreview.EditingMode = True
                 End If
                 objPrintPreview.PrintPreview(_sPages, _typConnection.chlHandler.ApplicationObject, _hstImages, Nothing)
+            ElseIf pstSettings IsNot Nothing Then
+                objPrintPreview.PrintToPrinter(_sPages, _typConnection.chlHandler.ApplicationObject, pstSettings, _hstImages)
             End If
 
             ' The preview reports failures through the shared ErrorException instead of

@@ -493,6 +493,35 @@ Partial Public Class ServicesPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    ''' <summary>
+    ''' A proof of delivery sent to a printer goes to that printer and opens no preview: this machine has none, so the
+    ''' device's refusal is what the job reports.
+    ''' </summary>
+    <Fact>
+    Public Sub AProofOfDeliverySentToAPrinterOpensNoPreview()
+        Dim typConnection As clsConnectionVars = ConnectAsSuperUser()
+        Dim dbc As iDatabaseInterface = typConnection.dbcConnector
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Driver] ([Name], [FirstName], [Surname]) VALUES ('Bob Ray', 'Bob', 'Ray')"))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_POD] ([DriverID], [ReceivedBy], [DateSigned]) VALUES (@DriverID, 'J Citizen', '2026-08-03T14:30:00')", New Hashtable From {{"@DriverID", dbc.Identity}}))
+        Dim lPODID As Long = dbc.Identity
+        Dim lCarton As Long = AddParamRow(typConnection, "COMMODITY", "CTN", 0, 0)
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_Consignment] ([Consignment_Number], [Consignment_Reference], [Instructions], [CustomerName], [CustomerAddress], [CustomerContactName], [SealNo], [PODID]) VALUES ('CN100', 'REF-100', '', '', '', '', '', @PODID)", New Hashtable From {{"@PODID", lPODID}}))
+        Assert.True(dbc.ExecSQL("INSERT INTO [TMS_ConsignmentLine] ([ConsignmentID], [CommodityID], [Items]) VALUES (@ID, @Carton, 5)", New Hashtable From {{"@ID", dbc.Identity}, {"@Carton", lCarton}}))
+        Dim iPreviews As Integer
+        ' The printer path takes its connection from PrintPOD, so the POD is previewed first.
+        PreviewMarkups(Sub() clsPODPrint.PrintPOD(lPODID, 0, typConnection), iPreviews)
+        Assert.Equal(1, iPreviews)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+
+        Dim bPrinted As Boolean
+        Dim lstMarkup As List(Of String) = PreviewMarkups(Sub() bPrinted = clsPODPrint.PrintPODToPrinter(lPODID, 0, New Drawing.Printing.PrinterSettings), iPreviews)
+
+        Assert.True(bPrinted)
+        Assert.Equal(0, iPreviews)
+        Assert.Empty(lstMarkup)
+        Assert.Contains("PrintDocument: No pri", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>A proof of delivery too long for one page keeps its first page when the second opens.</summary>
     <Fact>
     Public Sub AProofOfDeliveryTooLongForAPageKeepsEveryPage()
