@@ -69,6 +69,7 @@ Public Class clsProductStyle
             bOK = typConnection.dbcConnector.ExecTransaction(sSQL)
 
             For Each typLine As cls_ProductStyleLine In typProduct.ProductStyleLines
+                If Not bOK Then Exit For ' The style update failed, so no line product is written.
 
                 ' A ProductID of 0 means the line has no product yet, so one is created. Otherwise
                 ' the existing product is rewritten from the style.
@@ -349,6 +350,7 @@ Public Class clsProductStyle
             Dim typLineProduct As cls_Product
             ' Create the individual products
             For Each typLine As cls_ProductStyleLine In typStyleProduct.ProductStyleLines
+                If Not bOK Then Exit For ' The style insert failed, so no line product is written.
                 typLineProduct = GetProductFromStyle(typStyleProduct, typProductStyle, typLine, typConnection)
                 bOK = clsProduct.InsertProduct(typLineProduct, typConnection, True, Nothing, False, False)
                 If Not bOK Then

@@ -206,6 +206,33 @@ Public Class ProductTests
     End Sub
 
     <Fact>
+    Public Sub AProductStyleWhoseStyleRowCannotBeWrittenSavesNoneOfItsProductsAndIsReportedAsFailed()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lSmallID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_SIZE", "S", 0)
+        Dim typStyle As New cls_Product With {.Code = "TEE", .LongDescription = "T-shirt", ._ProductStyleCodeFormat = "<<STYLE_CODE>>-<<SIZE_CODE>>", ._ProductStyleDescriptionFormat = "<<STYLE_DESCRIPTION>> <<SIZE_CODE>>"}
+        typStyle.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lSmallID})
+        Assert.True(clsProductStyle.InsertProductStyle(typStyle, typConnection, False))
+        Dim typEdit As cls_Product = clsProductStyle.GetProductStyleProductDetails(typStyle.ID, typConnection)
+        typEdit.LongDescription = "Tee shirt"
+        typEdit._ProductStyleCodeFormat = typStyle._ProductStyleCodeFormat
+        typEdit._ProductStyleDescriptionFormat = typStyle._ProductStyleDescriptionFormat
+        typEdit.ProductStyleLines = typStyle.ProductStyleLines
+        typEdit.ProductDescription = New cls_ProductDescription With {.FileContents = "Cotton"}
+        Dim typCap As New cls_Product With {.Code = "CAP", .LongDescription = "Cap", ._ProductStyleCodeFormat = typStyle._ProductStyleCodeFormat, ._ProductStyleDescriptionFormat = typStyle._ProductStyleDescriptionFormat}
+        typCap.ProductStyleLines.Add(New cls_ProductStyleLine With {.SizeID = lSmallID})
+        ' The style rows can no longer be written.
+        typConnection.dbcConnector.BypassSafetyChecks = True
+        Assert.True(typConnection.dbcConnector.ExecSQL("DROP TABLE [ProductStyle]"))
+
+        Assert.False(clsProductStyle.UpdateProductStyle(typEdit, typConnection, False))
+        Assert.False(clsProductStyle.InsertProductStyle(typCap, typConnection, False))
+
+        Assert.Equal("T-shirt S", clsProduct.GetProduct(typConnection, typStyle.ProductStyleLines(0).ProductID).LongDescription)
+        Assert.Equal(0, typConnection.dbcConnector.GetDataSet("SELECT [ID] FROM [Product] WHERE [Code] = 'CAP-S'").Tables(0).Rows.Count)
+        Assert.NotEqual("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub APrincipalsProductFieldDefaultsAreSavedAndLoadedWithTheirField()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lFieldID As Long = TestDatabase.AddParam(typConnection, "PRODUCT_FIELD", "PRODUCT_GROUP", 5)
