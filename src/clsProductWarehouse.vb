@@ -221,7 +221,8 @@ Public Class clsProductWarehouse
                         sSQL = "SELECT ProdAltUOM.ID FROM ProdAltUOM "
                         sSQL &= " INNER JOIN Product ON Product.ID = ProdAltUOM.ProductID "
                         sSQL &= " AND ProdAltUOM.UOMID = Product.SOH_UOMID "
-                        Dim dtsUOMID As DataSet = typConnection.dbcConnector.GetDataSet(sSQL)
+                        sSQL &= " WHERE ProdAltUOM.ProductID = @ProductID "
+                        Dim dtsUOMID As DataSet = typConnection.dbcConnector.GetDataSet(sSQL, New Hashtable From {{"@ProductID", typWMS_ProdWH.ProductID}})
                         Select Case typConnection.dbcConnector.DatasetIsEmpty(dtsUOMID)
                             Case DBConnector.TrueFalseErrorType.Error
                                 bOK = False

@@ -297,6 +297,28 @@ Partial Public Class WarehousePackagesAndWarehousesTests
     End Sub
 
     <Fact>
+    Public Sub ABinMoveInASingleBinWarehouseCarriesTheMovedProductsOwnStockUnit()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        ' Another product's stock unit, a box, is on file first.
+        With typConnection.dbcConnector
+            Dim lBoxID As Long = TestDatabase.AddParam(typConnection, "UNIT_OF_MEASURE", "BOX", 0)
+            Assert.True(.ExecSQL("INSERT INTO [Product] ([Code], [LongDescription], [SOH_UOMID]) VALUES ('BOLT', 'Bolt', @BoxID)", New Hashtable From {{"@BoxID", lBoxID}}))
+            Assert.True(.ExecSQL("INSERT INTO [ProdAltUOM] ([ProductID], [UOMID], [ConversionQty]) VALUES (@ProductID, @BoxID, 1)", New Hashtable From {{"@ProductID", .Identity}, {"@BoxID", lBoxID}}))
+        End With
+        Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [Product] SET [SOH_UOMID] = (SELECT [UOMID] FROM [ProdAltUOM] WHERE [ID] = @UnitID) WHERE [ID] = @ProductID", New Hashtable From {{"@UnitID", lIDs(4)}, {"@ProductID", lIDs(3)}}))
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [WMS_Warehouse] SET [SingleBinProduct] = 1 WHERE [ID] = @ID", New Hashtable From {{"@ID", lIDs(0)}}))
+        Dim typProdWH As cls_WMS_ProdWH = clsProductWarehouse.GetWMS_ProdWH(lIDs(0), 0, lIDs(3), typConnection)
+        typProdWH.BinLocationID = lIDs(2)
+
+        Assert.True(clsProductWarehouse.UpdateWMS_ProdWH(typProdWH, typConnection))
+
+        Dim dtsMoves As DataSet = typConnection.dbcConnector.GetDataSet("SELECT [UOMID] FROM [WMS_StockTransaction] WHERE [ProductID] = " & lIDs(3))
+        Assert.Equal({lIDs(4), lIDs(4)}, dtsMoves.Tables(0).Rows.Cast(Of DataRow).Select(Function(rowMove) CLng(rowMove(0))).ToArray())
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub ProductWarehousesSavedForAListAddOnlyTheWarehousesNotYetHeld()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Dim lIDs() As Long = WarehouseTests.SeedTenInBinA(typConnection)
