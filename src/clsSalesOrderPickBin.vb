@@ -459,7 +459,7 @@ Public Class clsSalesOrderPickBin
             End If
             strSQL += ", " & lWarehouseID
             strSQL += "," & typConnection.dbcConnector.Date2SQL(dteOrderDate)
-            strSQL += ", " & decSOHQty
+            strSQL += ", " & decSOHQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
             strSQL += ", 0 "
             strSQL += "," & iMinShelfLifePerc
             strSQL += ", " & clsCommonFunctions.BooleanToYesNo(bCalcShelfLifePerc, typConnection)

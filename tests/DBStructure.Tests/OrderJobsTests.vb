@@ -210,6 +210,25 @@ Public Class OrderJobsTests
     End Sub
 
     <Fact>
+    Public Sub AFractionalQuantityIsPickedFromItsBinWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lProductID As Long = Insert(typConnection, "INSERT INTO [Product] ([Code], [ShortDescription], [Active]) VALUES ('FLOUR', 'Flour', 1)", Nothing)
+        Dim lBinID As Long = Insert(typConnection, "INSERT INTO [WMS_BinLocation] ([WarehouseID], [Code], [Description], [AccessRatingID], [Active]) VALUES (1, 'A', 'A', 0, 1)", Nothing)
+        Assert.True(typConnection.dbcConnector.ExecSQL("INSERT INTO [WMS_ProdWHBatchBin] ([PrincipalID], [ProductID], [WarehouseID], [BinLocationID], [SOHQty]) VALUES (-1, @ProductID, 1, @BinID, 10)", New Hashtable From {{"@ProductID", lProductID}, {"@BinID", lBinID}}))
+        Dim dtsBins As DataSet
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            dtsBins = clsSalesOrderPickBin.GetPickBins(Today, New List(Of Long), lProductID, 2.5D, 1, clsSalesOrderPickBin.InitialiseReservationsView(typConnection), typConnection)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Assert.Equal(lBinID, CLng(Assert.Single(dtsBins.Tables(0).Rows)("BinLocationID")))
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub LinesMovedToAnotherWarehouseTakeTheirCommitmentWithThem()
         Dim lCartonID, lEnteredID As Long
         Dim typConnection As clsConnectionVars = SalesOrderTests.ConnectWithStock(lCartonID, lEnteredID)
