@@ -124,8 +124,9 @@ Public Class clsStandingJNLDetail
             sSQL &= " SELECT " & vbCrLf
             sSQL &= "   " & lJournalHeaderID & vbCrLf
             ' The next line number is embedded as SQL text and is worked out when the statement
-            ' runs, not when it is built.
-            sSQL &= "   , (" & GetSQL_JournalLineNo(lJournalHeaderID, typConnection) & ") AS [LineNumber] " & vbCrLf
+            ' runs, not when it is built. It is worked out once for all rows, so each row adds its
+            ' position to it.
+            sSQL &= "   , (" & GetSQL_JournalLineNo(lJournalHeaderID, typConnection) & ") + ROW_NUMBER() OVER (ORDER BY [GL_AccountID], [GL_LocationID]) - 1 AS [LineNumber] " & vbCrLf
             ' INSERT columns are matched by position: after the header ID and line number,
             ' MainTable's columns must stay in the order GL_LocationID, GL_AccountID, Description,
             ' Amount, CurrencyID, ExchangeRate.

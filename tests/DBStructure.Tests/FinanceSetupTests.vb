@@ -119,9 +119,11 @@ Public Class FinanceSetupTests
 
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsStandingJNLDetail.GetSQL_SaveStandingStandingJNLDetailFromDistribution(lHeaderID, typConnection)))
 
-        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_StandingJNLDetail] WHERE [JournalHeaderID] = " & lHeaderID & " ORDER BY [GL_AccountID]")
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount], [JournalLineNo] FROM [FMS_StandingJNLDetail] WHERE [JournalHeaderID] = " & lHeaderID & " ORDER BY [GL_AccountID]")
         Assert.Equal({22L, 61L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
         Assert.Equal({-150D, 150D}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+        ' Each line copied takes its own number.
+        Assert.Equal({1L, 2L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("JournalLineNo"))).OrderBy(Function(l) l).ToArray())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
