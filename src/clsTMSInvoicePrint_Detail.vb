@@ -76,8 +76,8 @@ Public Class clsTMSInvoicePrint_Detail
     Private Shared _dteLastUpdated As Date
     Private Shared _sReprint As String
     ''' <summary>
-    ''' Shared across all instances. Only the detail entry points reload it, yet header, line and
-    ''' summary code of every instance read it.
+    ''' Shared across all instances. The detail entry points load it and the standard ones empty
+    ''' it; header, line and summary code of every instance read it.
     ''' </summary>
     Private Shared _typConsignment As New cls_TMS_Consignment
 
@@ -112,6 +112,7 @@ Public Class clsTMSInvoicePrint_Detail
     Public Shared Sub PrintInvoice(ByVal lInvoiceID As Long, ByVal typConnection As clsConnectionVars, Optional ByVal typInvoice As cls_FMS_InvoiceHeader = Nothing)
         Try
             If typInvoice Is Nothing Then typInvoice = clsInvoice.GetInvoiceDetail(lInvoiceID, typConnection)
+            _typConsignment = New cls_TMS_Consignment
             Dim c = New clsTMSInvoicePrint_Detail(typInvoice, typConnection, "INVOICE_PRINTING_FORMAT")
             c.PrintDocument(True, False)
 
@@ -291,6 +292,7 @@ Public Class clsTMSInvoicePrint_Detail
 
             For Each lKey As Long In dicInvoiceIDs.Keys
                 Dim typInvoice = clsInvoice.GetInvoiceDetail(lKey, typConnection)
+                _typConsignment = New cls_TMS_Consignment
 
                 ' The batch always uses the standard format, not the detail one.
                 Dim typTMSInvoicePrint_Detail As New clsTMSInvoicePrint_Detail(typInvoice, typConnection, "INVOICE_PRINTING_FORMAT")

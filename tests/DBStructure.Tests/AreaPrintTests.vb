@@ -323,6 +323,26 @@ Public Class AreaPrintTests
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
+    <Fact>
+    Public Sub AnInvoicePreviewedAfterAnotherInvoicesDetailKeepsItsOwnCustomer()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim lDetailedID As Long = SavedTransportInvoice(typConnection)
+        ' The first invoice's consignment is addressed by hand to another customer.
+        Assert.True(typConnection.dbcConnector.ExecSQL("UPDATE [TMS_Consignment] SET [CustomerManAddress] = 1, [CustomerName] = 'Bay Traders'"))
+        Dim lPlainID As Long = SavedTransportInvoice(typConnection)
+        Dim bShown As Boolean
+        Dim sMarkup As String = PreviewMarkup(typConnection, Sub()
+                                                                 clsTMSInvoicePrint_Detail.PrintInvoice_Detail(lDetailedID, typConnection)
+                                                                 clsTMSInvoicePrint_Detail.PrintInvoice(lPlainID, typConnection)
+                                                             End Sub, bShown)
+
+        Assert.Contains("BAY TRADERS", sMarkup)
+        Dim sPlain As String = sMarkup.Substring(sMarkup.LastIndexOf(">Tax invoice<"))
+        Assert.Contains("ACME STORES", sPlain)
+        Assert.DoesNotContain("BAY TRADERS", sPlain)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
     ''' <summary>The application server as the third-party invoice print meets it: it holds one file at a path named with Windows separators.</summary>
     Private Class InvoiceDocumentServer
         Implements SystemPublicInterface.iPublicInterface
