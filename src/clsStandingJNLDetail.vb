@@ -167,7 +167,8 @@ Public Class clsStandingJNLDetail
     End Function
     ''' <summary>
     ''' Builds the INSERT text only. The ID is not written, so the database must supply it.
-    ''' Description goes through Str2SQL, while numeric fields are concatenated as they stand.
+    ''' Description goes through Str2SQL, while numeric fields are concatenated as they stand,
+    ''' Amount and ExchangeRate in the invariant culture.
     ''' </summary>
     Public Shared Function GetSQL_Insert_FMS_StandingJNLDetail(ByVal typFMS_StandingJNLDetail As cls_FMS_StandingJNLDetail, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL As String = ""
@@ -191,10 +192,10 @@ Public Class clsStandingJNLDetail
                 sSQL &= ", " & .JournalLineNo
                 sSQL &= ", " & .GL_LocationID
                 sSQL &= ", " & .GL_AccountID
-                sSQL &= ", " & .Amount
+                sSQL &= ", " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Description)
                 sSQL &= ", " & .CurrencyID
-                sSQL &= ", " & .ExchangeRate
+                sSQL &= ", " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " ) "
             End With
 
@@ -219,10 +220,10 @@ Public Class clsStandingJNLDetail
                 sSQL &= ", [JournalLineNo] = " & .JournalLineNo
                 sSQL &= ", [GL_LocationID] = " & .GL_LocationID
                 sSQL &= ", [GL_AccountID] = " & .GL_AccountID
-                sSQL &= ", [Amount] = " & .Amount
+                sSQL &= ", [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(.Description)
                 sSQL &= ", [CurrencyID] = " & .CurrencyID
-                sSQL &= ", [ExchangeRate] = " & .ExchangeRate
+                sSQL &= ", [ExchangeRate] = " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
                 sSQL &= " = "
@@ -250,9 +251,9 @@ Public Class clsStandingJNLDetail
                 sSQL &= ", [JournalLineNo] = " & .JournalLineNo
                 sSQL &= ", [GL_LocationID] = " & .GL_LocationID
                 sSQL &= ", [GL_AccountID] = " & .GL_AccountID
-                sSQL &= ", [Amount] = " & .Amount
+                sSQL &= ", [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [CurrencyID] = " & .CurrencyID
-                sSQL &= ", [ExchangeRate] = " & .ExchangeRate
+                sSQL &= ", [ExchangeRate] = " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
                 sSQL &= " = "
