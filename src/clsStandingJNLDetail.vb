@@ -124,8 +124,9 @@ Public Class clsStandingJNLDetail
             sSQL &= " SELECT " & vbCrLf
             sSQL &= "   " & lJournalHeaderID & vbCrLf
             ' The next line number is embedded as SQL text and is worked out when the statement
-            ' runs, not when it is built.
-            sSQL &= "   , (" & GetSQL_JournalLineNo(lJournalHeaderID, typConnection) & ") AS [LineNumber] " & vbCrLf
+            ' runs, not when it is built. It is worked out once for all rows, so each row adds its
+            ' position to it.
+            sSQL &= "   , (" & GetSQL_JournalLineNo(lJournalHeaderID, typConnection) & ") + ROW_NUMBER() OVER (ORDER BY [GL_AccountID], [GL_LocationID]) - 1 AS [LineNumber] " & vbCrLf
             ' INSERT columns are matched by position: after the header ID and line number,
             ' MainTable's columns must stay in the order GL_LocationID, GL_AccountID, Description,
             ' Amount, CurrencyID, ExchangeRate.
@@ -166,7 +167,8 @@ Public Class clsStandingJNLDetail
     End Function
     ''' <summary>
     ''' Builds the INSERT text only. The ID is not written, so the database must supply it.
-    ''' Description goes through Str2SQL, while numeric fields are concatenated as they stand.
+    ''' Description goes through Str2SQL, while numeric fields are concatenated as they stand,
+    ''' Amount and ExchangeRate in the invariant culture.
     ''' </summary>
     Public Shared Function GetSQL_Insert_FMS_StandingJNLDetail(ByVal typFMS_StandingJNLDetail As cls_FMS_StandingJNLDetail, ByVal typConnection As clsConnectionVars) As String
         Dim sSQL As String = ""
@@ -190,10 +192,10 @@ Public Class clsStandingJNLDetail
                 sSQL &= ", " & .JournalLineNo
                 sSQL &= ", " & .GL_LocationID
                 sSQL &= ", " & .GL_AccountID
-                sSQL &= ", " & .Amount
+                sSQL &= ", " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", " & typConnection.dbcConnector.Str2SQL(.Description)
                 sSQL &= ", " & .CurrencyID
-                sSQL &= ", " & .ExchangeRate
+                sSQL &= ", " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " ) "
             End With
 
@@ -218,10 +220,10 @@ Public Class clsStandingJNLDetail
                 sSQL &= ", [JournalLineNo] = " & .JournalLineNo
                 sSQL &= ", [GL_LocationID] = " & .GL_LocationID
                 sSQL &= ", [GL_AccountID] = " & .GL_AccountID
-                sSQL &= ", [Amount] = " & .Amount
+                sSQL &= ", [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [Description] = " & typConnection.dbcConnector.Str2SQL(.Description)
                 sSQL &= ", [CurrencyID] = " & .CurrencyID
-                sSQL &= ", [ExchangeRate] = " & .ExchangeRate
+                sSQL &= ", [ExchangeRate] = " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
                 sSQL &= " = "
@@ -249,9 +251,9 @@ Public Class clsStandingJNLDetail
                 sSQL &= ", [JournalLineNo] = " & .JournalLineNo
                 sSQL &= ", [GL_LocationID] = " & .GL_LocationID
                 sSQL &= ", [GL_AccountID] = " & .GL_AccountID
-                sSQL &= ", [Amount] = " & .Amount
+                sSQL &= ", [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= ", [CurrencyID] = " & .CurrencyID
-                sSQL &= ", [ExchangeRate] = " & .ExchangeRate
+                sSQL &= ", [ExchangeRate] = " & .ExchangeRate.ToString(System.Globalization.CultureInfo.InvariantCulture)
                 sSQL &= " WHERE "
                 sSQL &= " [ID] "
                 sSQL &= " = "
