@@ -38,7 +38,7 @@ Public Class clsStandingJNLHeader
 				sSQL = sSQL & " " & typConnection.dbcConnector.Str2SQL(.StandingJNLCode)
 				sSQL = sSQL & ", " & .JournalTypeID
 				sSQL = sSQL & ", " & typConnection.dbcConnector.Str2SQL(.JournalDescription)
-				sSQL = sSQL & ", " & .Amount
+				sSQL = sSQL & ", " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture)
 				sSQL = sSQL & ", " & typConnection.dbcConnector.Date2SQL(.LastUsedDate)
 
 				sSQL = sSQL & ", " & "getdate() "
@@ -76,7 +76,7 @@ Public Class clsStandingJNLHeader
 				sSQL = sSQL & " [StandingJNLCode] = " & typConnection.dbcConnector.Str2SQL(.StandingJNLCode) & ", "
 				sSQL = sSQL & " [JournalTypeID] = " & .JournalTypeID & ", "
 				sSQL = sSQL & " [JournalDescription] = " & typConnection.dbcConnector.Str2SQL(.JournalDescription) & ", "
-				sSQL = sSQL & " [Amount] = " & .Amount & ", "
+				sSQL = sSQL & " [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
 				sSQL = sSQL & " [LastUsedDate] = " & typConnection.dbcConnector.Date2SQL(CDate(.LastUsedDate)) & ", "
 				sSQL = sSQL & " [LastUpDated] = GETDATE(), "
 				sSQL = sSQL & " [UpdatedByID] = " & .UpdatedByID & ", "
@@ -112,7 +112,7 @@ Public Class clsStandingJNLHeader
 				sSQL = sSQL & " [StandingJNLCode] = " & typConnection.dbcConnector.Str2SQL(.StandingJNLCode) & ", "
 				sSQL = sSQL & " [JournalTypeID] = " & .JournalTypeID & ", "
 				sSQL = sSQL & " [JournalDescription] = " & typConnection.dbcConnector.Str2SQL(.JournalDescription) & ", "
-				sSQL = sSQL & " [Amount] = " & .Amount & ", "
+				sSQL = sSQL & " [Amount] = " & .Amount.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", "
 				sSQL = sSQL & " [LastUsedDate] = " & typConnection.dbcConnector.Date2SQL(CDate(.LastUsedDate)) & ", "
 				sSQL = sSQL & " [LastUpDated] = " & typConnection.dbcConnector.Date2SQL(CDate(.LastUpDated)) & ", "
 				sSQL = sSQL & " [Active] = " & .Active & " "

@@ -107,13 +107,14 @@ Public Class FinanceSetupTests
     End Sub
 
     <Fact>
-    Public Sub StandingJournalLineWithFractionsIsSavedAndUpdatedWhereTheDecimalSeparatorIsAComma()
+    Public Sub StandingJournalWithFractionsIsSavedAndUpdatedWhereTheDecimalSeparatorIsAComma()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
-        Assert.True(clsStandingJNLHeader.InsertFMS_StandingJNLHeader(New cls_FMS_StandingJNLHeader With {.StandingJNLCode = "FX", .JournalDescription = "Overseas fee", .Active = 1}, typConnection))
-        Dim lHeaderID As Long = clsStandingJNLHeader.GetFMS_StandingJNLHeader(" WHERE [StandingJNLCode] = 'FX'", typConnection).ID
         Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Dim lHeaderID As Long
         Try
+            Assert.True(clsStandingJNLHeader.InsertFMS_StandingJNLHeader(New cls_FMS_StandingJNLHeader With {.StandingJNLCode = "FX", .JournalDescription = "Overseas fee", .Amount = 120.5, .Active = 1}, typConnection))
+            lHeaderID = clsStandingJNLHeader.GetFMS_StandingJNLHeader(" WHERE [StandingJNLCode] = 'FX'", typConnection).ID
             Assert.True(clsStandingJNLDetail.InsertFMS_StandingJNLDetail(New cls_FMS_StandingJNLDetail With {.JournalHeaderID = lHeaderID, .JournalLineNo = 1, .GL_AccountID = 61, .Amount = 120.5, .ExchangeRate = 1.25D, .Description = "Fee"}, typConnection))
             Dim typLine As cls_FMS_StandingJNLDetail = clsStandingJNLDetail.GetFMS_StandingJNLDetail(" WHERE [JournalHeaderID] = " & lHeaderID, typConnection)
             typLine.Amount = 99.75
@@ -125,6 +126,7 @@ Public Class FinanceSetupTests
         Dim typRead As cls_FMS_StandingJNLDetail = clsStandingJNLDetail.GetFMS_StandingJNLDetail(" WHERE [JournalHeaderID] = " & lHeaderID, typConnection)
         Assert.Equal(99.75, typRead.Amount)
         Assert.Equal(1.25D, typRead.ExchangeRate)
+        Assert.Equal(120.5, clsStandingJNLHeader.GetFMS_StandingJNLHeader(" WHERE [ID] = " & lHeaderID, typConnection).Amount)
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
