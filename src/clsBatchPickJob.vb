@@ -1507,7 +1507,7 @@ ErrorHandler:
             GetPickBinsSQL &= ", " & CStr(-1)   'PR #3236
             GetPickBinsSQL &= ", " & CStr(lWarehouseID)                     'PR #3236
             GetPickBinsSQL &= "," & typConnection.dbcConnector.Date2SQL(dtePickDate.Date) 'PR #3236
-            GetPickBinsSQL &= ", " & CStr(decSOHQty)
+            GetPickBinsSQL &= ", " & decSOHQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
             GetPickBinsSQL &= ", 0, 0, 0) as PickBins "
             GetPickBinsSQL &= " LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = PickBins.BinLocationID "
             ' Bin names come from the current language's row when one exists.

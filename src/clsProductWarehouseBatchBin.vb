@@ -1425,7 +1425,7 @@ Public Class clsProductWarehouseBatchBin
             sSQL &= ", " & lPrincipalID
             sSQL &= ", " & lWarehouseID
             sSQL &= "," & typConnection.dbcConnector.Date2SQL(dtePickDate.Date)
-            sSQL &= ", " & decSOHQty
+            sSQL &= ", " & decSOHQty.ToString(System.Globalization.CultureInfo.InvariantCulture)
             sSQL &= ", 0, " & iMinShelfLifePerc & ", 0) as PickBins "
             sSQL &= " LEFT JOIN WMS_BinLocation ON WMS_BinLocation.ID = PickBins.BinLocationID "
             sSQL &= " LEFT JOIN WMS_BinLocation_ML ON (WMS_BinLocation_ML.WMS_BinLocationID = WMS_BinLocation.ID "
