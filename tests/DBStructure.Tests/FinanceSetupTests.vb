@@ -107,6 +107,30 @@ Public Class FinanceSetupTests
     End Sub
 
     <Fact>
+    Public Sub StandingJournalWithFractionsIsSavedAndUpdatedWhereTheDecimalSeparatorIsAComma()
+        Dim typConnection As clsConnectionVars = TestDatabase.Connect()
+        Dim cltSaved As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Dim lHeaderID As Long
+        Try
+            Assert.True(clsStandingJNLHeader.InsertFMS_StandingJNLHeader(New cls_FMS_StandingJNLHeader With {.StandingJNLCode = "FX", .JournalDescription = "Overseas fee", .Amount = 120.5, .Active = 1}, typConnection))
+            lHeaderID = clsStandingJNLHeader.GetFMS_StandingJNLHeader(" WHERE [StandingJNLCode] = 'FX'", typConnection).ID
+            Assert.True(clsStandingJNLDetail.InsertFMS_StandingJNLDetail(New cls_FMS_StandingJNLDetail With {.JournalHeaderID = lHeaderID, .JournalLineNo = 1, .GL_AccountID = 61, .Amount = 120.5, .ExchangeRate = 1.25D, .Description = "Fee"}, typConnection))
+            Dim typLine As cls_FMS_StandingJNLDetail = clsStandingJNLDetail.GetFMS_StandingJNLDetail(" WHERE [JournalHeaderID] = " & lHeaderID, typConnection)
+            typLine.Amount = 99.75
+            Assert.True(clsStandingJNLDetail.UpdateFMS_StandingJNLDetail(typLine, typConnection))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cltSaved
+        End Try
+
+        Dim typRead As cls_FMS_StandingJNLDetail = clsStandingJNLDetail.GetFMS_StandingJNLDetail(" WHERE [JournalHeaderID] = " & lHeaderID, typConnection)
+        Assert.Equal(99.75, typRead.Amount)
+        Assert.Equal(1.25D, typRead.ExchangeRate)
+        Assert.Equal(120.5, clsStandingJNLHeader.GetFMS_StandingJNLHeader(" WHERE [ID] = " & lHeaderID, typConnection).Amount)
+        Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
+    End Sub
+
+    <Fact>
     Public Sub StandingJournalTakesItsLinesFromADistributionOneLinePerAccount()
         Dim typConnection As clsConnectionVars = TestDatabase.Connect()
         Assert.True(clsStandingJNLHeader.InsertFMS_StandingJNLHeader(New cls_FMS_StandingJNLHeader With {.StandingJNLCode = "ACCR", .JournalDescription = "Accruals", .Active = 1}, typConnection))
@@ -119,9 +143,11 @@ Public Class FinanceSetupTests
 
         Assert.True(clsCommonFunctions.CompleteTransaction(typConnection, clsStandingJNLDetail.GetSQL_SaveStandingStandingJNLDetailFromDistribution(lHeaderID, typConnection)))
 
-        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount] FROM [FMS_StandingJNLDetail] WHERE [JournalHeaderID] = " & lHeaderID & " ORDER BY [GL_AccountID]")
+        Dim dtaLines As DataTable = typConnection.dbcConnector.GetDataTable("SELECT [GL_AccountID], [Amount], [JournalLineNo] FROM [FMS_StandingJNLDetail] WHERE [JournalHeaderID] = " & lHeaderID & " ORDER BY [GL_AccountID]")
         Assert.Equal({22L, 61L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("GL_AccountID"))).ToArray())
         Assert.Equal({-150D, 150D}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))).ToArray())
+        ' Each line copied takes its own number.
+        Assert.Equal({1L, 2L}, dtaLines.Rows.Cast(Of DataRow).Select(Function(r) CLng(r("JournalLineNo"))).OrderBy(Function(l) l).ToArray())
         Assert.Equal("", typConnection.chlHandler.GetMessageHistory())
     End Sub
 
